@@ -1,0 +1,13 @@
+Public Class TextUpdater
+
+    ''' <summary>
+    ''' Overwrites the schedule window's status label; the previous message is lost.
+    ''' </summary>
+    Public Shared Sub SetText(ByVal e As String)
+        App.Bootstrap.AppServices.Forms.ScheduleForm.TaskStatusLabel.Text = e
+    End Sub
+
+    Public Shared Sub DoNothing(ByVal e As Integer)
+    End Sub
+
+End Class

@@ -1,0 +1,469 @@
+Imports System.Collections.ObjectModel
+Imports Microsoft.SharePoint
+Imports Microsoft.SharePoint.Administration
+Imports Pelvera.PELMEDOR
+Imports Pelvera.Office.Application.Logging
+
+Partial Public Class WebApplicationReport
+    Implements IPermissionReporter
+
+    Private Sub WriteFeatureInfo(ByVal GSPFeatureCollection As SPFeatureCollection, ByRef GWebAppName As String, Optional ByVal GWebURL As String = "")
+        Dim GSPFeatureDependencyCollection As SPFeatureDependencyCollection
+        Dim GSPFeatureDependency As SPFeatureDependency
+        Dim gfeature As SPFeature
+        Dim gfeaturedefinition As SPFeatureDefinition
+        Dim GLocalID As Integer
+        ' Titles and descriptions are read in the SharePoint locale. If that cannot be found,
+        ' nothing is written for this collection and only a log entry remains.
+        If CommonFunctions2.GetSharePointLocaleId(GLocalID) Then
+            Dim GCultureInfo As New System.Globalization.CultureInfo(GLocalID)
+            Dim GSkip As Boolean
+            Try
+                ' A feature with activation dependencies gets one row per dependency, each
+                ' repeating the feature's title, folder name and description. A feature
+                ' without dependencies gets a single row carrying the Hidden flag instead.
+                For Each gfeature In GSPFeatureCollection
+                    Try
+                        gfeaturedefinition = gfeature.Definition
+                        Try
+                            ' Reset for every feature, so the status line is sent at most once
+                            ' per feature, on its first written row.
+                            GSkip = False
+                            If gfeature.Definition.ActivationDependencies.Count > 0 Then
+                                GSPFeatureDependencyCollection = gfeaturedefinition.ActivationDependencies
+                                ' ActivationDependencies was already read once above, so this
+                                ' check applies only to the second read.
+                                If Not GSPFeatureDependencyCollection Is Nothing Then
+                                    For Each GSPFeatureDependency In GSPFeatureDependencyCollection
+                                        Try
+                                            Dim GDataTableRow As DataRow
+                                            GDataTableRow = _reportTable.NewRow()
+                                            GDataTableRow("Web Application") = GWebAppName
+                                            ' An empty URL leaves "Site URL" unset (DBNull),
+                                            ' which marks the row as web-application-level
+                                            ' rather than site-level.
+                                            If GWebURL <> "" Then
+                                                GDataTableRow("Site URL") = GWebURL
+                                            End If
+                                            GDataTableRow("Feature Name") = gfeature.Definition.GetTitle(GCultureInfo)
+                                            GDataTableRow("Feature Folder Name") = gfeature.Definition.DisplayName
+                                            GDataTableRow("Description") = gfeature.Definition.GetDescription(GCultureInfo)
+                                            ' A failed lookup of the dependency's name is only
+                                            ' logged. The row is still written with "Action
+                                            ' Dependency Feature" left empty.
+                                            Try
+                                                GDataTableRow("Action Dependency Feature") = gfeature.Definition.Farm.FeatureDefinitions(GSPFeatureDependency.FeatureId).DisplayName
+                                            Catch ex As Exception
+                                                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFeaturesInfoIntoDB()- get actionDependency name from farm", ex.Message)
+                                            End Try
+                                            GDataTableRow("Scope") = gfeature.FeatureDefinitionScope.ToString()
+                                            GDataTableRow("Version") = gfeature.Version.Major & "." & gfeature.Version.Minor
+                                            _reportTable.Rows.Add(GDataTableRow)
+                                            GDataTableRow = Nothing
+                                            ' Each row is sent to the database at once and then
+                                            ' removed, so the table never holds more than one
+                                            ' pending row. Rows.Clear removes rows rather than
+                                            ' marking them deleted, so the next Update only
+                                            ' inserts.
+                                            _reportAdapter.Update(_reportTable)
+                                            _reportTable.Rows.Clear()
+
+                                            If GSkip = False Then
+                                                UpdateStatus("Retrieving " & _reportName & " information for '" & GWebAppName & "'", 0)
+                                                GSkip = True
+                                            End If
+                                        Catch ex As Exception
+                                            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFeaturesInfoIntoDB()- add feature details into DB (dependency)", ex.Message)
+                                        End Try
+                                    Next
+                                    GSPFeatureDependencyCollection = Nothing
+                                End If
+                            Else
+                                Try
+                                    Dim GDataTableRow As DataRow
+                                    GDataTableRow = _reportTable.NewRow()
+                                    GDataTableRow("Web Application") = GWebAppName
+                                    If GWebURL <> "" Then
+                                        GDataTableRow("Site URL") = GWebURL
+                                    End If
+                                    GDataTableRow("Feature Name") = gfeature.Definition.GetTitle(GCultureInfo)
+                                    GDataTableRow("Feature Folder Name") = gfeature.Definition.DisplayName
+                                    GDataTableRow("Description") = gfeature.Definition.GetDescription(GCultureInfo)
+                                    GDataTableRow("Hidden") = gfeature.Definition.Hidden.ToString()
+                                    _reportTable.Rows.Add(GDataTableRow)
+                                    GDataTableRow = Nothing
+                                    _reportAdapter.Update(_reportTable)
+                                    _reportTable.Rows.Clear()
+
+                                    If GSkip = False Then
+                                        UpdateStatus("Retrieving " & _reportName & " information for '" & GWebAppName & "'", 0)
+                                        GSkip = True
+                                    End If
+
+                                Catch ex As Exception
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFeaturesInfoIntoDB()- add feature details into DB ", ex.Message)
+                                End Try
+                            End If
+                        Catch ex As Exception
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFeaturesInfoIntoDB()- get actionDependencies", ex.Message)
+                        End Try
+                    Catch ex As Exception
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFeaturesInfoIntoDB()- get featureDefinition", ex.Message)
+                    End Try
+                Next
+            Catch ex As Exception
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFeaturesInfoIntoDB()", ex.Message)
+            End Try
+        Else
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFeaturesInfoIntoDB()", "Unable to get SharePoint locale id")
+        End If
+    End Sub
+    Public Sub ReportPageVisits()
+        ' After an error is logged, Resume Next continues with the statement after the one
+        ' that failed, so the remaining web applications are still processed.
+        On Error GoTo ErrorHandler
+        Dim gspwebapp As SPWebApplication
+        Dim GURLZone As SPUrlZone = CommonFunctions.FindUrlZone(_siteUrl)
+        UpdateStatus("Connecting to SharePoint...", 0)
+        ' Scope 1 covers every content web application plus Central Administration. Any other
+        ' scope covers only the web application that contains _siteUrl.
+        If _reportScope = 1 Then
+            Dim GSPWebApplicationCollection As SPWebApplicationCollection = SPWebService.ContentService.WebApplications
+            If Not GSPWebApplicationCollection Is Nothing Then
+                For Each gspwebapp In GSPWebApplicationCollection
+                    If Not gspwebapp Is Nothing Then
+                        ' Cancellation is checked before each web application, so one that has
+                        ' already started is always finished.
+                        If WriteCancel() Then Exit Sub
+                        WriteBlockedFileTypesInfo(gspwebapp)
+                    End If
+                Next
+                gspwebapp = Nothing
+                ' Central Administration is not part of ContentService.WebApplications, so it
+                ' is reported on its own after the loop. No cancel check is made before it.
+                gspwebapp = SPAdministrationWebApplication.Local
+                WriteBlockedFileTypesInfo(gspwebapp)
+                GSPWebApplicationCollection = Nothing
+            End If
+        Else
+            gspwebapp = SPWebApplication.Lookup(New Uri(_siteUrl))
+            ' In single-application mode the progress total is one item, and the processed
+            ' count starts at zero.
+            ProgressTotal = 1
+            _processedSiteCount = 0
+            WriteBlockedFileTypesInfo(gspwebapp)
+        End If
+        gspwebapp = Nothing
+        Exit Sub
+ErrorHandler:
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageVisitsInformation()", Err.Number & vbTab & Err.Description & vbTab & gspwebapp.GetResponseUri(GURLZone).ToString)
+        Resume Next
+    End Sub
+    Private Sub WriteBlockedFileTypesInfo(ByRef GSPWebApp As SPWebApplication)
+        Dim GBlockedFileExtensions As New Collection(Of String)
+        Dim GWebAppName As String = ""
+        Dim GURLZone As SPUrlZone = CommonFunctions.FindUrlZone(_siteUrl)
+        Try
+            ' For Central Administration the report name is built from its response URL in the
+            ' zone found for _siteUrl. Other web applications use their Name.
+            If GSPWebApp.IsAdministrationWebApplication Then
+                GWebAppName = CommonFunctions2.GetCentralAdminName2(GSPWebApp.GetResponseUri(GURLZone).ToString())
+            Else
+                GWebAppName = GSPWebApp.Name
+            End If
+            ' One row is written per blocked extension. An empty or missing list writes no
+            ' rows and sends no status update.
+            GBlockedFileExtensions = GSPWebApp.BlockedFileExtensions
+            If Not GBlockedFileExtensions Is Nothing AndAlso GBlockedFileExtensions.Count > 0 Then
+                Dim GSkip As Boolean = False
+                For Each GFileExtension As String In GBlockedFileExtensions
+                    Dim GDataTableRow As DataRow
+                    GDataTableRow = _reportTable.NewRow()
+                    GDataTableRow("Web Application") = GWebAppName
+                    GDataTableRow("Blocked File Types") = GFileExtension
+                    _reportTable.Rows.Add(GDataTableRow)
+                    _reportAdapter.Update(_reportTable)
+                    _reportTable.Rows.Clear()
+                    GDataTableRow = Nothing
+                    If GSkip = False Then
+                        ' The status line always shows GSPWebApp.Name, even where the row
+                        ' holds the Central Administration name built above.
+                        UpdateStatus("Retrieving " & _reportName & " information for '" & GSPWebApp.Name & "'", 0)
+                        GSkip = True
+                    End If
+                Next
+                GBlockedFileExtensions = Nothing
+            End If
+        Catch ex As Exception
+
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteBlockedFileTypesInformationIntoDB()", ex.Message & vbTab & GSPWebApp.GetResponseUri(GURLZone).ToString)
+        Finally
+            GBlockedFileExtensions = Nothing
+        End Try
+    End Sub
+    ''' <summary>
+    ''' Always covers the whole farm, whatever _reportScope is. Cancellation is checked before
+    ''' each content web application, but not before Central Administration.
+    ''' </summary>
+    Private Sub ReportResourceThrottling()
+        On Error GoTo ErrorHandler
+        UpdateStatus("Connecting to SharePoint...", 0)
+        Dim gspwebapp As SPWebApplication
+        Dim GSPWebApplicationCollection As SPWebApplicationCollection = SPWebService.ContentService.WebApplications
+        If Not GSPWebApplicationCollection Is Nothing Then
+            For Each gspwebapp In GSPWebApplicationCollection
+                If WriteCancel() Then Exit Sub
+                WriteResourceThrottlingInfo(gspwebapp)
+            Next
+            gspwebapp = Nothing
+            gspwebapp = SPAdministrationWebApplication.Local
+            WriteResourceThrottlingInfo(gspwebapp)
+            GSPWebApplicationCollection = Nothing
+            gspwebapp = Nothing
+        End If
+        Exit Sub
+ErrorHandler:
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationResourceThrottlingSettingsInformation()", Err.Number & vbTab & Err.Description & vbTab & gspwebapp.Name)
+        Resume Next
+    End Sub
+    ''' <summary>
+    ''' Writes exactly one row per web application. A Nothing argument writes nothing.
+    ''' </summary>
+    Private Sub WriteResourceThrottlingInfo(ByRef GspWebApp As SPWebApplication)
+        On Error GoTo ErrorHandler
+        If Not GspWebApp Is Nothing Then
+            Dim GSkip As Boolean = False
+            Dim GDataTableRow As DataRow
+
+            GDataTableRow = _reportTable.NewRow()
+            If GspWebApp.IsAdministrationWebApplication Then
+                Dim GURLZone As SPUrlZone = CommonFunctions.FindUrlZone(_siteUrl)
+                GDataTableRow("Web Application") = CommonFunctions2.GetCentralAdminName2(GspWebApp.GetResponseUri(GURLZone).ToString())
+            Else
+                GDataTableRow("Web Application") = GspWebApp.Name
+            End If
+            GDataTableRow("List View Threshold") = GspWebApp.MaxItemsPerThrottledOperation
+            GDataTableRow("Object Model Override") = GspWebApp.AllowOMCodeOverrideThrottleSettings.ToString()
+            GDataTableRow("List View Threshold for Auditors and Administrators") = GspWebApp.MaxItemsPerThrottledOperationOverride
+            GDataTableRow("List View Lookup Threshold") = GspWebApp.MaxQueryLookupFields
+
+            ' The hour, minute and duration columns are filled only while the unthrottled
+            ' window is enabled. Otherwise they stay DBNull, and only "Disabled" is recorded.
+            If GspWebApp.UnthrottledPrivilegedOperationWindowEnabled Then
+                GDataTableRow("Daily Time Window for Large Queries") = "Enabled"
+                GDataTableRow("Daily Unthrottled Operations Hour") = GspWebApp.DailyStartUnthrottledPrivilegedOperationsHour
+                GDataTableRow("Daily Unthrottled Operations Minute") = GspWebApp.DailyStartUnthrottledPrivilegedOperationsMinute
+                GDataTableRow("Daily Unthrottled Operations Duration") = GspWebApp.DailyUnthrottledPrivilegedOperationsDuration
+            Else
+                GDataTableRow("Daily Time Window for Large Queries") = "Disabled"
+            End If
+            GDataTableRow("Maximum Unique Permissions Per List") = GspWebApp.MaxUniquePermScopesPerList
+            ' Only the whole days of the TimeSpan are stored. For example, 60 days and 12
+            ' hours becomes 60.
+            GDataTableRow("Change Log Retention Period") = GspWebApp.ChangeLogRetentionPeriod.Days
+            _reportTable.Rows.Add(GDataTableRow)
+            GDataTableRow = Nothing
+            _reportAdapter.Update(_reportTable)
+            _reportTable.Rows.Clear()
+
+            ' GSkip is local and starts False, so this status update runs once for every row
+            ' written here.
+            If GSkip = False Then
+                UpdateStatus("Retrieving " & _reportName & " information for '" & GspWebApp.Name & "'", 0)
+                GSkip = True
+            End If
+        End If
+        Exit Sub
+ErrorHandler:
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteWebApplicationResourceThrottlingInfoIntoDB()", Err.Number & vbTab & Err.Description & vbTab & GspWebApp.Name)
+        Resume Next
+    End Sub
+
+    ''' <summary>
+    ''' Runs the Designer settings report for every content web application and then for Central
+    ''' Administration, whatever _reportScope is.
+    ''' </summary>
+    Private Sub ReportContentDatabases2()
+        On Error GoTo ErrorHandler
+        UpdateStatus("Connecting to SharePoint...", 0)
+        Dim gspwebapp As SPWebApplication
+        Dim GSPWebApplicationCollection As SPWebApplicationCollection = SPWebService.ContentService.WebApplications
+        If Not GSPWebApplicationCollection Is Nothing Then
+            For Each gspwebapp In GSPWebApplicationCollection
+                If WriteCancel() Then Exit Sub
+                WriteDesignerSettingsInfo(gspwebapp)
+            Next
+            gspwebapp = Nothing
+            gspwebapp = SPAdministrationWebApplication.Local
+            WriteDesignerSettingsInfo(gspwebapp)
+            GSPWebApplicationCollection = Nothing
+            gspwebapp = Nothing
+        End If
+        Exit Sub
+ErrorHandler:
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationContentDatabaseInformation()", Err.Number & vbTab & Err.Description & vbTab & gspwebapp.Name)
+        Resume Next
+    End Sub
+    ''' <summary>
+    ''' Writes exactly one row of SharePoint Designer settings per web application. A Nothing
+    ''' argument writes nothing.
+    ''' </summary>
+    Private Sub WriteDesignerSettingsInfo(ByRef GspWebApp As SPWebApplication)
+        On Error GoTo ErrorHandler
+        Dim GSkip As Boolean = False
+        If Not GspWebApp Is Nothing Then
+            Dim GDataTableRow As DataRow
+            GDataTableRow = _reportTable.NewRow()
+            If GspWebApp.IsAdministrationWebApplication Then
+                Dim GURLZone As SPUrlZone = CommonFunctions.FindUrlZone(_siteUrl)
+                GDataTableRow("Web Application") = CommonFunctions2.GetCentralAdminName2(GspWebApp.GetResponseUri(GURLZone).ToString())
+            Else
+                GDataTableRow("Web Application") = GspWebApp.Name
+            End If
+            GDataTableRow("Allow SharePoint Designer to be used in this Web Application") = IIf(GspWebApp.AllowDesigner.ToString(), "Yes", "No")
+            GDataTableRow("Allow Site Collection Administrators to Detach Pages from the Site Template") = IIf(GspWebApp.AllowRevertFromTemplate.ToString(), "Yes", "No")
+            GDataTableRow("Allow Site Collection Administrators to Customize Master Pages and Layout Pages") = IIf(GspWebApp.AllowMasterPageEditing.ToString(), "Yes", "No")
+            GDataTableRow("Allow Site Collection Administrators to see the URL Structure of their Web Site") = IIf(GspWebApp.ShowURLStructure, "Yes", "No")
+            _reportTable.Rows.Add(GDataTableRow)
+            GDataTableRow = Nothing
+            _reportAdapter.Update(_reportTable)
+            _reportTable.Rows.Clear()
+
+            If GSkip = False Then
+                UpdateStatus("Retrieving " & _reportName & " information for '" & GspWebApp.Name & "'", 0)
+                GSkip = True
+            End If
+        End If
+        Exit Sub
+ErrorHandler:
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteWebApplicationResourceThrottlingInfoIntoDB()", Err.Number & vbTab & Err.Description & vbTab & GspWebApp.Name)
+        Resume Next
+    End Sub
+    ''' <summary>
+    ''' Writes one row of SharePoint Designer settings per site collection, across the farm or
+    ''' within one web application depending on _reportScope.
+    ''' </summary>
+    Private Sub ReportSiteCollectionAdmins()
+        On Error GoTo ErrorHandler
+        Dim GUserError As Boolean
+        Dim GSPSite As SPSite
+        Dim GSPSiteCollection As SPSiteCollection
+        Dim GSPWeb As SPWeb = Nothing
+        Dim GSPWebApplication As SPWebApplication
+        Dim GSPWebApplicationCollection As SPWebApplicationCollection
+        Dim GURLZone As SPUrlZone = CommonFunctions.FindUrlZone(_siteUrl)
+        If _reportScope = 1 Then
+            GSPWebApplicationCollection = SPWebService.ContentService.WebApplications
+            Common.GUserPermissionError = False
+            UpdateStatus("Connecting to SharePoint...", 0)
+            Common.GUserPermissionError = False
+            If Not GSPWebApplicationCollection Is Nothing Then
+                For Each GSPWebApplication In GSPWebApplicationCollection
+                    If Not GSPWebApplication Is Nothing Then
+                        If WriteCancel() Then Exit Sub
+                        GSPSiteCollection = GSPWebApplication.Sites
+                        For Each GSPSite In GSPSiteCollection
+                            If Not GSPSite Is Nothing Then
+                                GSPWeb = GSPSite.OpenWeb()
+                                ' Set to True before every site, so the result for one site
+                                ' never carries over to the next. The row below is written
+                                ' only when the flag passed on is True.
+                                GUserError = True
+                                CheckWebPermissions(GSPWeb, GSPWebApplication, GUserError)
+                                WriteSiteCollectionSpdSettings(GSPWebApplication, GSPSite, GUserError)
+                                ' While marquee text is set, the marquee is stopped after each
+                                ' site collection.
+                                If Not String.IsNullOrEmpty(_marqueeText) Then StatusUpdateSource.OnTaskRunnerMarquee(False)
+                                ' Each SPSite produced by enumerating Sites is disposed once
+                                ' its row has been handled.
+                                GSPSite.Dispose()
+                            End If
+                        Next
+                    End If
+                Next
+                GSPWebApplication = Nothing
+                GSPSiteCollection = Nothing
+                GSPSite = Nothing
+                ' Central Administration site collections are handled after the content web
+                ' applications, in the same way.
+                GSPWebApplication = SPAdministrationWebApplication.Local
+                GSPSiteCollection = GSPWebApplication.Sites
+                For Each GSPSite In GSPSiteCollection
+                    If Not GSPSite Is Nothing Then
+                        GSPWeb = GSPSite.OpenWeb()
+                        GUserError = True
+                        CheckWebPermissions(GSPWeb, GSPWebApplication, GUserError)
+                        WriteSiteCollectionSpdSettings(GSPWebApplication, GSPSite, GUserError)
+                        If Not String.IsNullOrEmpty(_marqueeText) Then StatusUpdateSource.OnTaskRunnerMarquee(False)
+                        GSPSite.Dispose()
+                    End If
+                Next
+                GSPSiteCollection = Nothing
+                GSPWebApplicationCollection = Nothing
+            End If
+        Else
+            GSPWebApplication = SPWebApplication.Lookup(New Uri(_siteUrl))
+            GSPSiteCollection = GSPWebApplication.Sites
+            For Each GSPSite In GSPSiteCollection
+                ' In single-application mode cancellation is checked per site collection
+                ' rather than per web application.
+                If WriteCancel() Then Exit Sub
+                GSPWeb = GSPSite.OpenWeb()
+                GUserError = True
+                CheckWebPermissions(GSPWeb, GSPWebApplication, GUserError)
+                WriteSiteCollectionSpdSettings(GSPWebApplication, GSPSite, GUserError)
+            Next
+            GSPSiteCollection = Nothing
+        End If
+        If Not GSPWeb Is Nothing Then
+            GSPWeb.Close()
+            GSPWeb.Dispose()
+            GSPWeb = Nothing
+        End If
+        Exit Sub
+ErrorHandler:
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionAdministratorsInformation()", Err.Number & vbTab & Err.Description & vbTab & GSPWebApplication.GetResponseUri(GURLZone).ToString)
+        Resume Next
+    End Sub
+    ''' <summary>
+    ''' GEnd gates the write: when it is False, nothing is recorded for this site collection.
+    ''' </summary>
+    Private Sub WriteSiteCollectionSpdSettings(ByRef GSPWebApp As SPWebApplication, ByRef gspsite As SPSite, ByVal GEnd As Boolean)
+        On Error GoTo ErrorHandler
+        Dim GSkip As Boolean = False
+        ' Both the web application and the site collection are required. With either one
+        ' missing, no row is written.
+        If Not GSPWebApp Is Nothing And Not gspsite Is Nothing Then
+            If GEnd = True Then
+                Dim GDataTableRow As DataRow
+                GDataTableRow = _reportTable.NewRow()
+                If GSPWebApp.IsAdministrationWebApplication Then
+                    Dim GURLZone As SPUrlZone = CommonFunctions.FindUrlZone(_siteUrl)
+                    GDataTableRow("Web Application") = CommonFunctions2.GetCentralAdminName2(GSPWebApp.GetResponseUri(GURLZone).ToString())
+                Else
+                    GDataTableRow("Web Application") = GSPWebApp.Name
+                End If
+                ' Site collection rows are keyed by the full site URL, in addition to the web
+                ' application name.
+                GDataTableRow("Site Collection URL") = gspsite.Url
+                GDataTableRow("Allow Site Owners and Designers to use SharePoint Designer in this Site Collection") = IIf(gspsite.AllowDesigner.ToString(), "Yes", "No")
+                GDataTableRow("Allow Site Owners and Designers to Detach Pages from the Site Definition") = IIf(gspsite.AllowRevertFromTemplate.ToString(), "Yes", "No")
+                GDataTableRow("Allow Site Owners and Designers to Customize Master Pages and Layout Pages") = IIf(gspsite.AllowMasterPageEditing.ToString(), "Yes", "No")
+                GDataTableRow("Allow Site Owners and Designers to See the Hidden URL structure of their Web Site") = IIf(gspsite.ShowURLStructure, "Yes", "No")
+                _reportTable.Rows.Add(GDataTableRow)
+                GDataTableRow = Nothing
+                _reportAdapter.Update(_reportTable)
+                _reportTable.Rows.Clear()
+                If GSkip = False Then
+                    UpdateStatus("Retrieving " & _reportName & " information for '" & GSPWebApp.Name & "'", 0)
+                    GSkip = True
+                End If
+            End If
+        End If
+        Exit Sub
+ErrorHandler:
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteSiteCollectionSPDSettingsInfoIntoDB()", Err.Number & vbTab & Err.Description & vbTab & gspsite.Url)
+        Resume Next
+    End Sub
+
+End Class

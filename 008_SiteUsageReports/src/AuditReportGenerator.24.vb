@@ -1,0 +1,101 @@
+Imports System.Data.SqlClient
+Imports System.Web
+Imports Microsoft.SharePoint
+Imports Pelvera.PELMEDOR
+Imports Pelvera.Office.Application.Logging
+
+Partial Public Class AuditReportGenerator
+    Implements IPermissionReporter
+#Region "Custom Site Report Starts Here"
+    Private Sub WriteListHitsInitialIntoDB(ByVal web As SPWeb, ByVal contentDBs As List(Of String))
+        Try
+            Using sqlCon As SqlConnection = OpenConnection(AppDatabaseName, False, "", "")
+                ' The table is created once per task; an existing table is reused as it is,
+                ' whatever its columns.
+                If DoesTableExistsInDatabase(sqlCon, "UsageListHitsTable" & TaskTableName, "") = False Then
+                    ' The monthly report keeps four columns and the others keep seven; the insert
+                    ' below copies with select *, so the raw usage table must have the same
+                    ' columns in the same order.
+                    If GReportName = "List Hits - Monthly Usage" Then
+                        Using sqlCmd As New SqlCommand("Create Table UsageListHitsTable" & TaskTableName & " ( [URL] varchar(max),[UserName] varchar(max),[RecentDate] datetime,[RecentDayHits] integer)", sqlCon)
+                            sqlCmd.ExecuteNonQuery()
+                        End Using
+                    Else
+                        Using sqlCmd As New SqlCommand("Create Table UsageListHitsTable" & TaskTableName & " ( [URL] varchar(max),[UserName] varchar(max),[TotalHits] integer,[RecentDate] datetime,[RecentDayHits] integer,[Last31DayHits] integer" & ", [GetMethodCount] " + "integer)", sqlCon)
+                            sqlCmd.ExecuteNonQuery()
+                        End Using
+                    End If
+                End If
+                ' A second connection is needed because sqlCon runs commands while this reader
+                ' stays open.
+                Using urlCon As SqlConnection = OpenConnection(AppDatabaseName, False, "", "")
+                    Using sqlCmd1 As New SqlCommand("select DISTINCT AbsoluteUrl, ID from [ListOfURL" & TaskTableName & "]  order by ID desc", urlCon)
+                        Dim allList As Boolean = True
+                        ' A single "All" entry keeps hits for every list; otherwise only URLs
+                        ' named in contentDBs are copied.
+                        If (contentDBs.Count = 1 AndAlso contentDBs(0) = "All") Then
+                            allList = True
+                        Else
+                            allList = False
+                        End If
+                        Using dr As SqlDataReader = sqlCmd1.ExecuteReader()
+                            Dim url As String = String.Empty
+                            Dim actualURL As String = String.Empty
+                            While dr.Read()
+                                Try
+                                    url = dr.GetString(0)
+                                    Dim listUri As New Uri(url)
+                                    actualURL = listUri.AbsolutePath
+                                    ' The pattern is the decoded path, so a URL with path
+                                    ' /sites/a/Lists/My%20Docs matches rows starting with
+                                    ' "/sites/a/Lists/My Docs".
+                                    actualURL = HttpUtility.UrlDecode(actualURL)
+                                    If allList OrElse contentDBs.Contains(url) Then
+                                        ' Rows are copied before they are deleted, and each raw
+                                        ' row is moved at most once, to the first matching URL
+                                        ' read.
+                                        Using insertCmd As New SqlCommand("Insert into UsageListHitsTable" & TaskTableName & " select * from UsageHitsTable" & TaskTableName & " where [URL] like @UrlPattern", sqlCon)
+                                            insertCmd.Parameters.AddWithValue("@UrlPattern", actualURL & "%")
+                                            insertCmd.ExecuteNonQuery()
+                                        End Using
+                                        Using sqlCmd As New SqlCommand("delete from UsageHitsTable" & TaskTableName & " where [URL] like @UrlPattern", sqlCon)
+                                            sqlCmd.Parameters.AddWithValue("@UrlPattern", actualURL & "%")
+                                            sqlCmd.ExecuteNonQuery()
+                                        End Using
+                                    Else
+                                        ' Rows for lists that were not chosen are deleted too, so
+                                        ' the raw table ends up holding only hits that fall under
+                                        ' no listed URL.
+                                        Using sqlCmd As New SqlCommand("delete from UsageHitsTable" & TaskTableName & " where [URL] like @UrlPattern", sqlCon)
+                                            sqlCmd.Parameters.AddWithValue("@UrlPattern", actualURL & "%")
+                                            sqlCmd.ExecuteNonQuery()
+                                        End Using
+                                    End If
+                                Catch ex As Exception
+                                    ' A bad URL or a failed command skips only this list, and the
+                                    ' loop goes on.
+                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteListHitsInitialIntoDB()", "Filtering unwanted entries", allList, url, actualURL, ex.Message)
+                                End Try
+                            End While
+                        End Using
+                    End Using
+                End Using
+            End Using
+        Catch ex As Exception
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteListHitsInitialIntoDB()", ex.Message + ControlChars.Tab + web.Url)
+        End Try
+    End Sub
+
+#End Region
+
+#Region "Site Permissions Report"
+    Public Enum ReportScope
+        None
+        WebApplication
+        Site
+        List
+    End Enum
+    Public Delegate Sub ReportCallback(ByVal web As SPWeb)
+#End Region
+
+End Class

@@ -1,0 +1,84 @@
+Imports Pelvera.Office.Application.Logging
+
+Public Class PageContainer
+
+    Private WithEvents controller As ReportSelectionPage2
+
+    Private gridController As ReportSelectionPage2
+    Private actionPanel As ScopeAndUrlPage
+    Private toolbarHandler As CriteriaPage
+    Private viewState As DeliveryOptionsPage
+    Private pageValidator As PageValidator
+    Private statusTracker As ReportStatusPage
+
+    Private isWebApplication As Boolean
+    Private dataGrid As DataGridView
+
+    Private isReadOnly As Boolean
+
+    ''' <summary>
+    ''' The three fields are set before Initialize2 runs, because Initialize2 reads them to choose
+    ''' and configure the pages.
+    ''' </summary>
+    Sub New(ByRef gridView As DataGridView, ByVal isSharePoint As Boolean, ByVal isWizard As Boolean)
+        isWebApplication = isSharePoint
+        dataGrid = gridView
+        isReadOnly = isWizard
+        Initialize2()
+        InitializeComponent()
+        ' Add any initialization after the InitializeComponent() call.
+    End Sub
+
+
+    Public Sub Initialize2()
+        Try
+
+            ' The grid selection page is added only for folder reports, so a web application
+            ' wizard starts at the scope page or the criteria page.
+            If Not isWebApplication Then
+                gridController = New ReportSelectionPage2(dataGrid, isWebApplication)
+                AddPage(gridController)
+            End If
+
+            Dim isShowDocuments As Boolean
+
+            If isWebApplication Then
+                ' These web application report keys must match exactly. A matching report skips
+                ' ScopeAndUrlPage, and every folder report shows it.
+                If (ReportManager.CurrentReport.key = "Web Application Summary") Or (ReportManager.CurrentReport.key = "Web Application Use Confirmation and Deletion") Or (ReportManager.CurrentReport.key = "Self Service Site Management") Or (ReportManager.CurrentReport.key = "Web Application General Settings") Or (ReportManager.CurrentReport.key = "Web Application E-Mail Settings") Or (ReportManager.CurrentReport.key = "Content Databases") Or (ReportManager.CurrentReport.key = "Data Retrieval Settings") Or (ReportManager.CurrentReport.key = "Web Part Pages Security") Or (ReportManager.CurrentReport.key = "Web Application User Permissions") Or (ReportManager.CurrentReport.key = "Managed Metadata Collection") Or (ReportManager.CurrentReport.key = "Managed Paths") Then
+                    isShowDocuments = False
+                Else
+                    isShowDocuments = True
+                End If
+            Else
+                isShowDocuments = True
+            End If
+
+            If isShowDocuments Then
+                actionPanel = New ScopeAndUrlPage()
+                AddPage(actionPanel)
+            End If
+
+
+            ' Criteria, delivery, validation and status pages are always added after the
+            ' conditional ones.
+            toolbarHandler = New CriteriaPage(isWebApplication, isReadOnly)
+            AddPage(toolbarHandler)
+
+            viewState = New DeliveryOptionsPage(isWebApplication)
+            AddPage(viewState)
+
+            pageValidator = New PageValidator()
+            AddPage(pageValidator)
+
+            statusTracker = New ReportStatusPage(False)
+            AddPage(statusTracker)
+        Catch ex As Exception
+            ' If any step throws, the remaining pages are not added. The pages already added stay,
+            ' and only the message is logged.
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("PageContainer", "Initialize()", ex.Message)
+        End Try
+
+    End Sub
+
+End Class

@@ -1,0 +1,48 @@
+Imports WizardTypes
+
+Partial Public Class PageContainer2
+
+    Private WithEvents SourceTilePage As ReportSelectionPage
+
+    Public Sub New(Optional ByVal IsOther As Boolean = False)
+        MyBase.New()
+        ' IsOther is set before InitializePages, which reads it to skip the first page.
+        Me.IsOther = IsOther
+
+        InitializePages()
+
+        'This call is required by the Windows Form Designer.
+        InitializeComponent()
+
+    End Sub
+
+
+    ''' <summary>
+    ''' Add all the pages to the container
+    ''' </summary>
+    Public Sub InitializePages()
+        Try
+
+            If IsOther = False Then
+                oPStileClass = New ReportSelectionPage()
+                Me.AddPage(CType(oPStileClass, ReportPageBase))
+            End If
+
+            KRSelection = New HeaderPanel(IsOther)
+            Me.AddPage(CType(KRSelection, ReportPageBase))
+
+            S7DefinePRTaskPage = New FooterPanel(IsOther)
+            Me.AddPage(CType(S7DefinePRTaskPage, ReportPageBase))
+
+
+            SummaryPage = New NavigationPanel(IsOther)
+            Me.AddPage(CType(SummaryPage, ReportPageBase))
+
+        Catch Ex As Exception
+            ' Only the message is logged; pages added before the failure stay in the container and
+            ' construction continues.
+            Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("PageContainer", "Initialize()", Ex.Message)
+        End Try
+    End Sub
+
+End Class
