@@ -29,6 +29,25 @@ Public Module Common
     Public GReportScope As String
     Public GReportURL As String
     Private Const s_SOURCENAME As String = "Common"
+    ''' <summary>
+    ''' The log source name of the web application report collector.
+    ''' </summary>
+    Public Const FirstProcessClassName As String = "WebApplicationReportCategory"
+    Public Const Slash As String = "/"
+    ''' <summary>
+    ''' The user name forms of CommonFunctions.GetUserNameinADORNTFormat: 1 asks for the directory
+    ''' (LDAP) form, 2 for the NT form DOMAIN\user. Cn, Com, Ou and Dc are the parts of a
+    ''' distinguished name in the default Users container, cn=user,cn=Users,dc=DOMAIN,dc=com.
+    ''' UserNameFirstChar is the index of a text found at the start of a name.
+    ''' </summary>
+    Public Const ADUserNameFormat As Integer = 1
+    Public Const NTUserNameFormat As Integer = 2
+    Public Const UserNameFirstChar As Integer = 0
+    Public Const Cn As String = ",cn=Users,dc="
+    Public Const Com As String = ",dc=com"
+    Public Const Ou As String = ",ou="
+    Public Const Dc As String = ",dc="
+    Public Const NT As String = "\"
     Public Const ROWCOUNTDESC As String = "Number of rows: "
     Public ListActivityAndTransactionReportUnavailableDescription As String = ""
     Public ListOfUrlToCalculateData As New List(Of String)
@@ -154,6 +173,9 @@ Public Module Common
     Public Enum SetupVersionType
         x64 = 0
         x86 = 1
+        ' The editions that the uninstall wizard (003) compares on shutdown.
+        Professional = 2
+        Standard = 3
     End Enum
 
     ''' <summary>
@@ -199,6 +221,15 @@ Public Module Common
         None = -1
         OK = 2
         Cancel = 3
+        ' The further outcomes that the task runner (004) and the main window (001) test for.
+        NegativeRetryCount = 4
+        MapiFailure = 5
+        InvalidFileName = 6
+        FileNotExists = 7
+        AttachmentExist = 8
+        ReportDuplicated = 9
+        AttachmentSizeExceed = 10
+        MaximumRecipientExceed = 11
     End Enum
 
     ' for adding network drive
@@ -717,10 +748,13 @@ Public Module Common
     ''' returns False.
     ''' </summary>
     Public Function WriteServerSettingsintoXML(ByVal xmlFilePath As String, ByVal processStatusUpdater As Pelvera.Office.Application.UI.ProcessStatusUpdater, ByVal updateMode As Integer, ByVal sqlServerName As String, ByVal sqlAuthenticationMode As String, ByVal sqlUserName As String, ByVal sqlpassword As String, Optional ByVal exportPath As String = "", Optional ByVal exportFormat As String = "", Optional ByVal directoryServerName As String = "", Optional ByVal directoryServerConnectOption As String = "", Optional ByVal directoryServerUserName As String = "", Optional ByVal directoryServerPassword As String = "", Optional ByVal daysSinceDatabaseLastTruncation As Integer = 2, Optional ByVal LastTruncationDate As Date = Nothing, Optional ByVal isTruncationDisabled As Boolean = False, Optional ByVal smtpServerName As String = "", Optional ByVal emailSenderAddress As String = "", Optional ByRef publishPath As String = "", Optional ByRef publishFormat As String = "", Optional ByRef publishOption As String = "") As Boolean
-        ' #1/1/1111# is a "not known" sentinel. The stored Last Truncation Date replaces it when
-        ' present, and the column is written only when it is no longer the sentinel. The stored
-        ' date therefore round-trips, and a file without it stays without it.
-        LastTruncationDate = #1/1/1111#
+        ' #1/1/1111# is a "not known" sentinel, taken when the caller gives no date. The stored
+        ' Last Truncation Date replaces it when present, and the column is written only when it is
+        ' no longer the sentinel. A date the caller gives is written; otherwise the stored date
+        ' round-trips, and a file without it stays without it.
+        If LastTruncationDate = Nothing Then
+            LastTruncationDate = #1/1/1111#
+        End If
         WriteServerSettingsintoXML = False
         Dim xmlDataSet As New DataSet
         Dim xmlDS As New DataTable("ServerParameters")
@@ -880,6 +914,70 @@ Public Module Common
         Catch ex As Exception
             m_ErrorLogWriter.WriteToLog(s_SOURCENAME, "WriteServerSettingsintoXML()", ex.Message)
 
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Reads the single ServerParameters row that WriteServerSettingsintoXML writes, into the same
+    ''' values in the same order. An empty xmlFilePath means the default ServerSettings.xml. The
+    ''' passwords are not in the file: they come from the stored profiles of the SQL user (with
+    ''' "SQL Authentication") and of the directory user (with "Specific user account"). A value
+    ''' missing from the file keeps what the caller passed, except the Last Truncation Date, which
+    ''' reads as #1/1/1111# when none is stored. Returns False when the file is missing or can't be
+    ''' read.
+    ''' </summary>
+    Public Function GetServerSettingsfromXML(ByVal xmlFilePath As String, ByRef sqlServerName As String, ByRef sqlAuthenticationMode As String, ByRef sqlUserName As String, ByRef sqlpassword As String, ByRef exportPath As String, ByRef exportFormat As String, ByRef directoryServerName As String, ByRef directoryServerConnectOption As String, ByRef directoryServerUserName As String, ByRef directoryServerPassword As String, ByRef daysSinceDatabaseLastTruncation As Integer, ByRef LastTruncationDate As Date, ByRef isTruncationDisabled As Boolean, ByRef smtpServerName As String, ByRef emailSenderAddress As String, ByRef publishPath As String, ByRef publishFormat As String, ByRef publishOption As String) As Boolean
+        GetServerSettingsfromXML = False
+        Dim xmlDataSet As New DataSet
+        Dim xmlDS As New DataTable("ServerParameters")
+        Dim xmlDataRow As DataRow
+        If xmlFilePath = "" Then
+            xmlFilePath = CommonAppDataPath & "\SharePoint Farm Reporter Settings\ServerSettings.xml"
+        End If
+        Try
+            For Each columnName As String In New String() {"Server Name", "Authentication Mode", "Username", "SMTP Server Name", "Email Sender Address", "Directory Server Name", "Directory Server Connect option", "Directory Server User Name", "Database Truncation Days", "Last Truncation Date", "Truncation Disabled", "Export Path", "Export Format", "Publish Path", "Publish Format", "Publish Option"}
+                xmlDS.Columns.Add(columnName)
+            Next
+            xmlDataSet.Tables.Add(xmlDS)
+            If File.Exists(xmlFilePath) Then
+                xmlDataSet.ReadXml(xmlFilePath)
+                xmlDS = xmlDataSet.Tables("ServerParameters")
+                If Not xmlDS Is Nothing AndAlso xmlDS.Rows.Count > 0 Then
+                    xmlDataRow = xmlDS.Rows(0)
+                    sqlServerName = xmlDataRow("Server Name").ToString
+                    sqlAuthenticationMode = xmlDataRow("Authentication Mode").ToString
+                    sqlUserName = xmlDataRow("Username").ToString
+                    smtpServerName = xmlDataRow("SMTP Server Name").ToString
+                    emailSenderAddress = xmlDataRow("Email Sender Address").ToString
+                    directoryServerName = xmlDataRow("Directory Server Name").ToString
+                    directoryServerConnectOption = xmlDataRow("Directory Server Connect option").ToString
+                    directoryServerUserName = xmlDataRow("Directory Server User Name").ToString
+                    If Not IsDBNull(xmlDataRow("Database Truncation Days")) Then
+                        daysSinceDatabaseLastTruncation = CInt(xmlDataRow("Database Truncation Days").ToString)
+                    End If
+                    If Not IsDBNull(xmlDataRow("Truncation Disabled")) Then
+                        isTruncationDisabled = CBool(xmlDataRow("Truncation Disabled").ToString)
+                    End If
+                    LastTruncationDate = #1/1/1111#
+                    If Not IsDBNull(xmlDataRow("Last Truncation Date")) Then
+                        LastTruncationDate = FormatDateTime(CStr(xmlDataRow("Last Truncation Date")))
+                    End If
+                    exportPath = xmlDataRow("Export Path").ToString
+                    exportFormat = xmlDataRow("Export Format").ToString
+                    publishPath = xmlDataRow("Publish Path").ToString
+                    publishFormat = xmlDataRow("Publish Format").ToString
+                    publishOption = xmlDataRow("Publish Option").ToString
+                    If sqlAuthenticationMode = "SQL Authentication" AndAlso ProfileManagerClass.IsProfileExists(sqlUserName) Then
+                        sqlpassword = CType(ProfileManagerClass.GetNetworkCredential(sqlUserName), System.Net.NetworkCredential).Password
+                    End If
+                    If directoryServerConnectOption = "Specific user account" AndAlso ProfileManagerClass.IsProfileExists(directoryServerUserName) Then
+                        directoryServerPassword = CType(ProfileManagerClass.GetNetworkCredential(directoryServerUserName), System.Net.NetworkCredential).Password
+                    End If
+                    GetServerSettingsfromXML = True
+                End If
+            End If
+        Catch ex As Exception
+            ErrorLog.ActiveErrorLogWriter.WriteToLog(s_SOURCENAME, "GetServerSettingsfromXML()", ex.Message, xmlFilePath)
         End Try
     End Function
 
@@ -2140,13 +2238,15 @@ Public Module Common
 #Region "Current Path Method"
     ''' <summary>
     ''' Decides the data folder. It uses the configuration file's path when that file exists,
-    ''' otherwise the Public Documents folder, and on any error the current user's Documents folder.
+    ''' otherwise the Public Documents folder, and on any error the current user's Documents folder,
+    ''' with the error kept in dataRetrievalError.
     ''' The product folder name is appended in every case. The EndsWith test prevents a double
     ''' append: "D:\Data" gains the folder name, while a path already ending in it is kept.
     ''' </summary>
     Public Function RetrieveDataFromConfiguration() As String
         Dim applicationFolderLocation As String = String.Empty
         Dim exceptionMessage As String = String.Empty
+        dataRetrievalError = String.Empty
         Try
             If File.Exists(ConfigurationFilePath) Then
                 ProductConfiguration.ConfigurationManager.Deserialize()
@@ -2166,6 +2266,8 @@ Public Module Common
             End If
         Catch ex As System.Exception
             exceptionMessage = ex.Message
+            ' The programs test dataRetrievalError after this call and stop when it holds text.
+            dataRetrievalError = exceptionMessage
             applicationFolderLocation = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "SharePoint Farm Reporter")
         End Try
         Return applicationFolderLocation

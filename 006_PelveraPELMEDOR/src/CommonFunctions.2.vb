@@ -137,7 +137,7 @@ End Class
 ''' <summary>
 ''' Common functions for error logging
 ''' </summary>
-Public Class ErrorLog
+Public Class PELMEDORErrorLog
     Private Shared logFilePath As String
     Private Shared appFullName As String
     Private Shared isWssProduct As Boolean

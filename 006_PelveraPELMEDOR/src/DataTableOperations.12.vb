@@ -11,6 +11,8 @@ Partial Public Class DataTableOperations
 
 #Region " Sql Tables & Queries "
 
+    ' Another copy of ListTablesAndQueries; the one built is in DataTableOperations.10.vb.
+#If DUPLICATE_COPY Then
     ''' <summary>
     ''' Maps each report table name to its column definitions, written as "[Column] Type" pairs
     ''' separated by commas. GetFieldDataType reads the type from these strings, so a type added
@@ -75,9 +77,12 @@ Partial Public Class DataTableOperations
         End Try
         Return _listTablesAndQueries
     End Function
+#End If
 #End Region
 
 #Region " WebApplicationQueries"
+    ' Another copy of WebApplicationTablesAndQueries; the one built is in DataTableOperations.10.vb.
+#If DUPLICATE_COPY Then
     ''' <summary>
     ''' Same layout rules as the list tables: unique keys, "[Column] Type" pairs separated by
     ''' commas, and no commas inside a type.
@@ -128,6 +133,7 @@ Partial Public Class DataTableOperations
         End Try
         Return _webApplicationTablesAndQueries
     End Function
+#End If
 
 #End Region
     ''' <summary>

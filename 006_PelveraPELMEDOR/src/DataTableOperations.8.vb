@@ -141,6 +141,8 @@ Partial Public Class DataTableOperations
 #End Region
 
 #Region "Method to get Site Audit Tables and Queries"
+    ' Another copy of SiteTablesAndQueries; the one built is in DataTableOperations.9.vb.
+#If DUPLICATE_COPY Then
     ''' <summary>
     ''' The key is a table name and the value is the column list for that table, in SQL Server
     ''' syntax. Names are bracketed because they contain spaces, slashes, parentheses and hyphens.
@@ -217,9 +219,12 @@ Partial Public Class DataTableOperations
         Return theSiteSchemasHtbl
 
     End Function
+#End If
 #End Region
 
 #Region "Method to get List Audit Tables and Queries"
+    ' Another copy of ListTablesAndQueries; the one built is in DataTableOperations.10.vb.
+#If DUPLICATE_COPY Then
     ''' <summary>
     ''' Same shape as the site table: the key is a table name and the value is the column list. The
     ''' key "ListOfURL" also appears in the site table with the same definition, so a change to one
@@ -284,5 +289,6 @@ Partial Public Class DataTableOperations
         Return theListSchemasHtbl
 
     End Function
+#End If
 #End Region
 End Class

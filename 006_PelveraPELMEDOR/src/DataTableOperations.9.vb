@@ -1,6 +1,8 @@
 Imports Pelvera.Office.Application.Logging
 
 Partial Public Class DataTableOperations
+    ' Another copy of WebApplicationTablesAndQueries; the one built is in DataTableOperations.10.vb.
+#If DUPLICATE_COPY Then
     ''' <summary>
     ''' Builds the web application level definitions. The same table also holds the page visits,
     ''' workflow templates, administrators, features, blocked file types, throttling, designer
@@ -81,6 +83,7 @@ Partial Public Class DataTableOperations
         ' empty after a failure, so callers that look up a key should handle it being absent.
         Return SiteCollectionTablesAndQueries
     End Function
+#End If
 
     ''' <summary>
     ''' Builds the site level definitions: usage, hit counts, content types, permissions,
@@ -176,6 +179,8 @@ Partial Public Class DataTableOperations
             'Group Deleted Table
             SiteTablesAndQueriesList.Add("SiteAuditGroupDeletedTable", "[Web URL] nVarchar(2500), [Web Title] nVarchar(255), [Group ID] nVarchar(255), [Occurred] DateTime, [Performed By] nVarchar(255)")
             'Group Membership Change Table
+            SiteTablesAndQueriesList.Add("SiteAuditGroupMemberAddedTable", "[Web URL] nVarchar(2500), [Web Title] nVarchar(255), [User Name] nVarchar(255),[Group Name] nVarchar(255), [Occurred] DateTime, [Performed By] nVarchar(255)")
+            SiteTablesAndQueriesList.Add("SiteAuditGroupMemberDeletedTable", "[Web URL] nVarchar(2500), [Web Title] nVarchar(255), [User Name] nVarchar(255),[Group Name] nVarchar(255), [Occurred] DateTime, [Performed By] nVarchar(255)")
             SiteTablesAndQueriesList.Add("SiteAuditGroupMemberChangesTable", "[Web URL] nVarchar(2500), [Web Title] nVarchar(255), [Action Performed] nVarchar(255), [User Name] nVarchar(255),[Group Name] nVarchar(255), [Occurred] DateTime, [Performed By] nVarchar(255)")
             'Permission Inheritance Changed Table
             SiteTablesAndQueriesList.Add("SiteAuditPermissionInheritanceChangedTable", "[Web URL] nVarchar(2500), [Web Title] nVarchar(255), [Event Name] nVarchar(255),[URL] nVarchar(2500), [Occurred] DateTime, [Performed By] nVarchar(255)")

@@ -3,12 +3,11 @@ Imports Microsoft.SharePoint
 Imports System.Xml
 Imports Pelvera.Office.Application.Logging
 
-Partial Public Class AuditReportBuilder
+Partial Public Class AuditReportGenerator
     Implements IPermissionReporter
 
 #Region " Get Metadata Columns for Content Database "
 
-    Dim _tableName As String
 
     ''' <summary>
     ''' Searching the Document Library Column Name at each SubFolder Available on that

@@ -2,7 +2,7 @@ Imports Microsoft.SharePoint
 Imports Pelvera.Office.Application.Logging
 Imports System.Data.SqlClient
 
-Partial Public Class AuditReportBuilder
+Partial Public Class AuditReportGenerator
     Implements IPermissionReporter
 
 

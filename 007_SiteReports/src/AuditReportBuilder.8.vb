@@ -1,7 +1,7 @@
 Imports Pelvera.Office.Application.Logging
 Imports Pelvera.PELMEDOR.Log
 
-Partial Public Class AuditReportBuilder
+Partial Public Class AuditReportGenerator
     Implements IPermissionReporter
 
     ''' <summary>

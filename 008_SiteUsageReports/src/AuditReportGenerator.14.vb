@@ -73,8 +73,8 @@ Partial Public Class AuditReportGenerator
                     Next
                     ' The missing-path list and flag are reset for each alternate URL that has log
                     ' paths, so they reflect only the last such zone.
-                    If ErrorReportCollectIISPath.Count > 0 Then
-                        ErrorReportCollectIISPath.Clear()
+                    If _completedItems.Count > 0 Then
+                        _completedItems.Clear()
                     End If
                     _hasMissingPaths = False
                     For Each getHostName As Object In hshtbl.Keys
@@ -144,14 +144,14 @@ Partial Public Class AuditReportGenerator
 
                                 Else
                                     _hasMissingPaths = True
-                                    _inaccessibleLogPaths.Add(strFilename)
+                                    _pendingItems.Add(strFilename)
                                 End If
 
                             Else
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListLastDeletedItemsInformation()", "The path specified " & strFilename & " does not exist.")
                                 _hasMissingPaths = True
-                                If Not ErrorReportCollectIISPath.Contains(strFilename) Then
-                                    ErrorReportCollectIISPath.Add(strFilename)
+                                If Not _completedItems.Contains(strFilename) Then
+                                    _completedItems.Add(strFilename)
                                 End If
                             End If
 

@@ -48,6 +48,8 @@ Partial Public Class AuditReportGenerator
                                     WriteListFileTypes(sWeb, sList)
                                 Case "List Permissions"
                                     WriteListRoleAssignments(sWeb, sList, False)
+                                Case "Effective Permissions of lists", "Effective Permissions of list items"
+                                    WriteListEffectivePermissions(sWeb, sList)
                                 Case "List Workflow Settings"
                                     WriteWorkflowSettings(sWeb, sList)
                                 Case "List Hits"

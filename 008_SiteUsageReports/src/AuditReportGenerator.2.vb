@@ -445,7 +445,7 @@ Partial Public Class AuditReportGenerator
 
         dr("Base Template") = objList.BaseTemplate.ToString()
         dr("List Name") = listName
-        dr("Number of Columns") = getNumberofFields(objList)
+        dr("Number of Columns") = GetColCount(objList)
         dr("Number of Users") = GetUserCount2(objList)
         If IsLibrary2(objList) Then
             ' One is taken off the folder count and the result is never negative, so a count

@@ -9,27 +9,27 @@ Partial Public Class AuditReportGenerator
 #Region "Custom Site Report Starts Here"
     Private Sub WriteListHitsInitialIntoDB(ByVal web As SPWeb, ByVal contentDBs As List(Of String))
         Try
-            Using sqlCon As SqlConnection = OpenConnection(AppDatabaseName, False, "", "")
+            Using sqlCon As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
                 ' The table is created once per task; an existing table is reused as it is,
                 ' whatever its columns.
-                If DoesTableExistsInDatabase(sqlCon, "UsageListHitsTable" & TaskTableName, "") = False Then
+                If Pelvera.PELMEDOR.Data.DoesTableExistsInDatabase(sqlCon, "UsageListHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName, "") = False Then
                     ' The monthly report keeps four columns and the others keep seven; the insert
                     ' below copies with select *, so the raw usage table must have the same
                     ' columns in the same order.
-                    If GReportName = "List Hits - Monthly Usage" Then
-                        Using sqlCmd As New SqlCommand("Create Table UsageListHitsTable" & TaskTableName & " ( [URL] varchar(max),[UserName] varchar(max),[RecentDate] datetime,[RecentDayHits] integer)", sqlCon)
+                    If Pelvera.PELMEDOR.Common.GReportName = "List Hits - Monthly Usage" Then
+                        Using sqlCmd As New SqlCommand("Create Table UsageListHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " ( [URL] varchar(max),[UserName] varchar(max),[RecentDate] datetime,[RecentDayHits] integer)", sqlCon)
                             sqlCmd.ExecuteNonQuery()
                         End Using
                     Else
-                        Using sqlCmd As New SqlCommand("Create Table UsageListHitsTable" & TaskTableName & " ( [URL] varchar(max),[UserName] varchar(max),[TotalHits] integer,[RecentDate] datetime,[RecentDayHits] integer,[Last31DayHits] integer" & ", [GetMethodCount] " + "integer)", sqlCon)
+                        Using sqlCmd As New SqlCommand("Create Table UsageListHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " ( [URL] varchar(max),[UserName] varchar(max),[TotalHits] integer,[RecentDate] datetime,[RecentDayHits] integer,[Last31DayHits] integer" & ", [GetMethodCount] " + "integer)", sqlCon)
                             sqlCmd.ExecuteNonQuery()
                         End Using
                     End If
                 End If
                 ' A second connection is needed because sqlCon runs commands while this reader
                 ' stays open.
-                Using urlCon As SqlConnection = OpenConnection(AppDatabaseName, False, "", "")
-                    Using sqlCmd1 As New SqlCommand("select DISTINCT AbsoluteUrl, ID from [ListOfURL" & TaskTableName & "]  order by ID desc", urlCon)
+                Using urlCon As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
+                    Using sqlCmd1 As New SqlCommand("select DISTINCT AbsoluteUrl, ID from [ListOfURL" & Pelvera.PELMEDOR.Common.TaskTableName & "]  order by ID desc", urlCon)
                         Dim allList As Boolean = True
                         ' A single "All" entry keeps hits for every list; otherwise only URLs
                         ' named in contentDBs are copied.
@@ -54,11 +54,11 @@ Partial Public Class AuditReportGenerator
                                         ' Rows are copied before they are deleted, and each raw
                                         ' row is moved at most once, to the first matching URL
                                         ' read.
-                                        Using insertCmd As New SqlCommand("Insert into UsageListHitsTable" & TaskTableName & " select * from UsageHitsTable" & TaskTableName & " where [URL] like @UrlPattern", sqlCon)
+                                        Using insertCmd As New SqlCommand("Insert into UsageListHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " select * from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where [URL] like @UrlPattern", sqlCon)
                                             insertCmd.Parameters.AddWithValue("@UrlPattern", actualURL & "%")
                                             insertCmd.ExecuteNonQuery()
                                         End Using
-                                        Using sqlCmd As New SqlCommand("delete from UsageHitsTable" & TaskTableName & " where [URL] like @UrlPattern", sqlCon)
+                                        Using sqlCmd As New SqlCommand("delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where [URL] like @UrlPattern", sqlCon)
                                             sqlCmd.Parameters.AddWithValue("@UrlPattern", actualURL & "%")
                                             sqlCmd.ExecuteNonQuery()
                                         End Using
@@ -66,7 +66,7 @@ Partial Public Class AuditReportGenerator
                                         ' Rows for lists that were not chosen are deleted too, so
                                         ' the raw table ends up holding only hits that fall under
                                         ' no listed URL.
-                                        Using sqlCmd As New SqlCommand("delete from UsageHitsTable" & TaskTableName & " where [URL] like @UrlPattern", sqlCon)
+                                        Using sqlCmd As New SqlCommand("delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where [URL] like @UrlPattern", sqlCon)
                                             sqlCmd.Parameters.AddWithValue("@UrlPattern", actualURL & "%")
                                             sqlCmd.ExecuteNonQuery()
                                         End Using
@@ -94,6 +94,17 @@ Partial Public Class AuditReportGenerator
         WebApplication
         Site
         List
+        Modified
+        Deleted
+        Activity
+        Restore
+        ModifiedItems
+        DeletedItems
+        Update
+        Delete
+        RestoreLogReport
+        SharePointEventsReport
+        WorkFlowInformationReport
     End Enum
     Public Delegate Sub ReportCallback(ByVal web As SPWeb)
 #End Region

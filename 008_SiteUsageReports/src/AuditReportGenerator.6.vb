@@ -71,7 +71,7 @@ Partial Public Class AuditReportGenerator
             Common.populateWebUrlsInvoker.EndInvoke(Common.populateWebUrlsResult)
 
             'Populate the URL list
-            PopulateScopeUrlList(_currentWeb, Common.ListOfUrlToCalculateData)
+            WriteListHitsInitialIntoDB(_currentWeb, Common.ListOfUrlToCalculateData)
 
             If (ShouldCancelCollection() = True) Then
                 Exit Sub
@@ -218,7 +218,7 @@ Partial Public Class AuditReportGenerator
                 Dim columnListToKeep As List(Of String)
 
                 'Populate the web URL list
-                PopulateScopeUrlList(_currentWeb, Common.ListOfUrlToCalculateData)
+                WriteListHitsInitialIntoDB(_currentWeb, Common.ListOfUrlToCalculateData)
 
                 columnListToKeep = New List(Of String)()
 

@@ -74,7 +74,7 @@ Partial Public Class AuditReportGenerator
     ''' <summary>
     ''' Constructor
     ''' </summary>
-    Friend Sub New(ByVal connectionString As String, ByVal tablePrefix As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal listTemplateFilter As String, ByVal reportDays As Integer, ByVal reportingDatabase As String, ByVal customStartDate As DateTime, ByVal customEndDate As DateTime, Optional ByVal checkWebFlag As Boolean = False, Optional ByVal isDetailed As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal extraOption As String = "", Optional ByVal extraFilter As String = "")
+    Friend Sub New(ByVal connectionString As String, ByVal tablePrefix As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal listTemplateFilter As String, ByVal reportDays As Integer, ByVal reportingDatabase As String, ByVal customStartDate As DateTime, ByVal customEndDate As DateTime, Optional ByVal checkWebFlag As Boolean = False, Optional ByVal isDetailed As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal extraOption As String = "", Optional ByVal extraFilter As String = "", Optional ByVal permissionTargets As String = "")
         Me._connectionString = connectionString
         Me._tablePrefix = tablePrefix
         Me._reportScope = reportScope
@@ -89,6 +89,7 @@ Partial Public Class AuditReportGenerator
         Me._marqueeText = marqueeText
         Me._extraOption = extraOption
         Me._extraFilter = extraFilter
+        Me._permissionTargets = permissionTargets
 
         ' Any failure here is logged and Resume Next carries on with the next statement, so
         ' construction never throws and can leave _currentWeb or _currentList as Nothing.
@@ -294,8 +295,6 @@ ErrorHandler:
                     End If
                     ColumnNames.Clear()
 
-                Case "List Item Metadata"
-
                 Case Else
                     _tableName = _tableName + Common.TaskTableName
                     DataTableOperations.ClearRequestedTable(_connection, _tableName)
@@ -307,6 +306,8 @@ ErrorHandler:
                         Select Case _reportLabel
                             Case "List Inventory"
                                 CollectListInventory()
+                            Case "List Item Metadata"
+                                GenerateListItemMetadata()
                             Case "List Item Inventory"
                                 ProcessWeb()
                             Case "List Summary"
@@ -314,13 +315,16 @@ ErrorHandler:
                             Case "List General Settings"
                                 ExportLists()
                             Case "List Views"
-                                ExportListViews()
+                                RetrieveListViewsReportInfo()
                             Case "List Columns"
                                 ExportColumns()
                             Case "File Types"
                                 ExportFileTypes()
                             Case "List Permissions"
                                 ExportListPermissions()
+                            Case "Effective Permissions of lists", "Effective Permissions of list items"
+                                _siteCollectionUrl = _currentWeb.Site.Url
+                                ProcessWebPermissions(_currentWeb, _currentList, _permissionTargets)
                             Case "List Workflow Settings"
                                 ProcessSite()
                             ' All workflow status variants share one collector, which reads
@@ -328,7 +332,7 @@ ErrorHandler:
                             Case "List Workflow Status", "List Workflow Status - Completed", "List Workflow Status - In Progress", "List Workflow Status - Not Started", "List Workflow Status - Failed", "List Workflow Status - Error Occurred", "List Workflow Status - Canceled"
                                 ProcessListWorkflows()
                             Case "List Item Summary"
-                                CollectListItemSummary()
+                                GetWebListItemSummary()
                             Case "List Item Security"
                                 ProcessListSummary()
                             Case "List Folders Security"

@@ -753,6 +753,8 @@ ErrorHandler:
                 eventType = SPAuditEventType.SecRoleBindUpdate
             Case "Audit Settings Changes"
                 eventType = SPAuditEventType.AuditMaskChange
+            Case "Audit Log Trimming"
+                eventType = SPAuditEventType.EventsDeleted
             Case "Audit Permission Level Changes"
                 eventType = SPAuditEventType.SecRoleDefModify
             Case "Audit Created Items"

@@ -14,6 +14,8 @@ Partial Public Class SiteUsageReporter
         Primary = 1
         Secondary = 2
         Tertiary = 3
+        Site = 4
+        ParentWeb = 5
     End Enum
 
 #Region "Private classes"

@@ -266,10 +266,10 @@ ErrRoutine:
                     servername = ""
                     serverlogpath = ""
                 Next
-                ' directories collects folders that could not be found; it is cleared so each run
+                ' _taskResults collects folders that could not be found; it is cleared so each run
                 ' reports only its own missing folders. _isBusy is reset here and set to True
                 ' below whenever a folder is missing.
-                If directories.Count > 0 Then directories.Clear()
+                If _taskResults.Count > 0 Then _taskResults.Clear()
                 _isBusy = False
                 ' Files are counted first so the progress percentage has a total. CountIisLogFiles
                 ' builds folder paths the same way as the loop below; if the two drift apart, the
@@ -320,14 +320,14 @@ ErrRoutine:
                                     logFiles = Nothing
                                 Else
                                     _isBusy = True
-                                    pathArrayTable.Add(filePath)
+                                    _pendingItems.Add(filePath)
                                 End If
                             Else
                                 'Fix: 6155
                                 Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetSiteLogonUsersInformationUsingIISLogFiles()", "The path specified " & filePath & " does not exist.")
                                 _isBusy = True
-                                If directories.Contains(filePath) = False Then
-                                    directories.Add(filePath)
+                                If _taskResults.Contains(filePath) = False Then
+                                    _taskResults.Add(filePath)
                                 End If
                             End If
                         End If

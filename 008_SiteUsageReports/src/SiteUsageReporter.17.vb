@@ -40,6 +40,9 @@ Partial Public Class SiteUsageReporter
                     ' reports need that check to pass for this site.
                     If _reportName = "Audit Settings Changes" Then
                         CollectAuditInformation(oRootWebObj)
+                    ElseIf _reportName = "Audit Log Trimming" Then
+                        ' Runs only where audit-log trimming is on for the site collection.
+                        If objSite.TrimAuditLog Then CollectAuditInformation(oRootWebObj)
                     ElseIf CommonFunctions2.CheckAuditSettings2(objSite.Url, _reportName) Then
                         CheckSitePermission2(oRootWebObj)
                         CollectAuditInformation(oRootWebObj)
@@ -70,6 +73,8 @@ Partial Public Class SiteUsageReporter
             CheckSitePermission2(objWeb)
             If _reportName = "Audit Settings Changes" Then
                 CollectAuditInformation(objWeb)
+            ElseIf _reportName = "Audit Log Trimming" Then
+                If objWeb.Site.TrimAuditLog Then CollectAuditInformation(objWeb)
             ElseIf CommonFunctions2.CheckAuditSettings2(_siteUrl, _reportName) Then
                 CollectAuditInformation(objWeb)
             Else

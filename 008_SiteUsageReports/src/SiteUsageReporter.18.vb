@@ -184,7 +184,7 @@ Partial Public Class SiteUsageReporter
         Select Case _reportName
             Case "Audit Page Visits" : WriteSiteVisitedAuditInfoIntoDB2(objWeb, objAuditEntries) 'Audit PageVisitors
             Case "Audit Deleted Sites" ' Audit SiteDeleted
-                WriteSiteDeletedInfoIntoDB(objWeb, objAuditEntries)
+                WriteSiteDeletedSitesAuditInfoIntoDB2(objWeb, objAuditEntries)
             Case "Audit Deleted Lists"
                 WriteSiteDeletedListsAuditInfoIntoDB2(objWeb, objAuditEntries) ' Audit List Deleted
             Case "Audit Search"
@@ -196,6 +196,8 @@ Partial Public Class SiteUsageReporter
                 WriteGroupMemberChanges(objWeb, objAuditEntries) 'Audit Group Details
             Case "Audit Settings Changes"
                 WriteSettingsChangedAudit(objWeb, objAuditEntries) 'Audit Settings
+            Case "Audit Log Trimming"
+                WriteDeletedEntriesAuditInfo(objWeb, objAuditEntries)
             Case "Audit Group Member Added", "Audit Group Member Deleted"
                 WriteSiteGroupMemberAddedAndDeletedAuditInfoIntoDB(objWeb, objAuditEntries) 'Audit Group Member
             Case "Audit Permissions Changed"

@@ -384,6 +384,12 @@ ErrorHandler:
                 Case "Site Inventory"
                     WriteSiteInventory(spWeb)
 
+                Case "Site Workflows"
+                    CollectWorkflows(spWeb)
+
+                Case "Effective Permissions of sites"
+                    GetSitePermissionsInformation3(spWeb)
+
             End Select
         Catch ex As Exception
         End Try

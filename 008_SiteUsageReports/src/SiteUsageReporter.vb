@@ -7,16 +7,16 @@ Imports Pelvera.Office.Application.UI
 Partial Public Class SiteUsageReporter
     Implements IPermissionReporter
 
-    Friend Sub New(ByVal connectionString As String, ByVal dataSourceName As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal reportDays As Integer, ByVal categoryName As String, ByVal startDate As DateTime, ByVal endDate As DateTime, Optional ByVal includeSubsites As Boolean = False, Optional ByVal useWindowsAuth As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal taskTableSuffix As String = "")
+    Friend Sub New(ByVal connectionString As String, ByVal dataSourceName As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal reportDays As Integer, ByVal categoryName As String, ByVal startDate As DateTime, ByVal endDate As DateTime, Optional ByVal includeSubsites As Boolean = False, Optional ByVal useWindowsAuth As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal userSelection As String = "")
         MyBase.New()
 
-        _taskTableSuffix = taskTableSuffix
+        _userSelection = userSelection
         _connectionString = connectionString
         _dataSourceName = dataSourceName
         _reportScope = reportScope
         _siteUrl = siteUrl
         _reportDays = reportDays
-        _categoryName = categoryName
+        _dateSelection = categoryName
         CustomStartDate = startDate
         CustomEndDate = endDate
         _includeSubsites = includeSubsites
@@ -72,7 +72,7 @@ Partial Public Class SiteUsageReporter
     Private SettingIds As New List(Of Integer)
     Private PendingLocations As List(Of String) = New List(Of String)
     Private _newSettingsList As List(Of String) = New List(Of String)
-    Private _taskTableSuffix As String = ""
+    Private _userSelection As String = ""
     Private _statusUpdateSource As TaskRunnerStatusUpdateEventSource = New TaskRunnerStatusUpdateEventSource
     Private _currentLocation As String
     Private _elapsedSeconds As Double
@@ -282,7 +282,7 @@ Partial Public Class SiteUsageReporter
                                 Case "Audit Settings Changes", "Audit Page Visits", "Audit Deleted Sites", "Audit Deleted Lists",
                                      "Audit Search", "Audit Group Member Changes", "Audit Group Created", "Audit Group Deleted",
                                      "Audit Group Member Added", "Audit Group Member Deleted", "Audit Permission Changes",
-                                     "Audit Permission Inheritance Changed", "Audit Permission Level Changes"
+                                     "Audit Permission Inheritance Changed", "Audit Permission Level Changes", "Audit Log Trimming"
                                     RunAuditReport()
                                 Case Else
                                     CollectSiteReportData3()

@@ -215,7 +215,7 @@ Partial Public Class WebApplicationReportCategory2
                             PercentageComplete = CInt(_processedCount / _totalCount * 100)
 
                             If Not String.IsNullOrEmpty(_marqueeText) Then
-                                TaskRunner.OnTaskRunnerMarquee(False)
+                                StatusUpdateSource.OnTaskRunnerMarquee(False)
                             End If
 
                         End If
@@ -444,7 +444,7 @@ ErrorHandler:
                     _processedCount += 1
                     WriteWebApplicationSummary(WebApp)
                     If Not String.IsNullOrEmpty(_marqueeText) Then
-                        TaskRunner.OnTaskRunnerMarquee(False)
+                        StatusUpdateSource.OnTaskRunnerMarquee(False)
                     End If
                 End If
             Next

@@ -191,17 +191,17 @@ Partial Public Class WebApplicationReportCategory2
 
                                                 Else
                                                     ' The folder exists but no file list came back. It
-                                                    ' is recorded under _noLogfiles.
+                                                    ' is recorded under _pendingItems.
                                                     _hasErrors = True
-                                                    _noLogfiles.Add(iisLogPath)
+                                                    _pendingItems.Add(iisLogPath)
                                                 End If
                                             Else
                                                 ' A missing folder is logged each time it is met,
-                                                ' but it is added to _folderNotExist only once.
+                                                ' but it is added to _completedItems only once.
                                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageUsageInformation()", "The path specified " & iisLogPath & " does not exist.")
                                                 _hasErrors = True
-                                                If _folderNotExist.Contains(iisLogPath) = False Then
-                                                    _folderNotExist.Add(iisLogPath)
+                                                If _completedItems.Contains(iisLogPath) = False Then
+                                                    _completedItems.Add(iisLogPath)
                                                 End If
                                             End If
 
@@ -478,10 +478,10 @@ error_handler:
 
             Dim webAppweburl As SPUrlZone = CommonFunctions.FindUrlZone(_targetUrl)
             Try
-                ' Central Administration gets its name from GetContent of its response URL in
+                ' Central Administration gets its name from GetCentralAdminName2 of its response URL in
                 ' the zone of _targetUrl. Other web applications use wa.Name.
                 If wa.IsAdministrationWebApplication Then
-                    waName = Me.GetContent(wa.GetResponseUri(webAppweburl).ToString())
+                    waName = CommonFunctions2.GetCentralAdminName2(wa.GetResponseUri(webAppweburl).ToString())
                 Else
                     waName = wa.Name
                 End If

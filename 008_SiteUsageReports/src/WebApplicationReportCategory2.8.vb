@@ -189,7 +189,7 @@ Partial Public Class WebApplicationReportCategory2
             ' Central administration is named from its response URL, other web applications by
             ' their Name.
             If webApp.IsAdministrationWebApplication Then
-               webApplication = Me(webApp.GetResponseUri(SPZone).ToString)
+               webApplication = CommonFunctions2.GetCentralAdminName2(webApp.GetResponseUri(SPZone).ToString)
             Else
                webApplication = webApp.Name
             End If

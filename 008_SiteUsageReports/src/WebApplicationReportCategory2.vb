@@ -264,6 +264,16 @@ Partial Public Class WebApplicationReportCategory2
                         StartReport()
                     Case "Managed Paths"
                         ReportManagedPaths()
+                    Case "Managed Metadata Collection"
+                        ReportManagedMetadata()
+                    Case "Sandboxed Solutions"
+                        GetSandboxedSolutionsInformation()
+                    Case "Resource Throttling Settings"
+                        ReportResourceThrottling()
+                    Case "SharePoint Designer Settings - Web Application Level"
+                        ReportDesignerSettings()
+                    Case "SharePoint Designer Settings - Site Collection Level"
+                        ReportSiteCollectionDesignerSettings()
                 End Select
 
             End If

@@ -2,7 +2,7 @@
 ''' Holds one report's settings. Every field except the description starts as an empty string, so
 ''' those getters return "" rather than Nothing until they are set.
 ''' </summary>
-Public Class ReportSettings
+Partial Public Class ReportSettings
 
     Public Property Title() As String
         Get

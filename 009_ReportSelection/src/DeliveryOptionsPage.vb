@@ -1106,14 +1106,14 @@ Partial Public Class DeliveryOptionsPage
 
     Private Overloads Sub SelectFolderfrom_ARK(ByVal DLGActivating_Class As TreeNodeData)
 
-        Dim frm As New UrlPickerDialog(PickerDialogValue.Folder_LIST)
+        Dim frm As New ConnectForm(DLGActivating_Class)
 
         frm.ShowDialog()
 
         ' Only an OK result replaces the URL.
         If frm.DialogResult = Windows.Forms.DialogResult.OK Then
 
-            PublishUrlTextBox.Text = frm.ParentSelectedFolderPath
+            PublishUrlTextBox.Text = frm.SelectedTarget
 
             frm.Close()
 

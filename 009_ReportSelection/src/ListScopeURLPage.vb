@@ -18,7 +18,8 @@ Public Class ListScopeUrlPage
     Dim MaxReportLimit As Integer
 
     Public Sub New(ByVal ScopeURL As TreeNodeData)
-        MyBase.New(AddressOf textBlocksUpdationHandler)
+        MyBase.New()
+        AddHandler BeforeDisplay, AddressOf textBlocksUpdationHandler
 
         ' wizcollectpgobj is assigned before InitializeComponent because the designer's Checked =
         ' True assignments raise CheckedChanged handlers that read and write it.
@@ -574,7 +575,7 @@ err:
     ''' </summary>
     Private Sub cmdBrowseList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BrowseListButton.Click
         Dim popupBrowseListURL As ConnectForm = BrowserDialogSessionManager.GetInstance(wizcollectpgobj)
-        popupBrowseListURL.ParentpageObj = Me
+        popupBrowseListURL.CallingPage = Me
         popupBrowseListURL.ShowDialog()
         If popupBrowseListURL.DialogResult = DialogResult.OK Then
             ListUrlComboBox.Items.Add(popupBrowseListURL.SelectedTarget)

@@ -5,7 +5,7 @@ Public Class PageContainer
     Private WithEvents controller As ReportSelectionPage2
 
     Private gridController As ReportSelectionPage2
-    Private actionPanel As ScopeAndUrlPage
+    Friend Shared actionPanel As ScopeAndUrlPage
     Private toolbarHandler As CriteriaPage
     Private viewState As DeliveryOptionsPage
     Private pageValidator As PageValidator
@@ -24,6 +24,9 @@ Public Class PageContainer
         isWebApplication = isSharePoint
         dataGrid = gridView
         isReadOnly = isWizard
+        ' The pages edit this report and the task's grid.
+        ReportManager.CurrentReport = New ReportSettings
+        ReportManager.ReportGrid = gridView
         Initialize2()
         InitializeComponent()
         ' Add any initialization after the InitializeComponent() call.

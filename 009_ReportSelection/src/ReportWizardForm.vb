@@ -7,7 +7,7 @@ Imports Pelvera.Office.Application
 ''' </summary>
 Public Class ReportWizardForm
 
-    Public WithEvents ReportPage As ReportSelectionPage
+    Public WithEvents ReportPage As ReportSelectionPage3
 
     ''' <summary>
     ''' The optional flag is not read. The title always ends with the local machine name.
@@ -36,7 +36,7 @@ Public Class ReportWizardForm
 
         ' The page starts from CurrentSelection, so LoadSettings must run before the form loads
         ' for a stored report to be used.
-        ReportPage = New ReportSelectionPage(CurrentSelection)
+        ReportPage = New ReportSelectionPage3(CurrentSelection)
 
         ReportPage.Parent = WizardContainerPanel
         ReportPage.wizardManager_Load()

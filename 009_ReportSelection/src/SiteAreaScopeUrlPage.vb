@@ -541,7 +541,7 @@ Public Class SiteAreaScopeUrlPage
         ValidationErrors.Clear()
         On Error GoTo L0
         Dim Siteform As ConnectForm = BrowserDialogSessionManager.GetInstance(nodeData)
-        Siteform.CallerPage = Me
+        Siteform.CallingPage = Me
         Siteform.ShowDialog()
         If Siteform.DialogResult = DialogResult.OK Then
             SiteUrlBox.Items.Add(Siteform.SelectedTarget)

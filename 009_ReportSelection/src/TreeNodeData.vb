@@ -2,7 +2,7 @@
 ''' Holds one entry of the report-selection tree; every string field except Description starts
 ''' as an empty string, and numbers start at 0.
 ''' </summary>
-Public Class TreeNodeData
+Partial Public Class TreeNodeData
     Implements ICloneable
 
 

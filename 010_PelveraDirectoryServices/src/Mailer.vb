@@ -169,7 +169,7 @@ Public Class Mailer
         Catch ex As Exception
             ' Failures are logged and swallowed, so the caller cannot tell that the header was not
             ' added.
-            ReportHelper.WriteToLogFile(CLASSNAME, "AddReportHeader", ex.Message, m_ErrorLogFileName, 0)
+            Common.WriteToLogFile(CLASSNAME, "AddReportHeader", ex.Message, m_ErrorLogFileName, 0)
         End Try
     End Sub
 
@@ -218,7 +218,7 @@ Public Class Mailer
             End With
 
         Catch ex As Exception
-            ReportHelper.WriteToLogFile(CLASSNAME, "ShowCheckNameDialog", ex.Message, m_ErrorLogFileName)
+            Common.WriteToLogFile(CLASSNAME, "ShowCheckNameDialog", ex.Message, m_ErrorLogFileName)
             ' Any exception while building or showing the dialog yields Failure.
             bDialogCanceled = EMailStaus.Failure
 
@@ -261,7 +261,7 @@ Public Class Mailer
             End With
 
         Catch ex As Exception
-            ReportHelper.WriteToLogFile(CLASSNAME, "ShowCheckNameDialog", ex.Message, m_ErrorLogFileName)
+            Common.WriteToLogFile(CLASSNAME, "ShowCheckNameDialog", ex.Message, m_ErrorLogFileName)
             bDialogCanceled = EMailStaus.Failure
 
         End Try
@@ -387,7 +387,7 @@ Public Class Mailer
                         ' The report name is the base of the exported file name, so an empty one
                         ' stops the send here.
                         If String.IsNullOrEmpty(m_ReportName) Then
-                            ReportHelper.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", "Report Name cannot be empty.", m_ErrorLogFileName)
+                            Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", "Report Name cannot be empty.", m_ErrorLogFileName)
                             Return EMailStaus.Failure
                         End If
                         'Create Folder for export 
@@ -402,7 +402,7 @@ Public Class Mailer
                         m_ReportName = m_ReportName.Replace("=", "-")
                         m_ReportName = m_ReportName.Replace("=", "-")
                         'Export Report into export folder with format specified in configuration file.
-                        ReportHelper.ShowReportViewerInNonInteractiveMode(Path.Combine(m_ExportPath, exportFolderName), AttachmentFormat, m_ProductLongName, m_ProductShortVersion, m_ProductShortName, m_ErrorLogFileName, m_ExportPath, m_ReportName, m_IsEvalVersion, m_EvalRecordCount, m_ReportHeaders, exportQuery, AuthenticationMode, DataBaseName, sqlserverName, sqluserName, sqluserPassword, errorMessage)
+                        Common.ShowReportViewerInNonInteractiveMode(Path.Combine(m_ExportPath, exportFolderName), AttachmentFormat, m_ProductLongName, m_ProductShortVersion, m_ProductShortName, m_ErrorLogFileName, m_ExportPath, m_ReportName, m_IsEvalVersion, m_EvalRecordCount, m_ReportHeaders, exportQuery, AuthenticationMode, DataBaseName, sqlserverName, sqluserName, sqluserPassword, errorMessage)
                         'Make the attachment file path.
                         Dim strAttachedFile As String = m_ExportPath + "\" + exportFolderName + "\" + m_ReportName + "." + AttachmentFormat
                         ' The zip goes beside the report in the same folder. With export path
@@ -444,7 +444,7 @@ Public Class Mailer
                             Return EMailStaus.Success
                         Else
                             If Not String.IsNullOrEmpty(strError) Then
-                                ReportHelper.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", strError, m_ErrorLogFileName)
+                                Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", strError, m_ErrorLogFileName)
                             End If
                             If Directory.Exists(m_ExportPath + "\" + exportFolderName) Then
                                 Directory.Delete(m_ExportPath + "\" + exportFolderName, True)
@@ -458,19 +458,19 @@ Public Class Mailer
                             Return EMailStaus.Success
                         Else
                             If Not String.IsNullOrEmpty(strError) Then
-                                ReportHelper.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", strError, m_ErrorLogFileName)
+                                Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", strError, m_ErrorLogFileName)
                             End If
                             Return EMailStaus.Failure
                         End If
                     End If
                 Else
-                    ReportHelper.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", "From/To address cannot be empty.", m_ErrorLogFileName)
+                    Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", "From/To address cannot be empty.", m_ErrorLogFileName)
                 End If
             Else
-                ReportHelper.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", "SMTP server name cannot be empty.", m_ErrorLogFileName)
+                Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", "SMTP server name cannot be empty.", m_ErrorLogFileName)
             End If
         Catch ex1 As Exception
-            ReportHelper.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", ex1.Message, m_ErrorLogFileName)
+            Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", ex1.Message, m_ErrorLogFileName)
             Return EMailStaus.Failure
         Finally
             ' This runs on every exit, including the early Returns, so the caller's status string
@@ -500,7 +500,7 @@ Public Class Mailer
                 If (Not String.IsNullOrEmpty(m_FromAddress)) And (Not String.IsNullOrEmpty(ToAddress)) Then
                     If m_AttachReport Then
                         If String.IsNullOrEmpty(m_ReportName) Then
-                            ReportHelper.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", "Report Name cannot be empty.", m_ErrorLogFileName)
+                            Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", "Report Name cannot be empty.", m_ErrorLogFileName)
                             Return EMailStaus.Failure
                         End If
                         'Create Folder for export 
@@ -510,7 +510,7 @@ Public Class Mailer
                         m_ReportName = m_ReportName.Replace("=", "-")
                         m_ReportName = m_ReportName.Replace("=", "-")
                         'Export Report into export folder with format specified in configuration file.
-                        ReportHelper.ShowReportViewerInNonInteractiveModeUsingMDB(Path.Combine(m_ExportPath, exportFolderName), AttachmentFormat, m_ProductLongName, m_ProductShortVersion, m_ProductShortName, m_ErrorLogFileName, m_ExportPath, m_ReportName, m_IsEvalVersion, m_EvalRecordCount, m_ReportHeaders, exportQuery, MDBFileName)
+                        Common.ShowReportViewerInNonInteractiveModeUsingMDB(Path.Combine(m_ExportPath, exportFolderName), AttachmentFormat, m_ProductLongName, m_ProductShortVersion, m_ProductShortName, m_ErrorLogFileName, m_ExportPath, m_ReportName, m_IsEvalVersion, m_EvalRecordCount, m_ReportHeaders, exportQuery, MDBFileName)
                         'Make the attachment file path.
                         Dim strAttachedFile As String = m_ExportPath + "\" + exportFolderName + "\" + m_ReportName + "." + AttachmentFormat
                         sZipFileName = m_ExportPath + "\" + exportFolderName + "\" + m_ReportName + ".zip"
@@ -537,7 +537,7 @@ Public Class Mailer
                             Return EMailStaus.Success
                         Else
                             If Not String.IsNullOrEmpty(strError) Then
-                                ReportHelper.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", strError, m_ErrorLogFileName)
+                                Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", strError, m_ErrorLogFileName)
                             End If
                             If Directory.Exists(m_ExportPath + "\" + exportFolderName) Then
                                 Directory.Delete(m_ExportPath + "\" + exportFolderName, True)
@@ -551,20 +551,20 @@ Public Class Mailer
                             Return EMailStaus.Success
                         Else
                             If Not String.IsNullOrEmpty(strError) Then
-                                ReportHelper.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveModeUsingMDB", strError, m_ErrorLogFileName)
+                                Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveModeUsingMDB", strError, m_ErrorLogFileName)
                             End If
                             Return EMailStaus.Failure
                         End If
 
                     End If
                 Else
-                    ReportHelper.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveModeUsingMDB", "From/To address cannot be empty.", m_ErrorLogFileName)
+                    Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveModeUsingMDB", "From/To address cannot be empty.", m_ErrorLogFileName)
                 End If
             Else
-                ReportHelper.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveModeUsingMDB", "SMTP server name cannot be empty.", m_ErrorLogFileName)
+                Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveModeUsingMDB", "SMTP server name cannot be empty.", m_ErrorLogFileName)
             End If
         Catch ex1 As Exception
-            ReportHelper.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", ex1.Message, m_ErrorLogFileName)
+            Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", ex1.Message, m_ErrorLogFileName)
             Return EMailStaus.Failure
         Finally
             HError = strError
@@ -661,7 +661,7 @@ Public Class Mailer
                 If m_AttachReport Then
 
                     If IsZipNeed Then
-                        zipSuccessful = ReportHelper.ZipFilesAndFolders(AttachmentFile, ZipFileName, m_ErrorLogFileName)
+                        zipSuccessful = Common.ZipFilesAndFolders(AttachmentFile, ZipFileName, m_ErrorLogFileName)
                     End If
                     ' zipSuccessful starts as False, so the unzipped file is attached both when no
                     ' zip was asked for and when zipping fails.
@@ -695,7 +695,7 @@ Public Class Mailer
                     objSMTPClient = Nothing
                 Catch exSMTPFailedRepi As SmtpFailedRecipientsException
                     SMTPMailSuccessfull = False
-                    ReportHelper.WriteToLogFile(CLASSNAME, "SendEmailMessage - SMTPException - FailedRecipients", exSMTPFailedRepi.Message, m_ErrorLogFileName)
+                    Common.WriteToLogFile(CLASSNAME, "SendEmailMessage - SMTPException - FailedRecipients", exSMTPFailedRepi.Message, m_ErrorLogFileName)
                     ' We failed to deliver the message to the specified recipients.
 
                     returnMsg = "Failed to deliver message to following recipients."
@@ -704,22 +704,22 @@ Public Class Mailer
                     ' heading line followed by one address per line, and it replaces rather than
                     ' appends to any earlier text.
                     For recipientCount As Integer = 0 To exSMTPFailedRepi.InnerExceptions.Length - 1
-                        ReportHelper.WriteToLogFile(CLASSNAME, "SendEmailMessage - Failed to deliver message to " & exSMTPFailedRepi.InnerExceptions(recipientCount).FailedRecipient, exSMTPFailedRepi.Message, m_ErrorLogFileName)
+                        Common.WriteToLogFile(CLASSNAME, "SendEmailMessage - Failed to deliver message to " & exSMTPFailedRepi.InnerExceptions(recipientCount).FailedRecipient, exSMTPFailedRepi.Message, m_ErrorLogFileName)
                         returnMsg += vbCrLf & exSMTPFailedRepi.InnerExceptions(recipientCount).FailedRecipient
                     Next recipientCount
                 Catch exSMTP As SmtpException
                     SMTPMailSuccessfull = False
                     If Not exSMTP.InnerException Is Nothing Then
                         returnMsg += exSMTP.Message + exSMTP.InnerException.Message
-                        ReportHelper.WriteToLogFile(CLASSNAME, "SendEmailMessage - SMTPException - InnerException", exSMTP.Message + exSMTP.InnerException.Message, m_ErrorLogFileName)
+                        Common.WriteToLogFile(CLASSNAME, "SendEmailMessage - SMTPException - InnerException", exSMTP.Message + exSMTP.InnerException.Message, m_ErrorLogFileName)
                     Else
                         returnMsg += exSMTP.Message
-                        ReportHelper.WriteToLogFile(CLASSNAME, "SendEmailMessage - SMTPException", exSMTP.Message, m_ErrorLogFileName)
+                        Common.WriteToLogFile(CLASSNAME, "SendEmailMessage - SMTPException", exSMTP.Message, m_ErrorLogFileName)
                     End If
                 Catch ex As Exception
                     SMTPMailSuccessfull = False
                     returnMsg += ex.Message
-                    ReportHelper.WriteToLogFile(CLASSNAME, "SendEmailMessage", ex.Message, m_ErrorLogFileName)
+                    Common.WriteToLogFile(CLASSNAME, "SendEmailMessage", ex.Message, m_ErrorLogFileName)
                 Finally
                     ' This also runs when sending fails, so the exported file is not held open
                     ' when the caller removes the export folder.
@@ -733,13 +733,13 @@ Public Class Mailer
                 End Try
             Else
                 returnMsg += "SMTP Server name is not set. Go to Tools menu and click E-mail Settings to Enter SMTP Server name."
-                ReportHelper.WriteToLogFile(CLASSNAME, "SendEmailMessage", "SMTP Server name is not set. Go to Tools menu and click E-mail Settings to Enter SMTP Server name.", m_ErrorLogFileName)
+                Common.WriteToLogFile(CLASSNAME, "SendEmailMessage", "SMTP Server name is not set. Go to Tools menu and click E-mail Settings to Enter SMTP Server name.", m_ErrorLogFileName)
                 SMTPMailSuccessfull = False
             End If
         Catch ex As Exception
             SMTPMailSuccessfull = False
             returnMsg += ex.Message
-            ReportHelper.WriteToLogFile(CLASSNAME, "SendEmailMessage", ex.Message, m_ErrorLogFileName)
+            Common.WriteToLogFile(CLASSNAME, "SendEmailMessage", ex.Message, m_ErrorLogFileName)
         Finally
             ' The caller gets an empty string on success and the accumulated error text otherwise.
             MailDeliveryStatus = returnMsg
@@ -747,7 +747,7 @@ Public Class Mailer
         ' Each failure above has already logged its own entry, so this writes the combined status
         ' a second time. On success returnMsg is empty and nothing is logged.
         If Not String.IsNullOrEmpty(returnMsg) Then
-            ReportHelper.WriteToLogFile(CLASSNAME, "SendEmailMessage", returnMsg, m_ErrorLogFileName)
+            Common.WriteToLogFile(CLASSNAME, "SendEmailMessage", returnMsg, m_ErrorLogFileName)
         End If
         Return SMTPMailSuccessfull
 

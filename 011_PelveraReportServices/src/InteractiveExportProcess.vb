@@ -364,7 +364,7 @@ Public Class InteractiveExportProcess
             lstFields = New List(Of String)
             ' The mode is read from mGlob.CurrentAuthMode, not from the AuthenticationMode
             ' parameter.
-            If mGlob.CurrentAuthMode = AuthenticationMode.SQLAuthentication Then
+            If mGlob.CurrentAuthMode = AuthenticationMode.SqlServerAuthentication Then
                 Dim csbSql As New SqlConnectionStringBuilder
                 ' SqlConnectionStringBuilder rejects Nothing for these properties, so a missing
                 ' value becomes an empty string. The builder also quotes values that contain ";"

@@ -172,9 +172,9 @@ L0:
             Dim cn As New SqlConnection
             Dim mColl As New List(Of String)
 
-            ' Only SQLAuthentication sends the user name and password. Every other mode uses the
+            ' Only SqlServerAuthentication sends the user name and password. Every other mode uses the
             ' Windows identity of the process.
-            If CurrentAuthMode = AuthenticationMode.SQLAuthentication Then
+            If CurrentAuthMode = AuthenticationMode.SqlServerAuthentication Then
                 strConnection = "Data Source=" & strSQLServerName & ";Initial Catalog=" & DatabaseName & ";User ID=" & strSQLServerUserName & ";Password=" & strSQLServerUserPassword
             Else
                 strConnection = "Data Source=" & strSQLServerName & ";Initial Catalog=" & DatabaseName & ";Integrated Security=SSPI"

@@ -20,7 +20,7 @@ Namespace My
             Pelvera.PELMEDOR.Common.InitializeApplicationInfo()
             Dim splash As New AboutDialogs.StartupForm()
             Pelvera.PELMEDOR.Common.ProgramFilesPath = System.Windows.Forms.Application.StartupPath
-            Pelvera.PELMEDOR.Common.CommonApplicationPath = System.IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), "SampleVendor\SharePoint Farm Reporter")
+            Pelvera.PELMEDOR.Common.CommonApplicationPath = System.IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), "Pelvera\SharePoint Farm Reporter")
             Pelvera.PELMEDOR.Common.ConfigurationFilePath = System.IO.Path.Combine(Pelvera.PELMEDOR.Common.CommonApplicationPath, "SharePoint Farm Reporter Configuration.xml")
             ' Runs only after ConfigurationFilePath is set on the line above, so keep this order.
             Pelvera.PELMEDOR.Common.CommonAppDataPath = Pelvera.PELMEDOR.Common.RetrieveDataFromConfiguration()

@@ -21,7 +21,7 @@ Namespace My
 
                 'Retrieve the Common App Data path of SPFR from Configuration File
                 Pelvera.PELMEDOR.Common.ProgramFilesPath = Windows.Forms.Application.StartupPath
-                Pelvera.PELMEDOR.Common.CommonApplicationPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Fabrikam\SharePoint Farm Reporter")
+                Pelvera.PELMEDOR.Common.CommonApplicationPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Pelvera\SharePoint Farm Reporter")
                 Pelvera.PELMEDOR.Common.ConfigurationFilePath = Path.Combine(Pelvera.PELMEDOR.Common.CommonApplicationPath, "SharePoint Farm Reporter Configuration.xml")
 
                 Pelvera.PELMEDOR.Common.CommonAppDataPath = Pelvera.PELMEDOR.Common.RetrieveDataFromConfiguration()

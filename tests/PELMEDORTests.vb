@@ -1,0 +1,134 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Data.SqlClient
+Imports Pelvera.PELMEDOR
+Imports Xunit
+
+''' <summary>
+''' Part 006 (Pelvera.PELMEDOR) through its own calls: configuration, profiles, ServerSettings.xml,
+''' and the application database on the SQL Server stand-in (bin/SqlServerStandIn.exe, started
+''' here when it is built and not yet listening; login SPFR_SQL_USER/SPFR_SQL_PASSWORD, default spfr).
+''' </summary>
+Public Class PELMEDORTests
+    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-006-tests")
+    Private Shared ReadOnly SqlUser As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_USER"), "spfr")
+    Private Shared ReadOnly SqlPassword As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_PASSWORD"), "spfr")
+    Private Const TestDatabase As String = "SharePointFarmReporterData-Tests006"
+
+    Public Sub New()
+        Common.CommonApplicationPath = Path.Combine(Root, "Pelvera", "SharePoint Farm Reporter")
+        Common.ConfigurationFilePath = Path.Combine(Common.CommonApplicationPath, "SharePoint Farm Reporter Configuration.xml")
+        Common.CommonAppDataPath = Path.Combine(Root, "SharePoint Farm Reporter")
+        Directory.CreateDirectory(Common.CommonApplicationPath)
+        Directory.CreateDirectory(Path.Combine(Common.CommonAppDataPath, "SharePoint Farm Reporter Settings"))
+    End Sub
+
+    <Fact>
+    Public Sub ConfigurationFileNamesTheDataFolder()
+        ProductConfiguration.ConfigurationManager.ProductConfig.CommonAppDataPath = Path.Combine(Root, "Data")
+        ProductConfiguration.ConfigurationManager.Serialize()
+        Assert.Equal(Path.Combine(Root, "Data", "SharePoint Farm Reporter"), Common.RetrieveDataFromConfiguration())
+        Assert.Equal("", Common.dataRetrievalError)
+    End Sub
+
+    <Fact>
+    Public Sub UnreadableConfigurationFileIsReported()
+        File.WriteAllText(Common.ConfigurationFilePath, "<Configuration><broken>")
+        Common.RetrieveDataFromConfiguration()
+        Assert.NotEqual("", Common.dataRetrievalError)
+        File.Delete(Common.ConfigurationFilePath)
+    End Sub
+
+    <Fact>
+    Public Sub ProfileIsSavedAndReadBack()
+        Dim name As String = "spfr-test-" & Guid.NewGuid().ToString("N")
+        Assert.True(ProfileManagerClass.AddProfile(name, "first secret"))
+        Assert.True(ProfileManagerClass.IsProfileExists(name))
+        Assert.Equal("first secret", CType(ProfileManagerClass.GetNetworkCredential(name), NetworkCredential).Password)
+        Assert.True(ProfileManagerClass.UpdateProfile(name, "second secret"))
+        Assert.Equal("second secret", CType(ProfileManagerClass.GetNetworkCredential(name), NetworkCredential).Password)
+    End Sub
+
+    <Fact>
+    Public Sub ServerSettingsAreWrittenAndReadBack()
+        Dim file As String = Path.Combine(Root, "ServerSettings-roundtrip.xml")
+        IO.File.Delete(file)
+        Dim truncated As New Date(2026, 1, 2, 3, 4, 5)
+        Assert.True(Common.WriteServerSettingsintoXML(file, Nothing, 1, "127.0.0.1", "SQL Authentication", SqlUser, SqlPassword, "/tmp/exports", "CSV", "127.0.0.1", "Specific user account", "cn=admin", "", 5, truncated, True, "smtp.local", "sender@example.com", "http://farm/Shared Documents", "XLSX", "Overwrite"))
+        Dim v(15) As String
+        Dim days As Integer, lastTruncation As Date, disabled As Boolean
+        Assert.True(Common.GetServerSettingsfromXML(file, v(0), v(1), v(2), v(3), v(4), v(5), v(6), v(7), v(8), v(9), days, lastTruncation, disabled, v(10), v(11), v(12), v(13), v(14)))
+        Assert.Equal(New String() {"127.0.0.1", "SQL Authentication", SqlUser, SqlPassword, "/tmp/exports", "CSV", "127.0.0.1", "Specific user account", "cn=admin", "", "smtp.local", "sender@example.com", "http://farm/Shared Documents", "XLSX", "Overwrite", Nothing}, v)
+        Assert.Equal(5, days)
+        Assert.Equal(truncated, lastTruncation)
+        Assert.True(disabled)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionOpensWithTheStoredProfile()
+        UseSqlServerStandIn()
+        Dim cn As SqlConnection = Data.OpenConnection("master")
+        Assert.NotNull(cn)
+        Assert.Equal(ConnectionState.Open, cn.State)
+        Assert.Equal(1, CInt(Data.ExecuteScalar("SELECT 1", cn)))
+        cn.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ApplicationDatabaseAndCommonTablesAreCreated()
+        UseSqlServerStandIn()
+        Call New DataTableOperations().CheckAndCreateDatabaseAndCommonTables(TestDatabase)
+        Assert.True(Data.DoesDatabaseExists(TestDatabase))
+        Dim cn As SqlConnection = Data.OpenConnection(TestDatabase)
+        For Each table As String In New String() {"TaskDetailsTable", "UserPermErrorTable", "FilterTable", "ReportCustomizeTable"}
+            Assert.True(Data.DoesTableExistsInDatabase(cn, table), table)
+        Next
+        cn.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ReportTableIsCreatedAndCleared()
+        UseSqlServerStandIn()
+        Call New DataTableOperations().CheckAndCreateDatabaseAndCommonTables(TestDatabase)
+        Dim cn As SqlConnection = Data.OpenConnection(TestDatabase)
+        DataTableOperations.CreateRequestedDatabaseTable(cn, "List Summary", "List", "ListSummaryTable")
+        Assert.True(Data.DoesTableExistsInDatabase(cn, "ListSummaryTable"))
+        Assert.True(Data.ExecuteQuery("INSERT INTO ListSummaryTable ([Web URL], [List Name], [Number of Items]) VALUES ('http://farm/site', 'Documents', 3)", cn))
+        Assert.Equal(1, CInt(Data.ExecuteScalar("SELECT COUNT(*) FROM ListSummaryTable", cn)))
+        DataTableOperations.ClearRequestedTable(cn, "ListSummaryTable")
+        Assert.Equal(0, CInt(Data.ExecuteScalar("SELECT COUNT(*) FROM ListSummaryTable", cn)))
+        cn.Close()
+    End Sub
+
+    ''' <summary>
+    ''' Saves the SQL Server settings as the settings dialog does (ServerSettings.xml and the
+    ''' profile of the SQL login), and makes sure the stand-in listens on 127.0.0.1.
+    ''' </summary>
+    Private Shared Sub UseSqlServerStandIn()
+        Assert.True(Common.WriteServerSettingsintoXML("", Nothing, 1, "127.0.0.1", "SQL Authentication", SqlUser, SqlPassword))
+        Dim port As Integer = CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
+        If IsListening(port) Then Return
+        Dim exe As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(PELMEDORTests).Assembly.CodeBase).LocalPath), "SqlServerStandIn.exe")
+        Assert.True(File.Exists(exe), "SQL Server stand-in not built: " & exe)
+        Dim start As New ProcessStartInfo("mono", """" & exe & """") With {.UseShellExecute = False}
+        start.EnvironmentVariables("SPFR_SQL_DATA") = Path.Combine(Root, "sqldata")
+        Process.Start(start)
+        For attempt As Integer = 1 To 50
+            If IsListening(port) Then Return
+            Threading.Thread.Sleep(200)
+        Next
+        Assert.True(False, "SQL Server stand-in did not start")
+    End Sub
+
+    Private Shared Function IsListening(ByVal port As Integer) As Boolean
+        Try
+            Using client As New TcpClient()
+                client.Connect("127.0.0.1", port)
+                Return True
+            End Using
+        Catch ex As SocketException
+            Return False
+        End Try
+    End Function
+End Class
