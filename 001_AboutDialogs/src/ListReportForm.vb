@@ -16,25 +16,25 @@ Partial Public Class ListReportForm
     ''' <summary>
     ''' ModifyButton_Click replaces this as a whole when the settings dialog returns OK.
     ''' </summary>
-    Private _definition As New AppMessages.ReportSettings
-    Private _pendingDefinition As AppMessages.SettingsDialog
+    Private _definition As New ReportSettings
+    Private _pendingDefinition As ReportWizardForm
 #Region "Properties - Public"
 
 
-    Public Property Definition() As AppMessages.ReportSettings
+    Public Property Definition() As ReportSettings
         Get
             Definition = _definition
         End Get
-        Set(ByVal value As AppMessages.ReportSettings)
+        Set(ByVal value As ReportSettings)
             _definition = value
         End Set
     End Property
 
-    Public Property PendingDefinition() As AppMessages.SettingsDialog
+    Public Property PendingDefinition() As ReportWizardForm
         Get
             PendingDefinition = _pendingDefinition
         End Get
-        Set(ByVal value As AppMessages.SettingsDialog)
+        Set(ByVal value As ReportWizardForm)
             _pendingDefinition = value
         End Set
     End Property
@@ -1142,7 +1142,7 @@ CommonErrHandler:
 
         Dim oldreportname As String
 
-        Using frmListForm As New AppMessages.SettingsDialog
+        Using frmListForm As New ReportWizardForm
             ' The dialog edits a clone, so cancelling leaves Definition untouched.
             frmListForm.SetDefinition(Definition.Clone())
 

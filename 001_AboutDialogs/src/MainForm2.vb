@@ -1882,7 +1882,7 @@ L0:
         Dim releasesqlconnection As Boolean = False
 
         'Loading Quick Reports UI
-        Using quickReports As New AppMessages.SettingsDialog
+        Using quickReports As New ReportWizardForm
 
             'set _wizardSelectedReports nothing so that the list box will not preselect with previous selections
             _wizardSelectedReports = Nothing

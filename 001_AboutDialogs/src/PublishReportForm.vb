@@ -31,12 +31,12 @@ Partial Public Class PublishReportForm
     End Sub
 
     Public _publishTarget As String
-    Private _settings As New AppMessages.ReportSettings
-    Public Property Context() As AppMessages.ReportSettings
+    Private _settings As New ReportSettings
+    Public Property Context() As ReportSettings
         Get
             Return _settings
         End Get
-        Set(ByVal value As AppMessages.ReportSettings)
+        Set(ByVal value As ReportSettings)
             _settings = value
         End Set
     End Property

@@ -10,7 +10,7 @@ Public Class SiteReportForm
     ''' </summary>
     Public Shared _sharedSiteGrid As New DataGridView
     Private _tableName As String
-    Private _settings As New AppMessages.ReportSettings
+    Private _settings As New ReportSettings
     Public Query As String
     Public ReportNote As String
 
@@ -54,11 +54,11 @@ Public Class SiteReportForm
         Me.WindowState = FormWindowState.Maximized
     End Sub
 
-    Public Property Settings() As AppMessages.ReportSettings
+    Public Property Settings() As ReportSettings
         Get
             Return _settings
         End Get
-        Set(ByVal value As AppMessages.ReportSettings)
+        Set(ByVal value As ReportSettings)
             _settings = value
         End Set
     End Property
@@ -618,7 +618,7 @@ err_Handler:
     ''' instead. The date label below is recomputed even after Cancel.
     ''' </summary>
     Private Sub ModifyButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ModifyButton.Click
-        Using objReport As New AppMessages.SettingsDialog
+        Using objReport As New ReportWizardForm
             objReport.LoadSettings(Settings.Clone())
 
             Dim currentReportName As String = Settings.ReportName()

@@ -17,11 +17,11 @@ Imports Pelvera.Office.Application.Logging
 ''' </summary>
 Public Class WebApplicationReportForm
 
-    Public Property ReportSettings() As AppMessages.ReportSettings
+    Public Property ReportSettings() As ReportSettings
         Get
             Return _UsersControl
         End Get
-        Set(ByVal Value As AppMessages.ReportSettings)
+        Set(ByVal Value As ReportSettings)
             _UsersControl = Value
         End Set
     End Property
@@ -31,7 +31,7 @@ Public Class WebApplicationReportForm
     End Sub
 
     Dim strQuery As String
-    Dim _UsersControl As New AppMessages.ReportSettings()
+    Dim _UsersControl As New ReportSettings()
     Dim sMetadataTable As String
     Dim _selectedDays As Integer
     Public _reportTitle As String
@@ -322,7 +322,7 @@ L3:
     End Sub
 
     Private Sub ModifyButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ModifyButton.Click
-        Using m_objCreateReportForm As New AppMessages.SettingsDialog()
+        Using m_objCreateReportForm As New ReportWizardForm()
             ' A clone is passed so that cancelling the dialog leaves the current settings
             ' unchanged.
             m_objCreateReportForm.LoadReportControl(ReportSettings.Clone())

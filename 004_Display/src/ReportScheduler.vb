@@ -109,10 +109,25 @@ Module ReportScheduler
 #End Region
 
     ''' <summary>
-    ''' True means the run must be treated as expired or invalid; see CheckEvaluation.
+    ''' True means the copy may run; False means it is expired or invalid. See CheckEvaluation.
     ''' </summary>
     Public Function CheckLicense() As Boolean
         Return CheckEvaluation()
+    End Function
+
+    ''' <summary>
+    ''' True when the run only prints: an evaluation copy exports and prints only the first
+    ''' EvaluationRecordLimit records. CheckLicense sets IsEvaluationMode.
+    ''' </summary>
+    Public Function CheckPrintOnly() As Boolean
+        Return IsEvaluationMode
+    End Function
+
+    ''' <summary>
+    ''' True when the evaluation time is over, as CheckLicense read it from the licence component.
+    ''' </summary>
+    Public Function RetrieveEvaluationTime() As Boolean
+        Return IsEvaluationMode AndAlso Not IsLicensed
     End Function
 
     Public Sub ShowRunningState()
@@ -133,8 +148,8 @@ Module ReportScheduler
     End Sub
 
     ''' <summary>
-    ''' Returns True when the copy is not usable (evaluation expired or licence invalid), not
-    ''' when it is licensed. Statuses 0 and 1 are accepted and set IsEvaluationMode even for a
+    ''' Returns True when the copy is usable and False when the evaluation has expired or the
+    ''' licence is invalid. Statuses 0 and 1 are accepted and set IsEvaluationMode even for a
     ''' registered copy, and any other status marks the licence invalid. An exception is logged
     ''' and returns False, leaving the flags as they were.
     ''' </summary>
@@ -167,7 +182,7 @@ Module ReportScheduler
                 EvaluationRecordLimit = Convert.ToInt32(license.GetRecordLimit())
                 license = Nothing
             End If
-            Return isExpired
+            Return Not isExpired
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog(TaskScheduleName, "CheckEvaluation()", ex.Message & "-License Component")
             Return False
@@ -494,7 +509,7 @@ Module ReportScheduler
                                 ' Only the exact text "SQL Authentication" changes the mode.
                                 ' Any other value leaves the previous mode in place.
                                 If authenticationModeText = "SQL Authentication" Then
-                                    SqlAuthenticationMode = AuthenticationMode.SQLServer
+                                    SqlAuthenticationMode = AuthenticationMode.SqlServerAuthentication
                                     ' If the stored profile is missing, SqlUserName and
                                     ' SqlPassword keep their previous values.
                                     If ProfileManagerClass.IsProfileExists(userProfileName) Then
@@ -753,7 +768,7 @@ Module ReportScheduler
                             exportFormat = GetExportFormat()
 
                             If Not (Settings.PublishUrl = "") And Not (Settings.PublishFormat = "") Then
-                                AppServices.Forms.ScheduleForm.Publishedlbl.Text = " Publishing Data."
+                                AppServices.Forms.ScheduleForm.StatusLabel.Text = " Publishing Data."
                                 ' When the output folder cannot be written, the publish copy
                                 ' goes under the default Export folder using the Run Now
                                 ' layout.
@@ -864,7 +879,7 @@ Module ReportScheduler
                             'Sends the email when task configured for "Email the result" feature.
                             If Settings.EmailRecipients <> "" Then
                                 If recordCount > 0 Or (recordCount = 0 And String.Equals(ScheduledReports(reportIndex).DeliverWhenEmpty, "Yes")) Then
-                                    AppServices.Forms.ScheduleForm.Publishedlbl.Text = " E-mailing Data."
+                                    AppServices.Forms.ScheduleForm.StatusLabel.Text = " E-mailing Data."
                                     Dim criteriaText As String = ""
                                     Dim emailListTemplate As String = ""
                                     Dim emailReportName As String = ""
@@ -943,7 +958,12 @@ Module ReportScheduler
                                     ' replaced here, but that call has already advanced the
                                     ' per-name counter again.
                                     attachmentName = exportedFileName
-                                    mailStatus = Common.PRSendEmailUsingMailer(True, Path.Combine(ErrorLog.ActiveErrorLogWriter.ErrorLogPath, ErrorLog.ActiveErrorLogWriter.ErrorLogFile), Not IsLicenseInvalid, EvaluationRecordLimit, Environment.MachineName, reportLevel, emailReportGroup, Settings.ReportName, attachmentName, ScheduledReports(reportIndex).ReportScope, reportUrl, criteriaText, emailListTemplate, emailReportName, ScheduledReports(reportIndex).DateRangeDays, ScheduledReports(reportIndex).DateRangeType, ScheduledReports(reportIndex).DateRangeStart, ScheduledReports(reportIndex).DateRangeEnd, Settings.EmailSubject, Settings.EmailBody, Settings.EmailRecipients, Settings.EmailCc, Settings.EmailBcc, attachmentFormat, exportDirPath, Settings.IncludeHeaders, Settings.TemplateText, recordCount, exportQuery, SqlAuthenticationMode, Common.AppDatabaseName, SqlServerName, SqlUserName, SqlPassword, noRecordsMessage, attachmentReportName, ScheduledReports(reportIndex).ListFilter, ScheduledReports(reportIndex).SiteFilter, ScheduledReports(reportIndex).ReportDescription)
+                                    ' The SMTP server and sender come from the server settings; the task holds the
+                                    ' recipients, subject and body.
+                                    Dim smtpServerName As String = ""
+                                    Dim senderAddress As String = ""
+                                    Common.GetEmailSettings(smtpServerName, senderAddress)
+                                    mailStatus = Common.PRSendEmailUsingMailer(True, Path.Combine(ErrorLog.ActiveErrorLogWriter.ErrorLogPath, ErrorLog.ActiveErrorLogWriter.ErrorLogFile), Not IsLicenseInvalid, EvaluationRecordLimit, Environment.MachineName, reportLevel, emailReportGroup, Settings.ReportName, attachmentName, ScheduledReports(reportIndex).ReportScope, reportUrl, criteriaText, emailListTemplate, emailReportName, ScheduledReports(reportIndex).DateRangeDays, ScheduledReports(reportIndex).DateRangeType, ScheduledReports(reportIndex).DateRangeStart, ScheduledReports(reportIndex).DateRangeEnd, smtpServerName, senderAddress, Settings.EmailRecipients, Settings.EmailSubject, Settings.EmailBody, attachmentFormat, exportDirPath, Settings.IncludeHeaders, Settings.TemplateText, recordCount, exportQuery, SqlAuthenticationMode, Common.AppDatabaseName, SqlServerName, SqlUserName, SqlPassword, noRecordsMessage, attachmentReportName, ScheduledReports(reportIndex).ListFilter, ScheduledReports(reportIndex).SiteFilter, ScheduledReports(reportIndex).ReportDescription)
                                     ' Only success is logged. The other statuses are ignored
                                     ' here.
                                     Select Case mailStatus
@@ -1291,7 +1311,7 @@ Module ReportScheduler
             End If
 
             ExportedReports.Add(New ExportedReportDetail(reportName, reportUrl, reportScope, listTemplate, criteria, groupByField, dateRangeDays, dateRangeType, startDate, endDate, outputFolder, exportFormat, ownerEmail, publishedUrl, publishFormat, publishFileName, errorLogFile, statusMessage, recipients, attachmentFormat))
-            AppServices.Forms.ScheduleForm.RefreshExportedReports()
+            AppServices.Forms.ScheduleForm.SaveReportStatus()
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog(TaskScheduleName, "DumpExportedReportDetails()", ex.Message)
         End Try

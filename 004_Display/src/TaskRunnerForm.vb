@@ -870,10 +870,10 @@ Public Class TaskRunnerForm
                                                ReportScheduler.ScheduledReports(taskCount).Criteria, ReportScheduler.ScheduledReports(taskCount).GroupByField, _
                                                ReportScheduler.ScheduledReports(taskCount).DateRangeDays, ReportScheduler.ScheduledReports(taskCount).DateRangeType, _
                                                ReportScheduler.ScheduledReports(taskCount).DateRangeStart, ReportScheduler.ScheduledReports(taskCount).DateRangeEnd, _
-                                               ReportScheduler.Settings.ExportPath, ReportScheduler.Settings.ExportFormat, ReportScheduler.ScheduledReports(taskCount).DeliverWhenEmpty, _
-                                               ReportScheduler.Settings.PublishPath, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.PublishOption, _
+                                               ReportScheduler.Settings.OutputFolder, ReportScheduler.Settings.ExportFormat, ReportScheduler.ScheduledReports(taskCount).DeliverWhenEmpty, _
+                                               ReportScheduler.Settings.PublishUrl, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.ReportFileName, _
                                                ErrorLog.ActiveErrorLogWriter.ErrorLogFile, _
-                                                "Evaluation period expired.", ReportScheduler.Settings.EmailOutboundAddress, ReportScheduler.Settings.EmailAttachmentFormat))
+                                                "Evaluation period expired.", ReportScheduler.Settings.EmailRecipients, ReportScheduler.Settings.AttachmentFormat))
                 ReportScheduler.TaskOwnerName = "Evaluation period expired."
             Else
                 If NotstartedFired = True Then
@@ -882,20 +882,20 @@ Public Class TaskRunnerForm
                                                   ReportScheduler.ScheduledReports(taskCount).Criteria, ReportScheduler.ScheduledReports(taskCount).GroupByField, _
                                                   ReportScheduler.ScheduledReports(taskCount).DateRangeDays, ReportScheduler.ScheduledReports(taskCount).DateRangeType, _
                                                   ReportScheduler.ScheduledReports(taskCount).DateRangeStart, ReportScheduler.ScheduledReports(taskCount).DateRangeEnd, _
-                                                  ReportScheduler.Settings.ExportPath, ReportScheduler.Settings.ExportFormat, ReportScheduler.ScheduledReports(taskCount).DeliverWhenEmpty, _
-                                                  ReportScheduler.Settings.PublishPath, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.PublishOption, _
+                                                  ReportScheduler.Settings.OutputFolder, ReportScheduler.Settings.ExportFormat, ReportScheduler.ScheduledReports(taskCount).DeliverWhenEmpty, _
+                                                  ReportScheduler.Settings.PublishUrl, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.ReportFileName, _
                                                   ErrorLog.ActiveErrorLogWriter.ErrorLogFile, _
-                                                   "Running", ReportScheduler.Settings.EmailOutboundAddress, ReportScheduler.Settings.EmailAttachmentFormat))
+                                                   "Running", ReportScheduler.Settings.EmailRecipients, ReportScheduler.Settings.AttachmentFormat))
                 Else
                     ReportScheduler.ExportedReports.Add(New ReportScheduler.ExportedReportDetail(ReportScheduler.ScheduledReports(taskCount).ReportName, ReportScheduler.ScheduledReports(taskCount).ReportUrl, _
                                             ReportScheduler.ScheduledReports(taskCount).ReportScope, ReportScheduler.ScheduledReports(taskCount).ListTemplate, _
                                                  ReportScheduler.ScheduledReports(taskCount).Criteria, ReportScheduler.ScheduledReports(taskCount).GroupByField, _
                                                  ReportScheduler.ScheduledReports(taskCount).DateRangeDays, ReportScheduler.ScheduledReports(taskCount).DateRangeType, _
                                                  ReportScheduler.ScheduledReports(taskCount).DateRangeStart, ReportScheduler.ScheduledReports(taskCount).DateRangeEnd, _
-                                                 ReportScheduler.Settings.ExportPath, ReportScheduler.Settings.ExportFormat, ReportScheduler.ScheduledReports(taskCount).DeliverWhenEmpty, _
-                                                 ReportScheduler.Settings.PublishPath, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.PublishOption, _
+                                                 ReportScheduler.Settings.OutputFolder, ReportScheduler.Settings.ExportFormat, ReportScheduler.ScheduledReports(taskCount).DeliverWhenEmpty, _
+                                                 ReportScheduler.Settings.PublishUrl, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.ReportFileName, _
                                                  ErrorLog.ActiveErrorLogWriter.ErrorLogFile, _
-                                                  " -> Canceled by the user.", ReportScheduler.Settings.EmailOutboundAddress, ReportScheduler.Settings.EmailAttachmentFormat))
+                                                  " -> Canceled by the user.", ReportScheduler.Settings.EmailRecipients, ReportScheduler.Settings.AttachmentFormat))
                     ReportScheduler.TaskOwnerName = " -> Canceled by the user."
                 End If
             End If
@@ -1007,6 +1007,36 @@ Public Class TaskRunnerForm
         End Try
         If dttTaskReportSettings IsNot Nothing Then dttTaskReportSettings = Nothing
 
+    End Sub
+
+    ''' <summary>
+    ''' Fills ReportScheduler.Settings with the delivery settings of one report of the task from
+    ''' ReportExportSettings.xml, the file the task wizard writes. A report that stands more than once
+    ''' in the task takes its rows in order. Without a row every setting is empty, so the report has
+    ''' no delivery option.
+    ''' </summary>
+    Private Sub GetTaskReportPropertiesTo(ByVal reportName As String, ByVal reportIndex As Integer)
+        Dim dtsExportSettings As New DataSet
+        Dim dttExportSettings As New DataTable("ReportExportSettings")
+        Dim exportRow As DataRow = Nothing
+        Try
+            dtsExportSettings.Tables.Add(dttExportSettings)
+            GetTaskReportExportSettingsFields(dttExportSettings)
+            If File.Exists(CommonAppDataPath & "\SharePoint Farm Reporter Settings\ReportExportSettings.xml") Then
+                dtsExportSettings.ReadXml(CommonAppDataPath & "\SharePoint Farm Reporter Settings\ReportExportSettings.xml")
+                Dim reportRows() As DataRow = dtsExportSettings.Tables("ReportExportSettings").Select("[Task Name] = '" & Replace(ReportScheduler.TaskName, "'", "''") & "' AND [Report Name] = '" & Replace(reportName, "'", "''") & "'")
+                Dim occurrence As Integer = 0
+                For iReport As Integer = 0 To reportIndex - 1
+                    If ReportScheduler.ScheduledReports(iReport).ReportName = reportName Then occurrence += 1
+                Next
+                If reportRows.Length > 0 Then exportRow = reportRows(Math.Min(occurrence, reportRows.Length - 1))
+            End If
+        Catch ex As Exception
+            ErrorLog.ActiveErrorLogWriter.WriteToLog(MODULE_NAME, "GetTaskReportPropertiesTo()", ex.Message)
+        End Try
+
+        Dim value = Function(column As String) If(exportRow Is Nothing OrElse IsDBNull(exportRow(column)), "", exportRow(column).ToString())
+        ReportScheduler.Settings = New ReportScheduler.ExportSettings(reportName, "", value("Export Path"), value("Export Format"), value("IsDeliverReport"), value("Publish Path"), value("Publish Format"), value("Publish Option"), value("File Options"), value("File Name Mask"), value("Header Name Masks"), value("Email Subject"), value("Email Body Text"), value("Email Outbound Address"), "", "", "", value("Email Attachment Format"), value("Zip Status") = "1")
     End Sub
 
     ''' <summary>
@@ -1195,10 +1225,10 @@ Public Class TaskRunnerForm
                         ' At least one of export path, publish path or e-mail address must be set.
                         ' Otherwise the report collects no data and only the missing delivery
                         ' option is logged.
-                        If ReportScheduler.Settings.ExportPath <> "" Or ReportScheduler.Settings.PublishPath <> "" Or ReportScheduler.Settings.EmailOutboundAddress <> "" Then
-                            If ReportScheduler.Settings.ExportPath <> "" Then
+                        If ReportScheduler.Settings.OutputFolder <> "" Or ReportScheduler.Settings.PublishUrl <> "" Or ReportScheduler.Settings.EmailRecipients <> "" Then
+                            If ReportScheduler.Settings.OutputFolder <> "" Then
 
-                                If ReportScheduler.CanWriteToFolder(ReportScheduler.Settings.ExportPath) Then
+                                If ReportScheduler.CanWriteToFolder(ReportScheduler.Settings.OutputFolder) Then
                                     isDeliveryPathSuccess = True
                                 Else
                                     ReportScheduler.ExportStatusMessage += vbCrLf & vbCrLf & " -> Unable to create file on export path. Ensure the path existence." & "Verify the edit permission on the export path."
@@ -1209,8 +1239,8 @@ Public Class TaskRunnerForm
                             ' Options are tried in the order export path, publish library, e-mail.
                             ' A later one is checked only while isDeliveryPathSuccess is False,
                             ' and an e-mail address counts as valid without any check.
-                            If Not isDeliveryPathSuccess AndAlso ReportScheduler.Settings.PublishPath <> "" Then
-                                If CBool(ReportScheduler.IsValidLibraryToPublish2(ReportScheduler.Settings.PublishPath)) Then
+                            If Not isDeliveryPathSuccess AndAlso ReportScheduler.Settings.PublishUrl <> "" Then
+                                If CBool(ReportScheduler.IsValidLibraryToPublish2(ReportScheduler.Settings.PublishUrl)) Then
                                     isDeliveryPathSuccess = True
                                 Else
                                     ReportScheduler.ExportStatusMessage += vbCrLf & vbCrLf & " -> Unable to publish the report in the specified url. Refer the log file."
@@ -1219,7 +1249,7 @@ Public Class TaskRunnerForm
                             End If
 
                             'If the e-mail address is not empty then assign success flag to true and collect the data
-                            If Not isDeliveryPathSuccess AndAlso ReportScheduler.Settings.EmailOutboundAddress <> "" Then
+                            If Not isDeliveryPathSuccess AndAlso ReportScheduler.Settings.EmailRecipients <> "" Then
                                 isDeliveryPathSuccess = True
                             End If
 
@@ -1765,6 +1795,26 @@ Public Class TaskRunnerForm
     End Sub
 
     Private Sub StatusLabel_Click(sender As Object, e As EventArgs) Handles StatusLabel.Click
+    End Sub
+
+    ''' <summary>
+    ''' Shows the licence state that ReportScheduler.CheckLicense read in the status line.
+    ''' </summary>
+    Public Sub UpdateStatusDisplay()
+        If ReportScheduler.IsEvaluationMode Then
+            StatusLabel.Text = ReportScheduler.EvaluationMessage
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' A stopped run offers no Cancel; a run that may go on does.
+    ''' </summary>
+    Public Sub SetButtonStates(ByVal isStopped As Boolean, ByVal canCancel As Boolean)
+        CancelButton.Enabled = canCancel AndAlso Not isStopped
+    End Sub
+
+    Public Sub SetControlsEnabled(ByVal enabled As Boolean)
+        StatusGroup.Enabled = enabled
     End Sub
 
 #End Region

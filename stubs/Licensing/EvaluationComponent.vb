@@ -18,7 +18,6 @@ Namespace __nd516e8a2a468459ad2126239
         End Enum
 
         Private _copyright As String = ""
-        Private _title As String = ""
 
         Public Sub __n0286482454c0813bfd5263ee(ByVal name As String)
             SetProductName(name)
@@ -40,9 +39,8 @@ Namespace __nd516e8a2a468459ad2126239
             _copyright = copyright
         End Sub
 
-        ''' <summary>The product title (name and version) shown in the dialog; the flag changes nothing here.</summary>
-        Public Sub GTOzg(ByVal title As String, ByVal flag As Boolean)
-            _title = title
+        ''' <summary>Takes the product's name and version as one text; an evaluation copy needs nothing from it.</summary>
+        Public Sub GTOzg(ByVal productIdentity As String, ByVal flag As Boolean)
         End Sub
 
         ''' <summary>Registration: an evaluation copy registers nothing, so the licence type is 0.</summary>
@@ -94,7 +92,7 @@ Namespace __nd516e8a2a468459ad2126239
             Else
                 state = "Evaluation version: day " & GetCurrentDay() & " of " & GetEvaluationDays() & ". It exports and prints only the first " & GetRecordLimit() & " records."
             End If
-            Dim details As String = If(_title <> "", _title, ProductName) & vbCrLf & "Version " & Version & vbCrLf & _copyright & vbCrLf & vbCrLf & state & vbCrLf & vbCrLf & _
+            Dim details As String = ProductName & vbCrLf & "Version " & Version & vbCrLf & _copyright & vbCrLf & vbCrLf & state & vbCrLf & vbCrLf & _
                 "Program folder: " & programFolder & vbCrLf & "Application folder: " & applicationFolder & vbCrLf & "Data folder: " & dataFolder
             Using dialog As New LicenseDialog(ProductName, details, productLogo, Not IsExpired())
                 dialog.ShowDialog(parent)

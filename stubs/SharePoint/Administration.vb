@@ -5,7 +5,6 @@
 ' <Prefix Name PrefixType/>, <Feature/>, <BlockedFileExtension>exe</BlockedFileExtension>, <JobDefinition Name/>,
 ' <ApplicationPool .../>, <FormDigestSettings .../>, <DataRetrievalProvider .../>, <OutboundMail Server .../>
 ' and <ContentDatabase Name Server ...> elements that hold the <Site>s.
-Imports System.Collections.ObjectModel
 
 Namespace Microsoft.SharePoint.Administration
 
@@ -117,7 +116,7 @@ Namespace Microsoft.SharePoint.Administration
             Bind(Me, e)
         End Sub
         Public Property Role As SPServerRole = SPServerRole.WebFrontEnd
-        Public Property Address As String = ""
+        Friend Property Address As String = ""
     End Class
 
     Public Class SPServerCollection

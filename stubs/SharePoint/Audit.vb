@@ -2,8 +2,6 @@
 ' features, regional settings and sandboxed solutions, read from the farm kept in memory (see Farm.vb).
 ' <Site> holds <AuditEntry Event ItemType ItemId UserId DocLocation Occurred EventData/>, <Change ObjectType ChangeType Time
 ' Web List Id UniqueId/>, <RecycleBinItem .../>; <Web> holds <Alert .../> and <RegionalSettings LocaleId TimeZone Bias .../>.
-Imports System.Globalization
-Imports Microsoft.SharePoint.Administration
 
 Namespace Microsoft.SharePoint
 
@@ -96,9 +94,6 @@ Namespace Microsoft.SharePoint
             Return New SPAuditEntryCollection(l.OrderBy(Function(a) a.Occurred).ToList())
         End Function
 
-        Public Function GetEntries() As SPAuditEntryCollection
-            Return GetEntries(New SPAuditQuery(Site))
-        End Function
     End Class
 
     Public Class SPAuditEntry
@@ -147,8 +142,6 @@ Namespace Microsoft.SharePoint
             Me.Site = site
         End Sub
 
-        Public Property RowLimit As Integer
-
         Public Sub AddEventRestriction(type As SPAuditEventType)
             Events.Add(type)
         End Sub
@@ -177,13 +170,12 @@ Namespace Microsoft.SharePoint
             Return True
         End Function
 
-        ''' <summary>The site-relative location of a web or list element, as audit entries name it ("sub/Shared Documents").</summary>
+        ''' <summary>The location of a web or list element as audit entries name it: server-relative without
+        ''' the leading slash ("sites/projects/Shared Documents").</summary>
         Friend Shared Function SiteRelative(site As SPSite, e As XElement) As String
-            Dim web = e.Up("Web")
-            Dim p = PathOf(web.S("ServerRelativeUrl"))
+            Dim p = PathOf(e.Up("Web").S("ServerRelativeUrl"))
             If e.Name = "List" Then p = Combine(p, e.S("Url"))
-            Dim sp = PathOf(site.E.S("Url"))
-            Return p.Substring(Math.Min(sp.Length, p.Length)).Trim("/"c)
+            Return p.Trim("/"c)
         End Function
     End Class
 
@@ -334,7 +326,7 @@ Namespace Microsoft.SharePoint
             End Select
             c.Number = n
             Dim wp = PathOf(e.S("Web", site.ServerRelativeUrl)).ToLowerInvariant()
-            c.WebE = site.E.Descendants("Web").FirstOrDefault(Function(w) PathOf(w.S("ServerRelativeUrl")).ToLowerInvariant() = wp OrElse w.G("Id") = e.G("WebId"))
+            c.WebE = site.E.Descendants("Web").FirstOrDefault(Function(w) PathOf(w.S("ServerRelativeUrl")).ToLowerInvariant() = wp OrElse (e.S("WebId") <> "" AndAlso w.G("Id") = e.G("WebId")))
             If c.WebE IsNot Nothing AndAlso (e.S("List") <> "" OrElse e.S("ListId") <> "") Then c.ListE = c.WebE.Elements("List").FirstOrDefault(Function(l) String.Equals(l.S("Title"), e.S("List"), StringComparison.OrdinalIgnoreCase) OrElse (l.G("Id") <> Guid.Empty AndAlso l.G("Id") = e.G("ListId")))
             Return c
         End Function
@@ -822,9 +814,6 @@ Namespace Microsoft.SharePoint
             Return date1.AddMinutes(Bias)
         End Function
 
-        Public Function LocalTimeToUTC(date1 As DateTime) As DateTime
-            Return date1.AddMinutes(-Bias)
-        End Function
     End Class
 
     Public Class SPLocale

@@ -2,11 +2,6 @@
 ' read from the farm kept in memory (see Farm.vb). Element <Site> holds <Web>, <User>, <Group>, <AuditEntry>,
 ' <Change>, <Feature>, <Solution>, <RecycleBinItem>; element <Web> holds <Web>, <List>, <RoleDefinition>,
 ' <RoleAssignment>, <Alert>, <Feature>, <RegionalSettings>, <Usage>, <Item> (files of the web's root), <ContentType>, <Field>.
-Imports System.Globalization
-Imports System.Security.Cryptography
-Imports System.Text
-Imports Microsoft.SharePoint.Administration
-Imports Microsoft.SharePoint.Workflow
 
 Namespace Microsoft.SharePoint
 
@@ -563,11 +558,6 @@ Namespace Microsoft.SharePoint
             Return SPUsageData.Table(Me, type, period)
         End Function
 
-        Public Sub Update()
-            Unbind(Me, E, "Title", "Description", "AllowUnsafeUpdates")
-            Save()
-        End Sub
-
         Public Sub Close()
         End Sub
 
@@ -577,6 +567,11 @@ Namespace Microsoft.SharePoint
 
     Public Class SPWebCollection
         Inherits SPBaseCollection
+        Implements IEnumerable(Of SPWeb)
+
+        Private Function GetTypedEnumerator() As IEnumerator(Of SPWeb) Implements IEnumerable(Of SPWeb).GetEnumerator
+            Return All().Cast(Of SPWeb)().GetEnumerator()
+        End Function
 
         Friend Sub New(site As SPSite, src As Func(Of IEnumerable(Of XElement)))
             MyBase.New(Function() src().Select(Function(w) New SPWeb(site, w)))
@@ -589,18 +584,25 @@ Namespace Microsoft.SharePoint
         End Property
     End Class
 
-    ''' <summary>Usage data of a web, kept as &lt;Usage Type="url" Page="/default.aspx" User="DOMAIN\name" Date="..." Hits="3"/&gt;.</summary>
+    ''' <summary>Usage data of a web, kept as &lt;Usage Page="default.aspx" Folder="SitePages" User="DOMAIN\name" Date="2026-12-01" Hits="3"/&gt;:
+    ''' by url the columns Page, Folder, Total Hits, Last 31 day hits, Most Recent Day; by user User, Total Hits,
+    ''' Last 31 day hits, Most Recent Day. Dates are written in the web's locale.</summary>
     Friend Module SPUsageData
         Friend Function Table(web As SPWeb, type As SPUsageReportType, period As SPUsagePeriodType) As DataTable
             Dim t As New DataTable()
-            Dim key = If(type = SPUsageReportType.user, "User", "Page")
-            t.Columns.Add(key, GetType(String))
-            t.Columns.Add("Total Hits", GetType(Integer))
-            t.Columns.Add("Most Recent Day", GetType(DateTime))
-            Dim since = DateTime.Today.AddMonths(-1)
-            Dim rows = web.E.Elements("Usage").Where(Function(u) u.D("Date") >= since OrElse period <> SPUsagePeriodType.lastMonth)
-            For Each grp In rows.GroupBy(Function(u) u.S(key), StringComparer.OrdinalIgnoreCase)
-                t.Rows.Add(grp.Key, grp.Sum(Function(u) u.I("Hits", 1)), grp.Max(Function(u) u.D("Date")))
+            Dim byUrl = type = SPUsageReportType.url
+            For Each c In If(byUrl, {"Page", "Folder"}, {"User"}).Concat({"Total Hits", "Last 31 day hits", "Most Recent Day"})
+                t.Columns.Add(c, GetType(String))
+            Next
+            Dim since = DateTime.Today.AddDays(-31)
+            Dim groups = web.E.Elements("Usage").GroupBy(Function(u) If(byUrl, u.S("Folder") & "/" & u.S("Page"), u.S("User")).ToLowerInvariant())
+            For Each grp In groups
+                Dim f = grp.First()
+                Dim vals As New List(Of String)(If(byUrl, {f.S("Page"), f.S("Folder")}, {f.S("User")}))
+                vals.Add(grp.Sum(Function(u) u.I("Hits", 1)).ToString())
+                vals.Add(grp.Where(Function(u) u.D("Date") >= since).Sum(Function(u) u.I("Hits", 1)).ToString())
+                vals.Add(grp.Max(Function(u) u.D("Date")).ToString("d", web.Locale))
+                t.Rows.Add(vals.ToArray())
             Next
             Return t
         End Function

@@ -3,11 +3,6 @@
 ' Every object of the model wraps one element of that document; its simple properties are the element's
 ' attributes of the same name (Title="..." fills SPWeb.Title). Writes the jobs make change the document and
 ' are saved to "<farm file>.saved.xml", which later runs read instead of the farm file while it is the newer.
-Imports System.Globalization
-Imports System.IO
-Imports System.Reflection
-Imports System.Runtime.CompilerServices
-Imports System.Xml.Linq
 
 Namespace Microsoft.SharePoint
 
@@ -55,7 +50,9 @@ Namespace Microsoft.SharePoint
         ''' <summary>Saves the farm with the changes made, beside the farm file.</summary>
         Friend Sub Save()
             SyncLock _lock
-                If _doc IsNot Nothing Then _doc.Save(SavedFile)
+                If _doc Is Nothing Then Return
+                _doc.Save(SavedFile)
+                ContentDatabaseWriter.WriteAll(_doc.Root)
             End SyncLock
         End Sub
 
@@ -138,14 +135,6 @@ Namespace Microsoft.SharePoint
             Return Nothing
         End Function
 
-        ''' <summary>Writes the named properties back into the element's attributes.</summary>
-        Friend Sub Unbind(o As Object, e As XElement, ParamArray names As String())
-            For Each n In names
-                Dim v = o.GetType().GetProperty(n).GetValue(o, Nothing)
-                e.SetAttributeValue(n, If(TypeOf v Is DateTime, CDate(v).ToString("s"), If(v Is Nothing, Nothing, System.Convert.ToString(v, CultureInfo.InvariantCulture))))
-            Next
-        End Sub
-
         Friend Function Convert(s As String, t As Type) As Object
             Try
                 If t Is GetType(String) OrElse t Is GetType(Object) Then Return s
@@ -153,6 +142,7 @@ Namespace Microsoft.SharePoint
                 If t Is GetType(DateTime) Then Return ToDate(s)
                 If t Is GetType(Guid) Then Return New Guid(s)
                 If t Is GetType(Uri) Then Return New Uri(s)
+                If t Is GetType(Version) Then Return New Version(s)
                 If t Is GetType(TimeSpan) Then Return TimeSpan.Parse(s, CultureInfo.InvariantCulture)
                 If t.IsEnum Then Return [Enum].Parse(t, s.Replace("|", ","), True)
                 Return System.Convert.ChangeType(s, t, CultureInfo.InvariantCulture)
@@ -209,7 +199,8 @@ Namespace Microsoft.SharePoint
             Dim k = System.Convert.ToString(key, CultureInfo.InvariantCulture)
             Dim ids = {"ID", "Id", "UniqueId"}
             Dim names = {"Title", "Name", "InternalName", "LoginName", "Url", "ServerRelativeUrl", "DisplayName"}
-            Dim f = l.FirstOrDefault(Function(o) ids.Any(Function(n) Eq(CType(o, IFarmObject).Element.S(n), k, TypeOf key Is Guid)))
+            Dim f = If(TypeOf key Is Guid, l.FirstOrDefault(Function(o) TypeOf o Is SPFarmObject AndAlso CType(o, SPFarmObject).IdOf() = CType(key, Guid)), Nothing)
+            If f Is Nothing Then f = l.FirstOrDefault(Function(o) ids.Any(Function(n) Eq(CType(o, IFarmObject).Element.S(n), k, TypeOf key Is Guid)))
             If f Is Nothing Then f = l.FirstOrDefault(Function(o) names.Any(Function(n) Eq(CType(o, IFarmObject).Element.S(n), k, False)))
             If f Is Nothing Then Throw New ArgumentException("Value does not fall within the expected range.")
             Return f

@@ -3,8 +3,6 @@
 ' <List Title Url BaseTemplate ...> holds <Field>, <View>, <ContentType>, <RoleAssignment>, <WorkflowAssociation>
 ' and <Item ID Name FileSystemObjectType ...field values as attributes...>; an item holds <Version>, <Workflow>,
 ' <Attachment>, <RoleAssignment> and, when it is a folder, more <Item>s.
-Imports System.IO
-Imports Microsoft.SharePoint.Workflow
 
 Namespace Microsoft.SharePoint
 
@@ -21,14 +19,22 @@ Namespace Microsoft.SharePoint
             Audit = New SPAudit(web.Site, e)
             WorkflowAssociations = New SPWorkflowAssociationCollection(Function() e.Kids("WorkflowAssociation").Select(Function(x) New SPWorkflowAssociation(x)))
             Bind(Me, e)
+            If e.S("BaseType") = "" Then BaseType = If(IsLibrary(e), SPBaseType.DocumentLibrary, SPBaseType.GenericList)
         End Sub
 
         ''' <summary>A list object of the class that fits its base type.</summary>
         Friend Shared Function Make(web As SPWeb, e As XElement) As SPList
             Dim t = CType(Convert(e.S("BaseTemplate", "GenericList"), GetType(SPListTemplateType)), SPListTemplateType)
             If t = SPListTemplateType.PictureLibrary Then Return New SPPictureLibrary(web, e)
-            If e.S("BaseType") = "DocumentLibrary" OrElse e.S("BaseType") = "1" OrElse t = SPListTemplateType.DocumentLibrary Then Return New SPDocumentLibrary(web, e)
+            If IsLibrary(e) Then Return New SPDocumentLibrary(web, e)
             Return New SPList(web, e)
+        End Function
+
+        ''' <summary>Whether the list is a library: its BaseType says so, or (when it names none) its template is one of a library.</summary>
+        Friend Shared Function IsLibrary(e As XElement) As Boolean
+            If e.S("BaseType") <> "" Then Return e.S("BaseType") = "DocumentLibrary" OrElse e.S("BaseType") = "1"
+            Dim t = CType(Convert(e.S("BaseTemplate", "GenericList"), GetType(SPListTemplateType)), SPListTemplateType)
+            Return {101, 109, 111, 113, 114, 115, 116, 117, 119, 130, 212}.Contains(CInt(t))
         End Function
 
         Public ReadOnly Property ParentWeb As SPWeb
@@ -277,13 +283,10 @@ Namespace Microsoft.SharePoint
         End Property
 
         ''' <summary>A field's value, by the field's internal name, title or id.</summary>
-        Default Public Property Item(field As Object) As Object
+        Default Public ReadOnly Property Item(field As Object) As Object
             Get
                 Return SPField.ValueOf(Fields, E, field)
             End Get
-            Set(value As Object)
-                E.SetAttributeValue(Fields(field).InternalName, value)
-            End Set
         End Property
 
         Public Function GetFormattedValue(fieldName As String) As String
@@ -297,10 +300,6 @@ Namespace Microsoft.SharePoint
             Return New SPPermissionInfo(ParentList.ParentWeb, E, userName)
         End Function
 
-        Public Sub Update()
-            E.SetAttributeValue("Modified", DateTime.Now.ToString("s"))
-            Save()
-        End Sub
     End Class
 
     Public Class SPListItemCollection
@@ -1147,7 +1146,6 @@ Namespace Microsoft.SharePoint
         Public Property ViewAttributes As String = ""
         Public Property ViewXml As String = ""
         Public Property Folder As SPFolder
-        Public Property RowLimit As UInteger
 
         Friend Function Run(list As SPList) As IEnumerable(Of XElement)
             Dim rec = ViewAttributes.IndexOf("Recursive", StringComparison.OrdinalIgnoreCase) >= 0
@@ -1170,7 +1168,6 @@ Namespace Microsoft.SharePoint
                     items = If(asc, items.OrderBy(key).ToList(), items.OrderByDescending(key).ToList())
                 Next
             End If
-            If RowLimit > 0 Then items = items.Take(CInt(RowLimit)).ToList()
             Return items
         End Function
 

@@ -1,6 +1,5 @@
 ' Stands in for the SharePoint server object model (Microsoft.Office.Policy): the check whether a library's
 ' information management features are on, read from the farm kept in memory (see Farm.vb).
-Imports Microsoft.SharePoint
 
 Namespace Microsoft.Office.Policy
 

@@ -1,6 +1,4 @@
 ' Stands in for the SharePoint server object model (Microsoft.SharePoint.Utilities): encoding and formatting helpers.
-Imports System.Globalization
-Imports System.Web
 
 Namespace Microsoft.SharePoint.Utilities
 

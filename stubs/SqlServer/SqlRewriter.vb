@@ -483,7 +483,12 @@ Public Module SqlText
     Public Function ResultNames(src As List(Of Tok)) As List(Of String)
         Dim t = New List(Of Tok)(src)
         RewriteAliasAssign(t)
-        Dim sel = t.FindIndex(Function(x) x.Is_("SELECT"))
+        Dim sel = -1, depth = 0
+        For i = 0 To t.Count - 1
+            If t(i).IsOp("(") Then depth += 1
+            If t(i).IsOp(")") Then depth -= 1
+            If depth = 0 AndAlso t(i).Is_("SELECT") Then sel = i : Exit For
+        Next
         If sel < 0 Then Return Nothing
         Dim listEnd = 0
         Dim names As New List(Of String)

@@ -273,14 +273,14 @@ Namespace PELMEDORScheduleMgr
             Return ""
         End Function
 
-        ''' <summary>Month/day/year text (or a Date) as yyyy-MM-dd; "" stays "".</summary>
+        ''' <summary>Month/day/year text, a Date or its text in the current culture, as yyyy-MM-dd; "" stays "".</summary>
         Private Shared Function DateText(ByVal value As Object) As String
             If value Is Nothing OrElse TypeOf value Is DBNull OrElse CStr(value).Trim() = "" Then Return ""
             Dim parsed As Date
             If TypeOf value Is Date Then
                 parsed = CDate(value)
             ElseIf Not Date.TryParseExact(CStr(value).Trim(), New String() {"MM/dd/yyyy", "M/d/yyyy", "MM-dd-yyyy", "yyyy-MM-dd"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, parsed) Then
-                parsed = Date.Parse(CStr(value), Globalization.CultureInfo.InvariantCulture)
+                parsed = Date.Parse(CStr(value), Globalization.CultureInfo.CurrentCulture)
             End If
             Return parsed.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
         End Function

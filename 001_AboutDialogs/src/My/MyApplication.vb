@@ -18,7 +18,7 @@ Namespace My
             ' program was started from.
             System.Environment.CurrentDirectory = System.Windows.Forms.Application.StartupPath
             Pelvera.PELMEDOR.Common.InitializeApplicationInfo()
-            Dim splash As New AboutDialogs.StartupForm()
+            Dim splash As New AboutDialogs.HelpAbout()
             Pelvera.PELMEDOR.Common.ProgramFilesPath = System.Windows.Forms.Application.StartupPath
             Pelvera.PELMEDOR.Common.CommonApplicationPath = System.IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), "Pelvera\SharePoint Farm Reporter")
             Pelvera.PELMEDOR.Common.ConfigurationFilePath = System.IO.Path.Combine(Pelvera.PELMEDOR.Common.CommonApplicationPath, "SharePoint Farm Reporter Configuration.xml")
