@@ -7,7 +7,7 @@ Public Class AboutForm
     Private Sub CmdLicence_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles LicenceButton.Click
         ' InitializeLicense disables the button when License.txt is absent, and this check also
         ' returns early in that case.
-        If Not System.IO.File.Exists(_directory + "\License.txt") Then Return
+        If Not System.IO.File.Exists(Pelvera.PELMEDOR.Common.Application._directory + "\License.txt") Then Return
         Dim objEula As LicenseAgreementForm = New LicenseAgreementForm
         objEula.ShowDialog()
         objEula.Close()
@@ -65,7 +65,7 @@ Public Class AboutForm
                     End If
             End Select
         End If
-        LicenceButton.Enabled = System.IO.File.Exists(_directory & "\License.txt")
+        LicenceButton.Enabled = System.IO.File.Exists(Pelvera.PELMEDOR.Common.Application._directory & "\License.txt")
     End Sub
     ''' <summary>
     ''' Only the appended text is bold. The font is reset afterwards so later appends come out

@@ -14,10 +14,10 @@ Public Class HelpAbout
 
             Case Else
                 Select Case EvalType
-                    Case Pelvera.PELMEDOR.Common.EvalTypeEnum.EVALUATION, Pelvera.PELMEDOR.Common.EvalTypeEnum.NONE
+                    Case Pelvera.PELMEDOR.Common.EvalTypeEnum.Eval, Pelvera.PELMEDOR.Common.EvalTypeEnum.Expired
                         lblControl.Text = Pelvera.PELMEDOR.Common.Product._licenseDescription & vbCrLf & "(" & Pelvera.PELMEDOR.Common.Product._licenseDisplayName & ")"
 
-                    Case Pelvera.PELMEDOR.Common.EvalTypeEnum.COMPANYPURCHASE, Pelvera.PELMEDOR.Common.EvalTypeEnum.TRIAL
+                    Case Pelvera.PELMEDOR.Common.EvalTypeEnum.Full, Pelvera.PELMEDOR.Common.EvalTypeEnum.Corporate
                         lblControl.Text = "This product is licensed to: " + Pelvera.PELMEDOR.Common.Product._customerName + vbCrLf + "(" + Pelvera.PELMEDOR.Common.Product._licenseDisplayName & ")" & vbCrLf & Pelvera.PELMEDOR.Common.Product._licenseDescription
                     Case Pelvera.PELMEDOR.Common.EvalTypeEnum.NFR
                         lblControl.Text = Pelvera.PELMEDOR.Common.Product._licenseDescription & vbCrLf & "This NFR version is licensed to: " + Pelvera.PELMEDOR.Common.Product._customerName + vbCrLf + "(" + Pelvera.PELMEDOR.Common.Product._licenseDisplayName & ")"

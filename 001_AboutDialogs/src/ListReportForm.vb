@@ -16,16 +16,16 @@ Partial Public Class ListReportForm
     ''' <summary>
     ''' ModifyButton_Click replaces this as a whole when the settings dialog returns OK.
     ''' </summary>
-    Private _definition As New ReportSettings
+    Private _definition As New TreeNodeData
     Private _pendingDefinition As ReportWizardForm
 #Region "Properties - Public"
 
 
-    Public Property Definition() As ReportSettings
+    Public Property Definition() As TreeNodeData
         Get
             Definition = _definition
         End Get
-        Set(ByVal value As ReportSettings)
+        Set(ByVal value As TreeNodeData)
             _definition = value
         End Set
     End Property
@@ -363,13 +363,13 @@ CommonErrHandler:
             AvailableSinceLabel.Text = ""
         End If
 
-        Dim varReportData As ReportContext.ReportDataSource
+        Dim varReportData As IPermissionReporter
         ' The data source is created and loaded before _tableName and the query are set, and the
         ' grid is filled only after both.
-        varReportData = ReportContext.ReportDataFactory.CreateReportDataSource(Common.Application._reportDatabasePath, Definition.ReportCategory(), Definition.ReportScope(), Definition.ReportUrl(), Definition.ReportPath(), Common.ReportDays, Common.CollectDataFor, "", "", False, False, "", Definition.ViewName(), Definition.MetadataFormat(), Definition.UserName())
+        varReportData = ReportFactory.CreateReportCategory(Common.Application._reportDatabasePath, Definition.ReportCategory(), Definition.ReportScope(), Definition.ReportUrl(), Definition.ReportPath(), Common.ReportDays, Common.CollectDataFor, "", "", False, False, "", Definition.ViewName(), Definition.MetadataFormat(), Definition.UserName())
 
-        varReportData.SetReportTitle(ReportNameTextBox.Text)
-        varReportData.LoadData(False, False)
+        varReportData.LogMessage(ReportNameTextBox.Text)
+        varReportData.ReportFailure(False, False)
 
         _tableName = CStr(DataTableOperations.GetTableName(Definition.ReportCategory(), Definition.ReportName()))
 
@@ -450,7 +450,7 @@ CommonErrHandler:
 
     Private Sub GoButton_Click(ByVal sender As Object, ByVal e As System.EventArgs)
 
-        Dim varReportData As ReportContext.ReportDataSource
+        Dim varReportData As IPermissionReporter
 
         ListGrid.DataSource = Nothing
         If CommonFunctions.IsEnhancedSTSUsageReport(Definition.ReportName()) Then
@@ -477,10 +477,10 @@ CommonErrHandler:
         End If
 
         Try
-            varReportData = ReportContext.ReportDataFactory.CreateReportDataSource(Common.Application._reportDatabasePath, Definition.ReportCategory(), Definition.ReportScope(), Definition.ReportUrl(), Definition.ReportPath(), Common.ReportDays, Common.CollectDataFor, "", "", False, False, "", Definition.ViewName(), Definition.MetadataFormat(), Definition.UserName())
+            varReportData = ReportFactory.CreateReportCategory(Common.Application._reportDatabasePath, Definition.ReportCategory(), Definition.ReportScope(), Definition.ReportUrl(), Definition.ReportPath(), Common.ReportDays, Common.CollectDataFor, "", "", False, False, "", Definition.ViewName(), Definition.MetadataFormat(), Definition.UserName())
 
-            varReportData.SetReportTitle(ReportNameTextBox.Text)
-            varReportData.LoadData(False, False)
+            varReportData.LogMessage(ReportNameTextBox.Text)
+            varReportData.ReportFailure(False, False)
 
             _tableName = CStr(DataTableOperations.GetTableName(Definition.ReportCategory(), Definition.ReportName()))
 
@@ -523,8 +523,8 @@ CommonErrHandler:
             ' For change-log reports, the label shows the start and end dates reported by the data
             ' source after loading.
             If IsChangeLogReport Then
-                DataAvailableFrom = varReportData.StartDate
-                _dataAvailableTo = varReportData.EndDate
+                DataAvailableFrom = Common.ReportStartDate
+                _dataAvailableTo = Common.ReportEndDate
                 AvailableSinceLabel.Text = "" & DataAvailableFrom & " - " & _dataAvailableTo & ""
             End If
 
@@ -1120,7 +1120,7 @@ CommonErrHandler:
         If Me.Definition.ReportName() = "List Visits" AndAlso Not Common.GIsCustomView Then
             _groupByQuery = BuildQuery(True)
             Dim listgridSortOrder As Integer = 0
-            If Me.ListGrid.SortOrder = SortOrder.None Then
+            If Me.ListGrid.SortOrder = System.Windows.Forms.SortOrder.None Then
                 listgridSortOrder = 1
             Else
                 listgridSortOrder = 2

@@ -40,6 +40,8 @@ Partial Class MainForm2
         Me.ImgDesc = New System.Windows.Forms.PictureBox
         Me.ImgAsc = New System.Windows.Forms.PictureBox
         Me.ImageList1 = New System.Windows.Forms.ImageList(Me.components)
+        Me.PrintMenuItem = New System.Windows.Forms.ToolStripMenuItem
+        Me.QuickReportsToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.MenuBar = New System.Windows.Forms.MainMenu(Me.components)
         Me.FileMenuItem = New System.Windows.Forms.MenuItem
         Me.RefreshMenuItem = New System.Windows.Forms.MenuItem

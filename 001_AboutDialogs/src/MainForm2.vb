@@ -54,7 +54,7 @@ Partial Public Class MainForm2
     ''' <summary>
     ''' Options selected in the Quick Reports wizard
     ''' </summary>
-    Private _wizardSelectedReports As New ReportSettings
+    Private _wizardSelectedReports As New TreeNodeData
 
     Public StatusMessage As String
 
@@ -1891,7 +1891,7 @@ L0:
             If quickReports.ShowDialog() <> System.Windows.Forms.DialogResult.Cancel Then
 
                 'Clone _wizardSelectedReports with the user selected values 
-                _wizardSelectedReports = CType(quickReports.SelectedOptions().Clone(), ReportSettings)
+                _wizardSelectedReports = CType(quickReports.SelectedOptions().Clone(), TreeNodeData)
 
             End If
         End Using
@@ -1988,7 +1988,7 @@ L0:
 
             'Creating the pre-calculated table of the selected report
             If releasesqlconnection Then
-                DataTableOperations.CreateRequestedDatabaseTable(_sqlConnection, _wizardSelectedReports.GetReportName(), _wizardSelectedReports.GetReportCategory(), _previousWORTableName, _wizardSelectedReports.GetScope(), _wizardSelectedReports.GetUrl(), _wizardSelectedReports.GetParameters())
+                DataTableOperations.CreateRequestedDatabaseTable(_sqlConnection, _wizardSelectedReports.GetReportName(), _wizardSelectedReports.GetReportCategory(), _previousWORTableName, _wizardSelectedReports.ReportUrl, _wizardSelectedReports.ViewName, _wizardSelectedReports.MetadataFormat)
             End If
 
             If _sqlConnection IsNot Nothing Then
@@ -2100,7 +2100,7 @@ L0:
 
     Private Sub ApplicationDatabaseTableMaintenanceMenu_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ApplicationDatabaseTableMaintenanceMenu.Click
         Try
-            Dim _database_maintainence_form As New ConfigForm
+            Dim _database_maintainence_form As New DatabaseTablesForm
             _database_maintainence_form.ShowDialog()
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("MainFrom", "ApplicationDatabaseTableMaintenanceMenu_Click", ex.Message)
@@ -2115,13 +2115,13 @@ L0:
     ''' Opens a report from a selection made in an open report form. Table handling is the same
     ''' as in LoadQuickReportsWizard. When frm or the options are Nothing, no report opens.
     ''' </summary>
-    Public Sub ReloadQuickReportsWizard2(ByVal frm As Form, ByVal QuickReportWizSelOptions As ReportSettings)
+    Public Sub ReloadQuickReportsWizard2(ByVal frm As Form, ByVal QuickReportWizSelOptions As TreeNodeData)
         On Error GoTo L0
         If frm IsNot Nothing AndAlso QuickReportWizSelOptions IsNot Nothing Then
             Dim _sqlConnection As SqlConnection
             Dim releasesqlconnection As Boolean = False
             'Store the newly selected options to class level variable
-            _wizardSelectedReports = CType(QuickReportWizSelOptions.Clone, ReportSettings)
+            _wizardSelectedReports = CType(QuickReportWizSelOptions.Clone, TreeNodeData)
             _sqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.AppDatabaseName, False, "", "ReloadQuickReportsWizard()")
 
             'Get the table name from the newly selected option and compare with the previously selected option
@@ -2200,7 +2200,7 @@ L0:
             End If
 
             If releasesqlconnection Then
-                DataTableOperations.CreateRequestedDatabaseTable(_sqlConnection, _wizardSelectedReports.GetReportName(), _wizardSelectedReports.GetReportCategory(), _previousWORTableName, _wizardSelectedReports.GetScope(), _wizardSelectedReports.GetUrl(), _wizardSelectedReports.GetParameters())
+                DataTableOperations.CreateRequestedDatabaseTable(_sqlConnection, _wizardSelectedReports.GetReportName(), _wizardSelectedReports.GetReportCategory(), _previousWORTableName, _wizardSelectedReports.ReportUrl, _wizardSelectedReports.ViewName, _wizardSelectedReports.MetadataFormat)
             End If
 
             If _sqlConnection IsNot Nothing Then

@@ -31,12 +31,12 @@ Partial Public Class PublishReportForm
     End Sub
 
     Public _publishTarget As String
-    Private _settings As New ReportSettings
-    Public Property Context() As ReportSettings
+    Private _settings As New TreeNodeData
+    Public Property Context() As TreeNodeData
         Get
             Return _settings
         End Get
-        Set(ByVal value As ReportSettings)
+        Set(ByVal value As TreeNodeData)
             _settings = value
         End Set
     End Property
@@ -393,7 +393,7 @@ ErrorHandler:
                                 AuthenticationType = CStr(dtbServerInfo.Rows(0).Item("Authentication Mode"))
                                 UserName = CStr(dtbServerInfo.Rows(0).Item("Username"))
                                 If AuthenticationType = "SQL Authentication" Then
-                                    AuthMode = AuthenticationMode.SQLAuthentication
+                                    AuthMode = AuthenticationMode.SqlServerAuthentication
                                     If ProfileManagerClass.IsProfileExists(UserName) Then
                                         Dim nc As NetworkCredential
                                         nc = ProfileManagerClass.GetNetworkCredential(UserName)

@@ -118,7 +118,7 @@ Partial Public Class PublishSettingsView
         Dim objPSF As SiteUrlDialog
 
         'Prepare the report settings for a list selection.
-        Dim objReportSettings As New ReportSettings()
+        Dim objReportSettings As New TreeNodeData()
 
         objReportSettings.__n399b78742f902a1ca831ce7c("LIST")
         objReportSettings.zT914Z(3)
@@ -141,7 +141,7 @@ Partial Public Class PublishSettingsView
     ''' <param name="objSettings"></param>
     ''' <remarks></remarks>
     Private Sub AddressBrowse(ByVal objSettings As Object)
-        Dim objUrlDialog As New ConnectForm(CType(objSettings, ReportSettings), False)
+        Dim objUrlDialog As New ConnectForm(CType(objSettings, TreeNodeData), False)
         objUrlDialog.ShowDialog()
         If objUrlDialog.DialogResult = DialogResult.OK Then
             PublishUrlTextBox.Text = objUrlDialog.__n5f389267a386aa5f3d4abe94

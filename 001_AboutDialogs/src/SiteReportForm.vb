@@ -10,7 +10,7 @@ Public Class SiteReportForm
     ''' </summary>
     Public Shared _sharedSiteGrid As New DataGridView
     Private _tableName As String
-    Private _settings As New ReportSettings
+    Private _settings As New TreeNodeData
     Public Query As String
     Public ReportNote As String
 
@@ -54,11 +54,11 @@ Public Class SiteReportForm
         Me.WindowState = FormWindowState.Maximized
     End Sub
 
-    Public Property Settings() As ReportSettings
+    Public Property Settings() As TreeNodeData
         Get
             Return _settings
         End Get
-        Set(ByVal value As ReportSettings)
+        Set(ByVal value As TreeNodeData)
             _settings = value
         End Set
     End Property
@@ -299,7 +299,7 @@ err_Handler:
     ''' </summary>
     Public Sub LoadReportData()
 
-        Dim objGenInfo As ReportContext.ReportBuilder = Nothing
+        Dim objGenInfo As IPermissionReporter = Nothing
         Try
             Pelvera.PELMEDOR.Common.GIsAllFieldsSelectedInCustomView = False
             SiteGrid.DataSource = Nothing
@@ -309,13 +309,13 @@ err_Handler:
             ReportContext.Current2.EndMonth = ""
             With Pelvera.PELMEDOR.Common.Application
 
-                objGenInfo = ReportContext.ReportDataFactory.Create(._reportDatabasePath, _
+                objGenInfo = ReportFactory.CreateReportCategory(._reportDatabasePath, _
                     Settings.ReportCategory(), Settings.ReportScope(), _
                             Settings.ReportUrl(), "", Pelvera.PELMEDOR.Common.ReportDays, _
                             Pelvera.PELMEDOR.Common.CollectDataFor, "", "", False, False, "", "", "", Settings.ReportUserName())
             End With
-            objGenInfo.SetReportName(ReportNameBox.Text)
-            objGenInfo.GenerateReportData(Nothing, False)
+            objGenInfo.LogMessage(ReportNameBox.Text)
+            objGenInfo.ReportFailure(Nothing, False)
 
             _tableName = Pelvera.PELMEDOR.DataTableOperations.GetTableName(Settings.ReportCategory(), Settings.ReportName())
             Query = BuildQuery()
@@ -698,15 +698,15 @@ err_Handler:
             End Try
         End If
 
-        Dim objGeneral As ReportContext.ReportBuilder
-        objGeneral = ReportContext.ReportDataFactory.Create(Pelvera.PELMEDOR.Common.Application._reportDatabasePath, _
+        Dim objGeneral As IPermissionReporter
+        objGeneral = ReportFactory.CreateReportCategory(Pelvera.PELMEDOR.Common.Application._reportDatabasePath, _
                 Settings.ReportCategory(), Settings.ReportScope(), _
                                     Settings.ReportUrl(), "", Pelvera.PELMEDOR.Common.ReportDays, _
                                     Pelvera.PELMEDOR.Common.CollectDataFor, "", "", False, False, "", Settings.ReportUserName(), "", "")
 
         With objGeneral
-            .SetReportName(ReportNameBox.Text)
-            .GenerateReportData(Nothing, False)
+            .LogMessage(ReportNameBox.Text)
+            .ReportFailure(Nothing, False)
 
             _tableName = Pelvera.PELMEDOR.DataTableOperations.GetTableName(Settings.ReportCategory(), Settings.ReportName())
 
@@ -1113,8 +1113,8 @@ err_Handler:
 
         SharedFilterValue = ""
         IncrementState = ""
-        AppGlobals.Forms.SessionState.FilterValue = ""
-        AppGlobals.Forms.SessionState.FilterQuery = ""
+        GridDisplayFunctions2._filterValue = ""
+        Pelvera.PELMEDOR.Common.filterString = ""
         Me.Refresh()
         ReportNameBox.Text = Settings.ReportName()
 

@@ -17,11 +17,11 @@ Imports Pelvera.Office.Application.Logging
 ''' </summary>
 Public Class WebApplicationReportForm
 
-    Public Property ReportSettings() As ReportSettings
+    Public Property ReportSettings() As TreeNodeData
         Get
             Return _UsersControl
         End Get
-        Set(ByVal Value As ReportSettings)
+        Set(ByVal Value As TreeNodeData)
             _UsersControl = Value
         End Set
     End Property
@@ -31,7 +31,7 @@ Public Class WebApplicationReportForm
     End Sub
 
     Dim strQuery As String
-    Dim _UsersControl As New ReportSettings()
+    Dim _UsersControl As New TreeNodeData()
     Dim sMetadataTable As String
     Dim _selectedDays As Integer
     Public _reportTitle As String
@@ -195,14 +195,14 @@ Public Class WebApplicationReportForm
         Return strQuery
     End Function
     Public Sub LoadReportData()
-        Dim ObjReportData As ReportContext.ReportDataSet
+        Dim ObjReportData As IPermissionReporter
         Try
             ' Runs with an empty report filter and takes the table name from the report name box.
             ' GoButton_Click passes ReportSettings.ReportFilter instead.
-            ObjReportData = ReportContext.ReportDataFactory.GetReportData(Common.Application._reportDatabasePath, ReportSettings.ReportCategory, ReportSettings.Scope, ReportSettings.SiteUrl, "", Common.ReportDays, Common.CollectDataFor, "", "", False, False, "", "Default", "", "")
-            ObjReportData.ReportNodeValue(Me.ReportNameBox.Text)
+            ObjReportData = ReportFactory.CreateReportCategory(Common.Application._reportDatabasePath, ReportSettings.ReportCategory, ReportSettings.Scope, ReportSettings.SiteUrl, "", Common.ReportDays, Common.CollectDataFor, "", "", False, False, "", "Default", "", "")
+            ObjReportData.LogMessage(Me.ReportNameBox.Text)
             With ObjReportData
-                .GetClosestReportSnapshot(False, False)
+                .ReportFailure(False, False)
                 ' sMetadataTable must be set before BuildQuery, which reads it.
                 sMetadataTable = DataTableOperations.GetTableName(ReportSettings.ReportCategory, Me.ReportNameBox.Text)
                 strQuery = BuildQuery()
@@ -342,13 +342,13 @@ L3:
     End Sub
 
     Private Sub GoButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles GoButton.Click
-        Dim objReportingData As ReportContext.ReportDataSet
+        Dim objReportingData As IPermissionReporter
         Me.ServerGrid.DataSource = Nothing
         Try
-            objReportingData = ReportContext.ReportDataFactory.GetReportData(Common.Application._reportDatabasePath, ReportSettings.ReportCategory, ReportSettings.Scope, ReportSettings.SiteUrl, ReportSettings.ReportFilter, Common.ReportDays, Common.CollectDataFor, "", "", False, False, "", "Default", "", "")
-            objReportingData.ReportNodeValue(Me.ReportNameBox.Text)
+            objReportingData = ReportFactory.CreateReportCategory(Common.Application._reportDatabasePath, ReportSettings.ReportCategory, ReportSettings.Scope, ReportSettings.SiteUrl, ReportSettings.ReportFilter, Common.ReportDays, Common.CollectDataFor, "", "", False, False, "", "Default", "", "")
+            objReportingData.LogMessage(Me.ReportNameBox.Text)
             With objReportingData
-                .GetClosestReportSnapshot(False, False)
+                .ReportFailure(False, False)
                 sMetadataTable = DataTableOperations.GetTableName(ReportSettings.ReportCategory, ReportSettings.ReportName)
                 strQuery = BuildQuery()
                 BindGrid(strQuery)
@@ -408,7 +408,7 @@ L3:
         Common.GReportURL = Me.UrlBox.Text
         ' Lets pending paints and the text set above show before the blocking load. Other queued
         ' input can also run here.
-        Application.DoEvents()
+        System.Windows.Forms.Application.DoEvents()
         LoadReportData()
     End Sub
 End Class

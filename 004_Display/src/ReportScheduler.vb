@@ -380,7 +380,7 @@ Module ReportScheduler
                                 ' The month labels must be loaded before an ad hoc monthly
                                 ' usage query can be built. Otherwise only a log line is
                                 ' written and exportQuery stays empty.
-                                If Not MonthlyUsageLabels.MonthLabelStore.Months Is Nothing AndAlso MonthlyUsageLabels.MonthLabelStore.Months.Count > 0 Then
+                                If Not SiteUsageReports.CommonFunctions2.MonthColumnNames Is Nothing AndAlso SiteUsageReports.CommonFunctions2.MonthColumnNames.Count > 0 Then
                                     exportQuery = GetExportQueryForSTSCustomReportFields(tableName, reportIndex, monthlyHitsQuery)
                                     If Not String.IsNullOrEmpty(exportQuery) Then
                                         If Pelvera.PELMEDOR.Data.DoesTableExistsInDatabase(connection, "SiteMonthlyHitsTable", "ExportReport()") Then
@@ -1762,7 +1762,7 @@ Module ReportScheduler
         ' Ad hoc variant for the monthly usage reports. It returns the SELECT over the chosen
         ' fields. Through monthlyHitsQuery it also passes back an UPDATE that recomputes
         ' [Total Hits] on SiteMonthlyHitsTable as the sum of the chosen month columns.
-        ' MonthlyUsageLabels.MonthLabelStore.Months must already be loaded.
+        ' SiteUsageReports.CommonFunctions2.MonthColumnNames must already be loaded.
         Dim query As String = ""
         Dim criteria As String
         Dim fields() As String
@@ -1802,7 +1802,7 @@ Module ReportScheduler
                         End If
                         monthLabel = ""
                         monthNumber = CInt(fieldName.Substring(5))
-                        monthLabel = CStr(MonthlyUsageLabels.MonthLabelStore.Months(monthNumber - 1))
+                        monthLabel = CStr(SiteUsageReports.CommonFunctions2.MonthColumnNames(monthNumber - 1))
 
                         'don't get hit records from Jan-2010
                         If monthLabel.Contains("Jan-2010") Then

@@ -270,7 +270,7 @@ Public Class TaskRunnerForm
     Private Sub taskRunner_Closed(sender As Object, e As EventArgs)
 
         ReportScheduler.ExecutionTimer.Stop()
-        Application.[Exit]()
+        Windows.Forms.Application.[Exit]()
 
     End Sub
 
@@ -281,7 +281,7 @@ Public Class TaskRunnerForm
     Private Sub ExitApplication()
 
         ReportScheduler.ExecutionTimer.Stop()
-        Application.[Exit]()
+        Windows.Forms.Application.[Exit]()
     End Sub
 
     ''' <summary>
@@ -942,7 +942,7 @@ Public Class TaskRunnerForm
 
             'Retrieve the report settings from 'ReportSettings.xml' based on the TaskName
             dtsTaskReportSettings.Tables.Add(dttTaskReportSettings)
-            Call Application.DoEvents()
+            Call Windows.Forms.Application.DoEvents()
 
             'The File is Read only if it exist
             If File.Exists(CommonAppDataPath & "\SharePoint Farm Reporter Settings\ReportSettings.xml") Then
@@ -999,7 +999,7 @@ Public Class TaskRunnerForm
                     collectData = ""
                 Next
             End If
-            Call Application.DoEvents()
+            Call Windows.Forms.Application.DoEvents()
 
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog(MODULE_NAME, "GetTaskReportsDetails()", ex.Message)
@@ -1176,7 +1176,7 @@ Public Class TaskRunnerForm
         Dim isDeliveryPathSuccess As Boolean = False
         Dim TaskReportCategoryName As String = ""
         boolListExist = False
-        Call Application.DoEvents()
+        Call Windows.Forms.Application.DoEvents()
         objTableOperations = New DataTableOperations()
         Dim totalReportsCount As Long
         Try
@@ -1263,7 +1263,7 @@ Public Class TaskRunnerForm
 
                                 If TaskReportCategoryName = "" Then
                                     ReportScheduler.IsAdHocExport = True
-                                    ReportNameResolver.GetMetricValuesBased(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName, ReportScheduler.AdHocReportName, ReportScheduler.CustomFieldsText, ReportScheduler.LastExportFile)
+                                    ReportSelection.DatabaseManager.LoadCustomReportSettings(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName, ReportScheduler.AdHocReportName, ReportScheduler.CustomFieldsText, ReportScheduler.LastExportFile)
                                     TaskReportCategoryName = ReportScheduler.GetReportLevel(ReportScheduler.AdHocReportName)
                                     Call CreateRequestedDatabaseTable(ReportScheduler.DatabaseServer, ReportScheduler.AdHocReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, ReportScheduler.ScheduledReports(iReportDetailCount).SiteFilter, ReportScheduler.ScheduledReports(iReportDetailCount).ListFilter)
                                 Else
@@ -1276,7 +1276,7 @@ Public Class TaskRunnerForm
                                 ' reaches the export with no collection done.
                                 Select Case TaskReportCategoryName
                                     Case "Web Application"
-                                        Dim objWebApp As MonthlyUsageLabels.WebAppReportCollector = Nothing
+                                        Dim objWebApp As SiteUsageReports.WebApplicationReportCategory2 = Nothing
                                         bScope = GetScopeCode("Web Application", ReportScheduler.ScheduledReports(iReportDetailCount).ReportScope)
                                         Try
 
@@ -1284,12 +1284,12 @@ Public Class TaskRunnerForm
                                             ' returns another collector type. That is caught below
                                             ' like any factory failure, and the report is marked
                                             ' unsuccessful.
-                                            objWebApp = CType(MonthlyUsageLabels.ReportCollectorFactory.GetReportCategoryInstance(ReportScheduler.DatabaseServer, "WEBAPPLICATION", bScope, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, "", ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "Default", "", ""), MonthlyUsageLabels.WebAppReportCollector)
+                                            objWebApp = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseServer, "WEBAPPLICATION", bScope, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, "", ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "Default", "", ""), SiteUsageReports.WebApplicationReportCategory2)
                                             CollectDataFor = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType
                                             ReportDays = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays
                                             ReportStartDate = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart
                                             ReportEndDate = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd
-                                            Application.DoEvents()
+                                            Windows.Forms.Application.DoEvents()
 
                                         Catch ex As Exception
                                             allReportSuccess = False
@@ -1303,14 +1303,14 @@ Public Class TaskRunnerForm
                                                 ' collector's source moves this form's handlers onto
                                                 ' it. Progress and status raised during GetDetails
                                                 ' then reach the labels and bars.
-                                                eventSource = objWebApp.CreateEventSource()
+                                                eventSource = objWebApp.StatusUpdateSource
                                                 If Not ReportScheduler.IsAdHocExport Then
-                                                    objWebApp.SetTabName(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName)
+                                                    objWebApp.LogMessage(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName)
                                                 Else
-                                                    objWebApp.SetTabName(ReportScheduler.AdHocReportName)
+                                                    objWebApp.LogMessage(ReportScheduler.AdHocReportName)
 
                                                 End If
-                                                Call Application.DoEvents()
+                                                Call Windows.Forms.Application.DoEvents()
 
                                             Catch ex As Exception
                                                 ErrorLog.ActiveErrorLogWriter.WriteToLog(MODULE_NAME, "CollectData() - Web Application, SetTabName" & vbTab & ReportScheduler.ScheduledReports(iReportDetailCount).ReportName & "-" & ReportScheduler.TaskName, ex.Message)
@@ -1333,13 +1333,13 @@ Public Class TaskRunnerForm
                                                 End If
 
                                                 If boolMetric Then
-                                                    objWebApp.GetDetails(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
+                                                    objWebApp.ReportFailure(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
 
                                                     ' The denied and missing directory lists are
                                                     ' replaced with the collector's lists only when
                                                     ' BackEndMetricStatus is True; otherwise the lists
                                                     ' from an earlier report stay.
-                                                    If objWebApp.BackEndMetricStatus() Then
+                                                    If objWebApp.GetIsDataCollected() Then
                                                         If ReportScheduler.DeniedDirectories.Count > 0 Then
                                                             ReportScheduler.DeniedDirectories.Clear()
                                                         End If
@@ -1348,15 +1348,15 @@ Public Class TaskRunnerForm
                                                             ReportScheduler.MissingDirectories.Clear()
                                                         End If
 
-                                                        ReportScheduler.DeniedDirectories = objWebApp.ReturnMetricList()
-                                                        ReportScheduler.MissingDirectories = objWebApp.ReturnMetricSourceList()
+                                                        ReportScheduler.DeniedDirectories = objWebApp.GetPendingItems()
+                                                        ReportScheduler.MissingDirectories = objWebApp.GetCompletedItems()
 
                                                     End If
 
                                                     ' Success means GetDetails returned without
                                                     ' throwing; BackEndMetricStatus does not affect it.
                                                     allReportSuccess = True
-                                                    Call Application.DoEvents()
+                                                    Call Windows.Forms.Application.DoEvents()
 
                                                 End If
 
@@ -1375,20 +1375,20 @@ Public Class TaskRunnerForm
 
                                     Case "Site"
 
-                                        Dim objSiteCollection As MonthlyUsageLabels.SiteReportCollector = Nothing
+                                        Dim objSiteCollection As SiteUsageReports.SiteUsageReporter = Nothing
                                         ' A site URL that does not exist fails the report without
                                         ' a log entry.
-                                        If MonthlyUsageLabels.MonthLabelStore.UrlExists(ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl) Then
+                                        If SiteUsageReports.CommonFunctions2.IsValidWeb2(ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl) Then
                                             bScope = GetScopeCode("Site", ReportScheduler.ScheduledReports(iReportDetailCount).ReportScope)
                                             Try
 
                                                 'Object Creation for the corresponding report category
-                                                objSiteCollection = CType(MonthlyUsageLabels.ReportCollectorFactory.GetReportCategoryInstance(ReportScheduler.DatabaseServer, "SITE", bScope, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, "", ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "", "", ReportScheduler.ScheduledReports(iReportDetailCount).ReportDescription), MonthlyUsageLabels.SiteReportCollector)
+                                                objSiteCollection = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseServer, "SITE", bScope, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, "", ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "", "", ReportScheduler.ScheduledReports(iReportDetailCount).ReportDescription), SiteUsageReports.SiteUsageReporter)
                                                 CollectDataFor = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType
                                                 ReportDays = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays
                                                 ReportStartDate = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart
                                                 ReportEndDate = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd
-                                                Application.DoEvents()
+                                                Windows.Forms.Application.DoEvents()
                                             Catch ex As Exception
                                                 allReportSuccess = False
                                                 ErrorLog.ActiveErrorLogWriter.WriteToLog(MODULE_NAME, "CollectData()- Site, Reporting.ReportManager.GetReportCategoryInstance" & vbTab & ReportScheduler.ScheduledReports(iReportDetailCount).ReportName & "-" & ReportScheduler.TaskName, ex.Message)
@@ -1398,15 +1398,15 @@ Public Class TaskRunnerForm
 
                                                 Try
 
-                                                    eventSource = objSiteCollection.CreateEventSource()
+                                                    eventSource = objSiteCollection.TaskRunnerEvents
                                                     If Not ReportScheduler.IsAdHocExport Then
-                                                        objSiteCollection.SetTabName(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName)
+                                                        objSiteCollection.LogMessage(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName)
                                                     Else
-                                                        objSiteCollection.SetTabName(ReportScheduler.AdHocReportName)
+                                                        objSiteCollection.LogMessage(ReportScheduler.AdHocReportName)
 
                                                     End If
 
-                                                    Call Application.DoEvents()
+                                                    Call Windows.Forms.Application.DoEvents()
 
                                                 Catch ex As Exception
                                                     ErrorLog.ActiveErrorLogWriter.WriteToLog(MODULE_NAME, "CollectData()- Site, SetTabName" & vbTab & ReportScheduler.ScheduledReports(iReportDetailCount).ReportName & "-" & ReportScheduler.TaskName, ex.Message)
@@ -1425,9 +1425,9 @@ Public Class TaskRunnerForm
                                                     End If
 
                                                     If boolMetric Then
-                                                        objSiteCollection.GetDetails(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
+                                                        objSiteCollection.ReportFailure(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
 
-                                                        If objSiteCollection.BackEndMetricStatus() Then
+                                                        If objSiteCollection.GetIsProcessing() Then
                                                             If ReportScheduler.DeniedDirectories.Count > 0 Then
                                                                 ReportScheduler.DeniedDirectories.Clear()
                                                             End If
@@ -1436,13 +1436,13 @@ Public Class TaskRunnerForm
                                                                 ReportScheduler.MissingDirectories.Clear()
                                                             End If
 
-                                                            ReportScheduler.DeniedDirectories = objSiteCollection.ReturnMetricList()
-                                                            ReportScheduler.MissingDirectories = objSiteCollection.ReturnMetricSourceList()
+                                                            ReportScheduler.DeniedDirectories = objSiteCollection.GetPendingItems()
+                                                            ReportScheduler.MissingDirectories = objSiteCollection.GetTaskResults()
 
                                                         End If
 
                                                         allReportSuccess = True
-                                                        Call Application.DoEvents()
+                                                        Call Windows.Forms.Application.DoEvents()
 
                                                     End If
 
@@ -1469,22 +1469,22 @@ Public Class TaskRunnerForm
                                         ' with UrlExists. Scope 3 and unknown scope 0 browse the
                                         ' URL as a list path.
                                         If (bScope = 1 Or bScope = 2) Then
-                                            boolListExist = MonthlyUsageLabels.MonthLabelStore.UrlExists(ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl)
+                                            boolListExist = SiteUsageReports.CommonFunctions2.IsValidWeb2(ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl)
                                         Else
-                                            boolListExist = MonthlyUsageLabels.MonthLabelStore.BrowseUrlPath(ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, True, True)
+                                            boolListExist = SiteUsageReports.CommonFunctions2.IsValidList2(ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, True, True)
                                         End If
 
                                         If boolListExist Then
 
-                                            Dim objList As MonthlyUsageLabels.ListReportCollector = Nothing
+                                            Dim objList As SiteUsageReports.AuditReportGenerator = Nothing
                                             Try
 
-                                                objList = CType(MonthlyUsageLabels.ReportCollectorFactory.GetReportCategoryInstance(ReportScheduler.DatabaseServer, "LIST", bScope, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, ReportScheduler.ScheduledReports(iReportDetailCount).ListTemplate, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, ReportScheduler.ScheduledReports(iReportDetailCount).SiteFilter, ReportScheduler.ScheduledReports(iReportDetailCount).ListFilter, ReportScheduler.ScheduledReports(iReportDetailCount).ReportDescription), MonthlyUsageLabels.ListReportCollector)
+                                                objList = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseServer, "LIST", bScope, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, ReportScheduler.ScheduledReports(iReportDetailCount).ListTemplate, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, ReportScheduler.ScheduledReports(iReportDetailCount).SiteFilter, ReportScheduler.ScheduledReports(iReportDetailCount).ListFilter, ReportScheduler.ScheduledReports(iReportDetailCount).ReportDescription), SiteUsageReports.AuditReportGenerator)
                                                 CollectDataFor = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType
                                                 ReportDays = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays
                                                 ReportStartDate = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart
                                                 ReportEndDate = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd
-                                                Application.DoEvents()
+                                                Windows.Forms.Application.DoEvents()
 
                                             Catch ex As Exception
                                                 allReportSuccess = False
@@ -1494,15 +1494,15 @@ Public Class TaskRunnerForm
                                             If Not objList Is Nothing Then
 
                                                 Try
-                                                    eventSource = objList.CreateEventSource()
+                                                    eventSource = objList.TaskRunnerEvents
                                                     If Not ReportScheduler.IsAdHocExport Then
-                                                        objList.SetTabName(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName)
+                                                        objList.LogMessage(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName)
                                                     Else
-                                                        objList.SetTabName(ReportScheduler.AdHocReportName)
+                                                        objList.LogMessage(ReportScheduler.AdHocReportName)
 
                                                     End If
 
-                                                    Call Application.DoEvents()
+                                                    Call Windows.Forms.Application.DoEvents()
                                                 Catch ex As Exception
                                                     ErrorLog.ActiveErrorLogWriter.WriteToLog(MODULE_NAME, "CollectData()- List, SetTabName" & vbTab & ReportScheduler.ScheduledReports(iReportDetailCount).ReportName & "-" & ReportScheduler.TaskName, ex.Message)
                                                 End Try
@@ -1521,9 +1521,9 @@ Public Class TaskRunnerForm
                                                     End If
 
                                                     If boolMetric Then
-                                                        objList.GetDetails(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
+                                                        objList.ReportFailure(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
 
-                                                        If objList.BackEndMetricStatus() Then
+                                                        If objList.GetIsCompleted() Then
                                                             If ReportScheduler.DeniedDirectories.Count > 0 Then
                                                                 ReportScheduler.DeniedDirectories.Clear()
                                                             End If
@@ -1532,13 +1532,13 @@ Public Class TaskRunnerForm
                                                                 ReportScheduler.MissingDirectories.Clear()
                                                             End If
 
-                                                            ReportScheduler.DeniedDirectories = objList.ReturnMetricList()
-                                                            ReportScheduler.MissingDirectories = objList.ReturnMetricSourceList()
+                                                            ReportScheduler.DeniedDirectories = objList.GetPendingItems()
+                                                            ReportScheduler.MissingDirectories = objList.GetCompletedItems()
 
                                                         End If
 
                                                         allReportSuccess = True
-                                                        Call Application.DoEvents()
+                                                        Call Windows.Forms.Application.DoEvents()
 
                                                     End If
                                                 Catch ex As Exception
@@ -1639,7 +1639,7 @@ Public Class TaskRunnerForm
                         Exit For
                     End If
 
-                    Call Application.DoEvents()
+                    Call Windows.Forms.Application.DoEvents()
                     ' Cleared after the export so the next report starts without this report's
                     ' messages.
                     ReportScheduler.ExportStatusMessage = ""

@@ -222,10 +222,10 @@ Namespace Microsoft.SharePoint.Administration
             Return m
         End Function
 
+        ' The web application that serves the url; Nothing when none does.
         Public Shared Function Lookup(requestUri As Uri) As SPWebApplication
             Dim e = AppElementFor(requestUri)
-            If e Is Nothing Then Throw New System.IO.FileNotFoundException("The Web application at " & requestUri.ToString() & " could not be found.")
-            Return Make(e)
+            Return If(e Is Nothing, Nothing, Make(e))
         End Function
 
         Public ReadOnly Property BlockedFileExtensions As New Collection(Of String)

@@ -28,14 +28,14 @@ Namespace Microsoft.SharePoint
         Friend Sub WriteAll(farm As XElement)
             If Unreachable OrElse Environment.GetEnvironmentVariable("SPFR_CONTENTDB_WRITE") = "0" Then Return
             For Each db In farm.Descendants("ContentDatabase")
+                Dim connected = False
                 Try
-                    Write(db)
-                Catch ex As SqlException When ex.Number = 0 OrElse ex.Class >= 20
-                    Unreachable = True
-                    Trace.WriteLine("SharePoint stand-in: no SQL Server for the content databases: " & ex.Message)
-                    Return
+                    Write(db, connected)
                 Catch ex As Exception
                     Trace.WriteLine("SharePoint stand-in: content database " & db.S("Name") & " not written: " & ex.Message)
+                    ' No server answered: the farm works on without its content databases, and tries no more.
+                    Unreachable = Not connected
+                    If Unreachable Then Return
                 End Try
             Next
         End Sub
@@ -46,10 +46,11 @@ Namespace Microsoft.SharePoint
             New String() {"EventCache", "Id int, EventTime datetime, SiteId uniqueidentifier, WebId uniqueidentifier, ListId uniqueidentifier, DocId uniqueidentifier, ItemId int, ItemName nvarchar(255), ItemFullUrl nvarchar(260), ModifiedBy nvarchar(255), EventType int"},
             New String() {"RecycleBin", "Id uniqueidentifier, SiteId uniqueidentifier, WebId uniqueidentifier, DocId uniqueidentifier, ItemState int, ItemType int, Title nvarchar(255), DirName nvarchar(256), LeafName nvarchar(128), AuthorId int, DeleteUserId int, DeleteDate datetime, Size bigint"}}
 
-        Private Sub Write(db As XElement)
+        Private Sub Write(db As XElement, ByRef connected As Boolean)
             Dim name = db.S("Name")
             Using master As New SqlConnection(ConnectionString("master", db.S("Server")))
                 master.Open()
+                connected = True
                 Using c As New SqlCommand("SELECT COUNT(*) FROM sys.databases WHERE name = @name", master)
                     c.Parameters.AddWithValue("@name", name)
                     If CInt(c.ExecuteScalar()) = 0 Then
@@ -73,7 +74,7 @@ Namespace Microsoft.SharePoint
                     Dim site As New SPSite(siteE, Nothing)
                     For Each it In siteE.Descendants("Item")
                         Dim web = it.Up("Web"), list = it.Up("List")
-                        Dim full = FolderPath(it)
+                        Dim full = ItemPath(it)
                         Dim dir = full.Substring(0, full.LastIndexOf("/"c)).Trim("/"c)
                         Dim leaf = it.S("Name", it.S("ID") & "_.000")
                         Dim id = site.IdOf(it)
@@ -96,23 +97,13 @@ Namespace Microsoft.SharePoint
                         Dim ch = SPChange.Make(site, chE, n)
                         Dim itemE = If(ch.ListE Is Nothing, Nothing, ch.ListE.Descendants("Item").FirstOrDefault(Function(i) i.I("ID") = chE.I("Id") OrElse (chE.S("UniqueId") <> "" AndAlso i.G("UniqueId") = chE.G("UniqueId"))))
                         Dim leaf = If(itemE Is Nothing, chE.S("Name"), itemE.S("Name", itemE.S("Title")))
-                        Dim full = If(itemE Is Nothing, "", FolderPath(itemE).Trim("/"c))
+                        Dim full = If(itemE Is Nothing, "", ItemPath(itemE).Trim("/"c))
                         Insert(cn, "EventCache", n, ch.Time, site.ID, ch.WebId, ch.ListId, If(itemE Is Nothing, CObj(If(chE.S("UniqueId") = "", Guid.Empty, chE.G("UniqueId"))), site.IdOf(itemE)), chE.I("Id"), leaf, full,
                                If(itemE Is Nothing, chE.S("User"), itemE.S("Editor", itemE.S("Author"))), EventType(ch.ChangeType))
                     Next
                 Next
             End Using
         End Sub
-
-        ''' <summary>The server-relative path of an item (or folder) element.</summary>
-        Private Function FolderPath(it As XElement) As String
-            Dim web = it.Up("Web"), list = it.Up("List")
-            Dim p = If(list Is Nothing, web.S("ServerRelativeUrl"), Combine(web.S("ServerRelativeUrl"), list.S("Url")))
-            For Each f In it.AncestorsAndSelf("Item").Reverse()
-                p = Combine(p, f.S("Name", f.S("ID") & "_.000"))
-            Next
-            Return p
-        End Function
 
         ''' <summary>EventCache's event types: 4097 added, 8194 modified, 16388 deleted; other changes keep their number.</summary>
         Private Function EventType(t As SPChangeType) As Integer

@@ -2,7 +2,10 @@
 ' at first use from the file that the environment variable SPFR_FARM_FILE names (see SampleFarm.xml).
 ' Every object of the model wraps one element of that document; its simple properties are the element's
 ' attributes of the same name (Title="..." fills SPWeb.Title). Writes the jobs make change the document and
-' are saved to "<farm file>.saved.xml", which later runs read instead of the farm file while it is the newer.
+' are saved to "<farm file>.saved.xml", which later runs read instead of the farm file while it is the newer;
+' published file contents go under "<farm file>.files/". Without SPFR_FARM_FILE, SampleFarm.xml beside this
+' assembly is read. The user the program runs as (for permission checks) is SPFR_CURRENT_USER, else the farm's
+' CurrentUser attribute, else the machine's user name.
 
 Namespace Microsoft.SharePoint
 
@@ -151,6 +154,16 @@ Namespace Microsoft.SharePoint
             End Try
         End Function
 
+        ''' <summary>The server-relative path of an item (or folder) element.</summary>
+        Friend Function ItemPath(it As XElement) As String
+            Dim web = it.Up("Web"), list = it.Up("List")
+            Dim p = If(list Is Nothing, web.S("ServerRelativeUrl"), Combine(web.S("ServerRelativeUrl"), list.S("Url")))
+            For Each f In it.AncestorsAndSelf("Item").Reverse()
+                p = Combine(p, f.S("Name", f.S("ID") & "_.000"))
+            Next
+            Return p
+        End Function
+
         ''' <summary>Joins a url and a relative part with one slash.</summary>
         Friend Function Combine(a As String, b As String) As String
             If String.IsNullOrEmpty(b) Then Return a
@@ -200,8 +213,8 @@ Namespace Microsoft.SharePoint
             Dim ids = {"ID", "Id", "UniqueId"}
             Dim names = {"Title", "Name", "InternalName", "LoginName", "Url", "ServerRelativeUrl", "DisplayName"}
             Dim f = If(TypeOf key Is Guid, l.FirstOrDefault(Function(o) TypeOf o Is SPFarmObject AndAlso CType(o, SPFarmObject).IdOf() = CType(key, Guid)), Nothing)
-            If f Is Nothing Then f = l.FirstOrDefault(Function(o) ids.Any(Function(n) Eq(CType(o, IFarmObject).Element.S(n), k, TypeOf key Is Guid)))
-            If f Is Nothing Then f = l.FirstOrDefault(Function(o) names.Any(Function(n) Eq(CType(o, IFarmObject).Element.S(n), k, False)))
+            If f Is Nothing Then f = l.FirstOrDefault(Function(o) ids.Any(Function(n) Eq(TryCast(o, IFarmObject)?.Element.S(n), k, TypeOf key Is Guid)))
+            If f Is Nothing Then f = l.FirstOrDefault(Function(o) names.Any(Function(n) Eq(TryCast(o, IFarmObject)?.Element.S(n), k, False)))
             If f Is Nothing Then Throw New ArgumentException("Value does not fall within the expected range.")
             Return f
         End Function

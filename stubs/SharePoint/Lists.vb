@@ -365,7 +365,8 @@ Namespace Microsoft.SharePoint
             F("ID", "ID", "Counter"), F("Title", "Title", "Text"), F("Name", "Name", "File"), F("FileLeafRef", "Name", "File"),
             F("Created", "Created", "DateTime"), F("Modified", "Modified", "DateTime"), F("Author", "Created By", "User"),
             F("Editor", "Modified By", "User"), F("ContentType", "Content Type", "Computed"), F("FileRef", "URL Path", "Lookup"),
-            F("_UIVersionString", "Version", "Text"), F("File_x0020_Size", "File Size", "Lookup"), F("Attachments", "Attachments", "Attachments")}
+            F("_UIVersionString", "Version", "Text"), F("File_x0020_Size", "File Size", "Lookup"), F("Attachments", "Attachments", "Attachments"),
+            F("File_x0020_Type", "Type", "Computed"), F("FileDirRef", "Path", "Lookup"), F("ContentTypeId", "Content Type ID", "Computed")}
 
         Private Shared Function F(name As String, title As String, type As String) As XElement
             Return New XElement("Field", New XAttribute("InternalName", name), New XAttribute("Title", title), New XAttribute("Type", type))
@@ -381,7 +382,13 @@ Namespace Microsoft.SharePoint
             If a Is Nothing AndAlso e.Name = "Version" Then a = e.Parent.Attribute(n)
             Select Case n
                 Case "ID" : Return e.AncestorsAndSelf("Item").First().I("ID")
-                Case "FileRef" : Return e.AncestorsAndSelf("Item").First().S("Name")
+                Case "FileRef" : Return ItemPath(e.AncestorsAndSelf("Item").First())
+                Case "FileDirRef"
+                    Dim p = ItemPath(e.AncestorsAndSelf("Item").First())
+                    Return p.Substring(0, p.LastIndexOf("/"c))
+                Case "File_x0020_Type" : If a Is Nothing Then Return IO.Path.GetExtension(e.AncestorsAndSelf("Item").First().S("Name")).TrimStart("."c)
+                Case "File_x0020_Size" : If a Is Nothing Then Return e.AncestorsAndSelf("Item").First().S("Length")
+                Case "ContentTypeId" : If a Is Nothing Then Return New SPListItem(New SPList(New SPWeb(New SPSite(e.Up("Site"), Nothing), e.Up("Web")), e.Up("List")), e.AncestorsAndSelf("Item").First()).ContentTypeId.ToString()
                 Case "ContentType" : If a Is Nothing Then Return e.AncestorsAndSelf("Item").First().S("ContentType", "Item")
                 Case "_UIVersionString" : If a Is Nothing Then Return e.S("VersionLabel", e.Elements("Version").Select(Function(v) v.S("VersionLabel")).LastOrDefault())
             End Select
@@ -805,7 +812,7 @@ Namespace Microsoft.SharePoint
             Dim p = web.FullPath(urlOfFile)
             Dim dir = p.Substring(0, p.LastIndexOf("/"c)), name = p.Substring(p.LastIndexOf("/"c) + 1)
             Dim target = TryCast(SPFolder.Resolve(web, dir), SPFolder)
-            If target Is Nothing OrElse target.E Is Nothing OrElse target.E.Name = "Web" AndAlso False Then Throw New DirectoryNotFoundException("The folder " & dir & " does not exist.")
+            If target Is Nothing OrElse target.E Is Nothing Then Throw New DirectoryNotFoundException("The folder " & dir & " does not exist.")
             Dim bytes As Byte()
             Using ms As New MemoryStream()
                 file.CopyTo(ms)
@@ -1140,7 +1147,7 @@ Namespace Microsoft.SharePoint
     End Class
 
     ''' <summary>A CAML query: Where with Eq/Neq/Gt/Geq/Lt/Leq/Contains/BeginsWith/IsNull/IsNotNull joined by And/Or,
-    ''' OrderBy, RowLimit; Scope="Recursive" in ViewAttributes looks into folders.</summary>
+    ''' OrderBy; Scope="Recursive" in ViewAttributes looks into folders.</summary>
     Public Class SPQuery
         Public Property Query As String = ""
         Public Property ViewAttributes As String = ""

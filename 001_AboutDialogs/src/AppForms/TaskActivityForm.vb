@@ -30,6 +30,7 @@ Partial Public Class TaskActivityForm
     ''' parameter is optional.
     ''' </summary>
     Dim sourceGrid As DataGridView
+    Dim currentState As ActivityViewerState
 
 #End Region
 
@@ -145,7 +146,7 @@ Partial Public Class TaskActivityForm
         Try
             Cursor = Cursors.WaitCursor
             ' This suppresses redrawing of the form until LockWindowUpdate(0) further down.
-            NativeMethods.LockWindowUpdate(Handle.ToInt32)
+            GridDisplayFunctions2.LockWindowUpdate(Handle.ToInt32)
 
             ' The shared task name must be set before the fills below, which build file paths and
             ' filters from it.
@@ -163,7 +164,7 @@ Partial Public Class TaskActivityForm
             'enable the up/down button
             EnableButtons(currentState.IsFirstTaskHistoryEvent, currentState.IsLastTaskHistoryEvent)
 
-            Call NativeMethods.LockWindowUpdate(0)
+            Call GridDisplayFunctions2.LockWindowUpdate(0)
 
             Me.Cursor = Cursors.Default
         Catch ex As Exception
@@ -200,7 +201,7 @@ Partial Public Class TaskActivityForm
         Try
 
             Cursor = Cursors.WaitCursor
-            NativeMethods.LockWindowUpdate(Handle.ToInt32)
+            GridDisplayFunctions2.LockWindowUpdate(Handle.ToInt32)
 
             ' A fresh state object is built for each click, and the times and first/last flags are
             ' read from it, not from currentState.
@@ -228,7 +229,7 @@ Partial Public Class TaskActivityForm
             'enable the up/down button
             EnableButtons(scheduleStatus.IsFirstTaskHistoryEvent, scheduleStatus.IsLastTaskHistoryEvent)
 
-            Call NativeMethods.LockWindowUpdate(0)
+            Call GridDisplayFunctions2.LockWindowUpdate(0)
 
             Me.Cursor = Cursors.Default
         Catch exception As Exception
@@ -248,7 +249,7 @@ Partial Public Class TaskActivityForm
         Try
 
             Cursor = Cursors.WaitCursor
-            NativeMethods.LockWindowUpdate(Handle.ToInt32)
+            GridDisplayFunctions2.LockWindowUpdate(Handle.ToInt32)
 
             ' Clearing here means an empty start time leaves the grid empty instead of showing the
             ' previous run.
@@ -274,7 +275,7 @@ Partial Public Class TaskActivityForm
             'enable the up/down button
             EnableButtons(scheduleReportInfo.IsFirstTaskHistoryEvent, scheduleReportInfo.IsLastTaskHistoryEvent)
 
-            Call NativeMethods.LockWindowUpdate(0)
+            Call GridDisplayFunctions2.LockWindowUpdate(0)
 
             Me.Cursor = Cursors.Default
         Catch exception As Exception
@@ -757,7 +758,7 @@ Partial Public Class TaskActivityForm
 
                             ' List Template, Metadata Settings and Name are read only for reports
                             ' in the LIST category. Other reports keep the empty defaults.
-                            If UCase(NativeMethods.GetReportCategory(repName)) = "LIST" Then
+                            If UCase(ReportManager.GetReportCategory(repName)) = "LIST" Then
                                 If (Not IsDBNull(dtRow("List Template"))) Then
                                     listTemplate = CType(dtRow("List Template"), String)
                                 End If

@@ -13,6 +13,11 @@ namespace SharePointFarmReporterProfileManager
     {
         public static IErrorLogWriter ErrorLogWriter;
 
+        public static void Main()
+        {
+            RunProfileCommand();
+        }
+
         /// <summary>
         /// Entry routine. The exit code is 1 on success (created or updated) and 0 on a wrong
         /// argument count, a failed add, or any exception.
@@ -23,7 +28,7 @@ namespace SharePointFarmReporterProfileManager
             // These paths must be set in this order: the configuration file path depends on
             // CommonApplicationPath, and the data path is read from that configuration file.
             Pelvera.PELMEDOR.Common.ProgramFilesPath = Application.StartupPath;
-            Pelvera.PELMEDOR.Common.CommonApplicationPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Fabrikam\\SharePoint Farm Reporter");
+            Pelvera.PELMEDOR.Common.CommonApplicationPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Pelvera\\SharePoint Farm Reporter");
             Pelvera.PELMEDOR.Common.ConfigurationFilePath = Path.Combine(Common.CommonApplicationPath, "SharePoint Farm Reporter Configuration.xml");
             Pelvera.PELMEDOR.Common.CommonAppDataPath = Pelvera.PELMEDOR.Common.RetrieveDataFromConfiguration();
             Pelvera.PELMEDOR.Common.InitializeApplicationInfo();

@@ -1,0 +1,118 @@
+''' <summary>
+''' The report engine (008, with the report writers brought across from 007) through its factory:
+''' each test generates one report of a family from the SharePoint stand-in's farm (SPFR_FARM_FILE,
+''' else stubs/SharePoint/SampleFarm.xml) into the report's table on the SQL Server stand-in, as the
+''' task runner does (task mode, so collection runs on the calling thread), and reads the rows back.
+''' </summary>
+Public Class ReportEngineTests
+    Private Shared ReadOnly Root As String = IO.Path.Combine(IO.Path.GetTempPath(), "spfr-engine-tests")
+    Private Shared ReadOnly SqlUser As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_USER"), "spfr")
+    Private Shared ReadOnly SqlPassword As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_PASSWORD"), "spfr")
+    Private Const TestDatabase As String = "SharePointFarmReporterData-TestsEngine"
+
+    Public Sub New()
+        Dim bin As String = IO.Path.GetDirectoryName(New Uri(GetType(ReportEngineTests).Assembly.CodeBase).LocalPath)
+        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("SPFR_FARM_FILE")) Then
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(bin, "..", "stubs", "SharePoint", "SampleFarm.xml"))
+        End If
+        Pelvera.PELMEDOR.Common.CommonApplicationPath = IO.Path.Combine(Root, "Pelvera", "SharePoint Farm Reporter")
+        Pelvera.PELMEDOR.Common.CommonAppDataPath = IO.Path.Combine(Root, "SharePoint Farm Reporter")
+        IO.Directory.CreateDirectory(Pelvera.PELMEDOR.Common.CommonApplicationPath)
+        IO.Directory.CreateDirectory(IO.Path.Combine(Pelvera.PELMEDOR.Common.CommonAppDataPath, "SharePoint Farm Reporter Settings"))
+        Pelvera.PELMEDOR.Common.TaskTableName = ""
+        UseSqlServerStandIn(bin)
+        Call New Pelvera.PELMEDOR.DataTableOperations().CheckAndCreateDatabaseAndCommonTables(TestDatabase)
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub WebApplicationReportFromThe007Writers()
+        Dim rows As DataTable = Generate("WEBAPPLICATION", 1, "http://localhost", "Resource Throttling Settings")
+        Dim names As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Web Application"))).ToArray()
+        Assert(names.Length = 2, "one row per web application, Central Administration included: " & String.Join(",", names))
+        Assert(names.Contains("SharePoint - 80"), String.Join(",", names))
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub SiteReportWritesEachWeb()
+        Dim rows As DataTable = Generate("SITE", 2, "http://localhost", "Site Summary")
+        Dim urls As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Web URL"))).ToArray()
+        Assert(urls.Contains("http://localhost") AndAlso urls.Contains("http://localhost/hr"), String.Join(",", urls))
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub ListReportWritesEachList()
+        Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "List Summary")
+        Dim lists As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("List Name"))).ToArray()
+        Assert(lists.Contains("Shared Documents") AndAlso lists.Contains("Announcements"), String.Join(",", lists))
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub EffectivePermissionsOfTheNamedUser()
+        Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Effective Permissions of sites", "CONTOSO\alice")
+        Dim levels As String() = rows.Rows.Cast(Of DataRow)().Where(Function(r) CStr(r("Web URL")) = "http://localhost").Select(Function(r) CStr(r("Permission Levels"))).ToArray()
+        Assert(levels.Contains("Contribute"), String.Join(",", levels))
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub AuditReportReadsTheSiteAuditLog()
+        Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Audit Search", "", "Custom", "2026-01-01", "2026-12-31")
+        Assert(rows.Rows.Count = 1, "one search entry, got " & rows.Rows.Count)
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub ChangeLogReportReadsTheChanges()
+        Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "Last Modified Items", "", "Custom", "2026-01-01", "2026-12-31")
+        Assert(rows.Rows.Count > 0, "no modified items")
+    End Sub
+
+    ''' <summary>
+    ''' Creates the report's table as the main window does, then collects it through the factory as
+    ''' the task runner does, and returns the table's rows.
+    ''' </summary>
+    Private Shared Function Generate(ByVal category As String, ByVal scope As Integer, ByVal url As String, ByVal reportName As String, Optional ByVal user As String = "", Optional ByVal period As String = "Last N Days", Optional ByVal fromDate As String = "", Optional ByVal toDate As String = "") As DataTable
+        Dim table As String = CStr(Pelvera.PELMEDOR.DataTableOperations.GetTableName(category, reportName))
+        Dim cn As SqlClient.SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(TestDatabase)
+        Try
+            Pelvera.PELMEDOR.DataTableOperations.CreateRequestedDatabaseTable(cn, reportName, category, table)
+            Dim report As SiteUsageReports.IPermissionReporter = SiteUsageReports.ReportFactory.CreateReportCategory(TestDatabase, category, scope, url, "All", 3650, period, fromDate, toDate, False, False, "ReportEngineTests", "Default", "", user)
+            report.LogMessage(reportName)
+            report.ReportFailure(False, False)
+            Return Pelvera.PELMEDOR.Data.OpenQuery("SELECT * FROM [" & table & "]", cn, "", False)
+        Finally
+            cn.Close()
+        End Try
+    End Function
+
+    Private Shared Sub Assert(ByVal condition As Boolean, ByVal message As String)
+        Xunit.Assert.True(condition, message)
+    End Sub
+
+    ''' <summary>
+    ''' Saves the SQL Server settings as the settings dialog does, and makes sure the stand-in
+    ''' listens on 127.0.0.1 (bin/SqlServerStandIn.exe, started here when it is not yet listening).
+    ''' </summary>
+    Private Shared Sub UseSqlServerStandIn(ByVal bin As String)
+        Xunit.Assert.True(Pelvera.PELMEDOR.Common.WriteServerSettingsintoXML("", Nothing, 1, "127.0.0.1", "SQL Authentication", SqlUser, SqlPassword))
+        Dim port As Integer = CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
+        If IsListening(port) Then Return
+        Dim start As New ProcessStartInfo("mono", """" & IO.Path.Combine(bin, "SqlServerStandIn.exe") & """") With {.UseShellExecute = False}
+        start.EnvironmentVariables("SPFR_SQL_DATA") = IO.Path.Combine(Root, "sqldata")
+        Process.Start(start)
+        For attempt As Integer = 1 To 50
+            If IsListening(port) Then Return
+            Threading.Thread.Sleep(200)
+        Next
+        Xunit.Assert.True(False, "SQL Server stand-in did not start")
+    End Sub
+
+    Private Shared Function IsListening(ByVal port As Integer) As Boolean
+        Try
+            Using client As New Net.Sockets.TcpClient()
+                client.Connect("127.0.0.1", port)
+                Return True
+            End Using
+        Catch ex As Net.Sockets.SocketException
+            Return False
+        End Try
+    End Function
+End Class
