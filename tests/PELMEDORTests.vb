@@ -56,10 +56,10 @@ Public Class PELMEDORTests
         IO.File.Delete(file)
         Dim truncated As New Date(2026, 1, 2, 3, 4, 5)
         Assert.True(Common.WriteServerSettingsintoXML(file, Nothing, 1, "127.0.0.1", "SQL Authentication", SqlUser, SqlPassword, "/tmp/exports", "CSV", "127.0.0.1", "Specific user account", "cn=admin", "", 5, truncated, True, "smtp.local", "sender@example.com", "http://farm/Shared Documents", "XLSX", "Overwrite"))
-        Dim v(15) As String
+        Dim v As String() = Enumerable.Repeat("", 15).ToArray()
         Dim days As Integer, lastTruncation As Date, disabled As Boolean
         Assert.True(Common.GetServerSettingsfromXML(file, v(0), v(1), v(2), v(3), v(4), v(5), v(6), v(7), v(8), v(9), days, lastTruncation, disabled, v(10), v(11), v(12), v(13), v(14)))
-        Assert.Equal(New String() {"127.0.0.1", "SQL Authentication", SqlUser, SqlPassword, "/tmp/exports", "CSV", "127.0.0.1", "Specific user account", "cn=admin", "", "smtp.local", "sender@example.com", "http://farm/Shared Documents", "XLSX", "Overwrite", Nothing}, v)
+        Assert.Equal(New String() {"127.0.0.1", "SQL Authentication", SqlUser, SqlPassword, "/tmp/exports", "CSV", "127.0.0.1", "Specific user account", "cn=admin", "", "smtp.local", "sender@example.com", "http://farm/Shared Documents", "XLSX", "Overwrite"}, v)
         Assert.Equal(5, days)
         Assert.Equal(truncated, lastTruncation)
         Assert.True(disabled)
@@ -106,14 +106,17 @@ Public Class PELMEDORTests
     ''' profile of the SQL login), and makes sure the stand-in listens on 127.0.0.1.
     ''' </summary>
     Private Shared Sub UseSqlServerStandIn()
-        Assert.True(Common.WriteServerSettingsintoXML("", Nothing, 1, "127.0.0.1", "SQL Authentication", SqlUser, SqlPassword))
         Dim port As Integer = CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
+        Assert.True(Common.WriteServerSettingsintoXML("", Nothing, 1, "127.0.0.1" & If(port = 1433, "", "," & port), "SQL Authentication", SqlUser, SqlPassword))
         If IsListening(port) Then Return
         Dim exe As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(PELMEDORTests).Assembly.CodeBase).LocalPath), "SqlServerStandIn.exe")
         Assert.True(File.Exists(exe), "SQL Server stand-in not built: " & exe)
-        Dim start As New ProcessStartInfo("mono", """" & exe & """") With {.UseShellExecute = False}
+        Dim start As New ProcessStartInfo("mono", """" & exe & """") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         start.EnvironmentVariables("SPFR_SQL_DATA") = Path.Combine(Root, "sqldata")
-        Process.Start(start)
+        ' Its output is drained here, so that it does not hold the test runner's output open.
+        Dim server As Process = Process.Start(start)
+        server.BeginOutputReadLine()
+        server.BeginErrorReadLine()
         For attempt As Integer = 1 To 50
             If IsListening(port) Then Return
             Threading.Thread.Sleep(200)

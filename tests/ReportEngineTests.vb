@@ -55,8 +55,8 @@ Public Class ReportEngineTests
 
     <Xunit.Fact>
     Public Sub AuditReportReadsTheSiteAuditLog()
-        Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Audit Search", "", "Custom", "2026-01-01", "2026-12-31")
-        Assert(rows.Rows.Count = 1, "one search entry, got " & rows.Rows.Count)
+        Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Audit Settings Changes", "", "Custom", "2026-01-01", "2026-12-31")
+        Assert(rows.Rows.Count = 1, "one audit mask change, got " & rows.Rows.Count)
     End Sub
 
     <Xunit.Fact>

@@ -623,7 +623,7 @@ Partial Public Class AuditSettingsView
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSettings", "GetSiteAuditSettings() - Get Site Audit Info", (Err.Number & vbTab & Err.Description & vbTab & currentUrl))
                 Else
                     With siteAudit
-                        auditText = SiteHelpers.UrlValidationHelpers.GetAuditFlagsText(.AuditFlags)
+                        auditText = CommonFunctions2.AuditMaskToString(.AuditFlags)
                     End With
 
                     SetEventCheckBoxes(auditText)
@@ -727,8 +727,8 @@ Partial Public Class AuditSettingsView
             UrlsTabControl.SelectedIndex = 0
             'Validating Virtual Server URL
             If Not DoesUrlExist(siteUrl) Then
-                If SiteHelpers.UrlValidationHelpers.IsValidUrl(siteUrl, False, True, Me) Then
-                    If SiteHelpers.UrlValidationHelpers.IsTopLevelSiteCollection(siteUrl) Then
+                If CommonFunctions2.IsValidUrl(siteUrl, False, True, Me) Then
+                    If CommonFunctions2.IsValidSiteCollectionUrl(siteUrl) Then
                         processStatusUpdater.OnProcessStatusUpdate("Adding URL into ListBox...")
                         UrlListBox.Items.Add(siteUrl)
                         UrlTextBox.Text = ""

@@ -137,7 +137,7 @@ ErrorHandler:
             FieldNameComboBox.Items.Add("Total Hits")
 
             Dim SqlQueryString As String = ""
-            For Each colName As String In SiteHelpers.UrlValidationHelpers.MonthColmnCollection
+            For Each colName As String In CommonFunctions2.MonthColumnNames
                 FieldNameComboBox.Items.Add(colName)
                 MonthColmnAdded += "[" & colName & "],"
                 SqlQueryString += "[" & colName & "]" & "+"

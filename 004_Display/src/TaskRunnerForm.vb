@@ -114,6 +114,10 @@ Public Class TaskRunnerForm
 
         Try
 
+            ' Load closes the form when no run is allowed (an expired licence, for one); Mono
+            ' still raises Shown then, and no worker may start.
+            If Not ReportScheduler.IsExportRunning Then Return
+
             ' Start the data collection thread once the form is shown.
             thDataCollection.Name = "PELMEDORTaskRunnerProcess"
             thDataCollection.Priority = ThreadPriority.AboveNormal
@@ -144,9 +148,10 @@ Public Class TaskRunnerForm
         'If the background thread is running then confirm whether or not
         'to quit the application
 
-        If Not thDataCollection.IsAlive Then
+        If Not thDataCollection.IsAlive OrElse Thread.CurrentThread Is thDataCollection Then
             ' No worker running means nothing to protect, so the close goes ahead without a
-            ' prompt.
+            ' prompt. The same holds when the worker itself ends the application through
+            ' ExitApplication: it must not suspend itself.
             Return
 
         Else

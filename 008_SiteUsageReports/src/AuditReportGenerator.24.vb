@@ -89,6 +89,13 @@ Partial Public Class AuditReportGenerator
 #End Region
 
 #Region "Site Permissions Report"
+    ''' <summary>
+    ''' The change-log report kinds. The files name one kind several ways: the report switch passes
+    ''' Modified, Deleted and Activity to RunReport, which tests RestoreLogReport,
+    ''' SharePointEventsReport and WorkFlowInformationReport; WriteChangeRows tests ModifiedItems and
+    ''' DeletedItems, and the change query Update and Delete. Restore is the content-database
+    ''' query of restored items only.
+    ''' </summary>
     Public Enum ReportScope
         None
         WebApplication
@@ -98,13 +105,13 @@ Partial Public Class AuditReportGenerator
         Deleted
         Activity
         Restore
-        ModifiedItems
-        DeletedItems
-        Update
-        Delete
-        RestoreLogReport
-        SharePointEventsReport
-        WorkFlowInformationReport
+        ModifiedItems = Modified
+        DeletedItems = Deleted
+        Update = Modified
+        Delete = Deleted
+        RestoreLogReport = Modified
+        SharePointEventsReport = Deleted
+        WorkFlowInformationReport = Activity
     End Enum
     Public Delegate Sub ReportCallback(ByVal web As SPWeb)
 #End Region

@@ -81,6 +81,10 @@ Partial Public Class AuditReportGenerator
         Me._siteUrl = siteUrl
         Me._reportDays = reportDays
         Me._reportingDatabase = reportingDatabase
+        ' The date-range option (Last N Days, Custom, ...) is read under these names by the pieces
+        ' of this class.
+        _dateRangeOption = reportingDatabase : _logDatePeriod = reportingDatabase : _rangeType = reportingDatabase
+        StartDateTimeType = reportingDatabase : rpt_Date_Range = reportingDatabase
         Me._customStartDate = customStartDate
         Me._customEndDate = customEndDate
         Me._listTemplateFilter = listTemplateFilter

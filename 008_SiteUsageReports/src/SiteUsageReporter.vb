@@ -16,7 +16,9 @@ Partial Public Class SiteUsageReporter
         _reportScope = reportScope
         _siteUrl = siteUrl
         _reportDays = reportDays
-        _dateSelection = categoryName
+        ' The date-range option (Last N Days, Custom, ...) is read under these names by the pieces
+        ' of this class.
+        _dateSelection = categoryName : _dateRangeOption = categoryName : _reportDateOption = categoryName
         CustomStartDate = startDate
         CustomEndDate = endDate
         _includeSubsites = includeSubsites

@@ -1,5 +1,3 @@
-Imports System.Drawing.Printing
-
 Partial Public Class DeliveryOptionsPage
     ''' <summary>
     ''' Shows the page setup dialog for the chosen printer and keeps the result in
@@ -7,7 +5,7 @@ Partial Public Class DeliveryOptionsPage
     ''' </summary>
     Private Sub PageSetupButton_Click(ByVal sender As Object, ByVal e As EventArgs)
         Try
-            Dim settings As New PageSettings
+            Dim settings As New System.Drawing.Printing.PageSettings
             If PrinterComboBox.Text <> "" Then settings.PrinterSettings.PrinterName = PrinterComboBox.Text
             PrinterSetupDialog.PageSettings = settings
             If PrinterSetupDialog.ShowDialog() = DialogResult.OK Then

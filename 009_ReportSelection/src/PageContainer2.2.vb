@@ -1,5 +1,3 @@
-Imports WizardTypes
-
 Partial Public Class PageContainer2
     Private components As System.ComponentModel.IContainer
 
@@ -19,21 +17,21 @@ End Class
 ''' they show; each is an empty page with its title.
 ''' </summary>
 Public Class HeaderPanel
-    Inherits ReportPageBase
+    Inherits WizardTypes.ReportPageBase
     Public Sub New(ByVal isOther As Boolean)
         Title = "Select Fields"
     End Sub
 End Class
 
 Public Class FooterPanel
-    Inherits ReportPageBase
+    Inherits WizardTypes.ReportPageBase
     Public Sub New(ByVal isOther As Boolean)
         Title = "Define Criteria"
     End Sub
 End Class
 
 Public Class NavigationPanel
-    Inherits ReportPageBase
+    Inherits WizardTypes.ReportPageBase
     Public Sub New(ByVal isOther As Boolean)
         Title = "Summary"
     End Sub

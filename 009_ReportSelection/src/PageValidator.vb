@@ -1,13 +1,10 @@
-Imports Pelvera.PELMEDOR
-Imports WizardTypes
-
 ''' <summary>
 ''' Task wizard page that names the task and, optionally, schedules it to run every day at a given
 ''' time. The name must be new and must not be a report name. Leaving forward stores the name in
 ''' ReportManager.LastStatusMessage, where the task saves read it, and the schedule in Schedule.
 ''' </summary>
 Public Class PageValidator
-    Inherits ReportPageBase
+    Inherits WizardTypes.ReportPageBase
 
     Friend WithEvents TaskNameLabel As New Label
     Friend WithEvents TaskNameBox As New TextBox
@@ -24,6 +21,9 @@ Public Class PageValidator
         Name = "PageValidator"
         Title = "Task Name and Schedule"
         Description = "Enter a name for the task and choose when it runs."
+        TaskNameBox.Name = "TaskNameBox"
+        ScheduleCheckBox.Name = "ScheduleCheckBox"
+        StartTimePicker.Name = "StartTimePicker"
         TaskNameLabel.Text = "Task name:"
         TaskNameLabel.SetBounds(12, 20, 100, 20)
         TaskNameBox.SetBounds(120, 18, 300, 20)
@@ -41,7 +41,7 @@ Public Class PageValidator
             MsgBox("Enter a task name.", MsgBoxStyle.Exclamation, DatabaseManager.ProductName)
             Return False
         End If
-        If Common.IsNameAsReportName(taskName) Then
+        If Pelvera.PELMEDOR.Common.IsNameAsReportName(taskName) Then
             MsgBox("A task cannot have the name of a report.", MsgBoxStyle.Exclamation, DatabaseManager.ProductName)
             Return False
         End If

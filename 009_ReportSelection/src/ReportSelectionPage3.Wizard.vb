@@ -1,6 +1,3 @@
-Imports Pelvera.PELMEDOR
-Imports WizardTypes
-
 ''' <summary>
 ''' The Quick Reports wizard's page flow, driven by ReportWizardForm: this report selection page
 ''' first, then the scope and URL page of the chosen report's category (web application, site or
@@ -10,12 +7,12 @@ Partial Public Class ReportSelectionPage3
 
     ' Back and Next follow the form's reading: True disables Back, and True disables Next and
     ' enables Finish.
-    Public Event Button_Update(ByVal BackEnabled As Boolean, ByVal NextEnabled As Boolean, ByVal Page As ReportPageBase)
-    Public Event Screen_Update(ByVal OldPage As ReportPageBase, ByVal NewPage As ReportPageBase)
-    Public Event NavigationButton_Update(ByVal BackEnabled As Boolean, ByVal NextEnabled As Boolean, ByVal Page As ReportPageBase)
+    Public Event Button_Update(ByVal BackEnabled As Boolean, ByVal NextEnabled As Boolean, ByVal Page As WizardTypes.ReportPageBase)
+    Public Event Screen_Update(ByVal OldPage As WizardTypes.ReportPageBase, ByVal NewPage As WizardTypes.ReportPageBase)
+    Public Event NavigationButton_Update(ByVal BackEnabled As Boolean, ByVal NextEnabled As Boolean, ByVal Page As WizardTypes.ReportPageBase)
 
-    Private _currentPage As ReportPageBase = Me
-    Private _scopePage As ReportPageBase
+    Private _currentPage As WizardTypes.ReportPageBase = Me
+    Private _scopePage As WizardTypes.ReportPageBase
 
     Public Sub wizardManager_Load()
         Dock = DockStyle.Fill
@@ -24,13 +21,13 @@ Partial Public Class ReportSelectionPage3
         RaiseEvent Button_Update(True, False, Me)
     End Sub
 
-    Public Function GetCurrentPage() As ReportPageBase
+    Public Function GetCurrentPage() As WizardTypes.ReportPageBase
         Return _currentPage
     End Function
 
-    Public Sub MoveTo(ByVal direction As MoveDirection)
-        If direction = MoveDirection.Forward AndAlso _currentPage Is Me Then
-            If Not LeavePage(MoveDirection.Forward) Then Exit Sub
+    Public Sub MoveTo(ByVal direction As WizardTypes.MoveDirection)
+        If direction = WizardTypes.MoveDirection.Forward AndAlso _currentPage Is Me Then
+            If Not LeavePage(WizardTypes.MoveDirection.Forward) Then Exit Sub
             If _scopePage Is Nothing Then
                 Select Case UCase(m_reportWiz.Tooltip)
                     Case "WEBAPPLICATION"
@@ -51,9 +48,9 @@ Partial Public Class ReportSelectionPage3
             _scopePage.EnterPage()
             RaiseEvent Screen_Update(Me, _scopePage)
             RaiseEvent Button_Update(False, True, _scopePage)
-        ElseIf direction = MoveDirection.Backward AndAlso _currentPage IsNot Me Then
-            Dim oldPage As ReportPageBase = _currentPage
-            oldPage.LeavePage(MoveDirection.Backward)
+        ElseIf direction = WizardTypes.MoveDirection.Backward AndAlso _currentPage IsNot Me Then
+            Dim oldPage As WizardTypes.ReportPageBase = _currentPage
+            oldPage.LeavePage(WizardTypes.MoveDirection.Backward)
             _currentPage = Me
             EnterPage()
             RaiseEvent Screen_Update(oldPage, Me)
@@ -66,7 +63,7 @@ Partial Public Class ReportSelectionPage3
     ''' drops the scope page built for an earlier choice.
     ''' </summary>
     Private Sub Zm3luZ()
-        m_reportWiz.Tooltip = DataTableOperations.GetReportCategoryKey(CategoryResolver.GetCategory(m_reportWiz.Label))
+        m_reportWiz.Tooltip = Pelvera.PELMEDOR.DataTableOperations.GetReportCategoryKey(CategoryResolver.GetCategory(m_reportWiz.Label))
         If _scopePage IsNot Nothing Then
             _scopePage.Dispose()
             _scopePage = Nothing

@@ -1,5 +1,3 @@
-Imports WizardTypes
-
 ''' <summary>
 ''' Last page of the task wizard. On entry it puts the report just set up into the task's grid in
 ''' place of any rows it had there, saves the task (TaskProperties.xml, ReportSettings.xml and
@@ -7,7 +5,7 @@ Imports WizardTypes
 ''' shows the outcome.
 ''' </summary>
 Public Class ReportStatusPage
-    Inherits ReportPageBase
+    Inherits WizardTypes.ReportPageBase
 
     Friend WithEvents StatusLabel As New Label
     Private ReadOnly _isEdit As Boolean
@@ -26,7 +24,7 @@ Public Class ReportStatusPage
 
     Public Property Saved As Boolean
 
-    Private Sub ReportStatusPage_BeforeEnter(ByVal sender As ReportPageBase) Handles Me.BeforeEnter
+    Private Sub ReportStatusPage_BeforeEnter(ByVal sender As WizardTypes.ReportPageBase) Handles Me.BeforeEnter
         Dim report As ReportSettings = ReportManager.CurrentReport
         Dim name As String = If(DatabaseManager.ReportLoadedFromFile, report.CustomReportName, report.ReportName)
         For i As Integer = ReportManager.ReportGrid.RowCount - 1 To 0 Step -1

@@ -1,5 +1,3 @@
-Imports Pelvera.PELMEDOR
-
 ''' <summary>
 ''' Fills a report tree with three levels: the root (this machine's standard reports, its Tag the
 ''' server, user and OS text), one node per report category (Tag the category name) and the
@@ -15,13 +13,13 @@ Public Class ReportTreeBinder
         root.ImageIndex = 0
         root.SelectedImageIndex = 0
         root.Tag = "Server Name: " & Environment.MachineName & vbCrLf & vbCrLf & "Current user: " & Environment.UserDomainName & "\" & Environment.UserName & vbCrLf & vbCrLf & "OS Version: " & Environment.OSVersion.ToString
-        For Each entry As String In Split(DataTableOperations.GetReportCategories(), ";")
+        For Each entry As String In Split(Pelvera.PELMEDOR.DataTableOperations.GetReportCategories(), ";")
             Dim parts() As String = Split(entry, "|")
             Dim category As New TreeNode(parts(0))
             category.Tag = parts(0)
             category.ImageIndex = CInt(parts(1))
             category.SelectedImageIndex = CInt(parts(1))
-            Dim reports As String = If(is2007, DataTableOperations.GetReportsFor2007(parts(0)), DataTableOperations.GetReports(parts(0)))
+            Dim reports As String = If(is2007, Pelvera.PELMEDOR.DataTableOperations.GetReportsFor2007(parts(0)), Pelvera.PELMEDOR.DataTableOperations.GetReports(parts(0)))
             If reports <> "" Then
                 Dim names() As String = Split(reports, ";")
                 Array.Sort(names)

@@ -1,6 +1,3 @@
-Imports Microsoft.SharePoint
-Imports Pelvera.Office.Application.Logging
-
 Namespace UriTextFormatter
     ''' <summary>
     ''' The URL checks the wizard pages make, under the names the pages use. Each one is the report
@@ -78,11 +75,11 @@ Namespace UriTextFormatter
         ''' <summary>True when the current user administers the site collection at url.</summary>
         Public Shared Function CheckForSiteCollectionAdmin(ByVal url As String, ByVal reportName As String) As Boolean
             Try
-                Using site As New SPSite(url)
+                Using site As New Microsoft.SharePoint.SPSite(url)
                     Return site.RootWeb.CurrentUser.IsSiteAdmin
                 End Using
             Catch ex As Exception
-                ErrorLog.ActiveErrorLogWriter.WriteToLog("ValidationRules", "CheckForSiteCollectionAdmin()", url & " - " & ex.Message)
+                Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ValidationRules", "CheckForSiteCollectionAdmin()", url & " - " & ex.Message)
                 Return False
             End Try
         End Function

@@ -86,6 +86,12 @@ Namespace Microsoft.SharePoint.Taxonomy
                 Return New TermCollection(Function() E.Elements("Term").Select(Function(t) New Term(t)))
             End Get
         End Property
+
+        Public ReadOnly Property TermsCount As Integer
+            Get
+                Return E.Elements("Term").Count()
+            End Get
+        End Property
     End Class
 
     Public Class TermStoreCollection
