@@ -65,6 +65,31 @@ Public Class ReportEngineTests
         Assert(rows.Rows.Count > 0, "no modified items")
     End Sub
 
+    <Xunit.Fact>
+    Public Sub UsageReportReadsTheIisLogFolders()
+        ' One W3C log under <folder>\W3SVC1 (the web application's IIS instance), and the folder
+        ' named in IISLogFilesDirectory.xml as the settings page saves it.
+        Dim folder As String = IO.Path.Combine(Root, "iislogs")
+        IO.Directory.CreateDirectory(IO.Path.Combine(folder, "W3SVC1"))
+        IO.File.WriteAllLines(IO.Path.Combine(folder, "W3SVC1", "u_ex261210.log"), {
+            "#Software: Microsoft Internet Information Services 8.5",
+            "#Fields: date time s-ip cs-method cs-uri-stem cs-uri-query s-port cs-username c-ip cs(User-Agent) sc-status sc-substatus sc-win32-status time-taken",
+            "2026-12-10 10:00:00 127.0.0.1 GET /SitePages/Home.aspx - 80 CONTOSO\alice 10.0.0.5 Mozilla/5.0 200 0 0 15",
+            "2026-12-10 10:00:01 127.0.0.1 GET /_layouts/15/images/logo.png - 80 CONTOSO\alice 10.0.0.5 Mozilla/5.0 200 0 0 2"})
+        Dim paths As New DataTable("IISLogFilePathTable")
+        paths.Columns.Add("Front-end Web Server")
+        paths.Columns.Add("IIS log directory")
+        paths.Rows.Add("SPWFE01", folder)
+        Dim settings As New DataSet("IISLogFilesPath")
+        settings.Tables.Add(paths)
+        settings.WriteXml(IO.Path.Combine(Pelvera.PELMEDOR.Common.CommonAppDataPath, "SharePoint Farm Reporter Settings", "IISLogFilesDirectory.xml"))
+        Pelvera.PELMEDOR.Common.ReportDaysOptionSelected = True
+        Pelvera.PELMEDOR.Common.ReportDays = 30
+        Dim rows As DataTable = Generate("WEBAPPLICATION", 2, "http://localhost", "Page Visits")
+        Dim pages As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Page URL")) & "|" & CStr(r("User"))).ToArray()
+        Assert(pages.Length = 1 AndAlso pages(0) = "/SitePages/Home.aspx|CONTOSO\alice", String.Join(",", pages))
+    End Sub
+
     ''' <summary>
     ''' Creates the report's table as the main window does, then collects it through the factory as
     ''' the task runner does, and returns the table's rows.

@@ -162,7 +162,7 @@ Public Class MetadataFormatDialog
 
             ' Views or content types are offered only for URLs this check accepts; otherwise the
             ' name box stays empty.
-            If Pelvera.PELMEDOR.Common.Product.CheckFilterSearchTargetURL(siteURL) Then
+            If UriTextFormatter.ValidationRules.DoesSharePointListExist(siteURL, True, False) Then
 
                 listTitle = siteURL.Substring(siteURL.LastIndexOf("/") + 1)
 
