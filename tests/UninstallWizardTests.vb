@@ -70,6 +70,7 @@ Public Class UninstallWizardTests
                                               failure = ex
                                           End Try
                                       End Sub)
+            program.IsBackground = True
             program.SetApartmentState(ApartmentState.STA)
             program.Start()
             Dim wizard As Form = Nothing

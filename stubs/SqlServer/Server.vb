@@ -7,8 +7,6 @@
 '   SPFR_SQL_PASSWORD  its password (default spfr)
 '   SPFR_SQL_DATA      folder of the database files, <name>.sqlite (default ./sqldata)
 '   SPFR_SQL_TRACE     1: print every batch and RPC it receives
-Imports System.Text.RegularExpressions
-Imports System.Threading
 
 Public Module Program
     Public DataFolder As String
@@ -1176,7 +1174,6 @@ Public Class TsqlFunction
                 Dim parts = Tokenize(s(0)).Where(Function(x) x.Kind = TokKind.Word OrElse x.Kind = TokKind.Quoted).ToList()
                 Return If(parts.Count = 0, s(0), parts(parts.Count - 1).Text)
             Case "typename"
-                Dim info = TypeInfo(s(0))
                 Dim name = s(0).Split("("c)(0).Trim().ToLowerInvariant()
                 Return If(name = "integer", "int", If(name = "", "sql_variant", name))
             Case "typeid"

@@ -78,7 +78,7 @@ Public Module SqlText
         "SELECT", "INSERT", "UPDATE", "DELETE", "CREATE", "ALTER", "DROP", "SET", "DECLARE", "EXEC", "EXECUTE", "USE", "DBCC",
         "TRUNCATE", "PRINT", "BEGIN", "COMMIT", "ROLLBACK", "IF", "RETURN", "MERGE", "GO"}
 
-    Private ReadOnly IsoDateTime As New Text.RegularExpressions.Regex("^\d{4}-\d{2}-\d{2}[T ]\d{2}:\d{2}:\d{2}(\.\d{1,7})?$")
+    Private ReadOnly IsoDateTime As New Regex("^\d{4}-\d{2}-\d{2}[T ]\d{2}:\d{2}:\d{2}(\.\d{1,7})?$")
 
     Public Function QuoteName(name As String) As String
         Return """" & name.Replace("""", """""") & """"
@@ -753,7 +753,7 @@ Public Module SqlText
         End If
         Dim restSql = ToSqlite(rest, db, 0)
         If restSql <> "" Then sb.Append(" ").Append(restSql)
-        If Not identity AndAlso Not collate AndAlso TypeInfo(typeText).Kind = ColKind.Text Then sb.Append(" COLLATE NOCASE")
+        If Not identity AndAlso Not collate AndAlso (TypeInfo(typeText).Kind = ColKind.Text OrElse TypeInfo(typeText).Kind = ColKind.Guid) Then sb.Append(" COLLATE NOCASE")
         Return sb.ToString()
     End Function
 #End Region
