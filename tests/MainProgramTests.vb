@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Net.Sockets
 Imports Pelvera.PELMEDOR
 Imports Xunit
 
@@ -6,10 +7,14 @@ Imports Xunit
 ''' The start of the main program (001, SharePointFarmReporter.exe) through its own steps, in the
 ''' order My.MyApplication and MainForm2 run them: configuration, the evaluation check (licensing
 ''' stand-in), the splash, the application files, the data folders, then the server settings and
-''' the application database on the SQL Server stand-in.
+''' the application database on the SQL Server stand-in (bin/SqlServerStandIn.exe, started here
+''' when it is not yet listening; login SPFR_SQL_USER/SPFR_SQL_PASSWORD, default spfr/spfr).
 ''' </summary>
 Public Class MainProgramTests
     Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-001-tests")
+    Private Shared ReadOnly SqlUser As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_USER"), "spfr")
+    Private Shared ReadOnly SqlPassword As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_PASSWORD"), "spfr")
+    Private Shared ReadOnly SqlPort As Integer = CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
 
     <Fact>
     Public Sub StartCreatesFilesAndApplicationDatabase()
@@ -37,9 +42,8 @@ Public Class MainProgramTests
         ' MainForm2.Load: the data folders, then the server settings as the first start asks for them.
         AppMessages.AppRuntimeHelpers.InitializeApplication()
         Assert.True(Directory.Exists(Path.Combine(Common.CommonAppDataPath, "SharePoint Farm Reporter Settings")))
-        SqlServerStandIn.Start(Root)
-        Dim port As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433")
-        Assert.True(AboutDialogs.ServerSettingsForm.SaveSettings("127.0.0.1" & If(port = "1433", "", "," & port), "SQL Authentication", SqlServerStandIn.User, SqlServerStandIn.Password))
+        StartSqlServerStandIn()
+        Assert.True(AboutDialogs.ServerSettingsForm.SaveSettings("127.0.0.1" & If(SqlPort = 1433, "", "," & SqlPort), "SQL Authentication", SqlUser, SqlPassword))
 
         Assert.True(Data.DoesDatabaseExists(Common.AppDatabaseName, False, ""))
         Using connection = Data.OpenConnection(Common.AppDatabaseName, False, "", "MainProgramTests")
@@ -48,4 +52,29 @@ Public Class MainProgramTests
             Next
         End Using
     End Sub
+
+    ''' <summary>Starts bin/SqlServerStandIn.exe unless the port already answers.</summary>
+    Private Shared Sub StartSqlServerStandIn()
+        If IsListening() Then Return
+        Dim exe As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(MainProgramTests).Assembly.CodeBase).LocalPath), "SqlServerStandIn.exe")
+        Dim start As New ProcessStartInfo("mono", """" & exe & """") With {.UseShellExecute = False}
+        start.EnvironmentVariables("SPFR_SQL_DATA") = Path.Combine(Root, "sqldata")
+        Process.Start(start)
+        For attempt As Integer = 1 To 50
+            If IsListening() Then Return
+            Threading.Thread.Sleep(200)
+        Next
+        Assert.True(False, "SQL Server stand-in did not start")
+    End Sub
+
+    Private Shared Function IsListening() As Boolean
+        Try
+            Using client As New TcpClient()
+                client.Connect("127.0.0.1", SqlPort)
+                Return True
+            End Using
+        Catch ex As SocketException
+            Return False
+        End Try
+    End Function
 End Class

@@ -8,7 +8,8 @@ Public Class ReportEngineTests
     Private Shared ReadOnly Root As String = IO.Path.Combine(IO.Path.GetTempPath(), "spfr-engine-tests")
     Private Shared ReadOnly SqlUser As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_USER"), "spfr")
     Private Shared ReadOnly SqlPassword As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_PASSWORD"), "spfr")
-    Private Const TestDatabase As String = "SharePointFarmReporterData-TestsEngine"
+    ' The application database: the usage reports keep their work tables there.
+    Private Shared ReadOnly TestDatabase As String = Pelvera.PELMEDOR.Common.AppDatabaseName
 
     Public Sub New()
         Dim bin As String = IO.Path.GetDirectoryName(New Uri(GetType(ReportEngineTests).Assembly.CodeBase).LocalPath)
@@ -67,8 +68,25 @@ Public Class ReportEngineTests
 
     <Xunit.Fact>
     Public Sub UsageReportReadsTheIisLogFolders()
-        ' One W3C log under <folder>\W3SVC1 (the web application's IIS instance), and the folder
-        ' named in IISLogFilesDirectory.xml as the settings page saves it.
+        UseIisLog()
+        Dim rows As DataTable = Generate("WEBAPPLICATION", 2, "http://localhost", "Page Visits")
+        Dim pages As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Page URL")) & "|" & CStr(r("User"))).ToArray()
+        Assert(pages.Length = 1 AndAlso pages(0) = "/SitePages/Home.aspx|CONTOSO\alice", String.Join(",", pages))
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub MonthlyUsageReportCountsTheVisitors()
+        UseIisLog()
+        Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Site Visitors - Monthly Usage")
+        Dim users As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) If(IsDBNull(r("UserName")), "", CStr(r("UserName")))).ToArray()
+        Assert(users.Contains("CONTOSO\alice"), String.Join(",", users))
+    End Sub
+
+    ''' <summary>
+    ''' One W3C log under the folder's W3SVC1 (the web application's IIS instance), and the folder
+    ''' named in IISLogFilesDirectory.xml as the settings page saves it.
+    ''' </summary>
+    Private Shared Sub UseIisLog()
         Dim folder As String = IO.Path.Combine(Root, "iislogs")
         IO.Directory.CreateDirectory(IO.Path.Combine(folder, "W3SVC1"))
         IO.File.WriteAllLines(IO.Path.Combine(folder, "W3SVC1", "u_ex261210.log"), {
@@ -85,9 +103,6 @@ Public Class ReportEngineTests
         settings.WriteXml(IO.Path.Combine(Pelvera.PELMEDOR.Common.CommonAppDataPath, "SharePoint Farm Reporter Settings", "IISLogFilesDirectory.xml"))
         Pelvera.PELMEDOR.Common.ReportDaysOptionSelected = True
         Pelvera.PELMEDOR.Common.ReportDays = 30
-        Dim rows As DataTable = Generate("WEBAPPLICATION", 2, "http://localhost", "Page Visits")
-        Dim pages As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Page URL")) & "|" & CStr(r("User"))).ToArray()
-        Assert(pages.Length = 1 AndAlso pages(0) = "/SitePages/Home.aspx|CONTOSO\alice", String.Join(",", pages))
     End Sub
 
     ''' <summary>
@@ -95,6 +110,9 @@ Public Class ReportEngineTests
     ''' the task runner does, and returns the table's rows.
     ''' </summary>
     Private Shared Function Generate(ByVal category As String, ByVal scope As Integer, ByVal url As String, ByVal reportName As String, Optional ByVal user As String = "", Optional ByVal period As String = "Last N Days", Optional ByVal fromDate As String = "", Optional ByVal toDate As String = "") As DataTable
+        ' The report chosen in the wizard or the task, as the callers set it before collecting.
+        Pelvera.PELMEDOR.Common.GReportName = reportName
+        Pelvera.PELMEDOR.Common.GReportURL = url
         Dim table As String = CStr(Pelvera.PELMEDOR.DataTableOperations.GetTableName(category, reportName))
         Dim cn As SqlClient.SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(TestDatabase)
         Try

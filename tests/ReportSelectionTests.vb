@@ -1,0 +1,132 @@
+Imports System.IO
+Imports Pelvera.PELMEDOR
+Imports ReportSelection
+Imports WizardTypes
+Imports Xunit
+
+''' <summary>
+''' The report wizards of 009 driven through their own pages against the SharePoint stand-in's
+''' sample farm: the Quick Reports wizard's choice as the report windows read it, and a task saved
+''' by the task wizard.
+''' </summary>
+Public Class ReportSelectionTests
+    Implements IDisposable
+
+    Private ReadOnly _appData As String = Path.Combine(Path.GetTempPath(), "spfr-reportselection-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(_appData)
+        Common.CommonAppDataPath = _appData
+        Dim bin As String = Path.GetDirectoryName(GetType(ReportSelectionTests).Assembly.Location)
+        If Environment.GetEnvironmentVariable("SPFR_FARM_FILE") Is Nothing Then
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", Path.Combine(bin, "SampleFarm.xml"))
+        End If
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Directory.Delete(_appData, True)
+        Catch
+        End Try
+    End Sub
+
+    Private Shared Function Find(Of T As Control)(ByVal parent As Control, ByVal name As String) As T
+        Return CType(parent.Controls.Find(name, True)(0), T)
+    End Function
+
+    Private Shared Function FindNode(ByVal nodes As TreeNodeCollection, ByVal text As String) As TreeNode
+        For Each node As TreeNode In nodes
+            If node.Text = text Then Return node
+            Dim inner As TreeNode = FindNode(node.Nodes, text)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    <Fact>
+    Public Sub QuickReportsWizardGivesTheChosenReportScopeAndUrl()
+        Const siteUrl As String = "http://localhost/hr"
+        Using wizard As New ReportWizardForm()
+            wizard.Show()
+            Dim tree As TreeView = Find(Of TreeView)(wizard.ReportPage, "Tvw_Reports")
+            tree.SelectedNode = FindNode(tree.Nodes, "Site Summary")
+            wizard.ReportPage.MoveTo(MoveDirection.Forward)
+            Dim scopePage As ReportPageBase = wizard.ReportPage.GetCurrentPage()
+            Assert.IsType(Of SiteAreaScopeUrlPage)(scopePage)
+            Find(Of RadioButton)(scopePage, "optConnectedSiteOnly").Checked = True
+            Find(Of ComboBox)(scopePage, "cmbSiteURL").Text = siteUrl
+            Find(Of Button)(wizard, "Finish_Button").PerformClick()
+
+            Assert.Equal(DialogResult.OK, wizard.DialogResult)
+            Dim chosen As TreeNodeData = CType(wizard.SelectedOptions().Clone(), TreeNodeData)
+            Assert.Equal("Site Summary", chosen.GetReportName())
+            Assert.Equal("SITE", chosen.GetReportCategory())
+            Assert.Equal(3, chosen.GetReportLevel())
+            Assert.Equal(siteUrl, chosen.ReportUrl())
+            Assert.Equal("Site Summary", Common.GReportName)
+            Assert.Equal(siteUrl, Common.GReportURL)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The task's report grid as the window hosting the task wizard keeps it: one column per value
+    ''' the wizard's pages and DatabaseManager read and write, the report name first.
+    ''' </summary>
+    Private Shared Function NewTaskGrid() As DataGridView
+        Dim grid As New DataGridView With {.AllowUserToAddRows = False}
+        For Each name As String In {"ReportName", "Scope", "URL", "ListTemplate", "GroupBy", "CollectDataFor", "Days", "Criteria",
+                                    "Metadata Settings", "Name", "Accounts", "StartDate", "EndDate", "DeliveryOption", "ExportPath",
+                                    "ExportFormat", "Deliver report on no record", "PublishPath", "PublishFormat", "PublishOption",
+                                    "FileSettings", "FileNameMask", "HeaderNameMasks", "SMTPServerName", "EmailSenderAddress",
+                                    "EmailOutboundAddress", "EmailSubject", "EmailBodyText", "EmailAttachmentFormat", "ZipStatus"}
+            grid.Columns.Add(name, name)
+        Next
+        Return grid
+    End Function
+
+    <Fact>
+    Public Sub TaskWizardSavesTheTaskAndSchedulesIt()
+        Dim jobs As String = Path.Combine(_appData, "jobs")
+        Environment.SetEnvironmentVariable("SPFR_SCHEDULER_DIR", jobs)
+        Dim exports As String = Path.Combine(_appData, "exports")
+        Directory.CreateDirectory(exports)
+        Using host As New Form()
+            Dim wizard As New PageContainer(NewTaskGrid(), False, False) With {.Dock = DockStyle.Fill}
+            host.Controls.Add(wizard)
+            host.Show()
+            wizard.Start()
+
+            Dim tree As TreeView = Find(Of TreeView)(wizard.CurrentPage, "tvwReports")
+            tree.SelectedNode = FindNode(tree.Nodes, "Site Summary")
+            Assert.True(wizard.MoveTo(MoveDirection.Forward))
+
+            Assert.IsType(Of ScopeAndUrlPage)(wizard.CurrentPage)
+            Find(Of RadioButton)(wizard.CurrentPage, "optConnectedSiteOnly").Checked = True
+            Find(Of ComboBox)(wizard.CurrentPage, "cmbSiteURL").Text = "http://localhost/hr"
+            Assert.True(wizard.MoveTo(MoveDirection.Forward))
+
+            Assert.IsType(Of CriteriaPage)(wizard.CurrentPage)
+            Assert.True(wizard.MoveTo(MoveDirection.Forward))
+
+            Find(Of CheckBox)(wizard.CurrentPage, "chkExport").Checked = True
+            Find(Of TextBox)(wizard.CurrentPage, "txtExportPath").Text = exports
+            Find(Of ComboBox)(wizard.CurrentPage, "cmbExportFileType").SelectedIndex = 2
+            Assert.True(wizard.MoveTo(MoveDirection.Forward))
+
+            Find(Of TextBox)(wizard.CurrentPage, "TaskNameBox").Text = "Weekly HR"
+            Find(Of CheckBox)(wizard.CurrentPage, "ScheduleCheckBox").Checked = True
+            Assert.True(wizard.MoveTo(MoveDirection.Forward))
+            Assert.True(CType(wizard.CurrentPage, ReportStatusPage).Saved)
+        End Using
+
+        Dim settings As String = _appData & "\SharePoint Farm Reporter Settings\"
+        Assert.Contains("Weekly HR", File.ReadAllText(settings & "TaskProperties.xml"))
+        Dim reports As String = File.ReadAllText(settings & "ReportSettings.xml")
+        Assert.Contains("Site Summary", reports)
+        Assert.Contains("http://localhost/hr", reports)
+        Assert.Contains(exports, File.ReadAllText(settings & "ReportExportSettings.xml"))
+        Dim job As String = File.ReadAllText(Path.Combine(jobs, "Weekly HR.job"))
+        Assert.Contains("SharePointFarmReporterTaskRunner.exe", job)
+        Assert.Contains("Weekly HR", job)
+    End Sub
+End Class
