@@ -17,9 +17,8 @@ Public Class ReportSelectionTests
     Public Sub New()
         Directory.CreateDirectory(_appData)
         Common.CommonAppDataPath = _appData
-        Dim bin As String = Path.GetDirectoryName(GetType(ReportSelectionTests).Assembly.Location)
         If Environment.GetEnvironmentVariable("SPFR_FARM_FILE") Is Nothing Then
-            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", Path.Combine(bin, "SampleFarm.xml"))
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SampleFarm.xml"))
         End If
     End Sub
 

@@ -1222,6 +1222,8 @@ Partial Public Class ScopeAndUrlPage
     '''     Updates the visible grid columns when rows are removed.
     ''' </summary>
     Private Sub ScopeAndUrlGrid_RowsRemoved(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewRowsRemovedEventArgs) Handles ScopeAndUrlGrid.RowsRemoved
+        ' Closing the page empties the grid after its columns are gone; there is nothing to show then.
+        If Disposing Then Exit Sub
         If ScopeAndUrlGrid.Rows.Count > 0 Then
             ScopeAndUrlGrid.Columns("ScopeColumn").Visible = True
             ScopeAndUrlGrid.Columns("URL").Visible = True
