@@ -13,6 +13,8 @@ Public Class ReportSelectionTests
     Implements IDisposable
 
     Private ReadOnly _appData As String = Path.Combine(Path.GetTempPath(), "spfr-reportselection-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _previousAppData As String = Common.CommonAppDataPath
+    Private ReadOnly _previousJobs As String = Environment.GetEnvironmentVariable("SPFR_SCHEDULER_DIR")
 
     Public Sub New()
         Directory.CreateDirectory(_appData)
@@ -23,6 +25,8 @@ Public Class ReportSelectionTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Common.CommonAppDataPath = _previousAppData
+        Environment.SetEnvironmentVariable("SPFR_SCHEDULER_DIR", _previousJobs)
         Try
             Directory.Delete(_appData, True)
         Catch

@@ -448,7 +448,7 @@ CommonErrHandler:
         End Set
     End Property
 
-    Private Sub GoButton_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub GoButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles GoButton.Click
 
         Dim varReportData As IPermissionReporter
 

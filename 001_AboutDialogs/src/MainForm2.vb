@@ -2006,7 +2006,7 @@ L0:
             System.Windows.Forms.Application.DoEvents()
             ' Report levels are matched in both upper and mixed case. The active child is
             ' closed unless it is the task manager, which stays open next to the new report.
-            If _wizardSelectedReports.GetReportLevel() = "WEBAPPLICATION" Or _wizardSelectedReports.GetReportLevel() = "Web Application" Then
+            If _wizardSelectedReports.GetReportCategory() = "WEBAPPLICATION" Or _wizardSelectedReports.GetReportCategory() = "Web Application" Then
 
                 If ActiveMdiChild IsNot Nothing Then
                     If UCase(Trim(ActiveMdiChild.Name)) <> "PRTASKMANAGER" Then
@@ -2020,7 +2020,7 @@ L0:
                 _webAppForm.MdiParent = Me
                 'Showing webApplication Form
                 _webAppForm.Show()
-            ElseIf _wizardSelectedReports.GetReportLevel() = "SITE" Or _wizardSelectedReports.GetReportLevel() = "Site" Then
+            ElseIf _wizardSelectedReports.GetReportCategory() = "SITE" Or _wizardSelectedReports.GetReportCategory() = "Site" Then
 
                 If ActiveMdiChild IsNot Nothing Then
                     If UCase(Trim(ActiveMdiChild.Name)) <> "PRTASKMANAGER" Then
@@ -2040,7 +2040,7 @@ L0:
                 'showing the site form
                 _siteForm.Show()
 
-            ElseIf _wizardSelectedReports.GetReportLevel() = "LIST" Or _wizardSelectedReports.GetReportLevel() = "List" Then
+            ElseIf _wizardSelectedReports.GetReportCategory() = "LIST" Or _wizardSelectedReports.GetReportCategory() = "List" Then
 
                 If ActiveMdiChild IsNot Nothing Then
                     If UCase(Trim(ActiveMdiChild.Name)) <> "PRTASKMANAGER" Then
@@ -2218,14 +2218,14 @@ L0:
             ' LoadQuickReportsWizard, other child windows, including the task manager, are
             ' left open.
             If ActiveMdiChild Is frm Then ActiveMdiChild.Close()
-            If _wizardSelectedReports.GetReportLevel() = "WEBAPPLICATION" Or _wizardSelectedReports.GetReportLevel() = "Web Application" Then
+            If _wizardSelectedReports.GetReportCategory() = "WEBAPPLICATION" Or _wizardSelectedReports.GetReportCategory() = "Web Application" Then
                 _webAppForm = New WebApplicationReportForm()
                 _webAppForm.ReportSettings = _wizardSelectedReports
                 'Setting the MdiParent to MainForm
                 _webAppForm.MdiParent = Me
                 'Showing webApplication Form
                 _webAppForm.Show()
-            ElseIf _wizardSelectedReports.GetReportLevel() = "SITE" Or _wizardSelectedReports.GetReportLevel() = "Site" Then
+            ElseIf _wizardSelectedReports.GetReportCategory() = "SITE" Or _wizardSelectedReports.GetReportCategory() = "Site" Then
 
                 'Creating Site Object
                 _siteForm = New SiteReportForm()
@@ -2239,7 +2239,7 @@ L0:
                 'showing the site form
                 _siteForm.Show()
 
-            ElseIf _wizardSelectedReports.GetReportLevel() = "LIST" Or _wizardSelectedReports.GetReportLevel() = "List" Then
+            ElseIf _wizardSelectedReports.GetReportCategory() = "LIST" Or _wizardSelectedReports.GetReportCategory() = "List" Then
 
                 'Creating List Object
                 _listForm = New ListReportForm()

@@ -130,18 +130,44 @@ Public Class PartialReportForm
 End Class
 
 ''' <summary>
-''' The custom reports window: hosts the custom report wizard (PageContainer2).
+''' The custom reports window: hosts the custom report wizard (PageContainer2), or the wizard a
+''' caller gives (the task manager's task wizard), with Back, Next and Close.
 ''' </summary>
 Public Class ProgressForm
     Inherits Form
 
+    Public ReadOnly Wizard As WizardTypes.ContainerBase
+
     Public Sub New()
-        Text = "Custom Reports"
+        Me.New("Custom Reports", New PageContainer2())
+    End Sub
+
+    Public Sub New(ByVal title As String, ByVal hostedWizard As WizardTypes.ContainerBase)
+        Text = title
         StartPosition = FormStartPosition.CenterParent
         ClientSize = New Size(760, 540)
-        Dim wizard As New PageContainer2()
-        wizard.Dock = DockStyle.Fill
-        Controls.Add(wizard)
+        Wizard = hostedWizard
+        Wizard.Dock = DockStyle.Fill
+        Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .Height = 34, .FlowDirection = FlowDirection.RightToLeft}
+        Dim closeButton As New Button With {.Text = "Close", .DialogResult = DialogResult.Cancel}
+        Dim nextButton As New Button With {.Text = "Next >", .Name = "NextButton"}
+        Dim backButton As New Button With {.Text = "< Back", .Name = "BackButton"}
+        AddHandler nextButton.Click, Sub() Wizard.MoveTo(WizardTypes.MoveDirection.Forward)
+        AddHandler backButton.Click, Sub() Wizard.MoveTo(WizardTypes.MoveDirection.Backward)
+        AddHandler Wizard.PageChanged, Sub(oldPage As WizardTypes.ReportPageBase, newPage As WizardTypes.ReportPageBase)
+                                           nextButton.Enabled = Not Wizard.IsLastPage
+                                           backButton.Enabled = Wizard.Pages.IndexOf(newPage) > 0
+                                           Text = title & " - " & newPage.Title
+                                       End Sub
+        buttons.Controls.AddRange(New Control() {closeButton, nextButton, backButton})
+        Controls.Add(Wizard)
+        Controls.Add(buttons)
+        CancelButton = closeButton
+    End Sub
+
+    Protected Overrides Sub OnShown(ByVal e As EventArgs)
+        MyBase.OnShown(e)
+        Wizard.Start()
     End Sub
 End Class
 

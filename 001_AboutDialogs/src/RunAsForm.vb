@@ -183,8 +183,8 @@ Public Class RunAsForm
             ' The RUNNOW settings file takes priority over ServerSettings.xml. If neither exists,
             ' the server name stays empty and the Designer default of Windows Authentication
             ' remains.
-            If IO.File.Exists(Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\" & AppMessages.AppRuntimeHelpers.ProductFullName & "-SharePoint Farm Reporter-RUNNOW.xml") Then
-                Dim taskFullName = Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\" & AppMessages.AppRuntimeHelpers.ProductFullName & "-SharePoint Farm Reporter-RUNNOW.xml"
+            If IO.File.Exists(Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\SharePoint Farm Reporter-" & AppMessages.AppRuntimeHelpers.ProductFullName & "-RUNNOW.xml") Then
+                Dim taskFullName = Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\SharePoint Farm Reporter-" & AppMessages.AppRuntimeHelpers.ProductFullName & "-RUNNOW.xml"
                 dbName = ""
                 documentLocation = ""
                 runNowUserName = ""

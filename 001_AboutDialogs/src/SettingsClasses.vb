@@ -63,6 +63,8 @@ Namespace Global.Pelvera.PELMEDOR.UIManagement
 
     Public Class ExportSettings
         Public IsDirty As Boolean
+        ''' <summary>SettingsDialog writes these two in this order as the Export Path and the Export
+        ''' Format of ServerSettings.xml: ExportFormat holds the folder, ReportLocation the format.</summary>
         Public ExportFormat As String = ""
         Public ReportLocation As String = ""
 
@@ -77,19 +79,19 @@ Namespace Global.Pelvera.PELMEDOR.UIManagement
 
         Public Property ExportFileType() As String
             Get
-                Return ExportFormat
+                Return ReportLocation
             End Get
             Set(ByVal value As String)
-                ExportFormat = value
+                ReportLocation = value
             End Set
         End Property
 
         Public Property ExportPath() As String
             Get
-                Return ReportLocation
+                Return ExportFormat
             End Get
             Set(ByVal value As String)
-                ReportLocation = value
+                ExportFormat = value
             End Set
         End Property
     End Class

@@ -67,7 +67,7 @@ Public Class MainForm
     ''' </summary>
     Private Sub CleanUp()
         Dim dataPath As String = ApplicationState.AppDataDirectory
-        If _uninstallInformation.IsConfigured Then
+        If _uninstallInformation.IsLoggingReady Then
             Try
                 For Each database As DataRow In Data.GetAllApplicationDatabases().Rows
                     Data.DeleteDB(CStr(database("name")))

@@ -1,0 +1,176 @@
+Imports System.IO
+Imports System.Reflection
+Imports Pelvera.PELMEDOR
+Imports ReportSelection
+Imports WizardTypes
+Imports Xunit
+
+''' <summary>
+''' Quick Reports in the main window (001): a report chosen in the wizard (009) is opened by
+''' MainForm2 (its table created, its report window shown as an MDI child), generated through the
+''' report engine (008) from the SharePoint stand-in's farm and shown in the window's grid; then the
+''' toolbar's Quick Filter, Find and Custom View work on it. The main window is the program's own
+''' default instance (My.Forms.MainForm2), which the report windows reach; its toolbar buttons are
+''' clicked, and the dialogs they open are answered as a user would.
+''' </summary>
+Public Class QuickReportsTests
+    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-quickreports-tests")
+    Private Shared ReadOnly SqlUser As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_USER"), "spfr")
+    Private Shared ReadOnly SqlPassword As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_PASSWORD"), "spfr")
+
+    Public Sub New()
+        Dim bin As String = Path.GetDirectoryName(New Uri(GetType(QuickReportsTests).Assembly.CodeBase).LocalPath)
+        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("SPFR_FARM_FILE")) Then
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", Path.Combine(bin, "SampleFarm.xml"))
+        End If
+        Common.CommonApplicationPath = Path.Combine(Root, "Pelvera", "SharePoint Farm Reporter")
+        Common.CommonAppDataPath = Path.Combine(Root, "SharePoint Farm Reporter")
+        Directory.CreateDirectory(Common.CommonApplicationPath)
+        Directory.CreateDirectory(Path.Combine(Common.CommonAppDataPath, "SharePoint Farm Reporter Settings"))
+        Common.TaskTableName = ""
+        Common.InitializeApplicationInfo()
+        UseSqlServerStandIn(bin)
+        Call New DataTableOperations().CheckAndCreateDatabaseAndCommonTables(Common.AppDatabaseName)
+    End Sub
+
+    <Fact>
+    Public Sub SiteReportIsGeneratedAndShown()
+        Dim main As Form = OpenReport("Site Summary", "optAllSites", "")
+        Dim grid As DataGridView = ReportGrid(main)
+        Dim urls As String() = ColumnValues(grid, "Web URL")
+        Assert.Contains("http://localhost/hr", urls)
+        Assert.Equal("Number of rows: " & grid.Rows.Count, StatusText(main))
+    End Sub
+
+    ' ---- helpers ----
+
+    ''' <summary>The program's main window, the default instance that the report windows reach.</summary>
+    Private Shared Function MainWindow() As Form
+        Dim myProject As Type = GetType(AboutDialogs.HelpAbout).Assembly.GetType("AboutDialogs.My.MyProject")
+        Dim forms As Object = myProject.GetProperty("Forms", BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(Nothing)
+        Dim main As Form = CType(forms.GetType().GetProperty("MainForm2", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(forms), Form)
+        If Not main.IsHandleCreated Then
+            main.WindowState = FormWindowState.Normal
+            Dim unused As IntPtr = main.Handle
+        End If
+        Return main
+    End Function
+
+    Private Shared Function Member(ByVal target As Object, ByVal name As String) As Object
+        Dim t As Type = target.GetType()
+        While t IsNot Nothing
+            Dim f As FieldInfo = t.GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.DeclaredOnly)
+            If f IsNot Nothing Then Return f.GetValue(target)
+            Dim p As PropertyInfo = t.GetProperty(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.DeclaredOnly)
+            If p IsNot Nothing Then Return p.GetValue(target)
+            t = t.BaseType
+        End While
+        Throw New MissingMemberException(target.GetType().Name, name)
+    End Function
+
+    Private Shared Function Find(Of T As Control)(ByVal parent As Control, ByVal name As String) As T
+        Return CType(parent.Controls.Find(name, True)(0), T)
+    End Function
+
+    Private Shared Function FindNode(ByVal nodes As TreeNodeCollection, ByVal text As String) As TreeNode
+        For Each node As TreeNode In nodes
+            If node.Text = text Then Return node
+            Dim inner As TreeNode = FindNode(node.Nodes, text)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Answers the next dialog of type T when it shows (while the click that opens it runs).
+    ''' </summary>
+    Private Shared Sub WhenShown(Of T As Form)(ByVal answer As Action(Of T))
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   For Each open As Form In System.Windows.Forms.Application.OpenForms
+                                       If TypeOf open Is T AndAlso open.Visible Then
+                                           timer.Stop()
+                                           answer(CType(open, T))
+                                           timer.Dispose()
+                                           Return
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Chooses a report in the Quick Reports wizard (scope option and URL) and lets the main window
+    ''' open it as it does after the wizard.
+    ''' </summary>
+    Private Shared Function OpenReport(ByVal reportName As String, ByVal scopeOption As String, ByVal url As String) As Form
+        Dim main As Form = MainWindow()
+        Dim chosen As TreeNodeData
+        Using wizard As New ReportWizardForm()
+            wizard.Show()
+            Dim tree As TreeView = Find(Of TreeView)(wizard.ReportPage, "Tvw_Reports")
+            tree.SelectedNode = FindNode(tree.Nodes, reportName)
+            wizard.ReportPage.MoveTo(MoveDirection.Forward)
+            Dim scopePage As ReportPageBase = wizard.ReportPage.GetCurrentPage()
+            Find(Of RadioButton)(scopePage, scopeOption).Checked = True
+            If url <> "" Then
+                For Each box As String In New String() {"cmbSiteURL", "cmbListURL", "cmbVirtualServer"}
+                    If scopePage.Controls.Find(box, True).Length > 0 Then Find(Of ComboBox)(scopePage, box).Text = url
+                Next
+            End If
+            Find(Of Button)(wizard, "Finish_Button").PerformClick()
+            Assert.Equal(DialogResult.OK, wizard.DialogResult)
+            chosen = CType(wizard.SelectedOptions().Clone(), TreeNodeData)
+        End Using
+        main.GetType().GetMethod("ReloadQuickReportsWizard2").Invoke(main, New Object() {main, chosen})
+        System.Windows.Forms.Application.DoEvents()
+        Return main
+    End Function
+
+    Private Shared Function ReportGrid(ByVal main As Form) As DataGridView
+        Dim child As Form = main.ActiveMdiChild
+        If child Is Nothing AndAlso main.MdiChildren.Length > 0 Then child = main.MdiChildren(0)
+        Assert.NotNull(child)
+        For Each name As String In New String() {"ServerGrid", "SiteGrid", "ListGrid"}
+            Dim f As FieldInfo = child.GetType().GetField("_" & name, BindingFlags.Instance Or BindingFlags.NonPublic)
+            If f IsNot Nothing Then Return CType(Member(child, name), DataGridView)
+        Next
+        Throw New InvalidOperationException("no report grid")
+    End Function
+
+    Private Shared Function ColumnValues(ByVal grid As DataGridView, ByVal column As String) As String()
+        Return grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) Convert.ToString(r.Cells(column).Value)).ToArray()
+    End Function
+
+    Private Shared Function StatusText(ByVal main As Form) As String
+        Return CType(Member(main, "LblQuickReportsRowCount"), ToolStripStatusLabel).Text
+    End Function
+
+    Private Shared Sub UseSqlServerStandIn(ByVal bin As String)
+        Assert.True(Common.WriteServerSettingsintoXML("", Nothing, 1, "127.0.0.1" & If(SqlPort() = 1433, "", "," & SqlPort()), "SQL Authentication", SqlUser, SqlPassword))
+        If IsListening(SqlPort()) Then Return
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(bin, "SqlServerStandIn.exe") & """") With {.UseShellExecute = False}
+        start.EnvironmentVariables("SPFR_SQL_DATA") = Path.Combine(Root, "sqldata")
+        Process.Start(start)
+        For attempt As Integer = 1 To 50
+            If IsListening(SqlPort()) Then Return
+            Threading.Thread.Sleep(200)
+        Next
+        Assert.True(False, "SQL Server stand-in did not start")
+    End Sub
+
+    Private Shared Function SqlPort() As Integer
+        Return CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
+    End Function
+
+    Private Shared Function IsListening(ByVal port As Integer) As Boolean
+        Try
+            Using client As New Net.Sockets.TcpClient()
+                client.Connect("127.0.0.1", port)
+                Return True
+            End Using
+        Catch ex As Net.Sockets.SocketException
+            Return False
+        End Try
+    End Function
+End Class

@@ -1,0 +1,243 @@
+Imports System.IO
+Imports System.Reflection
+Imports Pelvera.PELMEDOR
+Imports ReportSelection
+Imports AboutDialogs
+Imports Xunit
+
+''' <summary>
+''' The task manager and database maintenance of the main window (001): MainForm3 with the
+''' scheduler stand-in (SPFR_SCHEDULER_DIR), Run Now through RunAsForm, the task status window over
+''' TaskHistory.xml, the truncation done when the main window closes, and the table maintenance
+''' window (009 DatabaseTablesForm) against the SQL Server stand-in. Dialogs are answered as a user
+''' would, while the click that opens them runs.
+''' </summary>
+Public Class TaskManagerTests
+    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-taskmanager-tests")
+    Private Shared ReadOnly SqlUser As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_USER"), "spfr")
+    Private Shared ReadOnly SqlPassword As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_PASSWORD"), "spfr")
+    Private ReadOnly bin As String = Path.GetDirectoryName(New Uri(GetType(TaskManagerTests).Assembly.CodeBase).LocalPath)
+    Private ReadOnly settings As String
+    Private ReadOnly taskName As String = "Task" & Guid.NewGuid().ToString("N").Substring(0, 8)
+
+    Public Sub New()
+        Common.CommonApplicationPath = Path.Combine(Root, "Pelvera", "SharePoint Farm Reporter")
+        Common.CommonAppDataPath = Path.Combine(Root, "SharePoint Farm Reporter")
+        settings = Path.Combine(Common.CommonAppDataPath, "SharePoint Farm Reporter Settings")
+        Directory.CreateDirectory(Common.CommonApplicationPath)
+        Directory.CreateDirectory(settings)
+        Environment.SetEnvironmentVariable("SPFR_SCHEDULER_DIR", Path.Combine(Root, "jobs"))
+        Common.TaskTableName = ""
+        Common.InitializeApplicationInfo()
+    End Sub
+
+    ''' <summary>Saves a task as the task wizard's last page does (TaskProperties.xml).</summary>
+    Private Sub SaveTask()
+        ReportManager.LastStatusMessage = taskName
+        Assert.True(DatabaseManager.SaveTaskProperties(False))
+    End Sub
+
+    <Fact>
+    Public Sub TaskIsListedScheduledAndDeleted()
+        SaveTask()
+        Using manager As New MainForm3()
+            Assert.Contains(taskName, manager.TreeTasks.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
+            ScheduleTaskManager.CreateScheduleTask(taskName)
+            ScheduleTaskManager.RecreateWindowsTask2(taskName, False, True, "")
+            Dim job As String = Path.Combine(Root, "jobs", taskName & ".job")
+            Assert.Contains("SharePointFarmReporterTaskRunner.exe", File.ReadAllText(job))
+            Assert.Contains("""" & taskName & """ ""0""", File.ReadAllText(job))
+
+            manager.DeleteTask(taskName)
+            Assert.False(File.Exists(job))
+            Assert.DoesNotContain(taskName, manager.TreeTasks.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
+            Assert.DoesNotContain(taskName, DatabaseManager.GetTaskNames())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RunNowWritesTheRunNowSettingsAndStartsTheRunner()
+        UseSqlServerStandIn()
+        SaveTask()
+        Using manager As New MainForm3()
+            WhenShown(Of RunAsForm)(Sub(runAs)
+                                        Find(Of TextBox)(runAs, "txtSPUserName").Text = Environment.UserDomainName & "\" & Environment.UserName
+                                        Find(Of TextBox)(runAs, "txtSPPassword").Text = "secret"
+                                        Find(Of RadioButton)(runAs, "optSQLAuthentication").Checked = True
+                                        Find(Of TextBox)(runAs, "txtSQLServerName").Text = SqlServerName()
+                                        Find(Of TextBox)(runAs, "txtSQLUserName").Text = SqlUser
+                                        Find(Of TextBox)(runAs, "txtSQLPassword").Text = SqlPassword
+                                        Find(Of Button)(runAs, "cmdOK").PerformClick()
+                                    End Sub)
+            Assert.True(manager.RunNow(taskName))
+            Try
+                Dim runNow As String = File.ReadAllText(Path.Combine(settings, "SharePoint Farm Reporter-" & taskName & "-RUNNOW.xml"))
+                Assert.Contains(SqlServerName(), runNow)
+                Assert.Contains("SQL Authentication", runNow)
+                Assert.Contains("""" & taskName & """ ""1""", manager.RunNowProcess.StartInfo.Arguments)
+                Assert.EndsWith("SharePointFarmReporterTaskRunner.exe", manager.RunNowProcess.StartInfo.FileName)
+            Finally
+                If Not manager.RunNowProcess.HasExited Then manager.RunNowProcess.Kill()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TaskStatusListsTheHistoryAndRemovesARun()
+        Dim started As Date = Date.Now.AddHours(-1)
+        Dim runFolder As String = Path.Combine(settings, "TaskHistory", taskName, started.ToString("yyyy-MM-dd HH.mm.ss"))
+        Directory.CreateDirectory(runFolder)
+        Dim history As New DataTable("TaskHistory")
+        Call New DataSet().Tables.Add(history)
+        DataTableOperations.GetTasksHistoryFields(history)
+        Dim row As DataRow = history.NewRow()
+        row("Task Name") = taskName : row("Start Time") = started : row("End Time") = started.AddMinutes(2)
+        row("Report Name") = "Site Summary" : row("Task Status") = "Completed Successfully."
+        history.Rows.Add(row)
+        history.WriteXml(Path.Combine(runFolder, "TaskHistory.xml"))
+
+        Using status As New TaskStatusForm()
+            status.Show()
+            Dim grid As DataGridView = Find(Of DataGridView)(status, "TaskStatusGrid")
+            Dim listed As DataGridViewRow = grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("TaskNameColumn").Value) = taskName)
+            Assert.Equal("Completed Successfully.", listed.Cells("StatusColumn").Value)
+            Assert.Equal("00:02:00", listed.Cells("ElapsedTimeColumn").Value)
+
+            grid.ClearSelection()
+            listed.Selected = True
+            AnswerMessageBox(DialogResult.Yes)
+            CType(Find(Of ToolStrip)(status, "taskStatusToolStrip").Items("cmdRemove"), ToolStripButton).PerformClick()
+            Assert.DoesNotContain(grid.Rows.Cast(Of DataGridViewRow), Function(r) CStr(r.Cells("TaskNameColumn").Value) = taskName)
+            Assert.False(Directory.Exists(runFolder))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TablesAreListedExportedAndDeleted()
+        UseSqlServerStandIn()
+        Dim table As String = "Report" & taskName
+        CreateTable(table)
+        Using tables As New DatabaseTablesForm()
+            tables.Show()
+            Dim grid As DataGridView = Find(Of DataGridView)(tables, "TablesGridview")
+            Dim listed As DataGridViewRow = grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("Name").Value) = table)
+            listed.Cells("Checkbox").Value = True
+
+            Dim exports As String = Path.Combine(Root, "exports-" & taskName)
+            Directory.CreateDirectory(exports)
+            tables.ExportCheckedTables(exports)
+            Assert.Contains("http://localhost/hr", File.ReadAllText(Path.Combine(exports, table & ".CSV")))
+
+            tables.DeleteCheckedTables()
+            Assert.DoesNotContain(grid.Rows.Cast(Of DataGridViewRow), Function(r) CStr(r.Cells("Name").Value) = table)
+        End Using
+        Using connection = Data.OpenConnection(Common.AppDatabaseName, False, "", "TaskManagerTests")
+            Assert.False(Data.DoesTableExistsInDatabase(connection, table, "TaskManagerTests"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClosingTheMainWindowTruncatesAndRecordsTheDate()
+        UseSqlServerStandIn()
+        Dim table As String = "WizardReport" & taskName
+        CreateTable(table)
+        Assert.True(Common.WriteServerSettingsintoXML("", Nothing, 4, "", "", "", "", daysSinceDatabaseLastTruncation:=2, LastTruncationDate:=Date.Today.AddDays(-3)))
+        Dim main As New MainForm2()
+        main.GetType().GetField("_createdWORTableName", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(main, table)
+        Assert.True(main.DoMainformClosingFunctions())
+
+        Dim lastTruncation As Date = #1/1/1111#
+        Common.GetServerSettingsfromXML("", "", "", "", "", "", "", "", "", "", "", 2, lastTruncation, False, "", "", "", "", "")
+        Assert.Equal(Date.Today, lastTruncation.Date)
+        Using connection = Data.OpenConnection(Common.AppDatabaseName, False, "", "TaskManagerTests")
+            Assert.False(Data.DoesTableExistsInDatabase(connection, table, "TaskManagerTests"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CustomReportsWizardStartsAtTheReportSelection()
+        Using customReports As New ProgressForm()
+            customReports.Show()
+            Assert.IsType(Of PageContainer2)(customReports.Wizard)
+            Assert.IsType(Of ReportSelectionPage)(customReports.Wizard.CurrentPage)
+        End Using
+    End Sub
+
+    ' ---- helpers ----
+
+    Private Shared Function Find(Of T As Control)(ByVal parent As Control, ByVal name As String) As T
+        Return CType(parent.Controls.Find(name, True)(0), T)
+    End Function
+
+    ''' <summary>Answers the next dialog of type T when it shows (while the click that opens it runs).</summary>
+    Private Shared Sub WhenShown(Of T As Form)(ByVal answer As Action(Of T))
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   For Each open As Form In System.Windows.Forms.Application.OpenForms
+                                       If TypeOf open Is T AndAlso open.Visible Then
+                                           timer.Stop()
+                                           answer(CType(open, T))
+                                           timer.Dispose()
+                                           Return
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+    End Sub
+
+    ''' <summary>Answers the next message box.</summary>
+    Private Shared Sub AnswerMessageBox(ByVal result As DialogResult)
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   For Each open As Form In System.Windows.Forms.Application.OpenForms
+                                       If open.GetType().Name = "MessageBoxForm" AndAlso open.Visible Then
+                                           timer.Stop()
+                                           open.DialogResult = result
+                                           timer.Dispose()
+                                           Return
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+    End Sub
+
+    Private Shared Sub CreateTable(ByVal table As String)
+        Call New DataTableOperations().CheckAndCreateDatabaseAndCommonTables(Common.AppDatabaseName)
+        Using connection = Data.OpenConnection(Common.AppDatabaseName, False, "", "TaskManagerTests")
+            Data.ExecuteQuery("CREATE TABLE [" & table & "] ([Web URL] nvarchar(200))", connection, "TaskManagerTests")
+            Data.ExecuteQuery("INSERT INTO [" & table & "] ([Web URL]) VALUES ('http://localhost/hr')", connection, "TaskManagerTests")
+        End Using
+    End Sub
+
+    Private Shared Function SqlServerName() As String
+        Return "127.0.0.1" & If(SqlPort() = 1433, "", "," & SqlPort())
+    End Function
+
+    Private Sub UseSqlServerStandIn()
+        Assert.True(Common.WriteServerSettingsintoXML("", Nothing, 1, SqlServerName(), "SQL Authentication", SqlUser, SqlPassword))
+        If IsListening(SqlPort()) Then Return
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(bin, "SqlServerStandIn.exe") & """") With {.UseShellExecute = False}
+        start.EnvironmentVariables("SPFR_SQL_DATA") = Path.Combine(Root, "sqldata")
+        Process.Start(start)
+        For attempt As Integer = 1 To 50
+            If IsListening(SqlPort()) Then Return
+            Threading.Thread.Sleep(200)
+        Next
+        Assert.True(False, "SQL Server stand-in did not start")
+    End Sub
+
+    Private Shared Function SqlPort() As Integer
+        Return CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
+    End Function
+
+    Private Shared Function IsListening(ByVal port As Integer) As Boolean
+        Try
+            Using client As New Net.Sockets.TcpClient()
+                client.Connect("127.0.0.1", port)
+                Return True
+            End Using
+        Catch ex As Net.Sockets.SocketException
+            Return False
+        End Try
+    End Function
+End Class
