@@ -144,7 +144,7 @@ Public Class ProgressForm
 
     Public Sub New(ByVal title As String, ByVal hostedWizard As WizardTypes.ContainerBase)
         Text = title
-        StartPosition = FormStartPosition.CenterParent
+        StartPosition = FormStartPosition.CenterScreen
         ClientSize = New Size(760, 540)
         Wizard = hostedWizard
         Wizard.Dock = DockStyle.Fill
@@ -226,6 +226,14 @@ Public Class SettingsView
                 AddView(New ExportSettingsView(viewName, CType(settings, ExportSettings)))
             Case "Publish Settings"
                 AddView(New PublishSettingsView(viewName, CType(settings, PublishSettings)))
+            Case "SQL Server Settings"
+                AddView(New SqlServerSettingsView(viewName, CType(settings, SqlServerSettings)))
+            Case "Directory Server Settings"
+                AddView(New DirectoryServerSettingsView(viewName, CType(settings, DirectoryServerSettings)))
+            Case "Email Settings"
+                AddView(New EmailServerSettingsView(viewName, CType(settings, EmailSettings)))
+            Case "Profile Manager"
+                AddView(New ProfileManagerView(viewName, CType(settings, ProfileManagerSettings)))
         End Select
     End Sub
 End Class

@@ -23,6 +23,8 @@ Namespace Global.Pelvera.PELMEDOR.UIManagement
 
     Public Class DirectoryServerSettings
         Public IsDirty As Boolean
+        ''' <summary>SettingsDialog writes these four in this order as the directory server name,
+        ''' the connect option, the profile name and its password.</summary>
         Public Protocol As String = ""
         Public Server As String = ""
         Public UserName As String = ""
