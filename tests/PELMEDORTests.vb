@@ -55,11 +55,13 @@ Public Class PELMEDORTests
         Dim file As String = Path.Combine(Root, "ServerSettings-roundtrip.xml")
         IO.File.Delete(file)
         Dim truncated As New Date(2026, 1, 2, 3, 4, 5)
-        Assert.True(Common.WriteServerSettingsintoXML(file, Nothing, 1, "127.0.0.1", "SQL Authentication", SqlUser, SqlPassword, "/tmp/exports", "CSV", "127.0.0.1", "Specific user account", "cn=admin", "", 5, truncated, True, "smtp.local", "sender@example.com", "http://farm/Shared Documents", "XLSX", "Overwrite"))
+        ' A directory account that no stored profile holds, so its password reads back empty.
+        Dim directoryUser As String = "cn=" & Guid.NewGuid().ToString("N")
+        Assert.True(Common.WriteServerSettingsintoXML(file, Nothing, 1, "127.0.0.1", "SQL Authentication", SqlUser, SqlPassword, "/tmp/exports", "CSV", "127.0.0.1", "Specific user account", directoryUser, "", 5, truncated, True, "smtp.local", "sender@example.com", "http://farm/Shared Documents", "XLSX", "Overwrite"))
         Dim v As String() = Enumerable.Repeat("", 15).ToArray()
         Dim days As Integer, lastTruncation As Date, disabled As Boolean
         Assert.True(Common.GetServerSettingsfromXML(file, v(0), v(1), v(2), v(3), v(4), v(5), v(6), v(7), v(8), v(9), days, lastTruncation, disabled, v(10), v(11), v(12), v(13), v(14)))
-        Assert.Equal(New String() {"127.0.0.1", "SQL Authentication", SqlUser, SqlPassword, "/tmp/exports", "CSV", "127.0.0.1", "Specific user account", "cn=admin", "", "smtp.local", "sender@example.com", "http://farm/Shared Documents", "XLSX", "Overwrite"}, v)
+        Assert.Equal(New String() {"127.0.0.1", "SQL Authentication", SqlUser, SqlPassword, "/tmp/exports", "CSV", "127.0.0.1", "Specific user account", directoryUser, "", "smtp.local", "sender@example.com", "http://farm/Shared Documents", "XLSX", "Overwrite"}, v)
         Assert.Equal(5, days)
         Assert.Equal(truncated, lastTruncation)
         Assert.True(disabled)

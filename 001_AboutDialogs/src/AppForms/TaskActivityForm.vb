@@ -149,8 +149,9 @@ Partial Public Class TaskActivityForm
             GridDisplayFunctions2.LockWindowUpdate(Handle.ToInt32)
 
             ' The shared task name must be set before the fills below, which build file paths and
-            ' filters from it.
-            TaskNameBox.Text = AppRuntimeHelpers.TaskName
+            ' filters from it. The task status list names the chosen task in TaskNameCollection.
+            TaskNameBox.Text = AppRuntimeHelpers.TaskNameCollection
+            AppRuntimeHelpers.TaskName = TaskNameBox.Text
 
             'update history event time details
             SetTimeInfo(currentState.StartTime, currentState.EndTime)
