@@ -33,13 +33,86 @@ Public Class QuickReportsTests
         Call New DataTableOperations().CheckAndCreateDatabaseAndCommonTables(Common.AppDatabaseName)
     End Sub
 
-    <Fact>
-    Public Sub SiteReportIsGeneratedAndShown()
-        Dim main As Form = OpenReport("Site Summary", "optAllSites", "")
+    <Theory>
+    <InlineData("Site Collection Summary", "optAllWebApplications", "", "Site Collection URL", "http://localhost")>
+    <InlineData("Site Summary", "optConnectedandSubSites", "http://localhost", "Web URL", "http://localhost/hr")>
+    <InlineData("List Summary", "optAllListsinConnectedandSubSites", "http://localhost", "List Name", "Announcements")>
+    Public Sub ReportOfEachCategoryIsGeneratedAndShown(ByVal report As String, ByVal scopeOption As String, ByVal url As String, ByVal column As String, ByVal expected As String)
+        Dim main As Form = OpenReport(report, scopeOption, url)
         Dim grid As DataGridView = ReportGrid(main)
-        Dim urls As String() = ColumnValues(grid, "Web URL")
-        Assert.Contains("http://localhost/hr", urls)
+        Console.WriteLine("DEBUG " & report & ": " & main.ActiveMdiChild.Text & " cols=" & String.Join("|", grid.Columns.Cast(Of DataGridViewColumn).Select(Function(c) c.Name)) & " rows=" & grid.RowCount & " status=" & StatusText(main))
+        Assert.Contains(expected, ColumnValues(grid, column))
         Assert.Equal("Number of rows: " & grid.Rows.Count, StatusText(main))
+        ' The toolbar's actions on the open report are enabled.
+        For Each button As String In New String() {"FilterButton", "FindButton", "CustomizeButton", "RefreshButton"}
+            Assert.True(CType(Member(main, button), ToolStripItem).Enabled, button)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ModifyAndGoRegenerateTheListReport()
+        Dim main As Form = OpenReport("List Summary", "optAllListsinConnectedandSubSites", "http://localhost")
+        Dim listForm As Form = main.ActiveMdiChild
+        Console.WriteLine("DEBUG list " & listForm.Text & " rows=" & ReportGrid(main).RowCount & " cols=" & ReportGrid(main).ColumnCount)
+        ' Go collects the report again into the same window.
+        Dim grid As DataGridView = ReportGrid(main)
+        grid.DataSource = Nothing
+        Console.WriteLine("DEBUG log " & Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.ErrorLogPath & " | " & Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.ErrorLogFile)
+        CType(Member(listForm, "GoButton"), Button).PerformClick()
+        Assert.Contains("Announcements", ColumnValues(ReportGrid(main), "List Name"))
+        ' Modify reopens the wizard; another report opens in a new window through the main window.
+        WhenShown(Of ReportWizardForm)(Sub(wizard) ChooseReport(wizard, "List Columns", "optAllListsinConnectedandSubSites", "http://localhost"))
+        CType(Member(listForm, "ModifyButton"), Button).PerformClick()
+        WaitFor(Function() main.ActiveMdiChild IsNot listForm AndAlso ReportGrid(main).RowCount > 0)
+        Console.WriteLine("DEBUG modify: " & main.ActiveMdiChild.Text & " rows=" & ReportGrid(main).RowCount)
+        Assert.Contains("List Columns", main.ActiveMdiChild.Text)
+        Assert.Contains("Announcements", ColumnValues(ReportGrid(main), "List Name"))
+    End Sub
+
+    <Fact>
+    Public Sub QuickFilterFindAndCustomViewWorkOnTheOpenReport()
+        Dim main As Form = OpenReport("Site Summary", "optConnectedandSubSites", "http://localhost")
+        ' Quick Filter: Web URL = http://localhost/hr leaves that row only.
+        WhenShown(Of Form)(
+            Sub(filter)
+                Find(Of ComboBox)(filter, "cmbFieldName").Text = "Web URL"
+                Find(Of ComboBox)(filter, "cmbOperator").Text = "="
+                Find(Of TextBox)(filter, "txtFilter").Text = "http://localhost/hr"
+                Find(Of Button)(filter, "cmdOK").PerformClick()
+            End Sub, "QuickFilterForm")
+        Click(main, "FilterButton")
+        Dim grid As DataGridView = ReportGrid(main)
+        Console.WriteLine("DEBUG filter rows=" & grid.RowCount & " " & String.Join(",", ColumnValues(grid, "Web URL")))
+        Assert.Equal(New String() {"http://localhost/hr"}, ColumnValues(grid, "Web URL"))
+        Assert.Equal("Number of rows: 1", StatusText(main))
+
+        ' Find highlights the matching cells.
+        WhenShown(Of AboutDialogs.FindDialog)(
+            Sub(dialog)
+                dialog.FindTextBox.Text = "*localhost/hr*"
+                dialog.DialogResult = DialogResult.OK
+            End Sub)
+        CloseMessageBoxes()
+        Click(main, "FindButton")
+        Dim highlighted As Integer = grid.Rows.Cast(Of DataGridViewRow).Sum(Function(r) r.Cells.Cast(Of DataGridViewCell).Count(Function(c) c.Style.BackColor = Color.LightYellow))
+        Assert.True(highlighted >= 1, "no cell highlighted")
+
+        ' Custom View: only the checked columns stay.
+        WhenShown(Of AboutDialogs.CustomViewForm)(
+            Sub(view)
+                Dim tree As TreeView = Find(Of TreeView)(view, "FieldsTreeView")
+                Console.WriteLine("DEBUG fields " & tree.Nodes.Count)
+                For Each node As TreeNode In tree.Nodes
+                    node.Checked = node.Text = "Web URL" OrElse node.Text = "Title"
+                Next
+                Find(Of Button)(view, "cmdOK").PerformClick()
+            End Sub)
+        Click(main, "CustomizeButton")
+        grid = ReportGrid(main)
+        Dim shown As String() = grid.Columns.Cast(Of DataGridViewColumn).Where(Function(c) c.Visible).Select(Function(c) c.Name).ToArray()
+        Console.WriteLine("DEBUG custom " & String.Join("|", shown))
+        Assert.Contains("Web URL", shown)
+        Assert.DoesNotContain("Web Application", shown)
     End Sub
 
     ' ---- helpers ----
@@ -84,11 +157,11 @@ Public Class QuickReportsTests
     ''' <summary>
     ''' Answers the next dialog of type T when it shows (while the click that opens it runs).
     ''' </summary>
-    Private Shared Sub WhenShown(Of T As Form)(ByVal answer As Action(Of T))
+    Private Shared Sub WhenShown(Of T As Form)(ByVal answer As Action(Of T), Optional ByVal typeName As String = Nothing)
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick, Sub()
                                    For Each open As Form In System.Windows.Forms.Application.OpenForms
-                                       If TypeOf open Is T AndAlso open.Visible Then
+                                       If TypeOf open Is T AndAlso open.Visible AndAlso (typeName Is Nothing OrElse open.GetType().Name = typeName) Then
                                            timer.Stop()
                                            answer(CType(open, T))
                                            timer.Dispose()
@@ -105,32 +178,64 @@ Public Class QuickReportsTests
     ''' </summary>
     Private Shared Function OpenReport(ByVal reportName As String, ByVal scopeOption As String, ByVal url As String) As Form
         Dim main As Form = MainWindow()
-        Dim chosen As TreeNodeData
-        Using wizard As New ReportWizardForm()
-            wizard.Show()
-            Dim tree As TreeView = Find(Of TreeView)(wizard.ReportPage, "Tvw_Reports")
-            tree.SelectedNode = FindNode(tree.Nodes, reportName)
-            wizard.ReportPage.MoveTo(MoveDirection.Forward)
-            Dim scopePage As ReportPageBase = wizard.ReportPage.GetCurrentPage()
-            Find(Of RadioButton)(scopePage, scopeOption).Checked = True
-            If url <> "" Then
-                For Each box As String In New String() {"cmbSiteURL", "cmbListURL", "cmbVirtualServer"}
-                    If scopePage.Controls.Find(box, True).Length > 0 Then Find(Of ComboBox)(scopePage, box).Text = url
-                Next
-            End If
-            Find(Of Button)(wizard, "Finish_Button").PerformClick()
-            Assert.Equal(DialogResult.OK, wizard.DialogResult)
-            chosen = CType(wizard.SelectedOptions().Clone(), TreeNodeData)
-        End Using
-        main.GetType().GetMethod("ReloadQuickReportsWizard2").Invoke(main, New Object() {main, chosen})
-        System.Windows.Forms.Application.DoEvents()
+        WhenShown(Of ReportWizardForm)(Sub(wizard) ChooseReport(wizard, reportName, scopeOption, url))
+        If Not main.Visible Then
+            ' The first start of the window opens the wizard by itself.
+            main.Show()
+        Else
+            Click(main, "QuickReportsButton")
+        End If
+        WaitFor(Function() main.ActiveMdiChild IsNot Nothing AndAlso main.ActiveMdiChild.Visible AndAlso ReportGrid(main).RowCount > 0)
         Return main
     End Function
 
+    Private Shared Sub ChooseReport(ByVal wizard As ReportWizardForm, ByVal reportName As String, ByVal scopeOption As String, ByVal url As String)
+        Dim tree As TreeView = Find(Of TreeView)(wizard.ReportPage, "Tvw_Reports")
+        tree.SelectedNode = FindNode(tree.Nodes, reportName)
+        wizard.ReportPage.MoveTo(MoveDirection.Forward)
+        Dim scopePage As ReportPageBase = wizard.ReportPage.GetCurrentPage()
+        Find(Of RadioButton)(scopePage, scopeOption).Checked = True
+        For Each box As String In New String() {"cmbSiteURL", "cmbListURL", "cmbVirtualServer"}
+            If url <> "" AndAlso scopePage.Controls.Find(box, True).Length > 0 Then Find(Of ComboBox)(scopePage, box).Text = url
+        Next
+        Find(Of Button)(wizard, "Finish_Button").PerformClick()
+    End Sub
+
+    ''' <summary>Closes the message box (Mono's MessageBoxForm) that the next click shows.</summary>
+    Private Shared Sub CloseMessageBoxes()
+        Dim timer As New Timer With {.Interval = 200}
+        AddHandler timer.Tick, Sub()
+                                   For Each open As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToArray()
+                                       If open.GetType().Name = "MessageBoxForm" AndAlso open.Visible Then
+                                           Console.WriteLine("DEBUG msgbox: " & open.Text)
+                                           timer.Stop()
+                                           timer.Dispose()
+                                           open.DialogResult = DialogResult.OK
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+    End Sub
+
+    Private Shared Sub Click(ByVal main As Form, ByVal button As String)
+        CType(Member(main, button), ToolStripItem).PerformClick()
+        System.Windows.Forms.Application.DoEvents()
+    End Sub
+
+    Private Shared Sub WaitFor(ByVal condition As Func(Of Boolean))
+        Dim until As Date = Now.AddSeconds(60)
+        Do
+            System.Windows.Forms.Application.DoEvents()
+            Try
+                If condition() Then Return
+            Catch ex As Exception
+            End Try
+            Threading.Thread.Sleep(50)
+        Loop While Now < until
+    End Sub
+
     Private Shared Function ReportGrid(ByVal main As Form) As DataGridView
         Dim child As Form = main.ActiveMdiChild
-        If child Is Nothing AndAlso main.MdiChildren.Length > 0 Then child = main.MdiChildren(0)
-        Assert.NotNull(child)
         For Each name As String In New String() {"ServerGrid", "SiteGrid", "ListGrid"}
             Dim f As FieldInfo = child.GetType().GetField("_" & name, BindingFlags.Instance Or BindingFlags.NonPublic)
             If f IsNot Nothing Then Return CType(Member(child, name), DataGridView)

@@ -84,7 +84,7 @@ Public Class TaskManagerTests
 
     <Fact>
     Public Sub TaskStatusListsTheHistoryAndRemovesARun()
-        Dim started As Date = Date.Now.AddHours(-1)
+        Dim started As Date = Date.Parse(Date.Now.AddHours(-1).ToString("yyyy-MM-dd HH:mm:ss"))
         Dim runFolder As String = Path.Combine(settings, "TaskHistory", taskName, started.ToString("yyyy-MM-dd HH.mm.ss"))
         Directory.CreateDirectory(runFolder)
         Dim history As New DataTable("TaskHistory")
@@ -105,6 +105,20 @@ Public Class TaskManagerTests
 
             grid.ClearSelection()
             listed.Selected = True
+            ' A double-click opens the run's activity: its task and reports.
+            Dim shownTask As String = Nothing, shownReport As String = Nothing
+            WhenShown(Of AppForms.TaskActivityForm)(Sub(activity)
+                                               Try
+                                                   shownTask = Find(Of TextBox)(activity, "txtTaskName").Text
+                                                   shownReport = String.Join(",", Find(Of DataGridView)(activity, "Grid").Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Report Name").Value)))
+                                               Finally
+                                                   activity.Close()
+                                               End Try
+                                           End Sub)
+            status.GetType().GetMethod("TaskStatusGrid_CellDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(status, New Object() {grid, New DataGridViewCellEventArgs(0, listed.Index)})
+            Assert.Equal(taskName, shownTask)
+            Assert.Equal("Site Summary", shownReport)
+
             AnswerMessageBox(DialogResult.Yes)
             CType(Find(Of ToolStrip)(status, "taskStatusToolStrip").Items("cmdRemove"), ToolStripButton).PerformClick()
             Assert.DoesNotContain(grid.Rows.Cast(Of DataGridViewRow), Function(r) CStr(r.Cells("TaskNameColumn").Value) = taskName)
@@ -143,11 +157,21 @@ Public Class TaskManagerTests
         CreateTable(table)
         Assert.True(Common.WriteServerSettingsintoXML("", Nothing, 4, "", "", "", "", daysSinceDatabaseLastTruncation:=2, LastTruncationDate:=Date.Today.AddDays(-3)))
         Dim main As New MainForm2()
+        ' Tools > Application Database Truncation Settings: truncate every 3 days.
+        WhenShown(Of DatabaseTruncationDialog)(Sub(dialog)
+                                                    Find(Of NumericUpDown)(dialog, "truncationDaysUpDown").Value = 3
+                                                    Find(Of Button)(dialog, "cmdOK").PerformClick()
+                                                End Sub)
+        main.GetType().GetMethod("ApplicationDatabaseTruncationMenu_Click", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(main, New Object() {main, EventArgs.Empty})
+        Dim days As Integer = 0, lastTruncation As Date = #1/1/1111#
+        Common.GetServerSettingsfromXML("", "", "", "", "", "", "", "", "", "", "", days, lastTruncation, False, "", "", "", "", "")
+        Assert.Equal(3, days)
+        Assert.Equal(Date.Today.AddDays(-3), lastTruncation.Date)
+
         main.GetType().GetField("_createdWORTableName", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(main, table)
         Assert.True(main.DoMainformClosingFunctions())
-
-        Dim lastTruncation As Date = #1/1/1111#
-        Common.GetServerSettingsfromXML("", "", "", "", "", "", "", "", "", "", "", 2, lastTruncation, False, "", "", "", "", "")
+        lastTruncation = #1/1/1111#
+        Common.GetServerSettingsfromXML("", "", "", "", "", "", "", "", "", "", "", days, lastTruncation, False, "", "", "", "", "")
         Assert.Equal(Date.Today, lastTruncation.Date)
         Using connection = Data.OpenConnection(Common.AppDatabaseName, False, "", "TaskManagerTests")
             Assert.False(Data.DoesTableExistsInDatabase(connection, table, "TaskManagerTests"))
@@ -155,12 +179,33 @@ Public Class TaskManagerTests
     End Sub
 
     <Fact>
-    Public Sub CustomReportsWizardStartsAtTheReportSelection()
+    Public Sub CustomReportIsDefinedAndSaved()
+        Dim name As String = "Custom" & taskName
         Using customReports As New ProgressForm()
             customReports.Show()
-            Assert.IsType(Of PageContainer2)(customReports.Wizard)
-            Assert.IsType(Of ReportSelectionPage)(customReports.Wizard.CurrentPage)
+            Dim wizard As WizardTypes.ContainerBase = customReports.Wizard
+            Dim tree As TreeView = Find(Of TreeView)(wizard.CurrentPage, "tvwReports")
+            tree.SelectedNode = tree.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Text = "Site Summary")
+            Assert.True(wizard.MoveTo(WizardTypes.MoveDirection.Forward))
+
+            Dim fields As CheckedListBox = Find(Of CheckedListBox)(wizard.CurrentPage, "FieldList")
+            Assert.Contains("Web URL", fields.Items.Cast(Of String))
+            For i As Integer = 0 To fields.Items.Count - 1
+                fields.SetItemChecked(i, CStr(fields.Items(i)) = "Web URL" OrElse CStr(fields.Items(i)) = "Web Title")
+            Next
+            Assert.True(wizard.MoveTo(WizardTypes.MoveDirection.Forward))
+
+            Find(Of TextBox)(wizard.CurrentPage, "CustomReportNameBox").Text = name
+            Find(Of TextBox)(wizard.CurrentPage, "CriteriaBox").Text = "[Web URL] LIKE '%hr%'"
+            Assert.True(wizard.MoveTo(WizardTypes.MoveDirection.Forward))
+            Assert.True(CType(wizard.CurrentPage, NavigationPanel).Saved)
         End Using
+        Dim reportName As String = "", selectedFields As String = "", criteria As String = ""
+        DatabaseManager.LoadCustomReportSettings(name, reportName, selectedFields, criteria)
+        Assert.Equal("Site Summary", reportName)
+        Assert.Equal("Web URL" & vbCrLf & "Web Title", selectedFields)
+        Assert.Equal("[Web URL] LIKE '%hr%'", criteria)
+        Assert.True(DatabaseManager.ReportTemplateExists(name))
     End Sub
 
     ' ---- helpers ----

@@ -11,11 +11,11 @@ Public Class DirectoryServerSettingsView
     Inherits SettingsPageView
 
     Private ReadOnly directorySettings As DirectoryServerSettings
-    Friend ReadOnly ServerNameBox As New TextBox
-    Friend ReadOnly CurrentUserRadio As New RadioButton With {.Text = "Current user account"}
-    Friend ReadOnly SpecificUserRadio As New RadioButton With {.Text = "Specific user account"}
-    Friend ReadOnly UserNameBox As New TextBox
-    Friend ReadOnly PasswordBox As New TextBox With {.UseSystemPasswordChar = True}
+    Friend ReadOnly ServerNameBox As New TextBox With {.Name = "txtDirectoryServerName"}
+    Friend ReadOnly CurrentUserRadio As New RadioButton With {.Name = "optCurrentUser", .Text = "Current user account"}
+    Friend ReadOnly SpecificUserRadio As New RadioButton With {.Name = "optSpecificUser", .Text = "Specific user account"}
+    Friend ReadOnly UserNameBox As New TextBox With {.Name = "txtDirectoryUserName"}
+    Friend ReadOnly PasswordBox As New TextBox With {.Name = "txtDirectoryPassword", .UseSystemPasswordChar = True}
 
     Friend Sub New(ByVal viewName As String, ByRef settings As DirectoryServerSettings)
         MyBase.New(viewName)

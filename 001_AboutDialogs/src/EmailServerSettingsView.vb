@@ -10,8 +10,8 @@ Public Class EmailServerSettingsView
     Inherits SettingsPageView
 
     Private ReadOnly mailSettings As EmailSettings
-    Friend ReadOnly SmtpServerBox As New TextBox
-    Friend ReadOnly SenderAddressBox As New TextBox
+    Friend ReadOnly SmtpServerBox As New TextBox With {.Name = "txtSMTPServerName"}
+    Friend ReadOnly SenderAddressBox As New TextBox With {.Name = "txtSenderAddress"}
 
     Friend Sub New(ByVal viewName As String, ByRef settings As EmailSettings)
         MyBase.New(viewName)

@@ -65,7 +65,7 @@ Public Class EmailSettingsForm
 
             ' Only the SMTP server and sender arguments are read after this call. The others fill
             ' the signature.
-            Pelvera.PELMEDOR.Common.GetServerSettingsfromXML(settingsFile, setting1, setting2, setting3, setting4, savedSmtpServer, savedFromAddress, setting5, setting6, setting7, setting8, numericSetting, dateSetting, flagSetting, setting9, setting10, setting11, setting12, setting13)
+            Pelvera.PELMEDOR.Common.GetServerSettingsfromXML(settingsFile, setting1, setting2, setting3, setting4, setting9, setting10, setting5, setting6, setting7, setting8, numericSetting, dateSetting, flagSetting, savedSmtpServer, savedFromAddress, setting11, setting12, setting13)
             If Not String.IsNullOrEmpty(savedSmtpServer) Then
                 Me.SmtpServerTextBox.Text = savedSmtpServer
             End If

@@ -1033,6 +1033,9 @@ ErrHandler:
         My.Forms.MainForm2.AllowSitecollectionremoteAccessToolStripMenuItem.Enabled = value
         My.Forms.MainForm2.MnuCustomViewMessage.Enabled = value
         My.Forms.MainForm2.LogFileViewToolStripMenuItem.Enabled = value
+        My.Forms.MainForm2.FilterButton.Enabled = value
+        My.Forms.MainForm2.FindButton.Enabled = value
+        My.Forms.MainForm2.PublishButton.Enabled = value
         My.Forms.MainForm2.MnuErrorDetails.Visible = False
         My.Forms.MainForm2.btnCancelOperation.Visible = False
         My.Forms.MainForm2.MnuCustomViewMessage.Visible = False

@@ -1663,9 +1663,10 @@ L0:
     End Sub
 
     Private Sub ExitMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ExitMenuItem.Click
-        ' Application.Exit raises FormClosing, so the truncation prompt appears here too, and
-        ' Cancel keeps the application running.
-        System.Windows.Forms.Application.Exit()
+        ' Closing the main window ends the application: FormClosing asks about truncation (Cancel
+        ' keeps the application running) and FormClosed runs the closing functions. Mono's
+        ' Application.Exit raises no FormClosed, so the window is closed instead.
+        Me.Close()
     End Sub
 
     Private Sub AboutMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles AboutMenuItem.Click

@@ -58,6 +58,8 @@ Public Class MainForm3
         Next
         Controls.Add(NavigationPanel)
         Controls.Add(ActionsPane)
+        ' The main window's Show Actions Pane docks the tree to the left of the pane again.
+        AddHandler NavigationPanel.DockChanged, Sub() If NavigationPanel.Dock = DockStyle.Left Then NavigationPanel.Width = ClientSize.Width - ActionsPane.Width
         LoadTasks()
     End Sub
 

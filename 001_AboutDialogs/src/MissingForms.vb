@@ -156,7 +156,7 @@ Public Class ProgressForm
         AddHandler backButton.Click, Sub() Wizard.MoveTo(WizardTypes.MoveDirection.Backward)
         AddHandler Wizard.PageChanged, Sub(oldPage As WizardTypes.ReportPageBase, newPage As WizardTypes.ReportPageBase)
                                            nextButton.Enabled = Not Wizard.IsLastPage
-                                           backButton.Enabled = Wizard.Pages.IndexOf(newPage) > 0
+                                           backButton.Enabled = Not Wizard.IsLastPage AndAlso Wizard.Pages.IndexOf(newPage) > 0
                                            Text = title & " - " & newPage.Title
                                        End Sub
         buttons.Controls.AddRange(New Control() {closeButton, nextButton, backButton})

@@ -10,10 +10,10 @@ Imports Pelvera.Office.Application.Logging
 Public Class ProfileManagerView
     Inherits SettingsPageView
 
-    Friend ReadOnly ProfileListBox As New ListBox
-    Friend ReadOnly UserNameBox As New TextBox
-    Friend ReadOnly PasswordBox As New TextBox With {.UseSystemPasswordChar = True}
-    Friend ReadOnly SaveProfileButton As New Button With {.Text = "&Save Profile"}
+    Friend ReadOnly ProfileListBox As New ListBox With {.Name = "lstProfiles"}
+    Friend ReadOnly UserNameBox As New TextBox With {.Name = "txtProfileUserName"}
+    Friend ReadOnly PasswordBox As New TextBox With {.Name = "txtProfilePassword", .UseSystemPasswordChar = True}
+    Friend ReadOnly SaveProfileButton As New Button With {.Name = "cmdSaveProfile", .Text = "&Save Profile"}
 
     Friend Sub New(ByVal viewName As String, ByRef settings As ProfileManagerSettings)
         MyBase.New(viewName)

@@ -10,11 +10,11 @@ Public Class SqlServerSettingsView
     Inherits SettingsPageView
 
     Private ReadOnly sqlSettings As SqlServerSettings
-    Friend ReadOnly ServerNameBox As New TextBox
-    Friend ReadOnly WindowsAuthRadio As New RadioButton With {.Text = "Windows Authentication"}
-    Friend ReadOnly SqlAuthRadio As New RadioButton With {.Text = "SQL Authentication"}
-    Friend ReadOnly UserNameBox As New TextBox
-    Friend ReadOnly PasswordBox As New TextBox With {.UseSystemPasswordChar = True}
+    Friend ReadOnly ServerNameBox As New TextBox With {.Name = "txtSQLServerName"}
+    Friend ReadOnly WindowsAuthRadio As New RadioButton With {.Name = "optWindowsAuthentication", .Text = "Windows Authentication"}
+    Friend ReadOnly SqlAuthRadio As New RadioButton With {.Name = "optSQLAuthentication", .Text = "SQL Authentication"}
+    Friend ReadOnly UserNameBox As New TextBox With {.Name = "txtSQLUserName"}
+    Friend ReadOnly PasswordBox As New TextBox With {.Name = "txtSQLPassword", .UseSystemPasswordChar = True}
 
     Friend Sub New(ByVal viewName As String, ByRef settings As SqlServerSettings)
         MyBase.New(viewName)

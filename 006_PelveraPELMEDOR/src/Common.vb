@@ -2510,10 +2510,10 @@ Public Module Common
     ''' and the date range only for reports with an N-days option. This method matches "Custom Date"
     ''' for a custom range, while PRSendEmailUsingMailer matches "Custom".
     ''' </summary>
-    Public Function SendEmailUsingMailer(ByVal isSchedule As Boolean, ByVal errorLogFileName As String, ByVal isEvalVersion As Boolean, ByVal evalExportRecordCount As Integer, ByVal serverName As String, ByVal reportCategory As String, ByVal reportNewClassifyCategory As String, ByVal reportName As String, ByVal reportFileName As String, ByVal reportScope As String, ByVal reportURL As String, ByVal reportCriteria As String, ByVal reportListTemplate As String, ByVal NdaysReportName As String, ByVal reportForNDays As Integer, ByVal collectDataFor As String, ByVal reportStartingDate As Date, ByVal reportEndingDate As Date, ByVal smtpServerName As String, ByVal sender As String, ByVal recipients As String, ByVal subject As String, ByVal body As String, ByVal attachmentFormat As String, ByVal attachmentExportPath As String, ByVal isZipNeeded As Boolean, ByVal recordCount As Integer, ByVal exportquery As String, ByVal authenticationMode As Pelvera.ReportServices.mGlob.AuthenticationMode, ByVal databaseName As String, ByVal sqlservername As String, ByVal sqluserName As String, ByVal sqluserPassword As String, Optional ByVal errorMessage As String = "", Optional ByVal customReportName As String = "", Optional ByVal metadataSetting As String = "", Optional ByVal viewName As String = "", Optional ByVal userName As String = "") As Boolean
+    Public Function SendEmailUsingMailer(ByVal isSchedule As Boolean, ByVal errorLogFileName As String, ByVal isEvalVersion As Boolean, ByVal evalExportRecordCount As Integer, ByVal serverName As String, ByVal reportCategory As String, ByVal reportNewClassifyCategory As String, ByVal reportName As String, ByVal reportFileName As String, ByVal reportScope As String, ByVal reportURL As String, ByVal reportCriteria As String, ByVal reportListTemplate As String, ByVal NdaysReportName As String, ByVal reportForNDays As Integer, ByVal collectDataFor As String, ByVal reportStartingDate As Date, ByVal reportEndingDate As Date, ByVal smtpServerName As String, ByVal sender As String, ByVal recipients As String, ByVal subject As String, ByVal body As String, ByVal attachmentFormat As String, ByVal attachmentExportPath As String, ByVal isZipNeeded As Boolean, ByVal recordCount As Integer, ByVal exportquery As String, ByVal authenticationMode As Pelvera.ReportServices.mGlob.AuthenticationMode, ByVal databaseName As String, ByVal sqlservername As String, ByVal sqluserName As String, ByVal sqluserPassword As String, Optional ByVal errorMessage As String = "", Optional ByVal customReportName As String = "", Optional ByVal metadataSetting As String = "", Optional ByVal viewName As String = "", Optional ByVal userName As String = "") As EmailStatus
         Dim mailer As Pelvera.DirectoryServices.Mailer = Nothing
         ' mailStatus starts as 0, which is EmailStatus.Success. If an exception is caught before
-        ' it is assigned, the return expression sees Success.
+        ' it is assigned, the caller sees Success.
         Dim mailStatus As EmailStatus
         Try
             mailer = New Pelvera.DirectoryServices.Mailer("Pelvera's SharePoint Farm Reporter", PRODUCTSHORTNAME, Common.PRODUCTVERSIONNO, reportFileName, attachmentExportPath, errorLogFileName, isEvalVersion, evalExportRecordCount, smtpServerName, sender)
@@ -2570,7 +2570,7 @@ Public Module Common
                 mailer = Nothing
             End If
         End Try
-        Return mailStatus <> EmailStatus.Success
+        Return mailStatus
     End Function
 
 

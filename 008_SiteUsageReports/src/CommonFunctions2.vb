@@ -648,7 +648,7 @@ ErrorHandler:
         Dim loggingEnabled As Boolean
         CheckStsLogging = False
         Dim usageProcessingEnabled As Boolean
-        Dim webService As SPWebService = Nothing
+        Dim webService As SPWebService = New SPWebService()
 
         Err.Clear()
         webService = SPWebService.AdministrationService

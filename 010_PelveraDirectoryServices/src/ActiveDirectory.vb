@@ -14,8 +14,9 @@ Public Class ActiveDirectory
         Common.gErrorLogFileName = ErrorLogFileName
         Try
             ' The log is <application data>\log\<file>; the settings are
-            ' <application data>\SharePoint Farm Reporter Settings\ServerSettings.xml.
-            Dim settingsFile As String = Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(ErrorLogFileName)), "SharePoint Farm Reporter Settings", "ServerSettings.xml")
+            ' <application data>\SharePoint Farm Reporter Settings\ServerSettings.xml. Callers join the
+            ' log name with "\", which is made this system's separator.
+            Dim settingsFile As String = Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(ErrorLogFileName.Replace("\"c, Path.DirectorySeparatorChar))), "SharePoint Farm Reporter Settings", "ServerSettings.xml")
             If File.Exists(settingsFile) Then
                 Dim settings As New DataSet
                 settings.ReadXml(settingsFile)

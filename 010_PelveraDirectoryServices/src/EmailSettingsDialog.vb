@@ -81,6 +81,17 @@ Public Class EmailSettingsDialog
             MessageBox.Show("Enter the SMTP server, the sender and at least one recipient.", ProductShortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Return
         End If
+        ' A recipient that is not a mail address is looked up on the directory server.
+        Dim directory As New ActiveDirectory(ProductLongName, ProductShortName, ErrorLogFileName)
+        Dim recipients As New List(Of String)
+        For Each entry As String In ToTextBox.Text.Split(";"c)
+            Dim address As String = entry.Trim()
+            If address <> "" AndAlso Not Common.IsValidMailAddress(address) AndAlso Not directory.GetEMailAddressForADObjects(entry.Trim(), address) Then
+                MessageBox.Show("The recipient '" & entry.Trim() & "' could not be resolved.", ProductShortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Return
+            End If
+            If address <> "" Then recipients.Add(address)
+        Next
         Dim objMailer As New Mailer(ProductLongName, ProductShortName, ProductShortVersion, ReportName, ExportPath, ErrorLogFileName, IsevalPeriod, EValRecordCount, server, sender2)
         If ReportHeaders IsNot Nothing Then
             For Each header As MailHeader In ReportHeaders
@@ -89,9 +100,9 @@ Public Class EmailSettingsDialog
         End If
         Cursor = Cursors.WaitCursor
         If IsMDBDatabase Then
-            result = objMailer.SendMailInScheduleModeUsingMDB(ToTextBox.Text.Trim(), SubjectTextBox.Text, BodyTextBox.Text, FormatComboBox.Text, ZipCheckBox.Checked, exportQuery, MDBFileName, status)
+            result = objMailer.SendMailInScheduleModeUsingMDB(String.Join(";", recipients), SubjectTextBox.Text, BodyTextBox.Text, FormatComboBox.Text, ZipCheckBox.Checked, exportQuery, MDBFileName, status)
         Else
-            result = objMailer.SendMailInScheduleMode(ToTextBox.Text.Trim(), SubjectTextBox.Text, BodyTextBox.Text, FormatComboBox.Text, ZipCheckBox.Checked, exportQuery, AuthenticationMode, DatabaseName, sqlserverName, sqluserName, sqluserpassword, errorMessage, status)
+            result = objMailer.SendMailInScheduleMode(String.Join(";", recipients), SubjectTextBox.Text, BodyTextBox.Text, FormatComboBox.Text, ZipCheckBox.Checked, exportQuery, AuthenticationMode, DatabaseName, sqlserverName, sqluserName, sqluserpassword, errorMessage, status)
         End If
         Cursor = Cursors.Default
         If result = EMailStaus.Success Then

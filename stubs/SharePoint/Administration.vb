@@ -137,6 +137,10 @@ Namespace Microsoft.SharePoint.Administration
             Name = If(admin, "WSS_Administration", "")
         End Sub
 
+        Public Sub New()
+            Me.New(False)
+        End Sub
+
         Public Shared ReadOnly Property ContentService As SPWebService
             Get
                 Return New SPWebService(False)

@@ -1021,24 +1021,27 @@ Partial Public Class TaskActivityForm
 
                 reportStatusColumn.Name = "Report Status"
                 reportStatusColumn.HeaderText = "Report Status"
+                ' Added before the colours are set: Mono's link column needs its grid for them.
+                ResultsGrid.Columns.Add(reportStatusColumn)
                 reportStatusColumn.ActiveLinkColor = Color.Blue
                 reportStatusColumn.VisitedLinkColor = Color.Maroon
                 reportStatusColumn.Resizable = DataGridViewTriState.True
-                ResultsGrid.Columns.Add(reportStatusColumn)
 
                 exportedPathColumn.Name = "Exported Path"
                 exportedPathColumn.HeaderText = "Exported Path"
+                ' Added before the colours are set: Mono's link column needs its grid for them.
+                ResultsGrid.Columns.Add(exportedPathColumn)
                 exportedPathColumn.ActiveLinkColor = Color.Blue
                 exportedPathColumn.VisitedLinkColor = Color.Maroon
                 exportedPathColumn.Resizable = DataGridViewTriState.True
-                ResultsGrid.Columns.Add(exportedPathColumn)
 
                 publishedPathColumn.Name = "Published Path"
                 publishedPathColumn.HeaderText = "Published Path"
+                ' Added before the colours are set: Mono's link column needs its grid for them.
+                ResultsGrid.Columns.Add(publishedPathColumn)
                 publishedPathColumn.ActiveLinkColor = Color.Blue
                 publishedPathColumn.VisitedLinkColor = Color.Maroon
                 publishedPathColumn.Resizable = DataGridViewTriState.True
-                ResultsGrid.Columns.Add(publishedPathColumn)
 
                 ResultsGrid.Columns.Add("Email Outbound Address", "Email Outbound Address")
                 ResultsGrid.Columns.Add("Email Attachment Format", "Email Attachment Format")
