@@ -13,21 +13,19 @@ Imports Xunit
 ''' and the SharePoint stand-in's farm (a copy, so that the published file is saved beside it).
 ''' </summary>
 Public Class ExportEmailPublishTests
-    Implements IClassFixture(Of ReportServicesFixture)
+    Implements IClassFixture(Of ReportServicesFixture), IDisposable
 
     Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-exportemailpublish-tests")
     Private ReadOnly fx As ReportServicesFixture
     Private ReadOnly exportFolder As String = Path.Combine(Root, "Exports")
+    Private Shared ReadOnly Farm As String = Path.Combine(Root, "Farm.xml")
     Private Shared ReadOnly Rows As String() = {"http://localhost/hr", "http://localhost/it", "http://localhost/sales"}
 
     Public Sub New(ByVal fixture As ReportServicesFixture)
         fx = fixture
         Dim bin As String = Path.GetDirectoryName(New Uri(GetType(ExportEmailPublishTests).Assembly.CodeBase).LocalPath)
         Directory.CreateDirectory(Root)
-        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("SPFR_FARM_FILE")) Then
-            File.Copy(Path.Combine(bin, "SampleFarm.xml"), Path.Combine(Root, "Farm.xml"), True)
-            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", Path.Combine(Root, "Farm.xml"))
-        End If
+        If Not File.Exists(Farm) Then File.Copy(Path.Combine(bin, "SampleFarm.xml"), Farm)
         Common.CommonApplicationPath = Path.Combine(Root, "Pelvera", "SharePoint Farm Reporter")
         Common.CommonAppDataPath = Path.Combine(Root, "SharePoint Farm Reporter")
         Directory.CreateDirectory(Common.CommonApplicationPath)
@@ -79,9 +77,9 @@ Public Class ExportEmailPublishTests
     ''' Answers the dialogs that show while a click runs: the mail dialog is filled and sent, message
     ''' boxes are confirmed (their texts are kept).
     ''' </summary>
-    Private Shared Function AnswerDialogs(ByVal recipient As String) As List(Of String)
+    Private Function AnswerDialogs(ByVal recipient As String) As List(Of String)
         Dim messages As New List(Of String)
-        Dim timer As New Timer With {.Interval = 200}
+        timer = New Timer With {.Interval = 200}
         AddHandler timer.Tick, Sub()
                                    For Each open As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form)().ToArray()
                                        If Not open.Visible Then Continue For
@@ -101,6 +99,12 @@ Public Class ExportEmailPublishTests
         timer.Start()
         Return messages
     End Function
+
+    Private timer As Timer
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If timer IsNot Nothing Then timer.Dispose()
+    End Sub
 
     Private Shared Function ReadFile(ByVal file As String) As String
         If Not file.EndsWith(".XLSX", StringComparison.OrdinalIgnoreCase) Then Return IO.File.ReadAllText(file)
@@ -165,18 +169,43 @@ Public Class ExportEmailPublishTests
     <Fact>
     Public Sub PublishAddsReportToLibrary()
         Dim messages As List(Of String) = AnswerDialogs("")
-        Using publish As New AboutDialogs.PublishReportForm()
-            publish.Show()
-            Assert.Equal("http://localhost/hr/Policies", Field(Of ComboBox)(publish, "PublishToComboBox").Text)
-            Field(Of TextBox)(publish, "ExportFileNameTextBox").Text = "SiteSummaryPublished"
-            Click(publish, "cmdPublish_Click")
-        End Using
-        Dim farm As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
-        Assert.Contains("Name=""SiteSummaryPublished.CSV""", File.ReadAllText(farm & ".saved.xml"))
-        Dim content As String = File.ReadAllText(Path.Combine(farm & ".files", "hr", "Policies", "SiteSummaryPublished.CSV"))
+        ' The farm's writes are saved beside this test's copy of the farm file.
+        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
+        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", Farm)
+        File.Delete(Farm & ".saved.xml")
+        If Directory.Exists(Farm & ".files") Then Directory.Delete(Farm & ".files", True)
+        Try
+            Using publish As New AboutDialogs.PublishReportForm()
+                publish.Show()
+                Assert.Equal("http://localhost/hr/Policies", Field(Of ComboBox)(publish, "PublishToComboBox").Text)
+                Field(Of TextBox)(publish, "ExportFileNameTextBox").Text = "SiteSummaryPublished"
+                Click(publish, "cmdPublish_Click")
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+        Assert.Contains("Name=""SiteSummaryPublished.CSV""", File.ReadAllText(Farm & ".saved.xml"))
+        Dim content As String = File.ReadAllText(Path.Combine(Farm & ".files", "hr", "Policies", "SiteSummaryPublished.CSV"))
         For Each url As String In Rows
             Assert.Contains(url, content)
         Next
         Assert.Contains(messages, Function(m) m.Contains("Published successfully."))
+    End Sub
+
+    ''' <summary>
+    ''' The library URL dialog of Publish takes a library URL with a space, as SharePoint names them.
+    ''' </summary>
+    <Fact>
+    Public Sub LibraryUrlDialogAcceptsUrlWithSpace()
+        Dim messages As List(Of String) = AnswerDialogs("")
+        Dim dialog As New AboutDialogs.SiteUrlDialog(5)
+        dialog.Show()
+        CType(GetType(AboutDialogs.TextEntryDialog).GetField("EntryBox", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dialog), TextBox).Text = "http://localhost/Shared Documents"
+        dialog.DialogResult = DialogResult.OK
+        dialog.Close()
+        System.Windows.Forms.Application.DoEvents()
+        Assert.Empty(messages)
+        Assert.True(dialog.IsDisposed)
+        Assert.Equal("http://localhost/Shared Documents", dialog.fs)
     End Sub
 End Class

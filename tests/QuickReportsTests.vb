@@ -53,7 +53,7 @@ Public Class QuickReportsTests
     Public Sub ModifyAndGoRegenerateTheListReport()
         Dim main As Form = OpenReport("List Summary", "optAllListsinConnectedandSubSites", "http://localhost")
         Dim listForm As Form = main.ActiveMdiChild
-        Console.WriteLine("DEBUG list " & listForm.Text & " rows=" & ReportGrid(main).RowCount & " cols=" & ReportGrid(main).ColumnCount)
+        Console.WriteLine("DEBUG list " & listForm.Text & " rows=" & ReportGrid(main).RowCount & " cols=" & ReportGrid(main).ColumnCount & " " & String.Join("|", ReportGrid(main).Rows(0).Cells.Cast(Of DataGridViewCell).Select(Function(c) Convert.ToString(c.Value))) & " col0=" & ReportGrid(main).Columns(0).Name)
         ' Go collects the report again into the same window.
         Dim grid As DataGridView = ReportGrid(main)
         grid.DataSource = Nothing
@@ -198,6 +198,7 @@ Public Class QuickReportsTests
         For Each box As String In New String() {"cmbSiteURL", "cmbListURL", "cmbVirtualServer"}
             If url <> "" AndAlso scopePage.Controls.Find(box, True).Length > 0 Then Find(Of ComboBox)(scopePage, box).Text = url
         Next
+        If scopePage.Controls.Find("cmbListTypes", True).Length > 0 Then Find(Of ComboBox)(scopePage, "cmbListTypes").Text = "All"
         Find(Of Button)(wizard, "Finish_Button").PerformClick()
     End Sub
 

@@ -77,7 +77,9 @@ Public Class SiteUrlDialog
     End Property
 
     Protected Overrides Sub OnFormClosing(ByVal e As FormClosingEventArgs)
-        If DialogResult = DialogResult.OK AndAlso Not Uri.IsWellFormedUriString(FolderPath, UriKind.Absolute) Then
+        ' A library URL may hold spaces ("Shared Documents"), so it is parsed rather than checked as escaped.
+        Dim parsed As Uri = Nothing
+        If DialogResult = DialogResult.OK AndAlso Not Uri.TryCreate(FolderPath, UriKind.Absolute, parsed) Then
             MessageBox.Show("Enter a valid URL.", Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             e.Cancel = True
         End If

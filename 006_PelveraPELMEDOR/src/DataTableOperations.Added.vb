@@ -1,5 +1,3 @@
-Imports Microsoft.SharePoint
-
 Partial Public Class DataTableOperations
 
     ''' <summary>

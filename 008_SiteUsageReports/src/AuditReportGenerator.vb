@@ -269,7 +269,7 @@ ErrorHandler:
         End If
         ' In single-list mode permissions are checked on the web that owns the list.
         If Me._reportScope = 3 Then
-            CheckListPermission2(_currentList.ParentWeb)
+            CheckListPermission2(_currentList.Lists.Web)
         Else
             CheckListPermission2(_currentWeb)
         End If

@@ -1,5 +1,3 @@
-Imports System.Xml.Serialization
-
 Namespace Data
 
     ''' <summary>Writes an object of type T to an XML file and reads it back (XmlSerializer).</summary>

@@ -1,5 +1,3 @@
-Imports System.Xml.Serialization
-
 Namespace Schedule
 
     ''' <summary>

@@ -1,4 +1,3 @@
-Imports System.Security.Cryptography
 Imports Encoding = System.Text.Encoding
 
 Namespace Text

@@ -1,6 +1,3 @@
-Imports System.ComponentModel
-Imports System.Threading
-
 Namespace UI
 
     ''' <summary>A call without arguments, run on the UI thread through Control.BeginInvoke.</summary>

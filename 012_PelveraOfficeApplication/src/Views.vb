@@ -1,5 +1,3 @@
-Imports System.ComponentModel
-
 Namespace UI
 
     ''' <summary>A page with a name.</summary>

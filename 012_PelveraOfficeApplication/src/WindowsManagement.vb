@@ -1,7 +1,3 @@
-Imports System.Runtime.InteropServices
-Imports System.Security
-Imports System.Xml
-
 ' Stands in for the Windows credential vault (Credential Manager) behind StoredCredential: the
 ' credentials of every program of this machine's user are kept in one file,
 ' StoredCredential.StoreFile: <ApplicationData>\Pelvera\StoredCredentials.xml

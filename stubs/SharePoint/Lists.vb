@@ -22,6 +22,12 @@ Namespace Microsoft.SharePoint
             If e.S("BaseType") = "" Then BaseType = If(IsLibrary(e), SPBaseType.DocumentLibrary, SPBaseType.GenericList)
         End Sub
 
+        Public ReadOnly Property Lists As SPListCollection
+            Get
+                Return ParentWeb.Lists
+            End Get
+        End Property
+
         ''' <summary>A list object of the class that fits its base type.</summary>
         Friend Shared Function Make(web As SPWeb, e As XElement) As SPList
             Dim t = CType(Convert(e.S("BaseTemplate", "GenericList"), GetType(SPListTemplateType)), SPListTemplateType)
@@ -173,7 +179,10 @@ Namespace Microsoft.SharePoint
         Inherits SPBaseCollection
         Friend Sub New(web As SPWeb)
             MyBase.New(Function() web.E.Elements("List").Select(Function(l) SPList.Make(web, l)))
+            Me.Web = web
         End Sub
+
+        Public ReadOnly Property Web As SPWeb
 
         Public Property IncludeRootFolder As Boolean
 

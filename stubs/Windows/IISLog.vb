@@ -2,7 +2,6 @@
 ' CreateObject finds it by its ProgId). It reads IIS log files in the W3C extended format, record
 ' by record: a file, or every *.log file of a folder in name order. Each "#Fields:" line names the
 ' columns of the records after it. A field that is missing or "-" reads as Nothing.
-Imports System.Runtime.InteropServices
 
 Namespace IISLog
 

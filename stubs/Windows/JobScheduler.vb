@@ -4,7 +4,6 @@
 ' names, by default <common application data>/PELMEDORScheduleMgr/Tasks. Tasks are listed,
 ' added, changed and deleted there; Run starts a task's command line now. Nothing waits for the
 ' schedule's clock times.
-Imports System.Runtime.InteropServices
 
 Namespace PELMEDORScheduleMgr
 

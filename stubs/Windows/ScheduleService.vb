@@ -1,7 +1,6 @@
 ' Stands in for the Windows Task Scheduler 2.0 COM class "Schedule.Service" (CreateObject finds
 ' TaskService by its ProgId). It works on the same task files as PELMEDORScheduleMgr.JobScheduler:
 ' the root folder "\" holds every task; a registered definition keeps the run level and account.
-Imports System.Runtime.InteropServices
 
 Namespace PELMEDORScheduleMgr
 

@@ -1,6 +1,5 @@
 ' Stands in for the COM class "Scripting.Dictionary" (CreateObject finds this class by its
 ' ProgId): a keyed collection with the Scripting.Dictionary members.
-Imports System.Runtime.InteropServices
 
 Namespace WindowsHosts
 

@@ -1,9 +1,3 @@
-Imports Pelvera.Office.Application.UI
-Imports Pelvera.Office.Application.Logging
-Imports Pelvera.PELMEDOR
-Imports AppState
-Imports UninstallWizard.Views
-
 Namespace UninstallWizard
 ''' <summary>
 ''' The wizard shell that My.Application shows: CleanupOptionsView through a NavigatorBase, with
