@@ -59,10 +59,17 @@ Public Class QuickReportsTests
         grid.DataSource = Nothing
         Console.WriteLine("DEBUG log " & Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.ErrorLogPath & " | " & Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.ErrorLogFile)
         CType(Member(listForm, "GoButton"), Button).PerformClick()
+        Using cn = Data.OpenConnection(Common.AppDatabaseName, False, "", "")
+            Console.WriteLine("DEBUG table rows=" & Data.OpenQuery("SELECT * FROM ListSummaryTable", cn, "", False).Rows.Count)
+        End Using
+        listForm.GetType().GetMethod("LoadReportData").Invoke(listForm, Nothing)
+        Console.WriteLine("DEBUG reload rows=" & ReportGrid(main).RowCount)
+        Console.WriteLine("DEBUG go rows=" & ReportGrid(main).RowCount & " " & main.ActiveMdiChild.Text & " same=" & (ReportGrid(main) Is grid) & " q=" & Convert.ToString(Member(listForm, "Query")))
         Assert.Contains("Announcements", ColumnValues(ReportGrid(main), "List Name"))
         ' Modify reopens the wizard; another report opens in a new window through the main window.
         WhenShown(Of ReportWizardForm)(Sub(wizard) ChooseReport(wizard, "List Columns", "optAllListsinConnectedandSubSites", "http://localhost"))
         CType(Member(listForm, "ModifyButton"), Button).PerformClick()
+        RaiseAnswerError()
         WaitFor(Function() main.ActiveMdiChild IsNot listForm AndAlso ReportGrid(main).RowCount > 0)
         Console.WriteLine("DEBUG modify: " & main.ActiveMdiChild.Text & " rows=" & ReportGrid(main).RowCount)
         Assert.Contains("List Columns", main.ActiveMdiChild.Text)
@@ -157,14 +164,28 @@ Public Class QuickReportsTests
     ''' <summary>
     ''' Answers the next dialog of type T when it shows (while the click that opens it runs).
     ''' </summary>
+    ''' <summary>A failure while answering a dialog, raised after the click that showed it.</summary>
+    Private Shared s_answerError As Exception
+
+    Private Shared Sub RaiseAnswerError()
+        Dim e As Exception = s_answerError
+        s_answerError = Nothing
+        If e IsNot Nothing Then Throw New InvalidOperationException("answering the dialog failed", e)
+    End Sub
+
     Private Shared Sub WhenShown(Of T As Form)(ByVal answer As Action(Of T), Optional ByVal typeName As String = Nothing)
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick, Sub()
                                    For Each open As Form In System.Windows.Forms.Application.OpenForms
                                        If TypeOf open Is T AndAlso open.Visible AndAlso (typeName Is Nothing OrElse open.GetType().Name = typeName) Then
                                            timer.Stop()
-                                           answer(CType(open, T))
                                            timer.Dispose()
+                                           Try
+                                               answer(CType(open, T))
+                                           Catch ex As Exception
+                                               s_answerError = ex
+                                               open.DialogResult = DialogResult.Cancel
+                                           End Try
                                            Return
                                        End If
                                    Next
@@ -185,6 +206,7 @@ Public Class QuickReportsTests
         Else
             Click(main, "QuickReportsButton")
         End If
+        RaiseAnswerError()
         WaitFor(Function() main.ActiveMdiChild IsNot Nothing AndAlso main.ActiveMdiChild.Visible AndAlso ReportGrid(main).RowCount > 0)
         Return main
     End Function
@@ -221,6 +243,7 @@ Public Class QuickReportsTests
     Private Shared Sub Click(ByVal main As Form, ByVal button As String)
         CType(Member(main, button), ToolStripItem).PerformClick()
         System.Windows.Forms.Application.DoEvents()
+        RaiseAnswerError()
     End Sub
 
     Private Shared Sub WaitFor(ByVal condition As Func(Of Boolean))
