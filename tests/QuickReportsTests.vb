@@ -54,17 +54,10 @@ Public Class QuickReportsTests
         Dim main As Form = OpenReport("List Summary", "optAllListsinConnectedandSubSites", "http://localhost")
         Dim listForm As Form = main.ActiveMdiChild
         Console.WriteLine("DEBUG list " & listForm.Text & " rows=" & ReportGrid(main).RowCount & " cols=" & ReportGrid(main).ColumnCount & " " & String.Join("|", ReportGrid(main).Rows(0).Cells.Cast(Of DataGridViewCell).Select(Function(c) Convert.ToString(c.Value))) & " col0=" & ReportGrid(main).Columns(0).Name)
-        ' Go collects the report again into the same window.
         Dim grid As DataGridView = ReportGrid(main)
+        ' Go (hidden until a report shows its date range) collects the report again into the same window.
         grid.DataSource = Nothing
-        Console.WriteLine("DEBUG log " & Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.ErrorLogPath & " | " & Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.ErrorLogFile)
-        CType(Member(listForm, "GoButton"), Button).PerformClick()
-        Using cn = Data.OpenConnection(Common.AppDatabaseName, False, "", "")
-            Console.WriteLine("DEBUG table rows=" & Data.OpenQuery("SELECT * FROM ListSummaryTable", cn, "", False).Rows.Count)
-        End Using
-        listForm.GetType().GetMethod("LoadReportData").Invoke(listForm, Nothing)
-        Console.WriteLine("DEBUG reload rows=" & ReportGrid(main).RowCount)
-        Console.WriteLine("DEBUG go rows=" & ReportGrid(main).RowCount & " " & main.ActiveMdiChild.Text & " same=" & (ReportGrid(main) Is grid) & " q=" & Convert.ToString(Member(listForm, "Query")))
+        GetType(Button).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Member(listForm, "GoButton"), New Object() {EventArgs.Empty})
         Assert.Contains("Announcements", ColumnValues(ReportGrid(main), "List Name"))
         ' Modify reopens the wizard; another report opens in a new window through the main window.
         WhenShown(Of ReportWizardForm)(Sub(wizard) ChooseReport(wizard, "List Columns", "optAllListsinConnectedandSubSites", "http://localhost"))

@@ -1,5 +1,3 @@
-Imports Pelvera.PELMEDOR
-
 Namespace Global.AppMessages
 
     ''' <summary>

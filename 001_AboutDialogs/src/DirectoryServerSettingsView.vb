@@ -1,6 +1,3 @@
-Imports Pelvera.PELMEDOR
-Imports Pelvera.Office.Application.Logging
-
 ''' <summary>
 ''' The Directory Server page of the settings dialog: the directory server that mail recipients
 ''' are resolved against and the account to connect with (the current user, or a specific user

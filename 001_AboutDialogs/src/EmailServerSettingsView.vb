@@ -1,6 +1,3 @@
-Imports Pelvera.PELMEDOR
-Imports Pelvera.Office.Application.Logging
-
 ''' <summary>
 ''' The E-mail page of the settings dialog: the SMTP server and the sender address that reports
 ''' are mailed with. Filled from ServerSettings.xml; the dialog writes what Save keeps there and

@@ -529,7 +529,6 @@ CommonErrHandler:
             End If
 
         Catch ex As Exception
-            Console.WriteLine("DEBUGGO " & ex.ToString())
         Finally
             varReportData = Nothing
             Refresh()

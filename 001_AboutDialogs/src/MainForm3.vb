@@ -1,7 +1,3 @@
-Imports Pelvera.PELMEDOR
-Imports Pelvera.Office.Application.Logging
-Imports ReportSelection
-
 ''' <summary>
 ''' The task manager window (Power Reports): the saved tasks (TaskProperties.xml) in a tree on the
 ''' left and the actions pane beside it. New Task runs the task wizard (PageContainer), Schedule

@@ -1,6 +1,3 @@
-Imports Pelvera.PELMEDOR
-Imports Pelvera.Office.Application.Logging
-
 ''' <summary>
 ''' A small dialog with a text box and OK/Cancel, the frame of the simple dialogs below.
 ''' </summary>

@@ -1,6 +1,3 @@
-Imports Pelvera.PELMEDOR
-Imports Pelvera.Office.Application.Logging
-
 ''' <summary>
 ''' The Profile Manager page of the settings dialog: the stored profiles (the accounts whose
 ''' passwords the program keeps, ProfileManagerClass), and a user name and password to add a

@@ -1,6 +1,3 @@
-Imports Pelvera.PELMEDOR
-Imports Pelvera.Office.Application.Logging
-
 ''' <summary>
 ''' The SQL Server settings that the main window asks for when ServerSettings.xml is missing or
 ''' holds no authentication mode: the server name, the authentication mode and, for SQL

@@ -1,5 +1,3 @@
-Imports Pelvera.Office.Application.UI
-
 ''' <summary>
 ''' The frame of the plain settings pages (SQL Server, Directory Server, E-mail, Profile Manager):
 ''' caption and box rows laid out down the page, the moves of the settings dialog, and the change

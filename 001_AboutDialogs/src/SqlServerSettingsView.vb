@@ -1,6 +1,3 @@
-Imports Pelvera.PELMEDOR
-Imports Pelvera.Office.Application.Logging
-
 ''' <summary>
 ''' The SQL Server page of the settings dialog: the server that holds the application database,
 ''' the authentication mode and, for SQL Authentication, the profile (user name and password) to
