@@ -1,11 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-Imports System.Data.SqlClient
-Imports System.Text.RegularExpressions
-Imports DocumentFormat.OpenXml.Packaging
-Imports Pelvera.PELMEDOR
-Imports Xunit
-
 ''' <summary>
 ''' Export, e-mail and publish of the open report from the main window (001): MainForm2's Export and
 ''' E-mail handlers and the Publish dialog (PublishReportForm), with the settings in
@@ -79,7 +71,7 @@ Public Class ExportEmailPublishTests
     ''' </summary>
     Private Function AnswerDialogs(ByVal recipient As String) As List(Of String)
         Dim messages As New List(Of String)
-        timer = New Timer With {.Interval = 200}
+        timer = New System.Windows.Forms.Timer With {.Interval = 200}
         AddHandler timer.Tick, Sub()
                                    For Each open As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form)().ToArray()
                                        If Not open.Visible Then Continue For
@@ -100,7 +92,7 @@ Public Class ExportEmailPublishTests
         Return messages
     End Function
 
-    Private timer As Timer
+    Private timer As System.Windows.Forms.Timer
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If timer IsNot Nothing Then timer.Dispose()

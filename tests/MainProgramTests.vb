@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Net.Sockets
-Imports Pelvera.PELMEDOR
-Imports Xunit
-
 ''' <summary>
 ''' The start of the main program (001, SharePointFarmReporter.exe) through its own steps, in the
 ''' order My.MyApplication and MainForm2 run them: configuration, the evaluation check (licensing

@@ -1,13 +1,3 @@
-Imports System.IO
-Imports System.Runtime.InteropServices
-Imports System.Security
-Imports System.Xml
-Imports Pelvera.Office.Application.Logging
-Imports Pelvera.Office.Application.Text
-Imports Pelvera.Office.Application.UI
-Imports Pelvera.Office.Application.WindowsManagement
-Imports Xunit
-
 Public Class OfficeApplicationTests
 
     <Fact>

@@ -1,10 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Data.SqlClient
-Imports Pelvera.PELMEDOR
-Imports Xunit
-
 ''' <summary>
 ''' Part 006 (Pelvera.PELMEDOR) through its own calls: configuration, profiles, ServerSettings.xml,
 ''' and the application database on the SQL Server stand-in (bin/SqlServerStandIn.exe, started

@@ -1,10 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Data.SqlClient
-Imports Pelvera.PELMEDOR
-Imports Xunit
-
 ''' <summary>
 ''' Part 002: SharePointFarmReporterProfileManager.exe run as a process, the way
 ''' Common.LaunchNewProcess starts it: "&lt;name&gt; &lt;details&gt;", exit code 1 on success.

@@ -1,9 +1,3 @@
-Imports System.IO
-Imports Pelvera.PELMEDOR
-Imports ReportSelection
-Imports WizardTypes
-Imports Xunit
-
 ''' <summary>
 ''' The report wizards of 009 driven through their own pages against the SharePoint stand-in's
 ''' sample farm: the Quick Reports wizard's choice as the report windows read it, and a task saved

@@ -1,12 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.IO
-Imports System.Net.Sockets
-Imports System.Text.RegularExpressions
-Imports DocumentFormat.OpenXml.Packaging
-Imports Pelvera.DirectoryServices
-Imports Pelvera.ReportServices
-Imports Xunit
-
 ''' <summary>
 ''' Starts what the exports and mails need on this machine when it is not running yet: the SQL
 ''' Server stand-in (bin/SqlServerStandIn.exe), Python's SMTP debugging server on 127.0.0.1:25

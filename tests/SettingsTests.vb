@@ -1,9 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-Imports Pelvera.PELMEDOR
-Imports AboutDialogs
-Imports Xunit
-
 ''' <summary>
 ''' The Settings, About and Help Contents items of the main window (001): the
 ''' settings dialog's pages filled and applied as a user would (ServerSettings.xml,

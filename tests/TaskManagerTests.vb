@@ -1,10 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-Imports Pelvera.PELMEDOR
-Imports ReportSelection
-Imports AboutDialogs
-Imports Xunit
-
 ''' <summary>
 ''' The task manager and database maintenance of the main window (001): MainForm3 with the
 ''' scheduler stand-in (SPFR_SCHEDULER_DIR), Run Now through RunAsForm, the task status window over

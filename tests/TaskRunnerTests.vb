@@ -1,7 +1,3 @@
-Imports System.IO
-Imports Pelvera.PELMEDOR
-Imports Xunit
-
 ''' <summary>
 ''' The task runner (004): SharePointFarmReporterTaskRunner.exe "&lt;task&gt;" 1 runs a task saved
 ''' in the files the task wizard (009 DatabaseManager) writes, against the SQL Server and SMTP

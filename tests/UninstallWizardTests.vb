@@ -1,10 +1,3 @@
-Imports System.IO
-Imports System.Data.SqlClient
-Imports System.Threading
-Imports Pelvera.PELMEDOR
-Imports AppState
-Imports Xunit
-
 ''' <summary>
 ''' Part 003: the uninstall wizard's own window (UninstallWizard.MainForm with CleanupOptionsView),
 ''' its options ticked and Finish clicked as a user does. The SQL Server stand-in holds the
@@ -63,7 +56,7 @@ Public Class UninstallWizardTests
         Dim workingFolder As String = Environment.CurrentDirectory
         Try
             Dim failure As Exception = Nothing
-            Dim program As New Thread(Sub()
+            Dim program As New Threading.Thread(Sub()
                                           Try
                                               GetType(UninstallWizard.MainForm).Assembly.EntryPoint.Invoke(Nothing, New Object() {New String() {}})
                                           Catch ex As Exception
@@ -71,13 +64,13 @@ Public Class UninstallWizardTests
                                           End Try
                                       End Sub)
             program.IsBackground = True
-            program.SetApartmentState(ApartmentState.STA)
+            program.SetApartmentState(Threading.ApartmentState.STA)
             program.Start()
             Dim wizard As Form = Nothing
             For attempt As Integer = 1 To 150
                 wizard = System.Windows.Forms.Application.OpenForms.OfType(Of UninstallWizard.MainForm)().FirstOrDefault()
                 If failure IsNot Nothing OrElse (wizard IsNot Nothing AndAlso wizard.IsHandleCreated) Then Exit For
-                Thread.Sleep(200)
+                Threading.Thread.Sleep(200)
             Next
             Assert.Null(failure)
             Assert.NotNull(wizard)
