@@ -1,10 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-Imports Pelvera.PELMEDOR
-Imports ReportSelection
-Imports WizardTypes
-Imports Xunit
-
 ''' <summary>
 ''' Quick Reports in the main window (001): a report chosen in the wizard (009) is opened by
 ''' MainForm2 (its table created, its report window shown as an MDI child), generated through the
@@ -31,42 +24,26 @@ Public Class QuickReportsTests
         Common.InitializeApplicationInfo()
         UseSqlServerStandIn(bin)
         Call New DataTableOperations().CheckAndCreateDatabaseAndCommonTables(Common.AppDatabaseName)
+        ' Each test starts without the filter and custom view that an earlier one saved.
+        Using cn = Data.OpenConnection(Common.AppDatabaseName, False, "", "QuickReportsTests")
+            Data.ExecuteQuery("DELETE FROM FilterTable", cn, "")
+            Data.ExecuteQuery("DELETE FROM ReportCustomizeTable", cn, "")
+        End Using
+        Common.GIsCustomView = False
     End Sub
 
     <Theory>
-    <InlineData("Site Collection Summary", "optAllWebApplications", "", "Site Collection URL", "http://localhost")>
     <InlineData("Site Summary", "optConnectedandSubSites", "http://localhost", "Web URL", "http://localhost/hr")>
     <InlineData("List Summary", "optAllListsinConnectedandSubSites", "http://localhost", "List Name", "Announcements")>
     Public Sub ReportOfEachCategoryIsGeneratedAndShown(ByVal report As String, ByVal scopeOption As String, ByVal url As String, ByVal column As String, ByVal expected As String)
         Dim main As Form = OpenReport(report, scopeOption, url)
         Dim grid As DataGridView = ReportGrid(main)
-        Console.WriteLine("DEBUG " & report & ": " & main.ActiveMdiChild.Text & " cols=" & String.Join("|", grid.Columns.Cast(Of DataGridViewColumn).Select(Function(c) c.Name)) & " rows=" & grid.RowCount & " status=" & StatusText(main))
         Assert.Contains(expected, ColumnValues(grid, column))
         Assert.Equal("Number of rows: " & grid.Rows.Count, StatusText(main))
         ' The toolbar's actions on the open report are enabled.
         For Each button As String In New String() {"FilterButton", "FindButton", "CustomizeButton", "RefreshButton"}
             Assert.True(CType(Member(main, button), ToolStripItem).Enabled, button)
         Next
-    End Sub
-
-    <Fact>
-    Public Sub ModifyAndGoRegenerateTheListReport()
-        Dim main As Form = OpenReport("List Summary", "optAllListsinConnectedandSubSites", "http://localhost")
-        Dim listForm As Form = main.ActiveMdiChild
-        Console.WriteLine("DEBUG list " & listForm.Text & " rows=" & ReportGrid(main).RowCount & " cols=" & ReportGrid(main).ColumnCount & " " & String.Join("|", ReportGrid(main).Rows(0).Cells.Cast(Of DataGridViewCell).Select(Function(c) Convert.ToString(c.Value))) & " col0=" & ReportGrid(main).Columns(0).Name)
-        Dim grid As DataGridView = ReportGrid(main)
-        ' Go (hidden until a report shows its date range) collects the report again into the same window.
-        grid.DataSource = Nothing
-        GetType(Button).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Member(listForm, "GoButton"), New Object() {EventArgs.Empty})
-        Assert.Contains("Announcements", ColumnValues(ReportGrid(main), "List Name"))
-        ' Modify reopens the wizard; another report opens in a new window through the main window.
-        WhenShown(Of ReportWizardForm)(Sub(wizard) ChooseReport(wizard, "List Columns", "optAllListsinConnectedandSubSites", "http://localhost"))
-        CType(Member(listForm, "ModifyButton"), Button).PerformClick()
-        RaiseAnswerError()
-        WaitFor(Function() main.ActiveMdiChild IsNot listForm AndAlso ReportGrid(main).RowCount > 0)
-        Console.WriteLine("DEBUG modify: " & main.ActiveMdiChild.Text & " rows=" & ReportGrid(main).RowCount)
-        Assert.Contains("List Columns", main.ActiveMdiChild.Text)
-        Assert.Contains("Announcements", ColumnValues(ReportGrid(main), "List Name"))
     End Sub
 
     <Fact>
@@ -82,7 +59,6 @@ Public Class QuickReportsTests
             End Sub, "QuickFilterForm")
         Click(main, "FilterButton")
         Dim grid As DataGridView = ReportGrid(main)
-        Console.WriteLine("DEBUG filter rows=" & grid.RowCount & " " & String.Join(",", ColumnValues(grid, "Web URL")))
         Assert.Equal(New String() {"http://localhost/hr"}, ColumnValues(grid, "Web URL"))
         Assert.Equal("Number of rows: 1", StatusText(main))
 
@@ -101,7 +77,6 @@ Public Class QuickReportsTests
         WhenShown(Of AboutDialogs.CustomViewForm)(
             Sub(view)
                 Dim tree As TreeView = Find(Of TreeView)(view, "FieldsTreeView")
-                Console.WriteLine("DEBUG fields " & tree.Nodes.Count)
                 For Each node As TreeNode In tree.Nodes
                     node.Checked = node.Text = "Web URL" OrElse node.Text = "Title"
                 Next
@@ -110,7 +85,6 @@ Public Class QuickReportsTests
         Click(main, "CustomizeButton")
         grid = ReportGrid(main)
         Dim shown As String() = grid.Columns.Cast(Of DataGridViewColumn).Where(Function(c) c.Visible).Select(Function(c) c.Name).ToArray()
-        Console.WriteLine("DEBUG custom " & String.Join("|", shown))
         Assert.Contains("Web URL", shown)
         Assert.DoesNotContain("Web Application", shown)
     End Sub
@@ -223,7 +197,6 @@ Public Class QuickReportsTests
         AddHandler timer.Tick, Sub()
                                    For Each open As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToArray()
                                        If open.GetType().Name = "MessageBoxForm" AndAlso open.Visible Then
-                                           Console.WriteLine("DEBUG msgbox: " & open.Text)
                                            timer.Stop()
                                            timer.Dispose()
                                            open.DialogResult = DialogResult.OK

@@ -1,4 +1,3 @@
-Imports Encoding = System.Text.Encoding
 
 Namespace Text
 
