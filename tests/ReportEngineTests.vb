@@ -11,17 +11,18 @@ Public Class ReportEngineTests
     ' The application database: the usage reports keep their work tables there.
     Private Shared ReadOnly TestDatabase As String = Pelvera.PELMEDOR.Common.AppDatabaseName
 
+    Private Shared ReadOnly Bin As String = IO.Path.GetDirectoryName(New Uri(GetType(ReportEngineTests).Assembly.CodeBase).LocalPath)
+
     Public Sub New()
-        Dim bin As String = IO.Path.GetDirectoryName(New Uri(GetType(ReportEngineTests).Assembly.CodeBase).LocalPath)
         If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("SPFR_FARM_FILE")) Then
-            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(bin, "..", "stubs", "SharePoint", "SampleFarm.xml"))
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(Bin, "..", "stubs", "SharePoint", "SampleFarm.xml"))
         End If
         Pelvera.PELMEDOR.Common.CommonApplicationPath = IO.Path.Combine(Root, "Pelvera", "SharePoint Farm Reporter")
         Pelvera.PELMEDOR.Common.CommonAppDataPath = IO.Path.Combine(Root, "SharePoint Farm Reporter")
         IO.Directory.CreateDirectory(Pelvera.PELMEDOR.Common.CommonApplicationPath)
         IO.Directory.CreateDirectory(IO.Path.Combine(Pelvera.PELMEDOR.Common.CommonAppDataPath, "SharePoint Farm Reporter Settings"))
         Pelvera.PELMEDOR.Common.TaskTableName = ""
-        UseSqlServerStandIn(bin)
+        UseSqlServerStandIn(Bin)
         Call New Pelvera.PELMEDOR.DataTableOperations().CheckAndCreateDatabaseAndCommonTables(TestDatabase)
     End Sub
 
@@ -60,6 +61,27 @@ Public Class ReportEngineTests
         Assert(rows.Rows.Count = 1, "one audit mask change, got " & rows.Rows.Count)
     End Sub
 
+    ''' <summary>
+    ''' The site audit reports other than Audit Settings Changes run only on a site whose audit flags name the
+    ''' report's event (CommonFunctions2.CheckAuditSettings2); the sample farm's sites audit All (-1), which
+    ''' names none, so this farm's site audits searches and views and logs a search and a group member change.
+    ''' </summary>
+    <Xunit.Theory>
+    <Xunit.InlineData("Audit Search", "budget|Contoso Portal|CONTOSO\alice")>
+    <Xunit.InlineData("Audit Group Member Changes", "")>
+    Public Sub SiteAuditReportNeedsItsAuditFlagOnTheSite(ByVal reportName As String, ByVal expected As String)
+        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
+        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(Bin, "..", "tests", "data", "engine", "AuditFarm.xml"))
+        Try
+            Dim rows As DataTable = Generate("SITE", 3, "http://localhost", reportName, "", "Custom", "2026-01-01", "2026-12-31")
+            ' Only a search row is expected; the group member change is not audited there.
+            Dim found As String = String.Join(",", rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Query")) & "|" & CStr(r("Search Scope")) & "|" & CStr(r("Performed By"))))
+            Assert(found = expected, found)
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
     <Xunit.Fact>
     Public Sub ChangeLogReportReadsTheChanges()
         Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "Last Modified Items", "", "Custom", "2026-01-01", "2026-12-31")
@@ -80,6 +102,30 @@ Public Class ReportEngineTests
         Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Site Visitors - Monthly Usage")
         Dim users As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) If(IsDBNull(r("UserName")), "", CStr(r("UserName")))).ToArray()
         Assert(users.Contains("CONTOSO\alice"), String.Join(",", users))
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub InventoryReportWritesEachListsPermissions()
+        Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "List Inventory")
+        Dim announcements As String() = rows.Select("[List Title] = 'Announcements'").Select(Function(r) CStr(r("Permission Type")) & "|" & CStr(r("Permission Level")) & "|" & CStr(r("Groups/Users"))).ToArray()
+        Assert(announcements.Length = 2 AndAlso announcements.Contains("Unique|Full Control|Portal Owners") AndAlso announcements.Contains("Unique|Contribute|Alice Able"), String.Join(",", announcements))
+        ' Of the Tasks list's columns, the count takes its one user column (Assigned To).
+        Dim tasks As DataRow() = rows.Select("[List Title] = 'Tasks'")
+        Assert(tasks.Length = 4 AndAlso tasks.All(Function(r) CInt(r("Number of Columns")) = 1 AndAlso CInt(r("Number of List Items")) = 1), "Tasks: " & tasks.Length)
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub PolicyReportWritesEachSiteCollectionsQuota()
+        Dim rows As DataTable = Generate("WEBAPPLICATION", 1, "http://localhost", "Site Collection Quotas and Locks")
+        Dim sites As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {"Site URL", "Quota Template", "Storage Maximum Level (in MB)", "Current Storage Used (in MB)", "Storage Warning Level (in MB)"}.Select(Function(c) CStr(r(c))))).ToArray()
+        Assert(sites.Contains("http://localhost|Team Site 500 MB|500|10|400") AndAlso sites.Contains("http://localhost/sites/projects|Team Site 500 MB|500|1|400"), String.Join(",", sites))
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub ConfigurationReportWritesEachManagedPath()
+        Dim rows As DataTable = Generate("WEBAPPLICATION", 1, "http://localhost", "Managed Paths")
+        Dim paths As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Web Application")) & "|" & CStr(r("Number of Managed Paths")) & "|" & CStr(r("Managed Path Name")) & "|" & CStr(r("Managed Path Type"))).ToArray()
+        Assert(paths.Length = 2 AndAlso paths.Contains("SharePoint - 80|2|/|ExplicitInclusion") AndAlso paths.Contains("SharePoint - 80|2|/sites|WildcardInclusion"), String.Join(",", paths))
     End Sub
 
     ''' <summary>
@@ -135,8 +181,8 @@ Public Class ReportEngineTests
     ''' listens on 127.0.0.1 (bin/SqlServerStandIn.exe, started here when it is not yet listening).
     ''' </summary>
     Private Shared Sub UseSqlServerStandIn(ByVal bin As String)
-        Xunit.Assert.True(Pelvera.PELMEDOR.Common.WriteServerSettingsintoXML("", Nothing, 1, "127.0.0.1", "SQL Authentication", SqlUser, SqlPassword))
         Dim port As Integer = CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
+        Xunit.Assert.True(Pelvera.PELMEDOR.Common.WriteServerSettingsintoXML("", Nothing, 1, "127.0.0.1" & If(port = 1433, "", "," & port), "SQL Authentication", SqlUser, SqlPassword))
         If IsListening(port) Then Return
         Dim start As New ProcessStartInfo("mono", """" & IO.Path.Combine(bin, "SqlServerStandIn.exe") & """") With {.UseShellExecute = False}
         start.EnvironmentVariables("SPFR_SQL_DATA") = IO.Path.Combine(Root, "sqldata")

@@ -7,7 +7,8 @@
 Public Class ReportServicesFixture
     Implements IDisposable
 
-    Public Const SqlServer As String = "127.0.0.1"
+    Public Shared ReadOnly SqlPort As Integer = CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
+    Public Shared ReadOnly SqlServer As String = If(SqlPort = 1433, "127.0.0.1", "127.0.0.1," & SqlPort)
     Public Const Database As String = "SPFRReportServicesTest"
     Public Const Query As String = "SELECT Name, Mail FROM Recipients ORDER BY Name"
     Public ReadOnly SqlUser As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_USER"), "spfr")
@@ -20,9 +21,9 @@ Public Class ReportServicesFixture
         Directory.CreateDirectory(WorkFolder)
         SmtpLog = Path.Combine(WorkFolder, "smtp.txt")
         Dim bin As String = Path.GetDirectoryName(New Uri(GetType(ReportServicesFixture).Assembly.CodeBase).LocalPath)
-        If Not IsListening(1433) Then
+        If Not IsListening(SqlPort) Then
             Environment.SetEnvironmentVariable("SPFR_SQL_DATA", Path.Combine(WorkFolder, "sqldata"))
-            Start("mono", """" & Path.Combine(bin, "SqlServerStandIn.exe") & """", 1433)
+            Start("mono", """" & Path.Combine(bin, "SqlServerStandIn.exe") & """", SqlPort)
         End If
         Start("python3", "-W ignore -u -m smtpd -n -c DebuggingServer 127.0.0.1:25", 25, SmtpLog)
         If Not IsListening(389) Then Process.Start("bash", """" & Path.Combine(bin, "..", "stubs", "Directory", "setup-slapd.sh") & """").WaitForExit()

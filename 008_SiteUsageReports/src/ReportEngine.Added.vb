@@ -15,3 +15,10 @@ End Enum
 Public Enum UsageReportSettings As Integer
     DatewisePagesReport = 3
 End Enum
+
+Partial Public Class CommonFunctions2
+    ' 007's name for GetUserById, called by the writers compiled from 007.
+    Public Shared Function GetUserByID2(ByRef sysUserInfoColl As SPUserCollection, ByRef ID As String) As String
+        Return GetUserById(sysUserInfoColl, ID)
+    End Function
+End Class

@@ -102,7 +102,7 @@ Namespace Microsoft.SharePoint
         Public ReadOnly Property DefaultViewUrl As String
             Get
                 Dim v = Views.Cast(Of SPView)().FirstOrDefault(Function(x) x.DefaultView)
-                Return If(v Is Nothing, Combine(RootFolder.ServerRelativeUrl, "Forms/AllItems.aspx"), v.ServerRelativeUrl)
+                Return If(v Is Nothing, Combine(RootFolder.ServerRelativeUrl, If(IsLibrary(E), "Forms/AllItems.aspx", "AllItems.aspx")), v.ServerRelativeUrl)
             End Get
         End Property
 
@@ -114,7 +114,7 @@ Namespace Microsoft.SharePoint
 
         Public ReadOnly Property SchemaXml As String
             Get
-                Return New XElement("List", E.Attributes(), E.Elements("Field")).ToString(SaveOptions.DisableFormatting)
+                Return New XElement("List", E.Attributes(), New XElement("Fields", Fields.Cast(Of SPField)().Select(Function(f) f.SchemaElement()))).ToString(SaveOptions.DisableFormatting)
             End Get
         End Property
 
@@ -365,9 +365,21 @@ Namespace Microsoft.SharePoint
 
         Public ReadOnly Property SchemaXml As String
             Get
-                Return New XElement("Field", New XAttribute("ID", "{" & Id.ToString() & "}"), New XAttribute("Name", InternalName), New XAttribute("DisplayName", Title), New XAttribute("Type", Type.ToString())).ToString()
+                Return SchemaElement().ToString()
             End Get
         End Property
+
+        ''' <summary>The field's schema: Hidden and the ShowIn... flags as the farm file sets them; a user field that the
+        ''' farm file names carries its UserSelectionMode (PeopleOnly unless given), the built-in ones none.</summary>
+        Friend Function SchemaElement() As XElement
+            Dim x As New XElement("Field", New XAttribute("ID", "{" & Id.ToString() & "}"), New XAttribute("Name", InternalName), New XAttribute("DisplayName", Title), New XAttribute("Type", Type.ToString()))
+            If Hidden Then x.SetAttributeValue("Hidden", "TRUE")
+            For Each n In {"ShowInNewForm", "ShowInEditForm", "ShowInViewForms", "ShowInVersionHistory"}
+                If E.Attribute(n) IsNot Nothing Then x.SetAttributeValue(n, E.S(n).ToUpperInvariant())
+            Next
+            If Type = SPFieldType.User AndAlso Not BuiltIn.Contains(E) Then x.SetAttributeValue("UserSelectionMode", E.S("UserSelectionMode", "PeopleOnly"))
+            Return x
+        End Function
 
         ''' <summary>Fields that every list has even when the farm file names none.</summary>
         Friend Shared ReadOnly BuiltIn As XElement() = {
@@ -389,6 +401,8 @@ Namespace Microsoft.SharePoint
             If n = "FileLeafRef" Then n = "Name"
             Dim a = e.Attribute(n)
             If a Is Nothing AndAlso e.Name = "Version" Then a = e.Parent.Attribute(n)
+            ' An item never edited was last modified by its author when it was created.
+            If a Is Nothing AndAlso (n = "Editor" OrElse n = "Modified") Then a = e.Attribute(If(n = "Editor", "Author", "Created"))
             Select Case n
                 Case "ID" : Return e.AncestorsAndSelf("Item").First().I("ID")
                 Case "FileRef" : Return ItemPath(e.AncestorsAndSelf("Item").First())
@@ -558,6 +572,10 @@ Namespace Microsoft.SharePoint
             End Get
         End Property
 
+        Public Overrides Function ToString() As String
+            Return Url
+        End Function
+
         Public ReadOnly Property Name As String
             Get
                 If E Is Nothing OrElse E.Name = "Web" Then Return ""
@@ -676,6 +694,9 @@ Namespace Microsoft.SharePoint
             Me.MissingPath = missingPath
             Versions = New SPFileVersionCollection(Me)
             Bind(Me, e)
+            ' A file's times are its item's, where the farm file gives them no times of their own.
+            If e IsNot Nothing AndAlso e.Attribute("TimeCreated") Is Nothing Then TimeCreated = e.D("Created")
+            If e IsNot Nothing AndAlso e.Attribute("TimeLastModified") Is Nothing Then TimeLastModified = e.D(If(e.Attribute("Modified") Is Nothing, "Created", "Modified"))
         End Sub
 
         Public ReadOnly Property Versions As SPFileVersionCollection
@@ -711,6 +732,10 @@ Namespace Microsoft.SharePoint
                 Return ServerRelativeUrl.Substring(Web.ServerRelativeUrl.TrimEnd("/"c).Length).TrimStart("/"c)
             End Get
         End Property
+
+        Public Overrides Function ToString() As String
+            Return Url
+        End Function
 
         Public ReadOnly Property Item As SPListItem
             Get
@@ -1050,7 +1075,17 @@ Namespace Microsoft.SharePoint
             If def IsNot Nothing AndAlso def IsNot e Then Bind(Me, def)
             Bind(Me, e)
             Fields = New SPFieldCollection(web, Nothing, If(def, e))
+            Dim own = If(def, e), scope = If(owner, web.E), id = Me.Id.ToString()
+            Fields.Src = Function() InheritedFields(scope, own, id).Select(Function(x) New SPField(web, x))
         End Sub
+
+        ''' <summary>A content type's fields: those of Item, which every content type derives from (Title, Content Type),
+        ''' then those of its parents in the farm (the content types whose id begins its id), then its own.</summary>
+        Private Shared Function InheritedFields(scope As XElement, own As XElement, id As String) As IEnumerable(Of XElement)
+            Dim parents = scope.AncestorsAndSelf().SelectMany(Function(a) a.Elements("ContentType")).Where(Function(c) c.S("Id") <> "" AndAlso c.S("Id").Length < id.Length AndAlso id.StartsWith(c.S("Id"), StringComparison.OrdinalIgnoreCase))
+            Dim all = SPField.BuiltIn.Where(Function(b) b.S("InternalName") = "ContentType" OrElse b.S("InternalName") = "Title").Concat(parents.OrderBy(Function(c) c.S("Id").Length).SelectMany(Function(c) c.Elements("Field"))).Concat(own.Elements("Field"))
+            Return all.GroupBy(Function(f) f.S("InternalName")).Select(Function(g) g.Last())
+        End Function
 
         Public ReadOnly Property Fields As SPFieldCollection
         Public Property Name As String = ""
