@@ -107,12 +107,17 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
-    Public Sub ContentsLooksForTheHelpFileBesideTheProgram()
-        AnswerMessageBoxes()
+    Public Sub ContentsAndErrorLogLookForTheirFiles()
+        Dim logFile As String = Path.Combine(Common.CommonAppDataPath, "Log", "SharePointFarmReporterErrorLog.txt")
+        If File.Exists(logFile) Then File.Delete(logFile)
         Using main As New MainForm2()
+            AnswerMessageBoxes()
             Click(main, "ContentsMenuItem_Click")
+            AnswerMessageBoxes()
+            Click(main, "PELMEDORErrorLogFileMenuItem_Click")
         End Using
         Assert.Contains(messages, Function(m) m.Contains("Unable to find the help file."))
+        Assert.Contains(messages, Function(m) m.Contains("Unable to find the SharePoint Farm Reporter error log file."))
     End Sub
 
     ' ---- helpers ----

@@ -49,12 +49,76 @@ Public Class TaskManagerTests
     End Sub
 
     <Fact>
+    Public Sub ShowActionsPaneBringsBackTheHiddenPane()
+        ' The task manager window the main window's menu reaches (My.Forms.MainForm3).
+        Dim myProject As Type = GetType(MainForm3).Assembly.GetType("AboutDialogs.My.MyProject")
+        Dim forms As Object = myProject.GetProperty("Forms", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
+        Using manager As MainForm3 = CType(forms.GetType().GetProperty("MainForm3", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(forms), MainForm3)
+            manager.Show()
+            CType(manager.ActionsPane.Controls("HideActionsPaneButton"), Button).PerformClick()
+            Assert.False(manager.ActionsPane.Visible)
+            Using main As New MainForm2()
+                main.GetType().GetMethod("ShowActionsPaneToolStripMenuItem_Click", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(main, New Object() {main, EventArgs.Empty})
+            End Using
+            Assert.True(manager.ActionsPane.Visible)
+            Assert.Equal(DockStyle.Left, manager.NavigationPanel.Dock)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ModifyOpensTheTaskReportWithItsSettingsAndSavesThemInPlace()
+        Dim exports As String = Directory.CreateDirectory(Path.Combine(Root, "exports-" & taskName)).FullName
+        ' A task with one report, as the task wizard's last page saves it.
+        Dim saved As DataGridView = MainForm3.NewTaskGrid()
+        saved.Rows.Add()
+        For Each cell As String() In {({"ReportName", "Site Summary"}), ({"Scope", "Connected site only"}), ({"URL", "http://localhost/hr"}), ({"Days", "0"}),
+                                      ({"DeliveryOption", "Export,Publish"}), ({"ExportPath", exports}), ({"ExportFormat", "CSV (Comma Delimited) (*.csv)"})}
+            saved.Rows(0).Cells(cell(0)).Value = cell(1)
+        Next
+        ReportManager.ReportGrid = saved
+        ReportManager.LastStatusMessage = taskName
+        ReportManager.TaskWriteSucceeded = False
+        Assert.True(ReportManager.WriteTaskDetailsToDatabase(1))
+
+        Using manager As New MainForm3()
+            Using modify As ProgressForm = manager.ModifyTaskWizard(taskName)
+                modify.Show()
+                Dim wizard As WizardTypes.ContainerBase = modify.Wizard
+                Dim tree As TreeView = Find(Of TreeView)(wizard.CurrentPage, "tvwReports")
+                tree.SelectedNode = tree.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Text = "Site Summary")
+                Assert.True(wizard.MoveTo(WizardTypes.MoveDirection.Forward))
+                ' The scope page shows the task's saved URL.
+                Dim urls As DataGridView = Find(Of DataGridView)(wizard.CurrentPage, "ScopeandURLGrid")
+                Assert.Contains("http://localhost/hr", urls.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(1).Value)))
+                Assert.True(wizard.MoveTo(WizardTypes.MoveDirection.Forward))
+                Assert.True(wizard.MoveTo(WizardTypes.MoveDirection.Forward))
+                Assert.Equal(exports, Find(Of TextBox)(wizard.CurrentPage, "txtExportPath").Text)
+                Find(Of ComboBox)(wizard.CurrentPage, "cmbExportFileType").SelectedIndex = 1
+                Assert.True(wizard.MoveTo(WizardTypes.MoveDirection.Forward))
+                Assert.Equal(taskName, Find(Of TextBox)(wizard.CurrentPage, "TaskNameBox").Text)
+                Assert.True(wizard.MoveTo(WizardTypes.MoveDirection.Forward))
+                Assert.True(CType(wizard.CurrentPage, ReportStatusPage).Saved)
+            End Using
+        End Using
+        DatabaseManager.TaskName = ""
+        ' The task keeps one row in each file, with the changed format.
+        Dim exportSettings As New DataSet()
+        exportSettings.ReadXml(Path.Combine(settings, "ReportExportSettings.xml"))
+        Dim rows As DataRow() = exportSettings.Tables(0).Select("[Task Name] = '" & taskName & "'")
+        Assert.Equal("Microsoft Excel (*.xlsx)", Assert.Single(rows)("Export Format"))
+        Dim reportSettings As New DataSet()
+        reportSettings.ReadXml(Path.Combine(settings, "ReportSettings.xml"))
+        Assert.Equal("http://localhost/hr", Assert.Single(reportSettings.Tables(0).Select("[Task Name] = '" & taskName & "'"))("URL"))
+        Assert.Single(Split(DatabaseManager.GetTaskNames(), "|"), taskName)
+    End Sub
+
+    <Fact>
     Public Sub RunNowWritesTheRunNowSettingsAndStartsTheRunner()
         UseSqlServerStandIn()
         SaveTask()
         Using manager As New MainForm3()
             WhenShown(Of RunAsForm)(Sub(runAs)
-                                        Find(Of TextBox)(runAs, "txtSPUserName").Text = Environment.UserDomainName & "\" & Environment.UserName
+                                        Find(Of TextBox)(runAs, "txtSPUserName").Text = "CONTOSO\reports"
                                         Find(Of TextBox)(runAs, "txtSPPassword").Text = "secret"
                                         Find(Of RadioButton)(runAs, "optSQLAuthentication").Checked = True
                                         Find(Of TextBox)(runAs, "txtSQLServerName").Text = SqlServerName()
@@ -73,6 +137,9 @@ Public Class TaskManagerTests
                 If Not manager.RunNowProcess.HasExited Then manager.RunNowProcess.Kill()
             End Try
         End Using
+        ' The account is not this user's: its profile is made by the profile manager, and the
+        ' stored SQL password of this user stays.
+        Assert.Equal(SqlPassword, CType(ProfileManagerClass.GetNetworkCredential(SqlUser), Net.NetworkCredential).Password)
     End Sub
 
     <Fact>
@@ -144,7 +211,7 @@ Public Class TaskManagerTests
     End Sub
 
     <Fact>
-    Public Sub ClosingTheMainWindowTruncatesAndRecordsTheDate()
+    Public Sub ExitTruncatesAndRecordsTheDate()
         UseSqlServerStandIn()
         Dim table As String = "WizardReport" & taskName
         CreateTable(table)
@@ -161,8 +228,12 @@ Public Class TaskManagerTests
         Assert.Equal(3, days)
         Assert.Equal(Date.Today.AddDays(-3), lastTruncation.Date)
 
+        ' File > Exit: the window asks whether to truncate now (Yes) and runs its closing functions.
         main.GetType().GetField("_createdWORTableName", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(main, table)
-        Assert.True(main.DoMainformClosingFunctions())
+        Assert.NotEqual(IntPtr.Zero, main.Handle)
+        AnswerMessageBox(DialogResult.Yes)
+        main.GetType().GetMethod("ExitMenuItem_Click", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(main, New Object() {main, EventArgs.Empty})
+        Assert.True(main.IsDisposed)
         lastTruncation = #1/1/1111#
         Common.GetServerSettingsfromXML("", "", "", "", "", "", "", "", "", "", "", days, lastTruncation, False, "", "", "", "", "")
         Assert.Equal(Date.Today, lastTruncation.Date)

@@ -40,6 +40,7 @@ Public Class MainForm3
         Dim top As Integer = 8
         For Each action As KeyValuePair(Of String, EventHandler) In New KeyValuePair(Of String, EventHandler)() {
                 New KeyValuePair(Of String, EventHandler)("New Task...", AddressOf NewTask_Click),
+                New KeyValuePair(Of String, EventHandler)("Modify Task...", AddressOf ModifyTask_Click),
                 New KeyValuePair(Of String, EventHandler)("Schedule Task...", AddressOf ScheduleTask_Click),
                 New KeyValuePair(Of String, EventHandler)("Delete Task", AddressOf DeleteTask_Click),
                 New KeyValuePair(Of String, EventHandler)("Run Now...", AddressOf RunNow_Click),
@@ -99,11 +100,41 @@ Public Class MainForm3
 
     ''' <summary>The task wizard over an empty report grid of the task, in a window with Back, Next and Close.</summary>
     Public Function NewTaskWizard() As ProgressForm
+        DatabaseManager.TaskName = ""
+        Return New ProgressForm("New Task", New PageContainer(NewTaskGrid(), False, False))
+    End Function
+
+    ''' <summary>An empty report grid of a task, with the columns the task wizard's pages fill.</summary>
+    Public Shared Function NewTaskGrid() As DataGridView
         Dim taskGrid As New DataGridView With {.AllowUserToAddRows = False}
         For Each column As String In TaskGridColumns
             taskGrid.Columns.Add(column, column)
         Next
-        Return New ProgressForm("New Task", New PageContainer(taskGrid, False, False))
+        Return taskGrid
+    End Function
+
+    Private Sub ModifyTask_Click(ByVal sender As Object, ByVal e As EventArgs)
+        If Not TaskChosen() OrElse evaluationPeriodExpired(True) Then Exit Sub
+        Try
+            Using wizardForm As ProgressForm = ModifyTaskWizard(SelectedTask())
+                wizardForm.ShowDialog(Me)
+            End Using
+            LoadTasks()
+        Catch ex As Exception
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("PRTaskManager", "ModifyTask_Click()", ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The task wizard over the task's saved reports (DatabaseManager.LoadTaskDetailsFromDb): a
+    ''' report chosen again opens with its saved settings, and the task is saved in their place.
+    ''' </summary>
+    Public Function ModifyTaskWizard(ByVal taskName As String) As ProgressForm
+        DatabaseManager.TaskName = taskName
+        ReportManager.LastStatusMessage = taskName
+        Dim taskGrid As DataGridView = NewTaskGrid()
+        DatabaseManager.LoadTaskDetailsFromDb(taskGrid)
+        Return New ProgressForm("Modify Task - " & taskName, New PageContainer(taskGrid, False, False))
     End Function
 
     ''' <summary>Edits the chosen task's schedule (created when it has none) and saves its job in the scheduler.</summary>

@@ -79,7 +79,7 @@ Public Class RunAsForm
                     ' and the dialog stays open.
                     If IsValidSQLSettings(dbServerName, authenticationMode, sqlUser, sqlPassword) Then
                         Common.GetServerSettingsfromXML("", "", "", "", "", "", "", directoryServerName, directoryServerAuthMode, directoryServerUser, directoryServerPassword, 2, DateTime.MinValue, False, "", "", "", "", "")
-                        Common.WriteServerSettingsintoXML(taskFullName, GridDisplayFunctions2.StatusUpdater, iRenewal, dbServerName, authenticationMode, sqlUser, "", username_native, user, directoryServerName, directoryServerAuthMode, directoryServerUser, "", 2, DateTime.MinValue, False, "", "", "", "", "")
+                        Common.WriteServerSettingsintoXML(taskFullName, GridDisplayFunctions2.StatusUpdater, iRenewal, dbServerName, authenticationMode, sqlUser, sqlPassword, username_native, user, directoryServerName, directoryServerAuthMode, directoryServerUser, "", 2, DateTime.MinValue, False, "", "", "", "", "")
                         Dim dbServerUserNme As String = ""
                         Dim dbserverDomain As String
                         dbserverDomain = ""

@@ -171,6 +171,8 @@ Partial Class TaskStatusForm
         DataGridViewCellStyle5.WrapMode = System.Windows.Forms.DataGridViewTriState.[False]
         Me.TaskGrid.DefaultCellStyle = DataGridViewCellStyle5
         Me.TaskGrid.EditMode = System.Windows.Forms.DataGridViewEditMode.EditProgrammatically
+        ' Read-only as well: Mono's grid otherwise edits the cell on a double-click and raises no CellDoubleClick.
+        Me.TaskGrid.ReadOnly = True
         Me.TaskGrid.Location = New System.Drawing.Point(8, 44)
         Me.TaskGrid.MultiSelect = False
         Me.TaskGrid.Name = "TaskStatusGrid"

@@ -623,7 +623,7 @@ Public Module Common
                     su.AppendChar(c)
                 Next
             End If
-            Dim cmdString As String = My.Application.Info.DirectoryPath & "\SharePointFarmReporterProfileManager.exe"
+            Dim cmdString As String = System.IO.Path.Combine(My.Application.Info.DirectoryPath, "SharePointFarmReporterProfileManager.exe")
             Dim args As String = strSQLUserName & " " & strSQLUserPassword
             ' procInfo and proc are declared As Object, so their members are bound late. This
             ' relies on Option Strict being off.

@@ -16,6 +16,12 @@ Public Class PageValidator
     ''' </summary>
     Public Schedule As TaskScheduleInfo
 
+    ''' <summary>
+    ''' The task being modified (DatabaseManager.TaskName when the wizard was built), or "": its
+    ''' name stays, and is not refused as an existing name.
+    ''' </summary>
+    Private ReadOnly _modifiedTask As String = DatabaseManager.TaskName
+
     Public Sub New()
         MyBase.New()
         Name = "PageValidator"
@@ -33,6 +39,10 @@ Public Class PageValidator
         StartTimePicker.ShowUpDown = True
         StartTimePicker.SetBounds(220, 50, 120, 20)
         Controls.AddRange(New Control() {TaskNameLabel, TaskNameBox, ScheduleCheckBox, StartTimePicker})
+        If _modifiedTask <> "" Then
+            TaskNameBox.Text = _modifiedTask
+            TaskNameBox.ReadOnly = True
+        End If
     End Sub
 
     Public Overrides Function ValidatePage() As Boolean
@@ -46,7 +56,7 @@ Public Class PageValidator
             Return False
         End If
         For Each existing As String In Split(DatabaseManager.GetTaskNames(), "|")
-            If String.Equals(existing, taskName, StringComparison.OrdinalIgnoreCase) Then
+            If String.Equals(existing, taskName, StringComparison.OrdinalIgnoreCase) AndAlso taskName <> _modifiedTask Then
                 MsgBox("A task named '" & taskName & "' already exists.", MsgBoxStyle.Exclamation, DatabaseManager.ProductName)
                 Return False
             End If

@@ -31,7 +31,8 @@ Public Class ReportStatusPage
             If CStr(ReportManager.ReportGrid.Rows(i).Cells(0).Value) = name Then ReportManager.ReportGrid.Rows.RemoveAt(i)
         Next
         ReportManager.LoadReportDetailsIntoTaskGrid2(report, ReportManager.ReportGrid)
-        ReportManager.TaskWriteSucceeded = _isEdit
+        ' A task saved under a name that already stands (the one being modified) replaces its rows.
+        ReportManager.TaskWriteSucceeded = _isEdit OrElse Split(DatabaseManager.GetTaskNames(), "|").Contains(ReportManager.LastStatusMessage)
         Saved = ReportManager.WriteTaskDetailsToDatabase(1)
         If Saved Then
             Dim nameAndSchedule As PageValidator = Nothing

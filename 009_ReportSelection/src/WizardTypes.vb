@@ -171,6 +171,8 @@ Namespace Global.WizardTypes
         Public Sub EnterPage()
             If Not _initialized Then
                 _initialized = True
+                ' The page's own Load (its defaults) runs when it first shows, before it is filled.
+                Visible = True
                 OnPageInitialize()
                 RaiseEvent InitializePage(Me)
             End If
