@@ -2,9 +2,10 @@
 ''' Quick Reports in the main window (001): a report chosen in the wizard (009) is opened by
 ''' MainForm2 (its table created, its report window shown as an MDI child), generated through the
 ''' report engine (008) from the SharePoint stand-in's farm and shown in the window's grid; then the
-''' toolbar's Quick Filter, Find and Custom View work on it. The main window is the program's own
-''' default instance (My.Forms.MainForm2), which the report windows reach; its toolbar buttons are
-''' clicked, and the dialogs they open are answered as a user would.
+''' toolbar's Quick Filter, Find, Custom View and Refresh work on it, Modify reopens the wizard, and
+''' permission errors met while collecting are alerted and listed. The main window is the program's
+''' own default instance (My.Forms.MainForm2), which the report windows reach; its toolbar buttons
+''' are clicked, and the dialogs they open are answered as a user would.
 ''' </summary>
 Public Class QuickReportsTests
     Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-quickreports-tests")
@@ -22,6 +23,9 @@ Public Class QuickReportsTests
         Directory.CreateDirectory(Path.Combine(Common.CommonAppDataPath, "SharePoint Farm Reporter Settings"))
         Common.TaskTableName = ""
         Common.InitializeApplicationInfo()
+        ' The evaluation check as the program's start runs it: the main window's first show then
+        ' opens the About dialog, whichever tests ran before.
+        Assert.True(Common.InitializeEvalCheck(False))
         UseSqlServerStandIn(bin)
         Call New DataTableOperations().CheckAndCreateDatabaseAndCommonTables(Common.AppDatabaseName)
         ' Each test starts without the filter and custom view that an earlier one saved.
@@ -33,6 +37,7 @@ Public Class QuickReportsTests
     End Sub
 
     <Theory>
+    <InlineData("Site Collection Summary", "optAllWebApplications", "", "Site Collection URL", "http://localhost/sites/projects")>
     <InlineData("Site Summary", "optConnectedandSubSites", "http://localhost", "Web URL", "http://localhost/hr")>
     <InlineData("List Summary", "optAllListsinConnectedandSubSites", "http://localhost", "List Name", "Announcements")>
     Public Sub ReportOfEachCategoryIsGeneratedAndShown(ByVal report As String, ByVal scopeOption As String, ByVal url As String, ByVal column As String, ByVal expected As String)
@@ -40,9 +45,10 @@ Public Class QuickReportsTests
         Dim grid As DataGridView = ReportGrid(main)
         Assert.Contains(expected, ColumnValues(grid, column))
         Assert.Equal("Number of rows: " & grid.Rows.Count, StatusText(main))
-        ' The toolbar's actions on the open report are enabled.
+        ' The toolbar's actions on the open report are shown and enabled.
         For Each button As String In New String() {"FilterButton", "FindButton", "CustomizeButton", "RefreshButton"}
-            Assert.True(CType(Member(main, button), ToolStripItem).Enabled, button)
+            Dim item As ToolStripItem = CType(Member(main, button), ToolStripItem)
+            Assert.True(item.Available AndAlso item.Enabled, button)
         Next
     End Sub
 
@@ -89,6 +95,80 @@ Public Class QuickReportsTests
         Assert.DoesNotContain("Web Application", shown)
     End Sub
 
+    <Fact>
+    Public Sub ModifyReopensTheWizardAndRegenerates()
+        Dim main As Form = OpenReport("Site Summary", "optConnectedandSubSites", "http://localhost")
+        Dim report As Form = main.ActiveMdiChild
+        ' The same report with another scope is regenerated in its window: the wizard opens on its
+        ' scope page with the report's URL.
+        WhenShown(Of ReportWizardForm)(
+            Sub(wizard)
+                Assert.Equal("http://localhost", Find(Of ComboBox)(wizard, "cmbSiteURL").Text)
+                Find(Of RadioButton)(wizard.ReportPage.GetCurrentPage(), "optConnectedSiteOnly").Checked = True
+                Find(Of Button)(wizard, "Finish_Button").PerformClick()
+            End Sub)
+        CType(Member(report, "ModifyButton"), Button).PerformClick()
+        RaiseAnswerError()
+        Assert.Equal(New String() {"http://localhost"}, ColumnValues(ReportGrid(main), "Web URL"))
+        Assert.Equal("Number of rows: 1", StatusText(main))
+
+        ' Another report chosen in the wizard opens in a new window in place of this one.
+        WhenShown(Of ReportWizardForm)(
+            Sub(wizard)
+                wizard.ReportPage.MoveTo(MoveDirection.Backward)
+                ChooseReport(wizard, "List Summary", "optAllListsinConnectedandSubSites", "http://localhost")
+            End Sub)
+        CType(Member(report, "ModifyButton"), Button).PerformClick()
+        RaiseAnswerError()
+        WaitFor(Function() TypeOf main.ActiveMdiChild Is ListReportForm AndAlso ReportGrid(main).RowCount > 0)
+        Assert.True(report.IsDisposed)
+        Assert.Contains("Announcements", ColumnValues(ReportGrid(main), "List Name"))
+    End Sub
+
+    <Fact>
+    Public Sub RefreshRegeneratesTheReportData()
+        Dim main As Form = OpenReport("Site Summary", "optConnectedandSubSites", "http://localhost")
+        Using cn = Data.OpenConnection(Common.AppDatabaseName, False, "", "QuickReportsTests")
+            Data.ExecuteQuery("DELETE FROM SiteSummaryTable", cn, "")
+        End Using
+        Click(main, "RefreshButton")
+        Dim grid As DataGridView = ReportGrid(main)
+        Assert.Contains("http://localhost/hr", ColumnValues(grid, "Web URL"))
+        Assert.Equal("Number of rows: " & grid.Rows.Count, StatusText(main))
+    End Sub
+
+    <Fact>
+    Public Sub PermissionErrorsAreAlertedAndListed()
+        ' bob reads the projects site and contributes to the portal, without the rights the
+        ' collection needs there (the farm's own user lacks them on the projects site only).
+        Environment.SetEnvironmentVariable("SPFR_CURRENT_USER", "CONTOSO\bob")
+        Try
+            Dim alerted As String() = Nothing
+            Dim main As Form = OpenReport("Site Collection Summary", "optAllWebApplications", "",
+                Sub(alert)
+                    WhenShown(Of ErrorReportForm)(Sub(errors) alerted = ErrorUrls(errors))
+                    CType(Member(alert, "ViewButton"), Button).PerformClick()
+                End Sub)
+            Assert.Contains("http://localhost/sites/projects", alerted)
+            Assert.Contains("http://localhost", alerted)
+            Assert.True(CType(Member(main, "ErrorButton"), ToolStripItem).Visible)
+
+            Dim listed As String() = Nothing
+            WhenShown(Of ErrorReportForm)(Sub(errors) listed = ErrorUrls(errors))
+            Click(main, "ErrorButton")
+            Assert.Equal(alerted, listed)
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_CURRENT_USER", Nothing)
+        End Try
+    End Sub
+
+    ''' <summary>The Web URL column of the error report, which is then closed.</summary>
+    Private Shared Function ErrorUrls(ByVal errors As ErrorReportForm) As String()
+        Dim urls As String() = ColumnValues(CType(Member(errors, "ErrorReportsGrid"), DataGridView), "Web URL")
+        CType(Member(errors, "CloseButton"), Button).PerformClick()
+        Return urls
+    End Function
+
     ' ---- helpers ----
 
     ''' <summary>The program's main window, the default instance that the report windows reach.</summary>
@@ -128,9 +208,6 @@ Public Class QuickReportsTests
         Return Nothing
     End Function
 
-    ''' <summary>
-    ''' Answers the next dialog of type T when it shows (while the click that opens it runs).
-    ''' </summary>
     ''' <summary>A failure while answering a dialog, raised after the click that showed it.</summary>
     Private Shared s_answerError As Exception
 
@@ -140,7 +217,11 @@ Public Class QuickReportsTests
         If e IsNot Nothing Then Throw New InvalidOperationException("answering the dialog failed", e)
     End Sub
 
-    Private Shared Sub WhenShown(Of T As Form)(ByVal answer As Action(Of T), Optional ByVal typeName As String = Nothing)
+    ''' <summary>
+    ''' Answers the next dialog of type T when it shows (while the click that opens it runs); the
+    ''' timer returned stops waiting when disposed.
+    ''' </summary>
+    Private Shared Function WhenShown(Of T As Form)(ByVal answer As Action(Of T), Optional ByVal typeName As String = Nothing) As Timer
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick, Sub()
                                    For Each open As Form In System.Windows.Forms.Application.OpenForms
@@ -158,23 +239,29 @@ Public Class QuickReportsTests
                                    Next
                                End Sub
         timer.Start()
-    End Sub
+        Return timer
+    End Function
 
     ''' <summary>
     ''' Chooses a report in the Quick Reports wizard (scope option and URL) and lets the main window
     ''' open it as it does after the wizard.
     ''' </summary>
-    Private Shared Function OpenReport(ByVal reportName As String, ByVal scopeOption As String, ByVal url As String) As Form
+    Private Shared Function OpenReport(ByVal reportName As String, ByVal scopeOption As String, ByVal url As String, Optional ByVal alert As Action(Of ErrorMessageForm) = Nothing) As Form
         Dim main As Form = MainWindow()
         WhenShown(Of ReportWizardForm)(Sub(wizard) ChooseReport(wizard, reportName, scopeOption, url))
+        ' The error alert that shows when the collection met permission errors.
+        Dim alertTimer As Timer = WhenShown(Of ErrorMessageForm)(If(alert, Sub(f) f.Close()))
         If Not main.Visible Then
-            ' The first start of the window opens the wizard by itself.
+            ' The first start of the window shows the About dialog of the evaluation copy (closed
+            ' here as a user closes it), then opens the wizard by itself.
+            WhenShown(Of Form)(Sub(about) about.Close(), "LicenseDialog")
             main.Show()
         Else
             Click(main, "QuickReportsButton")
         End If
         RaiseAnswerError()
         WaitFor(Function() main.ActiveMdiChild IsNot Nothing AndAlso main.ActiveMdiChild.Visible AndAlso ReportGrid(main).RowCount > 0)
+        alertTimer.Dispose()
         Return main
     End Function
 

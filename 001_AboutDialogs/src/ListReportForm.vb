@@ -110,7 +110,12 @@ Partial Public Class ListReportForm
         ListFormShowEvent()
     End Sub
 
-    Private Sub ListForm_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
+    ''' <summary>Posts ListForm_Shown, as Windows raises Shown only after Show has returned.</summary>
+    Private Sub ListForm_ShownPosted(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
+        BeginInvoke(New EventHandler(AddressOf ListForm_Shown), sender, e)
+    End Sub
+
+    Private Sub ListForm_Shown(ByVal sender As Object, ByVal e As System.EventArgs)
 
         SetFormCaptionAndTaskBarInfo()
 

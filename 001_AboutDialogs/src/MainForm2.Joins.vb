@@ -94,13 +94,14 @@ Partial Public Class MainForm2
         End Get
     End Property
 
-    ' The toolbar and menu actions on the open report.
+    ' The web application report shows and hides it as the other reports do FilterIndicator.
     Friend ReadOnly Property btnFilter() As ToolStripButton
         Get
-            Return FilterButton
+            Return FilterStatusButton
         End Get
     End Property
 
+    ' The toolbar and menu actions on the open report.
     Friend ReadOnly Property FilterCriteriaMenuItem() As MenuItem
         Get
             Return FilterMenuItem

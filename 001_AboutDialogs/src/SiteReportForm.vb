@@ -109,11 +109,16 @@ Public Class SiteReportForm
 
     End Sub
 
+    ''' <summary>Posts SiteForm_Shown, as Windows raises Shown only after Show has returned.</summary>
+    Private Sub SiteForm_ShownPosted(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Shown
+        BeginInvoke(New EventHandler(AddressOf SiteForm_Shown), sender, e)
+    End Sub
+
     ''' <summary>
     ''' LoadReport runs only after the window is visible. The date label afterwards shows the range
     ''' from the earliest of the web's creation date and ListFromDate to the latest ListToDate.
     ''' </summary>
-    Private Sub SiteForm_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Shown
+    Private Sub SiteForm_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs)
 
         LoadReport()
 

@@ -100,8 +100,9 @@ Public Class WebApplicationReportForm
 
     Private Sub Form_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Shown
         ' Loading runs on Shown rather than Load, so the window is on screen before the query
-        ' starts.
-        OpenSiteCollectionReport()
+        ' starts. It is posted, as Windows raises Shown only after Show has returned, so the main
+        ' window's steps after Show (SetControlsEnabled) come before the report's (the error button).
+        BeginInvoke(New MethodInvoker(AddressOf OpenSiteCollectionReport))
     End Sub
     'make report query
     Public Function BuildQuery() As String

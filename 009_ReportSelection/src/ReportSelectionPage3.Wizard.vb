@@ -43,6 +43,11 @@ Partial Public Class ReportSelectionPage3
                 End If
                 _scopePage.Dock = DockStyle.Fill
                 _scopePage.Parent = Parent
+                ' The page is built after the report was chosen (AfterSelect clears the flag), and
+                ' the designer's Checked settings raised its CheckedChanged, which marks the page
+                ' as edited. A new page is not, so it takes the report's scope defaults and the
+                ' open report's URL and scope (BeforeDisplay).
+                DatabaseManager.ScheduleEnabled = False
             End If
             _currentPage = _scopePage
             _scopePage.EnterPage()
