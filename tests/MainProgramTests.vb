@@ -9,7 +9,6 @@ Public Class MainProgramTests
     Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-001-tests")
     Private Shared ReadOnly SqlUser As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_USER"), "spfr")
     Private Shared ReadOnly SqlPassword As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_PASSWORD"), "spfr")
-    Private Shared ReadOnly SqlPort As Integer = CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
 
     <Fact>
     Public Sub StartCreatesFilesAndApplicationDatabase()
@@ -37,8 +36,8 @@ Public Class MainProgramTests
         ' MainForm2.Load: the data folders, then the server settings as the first start asks for them.
         AppMessages.AppRuntimeHelpers.InitializeApplication()
         Assert.True(Directory.Exists(Path.Combine(Common.CommonAppDataPath, "SharePoint Farm Reporter Settings")))
-        StartSqlServerStandIn()
-        Assert.True(AboutDialogs.ServerSettingsForm.SaveSettings("127.0.0.1" & If(SqlPort = 1433, "", "," & SqlPort), "SQL Authentication", SqlUser, SqlPassword))
+        SqlServerStandIn.Start(Root)
+        Assert.True(AboutDialogs.ServerSettingsForm.SaveSettings(SqlServerStandIn.ServerName, "SQL Authentication", SqlUser, SqlPassword))
 
         Assert.True(Data.DoesDatabaseExists(Common.AppDatabaseName, False, ""))
         Using connection = Data.OpenConnection(Common.AppDatabaseName, False, "", "MainProgramTests")
@@ -47,29 +46,4 @@ Public Class MainProgramTests
             Next
         End Using
     End Sub
-
-    ''' <summary>Starts bin/SqlServerStandIn.exe unless the port already answers.</summary>
-    Private Shared Sub StartSqlServerStandIn()
-        If IsListening() Then Return
-        Dim exe As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(MainProgramTests).Assembly.CodeBase).LocalPath), "SqlServerStandIn.exe")
-        Dim start As New ProcessStartInfo("mono", """" & exe & """") With {.UseShellExecute = False}
-        start.EnvironmentVariables("SPFR_SQL_DATA") = Path.Combine(Root, "sqldata")
-        Process.Start(start)
-        For attempt As Integer = 1 To 50
-            If IsListening() Then Return
-            Threading.Thread.Sleep(200)
-        Next
-        Assert.True(False, "SQL Server stand-in did not start")
-    End Sub
-
-    Private Shared Function IsListening() As Boolean
-        Try
-            Using client As New TcpClient()
-                client.Connect("127.0.0.1", SqlPort)
-                Return True
-            End Using
-        Catch ex As SocketException
-            Return False
-        End Try
-    End Function
 End Class

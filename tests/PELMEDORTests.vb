@@ -62,7 +62,7 @@ Public Class PELMEDORTests
 
     <Fact>
     Public Sub ConnectionOpensWithTheStoredProfile()
-        UseSqlServerStandIn()
+        SqlServerStandIn.Use(Root)
         Dim cn As SqlConnection = Data.OpenConnection("master")
         Assert.NotNull(cn)
         Assert.Equal(ConnectionState.Open, cn.State)
@@ -72,7 +72,7 @@ Public Class PELMEDORTests
 
     <Fact>
     Public Sub ApplicationDatabaseAndCommonTablesAreCreated()
-        UseSqlServerStandIn()
+        SqlServerStandIn.Use(Root)
         Call New DataTableOperations().CheckAndCreateDatabaseAndCommonTables(TestDatabase)
         Assert.True(Data.DoesDatabaseExists(TestDatabase))
         Dim cn As SqlConnection = Data.OpenConnection(TestDatabase)
@@ -84,7 +84,7 @@ Public Class PELMEDORTests
 
     <Fact>
     Public Sub ReportTableIsCreatedAndCleared()
-        UseSqlServerStandIn()
+        SqlServerStandIn.Use(Root)
         Call New DataTableOperations().CheckAndCreateDatabaseAndCommonTables(TestDatabase)
         Dim cn As SqlConnection = Data.OpenConnection(TestDatabase)
         DataTableOperations.CreateRequestedDatabaseTable(cn, "List Summary", "List", "ListSummaryTable")
@@ -95,38 +95,4 @@ Public Class PELMEDORTests
         Assert.Equal(0, CInt(Data.ExecuteScalar("SELECT COUNT(*) FROM ListSummaryTable", cn)))
         cn.Close()
     End Sub
-
-    ''' <summary>
-    ''' Saves the SQL Server settings as the settings dialog does (ServerSettings.xml and the
-    ''' profile of the SQL login), and makes sure the stand-in listens on 127.0.0.1.
-    ''' </summary>
-    Private Shared Sub UseSqlServerStandIn()
-        Dim port As Integer = CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
-        Assert.True(Common.WriteServerSettingsintoXML("", Nothing, 1, "127.0.0.1" & If(port = 1433, "", "," & port), "SQL Authentication", SqlUser, SqlPassword))
-        If IsListening(port) Then Return
-        Dim exe As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(PELMEDORTests).Assembly.CodeBase).LocalPath), "SqlServerStandIn.exe")
-        Assert.True(File.Exists(exe), "SQL Server stand-in not built: " & exe)
-        Dim start As New ProcessStartInfo("mono", """" & exe & """") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        start.EnvironmentVariables("SPFR_SQL_DATA") = Path.Combine(Root, "sqldata")
-        ' Its output is drained here, so that it does not hold the test runner's output open.
-        Dim server As Process = Process.Start(start)
-        server.BeginOutputReadLine()
-        server.BeginErrorReadLine()
-        For attempt As Integer = 1 To 50
-            If IsListening(port) Then Return
-            Threading.Thread.Sleep(200)
-        Next
-        Assert.True(False, "SQL Server stand-in did not start")
-    End Sub
-
-    Private Shared Function IsListening(ByVal port As Integer) As Boolean
-        Try
-            Using client As New TcpClient()
-                client.Connect("127.0.0.1", port)
-                Return True
-            End Using
-        Catch ex As SocketException
-            Return False
-        End Try
-    End Function
 End Class

@@ -26,7 +26,7 @@ Public Class QuickReportsTests
         ' The evaluation check as the program's start runs it: the main window's first show then
         ' opens the About dialog, whichever tests ran before.
         Assert.True(Common.InitializeEvalCheck(False))
-        UseSqlServerStandIn(bin)
+        SqlServerStandIn.Use(Root)
         Call New DataTableOperations().CheckAndCreateDatabaseAndCommonTables(Common.AppDatabaseName)
         ' Each test starts without the filter and custom view that an earlier one saved.
         Using cn = Data.OpenConnection(Common.AppDatabaseName, False, "", "QuickReportsTests")
@@ -195,19 +195,6 @@ Public Class QuickReportsTests
         Throw New MissingMemberException(target.GetType().Name, name)
     End Function
 
-    Private Shared Function Find(Of T As Control)(ByVal parent As Control, ByVal name As String) As T
-        Return CType(parent.Controls.Find(name, True)(0), T)
-    End Function
-
-    Private Shared Function FindNode(ByVal nodes As TreeNodeCollection, ByVal text As String) As TreeNode
-        For Each node As TreeNode In nodes
-            If node.Text = text Then Return node
-            Dim inner As TreeNode = FindNode(node.Nodes, text)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
-    End Function
-
     ''' <summary>A failure while answering a dialog, raised after the click that showed it.</summary>
     Private Shared s_answerError As Exception
 
@@ -326,33 +313,5 @@ Public Class QuickReportsTests
 
     Private Shared Function StatusText(ByVal main As Form) As String
         Return CType(Member(main, "LblQuickReportsRowCount"), ToolStripStatusLabel).Text
-    End Function
-
-    Private Shared Sub UseSqlServerStandIn(ByVal bin As String)
-        Assert.True(Common.WriteServerSettingsintoXML("", Nothing, 1, "127.0.0.1" & If(SqlPort() = 1433, "", "," & SqlPort()), "SQL Authentication", SqlUser, SqlPassword))
-        If IsListening(SqlPort()) Then Return
-        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(bin, "SqlServerStandIn.exe") & """") With {.UseShellExecute = False}
-        start.EnvironmentVariables("SPFR_SQL_DATA") = Path.Combine(Root, "sqldata")
-        Process.Start(start)
-        For attempt As Integer = 1 To 50
-            If IsListening(SqlPort()) Then Return
-            Threading.Thread.Sleep(200)
-        Next
-        Assert.True(False, "SQL Server stand-in did not start")
-    End Sub
-
-    Private Shared Function SqlPort() As Integer
-        Return CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
-    End Function
-
-    Private Shared Function IsListening(ByVal port As Integer) As Boolean
-        Try
-            Using client As New Net.Sockets.TcpClient()
-                client.Connect("127.0.0.1", port)
-                Return True
-            End Using
-        Catch ex As Net.Sockets.SocketException
-            Return False
-        End Try
     End Function
 End Class

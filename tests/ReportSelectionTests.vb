@@ -27,19 +27,6 @@ Public Class ReportSelectionTests
         End Try
     End Sub
 
-    Private Shared Function Find(Of T As Control)(ByVal parent As Control, ByVal name As String) As T
-        Return CType(parent.Controls.Find(name, True)(0), T)
-    End Function
-
-    Private Shared Function FindNode(ByVal nodes As TreeNodeCollection, ByVal text As String) As TreeNode
-        For Each node As TreeNode In nodes
-            If node.Text = text Then Return node
-            Dim inner As TreeNode = FindNode(node.Nodes, text)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
-    End Function
-
     <Fact>
     Public Sub QuickReportsWizardGivesTheChosenReportScopeAndUrl()
         Const siteUrl As String = "http://localhost/hr"

@@ -7,8 +7,8 @@
 Public Class ReportServicesFixture
     Implements IDisposable
 
-    Public Shared ReadOnly SqlPort As Integer = CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
-    Public Shared ReadOnly SqlServer As String = If(SqlPort = 1433, "127.0.0.1", "127.0.0.1," & SqlPort)
+    Public Shared ReadOnly SqlPort As Integer = SqlServerStandIn.Port
+    Public Shared ReadOnly SqlServer As String = SqlServerStandIn.ServerName
     Public Const Database As String = "SPFRReportServicesTest"
     Public Const Query As String = "SELECT Name, Mail FROM Recipients ORDER BY Name"
     Public ReadOnly SqlUser As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_USER"), "spfr")
@@ -52,16 +52,6 @@ Public Class ReportServicesFixture
         Catch ex As SqlException When mayFail
         End Try
     End Sub
-
-    Private Shared Function IsListening(ByVal port As Integer) As Boolean
-        Try
-            Using c As New TcpClient("127.0.0.1", port)
-                Return True
-            End Using
-        Catch ex As SocketException
-            Return False
-        End Try
-    End Function
 
     Private Sub Start(ByVal exe As String, ByVal args As String, ByVal port As Integer, Optional ByVal output As String = Nothing)
         Dim info As New ProcessStartInfo(exe, args) With {.UseShellExecute = False, .RedirectStandardOutput = output IsNot Nothing}

@@ -135,10 +135,6 @@ Public Class SettingsTests
         Assert.False(apply.Enabled, node)
     End Sub
 
-    Private Shared Function Find(Of T As Control)(ByVal parent As Control, ByVal name As String) As T
-        Return CType(parent.Controls.Find(name, True)(0), T)
-    End Function
-
     Private Shared Sub Click(ByVal target As Object, ByVal handler As String)
         target.GetType().GetMethod(handler, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, New Object() {target, EventArgs.Empty})
     End Sub

@@ -114,14 +114,14 @@ Public Class TaskManagerTests
 
     <Fact>
     Public Sub RunNowWritesTheRunNowSettingsAndStartsTheRunner()
-        UseSqlServerStandIn()
+        SqlServerStandIn.Use(Root)
         SaveTask()
         Using manager As New MainForm3()
             WhenShown(Of RunAsForm)(Sub(runAs)
                                         Find(Of TextBox)(runAs, "txtSPUserName").Text = "CONTOSO\reports"
                                         Find(Of TextBox)(runAs, "txtSPPassword").Text = "secret"
                                         Find(Of RadioButton)(runAs, "optSQLAuthentication").Checked = True
-                                        Find(Of TextBox)(runAs, "txtSQLServerName").Text = SqlServerName()
+                                        Find(Of TextBox)(runAs, "txtSQLServerName").Text = SqlServerStandIn.ServerName
                                         Find(Of TextBox)(runAs, "txtSQLUserName").Text = SqlUser
                                         Find(Of TextBox)(runAs, "txtSQLPassword").Text = SqlPassword
                                         Find(Of Button)(runAs, "cmdOK").PerformClick()
@@ -129,7 +129,7 @@ Public Class TaskManagerTests
             Assert.True(manager.RunNow(taskName))
             Try
                 Dim runNow As String = File.ReadAllText(Path.Combine(settings, "SharePoint Farm Reporter-" & taskName & "-RUNNOW.xml"))
-                Assert.Contains(SqlServerName(), runNow)
+                Assert.Contains(SqlServerStandIn.ServerName, runNow)
                 Assert.Contains("SQL Authentication", runNow)
                 Assert.Contains("""" & taskName & """ ""1""", manager.RunNowProcess.StartInfo.Arguments)
                 Assert.EndsWith("SharePointFarmReporterTaskRunner.exe", manager.RunNowProcess.StartInfo.FileName)
@@ -188,7 +188,7 @@ Public Class TaskManagerTests
 
     <Fact>
     Public Sub TablesAreListedExportedAndDeleted()
-        UseSqlServerStandIn()
+        SqlServerStandIn.Use(Root)
         Dim table As String = "Report" & taskName
         CreateTable(table)
         Using tables As New DatabaseTablesForm()
@@ -212,7 +212,7 @@ Public Class TaskManagerTests
 
     <Fact>
     Public Sub ExitTruncatesAndRecordsTheDate()
-        UseSqlServerStandIn()
+        SqlServerStandIn.Use(Root)
         Dim table As String = "WizardReport" & taskName
         CreateTable(table)
         Assert.True(Common.WriteServerSettingsintoXML("", Nothing, 4, "", "", "", "", daysSinceDatabaseLastTruncation:=2, LastTruncationDate:=Date.Today.AddDays(-3)))
@@ -274,10 +274,6 @@ Public Class TaskManagerTests
 
     ' ---- helpers ----
 
-    Private Shared Function Find(Of T As Control)(ByVal parent As Control, ByVal name As String) As T
-        Return CType(parent.Controls.Find(name, True)(0), T)
-    End Function
-
     ''' <summary>Answers the next dialog of type T when it shows (while the click that opens it runs).</summary>
     Private Shared Sub WhenShown(Of T As Form)(ByVal answer As Action(Of T))
         Dim timer As New Timer With {.Interval = 100}
@@ -317,36 +313,4 @@ Public Class TaskManagerTests
             Data.ExecuteQuery("INSERT INTO [" & table & "] ([Web URL]) VALUES ('http://localhost/hr')", connection, "TaskManagerTests")
         End Using
     End Sub
-
-    Private Shared Function SqlServerName() As String
-        Return "127.0.0.1" & If(SqlPort() = 1433, "", "," & SqlPort())
-    End Function
-
-    Private Sub UseSqlServerStandIn()
-        Assert.True(Common.WriteServerSettingsintoXML("", Nothing, 1, SqlServerName(), "SQL Authentication", SqlUser, SqlPassword))
-        If IsListening(SqlPort()) Then Return
-        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(bin, "SqlServerStandIn.exe") & """") With {.UseShellExecute = False}
-        start.EnvironmentVariables("SPFR_SQL_DATA") = Path.Combine(Root, "sqldata")
-        Process.Start(start)
-        For attempt As Integer = 1 To 50
-            If IsListening(SqlPort()) Then Return
-            Threading.Thread.Sleep(200)
-        Next
-        Assert.True(False, "SQL Server stand-in did not start")
-    End Sub
-
-    Private Shared Function SqlPort() As Integer
-        Return CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
-    End Function
-
-    Private Shared Function IsListening(ByVal port As Integer) As Boolean
-        Try
-            Using client As New Net.Sockets.TcpClient()
-                client.Connect("127.0.0.1", port)
-                Return True
-            End Using
-        Catch ex As Net.Sockets.SocketException
-            Return False
-        End Try
-    End Function
 End Class
