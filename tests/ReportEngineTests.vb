@@ -83,6 +83,28 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub ListAuditReportKeepsToTheCustomRange()
+        Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "Audit Visited Items", "", "Custom", "2026-12-06", "2026-12-31")
+        Dim items As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Item URL"))).ToArray()
+        Assert(items.Length = 1 AndAlso items(0) = "Shared Documents/Budget.xlsx", String.Join(",", items))
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub VersionHistoryWritesEachFieldOfEachVersion()
+        Dim rows As DataTable = Generate("LIST", 3, "http://localhost/Shared Documents", "Version History")
+        Dim titles As String() = rows.Select("[Item URL] = 'Shared Documents/Budget.xlsx' AND [Changed Field] = 'Title'").Select(Function(r) CStr(r("Version ID")) & "|" & CStr(r("Changed Value"))).ToArray()
+        Assert(titles.Length = 2 AndAlso titles.Contains("1|Budget draft") AndAlso titles.Contains("2|Budget 2027"), String.Join(",", titles))
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub RecycleBinSummaryWritesEachDeletedItem()
+        Dim rows As DataTable = Generate("SITE", 2, "http://localhost", "Recycle Bin Summary")
+        ' The second-stage item (Draft.txt) is not listed.
+        Dim items As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Item Name")) & "|" & CStr(r("Deleted By")) & "|" & CStr(r("Number of Items"))).ToArray()
+        Assert(items.Length = 1 AndAlso items(0) = "Old Plan.docx|Bob Baker|1", String.Join(",", items))
+    End Sub
+
+    <Xunit.Fact>
     Public Sub ChangeLogReportReadsTheChanges()
         Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "Last Modified Items", "", "Custom", "2026-01-01", "2026-12-31")
         Assert(rows.Rows.Count > 0, "no modified items")
@@ -94,6 +116,14 @@ Public Class ReportEngineTests
         Dim rows As DataTable = Generate("WEBAPPLICATION", 2, "http://localhost", "Page Visits")
         Dim pages As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Page URL")) & "|" & CStr(r("User"))).ToArray()
         Assert(pages.Length = 1 AndAlso pages(0) = "/SitePages/Home.aspx|CONTOSO\alice", String.Join(",", pages))
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub ListHitsReportCountsTheHitsOfEachList()
+        UseIisLog()
+        Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "List Hits")
+        Dim hits As String() = rows.Select("[List Name] = 'Site Pages'").Select(Function(r) CStr(r("Total Hits")) & "|" & CDate(r("Last Accessed Date")).ToString("yyyy-MM-dd")).ToArray()
+        Assert(hits.Length = 1 AndAlso hits(0) = "1|2026-12-10", String.Join(",", hits))
     End Sub
 
     <Xunit.Fact>
@@ -169,6 +199,8 @@ Public Class ReportEngineTests
             Return Pelvera.PELMEDOR.Data.OpenQuery("SELECT * FROM [" & table & "]", cn, "", False)
         Finally
             cn.Close()
+            ' As the task runner does after each report: the usage reports' working tables differ by report.
+            Pelvera.PELMEDOR.DataTableOperations.clearTaskTable(TestDatabase, reportName, category)
         End Try
     End Function
 

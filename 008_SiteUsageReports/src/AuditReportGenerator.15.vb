@@ -299,8 +299,7 @@ ErrorHandler:
                                         Dim objFields As SPFieldCollection = colListItemVersion.Fields
                                         If objFields IsNot Nothing Then
                                             ' One row is added for every field that has
-                                            ' ShowInVersionHistory set, and each of these rows
-                                            ' carries the same file-level values.
+                                            ' ShowInVersionHistory set: the file-level values, the field and its value.
                                             For Each objField As SPField In objFields
                                                 If objField IsNot Nothing Then
                                                     If objField.ShowInVersionHistory Then
@@ -317,10 +316,8 @@ ErrorHandler:
                                                         drRow("Modified By") = obj.ModifiedBy.LoginName
                                                         drRow("Modified Date") = web.RegionalSettings.TimeZone.UTCToLocalTime(obj.TimeLastModified)
                                                         drRow("Size (in MB)") = Format(obj.TotalLength / (1024 * 1024), "#.000")
-                                                        Dim sColumn As String = objField.Title
-                                                        Dim colItemValue As Object
-
-                                                        colItemValue = Nothing
+                                                        drRow("Changed Field") = objField.Title
+                                                        drRow("Changed Value") = VersionFieldValue(colListItemVersion, objField)
                                                         _reportTable.Rows.Add(drRow)
                                                         drRow = Nothing
                                                         _reportAdapter.Update(_reportTable)
@@ -373,6 +370,8 @@ ErrorHandler:
                                                                 ' formatted text back to a Double, so "1.500" is
                                                                 ' stored as 1.5.
                                                                 drRow("Size (in MB)") = CDbl(Format(objFileVersion.Size / (1024 * 1024), "#.000"))
+                                                                drRow("Changed Field") = objField.Title
+                                                                drRow("Changed Value") = VersionFieldValue(colListItemVersion, objField)
                                                                 _reportTable.Rows.Add(drRow)
                                                                 drRow = Nothing
                                                                 _reportAdapter.Update(_reportTable)
@@ -518,10 +517,8 @@ ErrorHandler:
                                                     drRow("Created Date") = listItem("Created").ToString()
                                                     drRow("Modified By") = itemVersion.CreatedBy.User.LoginName
                                                     drRow("Modified Date") = web.RegionalSettings.TimeZone.UTCToLocalTime(itemVersion.Created)
-                                                    Dim colItemValue As Object
-                                                    colItemValue = Nothing
-
-                                                    Dim sColumn As String = objField.Title
+                                                    drRow("Changed Field") = objField.Title
+                                                    drRow("Changed Value") = VersionFieldValue(itemVersion, objField)
                                                     _reportTable.Rows.Add(drRow)
                                                     drRow = Nothing
                                                     _reportAdapter.Update(_reportTable)
@@ -550,6 +547,15 @@ ErrorHandler:
         Resume Next
 
     End Sub
+
+    ''' <summary>
+    ''' A field's value in an item version, formatted as the version history rows show it.
+    ''' </summary>
+    Private Function VersionFieldValue(ByVal version As SPListItemVersion, ByVal field As SPField) As String
+        Dim value As Object = version(field.InternalName)
+        If value Is Nothing Then Return ""
+        Return FormatColumnValue(field.InternalName, FormatFieldValue(field.InternalName, value.ToString(), field.Type, field, Nothing), Nothing)
+    End Function
 
     Private Sub CollectAuditReport()
         ' Errors are skipped silently except around the audit event lookup, which is checked

@@ -301,8 +301,8 @@ ErrorHandler:
                     listReportTableRow.Item("List Name") = documentLib.Title
                     listReportTableRow.Item("Total Hits") = hitCountForAList
                     listReportTableRow.Item("Last 31 day hits") = last31DaysHit
-                    listReportTableRow.Item("Last Accessed Day") = lastAccessedDate
-                    listReportTableRow.Item("Last Accessed Day Hits") = lastAccessedDateHit
+                    listReportTableRow.Item("Last Accessed Date") = lastAccessedDate
+                    listReportTableRow.Item("Last Accessed Date Hits") = lastAccessedDateHit
                 Else
 
                     listReportTableRow.Item("Web URL") = detailForWeb.Url
@@ -311,8 +311,8 @@ ErrorHandler:
                     listReportTableRow.Item("List Name") = documentLib.Title
                     listReportTableRow.Item("Total Hits") = 0
                     listReportTableRow.Item("Last 31 day hits") = DBNull.Value
-                    listReportTableRow.Item("Last Accessed Day") = DBNull.Value
-                    listReportTableRow.Item("Last Accessed Day Hits") = 0
+                    listReportTableRow.Item("Last Accessed Date") = DBNull.Value
+                    listReportTableRow.Item("Last Accessed Date Hits") = 0
 
                 End If
 
@@ -499,8 +499,8 @@ ErrorHandler:
                     listReportTableRow.Item("List Name") = documentLib.Title
                     listReportTableRow.Item("Total Hits") = hitCountForAList
                     listReportTableRow.Item("Last 31 day hits") = last31DaysHit
-                    listReportTableRow.Item("Last Accessed Day") = lastAccessedDate
-                    listReportTableRow.Item("Last Accessed Day Hits") = lastAccessedDateHit
+                    listReportTableRow.Item("Last Accessed Date") = lastAccessedDate
+                    listReportTableRow.Item("Last Accessed Date Hits") = lastAccessedDateHit
 
                     _reportTable.Rows.Add(listReportTableRow)
                     If Not listReportTableRow Is Nothing Then listReportTableRow = Nothing

@@ -559,7 +559,7 @@ ExceptionGen:
                             Return
                         End If
                         Call CheckSitePermission2(site)
-                        Call WriteRecycleBinSummary(site)
+                        Call WriteRecycleBinSummaryToDb(site)
                         UpdateProgressStatus2("Retrieving Recycle Bin Summary information for '" & IIf(site.Title.ToString() <> "", site.Title, site.Url) & "'", 0)
                     Next
                 Next
@@ -572,7 +572,7 @@ ExceptionGen:
             If Not String.IsNullOrEmpty(_marqueeText) Then
                 TaskRunnerEvents.OnTaskRunnerMarquee(False)
             End If
-            Call WriteRecycleBinSummary(site)
+            Call WriteRecycleBinSummaryToDb(site)
             UpdateProgressStatus2("Retrieving Recycle Bin Summary information for '" & IIf(site.Title.ToString() <> "", site.Title, site.Url) & "'", 0)
         End If
         If Not site Is Nothing Then

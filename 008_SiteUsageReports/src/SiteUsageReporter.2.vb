@@ -364,7 +364,7 @@ ErrorHandler:
                     WriteWebPartsUtilization(spWeb)
 
                 Case "Recycle Bin Summary"
-                    WriteRecycleBinSummary(spWeb)
+                    WriteRecycleBinSummaryToDb(spWeb)
 
                 Case "Site Features"
                     GetSiteFeaturesFromWeb2(spWeb)

@@ -1,6 +1,6 @@
 ' Joins 007's report writers to this class. The writers that only 007 holds (Effective Permissions
-' of sites, Site Workflows, Audit Log Trimming) are compiled from 007_SiteReports/src (see
-' SiteUsageReports.vbproj); this file holds the field they use and 007's names for this class's
+' of sites, Site Workflows, Audit Log Trimming, Recycle Bin Summary by item) are compiled from
+' 007_SiteReports/src (see SiteUsageReports.vbproj); this file holds the field they use and 007's names for this class's
 ' members.
 Partial Public Class SiteUsageReporter
     Implements IPermissionReporter
@@ -18,6 +18,10 @@ Partial Public Class SiteUsageReporter
     End Property
 
     Private Function S10BD() As Boolean
+        Return NeedToCancelReportDataCollection2()
+    End Function
+
+    Private Function SPCheckAbort() As Boolean
         Return NeedToCancelReportDataCollection2()
     End Function
 

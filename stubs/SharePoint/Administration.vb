@@ -104,7 +104,8 @@ Namespace Microsoft.SharePoint.Administration
 
         Public ReadOnly Property AlternateUrlCollections As SPAlternateUrlCollectionManager
             Get
-                Return New SPAlternateUrlCollectionManager(Function() E.Descendants("WebApplication").Select(Function(w) New SPAlternateUrlCollection(w)))
+                ' The web applications' urls, then those of the external resources (<ExternalResource Name>) mapped in the farm.
+                Return New SPAlternateUrlCollectionManager(Function() E.Descendants("WebApplication").Concat(E.Elements("ExternalResource")).Select(Function(w) New SPAlternateUrlCollection(w)))
             End Get
         End Property
     End Class
@@ -159,9 +160,10 @@ Namespace Microsoft.SharePoint.Administration
             End Get
         End Property
 
+        ''' <summary>The farm's features (the &lt;Feature&gt;s under &lt;Farm&gt;) are activated on the content service.</summary>
         Public ReadOnly Property Features As SPFeatureCollection
             Get
-                Return New SPFeatureCollection(E)
+                Return New SPFeatureCollection(If(Admin, New XElement("Farm"), E))
             End Get
         End Property
 
@@ -394,7 +396,7 @@ Namespace Microsoft.SharePoint.Administration
         Public ReadOnly Property IncomingUrl As String
     End Class
 
-    ''' <summary>The alternate urls of one web application.</summary>
+    ''' <summary>The alternate urls of one web application or external resource.</summary>
     Public Class SPAlternateUrlCollection
         Inherits SPBaseCollection
         Friend Sub New(app As XElement)

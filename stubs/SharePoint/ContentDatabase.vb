@@ -1,6 +1,6 @@
 ' Stands in for the SharePoint server object model (Microsoft.SharePoint.Administration): the content databases
 ' that the code queries directly. When the farm loads (and after each save), the tables AllDocs, AllDocVersions,
-' EventCache and RecycleBin are written from the farm's data into one database per <ContentDatabase Name> on the
+' EventCache, RecycleBin and Webparts (a page's <WebPart Size>) are written from the farm's data into one database per <ContentDatabase Name> on the
 ' SQL Server stand-in. Server: SPFR_SQL_SERVER, else the content database's Server attribute, else 127.0.0.1
 ' (SPFR_SQL_PORT adds a port); SQL login SPFR_SQL_USER / SPFR_SQL_PASSWORD (default spfr / spfr).
 ' When no server answers, nothing is written and the farm works on; SPFR_CONTENTDB_WRITE=0 turns the writing off.
@@ -44,6 +44,7 @@ Namespace Microsoft.SharePoint
             New String() {"AllDocs", "Id uniqueidentifier, SiteId uniqueidentifier, WebId uniqueidentifier, ListId uniqueidentifier, DirName nvarchar(256), LeafName nvarchar(128), Extension nvarchar(128), Type int, Size int, TimeCreated datetime, TimeLastModified datetime, SetupPathUser nvarchar(255), UIVersion int, DeleteTransactionId varbinary(16)"},
             New String() {"AllDocVersions", "Id uniqueidentifier, SiteId uniqueidentifier, UIVersion int, Size int, TimeCreated datetime, DeleteTransactionId varbinary(16)"},
             New String() {"EventCache", "Id int, EventTime datetime, SiteId uniqueidentifier, WebId uniqueidentifier, ListId uniqueidentifier, DocId uniqueidentifier, ItemId int, ItemName nvarchar(255), ItemFullUrl nvarchar(260), ModifiedBy nvarchar(255), EventType int"},
+            New String() {"Webparts", "tp_ID uniqueidentifier, tp_SiteId uniqueidentifier, tp_PageUrlID uniqueidentifier, tp_Size int"},
             New String() {"RecycleBin", "Id uniqueidentifier, SiteId uniqueidentifier, WebId uniqueidentifier, DocId uniqueidentifier, ItemState int, ItemType int, Title nvarchar(255), DirName nvarchar(256), LeafName nvarchar(128), AuthorId int, DeleteUserId int, DeleteDate datetime, Size bigint"}}
 
         Private Sub Write(db As XElement, ByRef connected As Boolean)
@@ -80,6 +81,9 @@ Namespace Microsoft.SharePoint
                         Dim id = site.IdOf(it)
                         Insert(cn, "AllDocs", id, site.ID, site.IdOf(web), If(list Is Nothing, CType(DBNull.Value, Object), site.IdOf(list)), dir, leaf, IO.Path.GetExtension(leaf).TrimStart("."c),
                                If(it.S("FileSystemObjectType") = "Folder", 1, 0), it.I("Length"), Dt(it, "Created"), Dt(it, "Modified"), it.S("Author"), VersionNumber(it.S("VersionLabel", "1.0")), live)
+                        For Each wp In it.Elements("WebPart")
+                            Insert(cn, "Webparts", site.IdOf(wp), site.ID, id, wp.I("Size"))
+                        Next
                         For Each v In it.Elements("Version")
                             Insert(cn, "AllDocVersions", id, site.ID, VersionNumber(v.S("VersionLabel")), v.I("Size"), Dt(v, "Created"), live)
                         Next

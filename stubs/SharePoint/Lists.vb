@@ -2,7 +2,9 @@
 ' folders, files, versions and content types, read from the farm kept in memory (see Farm.vb).
 ' <List Title Url BaseTemplate ...> holds <Field>, <View>, <ContentType>, <RoleAssignment>, <WorkflowAssociation>
 ' and <Item ID Name FileSystemObjectType ...field values as attributes...>; an item holds <Version>, <Workflow>,
-' <Attachment>, <RoleAssignment> and, when it is a folder, more <Item>s.
+' <Attachment>, <RoleAssignment> and, when it is a folder, more <Item>s. A list's fields are its <Field>s in the
+' farm file's order (an item's values by index follow it), then the built-in ones it does not name, a library's
+' DocIcon and LinkFilename, and a WorkflowStatus column per <WorkflowAssociation>, valued from the item's <Workflow>.
 
 Namespace Microsoft.SharePoint
 
@@ -20,6 +22,9 @@ Namespace Microsoft.SharePoint
             WorkflowAssociations = New SPWorkflowAssociationCollection(Function() e.Kids("WorkflowAssociation").Select(Function(x) New SPWorkflowAssociation(x)))
             Bind(Me, e)
             If e.S("BaseType") = "" Then BaseType = If(IsLibrary(e), SPBaseType.DocumentLibrary, SPBaseType.GenericList)
+            ' A list never changed since it was made was last modified and last deleted from when it was created.
+            If e.Attribute("LastItemModifiedDate") Is Nothing Then LastItemModifiedDate = Created
+            If e.Attribute("LastItemDeletedDate") Is Nothing Then LastItemDeletedDate = Created
         End Sub
 
         Public ReadOnly Property Lists As SPListCollection
@@ -389,8 +394,8 @@ Namespace Microsoft.SharePoint
             F("_UIVersionString", "Version", "Text"), F("File_x0020_Size", "File Size", "Lookup"), F("Attachments", "Attachments", "Attachments"),
             F("File_x0020_Type", "Type", "Computed"), F("FileDirRef", "Path", "Lookup"), F("ContentTypeId", "Content Type ID", "Computed")}
 
-        Private Shared Function F(name As String, title As String, type As String) As XElement
-            Return New XElement("Field", New XAttribute("InternalName", name), New XAttribute("Title", title), New XAttribute("Type", type))
+        Friend Shared Function F(name As String, title As String, type As String, Optional inVersionHistory As Boolean = True) As XElement
+            Return New XElement("Field", New XAttribute("InternalName", name), New XAttribute("Title", title), New XAttribute("Type", type), If(inVersionHistory, Nothing, New XAttribute("ShowInVersionHistory", "FALSE")))
         End Function
 
         ''' <summary>The value an item (or version) element holds for a field: typed as the field's type; users as "id;#name".</summary>
@@ -400,6 +405,8 @@ Namespace Microsoft.SharePoint
             Dim n = f.InternalName
             If n = "FileLeafRef" Then n = "Name"
             Dim a = e.Attribute(n)
+            ' A version was last modified, by its creator, when it was created.
+            If a Is Nothing AndAlso e.Name = "Version" AndAlso (n = "Editor" OrElse n = "Modified") Then a = e.Attribute(If(n = "Editor", "CreatedBy", "Created"))
             If a Is Nothing AndAlso e.Name = "Version" Then a = e.Parent.Attribute(n)
             ' An item never edited was last modified by its author when it was created.
             If a Is Nothing AndAlso (n = "Editor" OrElse n = "Modified") Then a = e.Attribute(If(n = "Editor", "Author", "Created"))
@@ -409,12 +416,19 @@ Namespace Microsoft.SharePoint
                 Case "FileDirRef"
                     Dim p = ItemPath(e.AncestorsAndSelf("Item").First())
                     Return p.Substring(0, p.LastIndexOf("/"c))
+                Case "DocIcon" : If a Is Nothing AndAlso e.S("FileSystemObjectType") <> "Folder" Then Return IO.Path.GetExtension(e.AncestorsAndSelf("Item").First().S("Name")).TrimStart("."c)
+                Case "LinkFilename" : If a Is Nothing Then Return e.AncestorsAndSelf("Item").First().S("Name")
                 Case "File_x0020_Type" : If a Is Nothing Then Return IO.Path.GetExtension(e.AncestorsAndSelf("Item").First().S("Name")).TrimStart("."c)
-                Case "File_x0020_Size" : If a Is Nothing Then Return e.AncestorsAndSelf("Item").First().S("Length")
+                Case "File_x0020_Size" : If a Is Nothing Then Return e.AncestorsAndSelf("Item").First().Attribute("Length")?.Value
                 Case "ContentTypeId" : If a Is Nothing Then Return New SPListItem(New SPList(New SPWeb(New SPSite(e.Up("Site"), Nothing), e.Up("Web")), e.Up("List")), e.AncestorsAndSelf("Item").First()).ContentTypeId.ToString()
                 Case "ContentType" : If a Is Nothing Then Return e.AncestorsAndSelf("Item").First().S("ContentType", "Item")
-                Case "_UIVersionString" : If a Is Nothing Then Return e.S("VersionLabel", e.Elements("Version").Select(Function(v) v.S("VersionLabel")).LastOrDefault())
+                Case "_UIVersionString" : If a Is Nothing Then Return e.S("VersionLabel", If(e.Elements("Version").Select(Function(v) v.S("VersionLabel")).LastOrDefault(), "1.0"))
             End Select
+            If a Is Nothing AndAlso f.Type = SPFieldType.WorkflowStatus Then
+                ' The status of the item's last instance of that workflow.
+                Dim wf = e.AncestorsAndSelf("Item").First().Elements("Workflow").LastOrDefault(Function(w) w.S("Association") = f.Title)
+                Return If(wf Is Nothing, Nothing, CObj(CInt([Enum].Parse(GetType(Workflow.SPWorkflowStatus), wf.S("Status", "NotStarted")))))
+            End If
             If a Is Nothing Then Return Nothing
             Select Case f.Type
                 Case SPFieldType.DateTime : Return ToDate(a.Value)
@@ -440,6 +454,10 @@ Namespace Microsoft.SharePoint
             Dim own = owner.Elements("Field").ToList()
             If available Then own.AddRange(owner.Ancestors("Web").SelectMany(Function(w) w.Elements("Field")))
             If list IsNot Nothing Then own.AddRange(SPField.BuiltIn.Where(Function(b) Not own.Any(Function(o) o.S("InternalName") = b.S("InternalName"))))
+            ' A library's items show their icon (the file's extension) and a link to the file under its name.
+            If list IsNot Nothing AndAlso SPList.IsLibrary(owner) Then own.AddRange({"DocIcon", "LinkFilename"}.Where(Function(n) Not own.Any(Function(o) o.S("InternalName") = n)).Select(Function(n) SPField.F(n, If(n = "DocIcon", "Type", "Name"), "Computed", False)))
+            ' A workflow associated with a list adds a status column named after the association.
+            If list IsNot Nothing Then own.AddRange(owner.Elements("WorkflowAssociation").Select(Function(a) SPField.F(a.S("Name").Replace(" ", "_x0020_"), a.S("Name"), "WorkflowStatus")))
             Return own.Select(Function(x) New SPField(web, x))
         End Function
 
@@ -931,6 +949,7 @@ Namespace Microsoft.SharePoint
                     h(a.Name.LocalName) = a.Value
                 Next
                 h("vti_modifiedby") = E.S("CreatedBy")
+                h("vti_sourcecontrolversion") = "V" & VersionLabel
                 Return h
             End Get
         End Property
