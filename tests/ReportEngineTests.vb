@@ -6,8 +6,6 @@
 ''' </summary>
 Public Class ReportEngineTests
     Private Shared ReadOnly Root As String = IO.Path.Combine(IO.Path.GetTempPath(), "spfr-engine-tests")
-    Private Shared ReadOnly SqlUser As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_USER"), "spfr")
-    Private Shared ReadOnly SqlPassword As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_PASSWORD"), "spfr")
     ' The application database: the usage reports keep their work tables there.
     Private Shared ReadOnly TestDatabase As String = Pelvera.PELMEDOR.Common.AppDatabaseName
 
@@ -22,7 +20,7 @@ Public Class ReportEngineTests
         IO.Directory.CreateDirectory(Pelvera.PELMEDOR.Common.CommonApplicationPath)
         IO.Directory.CreateDirectory(IO.Path.Combine(Pelvera.PELMEDOR.Common.CommonAppDataPath, "SharePoint Farm Reporter Settings"))
         Pelvera.PELMEDOR.Common.TaskTableName = ""
-        UseSqlServerStandIn(Bin)
+        SqlServerStandIn.Use(Root)
         Call New Pelvera.PELMEDOR.DataTableOperations().CheckAndCreateDatabaseAndCommonTables(TestDatabase)
     End Sub
 
@@ -207,33 +205,4 @@ Public Class ReportEngineTests
     Private Shared Sub Assert(ByVal condition As Boolean, ByVal message As String)
         Xunit.Assert.True(condition, message)
     End Sub
-
-    ''' <summary>
-    ''' Saves the SQL Server settings as the settings dialog does, and makes sure the stand-in
-    ''' listens on 127.0.0.1 (bin/SqlServerStandIn.exe, started here when it is not yet listening).
-    ''' </summary>
-    Private Shared Sub UseSqlServerStandIn(ByVal bin As String)
-        Dim port As Integer = CInt(If(Environment.GetEnvironmentVariable("SPFR_SQL_PORT"), "1433"))
-        Xunit.Assert.True(Pelvera.PELMEDOR.Common.WriteServerSettingsintoXML("", Nothing, 1, "127.0.0.1" & If(port = 1433, "", "," & port), "SQL Authentication", SqlUser, SqlPassword))
-        If IsListening(port) Then Return
-        Dim start As New ProcessStartInfo("mono", """" & IO.Path.Combine(bin, "SqlServerStandIn.exe") & """") With {.UseShellExecute = False}
-        start.EnvironmentVariables("SPFR_SQL_DATA") = IO.Path.Combine(Root, "sqldata")
-        Process.Start(start)
-        For attempt As Integer = 1 To 50
-            If IsListening(port) Then Return
-            Threading.Thread.Sleep(200)
-        Next
-        Xunit.Assert.True(False, "SQL Server stand-in did not start")
-    End Sub
-
-    Private Shared Function IsListening(ByVal port As Integer) As Boolean
-        Try
-            Using client As New Net.Sockets.TcpClient()
-                client.Connect("127.0.0.1", port)
-                Return True
-            End Using
-        Catch ex As Net.Sockets.SocketException
-            Return False
-        End Try
-    End Function
 End Class
