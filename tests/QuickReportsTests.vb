@@ -74,7 +74,7 @@ Public Class QuickReportsTests
                 dialog.FindTextBox.Text = "*localhost/hr*"
                 dialog.DialogResult = DialogResult.OK
             End Sub)
-        CloseMessageBoxes()
+        AnswerMessageBox(DialogResult.OK)
         Click(main, "FindButton")
         Dim highlighted As Integer = grid.Rows.Cast(Of DataGridViewRow).Sum(Function(r) r.Cells.Cast(Of DataGridViewCell).Count(Function(c) c.Style.BackColor = Color.LightYellow))
         Assert.True(highlighted >= 1, "no cell highlighted")
@@ -195,40 +195,6 @@ Public Class QuickReportsTests
         Throw New MissingMemberException(target.GetType().Name, name)
     End Function
 
-    ''' <summary>A failure while answering a dialog, raised after the click that showed it.</summary>
-    Private Shared s_answerError As Exception
-
-    Private Shared Sub RaiseAnswerError()
-        Dim e As Exception = s_answerError
-        s_answerError = Nothing
-        If e IsNot Nothing Then Throw New InvalidOperationException("answering the dialog failed", e)
-    End Sub
-
-    ''' <summary>
-    ''' Answers the next dialog of type T when it shows (while the click that opens it runs); the
-    ''' timer returned stops waiting when disposed.
-    ''' </summary>
-    Private Shared Function WhenShown(Of T As Form)(ByVal answer As Action(Of T), Optional ByVal typeName As String = Nothing) As Timer
-        Dim timer As New Timer With {.Interval = 100}
-        AddHandler timer.Tick, Sub()
-                                   For Each open As Form In System.Windows.Forms.Application.OpenForms
-                                       If TypeOf open Is T AndAlso open.Visible AndAlso (typeName Is Nothing OrElse open.GetType().Name = typeName) Then
-                                           timer.Stop()
-                                           timer.Dispose()
-                                           Try
-                                               answer(CType(open, T))
-                                           Catch ex As Exception
-                                               s_answerError = ex
-                                               open.DialogResult = DialogResult.Cancel
-                                           End Try
-                                           Return
-                                       End If
-                                   Next
-                               End Sub
-        timer.Start()
-        Return timer
-    End Function
-
     ''' <summary>
     ''' Chooses a report in the Quick Reports wizard (scope option and URL) and lets the main window
     ''' open it as it does after the wizard.
@@ -263,21 +229,6 @@ Public Class QuickReportsTests
         Next
         If scopePage.Controls.Find("cmbListTypes", True).Length > 0 Then Find(Of ComboBox)(scopePage, "cmbListTypes").Text = "All"
         Find(Of Button)(wizard, "Finish_Button").PerformClick()
-    End Sub
-
-    ''' <summary>Closes the message box (Mono's MessageBoxForm) that the next click shows.</summary>
-    Private Shared Sub CloseMessageBoxes()
-        Dim timer As New Timer With {.Interval = 200}
-        AddHandler timer.Tick, Sub()
-                                   For Each open As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToArray()
-                                       If open.GetType().Name = "MessageBoxForm" AndAlso open.Visible Then
-                                           timer.Stop()
-                                           timer.Dispose()
-                                           open.DialogResult = DialogResult.OK
-                                       End If
-                                   Next
-                               End Sub
-        timer.Start()
     End Sub
 
     Private Shared Sub Click(ByVal main As Form, ByVal button As String)

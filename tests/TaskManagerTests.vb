@@ -176,6 +176,7 @@ Public Class TaskManagerTests
                                                End Try
                                            End Sub)
             status.GetType().GetMethod("TaskStatusGrid_CellDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(status, New Object() {grid, New DataGridViewCellEventArgs(0, listed.Index)})
+            RaiseAnswerError()
             Assert.Equal(taskName, shownTask)
             Assert.Equal("Site Summary", shownReport)
 
@@ -223,6 +224,7 @@ Public Class TaskManagerTests
                                                     Find(Of Button)(dialog, "cmdOK").PerformClick()
                                                 End Sub)
         main.GetType().GetMethod("ApplicationDatabaseTruncationMenu_Click", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(main, New Object() {main, EventArgs.Empty})
+        RaiseAnswerError()
         Dim days As Integer = 0, lastTruncation As Date = #1/1/1111#
         Common.GetServerSettingsfromXML("", "", "", "", "", "", "", "", "", "", "", days, lastTruncation, False, "", "", "", "", "")
         Assert.Equal(3, days)
@@ -273,38 +275,6 @@ Public Class TaskManagerTests
     End Sub
 
     ' ---- helpers ----
-
-    ''' <summary>Answers the next dialog of type T when it shows (while the click that opens it runs).</summary>
-    Private Shared Sub WhenShown(Of T As Form)(ByVal answer As Action(Of T))
-        Dim timer As New Timer With {.Interval = 100}
-        AddHandler timer.Tick, Sub()
-                                   For Each open As Form In System.Windows.Forms.Application.OpenForms
-                                       If TypeOf open Is T AndAlso open.Visible Then
-                                           timer.Stop()
-                                           answer(CType(open, T))
-                                           timer.Dispose()
-                                           Return
-                                       End If
-                                   Next
-                               End Sub
-        timer.Start()
-    End Sub
-
-    ''' <summary>Answers the next message box.</summary>
-    Private Shared Sub AnswerMessageBox(ByVal result As DialogResult)
-        Dim timer As New Timer With {.Interval = 100}
-        AddHandler timer.Tick, Sub()
-                                   For Each open As Form In System.Windows.Forms.Application.OpenForms
-                                       If open.GetType().Name = "MessageBoxForm" AndAlso open.Visible Then
-                                           timer.Stop()
-                                           open.DialogResult = result
-                                           timer.Dispose()
-                                           Return
-                                       End If
-                                   Next
-                               End Sub
-        timer.Start()
-    End Sub
 
     Private Shared Sub CreateTable(ByVal table As String)
         Call New DataTableOperations().CheckAndCreateDatabaseAndCommonTables(Common.AppDatabaseName)
