@@ -31,27 +31,21 @@ Public Class DirectoryServerSettingsView
     End Sub
 
     Public Overrides Sub Load()
-        Try
-            isLoaded = False
-            Dim serverName As String = "", connectOption As String = "", userName As String = "", password As String = "", other As String = ""
-            Dim days As Integer = 2
-            Dim lastTruncation As Date = Nothing
-            Dim truncationDisabled As Boolean = False
-            Common.GetServerSettingsfromXML("", other, other, other, other, other, other, serverName, connectOption, userName, password, days, lastTruncation, truncationDisabled, other, other, other, other, other)
-            ServerNameBox.Text = serverName
-            SpecificUserRadio.Checked = (connectOption = SpecificUserRadio.Text)
-            CurrentUserRadio.Checked = Not SpecificUserRadio.Checked
-            UserNameBox.Text = userName
-            PasswordBox.Text = password
-            SpecificUserRadio_CheckedChanged(Nothing, EventArgs.Empty)
-        Catch ex As Exception
-            ErrorLog.ActiveErrorLogWriter.WriteToLog("DirectoryServerSettingsView", "Load()", ex.Message)
-        Finally
-            MyBase.Load()
-            isLoaded = True
-            IsDirty = False
-            Navigator.IsDirty = False
-        End Try
+        LoadPage(AddressOf FillPage)
+    End Sub
+
+    Private Sub FillPage()
+        Dim serverName As String = "", connectOption As String = "", userName As String = "", password As String = "", other As String = ""
+        Dim days As Integer = 2
+        Dim lastTruncation As Date = Nothing
+        Dim truncationDisabled As Boolean = False
+        Common.GetServerSettingsfromXML("", other, other, other, other, other, other, serverName, connectOption, userName, password, days, lastTruncation, truncationDisabled, other, other, other, other, other)
+        ServerNameBox.Text = serverName
+        SpecificUserRadio.Checked = (connectOption = SpecificUserRadio.Text)
+        CurrentUserRadio.Checked = Not SpecificUserRadio.Checked
+        UserNameBox.Text = userName
+        PasswordBox.Text = password
+        SpecificUserRadio_CheckedChanged(Nothing, EventArgs.Empty)
     End Sub
 
     Public Overrides Function Validate() As Boolean

@@ -18,20 +18,14 @@ Public Class EmailServerSettingsView
     End Sub
 
     Public Overrides Sub Load()
-        Try
-            isLoaded = False
-            Dim smtpServerName As String = "", senderAddress As String = ""
-            Common.GetEmailSettings(smtpServerName, senderAddress)
-            SmtpServerBox.Text = smtpServerName
-            SenderAddressBox.Text = senderAddress
-        Catch ex As Exception
-            ErrorLog.ActiveErrorLogWriter.WriteToLog("EmailServerSettingsView", "Load()", ex.Message)
-        Finally
-            MyBase.Load()
-            isLoaded = True
-            IsDirty = False
-            Navigator.IsDirty = False
-        End Try
+        LoadPage(AddressOf FillPage)
+    End Sub
+
+    Private Sub FillPage()
+        Dim smtpServerName As String = "", senderAddress As String = ""
+        Common.GetEmailSettings(smtpServerName, senderAddress)
+        SmtpServerBox.Text = smtpServerName
+        SenderAddressBox.Text = senderAddress
     End Sub
 
     Public Overrides Function Validate() As Boolean

@@ -47,6 +47,24 @@ Public Class SettingsPageView
         End Get
     End Property
 
+    ''' <summary>
+    ''' A page's Load: fill fills the boxes with isLoaded off, so that filling them is no user
+    ''' change; the page then starts unchanged.
+    ''' </summary>
+    Protected Sub LoadPage(ByVal fill As Action)
+        Try
+            isLoaded = False
+            fill()
+        Catch ex As Exception
+            ErrorLog.ActiveErrorLogWriter.WriteToLog(Me.GetType().Name, "Load()", ex.Message)
+        Finally
+            MyBase.Load()
+            isLoaded = True
+            IsDirty = False
+            Navigator.IsDirty = False
+        End Try
+    End Sub
+
     ''' <summary>Adds a caption and its control as the next row of the page.</summary>
     Protected Sub AddRow(ByVal caption As String, ByVal box As Control, Optional ByVal height As Integer = 20)
         If caption <> "" Then

@@ -30,27 +30,21 @@ Public Class SqlServerSettingsView
     End Sub
 
     Public Overrides Sub Load()
-        Try
-            isLoaded = False
-            Dim serverName As String = "", authenticationMode As String = "", userName As String = "", password As String = "", other As String = ""
-            Dim days As Integer = 2
-            Dim lastTruncation As Date = Nothing
-            Dim truncationDisabled As Boolean = False
-            Common.GetServerSettingsfromXML("", serverName, authenticationMode, userName, password, other, other, other, other, other, other, days, lastTruncation, truncationDisabled, other, other, other, other, other)
-            ServerNameBox.Text = serverName
-            WindowsAuthRadio.Checked = (authenticationMode = "Windows Authentication")
-            SqlAuthRadio.Checked = Not WindowsAuthRadio.Checked
-            UserNameBox.Text = userName
-            PasswordBox.Text = password
-            SqlAuthRadio_CheckedChanged(Nothing, EventArgs.Empty)
-        Catch ex As Exception
-            ErrorLog.ActiveErrorLogWriter.WriteToLog("SqlServerSettingsView", "Load()", ex.Message)
-        Finally
-            MyBase.Load()
-            isLoaded = True
-            IsDirty = False
-            Navigator.IsDirty = False
-        End Try
+        LoadPage(AddressOf FillPage)
+    End Sub
+
+    Private Sub FillPage()
+        Dim serverName As String = "", authenticationMode As String = "", userName As String = "", password As String = "", other As String = ""
+        Dim days As Integer = 2
+        Dim lastTruncation As Date = Nothing
+        Dim truncationDisabled As Boolean = False
+        Common.GetServerSettingsfromXML("", serverName, authenticationMode, userName, password, other, other, other, other, other, other, days, lastTruncation, truncationDisabled, other, other, other, other, other)
+        ServerNameBox.Text = serverName
+        WindowsAuthRadio.Checked = (authenticationMode = "Windows Authentication")
+        SqlAuthRadio.Checked = Not WindowsAuthRadio.Checked
+        UserNameBox.Text = userName
+        PasswordBox.Text = password
+        SqlAuthRadio_CheckedChanged(Nothing, EventArgs.Empty)
     End Sub
 
     Public Overrides Function Validate() As Boolean
