@@ -98,13 +98,6 @@ Public Class ExportEmailPublishTests
         If timer IsNot Nothing Then timer.Dispose()
     End Sub
 
-    Private Shared Function ReadFile(ByVal file As String) As String
-        If Not file.EndsWith(".XLSX", StringComparison.OrdinalIgnoreCase) Then Return IO.File.ReadAllText(file)
-        Using doc = SpreadsheetDocument.Open(file, False)
-            Return String.Join("|", doc.WorkbookPart.WorksheetParts.First().Worksheet.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Text)().Select(Function(t) t.Text))
-        End Using
-    End Function
-
     ''' <summary>
     ''' Export writes the report's rows into the export folder of the settings, in the format set
     ''' there.
@@ -121,7 +114,7 @@ Public Class ExportEmailPublishTests
             Click(main, "ExportButton_Click")
         End Using
         Assert.True(IO.File.Exists(file), String.Join(", ", Directory.GetFiles(exportFolder)))
-        Dim text As String = ReadFile(file)
+        Dim text As String = ReportServicesTests.ReadExport(file)
         For Each url As String In Rows
             Assert.Contains(url, text)
         Next

@@ -104,8 +104,8 @@ Public Class ReportServicesTests
     ''' <summary>
     ''' The text of an exported file; for a workbook, the cell texts of its sheet.
     ''' </summary>
-    Private Shared Function ReadExport(ByVal file As String) As String
-        If Not file.EndsWith(".XLSX") Then Return IO.File.ReadAllText(file)
+    Friend Shared Function ReadExport(ByVal file As String) As String
+        If Not file.EndsWith(".XLSX", StringComparison.OrdinalIgnoreCase) Then Return IO.File.ReadAllText(file)
         Using doc = SpreadsheetDocument.Open(file, False)
             Return String.Join("|", doc.WorkbookPart.WorksheetParts.First().Worksheet.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Text)().Select(Function(t) t.Text))
         End Using

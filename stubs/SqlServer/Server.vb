@@ -476,16 +476,7 @@ Public Class Session
         Dim own = tranCount = 0
         If own Then Execute("BEGIN")
         Try
-            Using cmd = Connection().CreateCommand()
-                cmd.CommandText = sql
-                For Each row In rows
-                    cmd.Parameters.Clear()
-                    For i = 0 To row.Length - 1
-                        cmd.Parameters.Add(New SqliteParameter("@p" & i, ToSqliteValue(row(i))))
-                    Next
-                    cmd.ExecuteNonQuery()
-                Next
-            End Using
+            InsertRows(sql, rows)
             If own Then Execute("COMMIT")
         Catch ex As Exception
             If own Then Execute("ROLLBACK")
@@ -610,9 +601,15 @@ Public Class Session
         fmtOnly = wasFmt
         Dim defs = res.Columns.Select(Function(c) QuoteName(c.Name) & " " & DeclaredType(c))
         Execute("CREATE " & If(target.StartsWith("#"), "TEMP ", "") & "TABLE " & QuoteName(target) & " (" & String.Join(", ", defs) & ")")
+        InsertRows("INSERT INTO " & QuoteName(target) & " VALUES (" & String.Join(", ", res.Columns.Select(Function(c, i) "@p" & i)) & ")", res.Rows)
+        DoneStmt(&HC3, res.Rows.Count, True)
+    End Sub
+
+    ''' <summary>Runs an INSERT whose values are @p0, @p1, ... once for each row.</summary>
+    Private Sub InsertRows(sql As String, rows As List(Of Object()))
         Using cmd = Connection().CreateCommand()
-            cmd.CommandText = "INSERT INTO " & QuoteName(target) & " VALUES (" & String.Join(", ", res.Columns.Select(Function(c, i) "@p" & i)) & ")"
-            For Each row In res.Rows
+            cmd.CommandText = sql
+            For Each row In rows
                 cmd.Parameters.Clear()
                 For i = 0 To row.Length - 1
                     cmd.Parameters.Add(New SqliteParameter("@p" & i, ToSqliteValue(row(i))))
@@ -620,7 +617,6 @@ Public Class Session
                 cmd.ExecuteNonQuery()
             Next
         End Using
-        DoneStmt(&HC3, res.Rows.Count, True)
     End Sub
 
     Private Shared Function DeclaredType(c As SqlColumn) As String
