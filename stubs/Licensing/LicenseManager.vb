@@ -9,7 +9,7 @@ Namespace LicenseComponents
         ''' <summary>Length of the evaluation, in days.</summary>
         Public Const EvaluationDays As Integer = 30
         ''' <summary>Records that an evaluation copy exports and prints.</summary>
-        Public Const EvaluationRecordLimit As Integer = 100
+        Public Const EvaluationRecordLimit As Integer = 10
         Public Const FirstRunFileName As String = "EvaluationFirstRun.txt"
 
         ''' <summary>Status values that ValidateLicense returns (the callers' EvalTypeEnum values).</summary>
