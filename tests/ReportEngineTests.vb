@@ -80,6 +80,23 @@ Public Class ReportEngineTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' At the audit farm's sub-site: a permission added, then unique permissions on a library, whose row carries
+    ''' no permission of its own.
+    ''' </summary>
+    <Xunit.Fact>
+    Public Sub PermissionChangesAuditWritesEachEntrysUrlAndPermission()
+        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
+        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(Bin, "..", "tests", "data", "engine", "AuditFarm.xml"))
+        Try
+            Dim rows As DataTable = Generate("SITE", 3, "http://localhost/sites/audit/finance", "Audit Permission Changes", "", "Custom", "2026-01-01", "2026-12-31")
+            Dim found As String = String.Join(",", rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Audit URL")) & "|" & CStr(r("Event")) & "|" & CStr(r("New Permission"))))
+            Assert(found = "http://localhost/sites/audit/finance|Add Permission|Design,http://localhost/sites/audit/finance/Invoices|Assign unique permissions|", found)
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
     <Xunit.Fact>
     Public Sub ListAuditReportKeepsToTheCustomRange()
         Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "Audit Visited Items", "", "Custom", "2026-12-06", "2026-12-31")
@@ -140,6 +157,13 @@ Public Class ReportEngineTests
         ' Of the Tasks list's columns, the count takes its one user column (Assigned To).
         Dim tasks As DataRow() = rows.Select("[List Title] = 'Tasks'")
         Assert(tasks.Length = 4 AndAlso tasks.All(Function(r) CInt(r("Number of Columns")) = 1 AndAlso CInt(r("Number of List Items")) = 1), "Tasks: " & tasks.Length)
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub ItemInventoryOfTheConnectedListWritesItsItems()
+        Dim rows As DataTable = Generate("LIST", 3, "http://localhost/hr/Policies", "List Item Inventory")
+        Dim items As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("List Item URL")) & "|" & CStr(r("Permission Level")) & "|" & CStr(r("Groups/Users"))).ToArray()
+        Assert(items.Length = 2 AndAlso items.Contains("Policies/Handbook.docx|Full Control|Portal Owners") AndAlso items.Contains("Policies/Handbook.docx|Design|Alice Able"), String.Join(",", items))
     End Sub
 
     <Xunit.Fact>

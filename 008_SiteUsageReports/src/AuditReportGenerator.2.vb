@@ -218,7 +218,7 @@ Partial Public Class AuditReportGenerator
             If ShouldCancelCollection() Then
                 Exit Sub
             End If
-            SaveListInventory(_currentWeb, _currentList)
+            SaveListItemInventory(_currentWeb, _currentList)
         Else
             Dim listCollection As SPListCollection = _currentWeb.Lists
             EnumerateLists2(_currentWeb, listCollection)

@@ -84,11 +84,12 @@ Partial Public Class SiteUsageReporter
                         Temp_Row_Schema = _reportTable.NewRow
                         DocLoc = SPSiteAuditEntry.DocLocation
                         If DocLoc = "" Then
-                            ' Trim("/") removes slashes at both ends of the site URL before
-                            ' DocLocation is appended.
+                            ' Trim("/") removes slashes at both ends of the site URL. DocLocation
+                            ' is server-relative without a leading slash, so it follows the
+                            ' server's URL and a slash.
                             Temp_Row_Schema("Audit URL") = _siteUrl.Trim("/")
                         Else
-                            Temp_Row_Schema("Audit URL") = _siteUrl.Trim("/") & SPSiteAuditEntry.DocLocation
+                            Temp_Row_Schema("Audit URL") = New Uri(_siteUrl).GetLeftPart(UriPartial.Authority) & "/" & SPSiteAuditEntry.DocLocation
                         End If
                         Select Case SPSiteAuditEntry.Event
                             Case SPAuditEventType.SecGroupCreate

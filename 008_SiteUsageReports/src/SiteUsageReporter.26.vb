@@ -642,12 +642,12 @@ Partial Public Class SiteUsageReporter
                 'Read url 
                 _currentUrl = auditEntry.DocLocation
                 ' An empty DocLocation means the site itself. Otherwise DocLocation is
-                ' appended to the site URL with its trailing slashes trimmed and no separator
-                ' added.
+                ' server-relative without a leading slash, so it follows the server's URL and
+                ' a slash.
                 If _currentUrl = "" Then
                     _currentUrl = _auditor._siteUrl.Trim("/"c)
                 Else
-                    _currentUrl = _auditor._siteUrl.Trim("/"c) + auditEntry.DocLocation
+                    _currentUrl = New Uri(_auditor._siteUrl).GetLeftPart(UriPartial.Authority) + "/" + auditEntry.DocLocation
                 End If
 
                 'Read event time and user id
@@ -759,15 +759,12 @@ Partial Public Class SiteUsageReporter
             Return String.Empty
         End Function
 
-        ''' <summary>
-        ''' Only the per-entry identity fields are cleared. _currentRoleId and _currentOperation
-        ''' keep their values, so entries that never read them carry over those of the last
-        ''' entry that did.
-        ''' </summary>
         Private Sub ResetCurrentEntry()
             _principalId = 0
             _currentUrl = String.Empty
             _currentEvent = String.Empty
+            _currentRoleId = String.Empty
+            _currentOperation = String.Empty
             _userId = 0
             _occurredAt = DateTime.MinValue
         End Sub
