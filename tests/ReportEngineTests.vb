@@ -40,6 +40,13 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub SiteCollectionInventoryWritesTheUIVersion()
+        Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Site Collection Inventory")
+        Dim versions As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) r("UI version").ToString()).ToArray()
+        Assert(versions.Length > 0 AndAlso versions.All(Function(v) v = "15"), String.Join(",", versions))
+    End Sub
+
+    <Xunit.Fact>
     Public Sub ListReportWritesEachList()
         Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "List Summary")
         Dim lists As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("List Name"))).ToArray()

@@ -220,6 +220,9 @@ Partial Public Class AuditReportGenerator
                               If Not xmlEventData Is Nothing Then
                                 recRow("Destination URL") = xmlEventData.InnerText
                               End If
+                              ' An item that cannot be found leaves its name empty.
+                              recRow("Source Item Name") = web.GetListItem(spAuditEntry.DocLocation).Name
+                              recRow("Destination Item Name") = web.GetListItem(xmlEventData.InnerText).Name
                             ElseIf _reportLabel = "Audit Renamed Items" Then
                               recRow("Old Name") = spAuditEntry.DocLocation
                               If Not xmlEventData Is Nothing Then

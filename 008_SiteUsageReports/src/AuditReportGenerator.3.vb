@@ -90,6 +90,9 @@ ErrLine:
         drListReportInfo.Item("Force Check Out") = objList.ForceCheckout
         drListReportInfo.Item("Allow Content Types") = objList.ContentTypesEnabled
         drListReportInfo.Item("Allow Everyone To View Items") = objList.AllowEveryoneViewItems
+        drListReportInfo.Item("Is Site Assets Library") = IIf(objList.IsSiteAssetsLibrary, "Yes", "No")
+        drListReportInfo.Item("Throttling Enabled") = IIf(objList.IsThrottled, "Yes", "No")
+        drListReportInfo.Item("Enforce Data Validation") = IIf(objList.EnforceDataValidation, "Yes", "No")
 
         _reportTable.Rows.Add(drListReportInfo) 'End of MAPPING 
         If Not drListReportInfo Is Nothing Then
@@ -157,6 +160,8 @@ ErrLine:
                 drLVRI.Item("View Name") = objView.Title
                 drLVRI.Item("View Type") = objView.Type
                 drLVRI.Item("Default View") = objView.DefaultView
+                drLVRI.Item("Allow Inline Editing") = IIf(objView.InlineEdit = "TRUE", "Enabled", "Disabled")
+                drLVRI.Item("Allow Individual Item Checkboxes") = IIf(objView.TabularView, "Enabled", "Disabled")
                 drLVRI.Item("Display Items in Batches") = IIf(objView.Paged, "Enabled", "Disabled")
                 drLVRI.Item("Number of Items to Display") = objView.RowLimit
 
@@ -225,10 +230,12 @@ ErrLine:
                 drLCRI.Item("Web Title") = objWeb.Title
                 drLCRI.Item("Base Template") = objList.BaseTemplate.ToString()
                 drLCRI.Item("List Name") = objList.Title
+                drLCRI.Item("Column Source") = IIf(Field.SourceId.ToString.Contains(objWeb.ID.ToString), "Site Column", IIf(Field.SourceId.ToString.Contains(objList.ID.ToString), "List Column", "Auto"))
                 drLCRI.Item("Column Name") = Field.Title
                 drLCRI.Item("Type") = Field.Type.ToString
                 drLCRI.Item("Description") = Field.Description
                 drLCRI.Item("Required") = Field.Required
+                drLCRI.Item("Enforce Unique Values") = IIf(Field.EnforceUniqueValues, "Yes", "No")
                 drLCRI.Item("Default Value") = Field.DefaultValue
                 drLCRI.Item("ReadOnly Field") = IIf(Field.ReadOnlyField, "Yes", "No")
                 drLCRI.Item("Version") = Field.Version

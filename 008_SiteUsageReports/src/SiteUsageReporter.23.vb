@@ -307,6 +307,7 @@ Partial Public Class SiteUsageReporter
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteFeatureInfoIntoDB()- get actionDependency name from farm", ex.Message)
                                         End Try
                                         drNewRow("Hidden") = feature.Definition.Hidden.ToString()
+                                        drNewRow("Version") = feature.Version.Major & "." & feature.Version.Minor
                                         _reportTable.Rows.Add(drNewRow)
                                         If Not drNewRow Is Nothing Then drNewRow = Nothing
                                         ' Each row is saved as soon as it is added and the table
@@ -334,6 +335,7 @@ Partial Public Class SiteUsageReporter
                                     drNewRow("Feature Folder Name") = feature.Definition.DisplayName
                                     drNewRow("Description") = feature.Definition.GetDescription(cultureForLocale)
                                     drNewRow("Hidden") = feature.Definition.Hidden.ToString()
+                                    drNewRow("Version") = feature.Version.Major & "." & feature.Version.Minor
                                     _reportTable.Rows.Add(drNewRow)
                                     If Not drNewRow Is Nothing Then drNewRow = Nothing
                                     _reportAdapter.Update(_reportTable)

@@ -122,6 +122,7 @@ Partial Public Class SiteUsageReporter
                             newCustomRowSum("Group Members") = u
                             newCustomRowSum("Number of lists") = o.Lists.Count
                             newCustomRowSum("Number of Content types") = k
+                            newCustomRowSum("UI version") = o.UIVersion
                             _reportTable.Rows.Add(newCustomRowSum)
                             ' Each row is sent to the database on its own. Clearing the table
                             ' afterwards means it holds at most one row at a time.
@@ -156,6 +157,7 @@ Partial Public Class SiteUsageReporter
                         newCustomRowSums("Group Members") = ""
                         newCustomRowSums("Number of lists") = o.Lists.Count
                         newCustomRowSums("Number of Content types") = k
+                        newCustomRowSums("UI version") = o.UIVersion
                         _reportTable.Rows.Add(newCustomRowSums)
                         _reportAdapter.Update(_reportTable)
                         _reportTable.Rows.Clear()

@@ -128,6 +128,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                         dtr("Group") = WebField.Group.ToString()
                         dtr("Description") = WebField.Description
                         dtr("Required") = WebField.Required.ToString()
+                        dtr("Enforce Unique Values") = IIf(WebField.EnforceUniqueValues, "Yes", "No")
                         dtr("Default Value") = WebField.DefaultValue
                         dtr("Push Changes To Lists") = IIf(WebField.PushChangesToLists, "Yes", "No")
                         dtr("ReadOnly Field") = IIf(WebField.ReadOnlyField, "Yes", "No")

@@ -486,6 +486,7 @@ ErrorHandler:
                         curRowData("Alert Filter") = "Someone else changes a document last modified by me"
                     End If
 
+                    curRowData("Delivery Method(s)") = alert.DeliveryChannels.ToString()
                     curRowData("Email Recipient") = alert.User.Email
                     curRowData("Alert Status") = alert.Status.ToString()
                     _reportTable.Rows.Add(curRowData)

@@ -338,6 +338,7 @@ ErrorHandler:
                         End Try
 
                         Try
+                            AARow("Allow Client Object Model Requires Use RemoteAPIs Permission") = IIf(SPIisObj.ClientObjectModelRequiresUseRemoteAPIsPermission, "Yes", "No")
                         Catch ex As Exception
                             AARow("Allow Client Object Model Requires Use RemoteAPIs Permission") = ""
                         End Try

@@ -291,6 +291,9 @@ ErrMsg:
             drSiteCollection("Number of Groups") = objSiteCollection.OpenWeb.RoleDefinitions.Count
 
             drSiteCollection("Number of Alerts") = objSiteCollection.OpenWeb.Alerts.Count
+            ' The retention period is written only when trimming is on.
+            drSiteCollection("Automatically Trim the Audit Log") = objSiteCollection.TrimAuditLog.ToString()
+            If objSiteCollection.TrimAuditLog Then drSiteCollection("Audit Log Trimming Retention Period") = objSiteCollection.AuditLogTrimmingRetention
             drSiteCollection("Content Database Name") = objSiteCollection.ContentDatabase.Name
 
 

@@ -83,6 +83,7 @@ ErrorHandler:
 
             dr("Allow Web Parts To Communicate") = CurrentWebApplication.AllowPartToPartCommunication
             dr("Allow Access To Web Part Catalog") = CurrentWebApplication.AllowAccessToWebPartCatalog
+            dr("Allow Contributors To Edit Scriptable Web Parts") = CurrentWebApplication.AllowContributorsToEditScriptableParts
 
             _reportTable.Rows.Add(dr)
             If Not dr Is Nothing Then

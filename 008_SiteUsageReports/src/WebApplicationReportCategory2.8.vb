@@ -272,6 +272,8 @@ Partial Public Class WebApplicationReportCategory2
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFeaturesInfoIntoDB()- get actionDependency name from farm", ex.Message)
                                  End Try
                                  fdr.Item("Hidden") = feature.Definition.Hidden.ToString
+                                 fdr.Item("Scope") = feature.FeatureDefinitionScope.ToString()
+                                 fdr.Item("Version") = feature.Version.Major & "." & feature.Version.Minor
 
                                  _reportTable.Rows.Add(fdr)
                                  fdr = Nothing
@@ -307,6 +309,8 @@ Partial Public Class WebApplicationReportCategory2
                            fdr.Item("Feature Folder Name") = feature.Definition.DisplayName
                            fdr.Item("Description") = feature.Definition.GetDescription(cltr)
                            fdr.Item("Hidden") = feature.Definition.Hidden.ToString
+                           fdr.Item("Scope") = feature.FeatureDefinitionScope.ToString()
+                           fdr.Item("Version") = feature.Version.Major & "." & feature.Version.Minor
 
                            _reportTable.Rows.Add(fdr)
                            fdr = Nothing
