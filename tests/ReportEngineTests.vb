@@ -41,9 +41,18 @@ Public Class ReportEngineTests
 
     <Xunit.Fact>
     Public Sub ListReportWritesEachList()
-        Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "List Summary")
-        Dim lists As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("List Name"))).ToArray()
-        Assert(lists.Contains("Shared Documents") AndAlso lists.Contains("Announcements"), String.Join(",", lists))
+        Dim farmFile As String = UseFarmCopy()
+        Try
+            Dim lists As Func(Of String()) = Function() Generate("LIST", 1, "http://localhost", "List Summary").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("List Name"))).ToArray()
+            Dim before As String() = lists()
+            Assert(before.Contains("Shared Documents") AndAlso before.Contains("Announcements"), String.Join(",", before))
+            ' A list added to the farm file while the program runs is in the next report.
+            UseFarmCopy(Sub(farm) farm.Descendants("List").First().AddAfterSelf(New XElement("List", New XAttribute("Title", "Invoices"), New XAttribute("Url", "Invoices"))))
+            Dim after As String() = lists()
+            Assert(after.Contains("Invoices"), String.Join(",", after))
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
     End Sub
 
     <Xunit.Fact>
@@ -51,6 +60,13 @@ Public Class ReportEngineTests
         Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Effective Permissions of sites", "CONTOSO\alice")
         Dim levels As String() = rows.Rows.Cast(Of DataRow)().Where(Function(r) CStr(r("Web URL")) = "http://localhost").Select(Function(r) CStr(r("Permission Levels"))).ToArray()
         Assert(levels.Contains("Contribute"), String.Join(",", levels))
+    End Sub
+
+    <Xunit.Fact>
+    Public Sub SitePermissionsListTheSiteGroupsWithTheirLevels()
+        Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Site Permissions")
+        Dim groups As String() = rows.Select("[Account Type] = 'SharePoint group'").Select(Function(r) CStr(r("Groups/Users")) & "|" & CStr(r("Permission Levels"))).Distinct().ToArray()
+        Assert(groups.Contains("Portal Owners|Full Control") AndAlso groups.Contains("Portal Visitors|Read"), String.Join(",", groups))
     End Sub
 
     <Xunit.Fact>
@@ -75,6 +91,19 @@ Public Class ReportEngineTests
             ' Only a search row is expected; the group member change is not audited there.
             Dim found As String = String.Join(",", rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Query")) & "|" & CStr(r("Search Scope")) & "|" & CStr(r("Performed By"))))
             Assert(found = expected, found)
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
+    ''' <summary>The sample farm with explicit audit flags: its role binding entry adds Design for Alice on the HR site.</summary>
+    <Xunit.Fact>
+    Public Sub AuditPermissionChangesNameTheAddedPermission()
+        Dim farmFile As String = UseFarmCopy(Sub(farm) farm.Descendants("Site").First(Function(s) CStr(s.Attribute("Url")) = "http://localhost").SetAttributeValue("AuditFlags", "SecurityChange"))
+        Try
+            Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Audit Permission Changes", "", "Custom", "2026-01-01", "2026-12-31")
+            Dim added As String() = rows.Select("[Event] = 'Add Permission'").Select(Function(r) CStr(r("Groups/Users")) & "|" & CStr(r("New Permission"))).ToArray()
+            Assert(added.Length = 1 AndAlso added(0) = "Alice Able|Design", String.Join(",", added))
         Finally
             Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
         End Try
@@ -178,6 +207,21 @@ Public Class ReportEngineTests
         Pelvera.PELMEDOR.Common.ReportDaysOptionSelected = True
         Pelvera.PELMEDOR.Common.ReportDays = 30
     End Sub
+
+    ''' <summary>
+    ''' Saves the farm file, with a change, as a copy that becomes the farm file (on a copy, the same copy);
+    ''' returns the farm file it replaced.
+    ''' </summary>
+    Private Shared Function UseFarmCopy(Optional ByVal change As Action(Of XDocument) = Nothing) As String
+        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
+        Dim copy As String = IO.Path.Combine(Root, "FarmCopy.xml")
+        Dim farm As XDocument = XDocument.Load(farmFile)
+        If change IsNot Nothing Then change(farm)
+        IO.File.Delete(copy & ".saved.xml")
+        farm.Save(copy)
+        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", copy)
+        Return farmFile
+    End Function
 
     ''' <summary>
     ''' Creates the report's table as the main window does, then collects it through the factory as

@@ -1,6 +1,6 @@
 ' Stands in for the SharePoint server object model: the farm itself, kept in memory as the XML document read
 ' at first use from the file that the environment variable SPFR_FARM_FILE names (see SampleFarm.xml), and read
-' again when the variable names another file.
+' again when the variable names another file or the file (or its saved writes) changed on disk since.
 ' Every object of the model wraps one element of that document; its simple properties are the element's
 ' attributes of the same name (Title="..." fills SPWeb.Title). Writes the jobs make change the document and
 ' are saved to "<farm file>.saved.xml", which later runs read instead of the farm file while it is the newer;
@@ -17,6 +17,7 @@ Namespace Microsoft.SharePoint
     Friend Module FarmStore
         Private _doc As XDocument
         Private _docFile As String
+        Private _docStamp As String
         Private ReadOnly _lock As New Object
 
         Friend ReadOnly Property FarmFile As String
@@ -33,13 +34,19 @@ Namespace Microsoft.SharePoint
             End Get
         End Property
 
-        ''' <summary>The farm element; the file is read at first use, and again when SPFR_FARM_FILE names another file.</summary>
+        ''' <summary>When the farm file and its saved writes were last written.</summary>
+        Private Function StampOf(f As String) As String
+            Return File.GetLastWriteTimeUtc(f).Ticks & "/" & File.GetLastWriteTimeUtc(f & ".saved.xml").Ticks
+        End Function
+
+        ''' <summary>The farm element; the file is read at first use, and again when SPFR_FARM_FILE names another file or the file changed since.</summary>
         Friend ReadOnly Property Root As XElement
             Get
                 SyncLock _lock
-                    If _doc Is Nothing OrElse _docFile <> FarmFile Then
+                    If _doc Is Nothing OrElse _docFile <> FarmFile OrElse _docStamp <> StampOf(FarmFile) Then
                         Dim f = FarmFile
                         _docFile = f
+                        _docStamp = StampOf(f)
                         If Not File.Exists(f) Then Throw New FileNotFoundException("The SharePoint farm file was not found (set SPFR_FARM_FILE).", f)
                         If File.Exists(SavedFile) AndAlso File.GetLastWriteTimeUtc(SavedFile) >= File.GetLastWriteTimeUtc(f) Then f = SavedFile
                         _doc = XDocument.Load(f)
@@ -58,6 +65,7 @@ Namespace Microsoft.SharePoint
             SyncLock _lock
                 If _doc Is Nothing Then Return
                 _doc.Save(_docFile & ".saved.xml")
+                _docStamp = StampOf(_docFile)
                 ContentDatabaseWriter.WriteAll(_doc.Root)
             End SyncLock
         End Sub

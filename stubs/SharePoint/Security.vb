@@ -130,6 +130,11 @@ Namespace Microsoft.SharePoint
         Friend Function HasMember(login As String) As Boolean
             Return E.Elements("Member").Any(Function(m) String.Equals(m.Value, login, StringComparison.OrdinalIgnoreCase))
         End Function
+
+        ''' <summary>The name of the group, as SPGroup.ToString returns it.</summary>
+        Public Overrides Function ToString() As String
+            Return Name
+        End Function
     End Class
 
     Public Class SPGroupCollection
