@@ -400,9 +400,10 @@ Namespace Microsoft.SharePoint
             End Get
         End Property
 
+        ''' <summary>The web's creator; a web that names none was created by the site collection's owner.</summary>
         Public ReadOnly Property Author As SPUser
             Get
-                Return SPUser.Find(Site.E, E.S("Author"))
+                Return SPUser.Find(Site.E, If(E.S("Author") = "", Site.E.S("Owner"), E.S("Author")))
             End Get
         End Property
 
