@@ -68,17 +68,22 @@ Public Class TaskManagerTests
     <Fact>
     Public Sub ModifyOpensTheTaskReportWithItsSettingsAndSavesThemInPlace()
         Dim exports As String = Directory.CreateDirectory(Path.Combine(Root, "exports-" & taskName)).FullName
-        ' A task with one report, as the task wizard's last page saves it.
+        Const library As String = "http://localhost/Shared Documents"
+        ' A scheduled task with one report, as the task wizard's last page saves it.
         Dim saved As DataGridView = MainForm3.NewTaskGrid()
         saved.Rows.Add()
         For Each cell As String() In {({"ReportName", "Site Summary"}), ({"Scope", "Connected site only"}), ({"URL", "http://localhost/hr"}), ({"Days", "0"}),
-                                      ({"DeliveryOption", "Export,Publish"}), ({"ExportPath", exports}), ({"ExportFormat", "CSV (Comma Delimited) (*.csv)"})}
+                                      ({"DeliveryOption", "Export,Publish"}), ({"ExportPath", exports}), ({"ExportFormat", "CSV (Comma Delimited) (*.csv)"}),
+                                      ({"PublishPath", library}), ({"PublishFormat", "Microsoft Excel (*.xlsx)"}), ({"PublishOption", "Overwrite"})}
             saved.Rows(0).Cells(cell(0)).Value = cell(1)
         Next
         ReportManager.ReportGrid = saved
         ReportManager.LastStatusMessage = taskName
         ReportManager.TaskWriteSucceeded = False
         Assert.True(ReportManager.WriteTaskDetailsToDatabase(1))
+        DatabaseManager.SetTaskScheduleDetails2(taskName, taskName, New TaskScheduleInfo With {.Days = 1, .StartDate = "01/05/2026", .StartTime = "06:30"})
+        Dim job As String = Path.Combine(Root, "jobs", taskName & ".job")
+        Dim savedJob As String = File.ReadAllText(job)
 
         Using manager As New MainForm3()
             Using modify As ProgressForm = manager.ModifyTaskWizard(taskName)
@@ -93,19 +98,26 @@ Public Class TaskManagerTests
                 Assert.True(wizard.MoveTo(WizardTypes.MoveDirection.Forward))
                 Assert.True(wizard.MoveTo(WizardTypes.MoveDirection.Forward))
                 Assert.Equal(exports, Find(Of TextBox)(wizard.CurrentPage, "txtExportPath").Text)
+                Assert.Equal(library, Find(Of TextBox)(wizard.CurrentPage, "txtPublishURL").Text)
+                Assert.True(Find(Of RadioButton)(wizard.CurrentPage, "optOverwrite").Checked)
                 Find(Of ComboBox)(wizard.CurrentPage, "cmbExportFileType").SelectedIndex = 1
                 Assert.True(wizard.MoveTo(WizardTypes.MoveDirection.Forward))
                 Assert.Equal(taskName, Find(Of TextBox)(wizard.CurrentPage, "TaskNameBox").Text)
+                ' The name page shows the task's schedule; left as it is, the job stays as it was.
+                Assert.True(Find(Of CheckBox)(wizard.CurrentPage, "ScheduleCheckBox").Checked)
+                Assert.Equal("06:30", Format(Find(Of DateTimePicker)(wizard.CurrentPage, "StartTimePicker").Value, "HH:mm"))
                 Assert.True(wizard.MoveTo(WizardTypes.MoveDirection.Forward))
                 Assert.True(CType(wizard.CurrentPage, ReportStatusPage).Saved)
             End Using
         End Using
         DatabaseManager.TaskName = ""
+        Assert.Equal(savedJob, File.ReadAllText(job))
         ' The task keeps one row in each file, with the changed format.
         Dim exportSettings As New DataSet()
         exportSettings.ReadXml(Path.Combine(settings, "ReportExportSettings.xml"))
         Dim rows As DataRow() = exportSettings.Tables(0).Select("[Task Name] = '" & taskName & "'")
         Assert.Equal("Microsoft Excel (*.xlsx)", Assert.Single(rows)("Export Format"))
+        Assert.Equal(library, rows(0)("Publish Path"))
         Dim reportSettings As New DataSet()
         reportSettings.ReadXml(Path.Combine(settings, "ReportSettings.xml"))
         Assert.Equal("http://localhost/hr", Assert.Single(reportSettings.Tables(0).Select("[Task Name] = '" & taskName & "'"))("URL"))

@@ -12,9 +12,14 @@ Public Class PageValidator
     Friend WithEvents StartTimePicker As New DateTimePicker
 
     ''' <summary>
-    ''' Nothing when the task is not to be scheduled.
+    ''' Nothing when the task is not to be scheduled, or when a modified task keeps its job as it is.
     ''' </summary>
     Public Schedule As TaskScheduleInfo
+
+    ''' <summary>
+    ''' The start time ("HH:mm") of the modified task's scheduled job, or "" when it has none.
+    ''' </summary>
+    Private _savedStartTime As String = ""
 
     ''' <summary>
     ''' The task being modified (DatabaseManager.TaskName when the wizard was built), or "": its
@@ -42,6 +47,16 @@ Public Class PageValidator
         If _modifiedTask <> "" Then
             TaskNameBox.Text = _modifiedTask
             TaskNameBox.ReadOnly = True
+            ' A scheduled task shows its job ticked, at its start time; for a task with no job the
+            ' scheduler raises an error here and the box stays unticked.
+            Try
+                Dim scheduler As Object = CreateObject("PELMEDORScheduleMgr.JobScheduler")
+                scheduler.ScheduleHandle = "PELMEDORScheduleMgrLIB_1286"
+                _savedStartTime = Pelvera.PELMEDOR.CommonFunctions.GetFormattedTime(scheduler.Job(_modifiedTask).Schedule(1).StartTime)
+                StartTimePicker.Value = Date.Today.Add(TimeSpan.Parse(_savedStartTime))
+                ScheduleCheckBox.Checked = True
+            Catch ex As Exception
+            End Try
         End If
     End Sub
 
@@ -67,7 +82,7 @@ Public Class PageValidator
     Public Overrides Sub SavePageData()
         ReportManager.LastStatusMessage = Trim(TaskNameBox.Text)
         DatabaseManager.TaskName = ReportManager.LastStatusMessage
-        If ScheduleCheckBox.Checked Then
+        If ScheduleCheckBox.Checked AndAlso Format(StartTimePicker.Value, "HH:mm") <> _savedStartTime Then
             Schedule = New TaskScheduleInfo
             Schedule.ScheduleType = 0
             Schedule.Days = 1
