@@ -67,6 +67,11 @@ Public Class QuickReportsTests
         Dim grid As DataGridView = ReportGrid(main)
         Assert.Equal(New String() {"http://localhost/hr"}, ColumnValues(grid, "Web URL"))
         Assert.Equal("Number of rows: 1", StatusText(main))
+        ' The saved filter reopens with its value, and OK there keeps the same row.
+        WhenShown(Of Form)(Sub(filter) Find(Of Button)(filter, "cmdOK").PerformClick(), "QuickFilterForm")
+        Click(main, "FilterButton")
+        grid = ReportGrid(main)
+        Assert.Equal(New String() {"http://localhost/hr"}, ColumnValues(grid, "Web URL"))
 
         ' Find highlights the matching cells.
         WhenShown(Of AboutDialogs.FindDialog)(
@@ -93,6 +98,28 @@ Public Class QuickReportsTests
         Dim shown As String() = grid.Columns.Cast(Of DataGridViewColumn).Where(Function(c) c.Visible).Select(Function(c) c.Name).ToArray()
         Assert.Contains("Web URL", shown)
         Assert.DoesNotContain("Web Application", shown)
+    End Sub
+
+    <Fact>
+    Public Sub AuditReportTakesThePeriodChosenOnItsScopePage()
+        ' The audit farm's site logs a search on 2026-12-07 (see ReportEngineTests).
+        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
+        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", Path.Combine(Path.GetDirectoryName(New Uri(GetType(QuickReportsTests).Assembly.CodeBase).LocalPath), "..", "tests", "data", "engine", "AuditFarm.xml"))
+        Try
+            Dim shownName As String = Nothing
+            Dim main As Form = OpenReport("Audit Search", "optConnectedSiteOnly", "http://localhost",
+                period:=Sub(page)
+                            shownName = Find(Of Label)(page, "lblSiteReportName").Text
+                            Find(Of ComboBox)(page, "cmb_N_Days").Text = "Custom Date"
+                            Find(Of DateTimePicker)(page, "StartDatePicker").Value = #12/7/2026#
+                            Find(Of DateTimePicker)(page, "EndDatePicker").Value = #12/8/2026#
+                        End Sub)
+            Assert.Equal("Audit Search", shownName)
+            Assert.Equal(New String() {"budget"}, ColumnValues(ReportGrid(main), "Query"))
+            Assert.Equal(" Between " & #12/7/2026# & " and " & #12/8/2026#, CType(Member(main.ActiveMdiChild, "LastLabel"), Label).Text)
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
     End Sub
 
     <Fact>
@@ -199,9 +226,9 @@ Public Class QuickReportsTests
     ''' Chooses a report in the Quick Reports wizard (scope option and URL) and lets the main window
     ''' open it as it does after the wizard.
     ''' </summary>
-    Private Shared Function OpenReport(ByVal reportName As String, ByVal scopeOption As String, ByVal url As String, Optional ByVal alert As Action(Of ErrorMessageForm) = Nothing) As Form
+    Private Shared Function OpenReport(ByVal reportName As String, ByVal scopeOption As String, ByVal url As String, Optional ByVal alert As Action(Of ErrorMessageForm) = Nothing, Optional ByVal period As Action(Of ReportPageBase) = Nothing) As Form
         Dim main As Form = MainWindow()
-        WhenShown(Of ReportWizardForm)(Sub(wizard) ChooseReport(wizard, reportName, scopeOption, url))
+        WhenShown(Of ReportWizardForm)(Sub(wizard) ChooseReport(wizard, reportName, scopeOption, url, period))
         ' The error alert that shows when the collection met permission errors.
         Dim alertTimer As Timer = WhenShown(Of ErrorMessageForm)(If(alert, Sub(f) f.Close()))
         If Not main.Visible Then
@@ -218,7 +245,7 @@ Public Class QuickReportsTests
         Return main
     End Function
 
-    Private Shared Sub ChooseReport(ByVal wizard As ReportWizardForm, ByVal reportName As String, ByVal scopeOption As String, ByVal url As String)
+    Private Shared Sub ChooseReport(ByVal wizard As ReportWizardForm, ByVal reportName As String, ByVal scopeOption As String, ByVal url As String, Optional ByVal period As Action(Of ReportPageBase) = Nothing)
         Dim tree As TreeView = Find(Of TreeView)(wizard.ReportPage, "Tvw_Reports")
         tree.SelectedNode = FindNode(tree.Nodes, reportName)
         wizard.ReportPage.MoveTo(MoveDirection.Forward)
@@ -228,6 +255,7 @@ Public Class QuickReportsTests
             If url <> "" AndAlso scopePage.Controls.Find(box, True).Length > 0 Then Find(Of ComboBox)(scopePage, box).Text = url
         Next
         If scopePage.Controls.Find("cmbListTypes", True).Length > 0 Then Find(Of ComboBox)(scopePage, "cmbListTypes").Text = "All"
+        If period IsNot Nothing Then period(scopePage)
         Find(Of Button)(wizard, "Finish_Button").PerformClick()
     End Sub
 

@@ -565,10 +565,10 @@ ErrorHandler:
                                     FieldNameComboBox.Text = objFilterValues.Rows(0).Item("Field Name").ToString
                                     OperatorComboBox.Text = objFilterValues.Rows(0).Item("Operator").ToString
 
-                                    ' This mirrors how the row is saved. Under "=" the value is
-                                    ' stored from the preset box, and for other operators from the
-                                    ' value box.
-                                    If OperatorComboBox.Text = "=" Then
+                                    ' This mirrors how the row is saved. Under "=" on a date field
+                                    ' the value is stored from the preset box, and otherwise from
+                                    ' the value box.
+                                    If OperatorComboBox.Text = "=" And mstrDataType = "System.DateTime" Then
                                         PresetComboBox.Text = objFilterValues.Rows(0).Item("Value").ToString
                                     Else
                                         FilterTextBox.Text = objFilterValues.Rows(0).Item("Value").ToString
@@ -614,7 +614,7 @@ ErrorHandler:
                                 newFilterRow("Field Name") = FieldNameComboBox.Text
                                 newFilterRow("Operator") = OperatorComboBox.Text
 
-                                If OperatorComboBox.Text = "=" Then
+                                If OperatorComboBox.Text = "=" And mstrDataType = "System.DateTime" Then
                                     newFilterRow("Value") = PresetComboBox.Text
                                 Else
                                     newFilterRow("Value") = FilterTextBox.Text
@@ -641,7 +641,7 @@ ErrorHandler:
                                 ' since that field takes a typed number.
                                 If OperatorComboBox.Text = "=" And FieldNameComboBox.Text = "Total Hits" Then
                                     newFilterRow("Value") = FilterTextBox.Text
-                                ElseIf OperatorComboBox.Text = "=" Then
+                                ElseIf OperatorComboBox.Text = "=" And mstrDataType = "System.DateTime" Then
                                     newFilterRow("Value") = PresetComboBox.Text
                                 Else
                                     newFilterRow("Value") = FilterTextBox.Text

@@ -647,6 +647,7 @@ err:
         End If
 
         Dim IsdatedaterangenecResports As Boolean
+        ListReportNameLabel.Text = wizcollectpgobj.Label
         Dim locReportName As String = ListReportNameLabel.Text
         Dim Generic_reports() As String = {"Checked Out Documents (Library only)", "List Hits", "List Hits - Monthly Usage", "List Visits", "Page Visits", "Last Deleted Items", "Newly Added Items", "Last Modified Items", "List Activity", "Site Activity"}
         IsdatedaterangenecResports = False

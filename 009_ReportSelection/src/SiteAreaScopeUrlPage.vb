@@ -636,6 +636,7 @@ L0:
             DateRangeSelector.SelectedIndex = 4
         End If
 
+        ReportNameLabel.Text = nodeData.Label
         Dim customdate As String = ReportNameLabel.Text
         Dim FilterPropertyRequirement() As String = {"Checked Out Documents (Library only)", "Site Visitors - Monthly Usage", "Site Hits Summary - Monthly Usage", "Page Hits - Monthly Usage", "Page Hits", "Site Usage Summary", "Site Hits Summary", "Site Visitors", "List Hits", "List Visits", "List Workflow Settings", "List Workflow Status", "Page Visits", "Last Deleted Items", "Newly Added Items", "Last Modified Items", "List Activity", "Site Activity"}
         Dim customlistreports As Boolean = False

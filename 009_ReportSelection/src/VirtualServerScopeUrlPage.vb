@@ -130,6 +130,7 @@ ErrHandler:
             DateRangeCombo.SelectedIndex = 4
         End If
         'Change the report name
+        ReportNameLabel.Text = CurrentReportDetail.Label
         Dim cmdtext As String
         cmdtext = ReportNameLabel.Text
 
