@@ -69,10 +69,18 @@ Public Class TaskManagerTests
     Public Sub ModifyOpensTheTaskReportWithItsSettingsAndSavesThemInPlace()
         Dim exports As String = Directory.CreateDirectory(Path.Combine(Root, "exports-" & taskName)).FullName
         Const library As String = "http://localhost/Shared Documents"
-        ' A scheduled task with one report, as the task wizard's last page saves it.
+        ' A custom report on Site Summary, as the custom report wizard saves it; the tree lists it
+        ' as "<name> (Usage Reports)".
+        Dim customReport As String = "Custom" & taskName
+        Dim customReports As New DataSet()
+        DataTableOperations.GetCustomReportFields(customReports.Tables.Add("CustomReportSettings"))
+        If File.Exists(Path.Combine(settings, "CustomReportSettings.xml")) Then customReports.ReadXml(Path.Combine(settings, "CustomReportSettings.xml"))
+        customReports.Tables(0).Rows.Add(customReport, "", "Site Summary", "Web URL", "")
+        customReports.WriteXml(Path.Combine(settings, "CustomReportSettings.xml"))
+        ' A scheduled task with that report, as the task wizard's last page saves it.
         Dim saved As DataGridView = MainForm3.NewTaskGrid()
         saved.Rows.Add()
-        For Each cell As String() In {({"ReportName", "Site Summary"}), ({"Scope", "Connected site only"}), ({"URL", "http://localhost/hr"}), ({"Days", "0"}),
+        For Each cell As String() In {({"ReportName", customReport}), ({"Scope", "Connected site only"}), ({"URL", "http://localhost/hr"}), ({"Days", "0"}),
                                       ({"DeliveryOption", "Export,Publish"}), ({"ExportPath", exports}), ({"ExportFormat", "CSV (Comma Delimited) (*.csv)"}),
                                       ({"PublishPath", library}), ({"PublishFormat", "Microsoft Excel (*.xlsx)"}), ({"PublishOption", "Overwrite"})}
             saved.Rows(0).Cells(cell(0)).Value = cell(1)
@@ -90,7 +98,7 @@ Public Class TaskManagerTests
                 modify.Show()
                 Dim wizard As WizardTypes.ContainerBase = modify.Wizard
                 Dim tree As TreeView = Find(Of TreeView)(wizard.CurrentPage, "tvwReports")
-                tree.SelectedNode = tree.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).First(Function(n) n.Text = "Site Summary")
+                tree.SelectedNode = FindNode(tree.Nodes, customReport & " (Usage Reports)")
                 Assert.True(wizard.MoveTo(WizardTypes.MoveDirection.Forward))
                 ' The scope page shows the task's saved URL.
                 Dim urls As DataGridView = Find(Of DataGridView)(wizard.CurrentPage, "ScopeandURLGrid")

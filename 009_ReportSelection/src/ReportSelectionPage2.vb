@@ -634,9 +634,9 @@ Public Class ReportSelectionPage2
 
             For Each Row In W_Datagrid.Rows
 
-                ' Only column 0 is compared with the node Text, and only the first matching row is
-                ' used.
-                If Row.Cells(0).Value = ReportsTree.SelectedNode.Text Then
+                ' Only column 0 is compared with the report's name as the task saves it (a custom
+                ' report's own name), and only the first matching row is used.
+                If Row.Cells(0).Value = If(DatabaseManager.ReportLoadedFromFile, ReportManager.CurrentReport.CustomReportName, ReportManager.CurrentReport.ReportName) Then
                     R_Does_Report_exist = True
                     'Passes the selected row values to the current report settings
                     ReportManager.CurrentReport = ReportManager.BuildReportSettings(W_Datagrid, Row.Index, True)
