@@ -43,10 +43,11 @@ Namespace Microsoft.SharePoint
         Friend ReadOnly Property Root As XElement
             Get
                 SyncLock _lock
-                    If _doc Is Nothing OrElse _docFile <> FarmFile OrElse _docStamp <> StampOf(FarmFile) Then
-                        Dim f = FarmFile
+                    Dim f = FarmFile
+                    Dim stamp = StampOf(f)
+                    If _doc Is Nothing OrElse _docFile <> f OrElse _docStamp <> stamp Then
                         _docFile = f
-                        _docStamp = StampOf(f)
+                        _docStamp = stamp
                         If Not File.Exists(f) Then Throw New FileNotFoundException("The SharePoint farm file was not found (set SPFR_FARM_FILE).", f)
                         If File.Exists(SavedFile) AndAlso File.GetLastWriteTimeUtc(SavedFile) >= File.GetLastWriteTimeUtc(f) Then f = SavedFile
                         _doc = XDocument.Load(f)
