@@ -637,11 +637,7 @@ ErrorHandler:
                                 newFilterRow("Field Name") = FieldNameComboBox.Text
                                 newFilterRow("Operator") = OperatorComboBox.Text
 
-                                ' A "Total Hits" filter with "=" is stored from the value box,
-                                ' since that field takes a typed number.
-                                If OperatorComboBox.Text = "=" And FieldNameComboBox.Text = "Total Hits" Then
-                                    newFilterRow("Value") = FilterTextBox.Text
-                                ElseIf OperatorComboBox.Text = "=" And mstrDataType = "System.DateTime" Then
+                                If OperatorComboBox.Text = "=" And mstrDataType = "System.DateTime" Then
                                     newFilterRow("Value") = PresetComboBox.Text
                                 Else
                                     newFilterRow("Value") = FilterTextBox.Text
