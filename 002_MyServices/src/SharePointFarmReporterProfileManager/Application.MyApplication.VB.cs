@@ -20,7 +20,7 @@ namespace SharePointFarmReporterProfileManager
 
         /// <summary>
         /// Entry routine. The exit code is 1 on success (created or updated) and 0 on a wrong
-        /// argument count, a failed add, or any exception.
+        /// argument count, a failed add or update, or any exception.
         /// </summary>
         [STAThread]
         public static void RunProfileCommand()
@@ -67,11 +67,16 @@ namespace SharePointFarmReporterProfileManager
                     }
                     else
                     {
-                        // UpdateProfile's result is not checked here, so an existing profile
-                        // always reports success unless the call throws.
-                        ProfileManagerClass.UpdateProfile(profileName, profileDetails);
-                        exitCode = 1;
-                        ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePoint Farm Reporter ProfileManager", "Main", "Profile already exists", "End");
+                        // An existing profile reports success only when UpdateProfile succeeds.
+                        if (ProfileManagerClass.UpdateProfile(profileName, profileDetails))
+                        {
+                            exitCode = 1;
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePoint Farm Reporter ProfileManager", "Main", "Profile already exists", "End");
+                        }
+                        else
+                        {
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePoint Farm Reporter ProfileManager", "Main", "Error in updating profile", "End");
+                        }
                     }
                 }
                 else
