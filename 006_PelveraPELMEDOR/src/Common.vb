@@ -744,8 +744,8 @@ Public Module Common
     ''' group that comes from the arguments; every other group is reloaded from the stored file, so
     ''' saving one group leaves the others as they were. The groups are 1 SQL server, 2 SMTP, 3
     ''' directory server, 4 truncation days and flag, 5 export, and 6 publish. Any other mode, such
-    ''' as 0, writes back every group as stored. Passwords never go into the XML. Any exception
-    ''' returns False.
+    ''' as 0, writes back every group as stored. Passwords never go into the XML. Any exception, or a
+    ''' failed update of an existing profile, returns False.
     ''' </summary>
     Public Function WriteServerSettingsintoXML(ByVal xmlFilePath As String, ByVal processStatusUpdater As Pelvera.Office.Application.UI.ProcessStatusUpdater, ByVal updateMode As Integer, ByVal sqlServerName As String, ByVal sqlAuthenticationMode As String, ByVal sqlUserName As String, ByVal sqlpassword As String, Optional ByVal exportPath As String = "", Optional ByVal exportFormat As String = "", Optional ByVal directoryServerName As String = "", Optional ByVal directoryServerConnectOption As String = "", Optional ByVal directoryServerUserName As String = "", Optional ByVal directoryServerPassword As String = "", Optional ByVal daysSinceDatabaseLastTruncation As Integer = 2, Optional ByVal LastTruncationDate As Date = Nothing, Optional ByVal isTruncationDisabled As Boolean = False, Optional ByVal smtpServerName As String = "", Optional ByVal emailSenderAddress As String = "", Optional ByRef publishPath As String = "", Optional ByRef publishFormat As String = "", Optional ByRef publishOption As String = "") As Boolean
         ' #1/1/1111# is a "not known" sentinel, taken when the caller gives no date. The stored
@@ -884,7 +884,7 @@ Public Module Common
             xmlDS.Rows.Add(xmlDataRow)
             xmlDataSet.AcceptChanges()
             ' The XML is written before the password store is touched. If the profile update
-            ' throws, the new settings are already on disk, yet the method returns False.
+            ' fails or throws, the new settings are already on disk, yet the method returns False.
             xmlDataSet.WriteXml(xmlFilePath)
             xmlDataRow = Nothing
             ' Only two passwords go to ProfileManagerClass, keyed by user name: the SQL password
@@ -894,7 +894,7 @@ Public Module Common
             If updateMode = 1 Then
                 If sqlAuthenticationMode = "SQL Authentication" Then
                     If ProfileManagerClass.IsProfileExists(sqlUserName) = True Then
-                        ProfileManagerClass.UpdateProfile(sqlUserName, sqlpassword)
+                        If Not ProfileManagerClass.UpdateProfile(sqlUserName, sqlpassword) Then Exit Function
                     Else
                         ProfileManagerClass.AddProfile(sqlUserName, sqlpassword)
                     End If
@@ -903,7 +903,7 @@ Public Module Common
             ElseIf updateMode = 3 Then
                 If directoryServerConnectOption = "Specific user account" Then
                     If ProfileManagerClass.IsProfileExists(directoryServerUserName) = True Then
-                        ProfileManagerClass.UpdateProfile(directoryServerUserName, directoryServerPassword)
+                        If Not ProfileManagerClass.UpdateProfile(directoryServerUserName, directoryServerPassword) Then Exit Function
                     Else
                         ProfileManagerClass.AddProfile(directoryServerUserName, directoryServerPassword)
                     End If
