@@ -1,5 +1,5 @@
 ''' <summary>
-''' Export, e-mail and publish of the open report from the main window (001): MainForm2's Export and
+''' Export, e-mail and publish of the open report from the main window (AboutDialogs): MainForm2's Export and
 ''' E-mail handlers and the Publish dialog (PublishReportForm), with the settings in
 ''' ServerSettings.xml, the SQL Server stand-in, the SMTP debugging server of ReportServicesFixture
 ''' and the SharePoint stand-in's farm (a copy, so that the published file is saved beside it).

@@ -1,12 +1,12 @@
 ''' <summary>
-''' The start of the main program (001, SharePointFarmReporter.exe) through its own steps, in the
+''' The start of the main program (AboutDialogs, SharePointFarmReporter.exe) through its own steps, in the
 ''' order My.MyApplication and MainForm2 run them: configuration, the evaluation check (licensing
 ''' stand-in), the splash, the application files, the data folders, then the server settings and
 ''' the application database on the SQL Server stand-in (bin/SqlServerStandIn.exe, started here
 ''' when it is not yet listening; login SPFR_SQL_USER/SPFR_SQL_PASSWORD, default spfr/spfr).
 ''' </summary>
 Public Class MainProgramTests
-    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-001-tests")
+    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-AboutDialogs-tests")
     Private Shared ReadOnly SqlUser As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_USER"), "spfr")
     Private Shared ReadOnly SqlPassword As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_PASSWORD"), "spfr")
 

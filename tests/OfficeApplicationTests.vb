@@ -25,7 +25,7 @@ Public Class OfficeApplicationTests
         End Try
     End Sub
 
-    ' The calls of ProfileManagerClass (006): AddProfile, IsProfileExists, GetProfiles, GetNetworkCredential.
+    ' The calls of ProfileManagerClass (PelveraPELMEDOR): AddProfile, IsProfileExists, GetProfiles, GetNetworkCredential.
     <Fact>
     Public Sub ProfileSavedInTheCredentialStoreIsReadBack()
         Const Key As String = "PASSPHRASE_PLACEHOLDER", Salt As String = "SALT_PLACEHOLDER", IV As String = "IV_PLACEHOLDER16"

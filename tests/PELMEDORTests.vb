@@ -1,10 +1,10 @@
 ''' <summary>
-''' Part 006 (Pelvera.PELMEDOR) through its own calls: configuration, profiles, ServerSettings.xml,
+''' PelveraPELMEDOR (Pelvera.PELMEDOR) through its own calls: configuration, profiles, ServerSettings.xml,
 ''' and the application database on the SQL Server stand-in (bin/SqlServerStandIn.exe, started
 ''' here when it is built and not yet listening; login SPFR_SQL_USER/SPFR_SQL_PASSWORD, default spfr).
 ''' </summary>
 Public Class PELMEDORTests
-    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-006-tests")
+    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-PelveraPELMEDOR-tests")
     Private Shared ReadOnly SqlUser As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_USER"), "spfr")
     Private Shared ReadOnly SqlPassword As String = If(Environment.GetEnvironmentVariable("SPFR_SQL_PASSWORD"), "spfr")
     Private Const TestDatabase As String = "SharePointFarmReporterData-Tests006"

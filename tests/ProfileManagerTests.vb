@@ -1,9 +1,9 @@
 ''' <summary>
-''' Part 002: SharePointFarmReporterProfileManager.exe run as a process, the way
+''' MyServices: SharePointFarmReporterProfileManager.exe run as a process, the way
 ''' Common.LaunchNewProcess starts it: "&lt;name&gt; &lt;details&gt;", exit code 1 on success.
 ''' </summary>
 Public Class ProfileManagerTests
-    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-002-tests")
+    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-MyServices-tests")
 
     <Fact>
     Public Sub ProfileIsCreatedThenUpdated()

@@ -1,7 +1,7 @@
 ''' <summary>
-''' Quick Reports in the main window (001): a report chosen in the wizard (009) is opened by
+''' Quick Reports in the main window (AboutDialogs): a report chosen in the wizard (ReportSelection) is opened by
 ''' MainForm2 (its table created, its report window shown as an MDI child), generated through the
-''' report engine (008) from the SharePoint stand-in's farm and shown in the window's grid; then the
+''' report engine (SiteUsageReports) from the SharePoint stand-in's farm and shown in the window's grid; then the
 ''' toolbar's Quick Filter, Find, Custom View and Refresh work on it, Modify reopens the wizard, and
 ''' permission errors met while collecting are alerted and listed. The main window is the program's
 ''' own default instance (My.Forms.MainForm2), which the report windows reach; its toolbar buttons

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The report engine (008, with the report writers brought across from 007) through its factory:
+''' The report engine (SiteUsageReports, with the report writers brought across from SiteReports) through its factory:
 ''' each test generates one report of a family from the SharePoint stand-in's farm (SPFR_FARM_FILE,
 ''' else stubs/SharePoint/SampleFarm.xml) into the report's table on the SQL Server stand-in, as the
 ''' task runner does (task mode, so collection runs on the calling thread), and reads the rows back.

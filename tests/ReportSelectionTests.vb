@@ -1,5 +1,5 @@
 ''' <summary>
-''' The report wizards of 009 driven through their own pages against the SharePoint stand-in's
+''' The report wizards of ReportSelection driven through their own pages against the SharePoint stand-in's
 ''' sample farm: the Quick Reports wizard's choice as the report windows read it, and a task saved
 ''' by the task wizard.
 ''' </summary>

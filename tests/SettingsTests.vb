@@ -1,5 +1,5 @@
 ''' <summary>
-''' The Settings, About and Help Contents items of the main window (001): the
+''' The Settings, About and Help Contents items of the main window (AboutDialogs): the
 ''' settings dialog's pages filled and applied as a user would (ServerSettings.xml,
 ''' ReportExportSettings.xml, the audit settings of a site in the SharePoint stand-in's farm), the
 ''' About dialog of the licensing stand-in, and the menu handlers of MainForm2. Dialogs that a click

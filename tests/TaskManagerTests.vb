@@ -1,8 +1,8 @@
 ''' <summary>
-''' The task manager and database maintenance of the main window (001): MainForm3 with the
+''' The task manager and database maintenance of the main window (AboutDialogs): MainForm3 with the
 ''' scheduler stand-in (SPFR_SCHEDULER_DIR), Run Now through RunAsForm, the task status window over
 ''' TaskHistory.xml, the truncation done when the main window closes, and the table maintenance
-''' window (009 DatabaseTablesForm) against the SQL Server stand-in. Dialogs are answered as a user
+''' window (ReportSelection DatabaseTablesForm) against the SQL Server stand-in. Dialogs are answered as a user
 ''' would, while the click that opens them runs.
 ''' </summary>
 Public Class TaskManagerTests

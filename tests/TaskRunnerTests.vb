@@ -1,6 +1,6 @@
 ''' <summary>
-''' The task runner (004): SharePointFarmReporterTaskRunner.exe "&lt;task&gt;" 1 runs a task saved
-''' in the files the task wizard (009 DatabaseManager) writes, against the SQL Server and SMTP
+''' The task runner (Display): SharePointFarmReporterTaskRunner.exe "&lt;task&gt;" 1 runs a task saved
+''' in the files the task wizard (ReportSelection DatabaseManager) writes, against the SQL Server and SMTP
 ''' stand-ins that ReportServicesFixture starts and a copy of the sample farm (SPFR_FARM_FILE).
 ''' </summary>
 Public Class TaskRunnerTests

@@ -1,10 +1,10 @@
 ''' <summary>
-''' Part 003: the uninstall wizard's own window (UninstallWizard.MainForm with CleanupOptionsView),
+''' UninstallWizard: the uninstall wizard's own window (UninstallWizard.MainForm with CleanupOptionsView),
 ''' its options ticked and Finish clicked as a user does. The SQL Server stand-in holds the
 ''' application's database; the MsiExec stand-in records what Windows Installer is asked.
 ''' </summary>
 Public Class UninstallWizardTests
-    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-003-tests")
+    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "spfr-UninstallWizard-tests")
     Private Const AppDatabase As String = "SharePointFarmReporterData-Tests003"
 
     <Fact>

@@ -1,5 +1,5 @@
 ' Stands in for the licensing component (the class __nd516e8a2a468459ad2126239.__n7f6da546940e236f99d92d95
-' that 006 Common calls). Its members carry the names the callers use and do what LicenseManager
+' that PelveraPELMEDOR Common calls). Its members carry the names the callers use and do what LicenseManager
 ' does: an evaluation copy only, never registered, no key accepted or made.
 Namespace __nd516e8a2a468459ad2126239
 
