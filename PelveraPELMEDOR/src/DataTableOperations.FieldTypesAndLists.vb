@@ -11,7 +11,7 @@ Partial Public Class DataTableOperations
 
 #Region " Sql Tables & Queries "
 
-    ' Another copy of ListTablesAndQueries; the one built is in DataTableOperations.10.vb.
+    ' Another copy of ListTablesAndQueries; the one built is in DataTableOperations.ListAndWebAppTables.vb.
 #If DUPLICATE_COPY Then
     ''' <summary>
     ''' Maps each report table name to its column definitions, written as "[Column] Type" pairs
@@ -81,7 +81,7 @@ Partial Public Class DataTableOperations
 #End Region
 
 #Region " WebApplicationQueries"
-    ' Another copy of WebApplicationTablesAndQueries; the one built is in DataTableOperations.10.vb.
+    ' Another copy of WebApplicationTablesAndQueries; the one built is in DataTableOperations.ListAndWebAppTables.vb.
 #If DUPLICATE_COPY Then
     ''' <summary>
     ''' Same layout rules as the list tables: unique keys, "[Column] Type" pairs separated by

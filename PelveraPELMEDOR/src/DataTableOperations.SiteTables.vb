@@ -1,7 +1,7 @@
 Imports Pelvera.Office.Application.Logging
 
 Partial Public Class DataTableOperations
-    ' Another copy of WebApplicationTablesAndQueries; the one built is in DataTableOperations.10.vb.
+    ' Another copy of WebApplicationTablesAndQueries; the one built is in DataTableOperations.ListAndWebAppTables.vb.
 #If DUPLICATE_COPY Then
     ''' <summary>
     ''' Builds the web application level definitions. The same table also holds the page visits,

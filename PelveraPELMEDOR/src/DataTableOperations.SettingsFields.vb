@@ -141,7 +141,7 @@ Partial Public Class DataTableOperations
 #End Region
 
 #Region "Method to get Site Audit Tables and Queries"
-    ' Another copy of SiteTablesAndQueries; the one built is in DataTableOperations.9.vb.
+    ' Another copy of SiteTablesAndQueries; the one built is in DataTableOperations.SiteTables.vb.
 #If DUPLICATE_COPY Then
     ''' <summary>
     ''' The key is a table name and the value is the column list for that table, in SQL Server
@@ -223,7 +223,7 @@ Partial Public Class DataTableOperations
 #End Region
 
 #Region "Method to get List Audit Tables and Queries"
-    ' Another copy of ListTablesAndQueries; the one built is in DataTableOperations.10.vb.
+    ' Another copy of ListTablesAndQueries; the one built is in DataTableOperations.ListAndWebAppTables.vb.
 #If DUPLICATE_COPY Then
     ''' <summary>
     ''' Same shape as the site table: the key is a table name and the value is the column list. The
