@@ -17,7 +17,7 @@ Namespace Common
 ''' Logging calls that take no log path write to gErrorLogFileName, so it must be set before these
 ''' functions run; while it is unset, each log attempt ends in a message box instead.
 ''' </summary>
-Module I2CLB
+Module DirectoryServicesHelpers
     ''' <summary>
     ''' Product long name
     ''' </summary>
