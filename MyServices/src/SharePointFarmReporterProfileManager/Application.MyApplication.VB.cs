@@ -48,8 +48,8 @@ namespace SharePointFarmReporterProfileManager
 
                 if (args.Length == 3)
                 {
-                    profileName = args[1].ToString();
-                    profileDetails = args[2].ToString();
+                    profileName = args[1];
+                    profileDetails = args[2];
 
                     // Only when the profile is absent is it added; an existing profile is updated
                     // instead.
@@ -91,8 +91,7 @@ namespace SharePointFarmReporterProfileManager
                 // SetProjectError and ClearProjectError keep the Visual Basic Err state in step
                 // with the caught exception.
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePoint Farm Reporter ProfileManager", "Main", "In exception handler", ex2.Message);
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePoint Farm Reporter ProfileManager", "Main", "In exception handler", ex.Message);
                 ProjectData.ClearProjectError();
             }
 
@@ -123,8 +122,7 @@ namespace SharePointFarmReporterProfileManager
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePoint Farm Reporter ProfileManager", "CreateErrorLogFile()", ex2.Message + "- Log file creation");
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePoint Farm Reporter ProfileManager", "CreateErrorLogFile()", ex.Message + "- Log file creation");
                 ProjectData.ClearProjectError();
             }
             return true;
