@@ -27,7 +27,6 @@ Partial Public Class DataTableOperations
     ''' <param name="databaseName"></param>
     ''' <remarks></remarks>
     ''' 
-    'CF12 - GA - Overall execution improvements
 #End Region
 
     ''' <summary>
@@ -71,7 +70,6 @@ Partial Public Class DataTableOperations
                     ' A failure to create this table is ignored, so the remaining common
                     ' tables are still checked.
                     Try
-                        'VRR-140120101
                         'For Taskdetails table
                         cmd.CommandText = "CREATE TABLE TaskDetailsTable" & _
                         " ([TaskName] nVarchar(255)," & _
@@ -85,7 +83,6 @@ Partial Public Class DataTableOperations
                     Catch ex As Exception
                     End Try
                 End If
-                'VRR-140120101
                 'For UserPermissionError table
                 If Not Data.DoesTableExistsInDatabase(objCn, "UserPermErrorTable" & Common.TaskTableName) Then
                     ' This table gets the Common.TaskTableName suffix, giving one error table
@@ -230,7 +227,6 @@ Partial Public Class DataTableOperations
         Try
 
             If reportName = "Site Hits Summary" Then
-                'CF12 - GA-Execution improvement-17th aug
                 If Not Data.DoesTableExistsInDatabase(objCn, "SiteUsageTempTable" & Common.TaskTableName) Then
                     tableColumns = "[Web URL] nVarchar(2500), [Web Title] Varchar(255), [Total Hits] Int, [Last 31 day hits] Int, [Recent Day] DateTime, [Recent Day Hits] Int"
                     Data.ExecuteQuery("CREATE TABLE SiteUsageTempTable" & Common.TaskTableName & " (" & tableColumns & ")", objCn, reportCategory & " tables Creation")
@@ -251,7 +247,6 @@ Partial Public Class DataTableOperations
                     Data.ExecuteQuery("CREATE TABLE ListOfURL" & Common.TaskTableName & " (" & tableColumns & ")", objCn, reportCategory & " tables Creation")
                 End If
             ElseIf reportName = "Web Parts Utilization" Then
-                'CF12 - GA-Execution improvement-17th aug
                 If Not Data.DoesTableExistsInDatabase(objCn, "WebPagesTable" & Common.TaskTableName) Then
                     tableColumns = "[Web URL] nVarchar(2500), [Web Title] Varchar(255), [Web Page Title] Varchar(255), [Web Page URL] nVarchar(2500), [Author] Varchar(255), [Created On] DateTime, [Last Modified] DateTime, [Page Size (in KB)] Float, [Total Size (in KB)] Float, [Web Part Title] nVarchar(2500)"
                     Data.ExecuteQuery("CREATE TABLE WebPagesTable" & Common.TaskTableName & " (" & tableColumns & ")", objCn, reportCategory & " tables Creation")
@@ -262,7 +257,6 @@ Partial Public Class DataTableOperations
                     Data.ExecuteQuery("CREATE TABLE WebPartsTable" & Common.TaskTableName & " (" & tableColumns & ")", objCn, reportCategory & " tables Creation")
                 End If
             ElseIf (reportName = "Site Usage Summary" Or reportName = "Site Visitors") Then
-                'CF12 - GA-Execution improvement-17th aug
                 If Not Data.DoesTableExistsInDatabase(objCn, "UsageHitsTable" & Common.TaskTableName) Then
                     tableColumns = "[URL] nVarchar(255),[UserName] nvarchar(255),[TotalHits] Integer,[RecentDate] datetime,[RecentDayHits] Integer, [Last31DayHits] integer, [GetMethodCount] integer"
                     Data.ExecuteQuery("CREATE TABLE UsageHitsTable" & Common.TaskTableName & " (" & tableColumns & ")", objCn, reportCategory & " tables Creation")
@@ -277,7 +271,6 @@ Partial Public Class DataTableOperations
                     Data.ExecuteQuery("CREATE TABLE ListOfURL" & Common.TaskTableName & " (" & tableColumns & ")", objCn, reportCategory & " tables Creation")
                 End If
             ElseIf reportName = "Page Hits" Then
-                'CF12 - GA-Execution improvement-17th aug
                 If Not Data.DoesTableExistsInDatabase(objCn, "UsageHitsTable" & Common.TaskTableName) Then
                     tableColumns = "[URL] nVarchar(255),[UserName] nvarchar(255),[TotalHits] Integer,[RecentDate] datetime,[RecentDayHits] Integer, [Last31DayHits] integer, [GetMethodCount] integer"
                     Data.ExecuteQuery("CREATE TABLE UsageHitsTable" & Common.TaskTableName & " (" & tableColumns & ")", objCn, reportCategory & " tables Creation")
@@ -288,7 +281,6 @@ Partial Public Class DataTableOperations
                     Data.ExecuteQuery("CREATE TABLE ListOfURL" & Common.TaskTableName & " (" & tableColumns & ")", objCn, reportCategory & " tables Creation")
                 End If
             ElseIf reportName = "List Hits" Then
-                'CF12 - GA-Execution improvement-17th aug
                 If Not Data.DoesTableExistsInDatabase(objCn, "UsageHitsTable" & Common.TaskTableName) Then
                     tableColumns = "[URL] nVarchar(255),[UserName] nvarchar(255),[TotalHits] Integer,[RecentDate] datetime,[RecentDayHits] Integer, [Last31DayHits] integer, [GetMethodCount] integer"
                     Data.ExecuteQuery("CREATE TABLE UsageHitsTable" & Common.TaskTableName & " (" & tableColumns & ")", objCn, reportCategory & " tables Creation")
@@ -299,7 +291,6 @@ Partial Public Class DataTableOperations
                 End If
 
             ElseIf (reportName = "Page Hits - Monthly Usage" Or reportName = "Site Hits Summary - Monthly Usage" Or reportName = "Site Visitors - Monthly Usage" Or reportName = "List Hits - Monthly Usage") Then
-                'CF12 - GA-Execution improvement-20th aug
                 If Not Data.DoesTableExistsInDatabase(objCn, "UsageHitsTable" & Common.TaskTableName) Then
                     ' This UsageHitsTable form has no total or 31-day columns. A later
                     ' non-monthly report that finds this table will not recreate it.
