@@ -651,11 +651,9 @@ Public Class Mailer
                 SentMessage.AlternateViews.Add(htmlView)
 
 
-                Dim msgBody As String = MailBodyText
-
                 ' Body carries the bare text without the footer, alongside the two alternate
                 ' views.
-                SentMessage.Body = msgBody
+                SentMessage.Body = MailBodyText
 
                 Dim attachFile As Attachment = Nothing
                 If m_AttachReport Then

@@ -1220,7 +1220,7 @@ ErrorHandler:
         If isUrlValid Then
             ' An exact, case-insensitive match. A URL pointing below a web, such as a page or
             ' folder, resolves to that web and is rejected.
-            If LCase(web.Url.ToString) = LCase(url.ToString) Then
+            If LCase(web.Url.ToString) = LCase(url) Then
                 isUrlValid = True
             Else
                 isUrlValid = False
