@@ -1,4 +1,4 @@
-' Writers moved out of WebApplicationReport.2.vb (Managed Metadata Collection). SiteUsageReports
+' Writers moved out of WebApplicationReport.EmailAndPaths.vb (Managed Metadata Collection). SiteUsageReports
 ' builds them into its WebApplicationReportCategory2; SiteReports' copy of the class is not built.
 Partial Public Class WebApplicationReportCategory2
 

@@ -1,4 +1,4 @@
-' Writer moved out of SiteReportGenerator.2.vb (Effective Permissions of sites).
+' Writer moved out of SiteReportGenerator.SiteMembers.vb (Effective Permissions of sites).
 ' SiteUsageReports builds it into its SiteUsageReporter; SiteReports' copy of the class is not built.
 Partial Public Class SiteUsageReporter
 

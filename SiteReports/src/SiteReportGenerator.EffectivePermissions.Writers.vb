@@ -1,4 +1,4 @@
-' Writers moved out of SiteReportGenerator.3.vb (Effective Permissions of sites).
+' Writers moved out of SiteReportGenerator.EffectivePermissions.vb (Effective Permissions of sites).
 ' SiteUsageReports builds them into its SiteUsageReporter; SiteReports' copy of the class is not built.
 Partial Public Class SiteUsageReporter
 

@@ -1,4 +1,4 @@
-' Writer moved out of SiteReportGenerator.23.vb (Site Workflows).
+' Writer moved out of SiteReportGenerator.FeaturesAndWorkflows.vb (Site Workflows).
 ' SiteUsageReports builds it into its SiteUsageReporter; SiteReports' copy of the class is not built.
 Partial Public Class SiteUsageReporter
 

@@ -1,4 +1,4 @@
-' Writers moved out of SiteReportGenerator.24.vb (Site Workflows).
+' Writers moved out of SiteReportGenerator.LogFiles.vb (Site Workflows).
 ' SiteUsageReports builds them into its SiteUsageReporter; SiteReports' copy of the class is not built.
 Partial Public Class SiteUsageReporter
 

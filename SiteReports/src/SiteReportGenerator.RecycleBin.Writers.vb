@@ -1,4 +1,4 @@
-' Writers moved out of SiteReportGenerator.15.vb (Recycle Bin Summary).
+' Writers moved out of SiteReportGenerator.RecycleBin.vb (Recycle Bin Summary).
 ' SiteUsageReports builds them into its SiteUsageReporter; SiteReports' copy of the class is not built.
 Partial Public Class SiteUsageReporter
 

@@ -1,4 +1,4 @@
-' Writers moved out of WebApplicationReportCategory.4.vb (Resource Throttling Settings and the two
+' Writers moved out of WebApplicationReportCategory.FeaturesAndFileTypes.vb (Resource Throttling Settings and the two
 ' SharePoint Designer Settings reports). SiteUsageReports builds them into its
 ' WebApplicationReportCategory2; SiteReports' copy of the class is not built.
 Partial Public Class WebApplicationReportCategory2

@@ -1,4 +1,4 @@
-' Writers moved out of WebApplicationReport.5.vb (Sandboxed Solutions). SiteUsageReports builds
+' Writers moved out of WebApplicationReport.FarmFeatures.vb (Sandboxed Solutions). SiteUsageReports builds
 ' them into its WebApplicationReportCategory2; SiteReports' copy of the class is not built.
 Partial Public Class WebApplicationReportCategory2
 

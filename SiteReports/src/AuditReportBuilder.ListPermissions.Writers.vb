@@ -1,4 +1,4 @@
-' Writers moved out of AuditReportBuilder.3.vb (Effective Permissions of lists and list items).
+' Writers moved out of AuditReportBuilder.ListPermissions.vb (Effective Permissions of lists and list items).
 ' SiteUsageReports builds them into its AuditReportGenerator; SiteReports' copy of the class is not built.
 Partial Public Class AuditReportGenerator
 

@@ -1,4 +1,4 @@
-' Writers moved out of AuditReportBuilder.5.vb (List Item Metadata). SiteUsageReports builds them
+' Writers moved out of AuditReportBuilder.RoleAssignments.vb (List Item Metadata). SiteUsageReports builds them
 ' into its AuditReportGenerator; SiteReports' copy of the class is not built. SiteReports' GenerateReport2 is named
 ' GenerateListItemMetadata here, as AuditReportGenerator has a GenerateReport2 of its own.
 Partial Public Class AuditReportGenerator

@@ -1,4 +1,4 @@
-' Writer moved out of AuditReportBuilder.9.vb (List Item Metadata by content type).
+' Writer moved out of AuditReportBuilder.VersionsAndWorkflows.vb (List Item Metadata by content type).
 ' SiteUsageReports builds it into its AuditReportGenerator; SiteReports' copy of the class is not built.
 Partial Public Class AuditReportGenerator
 

@@ -1,4 +1,4 @@
-' Writer moved out of SiteReportGenerator.19.vb (Audit Log Trimming).
+' Writer moved out of SiteReportGenerator.AuditInfo.vb (Audit Log Trimming).
 ' SiteUsageReports builds it into its SiteUsageReporter; SiteReports' copy of the class is not built.
 Partial Public Class SiteUsageReporter
 
