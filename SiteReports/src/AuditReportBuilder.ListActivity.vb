@@ -347,7 +347,7 @@ HandleException:
         'Max Date
         'Maxitems count          
         On Error GoTo HandleException
-        Dim nMaxCount As Integer = CInt(0)
+        Dim nMaxCount As Integer = 0
         nMaxCount = ogDtEventTimeOfList.Length
 
 
@@ -449,7 +449,7 @@ HandleException:
 
         Else
 
-            Dim nTotalListCount As Integer = CInt(0)
+            Dim nTotalListCount As Integer = 0
 
             ' nCount is an accumulator passed ByRef and must start at zero.
             GetListCount(_web, nTotalListCount)

@@ -207,7 +207,7 @@ Partial Public Class AuditReportBuilder
                             filetypeItemCount = 0
                         End If
                     Catch ex As Exception
-                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "getListItemFileTypes()", "Enumerate Types", ex.Message.ToString() + vbTab + sFieldName)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "getListItemFileTypes()", "Enumerate Types", ex.Message + vbTab + sFieldName)
                     End Try
                 Next
             End If
@@ -220,7 +220,7 @@ Partial Public Class AuditReportBuilder
                 End If
             End If
         Catch ex As Exception
-            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "getListItemFileTypes()", ex.Message.ToString() + vbTab + sFieldName)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "getListItemFileTypes()", ex.Message + vbTab + sFieldName)
         End Try
         GetListItemFileTypesRet = sFileTypes
         Return GetListItemFileTypesRet
@@ -305,7 +305,7 @@ Partial Public Class AuditReportBuilder
                         End If
                     Next
                 Catch ex As Exception
-                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()", ex.Message.ToString, sListformedUrl)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()", ex.Message, sListformedUrl)
                 End Try
 
                 Dim iGroupCount As Integer = 0
@@ -315,27 +315,27 @@ Partial Public Class AuditReportBuilder
                         If IsCancelled() Then Return
                         Dim oDataRow As DataRow = Nothing
                         oDataRow = _reportTable.NewRow()
-                        oDataRow("List Title") = CType(oList.Title, String)
-                        oDataRow("List URL") = CType(oWeb.Url + oList.DefaultViewUrl, String)
+                        oDataRow("List Title") = oList.Title
+                        oDataRow("List URL") = oWeb.Url + oList.DefaultViewUrl
                         oDataRow("Created Date") = oList.Created
                         oDataRow("Modified Date") = oList.LastItemModifiedDate
-                        oDataRow("Description") = CType(oList.Description, String)
-                        oDataRow("List Template") = CType(sBaseTemplateName, String)
+                        oDataRow("Description") = oList.Description
+                        oDataRow("List Template") = sBaseTemplateName
                         oDataRow("Base Type") = oList.BaseType
                         ' ItemCount is the list's stored count, separate from the collection that
                         ' was enumerated for the file-type summary.
                         oDataRow("Number of List Items") = CType(oList.ItemCount, Integer)
                         If oList.HasUniqueRoleAssignments = True Then
-                            oDataRow("Permission Type") = CType("Unique", String)
+                            oDataRow("Permission Type") = "Unique"
                         Else
-                            oDataRow("Permission Type") = CType("Inherited", String)
+                            oDataRow("Permission Type") = "Inherited"
                         End If
                         oDataRow("Permission Level") = CType(_sPermissionLevel, String)
-                        oDataRow("Groups/Users") = CType(sGroupOrUser, String)
+                        oDataRow("Groups/Users") = sGroupOrUser
                         If sFileTypes IsNot Nothing Then
-                            oDataRow("File Type") = CType(sFileTypes, String)
+                            oDataRow("File Type") = sFileTypes
                         Else
-                            oDataRow("File Type") = CType("  ", String)
+                            oDataRow("File Type") = "  "
                         End If
                         oDataRow("Number of Columns") = iColumnCount
 
@@ -354,7 +354,7 @@ Partial Public Class AuditReportBuilder
                             bRowInserted = True
                         End If
                     Catch ex As Exception
-                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()- Adding to Database", ex.Message.ToString(), sListUrl)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()- Adding to Database", ex.Message, sListUrl)
                     End Try
                 Next ' For Each sGroupOrUser As String In _listGroupsOrUsers
 
@@ -367,7 +367,7 @@ Partial Public Class AuditReportBuilder
             _listPermissionLevelsGroupsOrUsers.Clear()
             _listPermissionLevels.Clear()
         Catch ex As Exception
-            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()", ex.Message.ToString(), sListformedUrl)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()", ex.Message, sListformedUrl)
         End Try
 
     End Sub
@@ -471,10 +471,10 @@ Partial Public Class AuditReportBuilder
                                 Try
                                     Dim oItemDataRow As DataRow = Nothing
                                     oItemDataRow = _reportTable.NewRow()
-                                    oItemDataRow("List Name") = CType(oList.Title, String)
-                                    oItemDataRow("List Item URL") = CType(sListItemUrl, String)
+                                    oItemDataRow("List Name") = oList.Title
+                                    oItemDataRow("List Item URL") = sListItemUrl
                                     oItemDataRow("List Item ID") = CType(oListItem("ID").ToString, String)
-                                    oItemDataRow("List Item Title") = CType(sItemName, String)
+                                    oItemDataRow("List Item Title") = sItemName
                                     ' The lookup value has the form "12;#Site Owner", and Mid from
                                     ' just past the first '#' keeps "Site Owner". With no '#',
                                     ' InStr returns 0 and the whole string is kept.
@@ -484,19 +484,19 @@ Partial Public Class AuditReportBuilder
                                     oItemDataRow("Editor") = CType(Mid(oListItem("Editor").ToString(), InStr(oListItem("Editor").ToString(), "#") + 1), String)
                                     oItemDataRow("Modified Date") = oListItem("Modified")
                                     If oListItem.HasUniqueRoleAssignments = True Then
-                                        oItemDataRow("Permission Type") = CType("Unique", String)
+                                        oItemDataRow("Permission Type") = "Unique"
                                     Else
-                                        oItemDataRow("Permission Type") = CType("Inherited", String)
+                                        oItemDataRow("Permission Type") = "Inherited"
                                     End If
                                     oItemDataRow("Permission Level") = CType(_permissionLevel, String)
-                                    oItemDataRow("Groups/Users") = CType(sGroupOrUser, String)
+                                    oItemDataRow("Groups/Users") = sGroupOrUser
                                     oItemDataRow("File Directory") = CType(oListItem("FileDirRef").ToString(), String)
-                                    oItemDataRow("File Type") = CType(sFileType, String)
+                                    oItemDataRow("File Type") = sFileType
                                     oItemDataRow("Version") = CType(oListItem("_UIVersionString").ToString(), String)
                                     ' Rows that are not from a library leave "File Size (in MB)"
                                     ' at the column default.
                                     If IsLibrary2(oList) Then
-                                        oItemDataRow("File Size (in MB)") = CType(sFileSize, String)
+                                        oItemDataRow("File Size (in MB)") = sFileSize
                                     End If
                                     _reportTable.Rows.Add(oItemDataRow)
                                     _reportAdapter.Update(_reportTable)
