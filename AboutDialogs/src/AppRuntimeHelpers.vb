@@ -49,7 +49,7 @@ Namespace Global.AppMessages
             End Get
         End Property
 
-        Public ReadOnly Property __nefff5511f6dc642f1b5fbd3e() As String
+        Public ReadOnly Property DialogTitle() As String
             Get
                 Return ApplicationTitle
             End Get

@@ -120,7 +120,7 @@ Partial Public Class PublishSettingsView
         'Prepare the report settings for a list selection.
         Dim objReportSettings As New TreeNodeData()
 
-        objReportSettings.__n399b78742f902a1ca831ce7c("LIST")
+        objReportSettings.SetReportCategory("LIST")
         objReportSettings.zT914Z(3)
         Me.Refresh()
         objPSF = New SiteUrlDialog(5)
@@ -144,7 +144,7 @@ Partial Public Class PublishSettingsView
         Dim objUrlDialog As New ConnectForm(CType(objSettings, TreeNodeData), False)
         objUrlDialog.ShowDialog()
         If objUrlDialog.DialogResult = DialogResult.OK Then
-            PublishUrlTextBox.Text = objUrlDialog.__n5f389267a386aa5f3d4abe94
+            PublishUrlTextBox.Text = objUrlDialog.SelectedUrl
         End If
         objUrlDialog.Dispose()
         objUrlDialog = Nothing
@@ -262,7 +262,7 @@ Partial Public Class PublishSettingsView
                 Return True
             End If
             If Not (LCase(Trim(strUrl)).StartsWith("http://")) And Not (LCase(Trim(strUrl)).StartsWith("https://")) Then
-                MsgBox("Invalid URI. The format of the URL could not be determined.", MsgBoxStyle.Exclamation, AppMessages.AppRuntimeHelpers.__nefff5511f6dc642f1b5fbd3e)
+                MsgBox("Invalid URI. The format of the URL could not be determined.", MsgBoxStyle.Exclamation, AppMessages.AppRuntimeHelpers.DialogTitle)
                 PublishUrlTextBox.Focus()
                 Return False
             End If

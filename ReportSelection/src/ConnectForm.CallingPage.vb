@@ -6,7 +6,7 @@ Partial Public Class ConnectForm
     Public CallingPage As WizardTypes.ReportPageBase
 
     ''' <summary>The URL chosen in the browser (SelectedTarget).</summary>
-    Public ReadOnly Property __n5f389267a386aa5f3d4abe94() As String
+    Public ReadOnly Property SelectedUrl() As String
         Get
             Return SelectedTarget
         End Get

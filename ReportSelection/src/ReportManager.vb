@@ -232,7 +232,7 @@ Public Class ReportManager
         End If
 
         Try
-            PageContainer.actionPanel.__na4a498451e9f875560977096(bln)
+            PageContainer.actionPanel.SetSkipped(bln)
             PageContainer.actionPanel.Refresh()
             ' The flag is set only after the panel call succeeds. If that call throws,
             ' ScopeUrlPageEnabled keeps its previous value.

@@ -206,7 +206,7 @@ Partial Class ReportSelectionPage3
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.Controls.Add(Me.MenuPanel)
-        Me.__n7fc9f99984959c3a45b80cfe("Select a report for which you want to collect data.")
+        Me.SetDescription("Select a report for which you want to collect data.")
         Me.Font = New System.Drawing.Font("Tahoma", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.Name = "ReportSelectionPage"
         Me.Size = New System.Drawing.Size(497, 295)

@@ -99,7 +99,7 @@ Partial Public Class TreeNodeData
     End Sub
 
     ''' <summary>Sets the report level, WEBAPPLICATION, SITE or LIST (see Tooltip).</summary>
-    Public Sub __n399b78742f902a1ca831ce7c(ByVal value As String)
+    Public Sub SetReportCategory(ByVal value As String)
         Tooltip = value
     End Sub
 End Class

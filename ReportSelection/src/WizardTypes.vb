@@ -77,7 +77,7 @@ Namespace Global.WizardTypes
             _description = value
         End Sub
 
-        Public Sub __n7fc9f99984959c3a45b80cfe(ByVal value As String)
+        Public Sub SetDescription(ByVal value As String)
             _description = value
         End Sub
 
@@ -93,7 +93,7 @@ Namespace Global.WizardTypes
         ''' <summary>
         ''' True leaves the page out when the container moves through its pages.
         ''' </summary>
-        Public Sub __na4a498451e9f875560977096(ByVal skip As Boolean)
+        Public Sub SetSkipped(ByVal skip As Boolean)
             _skipped = skip
         End Sub
 
