@@ -35,7 +35,7 @@ Partial Public Class VirtualServerScopeUrlPage
 
                 ' MinValue in either date means no range was saved, so the last 30 days are used
                 ' instead.
-                If (Common.ReportStartDate = DateTime.MinValue) Or (Common.ReportEndDate = DateTime.MinValue) Then 'FixedbugID-1357 Solving undefined value error
+                If (Common.ReportStartDate = DateTime.MinValue) Or (Common.ReportEndDate = DateTime.MinValue) Then 'Solving undefined value error
                     StartDatePicker.Value = Now.Date().AddDays(-30)
                     EndDatePicker.Value = Now.Date()
                 Else
@@ -115,7 +115,7 @@ ErrHandler:
             ElseIf Common.CollectDataFor = "Custom Date" Then
                 DateRangeCombo.Text = "Custom Date"
 
-                If (Common.ReportStartDate = DateTime.MinValue) Or (Common.ReportEndDate = DateTime.MinValue) Then 'FixedbugID-1357 Solving undefined value error
+                If (Common.ReportStartDate = DateTime.MinValue) Or (Common.ReportEndDate = DateTime.MinValue) Then 'Solving undefined value error
                     StartDatePicker.Value = Now.Date().AddDays(-30)
                     EndDatePicker.Value = Now.Date()
                 Else
@@ -135,9 +135,7 @@ ErrHandler:
         cmdtext = ReportNameLabel.Text
 
 
-        ' Fixed BugID 1659
         Dim cmdtextarray() As String = {"Checked Out Documents (Library only)", "List Hits", "List Visits", "List Workflow Settings", "List Workflow Status", "Page Visits", "Last Deleted Items", "Newly Added Items", "Last Modified Items", "List Activity", "Site Activity"}
-        ' END:Fixed BugID 1659
         Dim daterangediv As Boolean = False
         Dim name As String
         For Each name In cmdtextarray
@@ -322,7 +320,7 @@ ErrHandler:
             End If
             ' An empty URL passes only for Page Visits at level 1 (all web applications); in every
             ' other case it fails here.
-            If (VirtualServerCombo.Text <> "") Then 'Fixed BugID 1853
+            If (VirtualServerCombo.Text <> "") Then
                 ReportMaxdays = CommonFunctions.GetReportMaximumDays(ReportNameLabel.Text, VirtualServerCombo.Text)
 
             ElseIf (VirtualServerCombo.Text = "" And CurrentReportDetail.Label = "Page Visits" And CurrentReportDetail.Level = 1) Then
@@ -338,13 +336,11 @@ ErrHandler:
             If cmdtext.Contains("Audit") Or daterangediv Then
                 Dim numcheck As Integer
                 ' A value that will not parse matters only for Last N Days; the field is cleared.
-                If Int32.TryParse(DaysTextBox.Text, numcheck) = False And DateRangeCombo.Text = "Last N Days" Then ' Bug ID 1234
+                If Int32.TryParse(DaysTextBox.Text, numcheck) = False And DateRangeCombo.Text = "Last N Days" Then
                     pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Enter a valid number in 'days' field")))
                     DaysTextBox.Text = ""
                     Return False
                 End If
-
-                ' BugId -1324 
 
                 If DateRangeCombo.Text = "Last N Days" Then
                     If DaysTextBox.Text <> "" Then
@@ -366,7 +362,7 @@ ErrHandler:
                         Return False
                     End If
                 End If
-                ReportMaxdaysval = ReportMaxdays 'Issue ID-1128
+                ReportMaxdaysval = ReportMaxdays
                 If (DateRangeCombo.Text) = "Last N Days" Then
                     If ((Val(DaysTextBox.Text) > ReportMaxdays) And (Val(DaysTextBox.Text) > ReportMaxdaysval)) Then
                         ' Together with the ElseIf below, this means only "List Transaction" may
@@ -374,11 +370,11 @@ ErrHandler:
                         ' reset to the maximum.
                         If (Not (Common.GReportName = "List Activity" Or Common.GReportName = "List Transaction" Or Common.GReportName = "Newly Added Items" Or Common.GReportName = "Last Modified Items" Or Common.GReportName = "Last Deleted Items" Or Common.GReportName = "Site Activity")) Then ' Restricted the change for a list of reports
                             pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Please enter a value less than or equal to " & CStr(ReportMaxdaysval) & ".")))
-                            DaysTextBox.Text = ReportMaxdaysval.ToString() 'bugID-1128
+                            DaysTextBox.Text = ReportMaxdaysval.ToString()
                             Return False
                         ElseIf (Common.GReportName = "Newly Added Items" Or Common.GReportName = "Last Modified Items" Or Common.GReportName = "Last Deleted Items" Or Common.GReportName = "List Activity" Or Common.GReportName = "Site Activity") Then ' Added to throw alert for add new report  
                             pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Please enter a value less than or equal to " & CStr(ReportMaxdaysval) & ".")))
-                            DaysTextBox.Text = ReportMaxdaysval.ToString() 'bugID-1128
+                            DaysTextBox.Text = ReportMaxdaysval.ToString()
                             Return False
                         Else
                             Common.ReportDays = Convert.ToInt16(DaysTextBox.Text)
@@ -419,7 +415,6 @@ ErrHandler:
                 Else
                     Common.CollectDataFor = DateRangeCombo.Text
                 End If
-                'Bug ID 1318
 
                 If (DateRangeCombo.Text = "Custom Date") Then
                     Common.ReportStartDate = StartDatePicker.Value
@@ -429,7 +424,6 @@ ErrHandler:
                     Common.ReportEndDate = Common.ReportEndDate.AddDays(1).AddSeconds(-1)
                 End If
 
-                'Bug ID 1318
                 If (DateRangeCombo.Text = "Custom Date") Then
                     Common.ReportGenericdaterangeOptionSelected = True
                 Else
@@ -452,7 +446,6 @@ ErrHandler:
                 Else
                     Common.ReportDays = 30
                 End If
-                'End of Bug ID 1318
             Else
                 ' Reports without a date range keep the panel hidden, and no date values are
                 ' stored for them.
