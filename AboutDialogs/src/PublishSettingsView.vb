@@ -121,7 +121,7 @@ Partial Public Class PublishSettingsView
         Dim objReportSettings As New TreeNodeData()
 
         objReportSettings.SetReportCategory("LIST")
-        objReportSettings.zT914Z(3)
+        objReportSettings.SetReportScope(3)
         Me.Refresh()
         objPSF = New SiteUrlDialog(5)
         objPSF.ShowDialog()

@@ -210,7 +210,7 @@ Partial Class ReportSelectionPage3
         Me.Font = New System.Drawing.Font("Tahoma", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.Name = "ReportSelectionPage"
         Me.Size = New System.Drawing.Size(497, 295)
-        Me.BYMBGZ("Select a report")
+        Me.SetTitle("Select a report")
         Me.TreePanel.ResumeLayout(False)
         Me.MenuPanel.ResumeLayout(False)
         Me.PropertiesPanel.ResumeLayout(False)

@@ -67,7 +67,7 @@ Partial Public Class ReportSelectionPage3
     ''' Records the chosen report's category (WEBAPPLICATION, SITE or LIST) in the selection and
     ''' drops the scope page built for an earlier choice.
     ''' </summary>
-    Private Sub Zm3luZ()
+    Private Sub ApplyReportCategory()
         m_reportWiz.Tooltip = Pelvera.PELMEDOR.DataTableOperations.GetReportCategoryKey(CategoryResolver.GetCategory(m_reportWiz.Label))
         If _scopePage IsNot Nothing Then
             _scopePage.Dispose()

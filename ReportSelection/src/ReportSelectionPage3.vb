@@ -130,7 +130,7 @@ errGate:
             ' This is the category's index under the root. RestoreSelectedNode2 uses it to find
             ' the category again.
             m_reportWiz.ParentNodeIndex = e.Node.Parent.Index
-            Zm3luZ()
+            ApplyReportCategory()
             DatabaseManager.ScheduleEnabled = False
         End If
 

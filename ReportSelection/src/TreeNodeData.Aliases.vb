@@ -94,7 +94,7 @@ Partial Public Class TreeNodeData
     End Property
 
     ''' <summary>Sets the scope level (see Level).</summary>
-    Public Sub zT914Z(ByVal value As Integer)
+    Public Sub SetReportScope(ByVal value As Integer)
         Level = value
     End Sub
 

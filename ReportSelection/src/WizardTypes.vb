@@ -69,7 +69,7 @@ Namespace Global.WizardTypes
             _title = value
         End Sub
 
-        Public Sub BYMBGZ(ByVal value As String)
+        Public Sub SetTitle(ByVal value As String)
             _title = value
         End Sub
 
