@@ -86,7 +86,7 @@ Public Class IisLogFilesDirectoryView
     Public Overrides Sub Save()
         Try
             If Not mLogPathDataSet Is Nothing Then
-                Me.mUsageReportSettings.er = mLogPathDataSet
+                Me.mUsageReportSettings.LogFolders = mLogPathDataSet
                 MyBase.IsDirty = False
                 Navigator.IsDirty = False
             End If
@@ -228,7 +228,7 @@ Public Class IisLogFilesDirectoryView
             End If
             MyBase.IsDirty = False
             Navigator.IsDirty = False
-            Me.mUsageReportSettings.s3WBlZ = False
+            Me.mUsageReportSettings.SettingsChanged = False
 
 
             GridDisplayFunctions2.LockWindowUpdate(0)
@@ -268,7 +268,7 @@ Public Class IisLogFilesDirectoryView
         If mIsLoaded = True Then
             MyBase.IsDirty = True
             Navigator.IsDirty = True
-            Me.mUsageReportSettings.s3WBlZ = True
+            Me.mUsageReportSettings.SettingsChanged = True
             Navigator.SendInvalidateRequest(Me)
         End If
     End Sub
@@ -282,7 +282,7 @@ Public Class IisLogFilesDirectoryView
         If mIsLoaded = True Then
             MyBase.IsDirty = True
             Navigator.IsDirty = True
-            Me.mUsageReportSettings.s3WBlZ = True
+            Me.mUsageReportSettings.SettingsChanged = True
             Navigator.SendInvalidateRequest(Me)
         End If
     End Sub
@@ -472,7 +472,7 @@ Public Class IisLogFilesDirectoryView
         If mIsLoaded = True Then
             MyBase.IsDirty = True
             Navigator.IsDirty = True
-            Me.mUsageReportSettings.s3WBlZ = True
+            Me.mUsageReportSettings.SettingsChanged = True
             Navigator.SendInvalidateRequest(Me)
         End If
     End Sub
@@ -481,7 +481,7 @@ Public Class IisLogFilesDirectoryView
         If mIsLoaded = True Then
             MyBase.IsDirty = True
             Navigator.IsDirty = True
-            Me.mUsageReportSettings.s3WBlZ = True
+            Me.mUsageReportSettings.SettingsChanged = True
             Navigator.SendInvalidateRequest(Me)
         End If
     End Sub

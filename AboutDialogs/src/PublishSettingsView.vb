@@ -237,7 +237,7 @@ Partial Public Class PublishSettingsView
             ' edit.
             MyBase.Load()
             ' Reset the dirty flag to False
-            mSettings.s3WBlZ = False
+            mSettings.SettingsChanged = False
             Me.IsDirty = False
             Me.Navigator.IsDirty = False
         End Try
@@ -280,8 +280,8 @@ Partial Public Class PublishSettingsView
     ''' <remarks></remarks>
     Public Overrides Sub Save()
         'Save MasterSettings
-        mSettings.eu = PublishUrlTextBox.Text
-        mSettings.VpYUM = FileTypeCombo.Text
+        mSettings.PublishUrl = PublishUrlTextBox.Text
+        mSettings.PublishFormat = FileTypeCombo.Text
         ' If no radio is checked, mstrPubType keeps the value from the previous Save.
         If DoNotOverwriteRadio.Checked Then
             ' Removes the access-key marker, so "&Do not overwrite" is stored as "Do not
@@ -292,7 +292,7 @@ Partial Public Class PublishSettingsView
         ElseIf CreateVersionRadio.Checked Then
             mstrPubType = Replace(CreateVersionRadio.Text, "&", "")
         End If
-        mSettings.ev = mstrPubType
+        mSettings.PublishOption = mstrPubType
 
         ' The dirty flags are cleared before the base Save runs.
         Me.IsDirty = False
@@ -316,7 +316,7 @@ Partial Public Class PublishSettingsView
         If mblnDefaultEventFire Then
             Me.IsDirty = True
             Navigator.IsDirty = True
-            mSettings.s3WBlZ = True
+            mSettings.SettingsChanged = True
             Navigator.SendInvalidateRequest(Me)
         End If
     End Sub
@@ -331,7 +331,7 @@ Partial Public Class PublishSettingsView
         If mblnDefaultEventFire Then
             Me.IsDirty = True
             Navigator.IsDirty = True
-            mSettings.s3WBlZ = True
+            mSettings.SettingsChanged = True
             Navigator.SendInvalidateRequest(Me)
         End If
     End Sub
@@ -347,7 +347,7 @@ Partial Public Class PublishSettingsView
         If mblnDefaultEventFire Then
             Me.IsDirty = True
             Navigator.IsDirty = True
-            mSettings.s3WBlZ = True
+            mSettings.SettingsChanged = True
             Navigator.SendInvalidateRequest(Me)
         End If
     End Sub

@@ -44,7 +44,7 @@ Namespace Global.Pelvera.PELMEDOR.UIManagement
         ''' <summary>The IIS log folders of the farm's servers, as IISLogFilesDirectory.xml holds them.</summary>
         Public DS_Temp As DataSet
 
-        Public Property s3WBlZ() As Boolean
+        Public Property SettingsChanged() As Boolean
             Get
                 Return IsDirty
             End Get
@@ -53,7 +53,7 @@ Namespace Global.Pelvera.PELMEDOR.UIManagement
             End Set
         End Property
 
-        Public Property er() As DataSet
+        Public Property LogFolders() As DataSet
             Get
                 Return DS_Temp
             End Get
@@ -106,7 +106,7 @@ Namespace Global.Pelvera.PELMEDOR.UIManagement
         Public AllowAnonymous As String = ""
         Public Port As String = ""
 
-        Public Property s3WBlZ() As Boolean
+        Public Property SettingsChanged() As Boolean
             Get
                 Return IsDirty
             End Get
@@ -115,7 +115,7 @@ Namespace Global.Pelvera.PELMEDOR.UIManagement
             End Set
         End Property
 
-        Public Property eu() As String
+        Public Property PublishUrl() As String
             Get
                 Return PublishLocation
             End Get
@@ -124,7 +124,7 @@ Namespace Global.Pelvera.PELMEDOR.UIManagement
             End Set
         End Property
 
-        Public Property VpYUM() As String
+        Public Property PublishFormat() As String
             Get
                 Return AllowAnonymous
             End Get
@@ -133,7 +133,7 @@ Namespace Global.Pelvera.PELMEDOR.UIManagement
             End Set
         End Property
 
-        Public Property ev() As String
+        Public Property PublishOption() As String
             Get
                 Return Port
             End Get

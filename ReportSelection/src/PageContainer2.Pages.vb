@@ -6,9 +6,9 @@ Partial Public Class PageContainer2
     ''' left out.
     ''' </summary>
     Private IsOther As Boolean
-    Private oPStileClass As ReportSelectionPage
-    Private KRSelection As HeaderPanel
-    Private S7DefinePRTaskPage As FooterPanel
+    Private SelectionPage As ReportSelectionPage
+    Private FieldsPage As HeaderPanel
+    Private DefineCriteriaPage As FooterPanel
     Private SummaryPage As NavigationPanel
 End Class
 

@@ -24,15 +24,15 @@ Partial Public Class PageContainer2
         Try
 
             If IsOther = False Then
-                oPStileClass = New ReportSelectionPage()
-                Me.AddPage(CType(oPStileClass, ReportPageBase))
+                SelectionPage = New ReportSelectionPage()
+                Me.AddPage(CType(SelectionPage, ReportPageBase))
             End If
 
-            KRSelection = New HeaderPanel(IsOther)
-            Me.AddPage(CType(KRSelection, ReportPageBase))
+            FieldsPage = New HeaderPanel(IsOther)
+            Me.AddPage(CType(FieldsPage, ReportPageBase))
 
-            S7DefinePRTaskPage = New FooterPanel(IsOther)
-            Me.AddPage(CType(S7DefinePRTaskPage, ReportPageBase))
+            DefineCriteriaPage = New FooterPanel(IsOther)
+            Me.AddPage(CType(DefineCriteriaPage, ReportPageBase))
 
 
             SummaryPage = New NavigationPanel(IsOther)
