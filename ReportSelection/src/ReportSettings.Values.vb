@@ -52,7 +52,7 @@ Partial Public Class ReportSettings
             ReportName = value
         End Set
     End Property
-    Public Property bdp() As String
+    Public Property StandardReportName() As String
         Get
             Return ReportName
         End Get
@@ -68,7 +68,7 @@ Partial Public Class ReportSettings
             ReportName = value
         End Set
     End Property
-    Public Property bdo() As String
+    Public Property LoadedReportName() As String
         Get
             Return CustomReportName
         End Get
@@ -100,7 +100,7 @@ Partial Public Class ReportSettings
             CustomReportName = value
         End Set
     End Property
-    Public Property bdl() As String
+    Public Property ReportLevel() As String
         Get
             Return ScopeLevel
         End Get
@@ -140,7 +140,7 @@ Partial Public Class ReportSettings
             ScopeLevel = value
         End Set
     End Property
-    Public Property bdn() As String
+    Public Property SelectedUsers() As String
         Get
             Return AllUsersSelected
         End Get
@@ -156,7 +156,7 @@ Partial Public Class ReportSettings
             AllUsersSelected = value
         End Set
     End Property
-    Public Property BmtMh() As String
+    Public Property MetadataOptions() As String
         Get
             Return MetadataSettings
         End Get
@@ -164,7 +164,7 @@ Partial Public Class ReportSettings
             MetadataSettings = value
         End Set
     End Property
-    Public Property bds() As String
+    Public Property ExportFolder() As String
         Get
             Return exportPath
         End Get
@@ -180,7 +180,7 @@ Partial Public Class ReportSettings
             exportPath = value
         End Set
     End Property
-    Public Property a0klMZ() As String
+    Public Property ExportFormat() As String
         Get
             Return exportFileFormat
         End Get
@@ -196,7 +196,7 @@ Partial Public Class ReportSettings
             exportFileFormat = value
         End Set
     End Property
-    Public Property bdm() As String
+    Public Property DeliverOnNoRecords() As String
         Get
             Return isDeliverExport
         End Get
@@ -212,7 +212,7 @@ Partial Public Class ReportSettings
             isDeliverExport = value
         End Set
     End Property
-    Public Property bdt() As String
+    Public Property PublishUrl() As String
         Get
             Return publishPath
         End Get
@@ -228,7 +228,7 @@ Partial Public Class ReportSettings
             publishPath = value
         End Set
     End Property
-    Public Property bdu() As String
+    Public Property PublishFormat() As String
         Get
             Return publishFileFormat
         End Get
@@ -244,7 +244,7 @@ Partial Public Class ReportSettings
             publishFileFormat = value
         End Set
     End Property
-    Public Property bdv() As String
+    Public Property PublishOption() As String
         Get
             Return overWriteFilePath
         End Get
@@ -260,7 +260,7 @@ Partial Public Class ReportSettings
             overWriteFilePath = value
         End Set
     End Property
-    Public Property bdx() As String
+    Public Property FileOptions() As String
         Get
             Return FileSettings
         End Get
@@ -276,7 +276,7 @@ Partial Public Class ReportSettings
             FileSettings = value
         End Set
     End Property
-    Public Property l0CYW() As String
+    Public Property ExportFileNameMask() As String
         Get
             Return FileNameMask
         End Get
@@ -292,7 +292,7 @@ Partial Public Class ReportSettings
             FileNameMask = value
         End Set
     End Property
-    Public Property bdy() As String()
+    Public Property HeaderMaskList() As String()
         Get
             Return HeaderNameMasks
         End Get
@@ -308,7 +308,7 @@ Partial Public Class ReportSettings
             HeaderNameMasks = value
         End Set
     End Property
-    Public Property bdz() As String
+    Public Property SmtpServer() As String
         Get
             Return eMailTextBodyContent
         End Get
@@ -324,7 +324,7 @@ Partial Public Class ReportSettings
             eMailTextBodyContent = value
         End Set
     End Property
-    Public Property beb() As String
+    Public Property SenderAddress() As String
         Get
             Return eMailSender
         End Get
@@ -340,7 +340,7 @@ Partial Public Class ReportSettings
             eMailSender = value
         End Set
     End Property
-    Public Property bec() As String
+    Public Property RecipientAddresses() As String
         Get
             Return eMailRecipients
         End Get
@@ -356,7 +356,7 @@ Partial Public Class ReportSettings
             eMailRecipients = value
         End Set
     End Property
-    Public Property bed() As String
+    Public Property MailSubject() As String
         Get
             Return EmailSubjectContent
         End Get
@@ -372,7 +372,7 @@ Partial Public Class ReportSettings
             EmailSubjectContent = value
         End Set
     End Property
-    Public Property bee() As String
+    Public Property MailBody() As String
         Get
             Return EmailMessageContent
         End Get
@@ -388,7 +388,7 @@ Partial Public Class ReportSettings
             EmailMessageContent = value
         End Set
     End Property
-    Public Property wFik8() As String
+    Public Property AttachmentFormat() As String
         Get
             Return eMailFileFormat
         End Get
@@ -404,7 +404,7 @@ Partial Public Class ReportSettings
             eMailFileFormat = value
         End Set
     End Property
-    Public Property bea() As Boolean
+    Public Property Zipped() As Boolean
         Get
             Return ZipStatus
         End Get
@@ -412,7 +412,7 @@ Partial Public Class ReportSettings
             ZipStatus = value
         End Set
     End Property
-    Public Property bdr() As DataTable
+    Public Property ScopeRows() As DataTable
         Get
             Return ReportTable
         End Get
@@ -452,7 +452,7 @@ Partial Public Class ReportSettings
             ReportTable = value
         End Set
     End Property
-    Public Property bdq() As DataTable
+    Public Property UserRows() As DataTable
         Get
             Return UsersTable
         End Get
