@@ -125,7 +125,7 @@ errGate:
             FillTreeWithFields(e.Node.Text, reportkeyName, False, e.Node.Parent.Text)
 
             m_reportWiz.Value = reportkeyName
-            m_reportWiz.Label = CType(e.Node, TreeNode).Text
+            m_reportWiz.Label = e.Node.Text
             Common.GSelectedReportNode = e.Node
             ' This is the category's index under the root. RestoreSelectedNode2 uses it to find
             ' the category again.
