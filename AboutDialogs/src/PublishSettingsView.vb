@@ -120,8 +120,8 @@ Partial Public Class PublishSettingsView
         'Prepare the report settings for a list selection.
         Dim objReportSettings As New TreeNodeData()
 
-        objReportSettings.__n399b78742f902a1ca831ce7c("LIST")
-        objReportSettings.zT914Z(3)
+        objReportSettings.SetReportCategory("LIST")
+        objReportSettings.SetReportScope(3)
         Me.Refresh()
         objPSF = New SiteUrlDialog(5)
         objPSF.ShowDialog()
@@ -144,7 +144,7 @@ Partial Public Class PublishSettingsView
         Dim objUrlDialog As New ConnectForm(CType(objSettings, TreeNodeData), False)
         objUrlDialog.ShowDialog()
         If objUrlDialog.DialogResult = DialogResult.OK Then
-            PublishUrlTextBox.Text = objUrlDialog.__n5f389267a386aa5f3d4abe94
+            PublishUrlTextBox.Text = objUrlDialog.SelectedUrl
         End If
         objUrlDialog.Dispose()
         objUrlDialog = Nothing
@@ -237,7 +237,7 @@ Partial Public Class PublishSettingsView
             ' edit.
             MyBase.Load()
             ' Reset the dirty flag to False
-            mSettings.s3WBlZ = False
+            mSettings.SettingsChanged = False
             Me.IsDirty = False
             Me.Navigator.IsDirty = False
         End Try
@@ -262,7 +262,7 @@ Partial Public Class PublishSettingsView
                 Return True
             End If
             If Not (LCase(Trim(strUrl)).StartsWith("http://")) And Not (LCase(Trim(strUrl)).StartsWith("https://")) Then
-                MsgBox("Invalid URI. The format of the URL could not be determined.", MsgBoxStyle.Exclamation, AppMessages.AppRuntimeHelpers.__nefff5511f6dc642f1b5fbd3e)
+                MsgBox("Invalid URI. The format of the URL could not be determined.", MsgBoxStyle.Exclamation, AppMessages.AppRuntimeHelpers.DialogTitle)
                 PublishUrlTextBox.Focus()
                 Return False
             End If
@@ -280,8 +280,8 @@ Partial Public Class PublishSettingsView
     ''' <remarks></remarks>
     Public Overrides Sub Save()
         'Save MasterSettings
-        mSettings.eu = PublishUrlTextBox.Text
-        mSettings.VpYUM = FileTypeCombo.Text
+        mSettings.PublishUrl = PublishUrlTextBox.Text
+        mSettings.PublishFormat = FileTypeCombo.Text
         ' If no radio is checked, mstrPubType keeps the value from the previous Save.
         If DoNotOverwriteRadio.Checked Then
             ' Removes the access-key marker, so "&Do not overwrite" is stored as "Do not
@@ -292,7 +292,7 @@ Partial Public Class PublishSettingsView
         ElseIf CreateVersionRadio.Checked Then
             mstrPubType = Replace(CreateVersionRadio.Text, "&", "")
         End If
-        mSettings.ev = mstrPubType
+        mSettings.PublishOption = mstrPubType
 
         ' The dirty flags are cleared before the base Save runs.
         Me.IsDirty = False
@@ -316,7 +316,7 @@ Partial Public Class PublishSettingsView
         If mblnDefaultEventFire Then
             Me.IsDirty = True
             Navigator.IsDirty = True
-            mSettings.s3WBlZ = True
+            mSettings.SettingsChanged = True
             Navigator.SendInvalidateRequest(Me)
         End If
     End Sub
@@ -331,7 +331,7 @@ Partial Public Class PublishSettingsView
         If mblnDefaultEventFire Then
             Me.IsDirty = True
             Navigator.IsDirty = True
-            mSettings.s3WBlZ = True
+            mSettings.SettingsChanged = True
             Navigator.SendInvalidateRequest(Me)
         End If
     End Sub
@@ -347,7 +347,7 @@ Partial Public Class PublishSettingsView
         If mblnDefaultEventFire Then
             Me.IsDirty = True
             Navigator.IsDirty = True
-            mSettings.s3WBlZ = True
+            mSettings.SettingsChanged = True
             Navigator.SendInvalidateRequest(Me)
         End If
     End Sub

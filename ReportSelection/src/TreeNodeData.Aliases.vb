@@ -94,12 +94,12 @@ Partial Public Class TreeNodeData
     End Property
 
     ''' <summary>Sets the scope level (see Level).</summary>
-    Public Sub zT914Z(ByVal value As Integer)
+    Public Sub SetReportScope(ByVal value As Integer)
         Level = value
     End Sub
 
     ''' <summary>Sets the report level, WEBAPPLICATION, SITE or LIST (see Tooltip).</summary>
-    Public Sub __n399b78742f902a1ca831ce7c(ByVal value As String)
+    Public Sub SetReportCategory(ByVal value As String)
         Tooltip = value
     End Sub
 End Class
