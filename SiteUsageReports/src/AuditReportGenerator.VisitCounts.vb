@@ -40,7 +40,6 @@ Partial Public Class AuditReportGenerator
         ' address. Any value other than the three named cases groups by Item URL.
         Select Case ReportGroupByField
             Case "Visited Date"
-                '21/10/2008 - Fix for the issue # 14
                 '   Changed Order By [Visited Date] to Group By [Visited Date]                        
 
                 strSQL = "Select [Visited Date], count([Visited Date]) as DatewiseHits from " & _tableName & " Group By [Visited Date]"
@@ -77,8 +76,6 @@ Partial Public Class AuditReportGenerator
                     ' the second pass starts.
                     rsTemp = Nothing
                 End If
-
-                '21/10/2008 - Fix for the issue # 14
 
                 strSQL = "Select [Item URL],[Visited Date], count([Visited Date]) as DatewiseHits from " & _tableName & " Group By [Visited Date],[Item URL]"
 
@@ -134,7 +131,6 @@ Partial Public Class AuditReportGenerator
                     rsTemp = Nothing
                 End If
 
-                ' 09/07/2008 - Fix for the issue #68
                 strSQL = "Select [Item URL], [Visited By], count([Visited By]) as UserwiseHits from " & _tableName & " Group By [Visited By], [Item URL]"
 
                 ' Counts each visitor per Item URL, so all of one visitor's rows for one item
