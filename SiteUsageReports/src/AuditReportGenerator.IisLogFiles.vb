@@ -62,7 +62,7 @@ Partial Public Class AuditReportGenerator
                         SetSiteProperties = drTableRow.Item("Front-end Web Server")
                         IISLogFilePath = drTableRow.Item("IIS log directory")
                         If hshtbl.ContainsKey(SetSiteProperties) Then
-                            IISLogFilePath = CStr(hshtbl(SetSiteProperties).ToString & "|" & IISLogFilePath)
+                            IISLogFilePath = hshtbl(SetSiteProperties).ToString & "|" & IISLogFilePath
                             hshtbl.Remove(SetSiteProperties)
                             hshtbl.Add(drTableRow.Item("Front-end Web Server"), IISLogFilePath)
                         Else
@@ -433,7 +433,7 @@ errhand:
                                         ' The stem is URL-decoded before the case-sensitive prefix
                                         ' test, so encoded characters such as %20 still match the
                                         ' list root folder.
-                                        If UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(cs_uristem, True))).ToString().StartsWith(urlEncode) Then
+                                        If UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(cs_uristem, True))).StartsWith(urlEncode) Then
 
                                             Call RecordVisit(webApplication, _logReader, _fieldMap)
 
@@ -444,7 +444,7 @@ errhand:
                             Else
                                 If (dt >= Common.ReportStartDate And dt <= Common.ReportEndDate) Then
 
-                                    If UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(cs_uristem, True))).ToString().StartsWith(urlEncode) Then
+                                    If UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(cs_uristem, True))).StartsWith(urlEncode) Then
                                         Call RecordVisit(webApplication, _logReader, _fieldMap)
 
                                     End If

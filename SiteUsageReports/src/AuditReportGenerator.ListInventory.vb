@@ -46,7 +46,7 @@ Partial Public Class AuditReportGenerator
                             cntIn = 0
                         End If
                     Catch ex As Exception
-                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "getListItemFileTypes()", "Enumerate Types", ex.Message.ToString() + vbTab + strDefaultViewUrl)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "getListItemFileTypes()", "Enumerate Types", ex.Message + vbTab + strDefaultViewUrl)
                     End Try
                 Next
             End If
@@ -58,7 +58,7 @@ Partial Public Class AuditReportGenerator
             End If
             Return fileTypes
         Catch ex As Exception
-            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "getListItemFileTypes()", ex.Message.ToString() + vbTab + strDefaultViewUrl)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "getListItemFileTypes()", ex.Message + vbTab + strDefaultViewUrl)
         End Try
     End Function
 
@@ -146,7 +146,7 @@ Partial Public Class AuditReportGenerator
                         End If
                     Next
                 Catch ex As Exception
-                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()", ex.Message.ToString(), strListTitle)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()", ex.Message, strListTitle)
                 End Try
 
                 Dim cntInner As Integer = 0
@@ -195,7 +195,7 @@ Partial Public Class AuditReportGenerator
                             cntInnerCheck = True
                         End If
                     Catch ex As Exception
-                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()- Adding to Database", ex.Message.ToString(), strDefaultViewUrl)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()- Adding to Database", ex.Message, strDefaultViewUrl)
                     End Try
                 Next
             Next
@@ -203,7 +203,7 @@ Partial Public Class AuditReportGenerator
             usercollList.Clear()
 
         Catch ex As Exception
-            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()", ex.Message.ToString(), strListTitle)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()", ex.Message, strListTitle)
         End Try
     End Sub
 

@@ -37,7 +37,7 @@ Partial Public Class AuditReportGenerator
         webTitle = oWeb.Title
         ' An enum value gives its member name, for example 101 gives "DocumentLibrary". A template
         ' number with no enum member gives the number as text.
-        webBaseTemplate = (CType(oList.BaseTemplate, Microsoft.SharePoint.SPListTemplateType)).ToString()
+        webBaseTemplate = oList.BaseTemplate.ToString()
         listTitle = oList.Title
 
         '-- get role assignments for this list
@@ -128,7 +128,7 @@ Partial Public Class AuditReportGenerator
                         For Each objUser In ouser
                             ' Names are compared case-insensitively, and the first match wins.
                             ' "System Account" still gets a row, but with blank detail columns.
-                            If objUser.Name.ToString.ToLower = roleAssignmentEntry.Member.Name.ToString.ToLower Then
+                            If objUser.Name.ToLower = roleAssignmentEntry.Member.Name.ToLower Then
 
                                 If roleAssignmentEntry.Member.Name.ToString <> "System Account" Then
                                     LoadUserDetails(objUser, strUserName, strFullName, strDesignation, strWorkEmail, isLastEncounteredRoleAssignmentOwner, "")
@@ -201,7 +201,7 @@ ErrorHandl:
         Dim rowGroupUsers As DataRow = _reportTable.NewRow()
         rowGroupUsers.Item("Web URL") = oWeb.Url
         rowGroupUsers.Item("Web Title") = oWeb.Title
-        rowGroupUsers.Item("Base Template") = (CType(oList.BaseTemplate, Microsoft.SharePoint.SPListTemplateType)).ToString()
+        rowGroupUsers.Item("Base Template") = oList.BaseTemplate.ToString()
         rowGroupUsers.Item("List Name") = oList.Title
         If isUser Then
             rowGroupUsers.Item("Groups/Users") = memberName
@@ -339,7 +339,7 @@ ErrorHandler:
             rowGroupUsers = _reportTable.NewRow()
             rowGroupUsers.Item("Web URL") = oWeb.Url
             rowGroupUsers.Item("Web Title") = oWeb.Title
-            rowGroupUsers.Item("Base Template") = (CType(oList.BaseTemplate, Microsoft.SharePoint.SPListTemplateType)).ToString()
+            rowGroupUsers.Item("Base Template") = oList.BaseTemplate.ToString()
             rowGroupUsers.Item("List Name") = oList.Title
 
             rowGroupUsers.Item("Workflow Template") = objSPWorkflowAssociation.BaseTemplate.Name.ToString()
@@ -417,7 +417,7 @@ ErrorHandler:
 
         Dim webUrl As String = oWeb.Url
         Dim webTitle As String = oWeb.Title
-        Dim webBaseTemplate As String = (CType(oList.BaseTemplate, Microsoft.SharePoint.SPListTemplateType)).ToString()
+        Dim webBaseTemplate As String = oList.BaseTemplate.ToString()
         Dim listTitle As String = oList.Title
         Dim bIsLibrary As Boolean = False
 
@@ -527,7 +527,7 @@ ErrorHandler:
 
         Dim webUrl As String = oWeb.Url
         Dim webTitle As String = oWeb.Title
-        Dim webBaseTemplate As String = (CType(oList.BaseTemplate, Microsoft.SharePoint.SPListTemplateType)).ToString()
+        Dim webBaseTemplate As String = oList.BaseTemplate.ToString()
         Dim listTitle As String = oList.Title
 
         Dim itemCollection As SPListItemCollection = oList.Items

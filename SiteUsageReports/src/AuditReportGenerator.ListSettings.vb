@@ -19,7 +19,7 @@ Partial Public Class AuditReportGenerator
         On Error GoTo ErrLine
         ' The name is trimmed and upper-cased, so "Forms", "forms " and "FORMS" are all skipped. A
         ' skipped folder's sub folders are not counted either.
-        If (Folder.Name.ToString.Trim.ToUpper <> "FORMS") And (Folder.Name.ToString.Trim.ToUpper <> "_T") And (Folder.Name.ToString.Trim.ToUpper <> "_W") Then
+        If (Folder.Name.Trim.ToUpper <> "FORMS") And (Folder.Name.Trim.ToUpper <> "_T") And (Folder.Name.Trim.ToUpper <> "_W") Then
             ' The folder passed in counts itself, so a root with sub folders "A" and "Forms" gives
             ' 2.
             FolderCount = FolderCount + 1

@@ -242,7 +242,6 @@ ErrorHandler:
     ''' </summary>
     Public Function ParseFolderQuery(ByVal uriQuery As String, ByRef itemUrl As String, ByRef itemName As String, ByRef iTemId As Integer) As Boolean
         Dim folderUrl As String = ""
-        Dim st As String = ""
         Dim spFolder As SPFolder = Nothing
 
         Try
@@ -260,10 +259,9 @@ ErrorHandler:
 
                 Dim strArrayValue() As String = uriQuery.Split("&")
                 For Each s As String In strArrayValue
-                    st = s
-                    If st.StartsWith("RootFolder=") Then
+                    If s.StartsWith("RootFolder=") Then
 
-                        folderUrl = st.Substring(12)
+                        folderUrl = s.Substring(12)
 
                         Exit For
                     End If
@@ -347,7 +345,6 @@ ErrorHandler:
 
         'This function is used to get the list unique id based on the uriQuery
 
-        Dim st As String = ""
         Dim itemid1 As String
         Dim sPItem As SPListItem
         Dim contextId As Integer = 0
@@ -373,16 +370,15 @@ ErrorHandler:
 
                     Dim strArrayValue() As String = uriQuery.Split("&")
                     For Each s As String In strArrayValue
-                        st = s
-                        If st.StartsWith("p_ID") Then
-                            If st.Contains("p_ID") Then
+                        If s.StartsWith("p_ID") Then
+                            If s.Contains("p_ID") Then
                                 ' 5 is the length of "p_ID=", so "p_ID=9" gives 9.
-                                contextId = CInt(st.Substring(5))
+                                contextId = CInt(s.Substring(5))
                             End If
                             Exit For
-                        ElseIf st.StartsWith("ID=") Then
-                            If st.Contains("ID=") Then
-                                contextId = CInt(st.Substring(3))
+                        ElseIf s.StartsWith("ID=") Then
+                            If s.Contains("ID=") Then
+                                contextId = CInt(s.Substring(3))
                             End If
                             Exit For
                         End If

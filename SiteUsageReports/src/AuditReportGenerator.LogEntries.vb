@@ -273,7 +273,7 @@ ErrorHandler:
             Return
         End If
 
-        If (System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True))).ToString.StartsWith(_currentList.RootFolder.ServerRelativeUrl)) Then
+        If (System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True))).StartsWith(_currentList.RootFolder.ServerRelativeUrl)) Then
 
             Dim oRow As DataRow
             Dim sAction As String
@@ -794,31 +794,28 @@ ErrorHandler:
 #Region " Filtering Repeating Header Values "
 
     ''' <summary>
-    ''' Sorts sHeaderVariables in place, since sAllHeaders is the same array, then keeps one
-    ''' copy of each value. Example: {"B","A","B"} gives {"A","B"}. Empty input leaves
-    ''' sHeadersOut unchanged.
+    ''' Sorts sHeaderVariables in place, then keeps one copy of each value. Example:
+    ''' {"B","A","B"} gives {"A","B"}. Empty input leaves sHeadersOut unchanged.
     ''' </summary>
     Private Sub CollectUniqueHeaders(sHeaderVariables() As String, ByRef sHeadersOut() As String)
 
         Dim iIndex As Integer = 0
-        Dim bIsFound As Integer
-        Dim sAllHeaders() As String
+        Dim iHeader As Integer
 
         Try
 
-            sAllHeaders = sHeaderVariables
-            Array.Sort(sAllHeaders)
+            Array.Sort(sHeaderVariables)
 
-            For bIsFound = 0 To sAllHeaders.Length - 1
+            For iHeader = 0 To sHeaderVariables.Length - 1
 
-                If bIsFound = 0 Then
+                If iHeader = 0 Then
                     Array.Resize(Of String)(sHeadersOut, iIndex + 1)
-                    sHeadersOut(0) = sAllHeaders(0)
+                    sHeadersOut(0) = sHeaderVariables(0)
                     iIndex += 1
                 Else
-                    If Not sAllHeaders(bIsFound - 1) = sAllHeaders(bIsFound) Then
+                    If Not sHeaderVariables(iHeader - 1) = sHeaderVariables(iHeader) Then
                         Array.Resize(Of String)(sHeadersOut, iIndex + 1)
-                        sHeadersOut(iIndex) = sAllHeaders(bIsFound)
+                        sHeadersOut(iIndex) = sHeaderVariables(iHeader)
                         iIndex += 1
                     End If
 

@@ -440,7 +440,7 @@ Partial Public Class AuditReportGenerator
 				End While
 			Finally
 				If reader IsNot Nothing Then
-					DirectCast(reader, IDisposable).Dispose()
+					reader.Dispose()
 				End If
 			End Try
 			Dim column As DataColumn

@@ -347,7 +347,6 @@ ErrorHandler:
         Dim lastAccessedDateHit As Long
         Dim hitCountForAList As Long
         Dim objSiteData As DataTable
-        Dim currentRow As DataRow
         Dim sortedDataRows() As DataRow
 
         Dim columnCount As Integer
@@ -373,18 +372,17 @@ ErrorHandler:
                 currentUtcDate = System.DateTime.UtcNow
                 For Each currentDataRow As DataRow In sortedDataRows
 
-                    currentRow = currentDataRow
                     ' Columns 1 and 0 are joined and lowercased, so the library match below is a
                     ' case-insensitive prefix test.
-                    RptListName = currentRow.Item(1).ToString & "/" & currentRow.Item(0).ToString
+                    RptListName = currentDataRow.Item(1).ToString & "/" & currentDataRow.Item(0).ToString
                     RptListName = RptListName.ToLower
                     If RptListName.StartsWith(documentLib.RootFolder.Url.ToLower) Then
                         needProcessUsageItem = False
 
                         ' On failure, TryParse sets currentUtcDate to DateTime.MinValue, which
                         ' falls before any report start.
-                        If (Not DateTime.TryParse(currentRow.Item(4), currentCultureInfo, DateTimeStyles.AdjustToUniversal Or DateTimeStyles.AssumeUniversal, currentUtcDate)) Then
-                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListHitsInfoIntoDB()", "Unable to parse usage datetime string (assume universal) to datetime object", currentRow.Item(4))
+                        If (Not DateTime.TryParse(currentDataRow.Item(4), currentCultureInfo, DateTimeStyles.AdjustToUniversal Or DateTimeStyles.AssumeUniversal, currentUtcDate)) Then
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListHitsInfoIntoDB()", "Unable to parse usage datetime string (assume universal) to datetime object", currentDataRow.Item(4))
                         End If
 
                         ' A zero day count on a web check clears the shared days-option flag.
@@ -463,9 +461,9 @@ ErrorHandler:
                         ' The range only decides whether a row is written.
                         For columnCount = 0 To objSiteData.Columns.Count - 1
                             If columnCount = 2 Then
-                                hitCountForAList = hitCountForAList + currentRow(columnCount)
+                                hitCountForAList = hitCountForAList + currentDataRow(columnCount)
                             ElseIf columnCount = 3 Then
-                                last31DaysHit = last31DaysHit + currentRow(3)
+                                last31DaysHit = last31DaysHit + currentDataRow(3)
                             ElseIf columnCount = 4 Then
                                 ' CompareTo returns -1 when the stored date is earlier. Equal
                                 ' dates add their hits together.
@@ -473,10 +471,10 @@ ErrorHandler:
                                     lastAccessedDate = currentUtcDate
                                     ' Reading column 5 here means the table must have at least six
                                     ' columns.
-                                    lastAccessedDateHit = currentRow(columnCount + 1)
+                                    lastAccessedDateHit = currentDataRow(columnCount + 1)
                                 ElseIf lastAccessedDate.CompareTo(currentUtcDate) = 0 Then
                                     lastAccessedDate = currentUtcDate
-                                    lastAccessedDateHit = lastAccessedDateHit + currentRow(5)
+                                    lastAccessedDateHit = lastAccessedDateHit + currentDataRow(5)
                                 End If
                             End If
 

@@ -170,7 +170,7 @@ ErrorHandler:
             End If
             Dim bDocumentUrlAdded As Boolean = False
             ' Only files whose check-out status is anything other than None produce a row.
-            If Not CType(spFile.CheckOutStatus, SPFile.SPCheckOutStatus) = SPFile.SPCheckOutStatus.None Then
+            If Not spFile.CheckOutStatus = SPFile.SPCheckOutStatus.None Then
                 Dim drRow As DataRow = _reportTable.NewRow
                 drRow("Web URL") = web.Url
                 drRow("Web Title") = web.Title
