@@ -140,14 +140,14 @@ Partial Public Class AuditReportGenerator
                                         drListRow("Web Title") = swObjWeb.Title
                                         drListRow("List Name") = spList.Title
                                         drListRow("Item URL") = swObjAditEntry.DocLocation
-                                        Dim viewId As Guid = swObjAditEntry.ItemId
+                                        Dim itemId As Guid = swObjAditEntry.ItemId
                                         Try
                                             ' Looking up an item that is no longer in the list
                                             ' throws, and any failure here stores "NA" instead
                                             ' of stopping the loop.
-                                            Dim item As SPListItem = spList.GetItemByUniqueId(viewId)
+                                            Dim item As SPListItem = spList.GetItemByUniqueId(itemId)
                                             If Not item Is Nothing Then
-                                                If viewId.ToString() = item.UniqueId.ToString() Then
+                                                If itemId.ToString() = item.UniqueId.ToString() Then
                                                     drListRow("Item Name") = item.Name
                                                 Else
                                                     If Not swObjXmlDoc Is Nothing Then

@@ -102,7 +102,7 @@ Partial Public Class AuditReportGenerator
         Dim itemCol As SPListItemCollection = list.Items
         Dim filePath As New Dictionary(Of Guid, String)
 
-        Dim userDetailsAvailable As Boolean = False
+        Dim progressShown As Boolean = False
         spAudit = list.Audit
         If Err.Number <> 0 Then
           Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", _
@@ -325,9 +325,9 @@ Partial Public Class AuditReportGenerator
                           ' before a cancel or a later failure are kept.
                           _reportAdapter.Update(_reportTable)
                           ' Progress is reported once per call, naming the first matching entry.
-                          If userDetailsAvailable = False Then
+                          If progressShown = False Then
                             ReportProgress("Retrieving audit details for '" & spAuditEntry.DocLocation & "' in '" & list.Title & "'", 0)
-                            userDetailsAvailable = True
+                            progressShown = True
                           End If
                           filePath.Clear()
                           If Err.Number <> 0 Then

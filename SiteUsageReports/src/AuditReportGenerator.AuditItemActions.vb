@@ -28,7 +28,7 @@ Partial Public Class AuditReportGenerator
         Dim oSiteUsers As SPUserCollection = Nothing
         Dim auditQuery As SPAuditQuery = Nothing
         Dim xmlCurrentVersionUpdate As New XmlDocument
-        Dim admUserName As String
+        Dim entryPath As String
 
         Dim oFolder As SPFolder
 
@@ -157,7 +157,7 @@ Partial Public Class AuditReportGenerator
                                         End If
                                         Dim blnExtractedAuditIteminfo As Boolean = False
                                         For Each objAuditEntry In AuditReportInfo
-                                            admUserName = "/" & objAuditEntry.DocLocation
+                                            entryPath = "/" & objAuditEntry.DocLocation
                                             ' Only entries under this list's root folder are
                                             ' processed. DocLocation is given a leading "/" so
                                             ' it can be compared with the server-relative URL.
@@ -166,7 +166,7 @@ Partial Public Class AuditReportGenerator
                                             ' the path "/sites/a/Lists/Tasks/1_.000" is kept but
                                             ' "/sites/a/Lists/Tasks2/x" is skipped. Skipped
                                             ' entries are neither counted nor reported.
-                                            If admUserName.StartsWith(loopList.RootFolder.ServerRelativeUrl & "/", StringComparison.InvariantCultureIgnoreCase) Then
+                                            If entryPath.StartsWith(loopList.RootFolder.ServerRelativeUrl & "/", StringComparison.InvariantCultureIgnoreCase) Then
                                                 ' Cancellation is checked before counting, so an
                                                 ' entry that is cancelled is not counted as
                                                 ' processed.

@@ -15,7 +15,7 @@ Partial Public Class AuditReportGenerator
         Dim audit As SPAudit = Nothing
         Dim auditEntries As SPAuditEntryCollection = Nothing
         Dim auditEntry As SPAuditEntry = Nothing
-        Dim InStartAndEndDate As SPAuditQuery = Nothing
+        Dim auditQuery As SPAuditQuery = Nothing
         Dim resultTable As DataTable
         Dim siteUsers As SPUserCollection
         Dim xmlDocument As New System.Xml.XmlDocument
@@ -52,23 +52,23 @@ Partial Public Class AuditReportGenerator
                     ActiveErrorLogWriter.WriteToLog("ListReportCategory", System.Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Info", Err.Number & vbTab & Err.Description & vbTab & web.Url)
                 Else
 
-                    InStartAndEndDate = New SPAuditQuery(web.Site)
+                    auditQuery = New SPAuditQuery(web.Site)
                     If Err.Number <> 0 Then
                         ActiveErrorLogWriter.WriteToLog("ListReportCategory", System.Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Query", Err.Number & vbTab & Err.Description & vbTab & web.Url)
                     Else
-                        If Not InStartAndEndDate Is Nothing Then
+                        If Not auditQuery Is Nothing Then
 
                             ' Only Update events for this one list are requested, scoped to the
                             ' web's site collection.
-                            InStartAndEndDate.AddEventRestriction(SPAuditEventType.Update)
-                            InStartAndEndDate.RestrictToList(list)
+                            auditQuery.AddEventRestriction(SPAuditEventType.Update)
+                            auditQuery.RestrictToList(list)
 
                             Dim EndDate, StartDate As Date
 
                             'Calculates End Date and Start Date and sets the query
                             CommonFunctions.FindStartAndEndDate(StartDate, EndDate)
-                            InStartAndEndDate.SetRangeStart(StartDate)
-                            InStartAndEndDate.SetRangeEnd(EndDate)
+                            auditQuery.SetRangeStart(StartDate)
+                            auditQuery.SetRangeEnd(EndDate)
 
                             If Err.Number <> 0 Then
                                 ActiveErrorLogWriter.WriteToLog("ListReportCategory", System.Reflection.MethodBase.GetCurrentMethod().Name & " - Set Audit Query filter values", Err.Number & vbTab & Err.Description & vbTab & web.Url)
@@ -76,7 +76,7 @@ Partial Public Class AuditReportGenerator
 
                                 If Not audit Is Nothing Then
 
-                                    auditEntries = audit.GetEntries(InStartAndEndDate)
+                                    auditEntries = audit.GetEntries(auditQuery)
 
                                     If Err.Number <> 0 Then
                                         ActiveErrorLogWriter.WriteToLog("ListReportCategory", System.Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Entries", Err.Number & vbTab & Err.Description & vbTab & web.Url)
@@ -291,7 +291,7 @@ Partial Public Class AuditReportGenerator
         Dim audit As SPAudit = Nothing
         Dim auditEntries As SPAuditEntryCollection = Nothing
         Dim auditEntry As SPAuditEntry = Nothing
-        Dim InStartAndEndDate As SPAuditQuery = Nothing
+        Dim auditQuery As SPAuditQuery = Nothing
         Dim resultTable As DataTable
         Dim siteUsers As SPUserCollection
         Dim xmlDocument As New System.Xml.XmlDocument
@@ -328,21 +328,21 @@ Partial Public Class AuditReportGenerator
                     ActiveErrorLogWriter.WriteToLog("ListReportCategory", System.Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Info", Err.Number & vbTab & Err.Description & vbTab & web.Url)
                 Else
 
-                    InStartAndEndDate = New SPAuditQuery(web.Site)
+                    auditQuery = New SPAuditQuery(web.Site)
                     If Err.Number <> 0 Then
                         ActiveErrorLogWriter.WriteToLog("ListReportCategory", System.Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Query", Err.Number & vbTab & Err.Description & vbTab & web.Url)
                     Else
-                        If Not InStartAndEndDate Is Nothing Then
+                        If Not auditQuery Is Nothing Then
 
-                            InStartAndEndDate.AddEventRestriction(SPAuditEventType.Update)
-                            InStartAndEndDate.RestrictToList(list)
+                            auditQuery.AddEventRestriction(SPAuditEventType.Update)
+                            auditQuery.RestrictToList(list)
 
                             Dim EndDate, StartDate As Date
 
                             'Calculates End Date and Start Date and sets the query
                             CommonFunctions.FindStartAndEndDate(StartDate, EndDate)
-                            InStartAndEndDate.SetRangeStart(StartDate)
-                            InStartAndEndDate.SetRangeEnd(EndDate)
+                            auditQuery.SetRangeStart(StartDate)
+                            auditQuery.SetRangeEnd(EndDate)
 
                             If Err.Number <> 0 Then
                                 ActiveErrorLogWriter.WriteToLog("ListReportCategory", System.Reflection.MethodBase.GetCurrentMethod().Name & " - Set Audit Query filter values", Err.Number & vbTab & Err.Description & vbTab & web.Url)
@@ -350,7 +350,7 @@ Partial Public Class AuditReportGenerator
 
                                 If Not audit Is Nothing Then
 
-                                    auditEntries = audit.GetEntries(InStartAndEndDate)
+                                    auditEntries = audit.GetEntries(auditQuery)
                                     If Err.Number <> 0 Then
                                         ActiveErrorLogWriter.WriteToLog("ListReportCategory", System.Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Entries", Err.Number & vbTab & Err.Description & vbTab & web.Url)
                                     Else

@@ -41,14 +41,14 @@ Partial Public Class AuditReportGenerator
 
             ' When no token range is available, the row is still saved with only the web and list
             ' columns filled.
-            Dim bln As Boolean = TryGetStartAndEndTokens(objList.ParentWeb, ReportScope.List, objStartToken, objEndToken, objQuery, objList)
+            Dim blnHasTokens As Boolean = TryGetStartAndEndTokens(objList.ParentWeb, ReportScope.List, objStartToken, objEndToken, objQuery, objList)
             'Getting FirstActivity
             objRow = _reportTable.NewRow()
             objRow("web URL") = objList.ParentWeb.Url
             objRow("web Title") = objList.ParentWeb.Title
             objRow("list URL") = objList.RootFolder.ServerRelativeUrl
             objRow("list name") = objList.Title
-            If bln Then
+            If blnHasTokens Then
                 objActivities = objList.GetChanges(objQuery)
                 If Not objActivities Is Nothing And objActivities.Count > 0 Then
                     dtFirstActivity = CommonFunctions.GetFirstChangeTime(objActivities)
@@ -541,14 +541,14 @@ e:
             If File.Exists(strIISLogFilesConfigFilePath) Then  'If the xml file is available then only we will make IIS logs available
                 ' These caches exist only while GetListLastDeletedItems runs and are released
                 ' right after it.
-                _listCache = New Hashtable
-                _groupCache = New Hashtable
-                _siteCache = New Hashtable
+                _itemNameByUrl = New Hashtable
+                _itemNameById = New Hashtable
+                _itemUrlCache = New Hashtable
                 GetListLastDeletedItems()
                 'Destroying the variables after fetching data from them
-                _listCache = Nothing
-                _groupCache = Nothing
-                _siteCache = Nothing
+                _itemNameByUrl = Nothing
+                _itemNameById = Nothing
+                _itemUrlCache = Nothing
                 UpdateVisitCounts()
             End If
             Exit Sub

@@ -20,7 +20,7 @@ Partial Public Class AuditReportGenerator
         ' statement. One bad change therefore does not stop the rest of the batch.
         On Error GoTo L0
         If Not (iSPChanges Is Nothing) Then
-            Dim lLisChangeedBy As Hashtable
+            Dim lLoginByDisplayName As Hashtable
             Dim lSPUserNameAndLoginName As Hashtable
             Dim lListColl As SPListCollection
             Dim iItemId As Integer = 0
@@ -28,7 +28,7 @@ Partial Public Class AuditReportGenerator
             Dim sItemUrl As String = ""
             Dim sItemName As String = ""
             Dim sFinalChangedBy As String = ""
-            lLisChangeedBy = New Hashtable
+            lLoginByDisplayName = New Hashtable
             lSPUserNameAndLoginName = New Hashtable
             lListColl = iWeb.Lists
             Dim lChange As SPChange
@@ -48,8 +48,8 @@ Partial Public Class AuditReportGenerator
             ' display names repeat, the first user wins.
             For Each lSPUser In iWeb.SiteUsers
 
-                If Not lLisChangeedBy.Contains(lSPUser.Name) Then
-                    lLisChangeedBy.Add(lSPUser.Name, lSPUser.LoginName)
+                If Not lLoginByDisplayName.Contains(lSPUser.Name) Then
+                    lLoginByDisplayName.Add(lSPUser.Name, lSPUser.LoginName)
                 End If
 
                 If Not lSPUserNameAndLoginName.Contains(lSPUser.ID) Then
@@ -81,7 +81,7 @@ Partial Public Class AuditReportGenerator
 
                     ' Incremented once for every change visited, whether or not a row is written
                     ' for it.
-                    _errorTotal = _errorTotal + 1
+                    _changesVisited = _changesVisited + 1
 
                     lChangeItems = CType(lChange, SPChangeItem)
 
@@ -200,8 +200,8 @@ Partial Public Class AuditReportGenerator
                                 ' The display name is mapped to a login name through the site
                                 ' users. If no user matches, the display name is also used as the
                                 ' user name.
-                                If lLisChangeedBy.ContainsKey(sChangedBy) = True Then
-                                    sFinalChangedBy = CStr(lLisChangeedBy.Item(sChangedBy))
+                                If lLoginByDisplayName.ContainsKey(sChangedBy) = True Then
+                                    sFinalChangedBy = CStr(lLoginByDisplayName.Item(sChangedBy))
                                 End If
 
                                 If iActivityType = ReportScope.None Then
@@ -283,8 +283,8 @@ Partial Public Class AuditReportGenerator
 
             End While
 
-            lLisChangeedBy.Clear()
-            lLisChangeedBy = Nothing
+            lLoginByDisplayName.Clear()
+            lLoginByDisplayName = Nothing
             lListColl = Nothing
         End If
         Exit Sub
@@ -300,7 +300,7 @@ L0:
         Try
 
             Dim colOfChangeObjects As SPChangeCollection
-            Dim lLisChangeedBy As Hashtable
+            Dim lLoginByDisplayName As Hashtable
             Dim lSPUserNameAndLoginName As Hashtable
             Dim dt As DataTable
             Dim colOfLists As SPListCollection
@@ -317,7 +317,7 @@ L0:
             Dim startChangeToken As SPChangeToken
             Dim bQueryCreated As Boolean
 
-            lLisChangeedBy = New Hashtable
+            lLoginByDisplayName = New Hashtable
             lSPUserNameAndLoginName = New Hashtable
             dt = New DataTable
             colOfLists = iWeb.Lists
@@ -380,8 +380,8 @@ L0:
                     lSPUserNameAndLoginName.Add(lSPUser.ID, lSPUser.LoginName)
                 End If
 
-                If Not lLisChangeedBy.Contains(lSPUser.Name) Then
-                    lLisChangeedBy.Add(lSPUser.Name, lSPUser.LoginName)
+                If Not lLoginByDisplayName.Contains(lSPUser.Name) Then
+                    lLoginByDisplayName.Add(lSPUser.Name, lSPUser.LoginName)
                 End If
             Next
 
@@ -401,7 +401,7 @@ L0:
                         Return
                     End If
 
-                    _errorTotal = _errorTotal + 1
+                    _changesVisited = _changesVisited + 1
                     If ShouldCancelCollection() Then
                         GoTo ExitForDelvedChangeItem
                     End If
@@ -513,8 +513,8 @@ L0:
                                         ' is read here.
                                         If IsDBNull(lDRRow(7)) = False Then
 
-                                            If lLisChangeedBy.Contains(lDRRow(7)) = True Then
-                                                newRow("Last Modified Date") = lLisChangeedBy(CDate(lDRRow(7)).ToLocalTime)
+                                            If lLoginByDisplayName.Contains(lDRRow(7)) = True Then
+                                                newRow("Last Modified Date") = lLoginByDisplayName(CDate(lDRRow(7)).ToLocalTime)
                                             End If
                                         End If
 
@@ -522,8 +522,8 @@ L0:
                                         'Modified by
 
                                         If IsDBNull(lDRRow(8)) = False Then
-                                            If lLisChangeedBy.Contains(lDRRow(8)) = True Then
-                                                newRow.Item("Last Modified By - User Name") = lLisChangeedBy.Item(lDRRow(8))
+                                            If lLoginByDisplayName.Contains(lDRRow(8)) = True Then
+                                                newRow.Item("Last Modified By - User Name") = lLoginByDisplayName.Item(lDRRow(8))
                                             End If
                                         End If
                                         iUserId = 0
@@ -586,8 +586,8 @@ L0:
 ExitForDelvedChangeItem:
             lSPUserNameAndLoginName.Clear()
             lSPUserNameAndLoginName = Nothing
-            lLisChangeedBy.Clear()
-            lLisChangeedBy = Nothing
+            lLoginByDisplayName.Clear()
+            lLoginByDisplayName = Nothing
 
             dt = Nothing
 
@@ -682,13 +682,13 @@ L0:
     Private Sub AddListActivityRows(ByVal iWeb As SPWeb, ByVal iActivityType As ReportScope)
         On Error GoTo L0
 
-        Dim lLisChangeedBy As New Hashtable
+        Dim lLoginByDisplayName As New Hashtable
         Dim lSPUserNameAndLoginName As New Hashtable
 
         Dim lSPUser As SPUser
         For Each lSPUser In iWeb.SiteUsers
-            If Not lLisChangeedBy.Contains(lSPUser.Name) Then
-                lLisChangeedBy.Add(lSPUser.Name, lSPUser.LoginName)
+            If Not lLoginByDisplayName.Contains(lSPUser.Name) Then
+                lLoginByDisplayName.Add(lSPUser.Name, lSPUser.LoginName)
             End If
             If Not lSPUserNameAndLoginName.Contains(lSPUser.ID) Then
                 lSPUserNameAndLoginName.Add(lSPUser.ID, lSPUser.LoginName)
@@ -698,7 +698,7 @@ L0:
         Dim iCount As Integer
         Dim iTotalCount As Integer
         If _reportScope = 3 Then
-            GetFirstAndLastActivity2(_currentList, lLisChangeedBy, lSPUserNameAndLoginName)
+            GetFirstAndLastActivity2(_currentList, lLoginByDisplayName, lSPUserNameAndLoginName)
         Else
             iCount = 0
             iTotalCount = iWeb.Lists.Count
@@ -721,14 +721,14 @@ L0:
 
                 If IsListItem Then
 
-                    GetFirstAndLastActivity2(xSPList, lLisChangeedBy, lSPUserNameAndLoginName)
+                    GetFirstAndLastActivity2(xSPList, lLoginByDisplayName, lSPUserNameAndLoginName)
 
 
                 End If
             Next
         End If
 
-        lLisChangeedBy = Nothing
+        lLoginByDisplayName = Nothing
         lSPUserNameAndLoginName = Nothing
         Exit Sub
 

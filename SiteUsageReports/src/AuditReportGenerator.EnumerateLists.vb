@@ -71,13 +71,13 @@ Partial Public Class AuditReportGenerator
                                     _currentList = sList
                                     ' The caches are new for each list and dropped afterwards, so
                                     ' nothing looked up for one list carries over to the next.
-                                    _listCache = New Hashtable
-                                    _groupCache = New Hashtable
-                                    _siteCache = New Hashtable
+                                    _itemNameByUrl = New Hashtable
+                                    _itemNameById = New Hashtable
+                                    _itemUrlCache = New Hashtable
                                     GetListLastDeletedItems()
-                                    _listCache = Nothing
-                                    _groupCache = Nothing
-                                    _siteCache = Nothing
+                                    _itemNameByUrl = Nothing
+                                    _itemNameById = Nothing
+                                    _itemUrlCache = Nothing
                                 ' The unsuffixed "List Workflow Status" label is handled only in
                                 ' this branch. The filtered branch lists only the suffixed labels.
                                 Case "List Workflow Status", "List Workflow Status - Completed", "List Workflow Status - In Progress", "List Workflow Status - Not Started", "List Workflow Status - Failed", "List Workflow Status - Error Occurred", "List Workflow Status - Canceled"
@@ -90,11 +90,11 @@ Partial Public Class AuditReportGenerator
                                     ' CollectCheckedOutDocumentsReport2 instead.
                                     WriteCheckedOutDocumentsToDb(sWeb, sList.RootFolder)
                                 Case "List Item Summary"
-                                    Dim flagApplyAllViews As Boolean = False
+                                    Dim listIsLibrary As Boolean = False
                                     ' Libraries are reported through WriteItems, other lists
                                     ' through WriteItemsWithAttachments.
-                                    flagApplyAllViews = Me.IsLibrary2(sList)
-                                    If flagApplyAllViews Then
+                                    listIsLibrary = Me.IsLibrary2(sList)
+                                    If listIsLibrary Then
                                         WriteItems(sWeb, sList)
                                     Else
                                         WriteItemsWithAttachments(sWeb, sList)
@@ -221,22 +221,22 @@ Partial Public Class AuditReportGenerator
                                                 End If
                                                 _currentWeb = sWeb
                                                 _currentList = sList
-                                                _listCache = New Hashtable
-                                                _groupCache = New Hashtable
-                                                _siteCache = New Hashtable
+                                                _itemNameByUrl = New Hashtable
+                                                _itemNameById = New Hashtable
+                                                _itemUrlCache = New Hashtable
                                                 GetListLastDeletedItems()
-                                                _listCache = Nothing
-                                                _groupCache = Nothing
-                                                _siteCache = Nothing
+                                                _itemNameByUrl = Nothing
+                                                _itemNameById = Nothing
+                                                _itemUrlCache = Nothing
                                             ' Audit labels below include "Audit Updated Items",
                                             ' which the "All" branch does not accept as a
                                             ' single-event report.
                                             Case "List Workflow Status - Completed", "List Workflow Status - In Progress", "List Workflow Status - Not Started", "List Workflow Status - Failed", "List Workflow Status - Error Occurred", "List Workflow Status - Canceled"
                                                 ProcessWorkflowStatuses(sWeb, sList)
                                             Case "List Item Summary"
-                                                Dim flagApplyAllViews As Boolean = False
-                                                flagApplyAllViews = Me.IsLibrary2(sList)
-                                                If flagApplyAllViews Then
+                                                Dim listIsLibrary As Boolean = False
+                                                listIsLibrary = Me.IsLibrary2(sList)
+                                                If listIsLibrary Then
                                                     WriteItems(sWeb, sList)
                                                 Else
                                                     WriteItemsWithAttachments(sWeb, sList)

@@ -517,8 +517,8 @@ ErrorHandler:
         Dim iRowsCount As Integer = 0
         Dim iDataTableRowCount As Integer = 0
         _totalListCount = 0
-        _itemCount = 0
-        _folderCount = 0
+        _percentDone = 0
+        _listsDone = 0
         StatusUpdater.MarqueeStyle = True
         If _reportScope = 3 Then
             StatusUpdater.OnProcessStatusUpdate("Retrieving " & _reportLabel & " information for " & _currentList.RootFolder.Url)

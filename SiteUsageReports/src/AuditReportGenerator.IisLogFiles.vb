@@ -34,7 +34,7 @@ Partial Public Class AuditReportGenerator
         Dim StartDate As DateTime
         Call FindStartAndEndDate(StartDate, EndDate)
 
-        Dim derpCSCount As Integer = 0
+        Dim matchingFileCount As Integer = 0
 
 
         Dim webApp As SPWebApplication
@@ -57,18 +57,18 @@ Partial Public Class AuditReportGenerator
                     ' "C:\logs|D:\logs", so each server is visited once with all its folders.
                     Dim hshtbl As New Hashtable()
                     Dim IISLogFilePath As String = ""
-                    Dim SetSiteProperties As String = ""
+                    Dim serverName As String = ""
                     For Each drTableRow As DataRow In dtTable.Rows
-                        SetSiteProperties = drTableRow.Item("Front-end Web Server")
+                        serverName = drTableRow.Item("Front-end Web Server")
                         IISLogFilePath = drTableRow.Item("IIS log directory")
-                        If hshtbl.ContainsKey(SetSiteProperties) Then
-                            IISLogFilePath = hshtbl(SetSiteProperties).ToString & "|" & IISLogFilePath
-                            hshtbl.Remove(SetSiteProperties)
+                        If hshtbl.ContainsKey(serverName) Then
+                            IISLogFilePath = hshtbl(serverName).ToString & "|" & IISLogFilePath
+                            hshtbl.Remove(serverName)
                             hshtbl.Add(drTableRow.Item("Front-end Web Server"), IISLogFilePath)
                         Else
                             hshtbl.Add(drTableRow.Item("Front-end Web Server"), IISLogFilePath)
                         End If
-                        SetSiteProperties = ""
+                        serverName = ""
                         IISLogFilePath = ""
                     Next
                     ' The missing-path list and flag are reset for each alternate URL that has log
@@ -83,14 +83,14 @@ Partial Public Class AuditReportGenerator
                         Common.SharePointWebServerName = ""
                         Common.SharePointWebServerName = getHostName.ToString
 
-                        Dim PathIsSplit() As String
-                        PathIsSplit = hshtbl(getHostName).ToString.Split("|"c)
+                        Dim logFolders() As String
+                        logFolders = hshtbl(getHostName).ToString.Split("|"c)
 
-                        Array.Sort(PathIsSplit)
-                        Dim Next_Extracters As New ArrayList()
-                        For folderIndex As Integer = 0 To PathIsSplit.Length - 1
+                        Array.Sort(logFolders)
+                        Dim visitedFolders As New ArrayList()
+                        For folderIndex As Integer = 0 To logFolders.Length - 1
                             strFilename = ""
-                            Dim file_name As String = PathIsSplit(folderIndex)
+                            Dim file_name As String = logFolders(folderIndex)
 
                             ' If the configured folder already names the W3SVC<port> site folder,
                             ' it is used as is. Otherwise the site folder is appended, so port 80
@@ -104,12 +104,12 @@ Partial Public Class AuditReportGenerator
                             Else
                                 strFilename = IO.Path.Combine(file_name, "W3SVC" & PortNumber)
                             End If
-                            If Next_Extracters.Contains(LCase(strFilename)) Then
+                            If visitedFolders.Contains(LCase(strFilename)) Then
                                 Continue For
                                 'File Path evaluated Twice, thereby counting Error Report Collect IIS Path Error Two times.
                             End If
                             If Directory.Exists(strFilename) Then
-                                Next_Extracters.Add(LCase(strFilename))
+                                visitedFolders.Add(LCase(strFilename))
 
                                 Dim arrFiles() As String
                                 Dim file_name1 As String
@@ -135,8 +135,8 @@ Partial Public Class AuditReportGenerator
                                             ' Running count of matching files across all servers
                                             ' and zones. It is shown as "x of y" in the progress
                                             ' text.
-                                            derpCSCount += 1
-                                            CollectLogDetails2(webApp, logFilePath, FileAttributeFilter, CInt(PortNumber), derpCSCount)
+                                            matchingFileCount += 1
+                                            CollectLogDetails2(webApp, logFilePath, FileAttributeFilter, CInt(PortNumber), matchingFileCount)
 
                                         End If
                                     Next file_name1
@@ -156,10 +156,10 @@ Partial Public Class AuditReportGenerator
                             End If
 
                         Next folderIndex
-                        Next_Extracters = Nothing
+                        visitedFolders = Nothing
 
 
-                        PathIsSplit = Nothing
+                        logFolders = Nothing
 
                     Next
                     hshtbl = Nothing
@@ -257,9 +257,9 @@ errhand:
 
         Try
 
-            Dim str As New WebApplicationReportCategory2
+            Dim webAppReport As New WebApplicationReportCategory2
             ' Total log file count, used as the denominator in the progress text.
-            Dim WebApp1 As Integer = str.GetLogFileCount(webApplication)
+            Dim logFileCount As Integer = webAppReport.GetLogFileCount(webApplication)
             CompletedLines = 0
             Dim AmountCommittedSoFar As Double = 0
 
@@ -391,9 +391,9 @@ errhand:
 
                         ' One blank line fewer when marquee text is shown.
                         If String.IsNullOrEmpty(_marqueeText) Then
-                            ReportProgress("Processing " & ShortFileNameLocation & " (" & Extract.ToString("n", nfi) & " of " & WebApp1.ToString("n", nfi) & ")..." & vbNewLine & vbNewLine & CompletedLines.ToString("n", nfi) & " log entries processed in this file so far.", 0)
+                            ReportProgress("Processing " & ShortFileNameLocation & " (" & Extract.ToString("n", nfi) & " of " & logFileCount.ToString("n", nfi) & ")..." & vbNewLine & vbNewLine & CompletedLines.ToString("n", nfi) & " log entries processed in this file so far.", 0)
                         Else
-                            ReportProgress("Processing " & ShortFileNameLocation & " (" & Extract.ToString("n", nfi) & " of " & WebApp1.ToString("n", nfi) & ")..." & vbNewLine & CompletedLines.ToString("n", nfi) & " log entries processed in this file so far.", 0)
+                            ReportProgress("Processing " & ShortFileNameLocation & " (" & Extract.ToString("n", nfi) & " of " & logFileCount.ToString("n", nfi) & ")..." & vbNewLine & CompletedLines.ToString("n", nfi) & " log entries processed in this file so far.", 0)
                         End If
 
                         Dim cs_username As String = ""
@@ -477,8 +477,8 @@ errhand:
         Const strArg As String = "owsfileref="
 
         Dim tempURIQuery As String
-        Dim z As SPWeb = Nothing
-        Dim zResponseUri As String
+        Dim listWeb As SPWeb = Nothing
+        Dim listWebUrl As String
         Dim _queryStrings() As String
 
         ' Only requests whose query carries owsfileref and that have a user name are reported.
@@ -487,13 +487,13 @@ errhand:
 
             tempURIQuery = _logReader.URIQuery
             _queryStrings = Split(tempURIQuery, "&")
-            Dim something As Integer
+            Dim queryIndex As Integer
             'Get the referring URI to the slicer from the querystring
-            For something = 0 To UBound(_queryStrings)
-                If InStr(LCase(_queryStrings(something)), strArg) > 0 Then
+            For queryIndex = 0 To UBound(_queryStrings)
+                If InStr(LCase(_queryStrings(queryIndex)), strArg) > 0 Then
                     ' Skips the 11 characters of "owsfileref=" and keeps the rest as the item
                     ' path. When several parameters match, the last one wins.
-                    absoluteListURL = Mid$(_queryStrings(something), 12)
+                    absoluteListURL = Mid$(_queryStrings(queryIndex), 12)
 
                 End If
             Next
@@ -512,9 +512,9 @@ errhand:
                     absoluteListURL = webApplication.GetResponseUri(ListURLZone).ToString & _Tempstr
                 End If
 
-                z = (New SPSite(absoluteListURL)).OpenWeb
-                If Not z Is Nothing Then
-                    zResponseUri = z.Url
+                listWeb = (New SPSite(absoluteListURL)).OpenWeb
+                If Not listWeb Is Nothing Then
+                    listWebUrl = listWeb.Url
                 End If
 
 
@@ -539,10 +539,10 @@ errhand:
 
         ' Reached even after an error above, because Resume Next carries on, so the opened web is
         ' always closed here.
-        If Not z Is Nothing Then
-            z.Close()
-            z.Dispose()
-            z = Nothing
+        If Not listWeb Is Nothing Then
+            listWeb.Close()
+            listWeb.Dispose()
+            listWeb = Nothing
         End If
 
         Exit Sub

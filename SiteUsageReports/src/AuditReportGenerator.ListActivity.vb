@@ -304,14 +304,14 @@ ErrHand:
                                             count = count + 1
                                         Else
                                             If includeListGUIDCondition Then
-                                                _folderCount = _folderCount + 1
+                                                _listsDone = _listsDone + 1
                                                 ' This is the percentage of lists done. For example,
                                                 ' 3 of 12 lists gives 25. _totalListCount must
                                                 ' already hold the total before this mode runs, and
-                                                ' _folderCount keeps growing across all recursion
+                                                ' _listsDone keeps growing across all recursion
                                                 ' levels.
-                                                _itemCount = CInt((_folderCount * 100) / _totalListCount)
-                                                StatusUpdater.OnProcessStatusUpdate("Retrieving " & _reportLabel & " information ..." & vbCrLf & " Web URL: " & web.Url & vbCrLf & " List Url: " & list.RootFolder.Url, _itemCount)
+                                                _percentDone = CInt((_listsDone * 100) / _totalListCount)
+                                                StatusUpdater.OnProcessStatusUpdate("Retrieving " & _reportLabel & " information ..." & vbCrLf & " Web URL: " & web.Url & vbCrLf & " List Url: " & list.RootFolder.Url, _percentDone)
                                                 AddListActivityRows(web, list, listObjTable)
 
                                             Else
@@ -330,9 +330,9 @@ ErrHand:
                     ' is done by CountLists, and no ListId clause is built.
                     If includeListGUIDCondition Then
                         For Each list In webAllLists
-                            _folderCount = _folderCount + 1
-                            _itemCount = CInt((_folderCount * 100) / _totalListCount)
-                            StatusUpdater.OnProcessStatusUpdate("Retrieving " & _reportLabel & " information ..." & vbCrLf & " Web URL: " & web.Url & vbCrLf & " List Url: " & list.RootFolder.Url, _itemCount)
+                            _listsDone = _listsDone + 1
+                            _percentDone = CInt((_listsDone * 100) / _totalListCount)
+                            StatusUpdater.OnProcessStatusUpdate("Retrieving " & _reportLabel & " information ..." & vbCrLf & " Web URL: " & web.Url & vbCrLf & " List Url: " & list.RootFolder.Url, _percentDone)
                             AddListActivityRows(web, list, listObjTable)
                         Next
                     End If
@@ -384,10 +384,10 @@ ErrHand:
         On Error Resume Next
         ' The counters are reset so each run's progress starts from zero.
         _totalListCount = 0
-        _itemCount = 0
-        _folderCount = 0
+        _percentDone = 0
+        _listsDone = 0
         _changeCount = 0
-        _errorTotal = 0
+        _changesVisited = 0
         ReportProgress("Working on '" & _siteUrl & "'", 0)
         ' Scopes 2 and 3 cover a single web, so the progress total is fixed at 1. Other scopes
         ' walk the tree through WriteChangeLogItems.

@@ -137,12 +137,12 @@ Partial Public Class AuditReportGenerator
 
             ' Inverts the member-to-levels map into one row per level and member; for example
             ' A{Read, Contribute} and B{Read} give Read/A, Read/B and Contribute/A.
-            For Each lstPX As String In usercollList
+            For Each permissionLevel As String In usercollList
                 groupuserList.Clear()
                 Try
-                    For Each lstPY As KeyValuePair(Of String, List(Of String)) In usersortedlist
-                        If lstPY.Value.Contains(lstPX) Then
-                            groupuserList.Add(lstPY.Key)
+                    For Each memberLevels As KeyValuePair(Of String, List(Of String)) In usersortedlist
+                        If memberLevels.Value.Contains(permissionLevel) Then
+                            groupuserList.Add(memberLevels.Key)
                         End If
                     Next
                 Catch ex As Exception
@@ -151,7 +151,7 @@ Partial Public Class AuditReportGenerator
 
                 Dim cntInner As Integer = 0
                 Dim cntInnerCheck As Boolean = False
-                For Each lstUX As String In groupuserList
+                For Each memberName As String In groupuserList
                     Try
                         If (ShouldCancelCollection()) Then
                             Exit Sub
@@ -171,8 +171,8 @@ Partial Public Class AuditReportGenerator
                         Else
                             dr("Permission Type") = "Inherited"
                         End If
-                        dr("Permission Level") = lstPX
-                        dr("Groups/Users") = lstUX
+                        dr("Permission Level") = permissionLevel
+                        dr("Groups/Users") = memberName
                         ' BuildFileTypeSummary returns Nothing after an outer failure; a blank
                         ' value is written instead.
                         If (strListFileType IsNot Nothing) Then
@@ -316,16 +316,16 @@ Partial Public Class AuditReportGenerator
                             usersortedlist.Add(roleAssignment.Member.Name, groupuserNamesort)
                         Next
 
-                        For Each lstPX As String In usercollList
+                        For Each permissionLevel As String In usercollList
                             groupuserList.Clear()
-                            For Each lstPY As KeyValuePair(Of String, List(Of String)) In usersortedlist
-                                If lstPY.Value.Contains(lstPX) Then
-                                    groupuserList.Add(lstPY.Key)
+                            For Each memberLevels As KeyValuePair(Of String, List(Of String)) In usersortedlist
+                                If memberLevels.Value.Contains(permissionLevel) Then
+                                    groupuserList.Add(memberLevels.Key)
                                 End If
                             Next
 
                             Dim cntInnerCheck As Boolean = False
-                            For Each lstUX As String In groupuserList
+                            For Each memberName As String In groupuserList
                                 Try
                                     If (ShouldCancelCollection()) Then
                                         Exit Sub
@@ -349,8 +349,8 @@ Partial Public Class AuditReportGenerator
                                         drListItemInfo("Permission Type") = "Inherited"
                                     End If
 
-                                    drListItemInfo("Permission Level") = lstPX
-                                    drListItemInfo("Groups/Users") = lstUX
+                                    drListItemInfo("Permission Level") = permissionLevel
+                                    drListItemInfo("Groups/Users") = memberName
                                     drListItemInfo("File Directory") = strFolderPath
                                     drListItemInfo("File Type") = fileType
                                     drListItemInfo("Version") = spListItem("_UIVersionString").ToString()

@@ -13,7 +13,7 @@ Partial Public Class AuditReportGenerator
         Dim strrole As String = ""
         Dim bindcollentry As SPRoleDefinition
         Dim bindcoll As SPRoleDefinitionBindingCollection
-        Dim objSPGroupXY As SPGroup
+        Dim objSPGroup As SPGroup
         Dim rowGroupUsers As DataRow
         Dim oDesGroupsColleusers As SPUserCollection
         Dim oDesGroupsuserInfo As SPUser
@@ -48,17 +48,17 @@ Partial Public Class AuditReportGenerator
             bindcoll = roleAssignmentEntry.RoleDefinitionBindings
             For Each bindcollentry In bindcoll
                 ' A failed group lookup raises an error and the handler resumes at the next line,
-                ' so objSPGroupXY keeps its previous value. It is Nothing here only because it
+                ' so objSPGroup keeps its previous value. It is Nothing here only because it
                 ' starts that way and is reset after each group. This is how members that are not
                 ' site groups reach the user branch below.
-                objSPGroupXY = oList.ParentWeb.Groups(roleAssignmentEntry.Member.Name)
+                objSPGroup = oList.ParentWeb.Groups(roleAssignmentEntry.Member.Name)
 
                 ' Progress is reported at most once per permission level of an assignment, not
                 ' once per member.
                 bResult = False
                 '-- Updating sharePoint group data into DB
-                If Not objSPGroupXY Is Nothing Then
-                    oDesGroupsColleusers = objSPGroupXY.Users
+                If Not objSPGroup Is Nothing Then
+                    oDesGroupsColleusers = objSPGroup.Users
 
                     For Each oDesGroupsuserInfo In oDesGroupsColleusers
                         If Not (oDesGroupsuserInfo Is Nothing) Then
@@ -68,8 +68,8 @@ Partial Public Class AuditReportGenerator
                             rowGroupUsers.Item("Base Template") = webBaseTemplate
                             rowGroupUsers.Item("List Name") = listTitle
                             rowGroupUsers.Item("Groups/Users") = roleAssignmentEntry.Member.Name
-                            rowGroupUsers.Item("Group Owner") = objSPGroupXY.Owner()
-                            rowGroupUsers.Item("Description") = objSPGroupXY.Description()
+                            rowGroupUsers.Item("Group Owner") = objSPGroup.Owner()
+                            rowGroupUsers.Item("Description") = objSPGroup.Description()
                             rowGroupUsers.Item("Group Members") = oDesGroupsuserInfo
                             rowGroupUsers.Item("Account Type") = "SharePoint group"
 
@@ -102,7 +102,7 @@ Partial Public Class AuditReportGenerator
                         End If
                     Next
                     oDesGroupsColleusers = Nothing
-                    objSPGroupXY = Nothing
+                    objSPGroup = Nothing
                 Else
                     rowGroupUsers = _reportTable.NewRow()
                     rowGroupUsers.Item("Web URL") = webURL

@@ -430,8 +430,8 @@ ErrorHandler:
         Dim uniqueItemListUrl As String
 
         Try
-            If _groupCache.ContainsKey(contextID) Then
-                itemName = CStr(_groupCache(contextID))
+            If _itemNameById.ContainsKey(contextID) Then
+                itemName = CStr(_itemNameById(contextID))
                 Return itemName
             End If
             item = Nothing
@@ -475,7 +475,7 @@ ErrorHandler:
                     ElseIf item.FileSystemObjectType = SPFileSystemObjectType.Folder Then
                         itemName = SPEncode.HtmlEncode(item.Name)
                     End If
-                    _groupCache.Add(contextID, itemName)
+                    _itemNameById.Add(contextID, itemName)
                 End If
 
             Catch ex As Exception
@@ -509,8 +509,8 @@ ErrorHandler:
         Try
 
             If itemUrl <> "" Then
-                If _listCache.ContainsKey(itemUrl) Then
-                    itemName = CStr(_listCache(itemUrl))
+                If _itemNameByUrl.ContainsKey(itemUrl) Then
+                    itemName = CStr(_itemNameByUrl(itemUrl))
                 Else
                     sPSite = New SPSite(_currentWeb.Url)
                     If Not sPSite Is Nothing Then
@@ -528,7 +528,7 @@ ErrorHandler:
 
                             End If
 
-                            _listCache.Add(itemUrl, itemName)
+                            _itemNameByUrl.Add(itemUrl, itemName)
                             sPItem = Nothing
                         End If
                         sPWeb = Nothing
@@ -561,8 +561,8 @@ ErrorHandler:
         Dim item As SPListItem
 
         Try
-            If _siteCache.ContainsKey(contextID) Then
-                itemURL = CStr(_siteCache(contextID))
+            If _itemUrlCache.ContainsKey(contextID) Then
+                itemURL = CStr(_itemUrlCache(contextID))
                 Return itemURL
             End If
             item = Nothing
@@ -573,7 +573,7 @@ ErrorHandler:
                 If Not item Is Nothing Then
                     ' Stored URLs are HTML-encoded, for example "&" becomes "&amp;".
                     itemURL = SPEncode.HtmlEncode(item.Url)
-                    _siteCache.Add(contextID, itemURL)
+                    _itemUrlCache.Add(contextID, itemURL)
                 End If
 
             Catch ex As Exception
@@ -608,8 +608,8 @@ ErrorHandler:
         Try
 
             If itemUrl <> "" Then
-                If _siteCache.ContainsKey(itemUrl) Then
-                    resultUrl = CStr(_siteCache(itemUrl))
+                If _itemUrlCache.ContainsKey(itemUrl) Then
+                    resultUrl = CStr(_itemUrlCache(itemUrl))
                 Else
                     sPSite = New SPSite(_currentWeb.Url)
                     If Not sPSite Is Nothing Then
@@ -621,7 +621,7 @@ ErrorHandler:
                             End If
 
 
-                            _siteCache.Add(itemUrl, resultUrl)
+                            _itemUrlCache.Add(itemUrl, resultUrl)
 
                         End If
                     End If

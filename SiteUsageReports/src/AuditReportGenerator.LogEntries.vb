@@ -40,10 +40,10 @@ Partial Public Class AuditReportGenerator
                     ' Lists whose base template is 111, 113 or 114 are left out of the "All"
                     ' count.
                     If Not (oSPList.BaseTemplate = 111) And Not (oSPList.BaseTemplate = 114) And Not (oSPList.BaseTemplate = 113) Then
-                        ' _itemCount2 is a field, not a local. Counts add onto whatever it
+                        ' _matchingListCount is a field, not a local. Counts add onto whatever it
                         ' already held, and recursive calls for sub-webs add into the same
                         ' total, so reset it before a fresh count.
-                        _itemCount2 += 1
+                        _matchingListCount += 1
                     End If
                 Next
                 oSPLists = Nothing
@@ -69,7 +69,7 @@ Partial Public Class AuditReportGenerator
                     Exit For
                 End If
                 If oSPList.BaseTemplate = sTemplate Then
-                    _itemCount2 += 1
+                    _matchingListCount += 1
                 End If
             Next
             oSPLists = Nothing
@@ -87,7 +87,7 @@ Partial Public Class AuditReportGenerator
                 oSPWebSubWeb.Dispose()
             Next
         End If
-        CountListsByTemplate = _itemCount2
+        CountListsByTemplate = _matchingListCount
         Exit Function
 
 ErrorHandler:

@@ -57,7 +57,7 @@ Partial Public Class AuditReportGenerator
             Dim startTimeIndex As Integer
             Dim cs_uri_stem_index As Integer
             Dim cs_uri_query_index As Integer
-            Dim user As Integer
+            Dim userIndex As Integer
 
             'Filter url
             Dim listUri As String
@@ -104,7 +104,7 @@ Partial Public Class AuditReportGenerator
             startTimeIndex = 0
             cs_uri_stem_index = 0
             cs_uri_query_index = 0
-            user = 0
+            userIndex = 0
 
 
             If Not String.IsNullOrEmpty(fieldValues) Then
@@ -120,7 +120,7 @@ Partial Public Class AuditReportGenerator
                 End If
                 If Not fieldValues.Contains("cs-username") Then
 
-                    user = -1
+                    userIndex = -1
 
                 End If
 
@@ -136,7 +136,7 @@ Partial Public Class AuditReportGenerator
                 ElseIf fieldNames(fieldIndex) = "cs-uri-query" Then
                     cs_uri_query_index = fieldIndex
                 ElseIf fieldNames(fieldIndex) = "cs-username" Then
-                    user = fieldIndex
+                    userIndex = fieldIndex
                 End If
             Next
 
@@ -160,8 +160,8 @@ Partial Public Class AuditReportGenerator
                             finalQueryString = iisLogContents(logLineIndex).Split(" ").GetValue(cs_uri_query_index)
                         End If
 
-                        If user <> -1 Then
-                            finalQueryUser = iisLogContents(logLineIndex).Split(" ").GetValue(user)
+                        If userIndex <> -1 Then
+                            finalQueryUser = iisLogContents(logLineIndex).Split(" ").GetValue(userIndex)
                         End If
 
                         ' Only these two exact labels write anything. Any other label reads the

@@ -61,15 +61,15 @@ Partial Public Class AuditReportGenerator
     Private StatusUpdateSource As New Pelvera.PELMEDOR.TaskRunnerStatusUpdateEventSource
     Private SourceTables As Hashtable = New Hashtable()
     Private _totalListCount As Integer = 0
-    Private _itemCount As Integer = 0
-    Private _folderCount As Integer = 0
+    Private _percentDone As Integer = 0
+    Private _listsDone As Integer = 0
     Private _changeCount As Integer = 0
-    Private _errorTotal As Integer = 0
-    Private _listCache As Hashtable = New Hashtable()
-    Private _groupCache As Hashtable = New Hashtable()
-    Private _siteCache As Hashtable = New Hashtable()
+    Private _changesVisited As Integer = 0
+    Private _itemNameByUrl As Hashtable = New Hashtable()
+    Private _itemNameById As Hashtable = New Hashtable()
+    Private _itemUrlCache As Hashtable = New Hashtable()
     Private _roleCache As Hashtable = New Hashtable()
-    Private _itemCount2 As Double
+    Private _matchingListCount As Double
 
     ''' <summary>
     ''' Constructor
