@@ -242,7 +242,6 @@ ErrorHandler:
     ''' </summary>
     Public Function ParseFolderQuery(ByVal uriQuery As String, ByRef itemUrl As String, ByRef itemName As String, ByRef iTemId As Integer) As Boolean
         Dim folderUrl As String = ""
-        Dim st As String = ""
         Dim spFolder As SPFolder = Nothing
 
         Try
@@ -260,10 +259,9 @@ ErrorHandler:
 
                 Dim strArrayValue() As String = uriQuery.Split("&")
                 For Each s As String In strArrayValue
-                    st = s
-                    If st.StartsWith("RootFolder=") Then
+                    If s.StartsWith("RootFolder=") Then
 
-                        folderUrl = st.Substring(12)
+                        folderUrl = s.Substring(12)
 
                         Exit For
                     End If
@@ -347,7 +345,6 @@ ErrorHandler:
 
         'This function is used to get the list unique id based on the uriQuery
 
-        Dim st As String = ""
         Dim itemid1 As String
         Dim sPItem As SPListItem
         Dim contextId As Integer = 0
@@ -373,16 +370,15 @@ ErrorHandler:
 
                     Dim strArrayValue() As String = uriQuery.Split("&")
                     For Each s As String In strArrayValue
-                        st = s
-                        If st.StartsWith("p_ID") Then
-                            If st.Contains("p_ID") Then
+                        If s.StartsWith("p_ID") Then
+                            If s.Contains("p_ID") Then
                                 ' 5 is the length of "p_ID=", so "p_ID=9" gives 9.
-                                contextId = CInt(st.Substring(5))
+                                contextId = CInt(s.Substring(5))
                             End If
                             Exit For
-                        ElseIf st.StartsWith("ID=") Then
-                            If st.Contains("ID=") Then
-                                contextId = CInt(st.Substring(3))
+                        ElseIf s.StartsWith("ID=") Then
+                            If s.Contains("ID=") Then
+                                contextId = CInt(s.Substring(3))
                             End If
                             Exit For
                         End If
@@ -434,8 +430,8 @@ ErrorHandler:
         Dim uniqueItemListUrl As String
 
         Try
-            If _groupCache.ContainsKey(contextID) Then
-                itemName = CStr(_groupCache(contextID))
+            If _itemNameById.ContainsKey(contextID) Then
+                itemName = CStr(_itemNameById(contextID))
                 Return itemName
             End If
             item = Nothing
@@ -479,7 +475,7 @@ ErrorHandler:
                     ElseIf item.FileSystemObjectType = SPFileSystemObjectType.Folder Then
                         itemName = SPEncode.HtmlEncode(item.Name)
                     End If
-                    _groupCache.Add(contextID, itemName)
+                    _itemNameById.Add(contextID, itemName)
                 End If
 
             Catch ex As Exception
@@ -513,8 +509,8 @@ ErrorHandler:
         Try
 
             If itemUrl <> "" Then
-                If _listCache.ContainsKey(itemUrl) Then
-                    itemName = CStr(_listCache(itemUrl))
+                If _itemNameByUrl.ContainsKey(itemUrl) Then
+                    itemName = CStr(_itemNameByUrl(itemUrl))
                 Else
                     sPSite = New SPSite(_currentWeb.Url)
                     If Not sPSite Is Nothing Then
@@ -532,7 +528,7 @@ ErrorHandler:
 
                             End If
 
-                            _listCache.Add(itemUrl, itemName)
+                            _itemNameByUrl.Add(itemUrl, itemName)
                             sPItem = Nothing
                         End If
                         sPWeb = Nothing
@@ -565,8 +561,8 @@ ErrorHandler:
         Dim item As SPListItem
 
         Try
-            If _siteCache.ContainsKey(contextID) Then
-                itemURL = CStr(_siteCache(contextID))
+            If _itemUrlCache.ContainsKey(contextID) Then
+                itemURL = CStr(_itemUrlCache(contextID))
                 Return itemURL
             End If
             item = Nothing
@@ -577,7 +573,7 @@ ErrorHandler:
                 If Not item Is Nothing Then
                     ' Stored URLs are HTML-encoded, for example "&" becomes "&amp;".
                     itemURL = SPEncode.HtmlEncode(item.Url)
-                    _siteCache.Add(contextID, itemURL)
+                    _itemUrlCache.Add(contextID, itemURL)
                 End If
 
             Catch ex As Exception
@@ -612,8 +608,8 @@ ErrorHandler:
         Try
 
             If itemUrl <> "" Then
-                If _siteCache.ContainsKey(itemUrl) Then
-                    resultUrl = CStr(_siteCache(itemUrl))
+                If _itemUrlCache.ContainsKey(itemUrl) Then
+                    resultUrl = CStr(_itemUrlCache(itemUrl))
                 Else
                     sPSite = New SPSite(_currentWeb.Url)
                     If Not sPSite Is Nothing Then
@@ -625,7 +621,7 @@ ErrorHandler:
                             End If
 
 
-                            _siteCache.Add(itemUrl, resultUrl)
+                            _itemUrlCache.Add(itemUrl, resultUrl)
 
                         End If
                     End If

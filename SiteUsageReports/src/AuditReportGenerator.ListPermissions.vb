@@ -13,7 +13,7 @@ Partial Public Class AuditReportGenerator
         Dim strrole As String = ""
         Dim bindcollentry As SPRoleDefinition
         Dim bindcoll As SPRoleDefinitionBindingCollection
-        Dim objSPGroupXY As SPGroup
+        Dim objSPGroup As SPGroup
         Dim rowGroupUsers As DataRow
         Dim oDesGroupsColleusers As SPUserCollection
         Dim oDesGroupsuserInfo As SPUser
@@ -37,7 +37,7 @@ Partial Public Class AuditReportGenerator
         webTitle = oWeb.Title
         ' An enum value gives its member name, for example 101 gives "DocumentLibrary". A template
         ' number with no enum member gives the number as text.
-        webBaseTemplate = (CType(oList.BaseTemplate, Microsoft.SharePoint.SPListTemplateType)).ToString()
+        webBaseTemplate = oList.BaseTemplate.ToString()
         listTitle = oList.Title
 
         '-- get role assignments for this list
@@ -48,17 +48,17 @@ Partial Public Class AuditReportGenerator
             bindcoll = roleAssignmentEntry.RoleDefinitionBindings
             For Each bindcollentry In bindcoll
                 ' A failed group lookup raises an error and the handler resumes at the next line,
-                ' so objSPGroupXY keeps its previous value. It is Nothing here only because it
+                ' so objSPGroup keeps its previous value. It is Nothing here only because it
                 ' starts that way and is reset after each group. This is how members that are not
                 ' site groups reach the user branch below.
-                objSPGroupXY = oList.ParentWeb.Groups(roleAssignmentEntry.Member.Name)
+                objSPGroup = oList.ParentWeb.Groups(roleAssignmentEntry.Member.Name)
 
                 ' Progress is reported at most once per permission level of an assignment, not
                 ' once per member.
                 bResult = False
                 '-- Updating sharePoint group data into DB
-                If Not objSPGroupXY Is Nothing Then
-                    oDesGroupsColleusers = objSPGroupXY.Users
+                If Not objSPGroup Is Nothing Then
+                    oDesGroupsColleusers = objSPGroup.Users
 
                     For Each oDesGroupsuserInfo In oDesGroupsColleusers
                         If Not (oDesGroupsuserInfo Is Nothing) Then
@@ -68,8 +68,8 @@ Partial Public Class AuditReportGenerator
                             rowGroupUsers.Item("Base Template") = webBaseTemplate
                             rowGroupUsers.Item("List Name") = listTitle
                             rowGroupUsers.Item("Groups/Users") = roleAssignmentEntry.Member.Name
-                            rowGroupUsers.Item("Group Owner") = objSPGroupXY.Owner()
-                            rowGroupUsers.Item("Description") = objSPGroupXY.Description()
+                            rowGroupUsers.Item("Group Owner") = objSPGroup.Owner()
+                            rowGroupUsers.Item("Description") = objSPGroup.Description()
                             rowGroupUsers.Item("Group Members") = oDesGroupsuserInfo
                             rowGroupUsers.Item("Account Type") = "SharePoint group"
 
@@ -102,7 +102,7 @@ Partial Public Class AuditReportGenerator
                         End If
                     Next
                     oDesGroupsColleusers = Nothing
-                    objSPGroupXY = Nothing
+                    objSPGroup = Nothing
                 Else
                     rowGroupUsers = _reportTable.NewRow()
                     rowGroupUsers.Item("Web URL") = webURL
@@ -128,7 +128,7 @@ Partial Public Class AuditReportGenerator
                         For Each objUser In ouser
                             ' Names are compared case-insensitively, and the first match wins.
                             ' "System Account" still gets a row, but with blank detail columns.
-                            If objUser.Name.ToString.ToLower = roleAssignmentEntry.Member.Name.ToString.ToLower Then
+                            If objUser.Name.ToLower = roleAssignmentEntry.Member.Name.ToLower Then
 
                                 If roleAssignmentEntry.Member.Name.ToString <> "System Account" Then
                                     LoadUserDetails(objUser, strUserName, strFullName, strDesignation, strWorkEmail, isLastEncounteredRoleAssignmentOwner, "")
@@ -201,7 +201,7 @@ ErrorHandl:
         Dim rowGroupUsers As DataRow = _reportTable.NewRow()
         rowGroupUsers.Item("Web URL") = oWeb.Url
         rowGroupUsers.Item("Web Title") = oWeb.Title
-        rowGroupUsers.Item("Base Template") = (CType(oList.BaseTemplate, Microsoft.SharePoint.SPListTemplateType)).ToString()
+        rowGroupUsers.Item("Base Template") = oList.BaseTemplate.ToString()
         rowGroupUsers.Item("List Name") = oList.Title
         If isUser Then
             rowGroupUsers.Item("Groups/Users") = memberName
@@ -339,7 +339,7 @@ ErrorHandler:
             rowGroupUsers = _reportTable.NewRow()
             rowGroupUsers.Item("Web URL") = oWeb.Url
             rowGroupUsers.Item("Web Title") = oWeb.Title
-            rowGroupUsers.Item("Base Template") = (CType(oList.BaseTemplate, Microsoft.SharePoint.SPListTemplateType)).ToString()
+            rowGroupUsers.Item("Base Template") = oList.BaseTemplate.ToString()
             rowGroupUsers.Item("List Name") = oList.Title
 
             rowGroupUsers.Item("Workflow Template") = objSPWorkflowAssociation.BaseTemplate.Name.ToString()
@@ -417,7 +417,7 @@ ErrorHandler:
 
         Dim webUrl As String = oWeb.Url
         Dim webTitle As String = oWeb.Title
-        Dim webBaseTemplate As String = (CType(oList.BaseTemplate, Microsoft.SharePoint.SPListTemplateType)).ToString()
+        Dim webBaseTemplate As String = oList.BaseTemplate.ToString()
         Dim listTitle As String = oList.Title
         Dim bIsLibrary As Boolean = False
 
@@ -527,7 +527,7 @@ ErrorHandler:
 
         Dim webUrl As String = oWeb.Url
         Dim webTitle As String = oWeb.Title
-        Dim webBaseTemplate As String = (CType(oList.BaseTemplate, Microsoft.SharePoint.SPListTemplateType)).ToString()
+        Dim webBaseTemplate As String = oList.BaseTemplate.ToString()
         Dim listTitle As String = oList.Title
 
         Dim itemCollection As SPListItemCollection = oList.Items

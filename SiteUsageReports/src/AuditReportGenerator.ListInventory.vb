@@ -46,7 +46,7 @@ Partial Public Class AuditReportGenerator
                             cntIn = 0
                         End If
                     Catch ex As Exception
-                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "getListItemFileTypes()", "Enumerate Types", ex.Message.ToString() + vbTab + strDefaultViewUrl)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "getListItemFileTypes()", "Enumerate Types", ex.Message + vbTab + strDefaultViewUrl)
                     End Try
                 Next
             End If
@@ -58,7 +58,7 @@ Partial Public Class AuditReportGenerator
             End If
             Return fileTypes
         Catch ex As Exception
-            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "getListItemFileTypes()", ex.Message.ToString() + vbTab + strDefaultViewUrl)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "getListItemFileTypes()", ex.Message + vbTab + strDefaultViewUrl)
         End Try
     End Function
 
@@ -137,21 +137,21 @@ Partial Public Class AuditReportGenerator
 
             ' Inverts the member-to-levels map into one row per level and member; for example
             ' A{Read, Contribute} and B{Read} give Read/A, Read/B and Contribute/A.
-            For Each lstPX As String In usercollList
+            For Each permissionLevel As String In usercollList
                 groupuserList.Clear()
                 Try
-                    For Each lstPY As KeyValuePair(Of String, List(Of String)) In usersortedlist
-                        If lstPY.Value.Contains(lstPX) Then
-                            groupuserList.Add(lstPY.Key)
+                    For Each memberLevels As KeyValuePair(Of String, List(Of String)) In usersortedlist
+                        If memberLevels.Value.Contains(permissionLevel) Then
+                            groupuserList.Add(memberLevels.Key)
                         End If
                     Next
                 Catch ex As Exception
-                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()", ex.Message.ToString(), strListTitle)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()", ex.Message, strListTitle)
                 End Try
 
                 Dim cntInner As Integer = 0
                 Dim cntInnerCheck As Boolean = False
-                For Each lstUX As String In groupuserList
+                For Each memberName As String In groupuserList
                     Try
                         If (ShouldCancelCollection()) Then
                             Exit Sub
@@ -171,8 +171,8 @@ Partial Public Class AuditReportGenerator
                         Else
                             dr("Permission Type") = "Inherited"
                         End If
-                        dr("Permission Level") = lstPX
-                        dr("Groups/Users") = lstUX
+                        dr("Permission Level") = permissionLevel
+                        dr("Groups/Users") = memberName
                         ' BuildFileTypeSummary returns Nothing after an outer failure; a blank
                         ' value is written instead.
                         If (strListFileType IsNot Nothing) Then
@@ -195,7 +195,7 @@ Partial Public Class AuditReportGenerator
                             cntInnerCheck = True
                         End If
                     Catch ex As Exception
-                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()- Adding to Database", ex.Message.ToString(), strDefaultViewUrl)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()- Adding to Database", ex.Message, strDefaultViewUrl)
                     End Try
                 Next
             Next
@@ -203,7 +203,7 @@ Partial Public Class AuditReportGenerator
             usercollList.Clear()
 
         Catch ex As Exception
-            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()", ex.Message.ToString(), strListTitle)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()", ex.Message, strListTitle)
         End Try
     End Sub
 
@@ -316,16 +316,16 @@ Partial Public Class AuditReportGenerator
                             usersortedlist.Add(roleAssignment.Member.Name, groupuserNamesort)
                         Next
 
-                        For Each lstPX As String In usercollList
+                        For Each permissionLevel As String In usercollList
                             groupuserList.Clear()
-                            For Each lstPY As KeyValuePair(Of String, List(Of String)) In usersortedlist
-                                If lstPY.Value.Contains(lstPX) Then
-                                    groupuserList.Add(lstPY.Key)
+                            For Each memberLevels As KeyValuePair(Of String, List(Of String)) In usersortedlist
+                                If memberLevels.Value.Contains(permissionLevel) Then
+                                    groupuserList.Add(memberLevels.Key)
                                 End If
                             Next
 
                             Dim cntInnerCheck As Boolean = False
-                            For Each lstUX As String In groupuserList
+                            For Each memberName As String In groupuserList
                                 Try
                                     If (ShouldCancelCollection()) Then
                                         Exit Sub
@@ -349,8 +349,8 @@ Partial Public Class AuditReportGenerator
                                         drListItemInfo("Permission Type") = "Inherited"
                                     End If
 
-                                    drListItemInfo("Permission Level") = lstPX
-                                    drListItemInfo("Groups/Users") = lstUX
+                                    drListItemInfo("Permission Level") = permissionLevel
+                                    drListItemInfo("Groups/Users") = memberName
                                     drListItemInfo("File Directory") = strFolderPath
                                     drListItemInfo("File Type") = fileType
                                     drListItemInfo("Version") = spListItem("_UIVersionString").ToString()

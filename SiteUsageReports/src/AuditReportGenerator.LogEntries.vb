@@ -40,10 +40,10 @@ Partial Public Class AuditReportGenerator
                     ' Lists whose base template is 111, 113 or 114 are left out of the "All"
                     ' count.
                     If Not (oSPList.BaseTemplate = 111) And Not (oSPList.BaseTemplate = 114) And Not (oSPList.BaseTemplate = 113) Then
-                        ' _itemCount2 is a field, not a local. Counts add onto whatever it
+                        ' _matchingListCount is a field, not a local. Counts add onto whatever it
                         ' already held, and recursive calls for sub-webs add into the same
                         ' total, so reset it before a fresh count.
-                        _itemCount2 += 1
+                        _matchingListCount += 1
                     End If
                 Next
                 oSPLists = Nothing
@@ -69,7 +69,7 @@ Partial Public Class AuditReportGenerator
                     Exit For
                 End If
                 If oSPList.BaseTemplate = sTemplate Then
-                    _itemCount2 += 1
+                    _matchingListCount += 1
                 End If
             Next
             oSPLists = Nothing
@@ -87,7 +87,7 @@ Partial Public Class AuditReportGenerator
                 oSPWebSubWeb.Dispose()
             Next
         End If
-        CountListsByTemplate = _itemCount2
+        CountListsByTemplate = _matchingListCount
         Exit Function
 
 ErrorHandler:
@@ -273,7 +273,7 @@ ErrorHandler:
             Return
         End If
 
-        If (System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True))).ToString.StartsWith(_currentList.RootFolder.ServerRelativeUrl)) Then
+        If (System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True))).StartsWith(_currentList.RootFolder.ServerRelativeUrl)) Then
 
             Dim oRow As DataRow
             Dim sAction As String
@@ -794,31 +794,28 @@ ErrorHandler:
 #Region " Filtering Repeating Header Values "
 
     ''' <summary>
-    ''' Sorts sHeaderVariables in place, since sAllHeaders is the same array, then keeps one
-    ''' copy of each value. Example: {"B","A","B"} gives {"A","B"}. Empty input leaves
-    ''' sHeadersOut unchanged.
+    ''' Sorts sHeaderVariables in place, then keeps one copy of each value. Example:
+    ''' {"B","A","B"} gives {"A","B"}. Empty input leaves sHeadersOut unchanged.
     ''' </summary>
     Private Sub CollectUniqueHeaders(sHeaderVariables() As String, ByRef sHeadersOut() As String)
 
         Dim iIndex As Integer = 0
-        Dim bIsFound As Integer
-        Dim sAllHeaders() As String
+        Dim iHeader As Integer
 
         Try
 
-            sAllHeaders = sHeaderVariables
-            Array.Sort(sAllHeaders)
+            Array.Sort(sHeaderVariables)
 
-            For bIsFound = 0 To sAllHeaders.Length - 1
+            For iHeader = 0 To sHeaderVariables.Length - 1
 
-                If bIsFound = 0 Then
+                If iHeader = 0 Then
                     Array.Resize(Of String)(sHeadersOut, iIndex + 1)
-                    sHeadersOut(0) = sAllHeaders(0)
+                    sHeadersOut(0) = sHeaderVariables(0)
                     iIndex += 1
                 Else
-                    If Not sAllHeaders(bIsFound - 1) = sAllHeaders(bIsFound) Then
+                    If Not sHeaderVariables(iHeader - 1) = sHeaderVariables(iHeader) Then
                         Array.Resize(Of String)(sHeadersOut, iIndex + 1)
-                        sHeadersOut(iIndex) = sAllHeaders(bIsFound)
+                        sHeadersOut(iIndex) = sHeaderVariables(iHeader)
                         iIndex += 1
                     End If
 
