@@ -19,7 +19,7 @@ Partial Public Class SiteUsageReporter
         Try
             If Common.IISLogBasedUsageReport Then
                 If _reportScope = 1 Then
-                    ''#1605 Based on the scope we are looping through webs
+                    'Based on the scope we are looping through webs
                     Try
                         Using connection = Pelvera.PELMEDOR.Data.OpenConnection(Common.AppDatabaseName, False, "", "")
                             Dim SQLCheckTotalHitsTableForRecord As String = "select count(*) from UsagePageHitsTable" & Common.TaskTableName & ""
@@ -58,7 +58,6 @@ Partial Public Class SiteUsageReporter
                     Catch ex1 As Exception
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WritePageHitsInfoIntoDB", "Scope 1", ex1.Message)
                     End Try
-                    ''#1605
                 Else
                     If _reportScope = 2 Then
                         Try
@@ -140,9 +139,7 @@ Partial Public Class SiteUsageReporter
         Dim weburl As String = String.Empty
         Try
             weburl = objSPWeb.Url
-            ''#115
             objSPWebCollection = objSPWeb.GetSubwebsForCurrentUser()
-            ''#115
             For Each objTempSPWeb In objSPWebCollection
                 Try
                     'Need to Enumerate Subwebs

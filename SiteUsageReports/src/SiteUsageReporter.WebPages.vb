@@ -512,7 +512,6 @@ Partial Public Class SiteUsageReporter
         BuildWebIdFilter = ""
         On Error GoTo ExceptionGen
 
-        'U.T.:#19848 
         If Not site Is Nothing Then
             BuildWebIdFilter = " WebID='" & site.ID.ToString & "'"
             BuildWebIdFilter = Trim(BuildWebIdFilter)
