@@ -1985,10 +1985,10 @@ ErrorHandler:
                             rollOverText = ""
                             rollOverText = firstRow.Item("Last Accessed Date")
                             If rollOverText <> String.Empty Then
-                                If rollOverText.ToString.Contains("-") Then
-                                    rollOverParts = rollOverText.ToString.Split("-")
-                                ElseIf rollOverText.ToString.Contains("/") Then
-                                    rollOverParts = rollOverText.ToString.Split("/")
+                                If rollOverText.Contains("-") Then
+                                    rollOverParts = rollOverText.Split("-")
+                                ElseIf rollOverText.Contains("/") Then
+                                    rollOverParts = rollOverText.Split("/")
                                 End If
                                 ' Date text is read as month, day, year in that order, split
                                 ' on "-" or "/". Text with neither separator leaves the parts
@@ -2012,10 +2012,10 @@ ErrorHandler:
 
                                     oldDateText = oldRow.Item("Last Accessed Date")
                                     If oldDateText <> String.Empty Then
-                                        If oldDateText.ToString.Contains("-") Then
-                                            oldParts = oldDateText.ToString.Split("-")
-                                        ElseIf oldDateText.ToString.Contains("/") Then
-                                            oldParts = oldDateText.ToString.Split("/")
+                                        If oldDateText.Contains("-") Then
+                                            oldParts = oldDateText.Split("-")
+                                        ElseIf oldDateText.Contains("/") Then
+                                            oldParts = oldDateText.Split("/")
                                         End If
                                         oldDay = oldParts(1) : oldMonth = oldParts(0) : oldYear = oldParts(2)
                                         oldDate = New DateTime(oldYear, oldMonth, oldDay)
@@ -2065,10 +2065,10 @@ ErrorHandler:
 
                                                 currentDateText = currentRow.Item("Last Accessed Date")
                                                 If currentDateText <> String.Empty Then
-                                                    If currentDateText.ToString.Contains("-") Then
-                                                        currentParts = currentDateText.ToString.Split("-")
-                                                    ElseIf currentDateText.ToString.Contains("/") Then
-                                                        currentParts = currentDateText.ToString.Split("/")
+                                                    If currentDateText.Contains("-") Then
+                                                        currentParts = currentDateText.Split("-")
+                                                    ElseIf currentDateText.Contains("/") Then
+                                                        currentParts = currentDateText.Split("/")
                                                     End If
                                                     currentDay = currentParts(1) : currentMonth = currentParts(0) : currentYear = currentParts(2)
                                                     currentDate = New DateTime(currentYear, currentMonth, currentDay)
@@ -2129,10 +2129,10 @@ ErrorHandler:
 
                                 dailyDateText = dailyRow.Item("Last Accessed Date")
                                 If dailyDateText <> String.Empty Then
-                                    If dailyDateText.ToString.Contains("-") Then
-                                        dailyParts = dailyDateText.ToString.Split("-")
-                                    ElseIf dailyDateText.ToString.Contains("/") Then
-                                        dailyParts = dailyDateText.ToString.Split("/")
+                                    If dailyDateText.Contains("-") Then
+                                        dailyParts = dailyDateText.Split("-")
+                                    ElseIf dailyDateText.Contains("/") Then
+                                        dailyParts = dailyDateText.Split("/")
                                     End If
                                     dailyDay = dailyParts(1) : dailyMonth = dailyParts(0) : dailyYear = dailyParts(2)
                                     dailyDate = New DateTime(dailyYear, dailyMonth, dailyDay)
@@ -2999,10 +2999,10 @@ ExitProcessing:
                 firstDateText = firstDate
 
                 If firstDateText <> String.Empty Then
-                    If firstDateText.ToString.Contains("-") Then
-                        firstDateParts = firstDateText.ToString.Split("-")
-                    ElseIf firstDateText.ToString.Contains("/") Then
-                        firstDateParts = firstDateText.ToString.Split("/")
+                    If firstDateText.Contains("-") Then
+                        firstDateParts = firstDateText.Split("-")
+                    ElseIf firstDateText.Contains("/") Then
+                        firstDateParts = firstDateText.Split("/")
                     End If
                     firstDay = firstDateParts(1) : firstMonth = firstDateParts(0) : firstYear = firstDateParts(2)
                     firstDateValue = New DateTime(firstYear, firstMonth, firstDay)
@@ -3016,10 +3016,10 @@ ExitProcessing:
 
                 lastDateText = lastDate
                 If lastDateText <> String.Empty Then
-                    If lastDateText.ToString.Contains("-") Then
-                        lastDateParts = lastDateText.ToString.Split("-")
-                    ElseIf lastDateText.ToString.Contains("/") Then
-                        lastDateParts = lastDateText.ToString.Split("/")
+                    If lastDateText.Contains("-") Then
+                        lastDateParts = lastDateText.Split("-")
+                    ElseIf lastDateText.Contains("/") Then
+                        lastDateParts = lastDateText.Split("/")
                     End If
                     lastDay = lastDateParts(1) : lastMonth = lastDateParts(0) : lastYear = lastDateParts(2)
                     lastDateValue = New DateTime(lastYear, lastMonth, lastDay)
@@ -3040,10 +3040,10 @@ ExitProcessing:
                         rollOverText = monthNumber & "/" & rollOverDate.Day & "/" & yearNumber
 
                         If rollOverText <> String.Empty Then
-                            If rollOverText.ToString.Contains("-") Then
-                                rollOverParts = rollOverText.ToString.Split("-")
-                            ElseIf rollOverText.ToString.Contains("/") Then
-                                rollOverParts = rollOverText.ToString.Split("/")
+                            If rollOverText.Contains("-") Then
+                                rollOverParts = rollOverText.Split("-")
+                            ElseIf rollOverText.Contains("/") Then
+                                rollOverParts = rollOverText.Split("/")
                             End If
                             rollOverDay = rollOverParts(1) : rollOverMonth = rollOverParts(0) : rollOverYear = rollOverParts(2)
                             rollOverValue = New DateTime(rollOverYear, rollOverMonth, rollOverDay)

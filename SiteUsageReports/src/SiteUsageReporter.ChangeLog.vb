@@ -99,7 +99,7 @@ Partial Public Class SiteUsageReporter
                     Else
                         _progressPercent = 0
                     End If
-                    UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(web.Title.ToString() <> "", web.Title, web.Url) & "'", _progressPercent)
+                    UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(web.Title <> "", web.Title, web.Url) & "'", _progressPercent)
                 End If
 
                 If usageRow IsNot Nothing Then

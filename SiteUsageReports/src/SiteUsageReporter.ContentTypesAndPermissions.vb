@@ -65,7 +65,7 @@ Partial Public Class SiteUsageReporter
                             If IsProgressBarUpdated = False Then
                                 ' The flag is reset for each content type, so progress is
                                 ' reported once per content type, not once per field.
-                                Me.UpdateProgressStatus2("Retrieving " + Me._reportName + " information for '" & IIf(ChkWeb.Title.ToString() <> "", ChkWeb.Title, ChkWeb.Url) & "'" & vbCrLf & "Content Type: " & WebContentType.Name, 0)
+                                Me.UpdateProgressStatus2("Retrieving " + Me._reportName + " information for '" & IIf(ChkWeb.Title <> "", ChkWeb.Title, ChkWeb.Url) & "'" & vbCrLf & "Content Type: " & WebContentType.Name, 0)
                                 IsProgressBarUpdated = True
                             End If
 
@@ -124,7 +124,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                         dtr("Web Title") = ChkWeb.Title
                         dtr("Column Name") = WebField.Title
                         dtr("Type Internal Name") = WebField.Type.ToString()
-                        dtr("Type Display Name") = WebField.TypeDisplayName.ToString()
+                        dtr("Type Display Name") = WebField.TypeDisplayName
                         dtr("Group") = WebField.Group.ToString()
                         dtr("Description") = WebField.Description
                         dtr("Required") = WebField.Required.ToString()
@@ -216,7 +216,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                     _reportTable.Rows.Clear()
 
                     If IsProgressBarUpdated = False Then
-                        Me.UpdateProgressStatus2("Retrieving " + Me._reportName + " information of " + RoleDefinitions.Name + " for '" & IIf(ChkWeb.Title.ToString() <> "", ChkWeb.Title, ChkWeb.Url) & "'", 0)
+                        Me.UpdateProgressStatus2("Retrieving " + Me._reportName + " information of " + RoleDefinitions.Name + " for '" & IIf(ChkWeb.Title <> "", ChkWeb.Title, ChkWeb.Url) & "'", 0)
                         IsProgressBarUpdated = True
                     End If
                 Next
@@ -284,11 +284,11 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                                             ' comparing the member's string form with the group
                                             ' name exactly. User logins below are compared
                                             ' case-insensitively.
-                                            If ChkWebGroup.Name.ToString() = ChkWebroleAsmt.Member.ToString() Then
+                                            If ChkWebGroup.Name = ChkWebroleAsmt.Member.ToString() Then
                                                 Dim ChkWebGroupRoleColl As SPRoleDefinitionBindingCollection = ChkWebroleAsmt.RoleDefinitionBindings
                                                 For Each ChkWebGroupRoledef As SPRoleDefinition In ChkWebGroupRoleColl
                                                     PermissionLevels = ""
-                                                    PermissionLevels = ChkWebGroupRoledef.Name.ToString()
+                                                    PermissionLevels = ChkWebGroupRoledef.Name
 
                                                     Me.AddSitePermissionsToDatatable2(ChkWeb, TempGroupMember.LoginName, AccountType, PermissionLevels, ChkWebGroup, IsSubWebPermissionsExceedlimit, False, "")
                                                 Next
@@ -303,11 +303,11 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                                         If NeedToCancelReportDataCollection2() Then
                                             Exit Sub
                                         End If
-                                        If ChkWebGroup.Name.ToString() = ChkWebroleAsmt.Member.ToString() Then
+                                        If ChkWebGroup.Name = ChkWebroleAsmt.Member.ToString() Then
                                             Dim ChkWebGroupRoleColl As SPRoleDefinitionBindingCollection = ChkWebroleAsmt.RoleDefinitionBindings
                                             For Each ChkWebGroupRoledef As SPRoleDefinition In ChkWebGroupRoleColl
                                                 PermissionLevels = ""
-                                                PermissionLevels = ChkWebGroupRoledef.Name.ToString()
+                                                PermissionLevels = ChkWebGroupRoledef.Name
 
                                                 Me.AddSitePermissionsToDatatable2(ChkWeb, "", AccountType, PermissionLevels, ChkWebGroup, IsSubWebPermissionsExceedlimit, False, "")
                                             Next
@@ -350,7 +350,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                                             Exit Sub
                                         End If
 
-                                        If LCase(TempChkWebuser.LoginName.ToString()) = LCase(ChkWebroleAsmt.Member.ToString()) Then
+                                        If LCase(TempChkWebuser.LoginName) = LCase(ChkWebroleAsmt.Member.ToString()) Then
                                             Dim ChkWebGroupRoleColl As SPRoleDefinitionBindingCollection = ChkWebroleAsmt.RoleDefinitionBindings
                                             For Each ChkWebGroupRoledef As SPRoleDefinition In ChkWebGroupRoleColl
                                                 PermissionLevels = ""
@@ -371,7 +371,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                                             If NeedToCancelReportDataCollection2() Then
                                                 Exit Sub
                                             End If
-                                            If LCase(TempChkWebuser.LoginName.ToString()) = LCase(ChkWebroleAsmt.Member.ToString()) Then
+                                            If LCase(TempChkWebuser.LoginName) = LCase(ChkWebroleAsmt.Member.ToString()) Then
                                                 Dim ChkWebGroupRoleColl As SPRoleDefinitionBindingCollection = ChkWebroleAsmt.RoleDefinitionBindings
                                                 For Each ChkWebGroupRoledef As SPRoleDefinition In ChkWebGroupRoleColl
                                                     PermissionLevels = ""
@@ -416,7 +416,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                                 _reportTable.Rows.Clear()
 
                                 If IsProgressBarUpdated = False Then
-                                    UpdateProgressStatus2("Retrieving " + _reportName & " information for '" & IIf(ChkWeb.Title.ToString() <> "", ChkWeb.Title, ChkWeb.Url) & "'", 0)
+                                    UpdateProgressStatus2("Retrieving " + _reportName & " information for '" & IIf(ChkWeb.Title <> "", ChkWeb.Title, ChkWeb.Url) & "'", 0)
                                     IsProgressBarUpdated = True
                                 End If
                             Catch ex As Exception
@@ -574,7 +574,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                     _reportAdapter.Update(_reportTable)
                     _reportTable.Rows.Clear()
                     If IsProgressBarUpdated = False Then
-                        UpdateProgressStatus2("Retrieving " + _reportName & " information for '" & IIf(_web.Title.ToString() <> "", _web.Title, _web.Url) & "'", 0)
+                        UpdateProgressStatus2("Retrieving " + _reportName & " information for '" & IIf(_web.Title <> "", _web.Title, _web.Url) & "'", 0)
                         IsProgressBarUpdated = True
                     End If
                 Catch ex As Exception

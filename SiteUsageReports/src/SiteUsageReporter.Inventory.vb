@@ -527,7 +527,7 @@ L0:
                 ' Reset on every call, so the progress message is sent once per web.
                 If Not added Then
                     'Report Message
-                    UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(o.Title.ToString() <> "", o.Title, o.Url) & "'", 0)
+                    UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(o.Title <> "", o.Title, o.Url) & "'", 0)
 
                     added = True
                 End If

@@ -240,7 +240,7 @@ S_End:
                     ' For example, "/sites/a/Shared%20Documents/x.docx" decodes to
                     ' "/sites/a/Shared Documents/x.docx", which starts with the list root
                     ' "/sites/a/Shared Documents". The StartsWith match is case-sensitive.
-                    If ((System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(URIStem, True))).ToString().StartsWith(SPListInstance.RootFolder.ServerRelativeUrl) = True)) Then
+                    If ((System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(URIStem, True))).StartsWith(SPListInstance.RootFolder.ServerRelativeUrl) = True)) Then
                         writeFileName = True
                         Exit For
                     End If

@@ -195,7 +195,7 @@ Partial Public Class SiteUsageReporter
                         record("Web URl") = web.Url
 
                         If Me._reportScope = 3 Then
-                            UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(web.Title.ToString <> "", web.Title, web.Url) & "'", Me._progressCount)
+                            UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(web.Title <> "", web.Title, web.Url) & "'", Me._progressCount)
                         End If
 
                         ' Columns are read by position: 0 URL, 1 TotalHits, 2 RecentDate, 3
@@ -283,7 +283,7 @@ Partial Public Class SiteUsageReporter
                         record("Web Title") = web.Title
                         record("Web URl") = web.Url
                         If Me._reportScope = 3 Then
-                            UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(web.Title.ToString <> "", web.Title, web.Url) & "'", 0)
+                            UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(web.Title <> "", web.Title, web.Url) & "'", 0)
                         End If
 
                         For colIdx As Integer = 0 To Table.Columns.Count - 1
@@ -347,7 +347,7 @@ Partial Public Class SiteUsageReporter
                         End If
                         CheckSitePermission2(webData)
                         Me._progressCount = 0
-                        UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(webData.Title.ToString <> "", webData.Title, webData.Url) & "'", _progressCount)
+                        UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(webData.Title <> "", webData.Title, webData.Url) & "'", _progressCount)
                         WritePageHitsToDatabase(webData)
                         ' Each subsite web is disposed once processed, so only one is open at
                         ' a time.
@@ -411,7 +411,7 @@ Partial Public Class SiteUsageReporter
                     For Each Row In rowCollection
                         Dim record As DataRow = writeTab.NewRow
                         If Me._reportScope = 3 Then
-                            UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(web.Title.ToString <> "", web.Title, web.Url) & "'", 0)
+                            UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(web.Title <> "", web.Title, web.Url) & "'", 0)
                         End If
 
                         record("Web URL") = web.Url
@@ -465,7 +465,7 @@ Partial Public Class SiteUsageReporter
                             Exit Sub
                         End If
                         CheckSitePermission2(iisWeb)
-                        UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(iisWeb.Title.ToString <> "", iisWeb.Title, iisWeb.Url) & "'", 0)
+                        UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(iisWeb.Title <> "", iisWeb.Title, iisWeb.Url) & "'", 0)
                         ' Each subsite goes through WriteSiteHitsSummaryInfoIntoDB2 and is
                         ' disposed right after.
                         WriteSiteHitsSummaryInfoIntoDB2(iisWeb)
@@ -630,7 +630,7 @@ Partial Public Class SiteUsageReporter
                         End If
                         destinationAdapter.Update(writeTab)
                         If diffName = False Then
-                            UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(iisWeb.Title.ToString <> "", iisWeb.Title, iisWeb.Url) & "'", 0)
+                            UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(iisWeb.Title <> "", iisWeb.Title, iisWeb.Url) & "'", 0)
                             diffName = True
                         End If
                     Next

@@ -317,7 +317,7 @@ Partial Public Class SiteUsageReporter
                                         If beforeDeployment = False Then
                                             ' Falls back to the URL when the title is empty; IIf
                                             ' evaluates both branches.
-                                            UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(Not strWebTitle.ToString = "", strWebTitle, strWebUrl) & "'", 0)
+                                            UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(Not strWebTitle = "", strWebTitle, strWebUrl) & "'", 0)
                                             beforeDeployment = True
                                         End If
                                     Catch ex As Exception
@@ -341,7 +341,7 @@ Partial Public Class SiteUsageReporter
                                     _reportAdapter.Update(_reportTable)
                                     _reportTable.Rows.Clear()
                                     If beforeDeployment = False Then
-                                        UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(Not strWebTitle.ToString = "", strWebTitle, strWebUrl) & "'", 0)
+                                        UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(Not strWebTitle = "", strWebTitle, strWebUrl) & "'", 0)
                                         beforeDeployment = True
                                     End If
 

@@ -188,7 +188,7 @@ Partial Public Class SiteUsageReporter
                             ' entry's time, and finally to the raw role id.
                             For Each RoleDef As SPRoleDefinition In curWeb.RoleDefinitions
                                 If (RoleDef.Id.ToString = Audit_XMLdoc.ChildNodes.Item(0).Item("roleid").InnerText) Then
-                                    CheckUpdatedPermission = RoleDef.Name.ToString
+                                    CheckUpdatedPermission = RoleDef.Name
                                     Temp_Row_Schema("Changes in Permission") = CheckUpdatedPermission
                                     CheckPermissionType = CheckUpdatedPermission
                                     Exit For

@@ -49,11 +49,11 @@ Partial Public Class SiteUsageReporter
                             ' Groups are matched by exact, case-sensitive comparison of the
                             ' group name with the role assignment member text. User matches
                             ' below compare lowercased login names instead.
-                            If (curSPGroup.Name.ToString() = curRoleAssignment.Member.ToString()) Then
+                            If (curSPGroup.Name = curRoleAssignment.Member.ToString()) Then
                                 Dim roleDefBindings As SPRoleDefinitionBindingCollection = curRoleAssignment.RoleDefinitionBindings
                                 For Each curRoleDefBinding As SPRoleDefinition In roleDefBindings
                                     sPermissionLevel = ""
-                                    sPermissionLevel = curRoleDefBinding.Name.ToString()
+                                    sPermissionLevel = curRoleDefBinding.Name
                                     AddInvitedUserRow(currentSPWeb, "", sAcctItemType, sPermissionLevel, curSPGroup, MaxTimeExceeded, "", False)
                                 Next
                             End If
@@ -81,7 +81,7 @@ Partial Public Class SiteUsageReporter
                             Dim curRoleAssignments As SPRoleAssignmentCollection = currentSPWeb.RoleAssignments
                             For Each curRoleAssignment As SPRoleAssignment In curRoleAssignments
                                 If NeedToCancelReportDataCollection2() Then Return
-                                If (LCase(curSPUser.LoginName.ToString()) = LCase(curRoleAssignment.Member.ToString())) Then
+                                If (LCase(curSPUser.LoginName) = LCase(curRoleAssignment.Member.ToString())) Then
                                     Dim roleDefBindings As SPRoleDefinitionBindingCollection = curRoleAssignment.RoleDefinitionBindings
                                     For Each curRoleDefBinding As SPRoleDefinition In roleDefBindings
                                         sPermissionLevel = ""
@@ -99,7 +99,7 @@ Partial Public Class SiteUsageReporter
                                 Dim curRoleAssignments As SPRoleAssignmentCollection = currentSPWeb.RoleAssignments
                                 For Each curRoleAssignment As SPRoleAssignment In curRoleAssignments
                                     If NeedToCancelReportDataCollection2() Then Return
-                                    If (LCase(curSPUser.LoginName.ToString()) = LCase(curRoleAssignment.Member.ToString())) Then
+                                    If (LCase(curSPUser.LoginName) = LCase(curRoleAssignment.Member.ToString())) Then
                                         Dim roleDefBindings As SPRoleDefinitionBindingCollection = curRoleAssignment.RoleDefinitionBindings
                                         For Each curRoleDefBinding As SPRoleDefinition In roleDefBindings
                                             sPermissionLevel = ""
@@ -258,7 +258,7 @@ ErrorHandler:
                         If Not bWebStatusInfo Then
                             ' An empty web title falls back to the URL, so the status line
                             ' never shows empty quotes.
-                            UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(SPWeb.Title.ToString() <> "", SPWeb.Title, SPWeb.Url) & "'", 0)
+                            UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(SPWeb.Title <> "", SPWeb.Title, SPWeb.Url) & "'", 0)
                             bWebStatusInfo = True
                         End If
                     Catch exSql As Exception
@@ -335,12 +335,12 @@ ErrorHandler:
                     'For each Role assignment in Roleassingment collection
                     For Each curRoleAssignment As SPRoleAssignment In curRoleAssigments
                         'If the role assignment is equal with group name
-                        If (curSPGroup.Name.ToString() = curRoleAssignment.Member.ToString()) Then
+                        If (curSPGroup.Name = curRoleAssignment.Member.ToString()) Then
                             'Define a SPRolebinding collection to take all rolebindings for the role assignement
                             Dim curRoleBindings As SPRoleDefinitionBindingCollection = curRoleAssignment.RoleDefinitionBindings
                             'For each rolebinding in rolebinding collection
                             For Each curRoleDefBinding In curRoleBindings
-                                sPermissionLevelCollection &= curRoleDefBinding.Name.ToString() & ", "
+                                sPermissionLevelCollection &= curRoleDefBinding.Name & ", "
                             Next
                             'Setting the RoleBinding object value to nothing
                             curRoleBindings = Nothing
@@ -375,7 +375,7 @@ ErrorHandler:
 
                     If Not bWebStatusInfo Then
 
-                        UpdateProgressStatus2("Retrieving " & _reportName & " information of " & curSPGroup.Name & " for '" & IIf(currentSPWeb.Title.ToString() <> "", currentSPWeb.Title, currentSPWeb.Url) & "'", 0)
+                        UpdateProgressStatus2("Retrieving " & _reportName & " information of " & curSPGroup.Name & " for '" & IIf(currentSPWeb.Title <> "", currentSPWeb.Title, currentSPWeb.Url) & "'", 0)
                         bWebStatusInfo = True
                     End If
                 Next
@@ -567,7 +567,7 @@ ErrorHandler:
                     If Not String.IsNullOrEmpty(_marqueeText) Then TaskRunnerEvents.OnTaskRunnerMarquee(False)
                     ' The status shows the web title, or the URL when the title is empty,
                     ' before that web's templates are written.
-                    UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(curSPWeb.Title.ToString() <> "", curSPWeb.Title, curSPWeb.Url) & "'", 0)
+                    UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(curSPWeb.Title <> "", curSPWeb.Title, curSPWeb.Url) & "'", 0)
                     WriteListTemplatesInfo(curSPWeb)
                     ' Webs from AllWebs and site collections from Sites are opened per item,
                     ' so each one is disposed as soon as it has been written.

@@ -450,7 +450,7 @@ L0:
                 ' blnRetMsgWrite is local, so the progress message appears once per web. It
                 ' shows the title, or the URL when the title is empty.
                 If Not blnRetMsgWrite Then
-                    UpdateProgressStatus2("Retrieving " + _reportName + " information for '" & IIf(Not pobjContext.Title.ToString = "", _
+                    UpdateProgressStatus2("Retrieving " + _reportName + " information for '" & IIf(Not pobjContext.Title = "", _
                         pobjContext.Title, pobjContext.Url) & "'", 0)
                     blnRetMsgWrite = True
                 End If
@@ -515,7 +515,7 @@ L0:
                 _reportTable.Rows.Clear()
                 If Not blnRetMsgWrite Then
                     'Code modified to pass in a non empty title instead of url
-                    UpdateProgressStatus2("Retrieving " + _reportName + " information for '" & IIf(Not pobjContext.Title.ToString = "", _
+                    UpdateProgressStatus2("Retrieving " + _reportName + " information for '" & IIf(Not pobjContext.Title = "", _
                         pobjContext.Title, pobjContext.Url) & "'", 0)
                     blnRetMsgWrite = True
                 End If

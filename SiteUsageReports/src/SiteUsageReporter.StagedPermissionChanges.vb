@@ -271,9 +271,9 @@ Partial Public Class SiteUsageReporter
     Catch ex As Exception
       ' Any failure ends processing, is logged and is not rethrown to the caller.
       ErrorLog.ActiveErrorLogWriter.WriteToLog( _
-             CStr("SiteReportCategory"), _
-             CStr("WriteSiteAuditPermissionChangesInfoIntoDB()"), _
-             CStr(ex.Message))
+             "SiteReportCategory", _
+             "WriteSiteAuditPermissionChangesInfoIntoDB()", _
+             ex.Message)
     End Try
   End Sub
 
@@ -300,32 +300,32 @@ Partial Public Class SiteUsageReporter
         Err.Clear()
         spAudit = spWebParam.Audit
         If Err.Number <> 0 Then
-          ErrorLog.ActiveErrorLogWriter.WriteToLog(CStr("SiteReportCategory"), _
-           CStr("GetgroupPermissionsInfo() - Get Audit Info"), _
-           CStr(CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url))
+          ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", _
+           "GetgroupPermissionsInfo() - Get Audit Info", _
+           CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url)
         ElseIf Not spAudit Is Nothing Then
           ' The query covers the whole site collection of the web, and it is limited to group
           ' creation and role-binding updates.
           spAuditQuery = New SPAuditQuery(spWebParam.Site)
           If Err.Number <> 0 Then
-            ErrorLog.ActiveErrorLogWriter.WriteToLog(CStr("SiteReportCategory"), _
-            CStr("GetgroupPermissionsInfo() - Get Audit Query "), _
-            CStr(CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url))
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", _
+            "GetgroupPermissionsInfo() - Get Audit Query ", _
+            CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url)
           ElseIf Not spAuditQuery Is Nothing Then
             spAuditQuery.AddEventRestriction(SPAuditEventType.SecGroupCreate)
             spAuditQuery.AddEventRestriction(SPAuditEventType.SecRoleBindUpdate)
             If Err.Number <> 0 Then
-              ErrorLog.ActiveErrorLogWriter.WriteToLog(CStr("SiteReportCategory"), _
-              CStr("GetgroupPermissionsInfo() - Assign audit Query filter value"), _
-               CStr(CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url))
+              ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", _
+              "GetgroupPermissionsInfo() - Assign audit Query filter value", _
+               CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url)
             Else
               Err.Clear()
               ' Err is cleared first so the check below reflects only this call.
               spAuditEntryCollPermissionChanges = spAudit.GetEntries(spAuditQuery)
               If Err.Number <> 0 Then
-                ErrorLog.ActiveErrorLogWriter.WriteToLog(CStr("SiteReportCategory"), _
-                CStr("GetgroupPermissionsInfo() - Get Audit entries"), _
-                CStr(CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url))
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", _
+                "GetgroupPermissionsInfo() - Get Audit entries", _
+                CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url)
               ElseIf spAuditEntryCollPermissionChanges.Count > 0 Then
                 Dim xdPermissionChangeXMLDoc As New Xml.XmlDocument
                 xdPermissionChangeXMLDoc.XmlResolver = Nothing
@@ -345,9 +345,9 @@ Partial Public Class SiteUsageReporter
                     xdPermissionChangeXMLDoc.LoadXml("<xml>" & spAuditEntryPermissionChange.EventData & "</xml>")
                     ' A parse error is logged, and processing of the entry still continues.
                     If Err.Number <> 0 Then
-                      ErrorLog.ActiveErrorLogWriter.WriteToLog(CStr("SiteReportCategory"), _
-                       CStr("GetgroupPermissionsInfo() - Load XML Document"), _
-                       CStr(CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url))
+                      ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", _
+                       "GetgroupPermissionsInfo() - Load XML Document", _
+                       CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url)
                     End If
                     ' Audit times are UTC and are converted to the site's regional time. The
                     ' converted value, as a string, is both stored and used to match rows by
@@ -393,7 +393,7 @@ Partial Public Class SiteUsageReporter
                         ' history, and failing that the raw ID is kept.
                         For Each spRoleDefinition As SPRoleDefinition In spRoleDefinitions
                           If spRoleDefinition.Id.ToString = xdPermissionChangeXMLDoc.ChildNodes(0)("roleid").InnerText Then
-                            strRoleTemp = spRoleDefinition.Name.ToString
+                            strRoleTemp = spRoleDefinition.Name
                             strFinalRole = strRoleTemp
                             Exit For
                           End If
@@ -489,14 +489,14 @@ Partial Public Class SiteUsageReporter
               End If
             End If
           Else
-            ErrorLog.ActiveErrorLogWriter.WriteToLog(CStr("SiteReportCategory"), _
-            CStr("GetgroupPermissionsInfo() - Audit Query is nothing"), _
-            CStr(CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url))
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", _
+            "GetgroupPermissionsInfo() - Audit Query is nothing", _
+            CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url)
           End If
         Else
-          ErrorLog.ActiveErrorLogWriter.WriteToLog(CStr("SiteReportCategory"), _
-          CStr("GetgroupPermissionsInfo() - Audit Info is nothing"), _
-          CStr(CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url))
+          ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", _
+          "GetgroupPermissionsInfo() - Audit Info is nothing", _
+          CStr(Err.Number) & vbTab & Err.Description & vbTab & spWebParam.Url)
         End If
       End If
     End If

@@ -247,7 +247,7 @@ Partial Public Class SiteUsageReporter
                         _reportTable.Rows.Clear()
                         ' The progress message is posted once per site, not once per user row.
                         If Not IteerationNeeded Then
-                            Call UpdateProgressStatus2("Retrieving " & _reportName & " information from '" & IIf(Not objWeb.Title.ToString = "", objWeb.Title, objWeb.Url) & "'", 0)
+                            Call UpdateProgressStatus2("Retrieving " & _reportName & " information from '" & IIf(Not objWeb.Title = "", objWeb.Title, objWeb.Url) & "'", 0)
                             IteerationNeeded = True
                         End If
 
@@ -331,7 +331,7 @@ Partial Public Class SiteUsageReporter
                     _reportTable.Rows.Clear()
 
                     If Not IteerationNeeded Then
-                        Call UpdateProgressStatus2("Retrieving " & _reportName & " information from '" & IIf(Not objWeb.Title.ToString = "", objWeb.Title, objWeb.Url) & "'", 0)
+                        Call UpdateProgressStatus2("Retrieving " & _reportName & " information from '" & IIf(Not objWeb.Title = "", objWeb.Title, objWeb.Url) & "'", 0)
                         IteerationNeeded = True
                     End If
                 End If
@@ -417,7 +417,7 @@ Partial Public Class SiteUsageReporter
                         row = Nothing
                         userCounter = userCounter + 1
                         ' Here the progress message is posted for every user row.
-                        Call UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(Not objWeb.Title.ToString = "", objWeb.Title, objWeb.Url) & "'", 0)
+                        Call UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(Not objWeb.Title = "", objWeb.Title, objWeb.Url) & "'", 0)
 
                         If (Not dataRow Is Nothing) Then
                             row = _reportTable.NewRow
@@ -611,7 +611,7 @@ Partial Public Class SiteUsageReporter
                         End If
 
                         CheckSitePermission2(subWeb)
-                        Call UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(Not subWeb.Title.ToString = "", subWeb.Title, subWeb.Url) & "'", 0)
+                        Call UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(Not subWeb.Title = "", subWeb.Title, subWeb.Url) & "'", 0)
                         ' WriteSiteUsageInfo is called on each sub-web, which repeats this
                         ' processing one level down.
                         WriteSiteUsageInfo(subWeb)

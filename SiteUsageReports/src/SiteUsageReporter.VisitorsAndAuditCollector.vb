@@ -43,7 +43,7 @@ Partial Public Class SiteUsageReporter
                     End If
                     For Each usageRow In usageRows
                         rowIndex += 1
-                        UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(web.Title.ToString() <> "", web.Title, web.Url) & "'", 0)
+                        UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(web.Title <> "", web.Title, web.Url) & "'", 0)
                         If usageRow IsNot Nothing Then
                             Try
                                 reportRow = _reportTable.NewRow()
@@ -118,7 +118,7 @@ Partial Public Class SiteUsageReporter
                             _processedCount2 += 0
                             _progressPercent = 0
                         End If
-                        UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(subWeb.Title.ToString() <> "", subWeb.Title, subWeb.Url) & "'", _progressPercent)
+                        UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(subWeb.Title <> "", subWeb.Title, subWeb.Url) & "'", _progressPercent)
                         WriteSiteVisitorsInfoIntoDB2(subWeb)
                     Next
                 End If
@@ -232,7 +232,7 @@ Partial Public Class SiteUsageReporter
                                     _reportTable.Rows.Clear()
                                     ' Progress is reported once per web, not once per row.
                                     If Not statusUpdated Then
-                                        UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(web.Title.ToString() <> "", web.Title, web.Url) & "'", 0)
+                                        UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(web.Title <> "", web.Title, web.Url) & "'", 0)
                                         statusUpdated = True
                                     End If
                                 Catch ex As Exception
@@ -258,7 +258,7 @@ Partial Public Class SiteUsageReporter
                     _reportAdapter.Update(_reportTable)
                     _reportTable.Rows.Clear()
                     If Not statusUpdated Then
-                        UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(web.Title.ToString() <> "", web.Title, web.Url) & "'", 0)
+                        UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(web.Title <> "", web.Title, web.Url) & "'", 0)
                         statusUpdated = True
                     End If
                 End If

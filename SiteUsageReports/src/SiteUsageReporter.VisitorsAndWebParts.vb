@@ -80,7 +80,7 @@ Partial Public Class SiteUsageReporter
 
 
                         Call UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" _
-                                   & IIf(Not (subWeb.Title.ToString = ""), subWeb.Title, subWeb.Url) & "'", 0)
+                                   & IIf(Not (subWeb.Title = ""), subWeb.Title, subWeb.Url) & "'", 0)
 
 
                         If Not (currentWeb.Url.EndsWith("/Sites") Or currentWeb.Url.EndsWith("/sites")) Then
@@ -135,7 +135,7 @@ L0:
                         End If
 
                         Call UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" _
-                                   & IIf(Not (currentWeb.Title.ToString = ""), currentWeb.Title, currentWeb.Url) & "'", 0)
+                                   & IIf(Not (currentWeb.Title = ""), currentWeb.Title, currentWeb.Url) & "'", 0)
 
                         Me.WriteSiteVisitorsInfoIntoDB2(currentWeb)
 
@@ -172,7 +172,7 @@ L0:
             End If
 
             Me.UpdateProgressStatus2("Retrieving " + Me._reportName + " information for '" _
-                       + IIf(Not (currentWeb.Title.ToString = ""), currentWeb.Title, currentWeb.Url) + "'", 0)
+                       + IIf(Not (currentWeb.Title = ""), currentWeb.Title, currentWeb.Url) + "'", 0)
 
             Me.WriteSiteVisitorsInfoIntoDB2(currentWeb)
 
@@ -483,7 +483,7 @@ L0:
                 Dim lng As Integer = CInt(currentWeb.Language)
                 Dim ci As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(lng)
                 Dim LCID As Integer = ci.LCID
-                Dim os As New SPSite(currentWeb.Url.ToString)
+                Dim os As New SPSite(currentWeb.Url)
                 ' SPSite.GetCatalog returns the site collection's gallery. Every web in the
                 ' same site collection therefore lists the same files, each under its own URL.
                 Dim oss As SPList = os.GetCatalog(SPListTemplateType.WebPartCatalog)
@@ -522,7 +522,7 @@ L0:
                         ' row.
                         Me._reportTable.Rows.Clear()
                         If bMainTitleCheck = False Then
-                            Call UpdateProgressStatus2("Retrieving Web Parts information for '" & IIf(Not (currentWeb.Title.ToString = ""), currentWeb.Title, currentWeb.Url) & "'", 0)
+                            Call UpdateProgressStatus2("Retrieving Web Parts information for '" & IIf(Not (currentWeb.Title = ""), currentWeb.Title, currentWeb.Url) & "'", 0)
                             bMainTitleCheck = True
                         End If
                     End If

@@ -330,7 +330,7 @@ Partial Public Class SiteUsageReporter
                                                         ' The progress message is shown once per page, on
                                                         ' the first row written for it.
                                                         If bRetrieveMsg = False Then
-                                                            UpdateProgressStatus2("Retrieving Web Pages information for '" & IIf(site.Title.ToString() <> "", site.Title, site.Url) & "'", 0)
+                                                            UpdateProgressStatus2("Retrieving Web Pages information for '" & IIf(site.Title <> "", site.Title, site.Url) & "'", 0)
                                                             bRetrieveMsg = True
 
                                                         End If
@@ -366,7 +366,7 @@ Partial Public Class SiteUsageReporter
                                                 _reportAdapter.Update(_reportTable)
                                                 _reportTable.Rows.Clear()
                                                 If bRetrieveMsg = False Then
-                                                    UpdateProgressStatus2("Retrieving Web Pages information for '" & IIf(site.Title.ToString() <> "", site.Title, site.Url) & "'", 0)
+                                                    UpdateProgressStatus2("Retrieving Web Pages information for '" & IIf(site.Title <> "", site.Title, site.Url) & "'", 0)
                                                     bRetrieveMsg = True
                                                 End If
 
@@ -559,7 +559,7 @@ ExceptionGen:
                         End If
                         Call CheckSitePermission2(site)
                         Call WriteRecycleBinSummaryToDb(site)
-                        UpdateProgressStatus2("Retrieving Recycle Bin Summary information for '" & IIf(site.Title.ToString() <> "", site.Title, site.Url) & "'", 0)
+                        UpdateProgressStatus2("Retrieving Recycle Bin Summary information for '" & IIf(site.Title <> "", site.Title, site.Url) & "'", 0)
                     Next
                 Next
                 spWebApp = Nothing
@@ -572,7 +572,7 @@ ExceptionGen:
                 TaskRunnerEvents.OnTaskRunnerMarquee(False)
             End If
             Call WriteRecycleBinSummaryToDb(site)
-            UpdateProgressStatus2("Retrieving Recycle Bin Summary information for '" & IIf(site.Title.ToString() <> "", site.Title, site.Url) & "'", 0)
+            UpdateProgressStatus2("Retrieving Recycle Bin Summary information for '" & IIf(site.Title <> "", site.Title, site.Url) & "'", 0)
         End If
         If Not site Is Nothing Then
             site.Close()

@@ -34,7 +34,7 @@ Partial Public Class SiteUsageReporter
                 _reportTable.Rows.Clear()
                 If webExist = False Then
                     ' The URL is used when the web has no title.
-                    UpdateProgressStatus2("Retrieving Recycle Bin Summary information for '" & IIf(thatWeb.Title.ToString <> "", thatWeb.Title, thatWeb.Url) & "'", 0)
+                    UpdateProgressStatus2("Retrieving Recycle Bin Summary information for '" & IIf(thatWeb.Title <> "", thatWeb.Title, thatWeb.Url) & "'", 0)
                     webExist = True
                 End If
                 ' Only scopes 1 and 2 walk into sub-sites; any other value reports this web alone.

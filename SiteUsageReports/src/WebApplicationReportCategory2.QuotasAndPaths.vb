@@ -375,8 +375,8 @@ Err:
                 End If
                 parentRow.Item("Site URL") = siteCollection.Url
 
-                parentRow.Item("Workflow Template Name") = wtp.Name.ToString
-                parentRow.Item("Description") = wtp.Description.ToString
+                parentRow.Item("Workflow Template Name") = wtp.Name
+                parentRow.Item("Description") = wtp.Description
                 ' Both counts are limited to this site collection. Associations counts where the
                 ' template is attached; In Progress counts its running instances.
                 parentRow.Item("Associations") = siteCollection.WorkflowManager.CountWorkflowAssociations(wtp, siteCollection)

@@ -101,7 +101,7 @@ Partial Public Class WebApplicationReportCategory2
                 drSummary("Port Number") = objWebApplications.GetResponseUri(SPUrlZone.Intranet).Port
                 drSummary("Use Secure Sockets Layer") = objWebApplications.GetResponseUri(SPUrlZone.Intranet).AbsoluteUri.ToLower.StartsWith("https://")
             End If
-            drSummary("Application Pool Name") = objWebApplications.ApplicationPool.Name.ToString
+            drSummary("Application Pool Name") = objWebApplications.ApplicationPool.Name
             drSummary("Application Pool Status") = objWebApplications.ApplicationPool.Status.ToString
             drSummary("Identity Type") = objWebApplications.ApplicationPool.CurrentIdentityType.ToString
             drSummary("User Name") = objWebApplications.ApplicationPool.Username
@@ -276,9 +276,9 @@ ErrMsg:
             ' Secondary owner columns are left unset when the site collection has no secondary
             ' contact.
             If Not objSiteCollection.SecondaryContact Is Nothing Then
-                drSiteCollection("Secondary Owner Name") = IIf(objSiteCollection.SecondaryContact.LoginName.ToString <> "", objSiteCollection.SecondaryContact.LoginName.ToString, "")
-                drSiteCollection("Secondary Owner Display Name") = IIf(objSiteCollection.SecondaryContact.Name.ToString <> "", objSiteCollection.SecondaryContact.Name.ToString, "")
-                drSiteCollection("Secondary Owner E-Mail") = IIf(objSiteCollection.SecondaryContact.Email.ToString <> "", objSiteCollection.SecondaryContact.Email.ToString, "")
+                drSiteCollection("Secondary Owner Name") = IIf(objSiteCollection.SecondaryContact.LoginName <> "", objSiteCollection.SecondaryContact.LoginName, "")
+                drSiteCollection("Secondary Owner Display Name") = IIf(objSiteCollection.SecondaryContact.Name <> "", objSiteCollection.SecondaryContact.Name, "")
+                drSiteCollection("Secondary Owner E-Mail") = IIf(objSiteCollection.SecondaryContact.Email <> "", objSiteCollection.SecondaryContact.Email, "")
             End If
             CommonFunctions2.GetSubWebsCount2(objSiteCollection.OpenWeb, lngSubWebCount)
             ' The count is lowered by one only when positive, so the reported value is never

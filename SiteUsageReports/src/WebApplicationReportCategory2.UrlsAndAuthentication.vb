@@ -45,7 +45,7 @@ Partial Public Class WebApplicationReportCategory2
                                 AARow("URL Zone") = ""
                             End Try
                             Try
-                                AARow("Public URL for Zone") = AlternateUrl.IncomingUrl.ToString()
+                                AARow("Public URL for Zone") = AlternateUrl.IncomingUrl
                             Catch ex As Exception
                                 AARow("Public URL for Zone") = ""
                             End Try
@@ -141,7 +141,7 @@ Partial Public Class WebApplicationReportCategory2
                                             AARow("URL Zone") = ""
                                         End Try
                                         Try
-                                            AARow("Public URL for Zone") = AlternateUrl.IncomingUrl.ToString()
+                                            AARow("Public URL for Zone") = AlternateUrl.IncomingUrl
                                         Catch ex As Exception
                                             AARow("Public URL for Zone") = ""
                                         End Try
