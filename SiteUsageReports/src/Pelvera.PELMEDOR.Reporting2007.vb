@@ -497,8 +497,8 @@ ErrHandler:
                 Dim items As Integer = 0
                 Dim Info As String = ""
                 Dim otherinfo = ""
-                Dim temp3() = strHeaderLine.Split(" "c)
-                items = temp3.Length
+                Dim headerFields() = strHeaderLine.Split(" "c)
+                items = headerFields.Length
                 Dim dateIndex As Integer = 0
                 Dim timeIndex As Integer = 0
                 Dim csUrlIndex As Integer = 0
@@ -516,16 +516,16 @@ ErrHandler:
                         scStatusIndex = -1
                     End If
                 End If
-                For i = 0 To (temp3.Length - 1)
-                    If temp3(i) = "date" Then
+                For i = 0 To (headerFields.Length - 1)
+                    If headerFields(i) = "date" Then
                         dateIndex = i
-                    ElseIf temp3(i) = "time" Then
+                    ElseIf headerFields(i) = "time" Then
                         timeIndex = i
-                    ElseIf temp3(i) = "cs-uri-stem" Then
+                    ElseIf headerFields(i) = "cs-uri-stem" Then
                         csUrlIndex = i
-                    ElseIf temp3(i) = "cs-username" Then
+                    ElseIf headerFields(i) = "cs-username" Then
                         csUserIndex = i
-                    ElseIf temp3(i) = "sc-status" Then
+                    ElseIf headerFields(i) = "sc-status" Then
                         scStatusIndex = i
                     End If
                 Next
@@ -566,7 +566,7 @@ ErrHandler:
                 If arrLogFileContent.Length > 0 Then
                     [Array].Clear(arrLogFileContent, 0, arrLogFileContent.Length - 1)
                 End If
-                temp3 = Nothing
+                headerFields = Nothing
             End If
         Next
         arrLogFiles = Nothing

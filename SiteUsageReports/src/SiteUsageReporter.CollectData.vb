@@ -48,8 +48,8 @@ Partial Public Class SiteUsageReporter
                 Common.populateWebUrlsResult = Common.populateWebUrlsInvoker.BeginInvoke(currentWebApp, Nothing, Nothing)
                 currentWeb = (New SPSite(_siteUrl)).OpenWeb()
                 CollectResult = CollectCallback.BeginInvoke(currentWeb, Nothing, Nothing)
-                Dim uSUUpdateTaskStatus As New WebApplicationReportCategory2
-                uSUUpdateTaskStatus.GetPageUsageInformation(currentWebApp, ProcessStatus, _statusUpdateSource)
+                Dim pageUsageReport As New WebApplicationReportCategory2
+                pageUsageReport.GetPageUsageInformation(currentWebApp, ProcessStatus, _statusUpdateSource)
                 ' Usage details are written only for these three reports, not for the page-hit
                 ' reports below.
                 CommonFunctions.WriteUsageDetails(currentWebApp)
@@ -64,8 +64,8 @@ Partial Public Class SiteUsageReporter
                 Common.populateWebUrlsResult = Common.populateWebUrlsInvoker.BeginInvoke(currentWebApp, Nothing, Nothing)
                 currentWeb = (New SPSite(_siteUrl)).OpenWeb()
                 CollectResult = CollectCallback.BeginInvoke(currentWeb, Nothing, Nothing)
-                Dim pHTUpdateTaskStatus As New WebApplicationReportCategory2
-                pHTUpdateTaskStatus.GetPageUsageInformation(currentWebApp, ProcessStatus, _statusUpdateSource)
+                Dim pageUsageReport As New WebApplicationReportCategory2
+                pageUsageReport.GetPageUsageInformation(currentWebApp, ProcessStatus, _statusUpdateSource)
             Else
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetReportInformation()", "This report Report Name: " & _reportName & " requires IIS log file directories to be configured to collect data. IIS log file directories are not configured yet.")
             End If
@@ -77,8 +77,8 @@ Partial Public Class SiteUsageReporter
                 Common.populateWebUrlsResult = Common.populateWebUrlsInvoker.BeginInvoke(currentWebApp, Nothing, Nothing)
                 currentWeb = (New SPSite(_siteUrl)).OpenWeb()
                 CollectResult = CollectCallback.BeginInvoke(currentWeb, Nothing, Nothing)
-                Dim pHTUpdateTaskStatus As New WebApplicationReportCategory2
-                pHTUpdateTaskStatus.GetPageUsageInformation(currentWebApp, ProcessStatus, _statusUpdateSource)
+                Dim pageUsageReport As New WebApplicationReportCategory2
+                pageUsageReport.GetPageUsageInformation(currentWebApp, ProcessStatus, _statusUpdateSource)
             Else
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetReportInformation()", "This report Report Name: " & _reportName & " requires IIS log file directories to be configured to collect data. IIS log file directories are not configured yet.")
             End If

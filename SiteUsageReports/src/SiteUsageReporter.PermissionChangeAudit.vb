@@ -430,10 +430,10 @@ Partial Public Class SiteUsageReporter
                                     End Using
                                     Temp_Row_Schema("Old Permission") = ""
                                     Temp_Row_Schema("Changes in Permission") = ""
-                                    Dim role3 As SPRoleDefinition
-                                    role3 = curWeb.RoleDefinitions.GetById(Convert.ToInt32(xmlnodeRoleId.InnerText))
+                                    Dim changedRole As SPRoleDefinition
+                                    changedRole = curWeb.RoleDefinitions.GetById(Convert.ToInt32(xmlnodeRoleId.InnerText))
                                     If Not xmlnodeRoleId Is Nothing Then
-                                        Temp_Row_Schema("New Permission") = roleids & "," & role3.Name
+                                        Temp_Row_Schema("New Permission") = roleids & "," & changedRole.Name
                                     Else
                                         Temp_Row_Schema("New Permission") = roleids
                                     End If
@@ -474,34 +474,34 @@ Partial Public Class SiteUsageReporter
                             End Using
                             userstring = String.Join(", ", uList_IDString.Distinct.ToArray)
                             Temp_Row_Schema("Old Permission") = userstring
-                            Dim role3 As SPRoleDefinition
-                            role3 = curWeb.RoleDefinitions.GetById(Convert.ToInt32(xmlnodeRoleId.InnerText))
-                            Dim XmlNodexxx As XmlElement = Audit_XMLdoc.FirstChild.Item("operation")
-                            If Not XmlNodexxx Is Nothing Then
-                                If XmlNodexxx.InnerText = "ensure added" Then
-                                    Temp_Row_Schema("New Permission") = userstring & "," & role3.Name
-                                ElseIf XmlNodexxx.InnerText = "ensure removed" Then
-                                    Temp_Row_Schema("New Permission") = userstring.Replace("," & role3.Name + "", "")
+                            Dim changedRole As SPRoleDefinition
+                            changedRole = curWeb.RoleDefinitions.GetById(Convert.ToInt32(xmlnodeRoleId.InnerText))
+                            Dim operationNode As XmlElement = Audit_XMLdoc.FirstChild.Item("operation")
+                            If Not operationNode Is Nothing Then
+                                If operationNode.InnerText = "ensure added" Then
+                                    Temp_Row_Schema("New Permission") = userstring & "," & changedRole.Name
+                                ElseIf operationNode.InnerText = "ensure removed" Then
+                                    Temp_Row_Schema("New Permission") = userstring.Replace("," & changedRole.Name + "", "")
                                 End If
                             End If
-                            Temp_Row_Schema("Changes in Permission") = role3.Name
+                            Temp_Row_Schema("Changes in Permission") = changedRole.Name
                         Else
 
 
                             ' This starts a new run. The current entry's key is stored so that
                             ' following entries with the same key are merged into this row.
-                            Dim xmlnode1 As XmlElement = Audit_XMLdoc.FirstChild.Item("operation")
+                            Dim operationNode As XmlElement = Audit_XMLdoc.FirstChild.Item("operation")
                             MeetObjId = permissionCounter
                             DocLocation = SPSiteAuditEntry.DocLocation
                             AuditOccured = SPSiteAuditEntry.Occurred
                             MeetItemID = SPSiteAuditEntry.UserId
-                            EventData = xmlnode1.InnerText
+                            EventData = operationNode.InnerText
                             Temp_Row_Schema("Old Permission") = ""
                             Temp_Row_Schema("Changes in Permission") = ""
-                            Dim role4 As SPRoleDefinition
-                            role4 = curWeb.RoleDefinitions.GetById(Convert.ToInt32(xmlnodeRoleId.InnerText))
-                            If Not xmlnodeRoleId Is Nothing And xmlnode1.InnerText = "ensure added" Then
-                                Temp_Row_Schema("New Permission") = role4.Name
+                            Dim changedRole As SPRoleDefinition
+                            changedRole = curWeb.RoleDefinitions.GetById(Convert.ToInt32(xmlnodeRoleId.InnerText))
+                            If Not xmlnodeRoleId Is Nothing And operationNode.InnerText = "ensure added" Then
+                                Temp_Row_Schema("New Permission") = changedRole.Name
                             Else
                                 Temp_Row_Schema("New Permission") = ""
                             End If

@@ -304,8 +304,8 @@ ErrRoutine:
                                 ' file.
                                 logFiles = System.IO.Directory.GetFiles(filePath)
                                 If Not logFiles Is Nothing Then
-                                    Dim cntr1 As Integer = 0
-                                    cntr1 = logFiles.Length ' Get all files
+                                    Dim logFileCount As Integer = 0
+                                    logFileCount = logFiles.Length ' Get all files
                                     For Each fPath As String In logFiles
                                         lfinc += 1
                                         _currentLogFile = fPath
@@ -372,9 +372,9 @@ ErrRoutine:
                         arrayList1.Add(LCase(filePath))
                         logFiles = System.IO.Directory.GetFiles(filePath)
                         If Not logFiles Is Nothing Then
-                            Dim cntr1 As Integer = 0
-                            cntr1 = logFiles.Length ' Get all files
-                            totalfCount += cntr1
+                            Dim logFileCount As Integer = 0
+                            logFileCount = logFiles.Length ' Get all files
+                            totalfCount += logFileCount
                             logFiles = Nothing
                         End If
                     End If

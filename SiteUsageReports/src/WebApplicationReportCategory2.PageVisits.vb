@@ -366,8 +366,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Dim Path() As String
         Dim strfilename As String = ""
-        Dim strLogFile As String = strFile
-        Path = strLogFile.Split("\")
+        Path = strFile.Split("\")
         strfilename = CStr(Path.GetValue(Path.Length - 1))
         If ShouldCancel() Then Exit Sub
         Dim CurrentUrlZone As Microsoft.SharePoint.Administration.SPUrlZone
