@@ -34,7 +34,7 @@ Partial Public Class SiteUsageReporter
                 _reportTable.Rows.Clear()
                 If webExist = False Then
                     ' The URL is used when the web has no title.
-                    UpdateProgressStatus2("Retrieving Recycle Bin Summary information for '" & IIf(thatWeb.Title.ToString <> "", thatWeb.Title, thatWeb.Url) & "'", 0)
+                    UpdateProgressStatus2("Retrieving Recycle Bin Summary information for '" & IIf(thatWeb.Title <> "", thatWeb.Title, thatWeb.Url) & "'", 0)
                     webExist = True
                 End If
                 ' Only scopes 1 and 2 walk into sub-sites; any other value reports this web alone.
@@ -304,8 +304,8 @@ ErrRoutine:
                                 ' file.
                                 logFiles = System.IO.Directory.GetFiles(filePath)
                                 If Not logFiles Is Nothing Then
-                                    Dim cntr1 As Integer = 0
-                                    cntr1 = logFiles.Length ' Get all files
+                                    Dim logFileCount As Integer = 0
+                                    logFileCount = logFiles.Length ' Get all files
                                     For Each fPath As String In logFiles
                                         lfinc += 1
                                         _currentLogFile = fPath
@@ -372,9 +372,9 @@ ErrRoutine:
                         arrayList1.Add(LCase(filePath))
                         logFiles = System.IO.Directory.GetFiles(filePath)
                         If Not logFiles Is Nothing Then
-                            Dim cntr1 As Integer = 0
-                            cntr1 = logFiles.Length ' Get all files
-                            totalfCount += cntr1
+                            Dim logFileCount As Integer = 0
+                            logFileCount = logFiles.Length ' Get all files
+                            totalfCount += logFileCount
                             logFiles = Nothing
                         End If
                     End If
