@@ -35,9 +35,9 @@ Partial Public Class AuditReportGenerator
 
                         ' When this returns True the whole walk stops at once, including the
                         ' remaining folders, and the partly filled row is not added.
-                        If S10BD() Then Exit Sub
+                        If IsCancellationRequested() Then Exit Sub
 
-                        RtuK2("Retrieving  Content type information for '" + thisList.Title + "' in '" + folder.Name + "'", 0)
+                        UpdateStatus("Retrieving  Content type information for '" + thisList.Title + "' in '" + folder.Name + "'", 0)
 
 
                         itemrow("Web URL") = _web.Url

@@ -24,7 +24,7 @@ Partial Public Class AuditReportBuilder
     Private Sub WriteListHitsFromUsageData(ByVal WebInScope As SPWeb, ByVal ListInScope As SPList)
 
         Try
-            Me.RtuK2("Retrieving " & Me._reportLabel & " information for '" & ListInScope.Title & "' in '" & WebInScope.Title & "'", 0)
+            Me.UpdateStatus("Retrieving " & Me._reportLabel & " information for '" & ListInScope.Title & "' in '" & WebInScope.Title & "'", 0)
             Dim ListURL As String = ""
             Dim IsDetailsWriten As Boolean = False
             Dim LastDate As New Date
@@ -190,7 +190,7 @@ Partial Public Class AuditReportBuilder
     Private Sub WriteListHitsFromIisLog(ByVal WebInScope As SPWeb, ByVal ListInScope As SPList)
 
         Try
-            Me.RtuK2("Retrieving " & Me._reportLabel & " information for '" & ListInScope.Title & "' in '" & WebInScope.Title & "'", 0)
+            Me.UpdateStatus("Retrieving " & Me._reportLabel & " information for '" & ListInScope.Title & "' in '" & WebInScope.Title & "'", 0)
 
             Dim ListURL As String = ""
             Dim IsDetailsWriten As Boolean = False
@@ -343,9 +343,9 @@ Partial Public Class AuditReportBuilder
             SubWebsInSite = WebInScope.GetSubwebsForCurrentUser()
 
             For Each oSubWeb As SPWeb In SubWebsInSite
-                ' When S10BD returns True the walk stops, and URLs gathered so far stay in the
+                ' When IsCancellationRequested returns True the walk stops, and URLs gathered so far stay in the
                 ' list.
-                If Me.S10BD() Then
+                If Me.IsCancellationRequested() Then
                     Exit For
                 End If
                 Try

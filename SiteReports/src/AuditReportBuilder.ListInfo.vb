@@ -315,9 +315,9 @@ PermissionHandler:
             Next
 
             For Each SPList In ListCollection
-                ' When S10BD() returns True, the loop stops and the total keeps what was counted
+                ' When IsCancellationRequested() returns True, the loop stops and the total keeps what was counted
                 ' up to that point.
-                If S10BD() Then Exit For
+                If IsCancellationRequested() Then Exit For
                 If SPList.BaseTemplate = strList Then
                     _listCount = _listCount + 1
                 End If
@@ -414,7 +414,7 @@ PermissionHandler:
 
 #Region "Count of the lists of a template"
     ''' <summary>
-    ''' The count is returned as a string. The loop also stops early when S10BD() returns True.
+    ''' The count is returned as a string. The loop also stops early when IsCancellationRequested() returns True.
     ''' </summary>
     Public Function CountListsOfTemplate(ByVal ListColCollection As SPListCollection, ByVal ListTemplate As String) As String
         Dim ListCountstr As String
@@ -422,7 +422,7 @@ PermissionHandler:
         Dim SPList As SPList
 
         For Each SPList In ListColCollection
-            If S10BD() Then
+            If IsCancellationRequested() Then
                 Exit For
             End If
             If SPList.BaseTemplate = ListTemplate Then

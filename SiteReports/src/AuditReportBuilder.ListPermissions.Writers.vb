@@ -45,7 +45,7 @@ Partial Public Class AuditReportGenerator
             items = list.GetItems(query)
             For Each item In items
                 'check if the current thread is to be cancelled from processing 
-                If S10BD() Then
+                If IsCancellationRequested() Then
                     Exit Sub
                 End If
                 groupQuery = From grp As SPGroup In web.Groups Where grp.Name = userOrGroup Select grp
@@ -89,7 +89,7 @@ Partial Public Class AuditReportGenerator
                     Catch ex As System.Exception
                     End Try
                     ' Falls back to the web URL when the web has no title.
-                    RtuK2("Retrieving " & _reportLabel & " information from '" & IIf(web.Title.ToString() <> "", web.Title, web.Url) & "' for the user '" & userOrGroup & "' in the list '" & list.Title & "' for the item '" & item.Name & "'", 0) 'Additional logging.
+                    UpdateStatus("Retrieving " & _reportLabel & " information from '" & IIf(web.Title.ToString() <> "", web.Title, web.Url) & "' for the user '" & userOrGroup & "' in the list '" & list.Title & "' for the item '" & item.Name & "'", 0) 'Additional logging.
                     Try
                         If Not permInfo Is Nothing Then
                             assignmentCount = permInfo.RoleAssignments.Count

@@ -16,7 +16,7 @@ Partial Public Class AuditReportBuilder
     Private Sub RunReport2()
         ' Errors in this run are skipped without being logged.
         On Error Resume Next
-        RtuK2("Working on '" & _siteUrl & "'", 0)
+        UpdateStatus("Working on '" & _siteUrl & "'", 0)
         ' Scope 3 is the folder-level report and covers only the current list. Every other scope
         ' enumerates all lists of the web.
         If _scopeMode = 3 Then
@@ -90,7 +90,7 @@ Partial Public Class AuditReportBuilder
             summaryRow = Nothing
         End If
         If isLogged = False Then
-            RtuK2("Retrieving " & _reportLabel & " information for '" & web.Title & "'", 0)
+            UpdateStatus("Retrieving " & _reportLabel & " information for '" & web.Title & "'", 0)
             isLogged = True
         End If
         Exit Sub

@@ -70,7 +70,7 @@ Partial Public Class AuditReportGenerator
                 Dim metacon As Boolean = False
                 For Each Viewcontent In _Listvaluestomanagecol
                     'Improved the performance of the program bind the value directly to datatable and update directly.
-                    If S10BD() Then
+                    If IsCancellationRequested() Then
                         Exit Sub
                     End If
                     _Tablerow("Web URL") = _web.Url
@@ -177,7 +177,7 @@ Partial Public Class AuditReportGenerator
                 _reportAdapter.Update(_reportTable)
                 _reportTable.Rows.Clear()
                 If metacon = False Then
-                    RtuK2("Retrieving " & _reportLabel & " information for '" & _MetadaList.Title & "' in '" & _Metalistrowval.Name & "'", 0)
+                    UpdateStatus("Retrieving " & _reportLabel & " information for '" & _MetadaList.Title & "' in '" & _Metalistrowval.Name & "'", 0)
                     metacon = True
                 End If
                 _reportAdapter.SelectCommand = New SqlCommand("SELECT * FROM " & _tableName, _connection)
@@ -333,7 +333,7 @@ Errhandler:
         ' loop through the list of folders in the passed in folder collection
         Dim _check As Int32
         For Each foldersMeta As SPFolder In listFolders
-            RtuK2("Retrieving folders information for '" & _ErrorlistName.Title & "' in '" & foldersMeta.Name & "'", 0)
+            UpdateStatus("Retrieving folders information for '" & _ErrorlistName.Title & "' in '" & foldersMeta.Name & "'", 0)
             'adding new folder to the each item so i used the query again and again to add the each folder name for each item.
             _Metaquery.Folder = foldersMeta
             Dim FolderItemCollection As SPListItemCollection
@@ -349,9 +349,9 @@ Errhandler:
                 Dim _Cellnumsin As Int32 = 6
                 'get the selected column value 
                 For Each _Finalselectcom As String In _Listvaluestomanagecol
-                    ' A True result from S10BD leaves only this call. Any recursive callers carry
+                    ' A True result from IsCancellationRequested leaves only this call. Any recursive callers carry
                     ' on with their remaining folders.
-                    If S10BD() Then
+                    If IsCancellationRequested() Then
                         Exit Sub
                     End If
                     _SubfolderDatatable("Web URL") = _web.Url

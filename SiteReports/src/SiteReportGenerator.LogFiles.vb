@@ -15,7 +15,7 @@ Partial Public Class SiteReportGenerator
 
     Private Sub OnProcessCancel(ByVal sender As Object, ByVal e As ProcessCancelEventArgs)
 
-        RtuK2("Canceling...", 0)
+        UpdateStatus("Canceling...", 0)
         _cancelRequested = True
         ' Turning CanCancel off stops a second cancel request while the first is handled.
         vv.CanCancel = False

@@ -11,7 +11,7 @@ Partial Public Class SiteUsageReporter
         Try
             If _reportScope = 1 Then
                 Try
-                    If S10BD() Then
+                    If IsCancellationRequested() Then
                         Return
                     End If
                     CheckSitePermissions(web)

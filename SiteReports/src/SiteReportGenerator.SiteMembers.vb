@@ -20,7 +20,7 @@ Partial Public Class SiteReportGenerator
         Dim logInfo As String = ""
         Try
             If web.ParentWeb Is Nothing Then
-                If S10BD() Then
+                If IsCancellationRequested() Then
                     Return
                 End If
                 For Each contentType As SPContentType In web.AvailableContentTypes
@@ -36,7 +36,7 @@ Partial Public Class SiteReportGenerator
                 End If
                 Dim groups As New List(Of SPGroup)
                 Dim webSize As Decimal = 0D
-                If S10BD() Then
+                If IsCancellationRequested() Then
                     Return
                 End If
                 ' The root's size is summed with the size of each immediate subweb visible to
@@ -57,7 +57,7 @@ Partial Public Class SiteReportGenerator
                     End If
                     cumulativeSize = Convert.ToDouble(totalSize)
                 End If
-                If S10BD() Then
+                If IsCancellationRequested() Then
                     Return
                 End If
                 For Each siteGroup As SPGroup In web.SiteGroups
@@ -71,7 +71,7 @@ Partial Public Class SiteReportGenerator
                     End Try
                 Next
                 For Each group As SPGroup In groups
-                    If S10BD() Then
+                    If IsCancellationRequested() Then
                         Return
                     End If
                     Dim members As New List(Of String)
@@ -86,11 +86,11 @@ Partial Public Class SiteReportGenerator
                         members.Add(userName)
                     Next
                     If members.Count <> 0 Then
-                        If S10BD() Then
+                        If IsCancellationRequested() Then
                             Return
                         End If
                         For Each memberName As String In members
-                            If S10BD() Then
+                            If IsCancellationRequested() Then
                                 Return
                             End If
                             Dim row As DataRow = Nothing
@@ -118,7 +118,7 @@ Partial Public Class SiteReportGenerator
                             _reportTable.Rows.Clear()
                         Next
                     Else
-                        If S10BD() Then
+                        If IsCancellationRequested() Then
                             Return
                         End If
                         Dim emptyRow As DataRow = Nothing
@@ -156,14 +156,14 @@ Partial Public Class SiteReportGenerator
     Private Sub WriteSiteInventory(ByVal web As SPWeb)
         Dim logInfo As String = ""
         Try
-            If S10BD() Then
+            If IsCancellationRequested() Then
                 Return
             End If
             Dim permissionLevels As New List(Of String)
             Dim members As New List(Of String)
             Dim assignments As New Dictionary(Of String, List(Of String))
             For Each assignment As SPRoleAssignment In web.RoleAssignments
-                If S10BD() Then
+                If IsCancellationRequested() Then
                     Return
                 End If
                 Try
@@ -182,7 +182,7 @@ Partial Public Class SiteReportGenerator
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteInventoryIntoDB()", New Object() {"Retrieving Role definition failed", ex.Message, logInfo})
                 End Try
             Next
-            If S10BD() Then
+            If IsCancellationRequested() Then
                 Return
             End If
             ' Levels are visited in first-seen order. Each level gets the members whose
@@ -200,13 +200,13 @@ Partial Public Class SiteReportGenerator
                         members.Add(memberName)
                     End If
                 Next
-                If S10BD() Then
+                If IsCancellationRequested() Then
                     Return
                 End If
                 Dim progressShown As Boolean = False
                 For Each member As String In members
                     Try
-                        If S10BD() Then
+                        If IsCancellationRequested() Then
                             Return
                         End If
                         Dim row As DataRow = Nothing
@@ -232,10 +232,10 @@ Partial Public Class SiteReportGenerator
                         _reportTable.Rows.Add(row)
                         _reportAdapter.Update(_reportTable)
                         _reportTable.Rows.Clear()
-                        ' progressShown is reset for each level, so RtuK2 runs at most once
+                        ' progressShown is reset for each level, so UpdateStatus runs at most once
                         ' per level, after that level's first saved row.
                         If Not progressShown Then
-                            RtuK2("Retrieving 'Site Inventory' information of '" & web.Title & "'", 0)
+                            UpdateStatus("Retrieving 'Site Inventory' information of '" & web.Title & "'", 0)
                             progressShown = True
                         End If
                     Catch ex As Exception
@@ -246,13 +246,13 @@ Partial Public Class SiteReportGenerator
             ' Each subweb has CheckSitePermissions applied before its own inventory is
             ' written, and is disposed after its subtree is processed.
             If _reportScope = 2 Or _reportScope = 1 Then
-                If S10BD() Then
+                If IsCancellationRequested() Then
                     Return
                 End If
                 Dim subWebs As SPWebCollection = web.GetSubwebsForCurrentUser()
                 For Each subWeb As SPWeb In subWebs
                     CheckSitePermissions(subWeb)
-                    If S10BD() Then
+                    If IsCancellationRequested() Then
                         Return
                     End If
                     WriteSiteInventory(subWeb)

@@ -92,7 +92,7 @@ Partial Public Class SiteUsageReporter
                     ' introduced is reset for every workflow, so the progress message is
                     ' posted once per workflow, after its rows are saved.
                     If introduced = False Then
-                        RtuK2("Retrieving " & _reportName & " information for '" & web.Title & "'", 0)
+                        UpdateStatus("Retrieving " & _reportName & " information for '" & web.Title & "'", 0)
                         introduced = True
                     End If
                 Else
@@ -115,7 +115,7 @@ Partial Public Class SiteUsageReporter
                     _reportAdapter.Update(_reportTable)
                     _reportTable.Rows.Clear()
                     If introduced = False Then
-                        RtuK2("Retrieving " & _reportName & " information for '" & web.Title & "'", 0)
+                        UpdateStatus("Retrieving " & _reportName & " information for '" & web.Title & "'", 0)
                         introduced = True
                     End If
                 End If

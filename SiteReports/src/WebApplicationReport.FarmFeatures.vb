@@ -292,7 +292,7 @@ ErrHandler:
         Resume Next
     End Sub
     Private Sub OnProcessCancel(sender As Object, e As ProcessCancelEventArgs)
-        RtuK2("Canceling...", 0)
+        UpdateStatus("Canceling...", 0)
         Me._isCanceled = True
         wb.CanCancel = False
         e.Cancel = False

@@ -18,7 +18,7 @@ Partial Public Class WebApplicationReportCategory2
             Dim sWebApplicationCollection = SPWebService.ContentService.WebApplications
             Pelvera.PELMEDOR.Common.GUserPermissionError = False
 
-            RtuK2("Connecting to SharePoint...", 0)
+            UpdateStatus("Connecting to SharePoint...", 0)
             If sWebApplicationCollection IsNot Nothing Then
                 ' In scope 1 the progress total counts web applications. In the other scope it
                 ' counts site collections.
@@ -31,7 +31,7 @@ Partial Public Class WebApplicationReportCategory2
                         ' Checked once per web application here, but once per site collection
                         ' in the single web application branch. True leaves the method
                         ' immediately.
-                        If S10BD() Then
+                        If IsCancellationRequested() Then
 
                             Exit Sub
                         End If
@@ -102,7 +102,7 @@ Partial Public Class WebApplicationReportCategory2
                     Me._processedSiteCount = 0
                     For Each sSPSite In sSPSiteCollection
                         If sSPSite IsNot Nothing Then
-                            If S10BD() Then
+                            If IsCancellationRequested() Then
 
                                 Exit Sub
                             End If
@@ -212,7 +212,7 @@ ErrHandler:
                                     Me._reportAdapter.Update(Me._reportTable)
                                     Me._reportTable.Rows.Clear()
                                     If bFoundFirstSiteLevelInSubWebSection = False Then
-                                        Me.RtuK2("Retrieving " & Me._reportName & " information for '" & sWebApplication.Name & "'", 0)
+                                        Me.UpdateStatus("Retrieving " & Me._reportName & " information for '" & sWebApplication.Name & "'", 0)
                                         bFoundFirstSiteLevelInSubWebSection = True
                                     End If
                                 Catch ex As Exception

@@ -47,11 +47,11 @@ Partial Public Class AuditReportGenerator
         End Get
     End Property
 
-    Private Function S10BD() As Boolean
+    Private Function IsCancellationRequested() As Boolean
         Return ShouldCancelCollection()
     End Function
 
-    Private Sub RtuK2(ByVal message As String, ByVal percent As Integer)
+    Private Sub UpdateStatus(ByVal message As String, ByVal percent As Integer)
         ReportProgress(message, percent)
     End Sub
 

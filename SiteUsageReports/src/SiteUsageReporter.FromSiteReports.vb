@@ -17,10 +17,6 @@ Partial Public Class SiteUsageReporter
         End Set
     End Property
 
-    Private Function S10BD() As Boolean
-        Return NeedToCancelReportDataCollection2()
-    End Function
-
     Private Function SPCheckAbort() As Boolean
         Return NeedToCancelReportDataCollection2()
     End Function
@@ -45,10 +41,6 @@ Partial Public Class SiteUsageReporter
     End Function
 
     Private Sub UpdateStatus(ByVal message As String, ByVal percent As Integer)
-        UpdateProgressStatus2(message, percent)
-    End Sub
-
-    Private Sub RtuK2(ByVal message As String, ByVal percent As Integer)
         UpdateProgressStatus2(message, percent)
     End Sub
 

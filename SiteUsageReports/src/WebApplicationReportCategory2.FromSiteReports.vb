@@ -43,11 +43,7 @@ Partial Public Class WebApplicationReportCategory2
         ReportProgress(message, percent)
     End Sub
 
-    Private Sub RtuK2(ByVal message As String, ByVal percent As Integer)
-        ReportProgress(message, percent)
-    End Sub
-
-    Private Function S10BD() As Boolean
+    Private Function IsCancellationRequested() As Boolean
         Return ShouldCancel()
     End Function
 
