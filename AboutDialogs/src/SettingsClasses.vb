@@ -65,10 +65,6 @@ Namespace Global.Pelvera.PELMEDOR.UIManagement
 
     Public Class ExportSettings
         Public IsDirty As Boolean
-        ''' <summary>SettingsDialog writes these two in this order as the Export Path and the Export
-        ''' Format of ServerSettings.xml: ExportFormat holds the folder, ReportLocation the format.</summary>
-        Public ExportFormat As String = ""
-        Public ReportLocation As String = ""
 
         Public Property SettingsChanged() As Boolean
             Get
@@ -79,32 +75,13 @@ Namespace Global.Pelvera.PELMEDOR.UIManagement
             End Set
         End Property
 
-        Public Property ExportFileType() As String
-            Get
-                Return ReportLocation
-            End Get
-            Set(ByVal value As String)
-                ReportLocation = value
-            End Set
-        End Property
-
-        Public Property ExportPath() As String
-            Get
-                Return ExportFormat
-            End Get
-            Set(ByVal value As String)
-                ExportFormat = value
-            End Set
-        End Property
+        ''' <summary>Written as the Export Path and the Export Format of ServerSettings.xml.</summary>
+        Public Property ExportPath As String = ""
+        Public Property ExportFileType As String = ""
     End Class
 
     Public Class PublishSettings
         Public IsDirty As Boolean
-        ''' <summary>The library URL, the file format and the overwrite option, written as the
-        ''' Publish Path, Publish Format and Publish Option of ServerSettings.xml.</summary>
-        Public PublishLocation As String = ""
-        Public AllowAnonymous As String = ""
-        Public Port As String = ""
 
         Public Property SettingsChanged() As Boolean
             Get
@@ -115,32 +92,11 @@ Namespace Global.Pelvera.PELMEDOR.UIManagement
             End Set
         End Property
 
-        Public Property PublishUrl() As String
-            Get
-                Return PublishLocation
-            End Get
-            Set(ByVal value As String)
-                PublishLocation = value
-            End Set
-        End Property
-
-        Public Property PublishFormat() As String
-            Get
-                Return AllowAnonymous
-            End Get
-            Set(ByVal value As String)
-                AllowAnonymous = value
-            End Set
-        End Property
-
-        Public Property PublishOption() As String
-            Get
-                Return Port
-            End Get
-            Set(ByVal value As String)
-                Port = value
-            End Set
-        End Property
+        ''' <summary>The library URL, the file format and the overwrite option, written as the
+        ''' Publish Path, Publish Format and Publish Option of ServerSettings.xml.</summary>
+        Public Property PublishUrl As String = ""
+        Public Property PublishFormat As String = ""
+        Public Property PublishOption As String = ""
     End Class
 
 End Namespace

@@ -201,7 +201,7 @@ EH:
             If Me.ExportSettings.IsDirty = True Then
                 intTaskStatus = 5
 
-                Common.WriteServerSettingsintoXML("", GridDisplayFunctions2.StatusUpdater, intTaskStatus, "", "", "", "", Me.ExportSettings.ExportFormat, Me.ExportSettings.ReportLocation, "", "", "", "", 2, Nothing, False, "", "", "", "", "")
+                Common.WriteServerSettingsintoXML("", GridDisplayFunctions2.StatusUpdater, intTaskStatus, "", "", "", "", Me.ExportSettings.ExportPath, Me.ExportSettings.ExportFileType, "", "", "", "", 2, Nothing, False, "", "", "", "", "")
                 SetTasksReportsExportSettings()
                 Me.ExportSettings.IsDirty = False
             End If
@@ -210,7 +210,7 @@ EH:
             If Me.PublishSettings.IsDirty = True Then
                 intTaskStatus = 6
 
-                Common.WriteServerSettingsintoXML("", GridDisplayFunctions2.StatusUpdater, intTaskStatus, "", "", "", "", "", "", "", "", "", "", 2, Nothing, False, "", "", Me.PublishSettings.PublishLocation, Me.PublishSettings.AllowAnonymous, Me.PublishSettings.Port)
+                Common.WriteServerSettingsintoXML("", GridDisplayFunctions2.StatusUpdater, intTaskStatus, "", "", "", "", "", "", "", "", "", "", 2, Nothing, False, "", "", Me.PublishSettings.PublishUrl, Me.PublishSettings.PublishFormat, Me.PublishSettings.PublishOption)
                 SetTasksReportsExportSettings()
                 Me.PublishSettings.IsDirty = False
             End If
