@@ -939,15 +939,15 @@ ErrHandler:
     End Function
 
     ''' <summary>
-    ''' Sets moleID to the server's global language LCID. On failure moleID is 0 and the result
+    ''' Sets localeId to the server's global language LCID. On failure localeId is 0 and the result
     ''' is False.
     ''' </summary>
-    Public Shared Function GetSharePointLocaleId(ByRef moleID As Integer) As Boolean
+    Public Shared Function GetSharePointLocaleId(ByRef localeId As Integer) As Boolean
         Try
-            moleID = SPRegionalSettings.GlobalServerLanguage.LCID
+            localeId = SPRegionalSettings.GlobalServerLanguage.LCID
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSharePointLocaleID()", ex.Message)
-            moleID = 0
+            localeId = 0
             Return False
         End Try
 
