@@ -95,7 +95,7 @@ Public Class ReportManager
     End Sub
 
     ''' <summary>
-    ''' Rebuilds report.ScopeRows from the grid. The table is cleared first, so afterwards it holds
+    ''' Rebuilds report.ReportTable from the grid. The table is cleared first, so afterwards it holds
     ''' exactly one row per grid row. Grid columns are read by index and must follow the
     ''' SetReportTableProperties2 order. If the report or the grid is Nothing, nothing happens,
     ''' so a call without a grid has no effect.
@@ -103,9 +103,9 @@ Public Class ReportManager
     Public Shared Sub UpdateValuesToReportTable(ByRef report As ReportSettings, Optional ByRef grid As DataGridView = Nothing)
         Try
             If Not report Is Nothing AndAlso Not grid Is Nothing Then
-                report.ScopeRows.Rows.Clear()
+                report.ReportTable.Rows.Clear()
                 For i As Integer = 0 To grid.RowCount - 1
-                    Dim dt As DataRow = report.ScopeRows.NewRow
+                    Dim dt As DataRow = report.ReportTable.NewRow
                     dt(0) = grid(0, i).Value
                     dt(1) = grid(1, i).Value
                     dt(2) = grid(2, i).Value
@@ -129,8 +129,8 @@ Public Class ReportManager
                     ' cell of every row, and it comes from CurrentReport, not from the report
                     ' argument. The value "All users/groups in the site collection" and an
                     ' empty value leave each row's own accounts.
-                    If Not CurrentReport.SelectedUsers = "All users/groups in the site collection" And CurrentReport.SelectedUsers <> "" Then
-                        grid(9, i).Value = CurrentReport.SelectedUsers
+                    If Not CurrentReport.AllUsersSelected = "All users/groups in the site collection" And CurrentReport.AllUsersSelected <> "" Then
+                        grid(9, i).Value = CurrentReport.AllUsersSelected
                     End If
                     dt(9) = grid(9, i).Value
 
@@ -141,7 +141,7 @@ Public Class ReportManager
                     dt(9) = grid(9, i).Value
                     ' Only reports with the N-days option keep the Days value. All others
                     ' store 0.
-                    If CommonFunctions.DoesReportHaveNDaysOption(report.StandardReportName) = True Then
+                    If CommonFunctions.DoesReportHaveNDaysOption(report.ReportName) = True Then
                         dt(5) = grid(5, i).Value
                         dt(4) = grid(4, i).Value
                         ' "01-01-0001 00:00:00" is the text of DateTime.MinValue in this
@@ -186,7 +186,7 @@ Public Class ReportManager
                     End If
 
 
-                    report.ScopeRows.Rows.Add(dt)
+                    report.ReportTable.Rows.Add(dt)
                 Next
             End If
         Catch ex As Exception
@@ -196,12 +196,12 @@ Public Class ReportManager
     End Sub
 
     ''' <summary>
-    ''' Appends each row to report.UserRows. A row that already belongs to another table makes
+    ''' Appends each row to report.UsersTable. A row that already belongs to another table makes
     ''' Rows.Add throw, and nothing here catches it, so the rows before it stay added.
     ''' </summary>
     Public Shared Sub AddRowsToReportTable(ByRef report As ReportSettings, ByRef rows As List(Of DataRow))
         For Each dr As DataRow In rows
-            report.UserRows.Rows.Add(dr)
+            report.UsersTable.Rows.Add(dr)
         Next
 
     End Sub
@@ -244,30 +244,30 @@ Public Class ReportManager
     End Sub
 
     ''' <summary>
-    ''' Appends one grid row per row of report.ScopeRows and never clears the grid first. An empty
+    ''' Appends one grid row per row of report.ReportTable and never clears the grid first. An empty
     ''' report name becomes "List Item Metadata", and that default is written back into the
     ''' report.
     ''' </summary>
     Public Shared Sub LoadReportDetailsIntoTaskGrid2(ByRef report As ReportSettings, ByRef grid As DataGridView)
         Dim URL As String
         If Not report Is Nothing AndAlso Not grid Is Nothing Then
-            If report.StandardReportName = "" Then
-                report.StandardReportName = "List Item Metadata"
+            If report.ReportName = "" Then
+                report.ReportName = "List Item Metadata"
             End If
 
-            If report.StandardReportName.Length > 0 Then
-                Dim reportName As String = report.StandardReportName
-                report.ReportLevel = GetReportScopeLevel(report.StandardReportName)
+            If report.ReportName.Length > 0 Then
+                Dim reportName As String = report.ReportName
+                report.ScopeLevel = GetReportScopeLevel(report.ReportName)
                 Try
 
 
-                    For Each dr As DataRow In report.ScopeRows.Rows
+                    For Each dr As DataRow In report.ReportTable.Rows
                         grid.Rows.Add()
                         'in the api, the reportname key=datagridcolumn wise
                         If DatabaseManager.ReportLoadedFromFile = False Then
-                            grid.Rows(grid.RowCount - 1).Cells("ReportName").Value = report.StandardReportName 'different reportname for user ,list item,verison level reports
+                            grid.Rows(grid.RowCount - 1).Cells("ReportName").Value = report.ReportName 'different reportname for user ,list item,verison level reports
                         Else
-                            grid.Rows(grid.RowCount - 1).Cells("ReportName").Value = report.LoadedReportName 'different reportname for user ,list item,verison level reports
+                            grid.Rows(grid.RowCount - 1).Cells("ReportName").Value = report.CustomReportName 'different reportname for user ,list item,verison level reports
                         End If
 
                         grid.Rows(grid.RowCount - 1).Cells("Scope").Value = dr(0).ToString
@@ -275,7 +275,7 @@ Public Class ReportManager
                         grid.Rows(grid.RowCount - 1).Cells("URL").Value = dr(1).ToString
                         grid.Rows(grid.RowCount - 1).Cells("Criteria").Value = dr(6).ToString
                         grid.Rows(grid.RowCount - 1).Cells(3).Style.WrapMode = DataGridViewTriState.True
-                        If report.ReportLevel = "List" Then
+                        If report.ScopeLevel = "List" Then
                             grid.Rows(grid.RowCount - 1).Cells("ListTemplate").Value = dr(2).ToString
                         Else
                             ' Only list-level reports carry a list template. For any other
@@ -295,33 +295,33 @@ Public Class ReportManager
                         grid.Rows(grid.RowCount - 1).Cells("EndDate").Value = dr(11).ToString
                         ' Always "Export,Publish", whatever the report holds.
                         grid.Rows(grid.RowCount - 1).Cells("DeliveryOption").Value = "Export,Publish"
-                        grid.Rows(grid.RowCount - 1).Cells("ExportPath").Value = report.ExportFolder
-                        grid.Rows(grid.RowCount - 1).Cells("ExportFormat").Value = report.ExportFormat
-                        grid.Rows(grid.RowCount - 1).Cells("Deliver report on no record").Value = report.DeliverOnNoRecords
-                        grid.Rows(grid.RowCount - 1).Cells("PublishPath").Value = report.PublishUrl
-                        grid.Rows(grid.RowCount - 1).Cells("PublishFormat").Value = report.PublishFormat
-                        grid.Rows(grid.RowCount - 1).Cells("PublishOption").Value = report.PublishOption
-                        grid.Rows(grid.RowCount - 1).Cells("FileSettings").Value = report.FileOptions
-                        grid.Rows(grid.RowCount - 1).Cells("FileNameMask").Value = report.ExportFileNameMask
+                        grid.Rows(grid.RowCount - 1).Cells("ExportPath").Value = report.exportPath
+                        grid.Rows(grid.RowCount - 1).Cells("ExportFormat").Value = report.exportFileFormat
+                        grid.Rows(grid.RowCount - 1).Cells("Deliver report on no record").Value = report.isDeliverExport
+                        grid.Rows(grid.RowCount - 1).Cells("PublishPath").Value = report.publishPath
+                        grid.Rows(grid.RowCount - 1).Cells("PublishFormat").Value = report.publishFileFormat
+                        grid.Rows(grid.RowCount - 1).Cells("PublishOption").Value = report.overWriteFilePath
+                        grid.Rows(grid.RowCount - 1).Cells("FileSettings").Value = report.FileSettings
+                        grid.Rows(grid.RowCount - 1).Cells("FileNameMask").Value = report.FileNameMask
                         ' Header masks go into one cell, joined by new lines, and
-                        ' BuildReportSettings splits them back. The elements of report.HeaderMaskList are
+                        ' BuildReportSettings splits them back. The elements of report.HeaderNameMasks are
                         ' trimmed in place. Example: {" A", "B "} becomes "A" & vbNewLine &
                         ' "B".
                         Dim headerMasks As String = ""
-                        For j As Integer = 0 To report.HeaderMaskList.Length - 1
-                            report.HeaderMaskList(j) = report.HeaderMaskList(j).Trim
-                            headerMasks = IIf(headerMasks = "", report.HeaderMaskList(j), headerMasks & vbNewLine & report.HeaderMaskList(j))
+                        For j As Integer = 0 To report.HeaderNameMasks.Length - 1
+                            report.HeaderNameMasks(j) = report.HeaderNameMasks(j).Trim
+                            headerMasks = IIf(headerMasks = "", report.HeaderNameMasks(j), headerMasks & vbNewLine & report.HeaderNameMasks(j))
                         Next
                         grid.Rows(grid.RowCount - 1).Cells("HeaderNameMasks").Value = headerMasks
-                        grid.Rows(grid.RowCount - 1).Cells("SMTPServerName").Value = report.SmtpServer
-                        grid.Rows(grid.RowCount - 1).Cells("EmailSenderAddress").Value = report.SenderAddress
-                        grid.Rows(grid.RowCount - 1).Cells("EmailOutboundAddress").Value = report.RecipientAddresses
-                        grid.Rows(grid.RowCount - 1).Cells("EmailSubject").Value = report.MailSubject
-                        grid.Rows(grid.RowCount - 1).Cells("EmailBodyText").Value = report.MailBody
-                        grid.Rows(grid.RowCount - 1).Cells("EmailAttachmentFormat").Value = report.AttachmentFormat
+                        grid.Rows(grid.RowCount - 1).Cells("SMTPServerName").Value = report.eMailTextBodyContent
+                        grid.Rows(grid.RowCount - 1).Cells("EmailSenderAddress").Value = report.eMailSender
+                        grid.Rows(grid.RowCount - 1).Cells("EmailOutboundAddress").Value = report.eMailRecipients
+                        grid.Rows(grid.RowCount - 1).Cells("EmailSubject").Value = report.EmailSubjectContent
+                        grid.Rows(grid.RowCount - 1).Cells("EmailBodyText").Value = report.EmailMessageContent
+                        grid.Rows(grid.RowCount - 1).Cells("EmailAttachmentFormat").Value = report.eMailFileFormat
                         ' The zip flag is kept as the text "1" or "0". BuildReportSettings
                         ' treats only "1" as True.
-                        If report.Zipped = True Then
+                        If report.ZipStatus = True Then
                             grid.Rows(grid.RowCount - 1).Cells("ZipStatus").Value = "1"
                         Else
                             grid.Rows(grid.RowCount - 1).Cells("ZipStatus").Value = "0"
@@ -335,30 +335,30 @@ Public Class ReportManager
                 ' This runs even when loading the rows above failed.
                 Try
                     If DatabaseManager.ReportLoadedFromFile = False Then
-                        URL = report.StandardReportName
+                        URL = report.ReportName
                     Else
-                        URL = report.LoadedReportName
+                        URL = report.CustomReportName
                     End If
                     ' Each list is a run of entries, each preceded by "|". Example: after "A"
                     ' and then "B", the list is "|A|B". Reports whose scope level is "" are
                     ' added to no list.
-                    If report.ReportLevel = "Web Application" Then
+                    If report.ScopeLevel = "Web Application" Then
                         If WebApplicationNames = "" Then
                             WebApplicationNames = "|" & URL
 
                         ElseIf Not WebApplicationNames.Contains(URL) Then
                             WebApplicationNames = WebApplicationNames & "|" & URL
                         End If
-                    ElseIf report.ReportLevel = "Site" Then
+                    ElseIf report.ScopeLevel = "Site" Then
                         If SiteNames = "" Then
                             SiteNames = "|" & URL
                         ElseIf Not SiteNames.Contains(URL) Then
                             SiteNames = SiteNames & "|" & URL
                         End If
-                    ElseIf report.ReportLevel = "List" Then
+                    ElseIf report.ScopeLevel = "List" Then
                         If ListNames = "" Then
                             ListNames = "|" & URL
-                        ElseIf Not ListNames.Contains(report.StandardReportName) Then
+                        ElseIf Not ListNames.Contains(report.ReportName) Then
                             ListNames = ListNames & "|" & URL
                         End If
                     End If
@@ -427,14 +427,14 @@ Public Class ReportManager
         Dim dt As New ReportSettings
         Try
             grid.Rows(grid.RowCount - 1).Cells("DeliveryOption").Value = "Export,Publish" 'Need to set as the db xml should not be null
-            dt.ExportFolder = grid.Rows(rowIndex).Cells("ExportPath").Value
-            dt.ExportFormat = grid.Rows(rowIndex).Cells("ExportFormat").Value
-            dt.DeliverOnNoRecords = grid.Rows(rowIndex).Cells("Deliver report on no record").Value
-            dt.PublishUrl = grid.Rows(rowIndex).Cells("PublishPath").Value
-            dt.PublishFormat = grid.Rows(rowIndex).Cells("PublishFormat").Value
-            dt.PublishOption = grid.Rows(rowIndex).Cells("PublishOption").Value
-            dt.FileOptions = grid.Rows(rowIndex).Cells("FileSettings").Value
-            dt.ExportFileNameMask = grid.Rows(rowIndex).Cells("FileNameMask").Value
+            dt.exportPath = grid.Rows(rowIndex).Cells("ExportPath").Value
+            dt.exportFileFormat = grid.Rows(rowIndex).Cells("ExportFormat").Value
+            dt.isDeliverExport = grid.Rows(rowIndex).Cells("Deliver report on no record").Value
+            dt.publishPath = grid.Rows(rowIndex).Cells("PublishPath").Value
+            dt.publishFileFormat = grid.Rows(rowIndex).Cells("PublishFormat").Value
+            dt.overWriteFilePath = grid.Rows(rowIndex).Cells("PublishOption").Value
+            dt.FileSettings = grid.Rows(rowIndex).Cells("FileSettings").Value
+            dt.FileNameMask = grid.Rows(rowIndex).Cells("FileNameMask").Value
             If Not grid.Rows(rowIndex).Cells("HeaderNameMasks").Value.ToString = "" Then
                 ' vbNewLine is passed where Split expects characters, so only its first
                 ' character, the carriage return, splits the text. Each later piece then
@@ -445,26 +445,26 @@ Public Class ReportManager
                 For i As Integer = 0 To headerMaskArray.Length - 1
                     headerMaskArray(i) = headerMaskArray(i).Trim
                 Next
-                dt.HeaderMaskList = headerMaskArray
+                dt.HeaderNameMasks = headerMaskArray
             Else
                 ' An empty mask cell gives an empty array rather than keeping earlier masks.
-                ' Array.Resize also yields a zero-length array when dt.HeaderMaskList is Nothing.
-                Array.Resize(dt.HeaderMaskList, 0)
+                ' Array.Resize also yields a zero-length array when dt.HeaderNameMasks is Nothing.
+                Array.Resize(dt.HeaderNameMasks, 0)
             End If
-            dt.SmtpServer = grid.Rows(rowIndex).Cells("SMTPServerName").Value
-            dt.SenderAddress = grid.Rows(rowIndex).Cells("EmailSenderAddress").Value
-            dt.RecipientAddresses = grid.Rows(rowIndex).Cells("EmailOutboundAddress").Value
-            dt.MailSubject = grid.Rows(rowIndex).Cells("EmailSubject").Value
-            dt.AttachmentFormat = grid.Rows(rowIndex).Cells("EmailAttachmentFormat").Value
-            dt.MailBody = grid.Rows(rowIndex).Cells("EmailBodyText").Value
-            dt.MetadataOptions = grid.Rows(rowIndex).Cells("Name").Value
-            dt.MetadataOptions = grid.Rows(rowIndex).Cells("Metadata Settings").Value
-            dt.SelectedUsers = grid.Rows(rowIndex).Cells("Accounts").Value
+            dt.eMailTextBodyContent = grid.Rows(rowIndex).Cells("SMTPServerName").Value
+            dt.eMailSender = grid.Rows(rowIndex).Cells("EmailSenderAddress").Value
+            dt.eMailRecipients = grid.Rows(rowIndex).Cells("EmailOutboundAddress").Value
+            dt.EmailSubjectContent = grid.Rows(rowIndex).Cells("EmailSubject").Value
+            dt.eMailFileFormat = grid.Rows(rowIndex).Cells("EmailAttachmentFormat").Value
+            dt.EmailMessageContent = grid.Rows(rowIndex).Cells("EmailBodyText").Value
+            dt.MetadataSettings = grid.Rows(rowIndex).Cells("Name").Value
+            dt.MetadataSettings = grid.Rows(rowIndex).Cells("Metadata Settings").Value
+            dt.AllUsersSelected = grid.Rows(rowIndex).Cells("Accounts").Value
             ' Any value other than "1", including Nothing, gives False.
             If grid.Rows(rowIndex).Cells("ZipStatus").Value = "1" Then
-                dt.Zipped = True
+                dt.ZipStatus = True
             Else
-                dt.Zipped = False
+                dt.ZipStatus = False
             End If
 
         Catch ex As Exception
@@ -474,30 +474,30 @@ Public Class ReportManager
             Try
                 Dim reportname1 As String
                 Dim reportname As String = ""
-                ' When the report came from a file, the ReportName cell holds dt.LoadedReportName, as
-                ' LoadReportDetailsIntoTaskGrid2 writes it. dt.StandardReportName and the scope level are
+                ' When the report came from a file, the ReportName cell holds dt.CustomReportName, as
+                ' LoadReportDetailsIntoTaskGrid2 writes it. dt.ReportName and the scope level are
                 ' then taken from whatever reportname holds after LoadCustomReportSettings
                 ' returns.
                 If DatabaseManager.ReportLoadedFromFile = False Then
-                    dt.StandardReportName = grid.Rows(rowIndex).Cells("ReportName").Value
-                    dt.ReportLevel = GetReportScopeLevel(dt.StandardReportName)
-                    reportname1 = dt.StandardReportName
+                    dt.ReportName = grid.Rows(rowIndex).Cells("ReportName").Value
+                    dt.ScopeLevel = GetReportScopeLevel(dt.ReportName)
+                    reportname1 = dt.ReportName
 
                 Else
-                    dt.LoadedReportName = grid.Rows(rowIndex).Cells("ReportName").Value
+                    dt.CustomReportName = grid.Rows(rowIndex).Cells("ReportName").Value
                     DatabaseManager.LoadCustomReportSettings(grid.Rows(rowIndex).Cells("ReportName").Value, reportname, DatabaseManager.SelectedFields, DatabaseManager.Criteria)
-                    dt.StandardReportName = reportname
-                    dt.ReportLevel = GetReportScopeLevel(reportname)
-                    reportname1 = dt.LoadedReportName
+                    dt.ReportName = reportname
+                    dt.ScopeLevel = GetReportScopeLevel(reportname)
+                    reportname1 = dt.CustomReportName
                 End If
-                SetReportTableProperties2(dt.ScopeRows)
+                SetReportTableProperties2(dt.ReportTable)
                 ' This scans every grid row, not just rowIndex. Every row whose column 0
-                ' equals the report name is gathered into dt.ScopeRows, so the ReportName column
+                ' equals the report name is gathered into dt.ReportTable, so the ReportName column
                 ' must stay first in the grid.
                 For rowNumber As Integer = 0 To grid.RowCount - 1
                     If grid.Rows(rowNumber).Cells(0).Value = reportname1 Then
                         Dim newRow As DataRow
-                        newRow = dt.ScopeRows.NewRow()
+                        newRow = dt.ReportTable.NewRow()
                         newRow(0) = grid.Rows(rowNumber).Cells("Scope").Value
                         newRow(1) = grid.Rows(rowNumber).Cells("URL").Value
                         newRow(2) = grid.Rows(rowNumber).Cells("ListTemplate").Value
@@ -510,7 +510,7 @@ Public Class ReportManager
                         newRow(9) = grid.Rows(rowNumber).Cells("Accounts").Value
                         newRow(10) = grid.Rows(rowNumber).Cells("StartDate").Value
                         newRow(11) = grid.Rows(rowNumber).Cells("EndDate").Value
-                        dt.ScopeRows.Rows.Add(newRow)
+                        dt.ReportTable.Rows.Add(newRow)
                     End If
                 Next
 
@@ -536,7 +536,7 @@ Public Class ReportManager
                     For j = 0 To UBound(reportNames)
                         URL = reportNames(j)
                         If URL.Length > 0 Then
-                            For Each dr As DataRow In CurrentReport.ScopeRows.Rows
+                            For Each dr As DataRow In CurrentReport.ReportTable.Rows
                                 match = False
                                 For Each row As DataGridViewRow In ReportGrid.Rows
 
@@ -633,7 +633,7 @@ Public Class ReportManager
                         URL = reportNames(j)
                         If (URL.Length > 0) Then
                             Dim criteriaIndex As Integer = ReportGrid.Columns("Criteria").Index
-                            For Each dr As DataRow In CurrentReport.ScopeRows.Rows
+                            For Each dr As DataRow In CurrentReport.ReportTable.Rows
                                 For Each row As DataGridViewRow In ReportGrid.Rows
                                     If row.Cells(0).Value = URL Then
                                         If row.Cells(1).Value = dr(0).ToString And row.Cells(2).Value = dr(1).ToString Then 'If scope and container for list/library matches date and groupby are applied
@@ -657,33 +657,33 @@ Public Class ReportManager
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportManager", "UpdateApplytoValues()- Criteria", ex.Message)
                 End Try
 
-            ' The assignments repeat once for each row of CurrentReport.ScopeRows and write the same
-            ' values each time. If CurrentReport.ScopeRows has no rows, nothing is copied to the
+            ' The assignments repeat once for each row of CurrentReport.ReportTable and write the same
+            ' values each time. If CurrentReport.ReportTable has no rows, nothing is copied to the
             ' target reports. The same holds for FileSettings.
             Case "DeliveryOptions"
                 Try
                     For j = 0 To UBound(reportNames)
                         URL = reportNames(j)
                         If (URL.Length > 0) Then
-                            For Each dr As DataRow In CurrentReport.ScopeRows.Rows
+                            For Each dr As DataRow In CurrentReport.ReportTable.Rows
                                 For Each row As DataGridViewRow In ReportGrid.Rows
                                     If row.Cells(0).Value = URL Then
-                                        ReportGrid.Item("ExportPath", row.Index).Value = CurrentReport.ExportFolder
-                                        ReportGrid.Item("ExportFormat", row.Index).Value = CurrentReport.ExportFormat
-                                        ReportGrid.Item("PublishPath", row.Index).Value = CurrentReport.PublishUrl
-                                        ReportGrid.Item("PublishFormat", row.Index).Value = CurrentReport.PublishFormat
-                                        ReportGrid.Item("PublishOption", row.Index).Value = CurrentReport.PublishOption
-                                        ReportGrid.Item("EmailOutboundAddress", row.Index).Value = CurrentReport.RecipientAddresses
-                                        ReportGrid.Item("EmailAttachmentFormat", row.Index).Value = CurrentReport.AttachmentFormat
-                                        ReportGrid.Item("EmailSenderAddress", row.Index).Value = CurrentReport.SenderAddress
-                                        ReportGrid.Item("SMTPServerName", row.Index).Value = CurrentReport.SmtpServer
-                                        ReportGrid.Item("EmailSubject", row.Index).Value = CurrentReport.MailSubject
-                                        ReportGrid.Item("EmailBodyText", row.Index).Value = CurrentReport.MailBody
-                                        ' ZipStatus receives CurrentReport.Zipped as it is, not
+                                        ReportGrid.Item("ExportPath", row.Index).Value = CurrentReport.exportPath
+                                        ReportGrid.Item("ExportFormat", row.Index).Value = CurrentReport.exportFileFormat
+                                        ReportGrid.Item("PublishPath", row.Index).Value = CurrentReport.publishPath
+                                        ReportGrid.Item("PublishFormat", row.Index).Value = CurrentReport.publishFileFormat
+                                        ReportGrid.Item("PublishOption", row.Index).Value = CurrentReport.overWriteFilePath
+                                        ReportGrid.Item("EmailOutboundAddress", row.Index).Value = CurrentReport.eMailRecipients
+                                        ReportGrid.Item("EmailAttachmentFormat", row.Index).Value = CurrentReport.eMailFileFormat
+                                        ReportGrid.Item("EmailSenderAddress", row.Index).Value = CurrentReport.eMailSender
+                                        ReportGrid.Item("SMTPServerName", row.Index).Value = CurrentReport.eMailTextBodyContent
+                                        ReportGrid.Item("EmailSubject", row.Index).Value = CurrentReport.EmailSubjectContent
+                                        ReportGrid.Item("EmailBodyText", row.Index).Value = CurrentReport.EmailMessageContent
+                                        ' ZipStatus receives CurrentReport.ZipStatus as it is, not
                                         ' the "1" or "0" text written by
                                         ' LoadReportDetailsIntoTaskGrid2.
-                                        ReportGrid.Item("ZipStatus", row.Index).Value = CurrentReport.Zipped
-                                        ReportGrid.Item("Deliver report on no record", row.Index).Value = CurrentReport.DeliverOnNoRecords
+                                        ReportGrid.Item("ZipStatus", row.Index).Value = CurrentReport.ZipStatus
+                                        ReportGrid.Item("Deliver report on no record", row.Index).Value = CurrentReport.isDeliverExport
                                     End If
                                 Next
 
@@ -698,18 +698,18 @@ Public Class ReportManager
                     For j = 0 To UBound(reportNames)
                         URL = reportNames(j)
                         If (URL.Length > 0) Then
-                            For Each dr As DataRow In CurrentReport.ScopeRows.Rows
+                            For Each dr As DataRow In CurrentReport.ReportTable.Rows
                                 For Each row As DataGridViewRow In ReportGrid.Rows
                                     If row.Cells(0).Value = URL Then
-                                        ReportGrid.Item("FileSettings", row.Index).Value = CurrentReport.FileOptions
-                                        ReportGrid.Item("FileNameMask", row.Index).Value = CurrentReport.ExportFileNameMask
+                                        ReportGrid.Item("FileSettings", row.Index).Value = CurrentReport.FileSettings
+                                        ReportGrid.Item("FileNameMask", row.Index).Value = CurrentReport.FileNameMask
                                         Dim headerMasks As String = ""
-                                        ' CurrentReport.HeaderMaskList is trimmed in place and joined
+                                        ' CurrentReport.HeaderNameMasks is trimmed in place and joined
                                         ' with new lines, matching the format
                                         ' BuildReportSettings splits.
-                                        For i = 0 To CurrentReport.HeaderMaskList.Length - 1
-                                            CurrentReport.HeaderMaskList(i) = CurrentReport.HeaderMaskList(i).Trim
-                                            headerMasks = IIf(headerMasks = "", CurrentReport.HeaderMaskList(i), headerMasks & vbNewLine & CurrentReport.HeaderMaskList(i))
+                                        For i = 0 To CurrentReport.HeaderNameMasks.Length - 1
+                                            CurrentReport.HeaderNameMasks(i) = CurrentReport.HeaderNameMasks(i).Trim
+                                            headerMasks = IIf(headerMasks = "", CurrentReport.HeaderNameMasks(i), headerMasks & vbNewLine & CurrentReport.HeaderNameMasks(i))
                                         Next
                                         ReportGrid.Item("HeaderNameMasks", row.Index).Value = headerMasks
                                     End If

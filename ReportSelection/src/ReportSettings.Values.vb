@@ -52,28 +52,12 @@ Partial Public Class ReportSettings
             ReportName = value
         End Set
     End Property
-    Public Property StandardReportName() As String
-        Get
-            Return ReportName
-        End Get
-        Set(ByVal value As String)
-            ReportName = value
-        End Set
-    End Property
     Public Property Name() As String
         Get
             Return ReportName
         End Get
         Set(ByVal value As String)
             ReportName = value
-        End Set
-    End Property
-    Public Property LoadedReportName() As String
-        Get
-            Return CustomReportName
-        End Get
-        Set(ByVal value As String)
-            CustomReportName = value
         End Set
     End Property
     Public Property sCriteria() As String
@@ -98,14 +82,6 @@ Partial Public Class ReportSettings
         End Get
         Set(ByVal value As String)
             CustomReportName = value
-        End Set
-    End Property
-    Public Property ReportLevel() As String
-        Get
-            Return ScopeLevel
-        End Get
-        Set(ByVal value As String)
-            ScopeLevel = value
         End Set
     End Property
     Public Property OutputOption() As String
@@ -140,36 +116,12 @@ Partial Public Class ReportSettings
             ScopeLevel = value
         End Set
     End Property
-    Public Property SelectedUsers() As String
-        Get
-            Return AllUsersSelected
-        End Get
-        Set(ByVal value As String)
-            AllUsersSelected = value
-        End Set
-    End Property
     Public Property SelectedAccounts() As String
         Get
             Return AllUsersSelected
         End Get
         Set(ByVal value As String)
             AllUsersSelected = value
-        End Set
-    End Property
-    Public Property MetadataOptions() As String
-        Get
-            Return MetadataSettings
-        End Get
-        Set(ByVal value As String)
-            MetadataSettings = value
-        End Set
-    End Property
-    Public Property ExportFolder() As String
-        Get
-            Return exportPath
-        End Get
-        Set(ByVal value As String)
-            exportPath = value
         End Set
     End Property
     Public Property sExportPath() As String
@@ -180,28 +132,12 @@ Partial Public Class ReportSettings
             exportPath = value
         End Set
     End Property
-    Public Property ExportFormat() As String
-        Get
-            Return exportFileFormat
-        End Get
-        Set(ByVal value As String)
-            exportFileFormat = value
-        End Set
-    End Property
     Public Property sExportFormat() As String
         Get
             Return exportFileFormat
         End Get
         Set(ByVal value As String)
             exportFileFormat = value
-        End Set
-    End Property
-    Public Property DeliverOnNoRecords() As String
-        Get
-            Return isDeliverExport
-        End Get
-        Set(ByVal value As String)
-            isDeliverExport = value
         End Set
     End Property
     Public Property sDeliverReport() As String
@@ -212,28 +148,12 @@ Partial Public Class ReportSettings
             isDeliverExport = value
         End Set
     End Property
-    Public Property PublishUrl() As String
-        Get
-            Return publishPath
-        End Get
-        Set(ByVal value As String)
-            publishPath = value
-        End Set
-    End Property
     Public Property sPublishPath() As String
         Get
             Return publishPath
         End Get
         Set(ByVal value As String)
             publishPath = value
-        End Set
-    End Property
-    Public Property PublishFormat() As String
-        Get
-            Return publishFileFormat
-        End Get
-        Set(ByVal value As String)
-            publishFileFormat = value
         End Set
     End Property
     Public Property sPublishFormat() As String
@@ -244,28 +164,12 @@ Partial Public Class ReportSettings
             publishFileFormat = value
         End Set
     End Property
-    Public Property PublishOption() As String
-        Get
-            Return overWriteFilePath
-        End Get
-        Set(ByVal value As String)
-            overWriteFilePath = value
-        End Set
-    End Property
     Public Property sPublishOption() As String
         Get
             Return overWriteFilePath
         End Get
         Set(ByVal value As String)
             overWriteFilePath = value
-        End Set
-    End Property
-    Public Property FileOptions() As String
-        Get
-            Return FileSettings
-        End Get
-        Set(ByVal value As String)
-            FileSettings = value
         End Set
     End Property
     Public Property sFileSetting() As String
@@ -276,28 +180,12 @@ Partial Public Class ReportSettings
             FileSettings = value
         End Set
     End Property
-    Public Property ExportFileNameMask() As String
-        Get
-            Return FileNameMask
-        End Get
-        Set(ByVal value As String)
-            FileNameMask = value
-        End Set
-    End Property
     Public Property sFileNameMask() As String
         Get
             Return FileNameMask
         End Get
         Set(ByVal value As String)
             FileNameMask = value
-        End Set
-    End Property
-    Public Property HeaderMaskList() As String()
-        Get
-            Return HeaderNameMasks
-        End Get
-        Set(ByVal value As String())
-            HeaderNameMasks = value
         End Set
     End Property
     Public Property sHeaderNameMasks() As String()
@@ -308,28 +196,12 @@ Partial Public Class ReportSettings
             HeaderNameMasks = value
         End Set
     End Property
-    Public Property SmtpServer() As String
-        Get
-            Return eMailTextBodyContent
-        End Get
-        Set(ByVal value As String)
-            eMailTextBodyContent = value
-        End Set
-    End Property
     Public Property sSmtpServerName() As String
         Get
             Return eMailTextBodyContent
         End Get
         Set(ByVal value As String)
             eMailTextBodyContent = value
-        End Set
-    End Property
-    Public Property SenderAddress() As String
-        Get
-            Return eMailSender
-        End Get
-        Set(ByVal value As String)
-            eMailSender = value
         End Set
     End Property
     Public Property sEmailSenderAddress() As String
@@ -340,28 +212,12 @@ Partial Public Class ReportSettings
             eMailSender = value
         End Set
     End Property
-    Public Property RecipientAddresses() As String
-        Get
-            Return eMailRecipients
-        End Get
-        Set(ByVal value As String)
-            eMailRecipients = value
-        End Set
-    End Property
     Public Property sEmailOutboundAddress() As String
         Get
             Return eMailRecipients
         End Get
         Set(ByVal value As String)
             eMailRecipients = value
-        End Set
-    End Property
-    Public Property MailSubject() As String
-        Get
-            Return EmailSubjectContent
-        End Get
-        Set(ByVal value As String)
-            EmailSubjectContent = value
         End Set
     End Property
     Public Property sEmailSubject() As String
@@ -372,14 +228,6 @@ Partial Public Class ReportSettings
             EmailSubjectContent = value
         End Set
     End Property
-    Public Property MailBody() As String
-        Get
-            Return EmailMessageContent
-        End Get
-        Set(ByVal value As String)
-            EmailMessageContent = value
-        End Set
-    End Property
     Public Property sEmailBodyText() As String
         Get
             Return EmailMessageContent
@@ -388,36 +236,12 @@ Partial Public Class ReportSettings
             EmailMessageContent = value
         End Set
     End Property
-    Public Property AttachmentFormat() As String
-        Get
-            Return eMailFileFormat
-        End Get
-        Set(ByVal value As String)
-            eMailFileFormat = value
-        End Set
-    End Property
     Public Property sEmailAttachmentFormat() As String
         Get
             Return eMailFileFormat
         End Get
         Set(ByVal value As String)
             eMailFileFormat = value
-        End Set
-    End Property
-    Public Property Zipped() As Boolean
-        Get
-            Return ZipStatus
-        End Get
-        Set(ByVal value As Boolean)
-            ZipStatus = value
-        End Set
-    End Property
-    Public Property ScopeRows() As DataTable
-        Get
-            Return ReportTable
-        End Get
-        Set(ByVal value As DataTable)
-            ReportTable = value
         End Set
     End Property
     Public Property dgTstructure() As DataTable
@@ -450,14 +274,6 @@ Partial Public Class ReportSettings
         End Get
         Set(ByVal value As DataTable)
             ReportTable = value
-        End Set
-    End Property
-    Public Property UserRows() As DataTable
-        Get
-            Return UsersTable
-        End Get
-        Set(ByVal value As DataTable)
-            UsersTable = value
         End Set
     End Property
     Public Property FieldsTable() As DataTable
