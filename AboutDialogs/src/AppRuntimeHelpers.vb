@@ -49,12 +49,6 @@ Namespace Global.AppMessages
             End Get
         End Property
 
-        Public ReadOnly Property DialogTitle() As String
-            Get
-                Return ApplicationTitle
-            End Get
-        End Property
-
         ''' <summary>
         ''' The task that Run Now runs: the one chosen in the task tree. RunAsForm names the task's
         ''' -RUNNOW.xml after it.

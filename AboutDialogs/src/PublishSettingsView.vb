@@ -144,7 +144,7 @@ Partial Public Class PublishSettingsView
         Dim objUrlDialog As New ConnectForm(CType(objSettings, TreeNodeData), False)
         objUrlDialog.ShowDialog()
         If objUrlDialog.DialogResult = DialogResult.OK Then
-            PublishUrlTextBox.Text = objUrlDialog.SelectedUrl
+            PublishUrlTextBox.Text = objUrlDialog.SelectedTarget
         End If
         objUrlDialog.Dispose()
         objUrlDialog = Nothing
@@ -262,7 +262,7 @@ Partial Public Class PublishSettingsView
                 Return True
             End If
             If Not (LCase(Trim(strUrl)).StartsWith("http://")) And Not (LCase(Trim(strUrl)).StartsWith("https://")) Then
-                MsgBox("Invalid URI. The format of the URL could not be determined.", MsgBoxStyle.Exclamation, AppMessages.AppRuntimeHelpers.DialogTitle)
+                MsgBox("Invalid URI. The format of the URL could not be determined.", MsgBoxStyle.Exclamation, AppMessages.AppRuntimeHelpers.MessageBoxTitle)
                 PublishUrlTextBox.Focus()
                 Return False
             End If

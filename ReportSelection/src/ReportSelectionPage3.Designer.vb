@@ -206,11 +206,11 @@ Partial Class ReportSelectionPage3
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.Controls.Add(Me.MenuPanel)
-        Me.SetDescription("Select a report for which you want to collect data.")
+        Me.SetPageDescription("Select a report for which you want to collect data.")
         Me.Font = New System.Drawing.Font("Tahoma", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.Name = "ReportSelectionPage"
         Me.Size = New System.Drawing.Size(497, 295)
-        Me.SetTitle("Select a report")
+        Me.SetPageTitle("Select a report")
         Me.TreePanel.ResumeLayout(False)
         Me.MenuPanel.ResumeLayout(False)
         Me.PropertiesPanel.ResumeLayout(False)

@@ -69,15 +69,7 @@ Namespace Global.WizardTypes
             _title = value
         End Sub
 
-        Public Sub SetTitle(ByVal value As String)
-            _title = value
-        End Sub
-
         Public Sub SetPageDescription(ByVal value As String)
-            _description = value
-        End Sub
-
-        Public Sub SetDescription(ByVal value As String)
             _description = value
         End Sub
 
