@@ -404,27 +404,28 @@ Partial Public Class AuditSettingsView
                 ' ConfiguredUrlListBox.
                 processStatusUpdater.OnProcessStatusUpdate("Writing URLs into XML file...")
                 If urls IsNot Nothing Then
-                    Dim binaryIndex As Integer = System.Array.BinarySearch(Of String)(urls, currentUrl)
-                    ' With "Apply to all" checked, every URL in UrlListBox is appended, not only
-                    ' the site just configured.
+                    Dim binaryIndex As Integer = System.Array.IndexOf(urls, currentUrl)
+                    ' With "Apply to all" checked, every URL in UrlListBox that is not yet saved is
+                    ' appended, not only the site just configured.
                     If ApplyToAllCheckBox.Checked Then
                         For Each urlItem As Object In UrlListBox.Items
-                            urlText = String.Format("{0},{1}", urlText, urlItem.ToString)
+                            If System.Array.IndexOf(urls, urlItem.ToString) < 0 Then
+                                urlText = String.Format("{0},{1}", urlText, urlItem.ToString)
+                            End If
                         Next
                     Else
                         ' If the file held "A,B" and currentUrl is C, this gives "A,B,C". With no
                         ' file, urlText is empty and gives ",C", and the leading comma is removed
                         ' below.
-                        urlText = urlText + "," + currentUrl
+                        If binaryIndex < 0 Then
+                            urlText = urlText + "," + currentUrl
+                        End If
                     End If
                 Else
                     If ApplyToAllCheckBox.Checked Then
                         For Each urlItem As Object In UrlListBox.Items
                             urlText = String.Format("{0},{1}", urlText, urlItem.ToString)
                         Next
-                        ' This unticks "Apply to all" only on the branch where no saved file
-                        ' existed.
-                        ApplyToAllCheckBox.Checked = False
                     Else
                         urlText = urlText + "," + currentUrl
                     End If
@@ -615,7 +616,7 @@ Partial Public Class AuditSettingsView
             site = New SPSite(siteUrl)
 
             If Err.Number <> 0 Then
-                ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSettings", "GetSiteAuditSettings() - Open Site", (Err.Number & vbTab & Err.Description & vbTab & currentUrl))
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSettings", "GetSiteAuditSettings() - Open Site", (Err.Number & vbTab & Err.Description & vbTab & siteUrl))
             ElseIf site IsNot Nothing Then
                 'Audit
                 siteAudit = site.Audit
@@ -856,10 +857,10 @@ Partial Public Class AuditSettingsView
 
         If storeChooser.DialogResult = System.Windows.Forms.DialogResult.OK Then
             ReportStoreTextBox.Text = storeChooser.FolderPath
-            storeChooser.Close()
-            storeChooser.Dispose()
-            storeChooser = Nothing
         End If
+        storeChooser.Close()
+        storeChooser.Dispose()
+        storeChooser = Nothing
 
         If auditInfoLoaded And (UrlListBox.Items.Count > 0 Or ConfiguredUrlListBox.Items.Count > 0) Then
             Me.IsDirty = True
