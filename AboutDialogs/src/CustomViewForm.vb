@@ -479,7 +479,7 @@ Err_Handler:
             Dim selectCommand As String = "SELECT  c.name 'Column Name' FROM sys.columns c INNER JOIN sys.types t ON c.user_type_id = t.user_type_id "
             selectCommand += "LEFT OUTER JOIN sys.index_columns ic ON ic.object_id = c.object_id AND ic.column_id = c.column_id "
             selectCommand += "LEFT OUTER JOIN sys.indexes i ON ic.object_id = i.object_id AND ic.index_id = i.index_id "
-            selectCommand += "WHERE c.object_id = OBJECT_ID(@TableName)"
+            selectCommand += "WHERE c.object_id = OBJECT_ID(@TableName) GROUP BY c.name, c.column_id ORDER BY c.column_id"
             Using con As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.AppDatabaseName, False, "", "")
                 Using com As New SqlCommand(selectCommand, con)
                     ' The looked-up table is the mapped name followed by the task table name. An
@@ -492,9 +492,10 @@ Err_Handler:
                     End Using
                 End Using
             End Using
-            FieldsTreeView.EndUpdate()
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("Filter", "Filter_Load()", ex.Message)
+        Finally
+            FieldsTreeView.EndUpdate()
         End Try
     End Sub
 
