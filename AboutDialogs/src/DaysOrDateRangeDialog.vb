@@ -133,8 +133,10 @@ Public Class DaysOrDateRangeDialog
                             Dim creationDate As DateTime
                             ' For the all-web-applications scope, the age is taken from the
                             ' central administration site's root web instead of the report URL.
-                            Using osWeb As SPWeb = New SPSite(SPAdministrationWebApplication.Local.GetResponseUri(SPUrlZone.[Default]).ToString()).OpenWeb()
-                                creationDate = osWeb.Created()
+                            Using osSite As New SPSite(SPAdministrationWebApplication.Local.GetResponseUri(SPUrlZone.[Default]).ToString())
+                                Using osWeb As SPWeb = osSite.OpenWeb()
+                                    creationDate = osWeb.Created()
+                                End Using
                             End Using
                             IReportmaxdays = (DateTime.Now.Date - creationDate.Date).Days
                         Else
@@ -163,9 +165,9 @@ Public Class DaysOrDateRangeDialog
 
     Private Sub CloseDailogBox(ByVal sender As System.Object, ByVal e As System.EventArgs)
 
-        ' An unset ReportStartDate, which cmdOK_Click stores for Last N Days, is matched by its
-        ' formatted text and means the days option is in use.
-        If Common.ReportStartDate.ToString() = "1/1/0001 12:00:00 AM" Then
+        ' An unset ReportStartDate, which cmdOK_Click stores for Last N Days, is matched against
+        ' the minimum date value and means the days option is in use.
+        If Common.ReportStartDate = DateTime.MinValue Then
             Common.ReportDaysOptionSelected = True
 
         Else
