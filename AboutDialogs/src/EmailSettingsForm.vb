@@ -177,8 +177,8 @@ Public Class EmailSettingsForm
             body = Me.BodyTextBox.Text.Trim()
             ' PublishReport recomputes this value from the combo box through GetAttachmentFormat.
             attachmentFormat = Me.FormatComboBox.Text
+            toAddresses = ""
             If Not String.IsNullOrEmpty(smtpServer) Then
-                MessageBox.Show("SMTP Server", Pelvera.PELMEDOR.Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 If Not String.IsNullOrEmpty(fromAddress) Then
                     If Pelvera.PELMEDOR.Common.IsValidEmailAddressFormat(fromAddress, False) Then
                         If Not String.IsNullOrEmpty(Me.ToRichTextBox.Text.Trim()) Then
@@ -202,7 +202,7 @@ Public Class EmailSettingsForm
                                     ' not be resolved" prompt.
                                     If Pelvera.PELMEDOR.Common.EmailRecipients.Keys.Count > 0 Then
                                         If Pelvera.PELMEDOR.Common.EmailRecipients.ContainsKey(names(k)) Or Pelvera.PELMEDOR.Common.EmailRecipients.ContainsValue(names(k)) Then
-                                            currname = Pelvera.PELMEDOR.Common.EmailRecipients(names(k))
+                                            currname = If(Pelvera.PELMEDOR.Common.EmailRecipients.ContainsKey(names(k)), Pelvera.PELMEDOR.Common.EmailRecipients(names(k)), names(k))
                                             ' Every collected address ends with ';', which is the
                                             ' form later split and passed to SendEmail.
                                             toAddresses = toAddresses & currname & ";"
@@ -319,6 +319,8 @@ Public Class EmailSettingsForm
                         Else
                             MessageBox.Show("Recipients Address should not be empty.", Pelvera.PELMEDOR.Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
                         End If
+                    Else
+                        MessageBox.Show("Sender Address does not have valid e-mail address format.", Pelvera.PELMEDOR.Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     End If
                 Else
                     MessageBox.Show("Sender Address should not be empty.", Pelvera.PELMEDOR.Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -575,7 +577,7 @@ Public Class EmailSettingsForm
                                     resolvedName = string0
                                 End If
                             Else
-                                resolvedName = string0
+                                resolvedName = GetActiveDirectoryUsers2(string0, isResolved, email)
                             End If
                             If Not String.IsNullOrEmpty(resolvedName) Then
                                 If isResolved Then
@@ -679,7 +681,7 @@ Public Class EmailSettingsForm
     Public Function ResolveActiveDirectoryUsers(ByVal nameValue As String) As String
         Dim st As String = ""
         Dim da As OleDb.OleDbDataAdapter
-        Dim connadu As OleDb.OleDbConnection
+        Dim connadu As OleDb.OleDbConnection = Nothing
         Dim coonStr As String
         Dim SEPA As Char = ";"c
         Dim dsADUsers As DataSet
@@ -828,6 +830,7 @@ GoOUt:
         Catch ex As Exception
             processStatusUpdater.MarqueeStyle = False
             st = ""
+            If connadu IsNot Nothing Then connadu.Close()
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("EmailSettings", "RetrieveActiveDirectoryUsers()", ex.Message)
         End Try
         Return st
@@ -843,7 +846,7 @@ GoOUt:
         Dim st As String = ""
         Dim da As OleDb.OleDbDataAdapter
         Dim coonStr As String
-        Dim connadu As OleDb.OleDbConnection
+        Dim connadu As OleDb.OleDbConnection = Nothing
         Dim SEPA As Char = ";"c
         Dim dsADUsers As DataSet
         Dim dtADUsers As DataTable
@@ -981,6 +984,7 @@ GoOUt:
         Catch ex As Exception
             processStatusUpdater.MarqueeStyle = False
             st = ""
+            If connadu IsNot Nothing Then connadu.Close()
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("EmailSettings", "GetActiveDirectoryUsers()", ex.Message)
         End Try
         Return st
