@@ -150,11 +150,11 @@ Public Class ExportSettingsView
                     System.IO.Directory.CreateDirectory(defaultPath)
                 End If
             End If
-            GridDisplayFunctions2.LockWindowUpdate(0)
             isLoaded = True
         Catch ex As System.Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ExportSettingsView", "Load()", ex.Message)
         Finally
+            GridDisplayFunctions2.LockWindowUpdate(0)
             MyBase.Load()
             ' These flags are reset even after an error, so loading and writing the defaults never
             ' count as a user change.
