@@ -122,9 +122,9 @@ Module GridDisplayFunctions2
                                                 Dim StartDate As DateTime
                                                 Dim EndDate As DateTime
                                                 EndDate = Date.Today.Date
-                                                ' If the keyword matches none of these names,
-                                                ' StartDate keeps DateTime's default minimum value
-                                                ' and EndDate stays at today's midnight.
+                                                ' If the text matches none of these names, it is
+                                                ' read as a single date and the range covers that
+                                                ' whole day.
                                                 If FilterString = "Today" Then
                                                     StartDate = EndDate.AddDays(0)
                                                     EndDate = Date.Now
@@ -178,11 +178,15 @@ Module GridDisplayFunctions2
                                                     ' last day of the previous month, at midnight. For
                                                     ' example, on day 15, after a 30-day month, EndDate
                                                     ' becomes day 30 of that month and StartDate becomes
-                                                    ' day 1. EndDate is not moved to the end of that day
-                                                    ' here.
+                                                    ' day 1. EndDate is then moved to the end of that
+                                                    ' day.
                                                     EndDate = EndDate.AddDays(-EndDate.Day)
                                                     Dim totalDays As Integer = DateTime.DaysInMonth(EndDate.Year, EndDate.Month)
                                                     StartDate = EndDate.AddDays(-(totalDays - 1))
+                                                    EndDate = EndDate.AddDays(1).AddSeconds(-1)
+                                                Else
+                                                    StartDate = DateTime.Parse(FilterString)
+                                                    EndDate = StartDate.AddDays(1).AddSeconds(-1)
                                                 End If
 
                                                 ' The "s" format writes the sortable
@@ -267,7 +271,7 @@ Module GridDisplayFunctions2
                                                     isTotalRowRemoved = True
                                                     Exit For
                                                 End If
-                                                If Not tmpDR("Number of sub-webs") Is Nothing Then
+                                                If Not IsDBNull(tmpDR("Number of sub-webs")) Then
                                                     TotalNumberOfSubWebCount += tmpDR("Number of sub-webs")
                                                 End If
                                                 Try
@@ -284,20 +288,20 @@ Module GridDisplayFunctions2
                                                     End If
                                                 Catch exp21 As Exception
                                                 End Try
-                                                If Not tmpDR("Number of lists") Is Nothing Then
+                                                If Not IsDBNull(tmpDR("Number of lists")) Then
                                                     TotalNumberOfListsCount += tmpDR("Number of lists")
                                                 End If
-                                                If Not tmpDR("Number of list items") Is Nothing Then
+                                                If Not IsDBNull(tmpDR("Number of list items")) Then
                                                     TotalNumberOfListsItemsCount += tmpDR("Number of list items")
                                                 End If
-                                                If Not tmpDR("Storage (MB)") Is Nothing Then
+                                                If Not IsDBNull(tmpDR("Storage (MB)")) Then
                                                     TotalStorageCount += tmpDR("Storage (MB)")
                                                 End If
                                                 Try
-                                                    If Not tmpDR("Total Hits") Is Nothing Then
+                                                    If Not IsDBNull(tmpDR("Total Hits")) Then
                                                         TotalTotalHitsCount += tmpDR("Total Hits")
                                                     End If
-                                                    If Not tmpDR("Total Page Views") Is Nothing Then
+                                                    If Not IsDBNull(tmpDR("Total Page Views")) Then
                                                         TotalPageViewsCount += tmpDR("Total Page Views")
                                                     End If
                                                 Catch exp2 As Exception
@@ -453,7 +457,7 @@ Module GridDisplayFunctions2
                     End If
                     ModifyGridInCaseOfNoRecordsFound(sgrd, ReportAnalyzer.GetContextualMessageForNoRecords(Common.GReportName))
                     conn = Data.OpenConnection(Common.Application._reportDatabasePath, False, "", "FillGridUsingLoop")
-                    If Not conn Is Nothing And conn.State = ConnectionState.Open Then
+                    If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
                         ' Single quotes are doubled so the category and report names stay inside
                         ' their string literals.
                         filterDataTable = Data.OpenQuery("SELECT * FROM FilterTable WHERE [Report Category]='" & Replace(Common.GReportCategory, "'", "''") & "' AND [Report Name]='" & Replace(Common.GReportName, "'", "''") & "'", conn, "FillGridUsingLoop", False)
@@ -507,6 +511,9 @@ Module GridDisplayFunctions2
                             usrPermErrDlg.Dispose()
                             usrPermErrDlg = Nothing
                         End If
+                        If usrPermErrDlg IsNot Nothing Then
+                            usrPermErrDlg.Dispose()
+                        End If
                     End If
                 Else
                     My.Forms.MainForm2.MnuErrorDetails.Visible = False
@@ -530,6 +537,9 @@ Module GridDisplayFunctions2
                                 usrPermErrDlg1.Close()
                                 usrPermErrDlg1.Dispose()
                                 usrPermErrDlg1 = Nothing
+                            End If
+                            If usrPermErrDlg1 IsNot Nothing Then
+                                usrPermErrDlg1.Dispose()
                             End If
                         End If
                     End If
@@ -657,7 +667,7 @@ Module GridDisplayFunctions2
             Next
         Next
         gIsCancelClicked = False
-        Dim totalCount As Integer = datagrd.RowCount - 1
+        Dim totalCount As Integer = datagrd.RowCount
         Dim completedCount As Integer = 0
 
         If findStr.StartsWith("*") And findStr.EndsWith("*") Then
@@ -805,10 +815,10 @@ ErrHandler:
                 ' keyword is not a date, DateTime.Parse raises an error, ErrHandler resumes at the
                 ' next statement, and the string comparison built here stays as the filter.
                 If DataTypeStr = "System.Object" Then
-                    filterStringRecord = " WHERE [" & FieldDisplayName & "]" & Condition & "'" & FilterKeyStr & "'"
+                    filterStringRecord = " WHERE [" & FieldDisplayName & "]" & Condition & "'" & Replace(FilterKeyWord, "'", "''") & "'"
                 End If
                 If DataTypeStr = "System.String" Then
-                    filterStringRecord = " WHERE [" & FieldDisplayName & "]" & Condition & "'" & FilterKeyStr & "'"
+                    filterStringRecord = " WHERE [" & FieldDisplayName & "]" & Condition & "'" & Replace(FilterKeyWord, "'", "''") & "'"
                 End If
                 If DataTypeStr = "System.Int32" Or DataTypeStr = "System.Double" Then
                     ' The numeric value is taken from the unescaped keyword and formatted by
@@ -893,15 +903,18 @@ ErrHandler:
         End If
 BuildQuery:
         ' This is reached both by falling through and by the GoTo. If no branch matched, the value
-        ' is Nothing and the query has no WHERE clause.
+        ' is Nothing and the query has no filter condition.
         Common.filterString = filterStringRecord
 
         Dim finalFilterQuery As String
         finalFilterQuery = "SELECT " & columnsToFetchStr & " FROM " & mainTableNameStr & filterStringRecord
+        If String.IsNullOrEmpty(filterStringRecord) Then
+            finalFilterQuery = finalFilterQuery & " WHERE 1=1"
+        End If
 
         My.Forms.MainForm2.btnCancelOperation.Visible = True
         If Common.GReportName = "List Activity" Then
-            ' These date windows begin with " AND", so they need a WHERE from the filter above. In
+            ' These date windows begin with " AND", so they need the WHERE set up above. In
             ' List Activity, AND binds tighter than OR: a row matches if either its first or its
             ' last activity date falls in the report range.
             finalFilterQuery = finalFilterQuery & " AND  ([First Activity Date] >= '" & Common.ReportStartDate.ToString("s") & "' AND [First Activity Date] <= '" & Common.ReportEndDate.ToString("s") & "' OR [Last Activity Date] >= '" & Common.ReportStartDate.ToString("s") & "' AND [Last Activity Date] <= '" & Common.ReportEndDate.ToString("s") & "')"
@@ -978,10 +991,9 @@ ErrHandler:
                     If isDateTime Then
                         filterStr = "SELECT " & columnsToFetchStr & " FROM " & mainTableNameStr & " WHERE [" & FieldDisplayName & "]" & Condition & "'" & CDate(FilterKeyWord) & "'"
                     ElseIf Condition = "=" Then
-                        ' The day is bounded with strict > and < around midnight and 11:59:59 PM.
-                        ' CDate builds both bounds from the keyword, and they are written back as
-                        ' current-culture text.
-                        filterStr = "SELECT " & columnsToFetchStr & " FROM " & mainTableNameStr & " WHERE [" & FieldDisplayName & "] > '" & CDate(FilterKeyWord & " 12:00:00AM") & "' AND [" & FieldDisplayName & "] < '" & CDate(FilterKeyWord & " 11:59:59PM") & "'"
+                        ' The day is bounded inclusively from midnight to 11:59:59 PM. Both bounds
+                        ' are built from the keyword and written in the sortable "s" format.
+                        filterStr = "SELECT " & columnsToFetchStr & " FROM " & mainTableNameStr & " WHERE [" & FieldDisplayName & "] >= '" & DateTime.Parse(FilterKeyWord).Date.ToString("s") & "' AND [" & FieldDisplayName & "] <= '" & DateTime.Parse(FilterKeyWord).Date.AddDays(1).AddSeconds(-1).ToString("s") & "'"
                     ElseIf Condition = "<>" Then
                         filterStr = "SELECT " & columnsToFetchStr & " FROM " & mainTableNameStr & " WHERE [" & FieldDisplayName & "] < '" & CDate(FilterKeyWord & " 12:00:00AM") & "' OR [" & FieldDisplayName & "] > '" & CDate(FilterKeyWord & " 11:59:59PM") & "'"
                     Else
@@ -1374,9 +1386,9 @@ ErrHandler:
     End Sub
 
     ''' <summary>
-    ''' Setting e.Handled skips the default painting for this column, and this method draws text
-    ''' only when the left column changes. In the other group-start cases it selects the grid's
-    ''' current cell, not the cell being painted.
+    ''' Setting e.Handled skips the default painting for this column, so this method fills the
+    ''' background and draws text on the first row of each group. In the group-start cases other
+    ''' than a left-column change it also selects the grid's current cell, not the cell being painted.
     ''' </summary>
     Public Sub SelectGroupedCells(ByVal grid As DataGridView, ByVal columnIndex As Integer, ByVal e As DataGridViewCellPaintingEventArgs)
         Try
@@ -1387,6 +1399,7 @@ ErrHandler:
                 End If
                 Using gridBrush As Brush = New SolidBrush(grid.GridColor), backColorBrush As Brush = New SolidBrush(backColor)
                     Using gridLinePen As Pen = New Pen(gridBrush)
+                        e.Graphics.FillRectangle(backColorBrush, e.CellBounds)
                         Dim previousLeftValue As String = ""
                         Dim currentLeftValue As String = ""
                         Try
@@ -1411,11 +1424,13 @@ ErrHandler:
                                             If previousLeftValue <> currentLeftValue Then
                                                 e.Graphics.DrawString(CStr(e.Value), e.CellStyle.Font, Brushes.Black, e.CellBounds.X + 2, e.CellBounds.Y + 5, StringFormat.GenericDefault)
                                             ElseIf Not (IsDBNull(grid.Rows(e.RowIndex - 1).Cells(0).Value) And IsDBNull(grid.Rows(e.RowIndex).Cells(0).Value)) AndAlso grid.Rows(e.RowIndex - 1).Cells(0).Value.ToString() <> grid.Rows(e.RowIndex).Cells(0).Value.ToString() Then
+                                                e.Graphics.DrawString(CStr(e.Value), e.CellStyle.Font, Brushes.Black, e.CellBounds.X + 2, e.CellBounds.Y + 5, StringFormat.GenericDefault)
                                                 grid.CurrentCell.Selected = True
                                             End If
                                         End If
                                     End If
                                 ElseIf Not IsDBNull(previousValue) OrElse Not IsDBNull(cellValue) Then
+                                    e.Graphics.DrawString(CStr(e.Value), e.CellStyle.Font, Brushes.Black, e.CellBounds.X + 2, e.CellBounds.Y + 5, StringFormat.GenericDefault)
                                     grid.CurrentCell.Selected = True
                                 End If
                             End If
