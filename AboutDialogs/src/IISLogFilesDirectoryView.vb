@@ -247,6 +247,7 @@ Public Class IisLogFilesDirectoryView
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("IISLogFilesDirectoryView", "Load SharePoint servers()", "odbc checking " & ex.Message)
             End Try
         Catch ex As Exception
+            GridDisplayFunctions2.LockWindowUpdate(0)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("IISLogFilesDirectoryView", "Load SharePoint servers()", ex.Message)
         Finally
             ' Base loading runs even if listing the farm servers fails.
