@@ -812,6 +812,7 @@ L0:
                 userEnteredFindText = ""
             End If
             _findDialog.Close()
+            _findDialog.Dispose()
             _findDialog = Nothing
         End If
         Exit Sub
@@ -1155,17 +1156,19 @@ L0:
             Dim contextualmessagevarun As String = ""
 
             'Query for calculating record count of a report
+            Dim _sqlConnection As SqlConnection = Nothing
+            Dim command As SqlCommand = Nothing
             Try
                 ' The count feeds the "Number of Records" export parameter. If counting fails,
                 ' the error is logged and _recordCount keeps the value from the previous
                 ' export or e-mail.
-                Dim _sqlConnection As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.Application._reportDatabasePath, False, "", "ExportButton_Click")
+                _sqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.Application._reportDatabasePath, False, "", "ExportButton_Click")
 
                 Dim Fullquery As String = ""
 
                 Dim tablename As Object
                 tablename = DataTableOperations.GetTableName(Common.GReportCategory, Common.GReportName)
-                Dim command As New SqlCommand(Fullquery, _sqlConnection)
+                command = New SqlCommand(Fullquery, _sqlConnection)
 
                 Call CommonFunctions.GetUsageReportSettings(Common.IISLogBasedUsageReport, Common.SystemActivityForUsageReport)
 
@@ -1195,6 +1198,16 @@ L0:
 
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "Exportbutton_click()", "Calculate Record count- " & ex.Message)
+            Finally
+                If command IsNot Nothing Then
+                    command.Dispose()
+                    command = Nothing
+                End If
+                If _sqlConnection IsNot Nothing Then
+                    If _sqlConnection.State = ConnectionState.Open Then _sqlConnection.Close()
+                    _sqlConnection.Dispose()
+                    _sqlConnection = Nothing
+                End If
             End Try
 
             newds.Tables.Add(Oldtable)
@@ -1299,15 +1312,16 @@ L0:
 
                 'The procedure sends generated report info to notify
                 sqlCon.EndCustomExportprocess(Results)
-                If (Common.GReportName = "Page Hits - Monthly Usage" Or Common.GReportName = "Site Hits Summary - Monthly Usage" Or Common.GReportName = "Site Visitors - Monthly Usage" Or Common.GReportName = "List Hits - Monthly Usage") Then
-                    GridDisplayFunctions2._currentQuery = GridDisplayFunctions2._currentQuery.Replace(" order by [Web URL]", "")
-                End If
 
                 Results = Nothing
                 sqlCon = Nothing
 
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "ExportButton_Click()- Report service", ex.Message)
+            Finally
+                If (Common.GReportName = "Page Hits - Monthly Usage" Or Common.GReportName = "Site Hits Summary - Monthly Usage" Or Common.GReportName = "Site Visitors - Monthly Usage" Or Common.GReportName = "List Hits - Monthly Usage") Then
+                    GridDisplayFunctions2._currentQuery = GridDisplayFunctions2._currentQuery.Replace(" order by [Web URL]", "")
+                End If
             End Try
 
         Catch ex As Exception
@@ -1477,14 +1491,14 @@ L0:
 
                 End Select
 
-                If (Common.GReportName = "Page Hits - Monthly Usage" Or Common.GReportName = "Site Hits Summary - Monthly Usage" Or Common.GReportName = "Site Visitors - Monthly Usage" Or Common.GReportName = "List Hits - Monthly Usage") Then
-                    GridDisplayFunctions2._currentQuery = GridDisplayFunctions2._currentQuery.Replace(" order by [Web URL]", "")
-                End If
             End If
 
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "ExportButton_Click()", ex.Message)
         Finally
+            If (Common.GReportName = "Page Hits - Monthly Usage" Or Common.GReportName = "Site Hits Summary - Monthly Usage" Or Common.GReportName = "Site Visitors - Monthly Usage" Or Common.GReportName = "List Hits - Monthly Usage") Then
+                GridDisplayFunctions2._currentQuery = GridDisplayFunctions2._currentQuery.Replace(" order by [Web URL]", "")
+            End If
             If _dt IsNot Nothing Then
                 _dt = Nothing
             End If
