@@ -35,19 +35,19 @@ Partial Class MonthSelectionDialog
         '
         Me.StartMonthComboBox.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.StartMonthComboBox.FormattingEnabled = True
-        Me.StartMonthComboBox.Location = New System.Drawing.Point(90, 51)
+        Me.StartMonthComboBox.Location = New System.Drawing.Point(90, 21)
         Me.StartMonthComboBox.Name = "ComboBox1"
         Me.StartMonthComboBox.Size = New System.Drawing.Size(94, 21)
-        Me.StartMonthComboBox.TabIndex = 3
+        Me.StartMonthComboBox.TabIndex = 1
         '
         'EndMonthComboBox
         '
         Me.EndMonthComboBox.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
         Me.EndMonthComboBox.FormattingEnabled = True
-        Me.EndMonthComboBox.Location = New System.Drawing.Point(90, 21)
+        Me.EndMonthComboBox.Location = New System.Drawing.Point(90, 51)
         Me.EndMonthComboBox.Name = "ComboBox2"
         Me.EndMonthComboBox.Size = New System.Drawing.Size(94, 21)
-        Me.EndMonthComboBox.TabIndex = 1
+        Me.EndMonthComboBox.TabIndex = 3
         '
         'OkButton
         '
