@@ -66,7 +66,7 @@ Partial Public Class PublishReportForm
                 fileExists = True
                 settingsData.ReadXml(settingsFilePath)
                 serverParameters = settingsData.Tables("ServerParameters")
-                If Not serverParameters Is Nothing And serverParameters.Rows.Count > 0 Then
+                If Not serverParameters Is Nothing AndAlso serverParameters.Rows.Count > 0 Then
                     hasRows = True
                     settingsRow = serverParameters.Rows(0)
                 End If
@@ -228,7 +228,8 @@ Partial Public Class PublishReportForm
         fsExcelFile = File.OpenRead(FileSource)
         ' OpenWeb on an SPSite built from a URL returns the web that the URL points into, so
         ' GetFolder can take the full folder URL.
-        Dim ospweb1 As SPWeb = (New SPSite(sFolderURL)).OpenWeb()
+        Dim ospsite1 As SPSite = New SPSite(sFolderURL)
+        Dim ospweb1 As SPWeb = ospsite1.OpenWeb()
         oFile = ospweb1.GetFolder(sFolderURL)
         If oFile.Exists Then
             If Me.DontOverwriteOption.Checked = True Then 'do not overwrite existing file
@@ -265,6 +266,7 @@ Partial Public Class PublishReportForm
                     Me.StatusUpdater.OnProcessStatusUpdate("Published", 100)
                     Me.StatusUpdater.MarqueeStyle = False
                     MsgBox("Published successfully.", 64, Common.Product._shortName)
+                    Me.DialogResult = System.Windows.Forms.DialogResult.OK
                     Me.Close()
                 End If
             ElseIf Me.CreateNewVersionOption.Checked = True Then 'create new version
@@ -297,12 +299,16 @@ Partial Public Class PublishReportForm
 
         End If
 
-        ' The web and the local stream are released only on the normal path. Errors jump to
-        ' ErrorHandler instead.
+        ' The site, the web and the local stream are released here on the normal path, and in
+        ' ErrorHandler on errors.
         If Not ospweb1 Is Nothing Then
             ospweb1.Close()
             ospweb1.Dispose()
             ospweb1 = Nothing
+        End If
+        If Not ospsite1 Is Nothing Then
+            ospsite1.Dispose()
+            ospsite1 = Nothing
         End If
         fsExcelFile.Close()
         Exit Sub
@@ -312,6 +318,18 @@ ErrorHandler:
         Me.StatusUpdater.OnProcessStatusUpdate("Unable to publish", 0)
         MsgBox(Err.Description, MsgBoxStyle.Exclamation, Common.Product._shortName)
         ErrorLog.ActiveErrorLogWriter.WriteToLog("PublishReport", "UploadFiletoLibrary()", Err.Number & vbTab & Err.Description & vbTab & PublishToComboBox.Text)
+        If Not fsExcelFile Is Nothing Then
+            fsExcelFile.Close()
+        End If
+        If Not ospweb1 Is Nothing Then
+            ospweb1.Close()
+            ospweb1.Dispose()
+            ospweb1 = Nothing
+        End If
+        If Not ospsite1 Is Nothing Then
+            ospsite1.Dispose()
+            ospsite1 = Nothing
+        End If
 
     End Sub
 
@@ -535,10 +553,10 @@ ErrorHandler:
         urlDialog.ShowDialog()
         If urlDialog.DialogResult = System.Windows.Forms.DialogResult.OK Then
             PublishToComboBox.Text = urlDialog.fs
-            urlDialog.Close()
-            urlDialog.Dispose()
-            urlDialog = Nothing
         End If
+        urlDialog.Close()
+        urlDialog.Dispose()
+        urlDialog = Nothing
     End Sub
 
     ''' <summary>
@@ -558,7 +576,8 @@ ErrorHandler:
     ''' </summary>
     Private Function IsValidFolderURL(ByVal FolderURL As String) As Boolean
         On Error GoTo ErrorHandler
-        Dim oWeb As SPWeb = (New SPSite(FolderURL)).OpenWeb()
+        Dim oSite As SPSite = New SPSite(FolderURL)
+        Dim oWeb As SPWeb = oSite.OpenWeb()
         Dim objFolder As SPFolder = Nothing
         Dim iparent As SPFolder = Nothing
         objFolder = oWeb.GetFolder(FolderURL)
@@ -591,6 +610,10 @@ ErrorHandler:
             oWeb.Dispose()
             oWeb = Nothing
         End If
+        If Not oSite Is Nothing Then
+            oSite.Dispose()
+            oSite = Nothing
+        End If
         Exit Function
 ErrorHandler:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("PublishReport", "IsValidFolderURL()", Err.Number & vbTab & Err.Description)
@@ -599,6 +622,10 @@ ErrorHandler:
             oWeb.Close()
             oWeb.Dispose()
             oWeb = Nothing
+        End If
+        If Not oSite Is Nothing Then
+            oSite.Dispose()
+            oSite = Nothing
         End If
         Return False
     End Function
