@@ -127,10 +127,10 @@ Partial Public Class PublishSettingsView
         objPSF.ShowDialog()
         If objPSF.DialogResult = DialogResult.OK Then
             PublishUrlTextBox.Text = objPSF.fs
-            objPSF.Close()
-            objPSF.Dispose()
-            objPSF = Nothing
         End If
+        objPSF.Close()
+        objPSF.Dispose()
+        objPSF = Nothing
         Me.Refresh()
     End Sub
 
@@ -232,6 +232,10 @@ Partial Public Class PublishSettingsView
 
         Catch objException As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ExportSettingsView", "Load()", objException.Message)
+            'Send Unlock screen request
+            GridDisplayFunctions2.LockWindowUpdate(0)
+            'Starts the event handlers again
+            mblnDefaultEventFire = True
         Finally
             ' This runs even if loading failed, so filling the controls never counts as a user
             ' edit.
