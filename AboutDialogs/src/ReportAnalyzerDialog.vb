@@ -105,10 +105,12 @@ Public Class ReportAnalyzerDialog
             table.Columns.Add("URL", System.Type.GetType("System.String"))
             table.Columns.Add("Title", System.Type.GetType("System.String"))
 
-            Using web As SPWeb = (New SPSite(Pelvera.PELMEDOR.Common.GReportURL)).OpenWeb
-                ' Nothing lets AutoIncrement number the row, so it is 1. The row is the report
-                ' site and its web title, whatever event is selected.
-                table.Rows.Add(Nothing, Pelvera.PELMEDOR.Common.GReportURL, web.Title)
+            Using site As New SPSite(Pelvera.PELMEDOR.Common.GReportURL)
+                Using web As SPWeb = site.OpenWeb
+                    ' Nothing lets AutoIncrement number the row, so it is 1. The row is the report
+                    ' site and its web title, whatever event is selected.
+                    table.Rows.Add(Nothing, Pelvera.PELMEDOR.Common.GReportURL, web.Title)
+                End Using
             End Using
 
             ' Bound columns exist only after DataSource is set, in table order No, URL, Title, so
