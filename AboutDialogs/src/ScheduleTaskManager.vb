@@ -51,6 +51,7 @@ Public Class ScheduleTaskManager
                 If isFromUserInteraction Then
                     Dim auth As New TaskSettingsDialog(schedulerInfo)
                     auth.ShowDialog()
+                    auth.Dispose()
                 End If
                 Pelvera.Office.Application.Data.XmlSerializationManager(Of Pelvera.Office.Application.Schedule.ScheduleTaskSettings).Serialize(schedulerInfo, scheduleFilePath)
 
@@ -104,6 +105,7 @@ Public Class ScheduleTaskManager
                     Else
                         authConfigPage = New TaskSettingsDialog(schedulerInfo)
                         authConfigPage.ShowDialog()
+                        authConfigPage.Dispose()
                     End If
                 End If
             Else
@@ -150,7 +152,7 @@ Public Class ScheduleTaskManager
                 definition.Principal.runlevel = 1 'TASK_RUNLEVEL_HIGHEST = 1
                 ' Flag 4 is TASK_CREATE_OR_UPDATE, so the existing task is replaced in place with
                 ' the changed run level. The password is stored with logon type 1.
-                objectTask = rootFolder.registertaskdefinition(objectTask.name, definition, 4, description, password, 1) '1=TASK_LOGON_PASSWORD - The user must log on using a password. The stored user credentials will be used to authenticate the user
+                objectTask = rootFolder.registertaskdefinition(objectTask.name, definition, 4, definition.Principal.UserId, password, 1) '1=TASK_LOGON_PASSWORD - The user must log on using a password. The stored user credentials will be used to authenticate the user
                 definition = Nothing
                 objectTask = Nothing
                 rootFolder = Nothing
