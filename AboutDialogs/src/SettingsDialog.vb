@@ -15,6 +15,7 @@ Public Class SettingsDialog
     Public PublishSettings As New PublishSettings
     Private MyActivatedview As String = ""
     Public SelectedViewName As String
+    Private SettingsSaveFailed As Boolean = False
 
     Public Sub New(Optional ByVal TabToShow As String = "")
         InitializeComponent()
@@ -125,10 +126,16 @@ EH:
         Try
             If Navigator.Navigate("finish") Then
                 Cursor.Current = Cursors.WaitCursor
+                SettingsSaveFailed = False
                 If Not (SelectedViewName = "Audit Settings" Or SelectedViewName = "Profile Manager") Then
                     SaveSettings()
                 End If
-                DialogResult = Windows.Forms.DialogResult.OK
+                If SettingsSaveFailed Then
+                    Cursor.Current = Cursors.Default
+                    MessageBox.Show("Settings could not be saved.", Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Else
+                    DialogResult = Windows.Forms.DialogResult.OK
+                End If
                 Cursor.Current = Cursors.Default
             Else
                 ' A page that failed to finish but holds no changes lets OK close the dialog. A
@@ -217,6 +224,7 @@ EH:
 
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePoint Farm Reporter SettingsDialog", "SaveSettings()", ex.Message)
+            SettingsSaveFailed = True
         End Try
 
     End Sub
@@ -253,6 +261,7 @@ EH:
 
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePoint Farm Reporter SettingsDialog", "SetTasksReportsExportSettings()", ex.Message)
+            Throw
         End Try
 
     End Sub
