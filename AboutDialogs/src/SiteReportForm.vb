@@ -436,7 +436,7 @@ err_Handler:
                 If (Pelvera.PELMEDOR.Common.GIsAllFieldsSelectedInCustomView) Then
                     strFields = GetDefaultMonthRangeForSTSReports(First:=0, Last:=ReportContext.Current2.MonthList.Count - 1, strCalculateTotalHitsFlds:=strTotalHits, isModifyClick:=isModifyClick)
                 Else
-                    strFields = GetDefaultMonthRangeForSTSReports(First:=0, Last:=11, strCalculateTotalHitsFlds:=strTotalHits, isModifyClick:=isModifyClick)
+                    strFields = GetDefaultMonthRangeForSTSReports(First:=0, Last:=If(ReportContext.Current2.MonthList Is Nothing, 11, Math.Min(11, ReportContext.Current2.MonthList.Count - 1)), strCalculateTotalHitsFlds:=strTotalHits, isModifyClick:=isModifyClick)
                 End If
             End If
             ' A "|" separated list means user-chosen columns that still need bracketing. The
@@ -517,10 +517,10 @@ err_Handler:
                 If strTotalHits.EndsWith("+") Then
                     strTotalHits = strTotalHits.Remove(strTotalHits.Length - 1)
                 End If
-                strTotalHits = "[Total Hits]= (Select " & strTotalHits & " as [Total Hits]) "
+                strTotalHits = " (Select " & strTotalHits & " as [Total Hits]) "
                 ' Replace runs in a single pass, so the "[Total Hits]" text inside the inserted
                 ' expression is not replaced again.
-                strGroupByFlds = strGroupByFlds.Replace("[Total Hits]", strTotalHits)
+                strGroupByFlds = strGroupByFlds.Replace("[Total Hits]", "[Total Hits]=" & strTotalHits)
             End If
 
             If strGroupByFlds.EndsWith(", ") Then
@@ -707,7 +707,7 @@ err_Handler:
         objGeneral = ReportFactory.CreateReportCategory(Pelvera.PELMEDOR.Common.Application._reportDatabasePath, _
                 Settings.ReportCategory(), Settings.ReportScope(), _
                                     Settings.ReportUrl(), "", Pelvera.PELMEDOR.Common.ReportDays, _
-                                    Pelvera.PELMEDOR.Common.CollectDataFor, "", "", False, False, "", Settings.ReportUserName(), "", "")
+                                    Pelvera.PELMEDOR.Common.CollectDataFor, "", "", False, False, "", "", "", Settings.ReportUserName())
 
         With objGeneral
             .LogMessage(ReportNameBox.Text)
@@ -801,6 +801,8 @@ err_Handler:
             End If
         Catch ex As Exception
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteForm", "GetSTSReportMonthRange()", ex.Message)
+        Finally
+            objUseRange.Dispose()
         End Try
     End Sub
 
