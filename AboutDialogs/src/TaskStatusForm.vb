@@ -26,12 +26,12 @@ Public Class TaskStatusForm
                 LoadTaskHistoryDetails(DaysTextBox.Text)
             Else
                 MsgBox("Enter a valid data in 'days' text box.", MsgBoxStyle.Exclamation, AppRuntimeHelpers.WindowTitle)
-                DaysTextBox.Select(1, Len(DaysTextBox.Text))
+                DaysTextBox.Select(0, Len(DaysTextBox.Text))
                 DaysTextBox.Focus()
             End If
         Else
             MsgBox("Enter a valid data in 'days' text box.", MsgBoxStyle.Exclamation, AppRuntimeHelpers.WindowTitle)
-            DaysTextBox.Select(1, Len(DaysTextBox.Text))
+            DaysTextBox.Select(0, Len(DaysTextBox.Text))
             DaysTextBox.Focus()
         End If
         Me.Cursor = Cursors.Default
@@ -171,10 +171,10 @@ Public Class TaskStatusForm
                     Try
                         Dim strStartTime As String = Common.FormatDateTimeForQuery(querystartTaskTime)
                         Dim dRow As System.Data.DataRow
-                        For Each dRow In dTempTable.Select("[Start Time] >='" & "#" & CStr(Common.FormatDateTime(strStartTime)) & "#" & "'")
+                        For Each dRow In dTempTable.Select("[Start Time] >= #" & CDate(Common.FormatDateTime(strStartTime)).ToString(System.Globalization.CultureInfo.InvariantCulture) & "#")
                             ' An end time equal to EmptyEndTimeValue is shown blank, which also
                             ' leaves Elapsed Time blank.
-                            If dRow("End Time") = AppHost.AppGlobals.Forms.MainForm3.EmptyEndTimeValue Then
+                            If Not IsDBNull(dRow("End Time")) AndAlso dRow("End Time") = AppHost.AppGlobals.Forms.MainForm3.EmptyEndTimeValue Then
                                 endTaskTime = ""
                             ElseIf Not IsDBNull(dRow("End Time")) Then
                                 endTaskTime = dRow("End Time").ToString()
@@ -219,11 +219,10 @@ Public Class TaskStatusForm
 
                                 Catch ex As Exception
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog(className, "LoadTaskHistoryDetails()", ex.Message)
+                                    elapsedTime = ""
                                 End Try
 
                                 If elapsedTime <> "" Then TaskGrid.Item(3, TaskGrid.RowCount - 1).Value = elapsedTime
-
-                            End If
 
                             ' A stored "Running" status is shown as "Terminated abnormally." and
                             ' written back through MainForm3.UpdateTaskEndTaskTime, using the
@@ -245,6 +244,8 @@ Public Class TaskStatusForm
                                 End If
                             Else
                                 TaskGrid.Item("StatusColumn", TaskGrid.RowCount - 1).Value = "Terminated abnormally."
+                            End If
+
                             End If
 
                             ' These are reset so that a DBNull field in the next row cannot carry
@@ -504,20 +505,23 @@ Public Class TaskStatusForm
     End Sub
 
     ''' <summary>
-    ''' The loop count is fixed when it starts, and each pass always works on the first row. A
-    ''' successful removal shifts the next row up to index 0.
+    ''' The loop count is fixed when it starts, and each pass works on the first row not yet tried. A
+    ''' successful removal shifts the next row up to that index.
     ''' </summary>
     Private Sub cmdRemoveAll_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RemoveAllButton.Click
         Try
             If MessageBox.Show("Are you sure you want to delete all the listed records from database?", AppRuntimeHelpers.WindowTitle, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes Then
                 If TaskGrid.RowCount > 0 Then
 
+                    Dim rowIndex As Integer = 0
                     For index As Integer = 0 To TaskGrid.Rows.Count - 1
-                        If RemoveSelectedRecordFromDatabase(TaskGrid.Rows(0)) = True Then
-                            ' The log path is read before the row is removed, because Rows(0)
+                        If RemoveSelectedRecordFromDatabase(TaskGrid.Rows(rowIndex)) = True Then
+                            ' The log path is read before the row is removed, because Rows(rowIndex)
                             ' points to a different row afterwards.
-                            AppHost.AppGlobals.Forms.MainForm3.DeleteHistoryFile(CStr(TaskGrid.Rows(0).Cells("LogFile").Value))
-                            TaskGrid.Rows.Remove(TaskGrid.Rows(0))
+                            AppHost.AppGlobals.Forms.MainForm3.DeleteHistoryFile(CStr(TaskGrid.Rows(rowIndex).Cells("LogFile").Value))
+                            TaskGrid.Rows.Remove(TaskGrid.Rows(rowIndex))
+                        Else
+                            rowIndex += 1
                         End If
                     Next
 
