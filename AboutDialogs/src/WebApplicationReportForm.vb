@@ -108,6 +108,9 @@ Public Class WebApplicationReportForm
     Public Function BuildQuery() As String
         Dim dtFilter As DataTable = Nothing
         Dim cnConnection As SqlConnection = Nothing
+        ' strQuery is a form field, so it is cleared first: an error before the query is built
+        ' returns an empty query.
+        strQuery = ""
         Try
             Dim sGrpBy As String = Nothing
             Dim lCol As DataRow
@@ -181,7 +184,6 @@ Public Class WebApplicationReportForm
             End If
 
         Catch ex As Exception
-            ' strQuery is a form field, so after an error the last query built is returned.
             ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationForm", "MakeQuery()", Err.Number & vbTab & ex.Message)
         Finally
             If Not dtFilter Is Nothing Then
