@@ -735,7 +735,6 @@ Module ReportScheduler
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("Error in exporting report:", "ExportReport()" & vbTab & "objReportExporter.ScheduleReportExportSQL" & ScheduledReports(reportIndex).ReportName & vbTab & ex.Message)
                                         End Try
                                         exporter.EndCustomExportprocess(exportJob)
-                                        result = True
 
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("Exported Report Name : " & reportName & " , URL : " & ScheduledReports(reportIndex).ReportUrl, "")
                                     End If
@@ -848,7 +847,9 @@ Module ReportScheduler
                                         Catch ex As Exception
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("Error in Publish report:", "ExportReport()" & ScheduledReports(reportIndex).ReportName & vbTab & ex.Message)
                                         End Try
-                                        publishExporter.EndCustomExportprocess(publishJob)
+                                        If Not publishExporter Is Nothing Then
+                                            publishExporter.EndCustomExportprocess(publishJob)
+                                        End If
                                     End If
                                 End If
 
@@ -992,7 +993,6 @@ Module ReportScheduler
                         Catch ex As Exception
                             ErrorLog.ActiveErrorLogWriter.WriteToLog(TaskScheduleName, "ExportReport()", "Unable to Email the Report-" & ex.Message)
                         End Try
-                        result = True
 
                         If Not reportData Is Nothing Then
                             If reportData.Rows.Count = 0 Then
@@ -1029,7 +1029,9 @@ Module ReportScheduler
                             ExportStatusMessage = CompletedSuccessfullyMessage
                         End If
 
-                        ExportStatusMessage = CompletedSuccessfullyMessage
+                        If ExportStatusMessage = "" Then
+                            ExportStatusMessage = If(result, CompletedSuccessfullyMessage, IncompleteMessage)
+                        End If
                     Else
                         ErrorLog.ActiveErrorLogWriter.WriteToLog(TaskScheduleName, "ExportReport()", "Unable to retrieve data from database.")
                     End If
@@ -1262,13 +1264,13 @@ Module ReportScheduler
             ElseIf extension = ".pdf" Then
                 contentType = "application/pdf"
             ElseIf extension = ".doc" Then
-
+                contentType = "application/msword"
             ElseIf extension = ".docx" Then
-
+                contentType = "application/vnd.openxmlformats-officedocument.wordprocessingml.document"
             ElseIf extension = ".ppt" Then
-
+                contentType = "application/vnd.ms-powerpoint"
             ElseIf extension = ".xls" Then
-                contentType = "text/richtext"
+                contentType = "application/vnd.ms-excel"
             Else
                 contentType = "application/octet-stream"
             End If
@@ -2101,6 +2103,7 @@ Module ReportScheduler
                 rangeEnd = rangeEnd.AddDays(-rangeEnd.Day)
                 daysInMonth = DateTime.DaysInMonth(rangeEnd.Year, rangeEnd.Month)
                 rangeStart = rangeEnd.AddDays(-(daysInMonth - 1))
+                rangeEnd = rangeEnd.AddDays(1).AddSeconds(-1)
                 operatorText = ">="
                 searchValue = rangeStart.ToString("s")
             Else
