@@ -96,6 +96,9 @@ Public Class CheckNamesDialog
                     ' The list is sorted, so the first name alphabetically is preselected; if
                     ' every entry was empty this throws and is logged.
                     NameList.SelectedIndex = 0
+                Else
+                    Me.NameList.Items.Add(userNames)
+                    NameList.SelectedIndex = 0
                 End If
             Else
                 Me.lblMessage.Text = "SharePoint Farm Reporter does not recognize '" + userName + "'"
