@@ -530,6 +530,7 @@ Public Module Common
         Dim objWebs As SPWebService
         Dim webAppCount As Integer
         Dim oWeb As Microsoft.SharePoint.SPWeb = Nothing
+        Dim oSite As Microsoft.SharePoint.SPSite = Nothing
         CheckUserPermissionInSharePoint = "Unable to load web applications in the server." & vbCrLf & vbCrLf & "Ensure currently logged on user account is an Application Pool user account" & vbCrLf & "or a member of Administrators group in SharePoint Server and Database Server."
         Err.Clear()
         objWebs = SPWebService.ContentService
@@ -544,7 +545,8 @@ Public Module Common
                         m_ErrorLogWriter.WriteToLog(s_SOURCENAME, "CheckUserPermissionInSharePoint()-Get Web Application Count", Err.Description)
                     Else
                         Err.Clear()
-                        oWeb = New Microsoft.SharePoint.SPSite(Microsoft.SharePoint.Administration.SPAdministrationWebApplication.Local.GetResponseUri(Microsoft.SharePoint.Administration.SPUrlZone.Default).ToString).OpenWeb
+                        oSite = New Microsoft.SharePoint.SPSite(Microsoft.SharePoint.Administration.SPAdministrationWebApplication.Local.GetResponseUri(Microsoft.SharePoint.Administration.SPUrlZone.Default).ToString)
+                        If Err.Number = 0 Then oWeb = oSite.OpenWeb
                         If Err.Number <> 0 Then
                             m_ErrorLogWriter.WriteToLog(s_SOURCENAME, "CheckUserPermissionInSharePoint()-Open Web", Err.Description)
                         Else
@@ -563,6 +565,10 @@ Public Module Common
             oWeb.Close()
             oWeb.Dispose()
             oWeb = Nothing
+        End If
+        If Not oSite Is Nothing Then
+            oSite.Dispose()
+            oSite = Nothing
         End If
         If Not objWebs Is Nothing Then
             objWebs = Nothing
@@ -718,7 +724,7 @@ Public Module Common
         Dim containsCharacterOnlySpecialCharacters As Boolean
         Try
 
-            For index = 0 To UBound(specialCharacterArray) - 1
+            For index = 0 To UBound(specialCharacterArray)
                 If inputValue.Contains(specialCharacterArray(index)) Then
                     containsCharacterOnlySpecialCharacters = True
                     Exit For
@@ -728,7 +734,7 @@ Public Module Common
             Next
 
             If replace = True Then
-                For index = 0 To UBound(specialCharacterArray) - 1
+                For index = 0 To UBound(specialCharacterArray)
                     If inputValue.Contains(specialCharacterArray(index)) Then
                         inputValue = inputValue.Replace(specialCharacterArray(index), "_")
                     End If
@@ -737,6 +743,7 @@ Public Module Common
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog(s_SOURCENAME, "CheckOrReplaceSpecialCharacters()", ex.Message)
         End Try
+        Return containsCharacterOnlySpecialCharacters
 
     End Function
     ''' <summary>
@@ -1445,12 +1452,15 @@ Public Module Common
                                         Catch ex As Exception
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog(s_SOURCENAME, "GetADGroupMembersTraversal()", "Error in find of ads path to retrieve member properties", ex.Message, adsPath)
                                         End Try
+                                        Dim isNewMember As Boolean = True
                                         If account <> "" Then
                                             Try
                                                 ' The comparison ignores case, so an account reached
                                                 ' through two nested groups is listed once.
                                                 If Not memberCollection.Exists(Function(item As String) String.Equals(item, loginName, StringComparison.InvariantCultureIgnoreCase)) Then
                                                     memberCollection.Add(loginName)
+                                                Else
+                                                    isNewMember = False
                                                 End If
                                             Catch ex As Exception
                                             End Try
@@ -1479,12 +1489,12 @@ Public Module Common
                                                 End If
                                             End If
                                         End If
-                                        ' Each member is searched again by name as if it were a
-                                        ' group. A user found this way has no member values, so
-                                        ' the Else branch below records it as a row.
-                                        If isDataTableRequired = True Then
+                                        ' Each member not already listed is searched again by name
+                                        ' as if it were a group. A user found this way has no
+                                        ' member values, so the Else branch below records it as a row.
+                                        If isNewMember AndAlso isDataTableRequired = True Then
                                             GetADGroupMembersTraversal(GCName, userName, password, memberName, "", memberCollection, True, dTable, False)
-                                        Else
+                                        ElseIf isNewMember Then
                                             GetADGroupMembersTraversal(GCName, userName, password, memberName, "", memberCollection, False, dTable, False)
                                         End If
                                     Next
@@ -2027,7 +2037,7 @@ Public Module Common
     ''' </summary>
     Public Function RetrieveActiveDirectoryUsers(ByVal toNames As String, Optional ByVal isPRTask As Boolean = True) As String
         Dim Adapter As System.Data.OleDb.OleDbDataAdapter
-        Dim Connection As System.Data.OleDb.OleDbConnection
+        Dim Connection As System.Data.OleDb.OleDbConnection = Nothing
         Dim EmailAddress As String = ""
         Dim connStr As String = ""
         Dim separator As Char = ";"c
@@ -2102,7 +2112,7 @@ Public Module Common
                                 End If
                             Next
                             If namesList.EndsWith(";") Then
-                                namesList.Remove(namesList.Length - 1, 1)
+                                namesList = namesList.Remove(namesList.Length - 1, 1)
                             End If
 
                         Else
@@ -2160,6 +2170,10 @@ Public Module Common
         Catch ex As Exception
             EmailAddress = ""
             ErrorLog.ActiveErrorLogWriter.WriteToLog("EmailSettings", "RetrieveActiveDirectoryUsers()", ex.Message)
+        Finally
+            If Connection IsNot Nothing Then
+                Connection.Close()
+            End If
         End Try
         Return EmailAddress
     End Function
@@ -2171,7 +2185,7 @@ Public Module Common
     ''' </summary>
     Public Function GetMailAddress(ByVal users As String) As String
         Dim Adapter As System.Data.OleDb.OleDbDataAdapter
-        Dim Connection As System.Data.OleDb.OleDbConnection
+        Dim Connection As System.Data.OleDb.OleDbConnection = Nothing
         Dim EmailAddress As String = ""
         Dim separator As Char = ";"c
 
@@ -2230,6 +2244,10 @@ Public Module Common
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("EmailSettings", "GetMailAddress()", ex.Message)
             EmailAddress = ""
+        Finally
+            If Connection IsNot Nothing Then
+                Connection.Close()
+            End If
         End Try
         Return EmailAddress
     End Function
@@ -2392,6 +2410,8 @@ Public Module Common
             End If
 
             For Each dir As DirectoryInfo In old.GetDirectories()
+                ' The current data folder may lie inside the old one; it is not copied into itself.
+                If String.Compare(dir.FullName, New DirectoryInfo(CommonAppDataPath).FullName, StringComparison.InvariantCultureIgnoreCase) = 0 Then Continue For
                 Try
                     ' CreateSubdirectory returns an existing folder without error, so copying into
                     ' a populated destination works.
