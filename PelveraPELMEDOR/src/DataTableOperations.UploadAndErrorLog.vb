@@ -16,10 +16,12 @@ Partial Public Class DataTableOperations
         Dim val As String = Nothing
         If url <> "" Then
             Err.Clear()
-            Dim centralWeb As SPWeb = New SPSite(url).OpenWeb()
+            Dim centralSite As SPSite = New SPSite(url)
+            Dim centralWeb As SPWeb = centralSite.OpenWeb()
 
             If Err.Number <> 0 Then
                 Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetCentralAdminName()", CType(Err.Number, String) & vbTab & Err.Description & vbTab & url)
+                If Not centralSite Is Nothing Then centralSite.Dispose()
                 Return ""
             End If
             Err.Clear()
@@ -34,6 +36,7 @@ Partial Public Class DataTableOperations
                 centralWeb.Dispose()
                 centralWeb = Nothing
             End If
+            If Not centralSite Is Nothing Then centralSite.Dispose()
         End If
         Return val
     End Function
@@ -44,6 +47,7 @@ Partial Public Class DataTableOperations
         Dim f As FileStream = Nothing
         Dim success As Boolean = False
         Dim oSPWeb As SPWeb = Nothing
+        Dim oSPSite As SPSite = Nothing
         Dim sharedDocumentsLibrary As SPFolder = Nothing
         Dim docspath As String = ""
         Dim checkin As Boolean = False
@@ -57,7 +61,8 @@ Partial Public Class DataTableOperations
         End Try
         If success Then
             Try
-                oSPWeb = New SPSite(siteURL).OpenWeb()
+                oSPSite = New SPSite(siteURL)
+                oSPWeb = oSPSite.OpenWeb()
             Catch ex As Exception
                 Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("DataTableOperations", "UploadFiletoLibrary() - unable to connect", CType(Err.Number, String) & vbTab & Err.Description & vbTab & siteURL)
             End Try
@@ -87,11 +92,11 @@ Partial Public Class DataTableOperations
                                         If oSPWeb.GetFile(docspath).Exists Then
                                             If oSPWeb.GetFile(docspath).CheckOutType = Microsoft.SharePoint.SPFile.SPCheckOutType.None Then
                                                 oSPWeb.Files.Add(docspath, f, True)
+                                                checkin = True
                                             Else
                                                 Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("DataTableOperations", "File '" & fileName & "' already exists in '" & siteURL & "' and is checked out. Please check-in the file and re-publish the report.")
                                             End If
                                         End If
-                                        checkin = True
 
                                     Case "Do not overwrite"
                                         If oSPWeb.GetFile(docspath).Exists = False Then
@@ -121,6 +126,9 @@ Partial Public Class DataTableOperations
             oSPWeb.Close()
             oSPWeb.Dispose()
             oSPWeb = Nothing
+        End If
+        If oSPSite IsNot Nothing Then
+            oSPSite.Dispose()
         End If
         If sharedDocumentsLibrary IsNot Nothing Then
             sharedDocumentsLibrary = Nothing
@@ -163,7 +171,6 @@ Public Class PELMEDORErrorLog
     ''' </summary>
     Public Shared Sub WriteToLog(ByVal moduleName As String, ByVal methodName As String, ByVal errorDescription As String, Optional ByVal additionalArguments As String = "")
         Dim errorInformation As String
-        MessageBox.Show("in write to log")
         errorInformation = moduleName & "." & methodName & "(" & additionalArguments & ")" & vbTab & errorDescription
         Log_Error(errorInformation)
     End Sub
