@@ -1187,6 +1187,7 @@ ErrorHandler:
         Dim isUrlValid As Boolean
         Dim retError As String = "Please ensure the following:" & vbCrLf & vbCrLf & "- Valid site URL" & vbCrLf & "- Basic rights (View Pages, Browse Directories) are enabled for the corresponding web application" & vbCrLf & "- Currently logged on user account has basic rights (View Pages, Browse Directories) in the respective site" & vbCrLf & "- Currently logged on user account must be an Application Pool user account or must be a member of" & vbCrLf & "  Administrators group in SharePoint Server and Database Server"
         Dim web As SPWeb
+        Dim site As SPSite = Nothing
         ' A blank URL is rejected without a log entry. The message box appears only when
         ' needToShowErrorInMessageBox is set.
         If Trim(url) = "" Then
@@ -1209,7 +1210,8 @@ ErrorHandler:
             url = Mid(url, 1, (Len(url) - 1))
         End If
         'Finding connection for perticuler URL
-        web = New SPSite(Trim(url)).OpenWeb
+        site = New SPSite(Trim(url))
+        web = site.OpenWeb
         ' A web with an empty template or with configuration -1 counts as invalid.
         If web.WebTemplate = "" OrElse web.Configuration = -1 Then
             isUrlValid = False
@@ -1231,6 +1233,10 @@ ErrorHandler:
             web.Dispose()
             web = Nothing
         End If
+        If Not site Is Nothing Then
+            site.Dispose()
+            site = Nothing
+        End If
         If Not isUrlValid Then
             If needToShowErrorInMessageBox Then
                 MsgBox("Unable to connect to '" & Trim(url) & "'. " & retError, MsgBoxStyle.Exclamation, Common.Product._shortName)
@@ -1243,6 +1249,12 @@ ErrorHandler:
 ' Reached only by jumping here on an error, since the normal path returns above. Opening the site
 ' or web is the usual source.
 ErrorHandler:
+        If Not web Is Nothing Then
+            web.Dispose()
+        End If
+        If Not site Is Nothing Then
+            site.Dispose()
+        End If
         If needToShowErrorInMessageBox Then
             MsgBox("Unable to connect to '" & Trim(url) & "'. " & retError, MsgBoxStyle.Exclamation, Common.Product._shortName)
         End If
@@ -1295,8 +1307,12 @@ ErrorHandler:
         Dim oSiteCollection As SPSite
         Dim oWeb As SPWeb
         oSiteCollection = New SPSite(url)
-        oWeb = oSiteCollection.OpenWeb
-        Return oWeb.Created
+        Using oSiteCollection
+            oWeb = oSiteCollection.OpenWeb
+            Using oWeb
+                Return oWeb.Created
+            End Using
+        End Using
     End Function
 
     ''' <summary>
@@ -1444,8 +1460,10 @@ ErrorHandler:
                         isPermissionError = Common.CheckUserPermissionInSharePoint
                         If isPermissionError = "" Then
                             Dim spWebApplicationLocal As SPWebApplication = SPAdministrationWebApplication.Local
-                            Using oWeb As SPWeb = New SPSite(spWebApplicationLocal.GetResponseUri(SPUrlZone.Default).ToString).OpenWeb
-                                webcreateddate = oWeb.Created
+                            Using oSite As SPSite = New SPSite(spWebApplicationLocal.GetResponseUri(SPUrlZone.Default).ToString)
+                                Using oWeb As SPWeb = oSite.OpenWeb
+                                    webcreateddate = oWeb.Created
+                                End Using
                             End Using
                             maxDays = (Date.Now.Date - webcreateddate.Date).Days
                         Else
@@ -1647,6 +1665,8 @@ ErrorHandler:
                         webcreateddate = DateTime.Now.AddDays(-31)
                         If logDate.Date >= webcreateddate.Date Then
                             lastNinetyhits = CInt(row("Last31DayHits") + 1)
+                        Else
+                            lastNinetyhits = CInt(row("Last31DayHits"))
                         End If
                         ' The GET count grows only for page views by a named user.
                         If IsPageViewcomplaince And logUsername <> "System" Then
@@ -1711,6 +1731,8 @@ ErrorHandler:
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetUsageFromIIS()", ex.Message)
 
+        Finally
+            myLog.CloseLogFiles(IISLog.IOMode.ForReading)
         End Try
     End Sub
     Private Sub BulkCopyToSql(table As DataTable, batchSize As Integer, tablename As String)
@@ -1850,9 +1872,9 @@ ErrorHandler:
 
             ElseIf Common.CollectDataFor = "Last Month" Then
                 EndDate = Date.Now
-                ' Going back Day days lands on the last day of the previous month and keeps
-                ' the current time of day. On the 15th it goes back 15 days.
-                EndDate = EndDate.AddDays(EndDate.Day * -1)
+                ' Going back Day days lands on the last day of the previous month and ends at
+                ' 23:59:59 of that day. On the 15th it goes back 15 days.
+                EndDate = EndDate.AddDays(EndDate.Day * -1).Date.AddDays(1).AddSeconds(-1)
                 Dim daysInLastMonth As Integer = Date.DaysInMonth(EndDate.Year, EndDate.Month)
                 ' From that last day, going back DaysInMonth - 1 days reaches the 1st. For a
                 ' 30-day month that is 29 days.
@@ -1878,9 +1900,9 @@ ErrorHandler:
                 EndDate = DateTime.Now
                 Dim totalDaysInLastNMonths As Integer = 0
                 ' Common.ReportDays holds N here. Adds the lengths of the N - 1 previous
-                ' months, using the year of the current date.
+                ' months, using each month's own year.
                 For monthCnt = 1 To Common.ReportDays - 1
-                    totalDaysInLastNMonths = totalDaysInLastNMonths + (Date.DaysInMonth(EndDate.Year, EndDate.AddMonths(-monthCnt).Month))
+                    totalDaysInLastNMonths = totalDaysInLastNMonths + (Date.DaysInMonth(EndDate.AddMonths(-monthCnt).Year, EndDate.AddMonths(-monthCnt).Month))
                 Next
                 ' Adds Day - 1 to reach back to the 1st. N = 3 on the 10th, after a 31-day and
                 ' a 30-day month, gives 61 + 9 = 70 days back: the 1st of the month two months
@@ -2170,6 +2192,8 @@ ErrorHandler:
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetUsageFromIIS()", ex.Message)
 
+        Finally
+            myLog.CloseLogFiles(IISLog.IOMode.ForReading)
         End Try
     End Sub
 
@@ -2597,7 +2621,7 @@ ErrorHandler:
                 ' Opens the local machine hive through the remote registry call, using this
                 ' machine's name. A missing key gives Nothing, and the next call throws; that
                 ' is logged and gives False.
-                Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, System.Environment.MachineName).OpenSubKey(subKeyValue)
+                Using baseKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.RegistryKey.OpenRemoteBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, System.Environment.MachineName), key As Microsoft.Win32.RegistryKey = baseKey.OpenSubKey(subKeyValue)
                     For Each subKeyName As String In key.GetValueNames
                         subKeyNames.Add(subKeyName)
                     Next
