@@ -472,7 +472,10 @@ Public Class Data
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("Data", "DeleteSQLTablesForTheGivenPattern()", ex.Message, CallingFunction)
         Finally
-
+            If Not dr Is Nothing Then
+                dr.Close()
+                dr = Nothing
+            End If
         End Try
     End Sub
     Public Shared Function GetLastUpdateTimeOfChangeLogJobFromSPConfigDb(ByVal webUrl As String, ByVal taskName As String, ByVal isTempTask As Boolean) As DateTime
@@ -540,9 +543,11 @@ Public Class Data
             jobDefintionCollection = Nothing
 
         End If
+        If Not web Is Nothing Then web.Dispose()
+        If Not site Is Nothing Then site.Dispose()
         Return lastRuntime
 L0:
-        Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetLastUpdateTimeOfChangeLogJobFromSPConfigDb()", CStr(Err.Number) & vbTab & Err.Description & vbTab & web.Url)
+        Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetLastUpdateTimeOfChangeLogJobFromSPConfigDb()", CStr(Err.Number) & vbTab & Err.Description & vbTab & webUrl)
         Resume Next
     End Function
     ''' <summary>
@@ -568,7 +573,7 @@ L0:
                                     ' run, so the web's creation time becomes the start time.
                                     If lastRunTime = DateTime.MinValue Then
                                         isJobNeverRunYet = True
-                                        Using web1 = New SPSite(webUrl).OpenWeb()
+                                        Using web1 = site.OpenWeb()
                                             If Not web1 Is Nothing Then
                                                 startTimeBasedOnlastRunTime = web1.Created
                                             End If
@@ -587,7 +592,7 @@ L0:
                                                     startTimeBasedOnlastRunTime = lastRunTime.Subtract(webApp.ChangeLogRetentionPeriod)
                                                 End If
                                             Else
-                                                Using web2 = New SPSite(webUrl).OpenWeb()
+                                                Using web2 = site.OpenWeb()
                                                     If Not web2 Is Nothing Then
                                                         startTimeBasedOnlastRunTime = web2.Created
                                                     End If
@@ -624,6 +629,7 @@ L0:
                 returnVAlue = retentionActualValue.Days
             End If
         End If
+        If Not site Is Nothing Then site.Dispose()
         Return returnVAlue
 L0:
         Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetMaximumDaysAllowedForChangeLogRetentionPeriodInDays()", CStr(Err.Number) & vbTab & Err.Description & vbTab & webUrl)
