@@ -28,7 +28,7 @@ Partial Public Class DataTableOperations
 
             'List Settings - START
             _listTablesAndQueries.Add("ListHitsMonthlyUsage", "[Web URL] nvarchar(max),[Web Title] nvarchar(max),[List URL] nvarchar(max),[List Name] nvarchar(max),[TotalHits] integer")
-            _listTablesAndQueries.Add("ListEffectivePermissionsTable", "[Web URL] nVarchar(2500), [Web Title] nVarchar(255), [List Name] nVarchar(255), [List Name] nVarchar(255), [User/Group] nVarchar(255), [Account Type] nVarchar(255), [Permission inherited from] nVarchar(255), [Permission levels|Description] nVarchar(255)")
+            _listTablesAndQueries.Add("ListEffectivePermissionsTable", "[Web URL] nVarchar(2500), [Web Title] nVarchar(255), [List Name] nVarchar(255), [User/Group] nVarchar(255), [Account Type] nVarchar(255), [Permission inherited from] nVarchar(255), [Permission levels|Description] nVarchar(255)")
             _listTablesAndQueries.Add("ListSummaryTable", "[Web URL] nVarchar(2500), [Web Title] nVarchar(255), [Base Template] nVarchar(255), [List Name] nVarchar(255), [Number of Folders] Int, [Number of Items] Int, [List Size (in MB)] Float, [Number of Users] Int, [Number of Columns] Int, [Author] nVarchar(255), [Created Date] DateTime, [Last Modified Date] DateTime, [Last Item Deleted Date] DateTime")
             _listTablesAndQueries.Add("ListGeneralSettingsTable", "[Web URL] nVarchar(2500), [Web Title] nVarchar(255), [Base Template] nVarchar(255), [List Name] nVarchar(255), [Description] nVarchar(2500), [Attachments Enabled] nVarchar(5), [On Quick Launch Bar] nVarchar(5), [Permission Inheritance] nVarchar(5), [Versioning Enabled] nVarchar(5), [Minor Versions Enabled] nVarchar(5), [Folder Creation Enabled] nVarchar(5), [RSS Enabled] nVarchar(5),[EMail Enabled] nVarchar(10), [Major Version Limit] Int, [Major With Minor Version Limit] Int, [Unique Role Assignments] nVarchar(5), [Force Check Out] nVarchar(5), [Allow Content Types] nVarchar(5), [Allow Everyone To View Items] nVarchar(5)")
             _listTablesAndQueries.Add("ListViewsTable", "[Web URL] nVarchar(2500), [Web Title] nVarchar(255), [Base Template] nVarchar(255), [List Name] nVarchar(255), [View Name] nVarchar(255), [View Type] nVarchar(255), [Default View] nVarchar(5), [Display Items in Batches] nVarchar(10), [Number of Items to Display] int")
@@ -248,6 +248,7 @@ Partial Public Class DataTableOperations
         Dim _currentList As SPList = Nothing
         Dim _listName As String
         Dim _web As SPWeb = Nothing
+        Dim _site As SPSite = Nothing
 
         ' The trailing slash is removed first; otherwise the last segment would be empty and
         ' the list name would be blank.
@@ -263,12 +264,19 @@ Partial Public Class DataTableOperations
         ' The segment after the last slash is matched against the list's root folder name, not
         ' its display title.
         _listName = Mid(_url, InStrRev(_url, "/") + 1)
-        _web = New SPSite(_siteCollectionURL).OpenWeb()
+        _site = New SPSite(_siteCollectionURL)
+        _web = _site.OpenWeb()
         If Not _web Is Nothing Then
             ' The root folder must be loaded with the list collection, because the lookup
             ' compares RootFolder.Name for every list.
             _web.Lists.IncludeRootFolder = True
             _currentList = GetListFromInternalName1(_web, _listName)
+            If _currentList Is Nothing Then
+                _web.Dispose()
+            End If
+        End If
+        If _currentList Is Nothing AndAlso Not _site Is Nothing Then
+            _site.Dispose()
         End If
         ' The handler below is reached only on an error. Normal execution returns here.
         Return _currentList
@@ -329,12 +337,13 @@ ex:
     Public Shared Function checkValidNames(ByVal name As String, ByVal collection As Queue, ByVal index As Integer, ByVal hashCollection As Hashtable) As String
         Dim _tempVar As String = ""
 
-        ' A name already in use must contain an underscore. Otherwise IndexOf returns -1 and
-        ' Substring throws ArgumentOutOfRangeException.
+        ' A name already in use has its part after the last underscore replaced, if it has one.
         If collection.Contains(name) Then
-            ' Everything from the first underscore on is replaced. With index 1, "Report_1"
-            ' becomes "Report_2", and "My_Report_1" becomes "My_2".
-            name = name.Substring(0, name.IndexOf("_"))
+            ' Everything from the last underscore on is replaced. With index 1, "Report_1"
+            ' becomes "Report_2", and "My_Report_1" becomes "My_Report_2".
+            If name.LastIndexOf("_") >= 0 Then
+                name = name.Substring(0, name.LastIndexOf("_"))
+            End If
             ' index is passed ByVal, so the increment is visible only to this call and the
             ' recursive calls below, not to the caller.
             index = index + 1
