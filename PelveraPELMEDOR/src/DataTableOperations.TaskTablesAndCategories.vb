@@ -90,9 +90,10 @@ Partial Public Class DataTableOperations
         ' State on a null connection.
         If objcn IsNot Nothing And objcn.State = ConnectionState.Open Then
             If DoesTableExistsInDatabase(objcn, tableName, "DropRequestedTable()") Then
-                ' Execution then reaches End Function with no Return, so any non-Nothing
-                ' connection yields False, the Boolean default.
+                ' After the drop the function returns True. Other paths reach End Function with
+                ' no Return, so they yield False, the Boolean default.
                 ExecuteQuery("Drop table " & tableName, objcn, "")
+                Return True
             End If
         End If
     End Function
@@ -129,7 +130,7 @@ Partial Public Class DataTableOperations
         ' GetReportsFor2007 and GetReportCategoryDescription match both the display name and the
         ' upper-case form.
         Dim strReportCategories As String = ""
-        strReportCategories = "Audit and Compliance Reports|11|AUDIT AND COMPILANCE REPORTS;Security Reports|10|SECURITY REPORTS;Policy Reports|15|POLICY REPORTS;Usage Reports|12|USAGE REPORTS;Configuration Reports|9|CONFIGURATION REPORTS;Inventory Reports|16|INVENTORY REPORTS"
+        strReportCategories = "Audit and Compliance Reports|11|AUDIT AND COMPLIANCE REPORTS;Security Reports|10|SECURITY REPORTS;Policy Reports|15|POLICY REPORTS;Usage Reports|12|USAGE REPORTS;Configuration Reports|9|CONFIGURATION REPORTS;Inventory Reports|16|INVENTORY REPORTS"
         Return strReportCategories
     End Function
     ''' <summary>
