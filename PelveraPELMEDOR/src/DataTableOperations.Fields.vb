@@ -307,13 +307,12 @@ Partial Public Class DataTableOperations
                         
                         ' This lookup sits outside the Try below, so anything thrown while getting
                         ' the list or its fields reaches the caller. Failures after this point are
-                        ' swallowed.
+                        ' logged and then passed on to the caller.
                         Dim list As SPList = GetListFromGivenURL(common.GReportURL)
                         fieldCollection = list.Fields
                         Dim viewName As String = common.GReportViewName
-                        ' Any exception from here on is caught and ignored. columns then keeps
-                        ' whatever was appended so far, which may still end in "|" and may lack
-                        ' "Version".
+                        ' Any exception from here on is logged and rethrown, so no partial
+                        ' heading string is returned or stored.
                         Try
                             'Used to Retrieve the View Fields
 
@@ -396,6 +395,7 @@ Partial Public Class DataTableOperations
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("DataTableOperations", "GetFields()", "The Given View '" + viewName + "' is Not Found for the list '" + list.Title + "'")
                                     End If
                                 Catch ex2 As Exception
+                                    Throw
 
                                 End Try
                             ElseIf viewFields Is Nothing And Not String.Equals(metadataFormat, "View") Then
@@ -469,6 +469,8 @@ Partial Public Class DataTableOperations
                             ' LastIndexOf never returns -1 here.
                             columns = columns.Substring(0, columns.LastIndexOf("|"))
                         Catch ex As Exception
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("DataTableOperations", "GetFields()", ex.Message)
+                            Throw
 
                         End Try
 
