@@ -66,7 +66,7 @@ Partial Public Class DataTableOperations
                 ' CommandText before it runs.
                 cmd.Connection = objCn
 
-                If Not Data.DoesTableExistsInDatabase(objCn, "TaskDetailsTable" & Common.TaskTableName) Then
+                If Not Data.DoesTableExistsInDatabase(objCn, "TaskDetailsTable") Then
                     ' A failure to create this table is ignored, so the remaining common
                     ' tables are still checked.
                     Try
@@ -447,12 +447,14 @@ Partial Public Class DataTableOperations
                 Data.ExecuteQuery("Delete From UsageHitsTable" & Common.TaskTableName, objcn)
                 Data.ExecuteQuery("Delete From ListOfURL" & Common.TaskTableName, objcn)
             ElseIf tableName = "ListHitsTable" Then
-                ' For List Hits only UsageHitsTable is cleared, and ListOfURL rows remain.
+                ' For List Hits UsageHitsTable and ListOfURL are cleared.
                 Data.ExecuteQuery("Delete From UsageHitsTable" & Common.TaskTableName, objcn)
+                Data.ExecuteQuery("Delete From ListOfURL" & Common.TaskTableName, objcn)
             ElseIf (tableName = "PageHitsMonthlyUsage" Or tableName = "SiteHitsSummaryMonthlyUsage" Or tableName = "SiteVisitorsMonthlyUsage" Or tableName = "ListHitsMonthlyUsage") Then
                 Data.ExecuteQuery("Delete From UsageHitsTable" & Common.TaskTableName, objcn)
                 Data.ExecuteQuery("Delete From ListOfURL" & Common.TaskTableName, objcn)
             End If
+            result = True
         End If
 
         Return result
