@@ -40,6 +40,7 @@ Public Class ProfileDialog
                 End If
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ProfileDialog", "cmdOK_Click", ex.Message)
+                MessageBox.Show("Unable to add new profile", "New Profile", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         End If
     End Sub
