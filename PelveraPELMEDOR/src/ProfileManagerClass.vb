@@ -187,8 +187,16 @@ Public Class ProfileManagerClass
 
                 retVal = True
             Catch ex As Exception
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("ProfileManagerBase", "UpdateProfile", userName, ex.Message)
             Finally
-
+                If storedCred IsNot Nothing Then
+                    storedCred.Dispose()
+                    storedCred = Nothing
+                End If
+                If secure IsNot Nothing Then
+                    secure.Dispose()
+                    secure = Nothing
+                End If
             End Try
         End If
 
