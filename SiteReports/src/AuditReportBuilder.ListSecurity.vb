@@ -548,9 +548,9 @@ ErrorHandler:
                                 End If
                                 If Not task(11) Is Nothing Then
                                     ' The due date goes through its string form and CDate, so
-                                    ' parsing follows the current culture before the UTC
-                                    ' conversion.
-                                    datarow("Due Date") = web.RegionalSettings.TimeZone.UTCToLocalTime(CDate(task(11).ToString()))
+                                    ' parsing follows the current culture. The field value is
+                                    ' already local time.
+                                    datarow("Due Date") = CDate(task(11).ToString())
                                 End If
                                 If Not task(5) Is Nothing Then
                                     datarow("Task Status") = task(5).ToString()
