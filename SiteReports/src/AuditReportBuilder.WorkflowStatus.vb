@@ -250,8 +250,9 @@ GETWORFLOWSTATUSHashTableERROR:
                 Exit Sub
             End If
 
+            Dim rootWebObj As SPWeb = Nothing
+            Dim rootSiteObj As SPSite = Nothing
             If Common.IISLogBasedUsageReport = True Then
-                Dim rootWebObj As SPWeb = Nothing
                 If Common.CheckIISLogUsageSettings() Then
                     'For the loop to read the IIS log files for the List Hits usage report
                     Common.GReportName = "List Hits"
@@ -259,7 +260,8 @@ GETWORFLOWSTATUSHashTableERROR:
                     ' Both URL population and the web calculation start in the background and run
                     ' alongside the page usage pass below.
                     Common.populateWebUrlsResult = Common.populateWebUrlsInvoker.BeginInvoke(TaskApplication, Nothing, Nothing)
-                    rootWebObj = (New SPSite(_siteUrl)).OpenWeb
+                    rootSiteObj = New SPSite(_siteUrl)
+                    rootWebObj = rootSiteObj.OpenWeb
                     CalculateAsyncResult = CalculateWebCallback.BeginInvoke(rootWebObj, Nothing, Nothing)
                     Dim webAppReport As WebApplicationReport = New WebApplicationReport()
                     webAppReport.GetWebApplicationPageUsageInformation2(TaskApplication, StatusUpdater, StatusUpdateSource)
@@ -274,8 +276,12 @@ GETWORFLOWSTATUSHashTableERROR:
             End If
             ' EndInvoke blocks until the background work finishes and rethrows any exception it
             ' raised, so ListOfUrlToCalculateData is complete before it is read.
-            CalculateWebCallback.EndInvoke(CalculateAsyncResult)
-            Common.populateWebUrlsInvoker.EndInvoke(Common.populateWebUrlsResult)
+            If rootWebObj IsNot Nothing Then
+                CalculateWebCallback.EndInvoke(CalculateAsyncResult)
+                Common.populateWebUrlsInvoker.EndInvoke(Common.populateWebUrlsResult)
+                rootWebObj.Dispose()
+                rootSiteObj.Dispose()
+            End If
             ' Initial rows for the collected URLs are written before any per-web enumeration.
             WriteListHitsInitialIntoDb(_web, Common.ListOfUrlToCalculateData)
             If _scopeMode = 1 Then
@@ -290,7 +296,7 @@ GETWORFLOWSTATUSHashTableERROR:
                         Try
                             ' Each URL is handled in its own Try, so one web that fails to open or
                             ' enumerate is logged and the loop moves on.
-                            Using listHitsWeb As SPWeb = (New SPSite(url)).OpenWeb
+                            Using listHitsSite As SPSite = New SPSite(url), listHitsWeb As SPWeb = listHitsSite.OpenWeb
                                 Dim lstcollection As SPListCollection
                                 lstcollection = listHitsWeb.Lists
                                 'Retrieving the List Hits information
@@ -311,7 +317,7 @@ GETWORFLOWSTATUSHashTableERROR:
                             Exit For
                         End If
                         Try
-                            Using listHitsWeb As SPWeb = (New SPSite(url)).OpenWeb
+                            Using listHitsSite As SPSite = New SPSite(url), listHitsWeb As SPWeb = listHitsSite.OpenWeb
                                 Dim lstcollection As SPListCollection
                                 lstcollection = listHitsWeb.Lists
                                 'Retrieving the List Hits information
