@@ -18,6 +18,8 @@ Partial Public Class AuditReportBuilder
 
             If CheckIfTaskRunStopped() Then Exit Sub
 
+            Dim SpecificSite As Microsoft.SharePoint.SPSite = Nothing
+
             If Pelvera.PELMEDOR.Common.IISLogBasedUsageReport Then
 
                 Dim SpecificWeb As Microsoft.SharePoint.SPWeb = Nothing
@@ -31,7 +33,8 @@ Partial Public Class AuditReportBuilder
                     ' page usage for the web application is collected on this thread.
                     Pelvera.PELMEDOR.Common.populateWebUrlsResult = Pelvera.PELMEDOR.Common.populateWebUrlsInvoker.BeginInvoke(SpecificSPWebApp, Nothing, Nothing)
 
-                    SpecificWeb = (New Microsoft.SharePoint.SPSite(_siteUrl)).OpenWeb()
+                    SpecificSite = New Microsoft.SharePoint.SPSite(_siteUrl)
+                    SpecificWeb = SpecificSite.OpenWeb()
 
                     CalculateAsyncResult = CalculateWebCallback.BeginInvoke(SpecificWeb, Nothing, Nothing)
 
@@ -52,6 +55,7 @@ Partial Public Class AuditReportBuilder
             ' EndInvoke also rethrows any exception they raised, and the outer Catch logs it.
             CalculateWebCallback.EndInvoke(CalculateAsyncResult)
             Pelvera.PELMEDOR.Common.populateWebUrlsInvoker.EndInvoke(Pelvera.PELMEDOR.Common.populateWebUrlsResult)
+            If SpecificSite IsNot Nothing Then SpecificSite.Dispose()
 
             Using PELMEDORConnection As SqlClient.SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
 
@@ -70,7 +74,7 @@ Partial Public Class AuditReportBuilder
                             For Each siteurl As String In Pelvera.PELMEDOR.Common.ListOfUrlToCalculateData
                                 If CheckIfTaskRunStopped() Then Exit For
                                 Try
-                                    Using web1 As Microsoft.SharePoint.SPWeb = (New Microsoft.SharePoint.SPSite(siteurl)).OpenWeb()
+                                    Using site1 As New Microsoft.SharePoint.SPSite(siteurl), web1 As Microsoft.SharePoint.SPWeb = site1.OpenWeb()
                                         Dim webListCollection As Microsoft.SharePoint.SPListCollection = web1.Lists
                                         For Each webList As Microsoft.SharePoint.SPList In webListCollection
                                             WriteListHitsForList(web1, webList)
@@ -89,10 +93,10 @@ Partial Public Class AuditReportBuilder
                             For Each siteurl As String In Pelvera.PELMEDOR.Common.ListOfUrlToCalculateData
                                 If CheckIfTaskRunStopped() Then Exit For
                                 Try
-                                    Using web1 As Microsoft.SharePoint.SPWeb = (New Microsoft.SharePoint.SPSite(siteurl)).OpenWeb()
+                                    Using site1 As New Microsoft.SharePoint.SPSite(siteurl), web1 As Microsoft.SharePoint.SPWeb = site1.OpenWeb()
                                         Dim webListCollection As Microsoft.SharePoint.SPListCollection = web1.Lists
                                         For Each webList As Microsoft.SharePoint.SPList In webListCollection
-                                            WriteListHitsForList(web, webList)
+                                            WriteListHitsForList(web1, webList)
                                         Next
                                     End Using
                                 Catch ex As Exception
@@ -116,7 +120,7 @@ Partial Public Class AuditReportBuilder
                             Pelvera.PELMEDOR.Common.ListOfUrlToCalculateData.Reverse()
                             For Each siteurl As String In Pelvera.PELMEDOR.Common.ListOfUrlToCalculateData
                                 Try
-                                    Using web1 As Microsoft.SharePoint.SPWeb = (New Microsoft.SharePoint.SPSite(siteurl)).OpenWeb()
+                                    Using site1 As New Microsoft.SharePoint.SPSite(siteurl), web1 As Microsoft.SharePoint.SPWeb = site1.OpenWeb()
                                         ProcessListTemplates(web1)
                                     End Using
                                 Catch ex As Exception
@@ -163,7 +167,7 @@ Partial Public Class AuditReportBuilder
                         s = "Select df.name 'Constraint Name' ,t.name 'Table Name',c.NAME 'Column Name'"
                         s += " FROM sys.default_constraints df INNER JOIN sys.tables t ON df.parent_object_id = t.object_id"
                         s += " INNER JOIN sys.columns c ON df.parent_object_id = c.object_id AND df.parent_column_id = c.column_id"
-                        s += " where c.Name = @ColumnName"
+                        s += " where c.Name = @ColumnName AND df.parent_object_id = OBJECT_ID('ListHitsMonthlyUsage" & Pelvera.PELMEDOR.Common.TaskTableName & "')"
                         ' SQL Server will not drop a column while a default constraint is
                         ' bound to it, and every month column is created with "default 0", so
                         ' the column's constraints are found and dropped first.
@@ -220,7 +224,7 @@ Partial Public Class AuditReportBuilder
     ''' </summary>
     Private Sub WriteListHitsForList(ByVal web As Microsoft.SharePoint.SPWeb, ByVal list As Microsoft.SharePoint.SPList)
         Try
-            ' The Finally block still disposes web when this exits early.
+            ' A missing list writes nothing.
             If list Is Nothing Then Exit Sub
 
             UpdateStatus("Retrieving details for '" & list.Title & "'", 0)
@@ -252,10 +256,11 @@ Partial Public Class AuditReportBuilder
             Dim listName As String = list.Title
             Using SqlConnection As SqlClient.SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
                 Dim Listurlofspweb As String = list.RootFolder.ServerRelativeUrl
-                Using sqlcmmd As New SqlClient.SqlCommand("Select * from UsageListHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @Url  ", SqlConnection)
-                    ' Matches every usage URL that begins with the list's server-relative root
-                    ' folder URL, which covers items and pages under the list.
-                    sqlcmmd.Parameters.AddWithValue("@Url", Listurlofspweb & "%")
+                Using sqlcmmd As New SqlClient.SqlCommand("Select * from UsageListHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @ListUrl or url like @Url)  ", SqlConnection)
+                    ' Matches every usage URL equal to the list's server-relative root folder
+                    ' URL or under it, which covers items and pages under the list.
+                    sqlcmmd.Parameters.AddWithValue("@ListUrl", Listurlofspweb)
+                    sqlcmmd.Parameters.AddWithValue("@Url", Listurlofspweb & "/%")
                     Using Dtr As SqlClient.SqlDataReader = sqlcmmd.ExecuteReader
                         Dim lsturl As String = list.RootFolder.ServerRelativeUrl
                         If Dtr.HasRows Then
@@ -408,10 +413,6 @@ Partial Public Class AuditReportBuilder
 
         Catch ex As Exception
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListHitsMonthlyInfoIntoDBUsingIISLog()", list.RootFolder.ServerRelativeUrl, ex.Message)
-        Finally
-            ' This method disposes the web it is given in every case, so callers must not use
-            ' it afterwards.
-            web.Dispose()
         End Try
     End Sub
 
