@@ -53,8 +53,8 @@ Partial Public Class AuditReportBuilder
                                     Return
                                 End If
                                 Try
-                                    'Remove the hits of lists whose base template differs from the template type
-                                    If selectedList.BaseTemplate <> CDbl(listTemplateName) Then
+                                    'Remove the hits of lists whose base template differs from every selected template type
+                                    If Not IsSelectedTemplateType(objSPListTemplateCol, selectedList.BaseTemplate, selectedListType) Then
                                         Data.ExecuteQuery("Delete from SiteMonthlyHitsTable where [List Name]=" & _
                                                           StringFormat.Quotes(selectedList.Title) & " and [Web URL]=" & StringFormat.Quotes(objWeb.Url), _connection, "GetListMonthlyHitsForSelectedListType()")
                                     End If
@@ -84,6 +84,15 @@ Partial Public Class AuditReportBuilder
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetListMonthlyHitsForSelectedListType()", (ex.Message))
         End Try
     End Sub
+
+    Private Function IsSelectedTemplateType(ByVal templates As SPListTemplateCollection, ByVal baseTemplate As SPListTemplateType, ByVal selectedNames As String()) As Boolean
+        For Each t As SPListTemplate In templates
+            If t.Type = baseTemplate AndAlso Array.IndexOf(selectedNames, t.Name) >= 0 Then
+                Return True
+            End If
+        Next
+        Return False
+    End Function
 
 
     ''' <summary>
