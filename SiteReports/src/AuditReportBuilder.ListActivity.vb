@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports System.Globalization
 Imports Microsoft.SharePoint
 Imports Pelvera.Office.Application.Logging
 
@@ -103,7 +104,7 @@ Partial Public Class AuditReportBuilder
                 StartDate = DateTime.UtcNow
                 dtStartDate = StartDate.Date
                 dtEndDate = dtStartDate.AddDays(-_reportDays)
-                sQuery += " and ec.EventTime >='" & dtEndDate & "' and ec.EventTime <=" & "(select max(Eventtime) from EventCache)"
+                sQuery += " and ec.EventTime >='" & dtEndDate.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture) & "' and ec.EventTime <=" & "(select max(Eventtime) from EventCache)"
             Else
                 dtStartDate = Pelvera.PELMEDOR.Common.ReportStartDate
                 dtEndDate = Pelvera.PELMEDOR.Common.ReportEndDate
@@ -111,8 +112,8 @@ Partial Public Class AuditReportBuilder
                 ' Example: an end date of 5 March becomes 5 March 23:59:59.
                 dtEndDate = New DateTime(dtEndDate.Year, dtEndDate.Month, dtEndDate.Day, 23, 59, 59, DateTimeKind.Local)
                 sQuery += " and " + _
-                        "ec.EventTime >='" & dtStartDate & _
-                        "' and ec.EventTime <='" & dtEndDate & "'"
+                        "ec.EventTime >='" & dtStartDate.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture) & _
+                        "' and ec.EventTime <='" & dtEndDate.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture) & "'"
             End If
         End If
         Return sQuery
@@ -124,7 +125,7 @@ HandleException:
 
     Private Sub GetSPChangeLogItemsInformation(ByVal nFilter As ChangeKind)
 
-        On Error Resume Next
+        On Error GoTo HandleException
         Dim SQLSelect As String = ""
         Dim nCount As Integer = 0
         Dim nMaxCount As Integer = 0
@@ -140,8 +141,8 @@ HandleException:
         Dim nProgressReportStartsAt As Integer = 0
         Dim oRow As DataRow
         Dim dContentDBSize As Decimal
-        ' Maps display name to login name. Hashtable.Add throws on a repeated name; under
-        ' Resume Next the repeat is skipped and the first login is kept.
+        ' Maps display name to login name. Hashtable.Add throws on a repeated name; the error
+        ' is logged, the repeat is skipped and the first login is kept.
         For Each oSPUser As SPUser In _web.SiteUsers
             sUserHash.Add(oSPUser.Name, oSPUser.LoginName)
         Next
@@ -435,7 +436,7 @@ HandleException:
             dRow.Item("list name") = _list.Title
             Dim oDtListsFound As DataRow()
 
-            oDtListsFound = DataTableForSPListActivityReport.Select("listid='" & _list.ID.ToString & "'")
+            oDtListsFound = DataTableForSPListActivityReport.Select("listid='" & _list.ID.ToString & "'", "eventtime asc")
             nMaxCount = oDtListsFound.Length
 
             If nMaxCount > 0 Then
@@ -510,6 +511,7 @@ HandleException:
                 If osite.Webs.Count > 0 Then
                     For Each subsite As SPWeb In osite.Webs
                         GetListCount(subsite, nCount)
+                        subsite.Dispose()
                     Next
 
                 End If
@@ -528,6 +530,7 @@ HandleException:
         'To get the Weburl and WebTitle From the WebGUID
         On Error GoTo HandleException
         Dim oCurrentWeb As SPWeb
+        Dim oCurrentSite As SPSite = Nothing
         Dim sSplit As String = ""
         Dim arrWebGUIDArray() As String
         Dim guWebGUID As Guid = Nothing
@@ -542,14 +545,18 @@ HandleException:
 
                 ' If opening the web fails, nothing is cached and sUrl and sTitle keep their
                 ' previous values.
-                oCurrentWeb = New SPSite(guSiteID).OpenWeb(guWebGUID)
+                oCurrentSite = New SPSite(guSiteID)
+                oCurrentWeb = oCurrentSite.OpenWeb(guWebGUID)
 
                 If Not oCurrentWeb Is Nothing Then
                     sUrl = oCurrentWeb.Url
                     sTitle = oCurrentWeb.Title
                     sSplit = sUrl + "|" + sTitle
                     hashMap.Add(sWebId, sSplit)
-
+                    oCurrentWeb.Dispose()
+                End If
+                If Not oCurrentSite Is Nothing Then
+                    oCurrentSite.Dispose()
                 End If
                 sSplit = ""
                 guWebGUID = Nothing
@@ -625,6 +632,7 @@ HandleException:
                         If oSubWeb.Webs.Count > 0 Then
                             sGUIDs = GetSubSitesGUID(oSubWeb, sGUIDs)
                         End If
+                        oSubWeb.Dispose()
                     End If
                 Next
             End If
