@@ -101,7 +101,11 @@ Partial Public Class AuditReportBuilder
                 If _scopeMode = 1 Then
                     For Each subWeb As SPWeb In web.Webs
 
-                        If IsCancelRequested() = True Then Exit Sub
+                        If IsCancelRequested() = True Then
+                            subWeb.Close()
+                            subWeb.Dispose()
+                            Exit Sub
+                        End If
 
                         Dim subLists As SPListCollection = subWeb.Lists
 
@@ -223,7 +227,10 @@ ErrorHandler:
 
                     For Each subWeb As SPWeb In subWebs
 
-                        If IsCancelRequested() = True Then Exit Sub
+                        If IsCancelRequested() = True Then
+                            subWeb.Dispose()
+                            Exit Sub
+                        End If
 
                         If kind = ChangeKind.None Then
                             ProcessWebTree(subWeb, kind)
@@ -234,6 +241,8 @@ ErrorHandler:
                         ElseIf kind = ChangeKind.ListActivity Then
                             WriteListActivity(subWeb, kind)
                         End If
+
+                        subWeb.Dispose()
 
                     Next
 
@@ -485,7 +494,9 @@ ErrorHandler:
                                     End If
                                 End If
 
-                                strItemName = listItem.Name
+                                If String.IsNullOrEmpty(strItemName) Then
+                                    strItemName = listItem.Name
+                                End If
 
                                 If listItem.FileSystemObjectType = SPFileSystemObjectType.File Then
 
