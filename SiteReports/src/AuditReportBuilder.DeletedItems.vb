@@ -273,7 +273,7 @@ Partial Public Class AuditReportBuilder
 
         ' Column order is relied on. WriteDeletedItems reads columns 7 and 8 by index and the
         ' others by the names id, title, DirName, deleteuserid, size, TimeCreated and AuthorId.
-        strCommand = "select d.id,rb.title,d.DirName,rb.deleteuserid,d.size,d.TimeCreated,rb.AuthorId,(select eventtime from eventcache where eventtime = (select max(eventtime) from eventcache where docid=d.id and eventtype=8194)),(select ModifiedBy from eventcache where eventtime = (select max(eventtime) from eventcache where docid=d.id and eventtype=8194)) from Recyclebin rb inner join alldocs d on rb.docid=d.id and d.webid=@WebId"
+        strCommand = "select d.id,rb.title,d.DirName,rb.deleteuserid,d.size,d.TimeCreated,rb.AuthorId,(select top 1 eventtime from eventcache where docid=d.id and eventtype=8194 and eventtime = (select max(eventtime) from eventcache where docid=d.id and eventtype=8194)),(select top 1 ModifiedBy from eventcache where docid=d.id and eventtype=8194 and eventtime = (select max(eventtime) from eventcache where docid=d.id and eventtype=8194)) from Recyclebin rb inner join alldocs d on rb.docid=d.id and d.webid=@WebId"
 
         If objWebApp.ContentDatabases.Count > 0 Then
             For Each contentDb As SPContentDatabase In objWebApp.ContentDatabases
@@ -412,18 +412,20 @@ Err_Handler:
                     If objChangeLogCollection.Count = 1 Then
                         objLastActivity = objFirstActivity
                     Else
-                        ' This query asks for all object and change types and has no end token, so
-                        ' later batches can hold changes the first query left out.
+                        ' This query asks for all object and change types, so later batches can
+                        ' hold changes the first query left out.
                         webChangeQuery = New SPChangeQuery(True, True)
-                        webChangeQuery.ChangeTokenStart = userLocalChangeToken
+                        webChangeQuery.ChangeTokenStart = objChangeLogCollection.LastChangeToken
+                        webChangeQuery.ChangeTokenEnd = userLocalChangeToken
                         ' Paging stops at the first empty batch, and the last activity is the
-                        ' final change of the last non-empty batch. A first batch of FetchLimit or
-                        ' fewer changes is taken as complete.
+                        ' final change of the last non-empty batch. A batch of fewer than
+                        ' FetchLimit changes is taken as complete.
                         Do
-                            If objChangeLogCollection.Count <= webChangeQuery.FetchLimit Then
+                            If objChangeLogCollection.Count < webChangeQuery.FetchLimit Then
                                 objLastActivity = objChangeLogCollection(listChangesCount - 1)
                                 Exit Do
                             End If
+                            objLastActivity = objChangeLogCollection(objChangeLogCollection.Count - 1)
                             objChangeLogCollection = objSPList.GetChanges(webChangeQuery)
                             listChangesCount = objChangeLogCollection.Count
                             webChangeQuery.ChangeTokenStart = objChangeLogCollection.LastChangeToken
