@@ -40,8 +40,9 @@ Partial Public Class AuditReportBuilder
         ByRef changeQuery As SPChangeQuery, Optional ByVal spList As SPList = Nothing) As Boolean
 
         ' Works out the report start and end and builds change tokens and a change query for the
-        ' web or list. It returns False only when the change log has no first date, and then the
-        ' ByRef outputs are left as passed. When a step fails it logs and still returns True. It
+        ' web or list. It returns False when the change log has no first date, and then the
+        ' ByRef outputs are left as passed. A failing date range step is logged and work goes on;
+        ' any other failing step is logged and returns False. It
         ' also sets LastRunTime, ComputedStartDate, ReportStartDate and ReportEndDate.
         Dim datEndDate, datStartDate, datStartTokenDate, datJobStartDate As DateTime
         Dim datToken As DateTime
@@ -302,7 +303,7 @@ Partial Public Class AuditReportBuilder
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", _
                        "GetStartAndEndTokens()", Err.Number & vbTab & Err.Description & vbTab & scObject.Url)
-
+            Return False
         End Try
         Return True
     End Function
@@ -424,10 +425,14 @@ Partial Public Class AuditReportBuilder
 
                     Dim bStrSubString As String = ""
 
-                    If objUriQuery.Contains("&") Then
-                        bStrSubString = objUriQuery.Substring(0, objUriQuery.IndexOf("&"))
+                    Dim strViewQuery As String = objUriQuery
+                    If strViewQuery.StartsWith("FolderCTID=") And strViewQuery.Contains("&View=") Then
+                        strViewQuery = strViewQuery.Substring(strViewQuery.IndexOf("&View=") + 1)
+                    End If
+                    If strViewQuery.Contains("&") Then
+                        bStrSubString = strViewQuery.Substring(0, strViewQuery.IndexOf("&"))
                     Else
-                        bStrSubString = objUriQuery
+                        bStrSubString = strViewQuery
                     End If
                     ' Drops the five characters of "View=". The rest, with %7b and %7d removed and
                     ' %2d turned into "-", must parse as a Guid. Otherwise the handler logs the
@@ -627,15 +632,15 @@ ErrorHandler:
                 If Not ObjFolderSP Is Nothing Then
                     strFileName = ObjFolderSP.Name
                     strItemURL = ObjFolderSP.Url
-                    ' The ID lookup uses "2f" and "2F" turned into "/", but the stored URL has
-                    ' them removed. "Docs/A2fB" is looked up as "Docs/A/B" and stored as
-                    ' "Docs/AB".
-                    strItemURL = strItemURL.Replace("2f", "/")
-                    strItemURL = strItemURL.Replace("2F", "/")
+                    ' The ID lookup uses "%2f" and "%2F" turned into "/", but the stored URL has
+                    ' them removed. "Docs%2fB" is looked up as "Docs/B" and stored as
+                    ' "DocsB".
+                    strItemURL = strItemURL.Replace("%2f", "/")
+                    strItemURL = strItemURL.Replace("%2F", "/")
                     intItemThroughID = GetListItemId("", Trim(strItemURL))
                     strItemURL = ObjFolderSP.Url
-                    strItemURL = strItemURL.Replace("2f", "")
-                    strItemURL = strItemURL.Replace("2F", "")
+                    strItemURL = strItemURL.Replace("%2f", "")
+                    strItemURL = strItemURL.Replace("%2F", "")
                 End If
             End If
         Catch GetListItemField_Ex As Exception
