@@ -78,6 +78,8 @@ Partial Public Class AuditReportBuilder
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemUniqueID()", "URL=" & sURL, ex.Message)
         Finally
             spListItem = Nothing
+            If SPWeb IsNot Nothing Then SPWeb.Dispose()
+            If SPSite IsNot Nothing Then SPSite.Dispose()
             SPWeb = Nothing
             SPSite = Nothing
         End Try
@@ -126,8 +128,10 @@ Partial Public Class AuditReportBuilder
                             _titleByUrlCache.Add(sListItemURL, retListItemTitle)
                             ListItem = Nothing
                         End If
+                        If SPWeb IsNot Nothing Then SPWeb.Dispose()
                         SPWeb = Nothing
                     End If
+                    If SPSite IsNot Nothing Then SPSite.Dispose()
                     SPSite = Nothing
                 End If
             End If
@@ -139,6 +143,8 @@ Partial Public Class AuditReportBuilder
             End If
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemTitleUsingURL()", ex.Message)
         Finally
+            If SPWeb IsNot Nothing Then SPWeb.Dispose()
+            If SPSite IsNot Nothing Then SPSite.Dispose()
             SPSite = Nothing
             SPWeb = Nothing
             ListItem = Nothing
@@ -183,6 +189,13 @@ Partial Public Class AuditReportBuilder
                         End If
                     Catch ex As Exception
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemTitleUsingUniqueID() - Getting list item Folder using ID", ex.Message, nListItemUniqueID)
+                    Finally
+                        If SPWeb IsNot Nothing Then
+                            Dim ownerSite As SPSite = SPWeb.Site
+                            SPWeb.Dispose()
+                            ownerSite.Dispose()
+                            SPWeb = Nothing
+                        End If
                     End Try
                     If listItem IsNot Nothing Then
                         If Not NotFound Then
@@ -296,11 +309,13 @@ Partial Public Class AuditReportBuilder
         Catch ex As Exception
             ' Only an exception whose message is exactly this text yields "<Item deleted>". Other
             ' failures return "" and are logged.
-            If ex.Message = "The system cannot find the file specified." Then
+            If ex.Message = "The system cannot find the file specified. (Exception from HRESULT: 0x80070002)" Then
                 retListItemURL = "<Item deleted>"
             End If
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemURLUsingURL()", ex.Message)
         Finally
+            If SPWeb IsNot Nothing Then SPWeb.Dispose()
+            If SPSite IsNot Nothing Then SPSite.Dispose()
             SPSite = Nothing
             SPWeb = Nothing
             ListItem = Nothing
