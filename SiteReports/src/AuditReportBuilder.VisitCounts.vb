@@ -43,6 +43,7 @@ Partial Public Class AuditReportBuilder
                 ' COUNT over a column counts only its non-null values. Rows with a null [Visited
                 ' Date] therefore add nothing to any total.
                 sSelQuery = "Select [Visited Date], count([Visited Date]) as DatewiseHits from " & _tableName & " Group By [Visited Date]"
+                Err.Clear()
                 rsCount = Pelvera.PELMEDOR.Data.OpenQuery(sSelQuery, _connection, "", False)
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
@@ -53,7 +54,7 @@ Partial Public Class AuditReportBuilder
                     If rsCount Is Nothing Then GoTo UnSet
                     If rsCount.Rows.Count > 0 Then
                         For Each rsItem As DataRow In rsCount.Rows
-                            If Not IsDBNull(rsItem("Visited Date").ToString) Then
+                            If Not IsDBNull(rsItem("Visited Date")) Then
                                 ' Single quotes inside the date text are doubled so that the value
                                 ' stays one SQL string literal.
                                 sUpdatequery = "UPDATE " & _tableName & " SET [Total Visit Count] = " & rsItem("DatewiseHits") & " WHERE [Visited Date] = " & "'" & Replace(rsItem("Visited Date") & "", "'", "''") & "'"
@@ -75,6 +76,7 @@ UnSet:
                 ' sets [Total Visit Count] to 3 on all three rows. This pass sets [Visit Count] to
                 ' 2 on the A rows and 1 on the B row.
                 sSelQuery = "Select [Item URL],[Visited Date], count([Visited Date]) as DatewiseHits from " & _tableName & " Group By [Visited Date],[Item URL]"
+                Err.Clear()
                 rsPageCount = Pelvera.PELMEDOR.Data.OpenQuery(sSelQuery, _connection, "", False)
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
@@ -82,7 +84,7 @@ UnSet:
                     If rsPageCount Is Nothing Then GoTo UnSet1
                     If rsPageCount.Rows.Count > 0 Then
                         For Each rsPageItem As DataRow In rsPageCount.Rows
-                            If Not IsDBNull(rsPageItem("Visited Date").ToString) Then
+                            If Not IsDBNull(rsPageItem("Visited Date")) Then
                                 sUpdatequery = "UPDATE " & _tableName & " SET [Visit Count] = " & rsPageItem("DatewiseHits") & " WHERE [Visited Date] = " & "'" & Replace(rsPageItem("Visited Date") & "", "'", "''") & "'" & " and [Item URL] =  " & Pelvera.Office.Application.Text.StringFormat.Quotes(rsPageItem("Item URL"))
                                 Err.Clear()
                                 Pelvera.PELMEDOR.Data.ExecuteQuery(sUpdatequery, _connection, "GetListItemsVisitsCount(Visited date2)")
@@ -99,6 +101,7 @@ UnSet1:
 
             Case "Visited By"
                 sSelQuery = "Select [Visited By], count([Visited By]) as UserwiseHits from " & _tableName & " Group By [Visited By]"
+                Err.Clear()
                 rsUserWise = Pelvera.PELMEDOR.Data.OpenQuery(sSelQuery, _connection, "", False)
 
                 If Err.Number <> 0 Then
@@ -107,7 +110,7 @@ UnSet1:
                     If rsUserWise Is Nothing Then GoTo UnDim
                     If rsUserWise.Rows.Count > 0 Then
                         For Each rsUserItem As DataRow In rsUserWise.Rows
-                            If Not IsDBNull(rsUserItem("Visited By").ToString) Then
+                            If Not IsDBNull(rsUserItem("Visited By")) Then
                                 sUpdatequery = "UPDATE " & _tableName & " SET [Total Visit Count] = " & rsUserItem("UserwiseHits") & " WHERE [Visited By] = " & "'" & Replace(rsUserItem("Visited By") & "", "'", "''") & "'"
                                 Err.Clear()
                                 Pelvera.PELMEDOR.Data.ExecuteQuery(sUpdatequery, _connection, "GetListItemsVisitsCount(Visited by1)")
@@ -125,6 +128,7 @@ UnDim:
                 ' The same variable is reused for the per-item pass. It was released just above,
                 ' so the table from the first pass is not carried into this one.
                 sSelQuery = "Select [Item URL], [Visited By], count([Visited By]) as UserwiseHits from " & _tableName & " Group By [Visited By], [Item URL]"
+                Err.Clear()
 
                 rsUserWise = Pelvera.PELMEDOR.Data.OpenQuery(sSelQuery, _connection, "", False)
                 If Err.Number <> 0 Then
@@ -133,7 +137,7 @@ UnDim:
                     If rsUserWise Is Nothing Then GoTo UnDim1
                     If rsUserWise.Rows.Count > 0 Then
                         For Each rsUserItem As DataRow In rsUserWise.Rows
-                            If Not IsDBNull(rsUserItem("Visited By").ToString) Then
+                            If Not IsDBNull(rsUserItem("Visited By")) Then
                                 sUpdatequery = "UPDATE " & _tableName & " SET [Visit Count] = " & rsUserItem("UserwiseHits") & " WHERE [Visited By] = " & "'" & Replace(rsUserItem("Visited By") & "", "'", "''") & "'" & " and [Item URL] = " & Pelvera.Office.Application.Text.StringFormat.Quotes(rsUserItem("Item URL"))
                                 Err.Clear()
                                 Pelvera.PELMEDOR.Data.ExecuteQuery(sUpdatequery, _connection, "GetListItemsVisitsCount(Visited by2)")
@@ -152,6 +156,7 @@ UnDim1:
                 ' Grouping here is by name together with [Item URL]. Two items with the same name
                 ' but different URLs get separate totals.
                 sSelQuery = "Select [Item URL],[Item Name], count([Item Name]) as TitleHits from " & _tableName & " Group By [Item Name],[Item URL]"
+                Err.Clear()
                 rsPageWise = Pelvera.PELMEDOR.Data.OpenQuery(sSelQuery, _connection, "", False)
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListForm", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
@@ -179,6 +184,7 @@ Undim2:
                 ' The per-item count here is grouped by [Item Visit URL] within each name. The
                 ' match does not include [Item URL].
                 sSelQuery = "Select [Item Name],[Item Visit URL], count([Item Visit URL]) as TitleHits from " & _tableName & " Group By [Item Name],[Item Visit URL]"
+                Err.Clear()
                 rsPageWise = Pelvera.PELMEDOR.Data.OpenQuery(sSelQuery, _connection, "", False)
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListForm", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
@@ -206,6 +212,7 @@ Undim3:
                 ' This branch handles grouping by item address, and any grouping value not listed
                 ' above. The total is the number of rows per [Item URL].
                 sSelQuery = "Select [Item URL], count([Item URL]) as Hits from " & _tableName & " Group By [Item URL]"
+                Err.Clear()
                 rsCount = Pelvera.PELMEDOR.Data.OpenQuery(sSelQuery, _connection, "", False)
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
@@ -215,6 +222,7 @@ Undim3:
                         For Each rsItem As DataRow In rsCount.Rows
                             If rsItem("Item URL").ToString <> "" Then
                                 sUpdatequery = "UPDATE " & _tableName & " SET [Total Visit Count] = " & rsItem("Hits") & " WHERE [Item URL] =" & Pelvera.Office.Application.Text.StringFormat.Quotes(rsItem("Item URL"))
+                                Err.Clear()
                                 Pelvera.PELMEDOR.Data.ExecuteQuery(sUpdatequery, _connection, "")
                                 If Err.Number <> 0 Then
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemsVisitsCount() - Execute Query", Err.Number & vbTab & Err.Description & vbTab & sUpdatequery)
@@ -230,6 +238,7 @@ UnSetPage:
                 ' URL]. Summed over one [Item URL], these counts give the total set in the first
                 ' pass, apart from null visit URLs, which COUNT leaves out.
                 sSelQuery = "Select [Item URL],[Item Visit URL], count([Item Visit URL]) as Hits from " & _tableName & " Group By [Item URL],[Item Visit URL]"
+                Err.Clear()
                 rsCount = Pelvera.PELMEDOR.Data.OpenQuery(sSelQuery, _connection, "", False)
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListForm", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
