@@ -10,10 +10,9 @@ Partial Public Class AuditReportGenerator
     ''' <param name="user">End user or group whose permissions are read</param>
     ''' <remarks></remarks>
     Private Sub ProcessWebPermissions(ByVal webClass As SPWeb, ByVal listClass As SPList, ByVal user As String)
-        ' Any failing statement here is skipped and execution carries on with the next one. A
-        ' failed root-web lookup therefore leaves _siteUserInfoList holding whatever it had
-        ' before.
-        On Error Resume Next
+        ' A failing statement here ends the processing of this web and is written to the
+        ' error log.
+        Try
         'Setting initial value that represents the ListCollection specified user
         _listTemplateNames = "All"
         ' Mode 3 reports on named users or groups. Any other value enumerates every list of
@@ -23,7 +22,8 @@ Partial Public Class AuditReportGenerator
             ' user information list plus the members of directory groups, instead of the names
             ' in _permissionTargets.
             If String.Equals(user, "All users/groups in the site collection", StringComparison.InvariantCultureIgnoreCase) Then
-                Dim webCollection As SPWebCollection = New SPSite(_siteCollectionUrl).AllWebs
+                Using allUsersSite As New SPSite(_siteCollectionUrl)
+                Dim webCollection As SPWebCollection = allUsersSite.AllWebs
                 Dim webobj As SPWeb
                 For Each webobj In webCollection
                     ' Only the root web carries the site collection's user information list,
@@ -32,19 +32,24 @@ Partial Public Class AuditReportGenerator
                         _siteUserInfoList = webobj.SiteUserInfoList
                         WriteListUserPermissions(listClass, webClass, _siteUserInfoList)
                     End If
+                    webobj.Dispose()
                 Next
+                End Using
             Else
                 ' This opens the site from _siteUrl, while the all-users branch uses
                 ' _siteCollectionUrl. Both look only for the root web's user information list.
-                Dim RootSPsite As New SPSite(_siteUrl)
+                Using RootSPsite As New SPSite(_siteUrl)
+                Dim rootWebobj As SPWeb = Nothing
                 'To read user name for all users
                 For Each webobj As SPWeb In RootSPsite.AllWebs
                     ' The writers read _siteUserInfoList to resolve login names, so it has to
                     ' be set before any of them run.
                     If webobj.IsRootWeb Then
                         _siteUserInfoList = webobj.SiteUserInfoList
+                        rootWebobj = webobj
                         Exit For
                     End If
+                    webobj.Dispose()
                 Next
                 ' Targets are separated by semicolons. Split keeps empty entries, so "a;;b"
                 ' yields three targets and the empty one is passed on as a name.
@@ -71,6 +76,8 @@ Partial Public Class AuditReportGenerator
                         WriteItemEffectivePermissionsInfoIntoDB2(webClass, listClass, _permissionTargets, "")
                     End If
                 End If
+                If Not rootWebobj Is Nothing Then rootWebobj.Dispose()
+                End Using
             End If
         Else
             RecordFeedback("Retrieving details from '" & webClass.Title & "'", FeedbackType.Say)
@@ -80,7 +87,8 @@ Partial Public Class AuditReportGenerator
             splistColl = webClass.Lists
 
             Dim splistRoot As SPWeb = Nothing
-            Dim Allroots As SPWebCollection = New SPSite(_siteUrl).AllWebs
+            Using rootSite As New SPSite(_siteUrl)
+            Dim Allroots As SPWebCollection = rootSite.AllWebs
             Dim SPWebobj As SPWeb
             For Each SPWebobj In Allroots
                 If Not SPWebobj Is Nothing Then
@@ -90,10 +98,16 @@ Partial Public Class AuditReportGenerator
                         'Write the permissions information of the lists of the current web
                         EnumerateLists2(webClass, splistColl, splistRoot, _siteUserInfoList)
                     End If
+                    SPWebobj.Dispose()
                 End If
             Next
+            End Using
             splistColl = Nothing
         End If
+        Catch ex As Exception
+            'Write Error message into error log file in case of error happened
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "ProcessWebPermissions()", ex.Message)
+        End Try
     End Sub
 
     ''' <summary>
@@ -483,7 +497,7 @@ Partial Public Class AuditReportGenerator
                                     objBlankRow = _reportTable.NewRow()
                                     objBlankRow("Web URL") = webClass.Url
                                     objBlankRow("Web Title") = webClass.Title
-                                    objBlankRow("List Title") = listClass.Title
+                                    objBlankRow("List Name") = listClass.Title
                                     objBlankRow("Item URL") = listItem.Url
                                     objBlankRow("Item Type") = listItem.ContentType.Name
                                     objBlankRow("Item Name") = listItem.Name
