@@ -53,6 +53,13 @@ Partial Public Class AuditReportBuilder
             Dim oURLZone As SPUrlZone
             Dim mysAppWebUrl As String
             Dim IISLogFilePathTable As DataTable
+            Dim processedScopes As New ArrayList
+            ' The missing-path list and the error flag are reset once, before the alternate
+            ' URLs are walked, so after the loop they describe every URL.
+            If pathsNotFound.Count > 0 Then
+                pathsNotFound.Clear()
+            End If
+            _hasPathErrors = False
 
             For Each oAltURL In oZoneList
                 oURLZone = CommonFunctions.FindUrlZone(oAltURL.Uri.ToString())
@@ -81,13 +88,6 @@ Partial Public Class AuditReportBuilder
                         ServerName = ""
                         LogDirectoryPath = ""
                     Next row
-                    ' The missing-path list and the error flag are reset for every alternate
-                    ' URL that has log folders. After the loop they describe only the last
-                    ' such URL.
-                    If pathsNotFound.Count > 0 Then
-                        pathsNotFound.Clear()
-                    End If
-                    _hasPathErrors = False
                     For Each Server As Object In oFroneEndServerList.Keys
                         Common.SharePointWebServerName = ""
                         Common.SharePointWebServerName = Server.ToString
@@ -114,9 +114,10 @@ Partial Public Class AuditReportBuilder
                             ' Folders are compared in lower case, so the same folder in
                             ' different casing is read only once for this server. The list is
                             ' rebuilt for each server.
-                            If WebSiteIISLogdatabyW3Svc.Contains(LCase(strScope)) = False Then
+                            If WebSiteIISLogdatabyW3Svc.Contains(LCase(strScope)) = False AndAlso processedScopes.Contains(Server.ToString & "|" & LCase(strScope)) = False Then
                                 If Directory.Exists(strScope) = True Then
                                     WebSiteIISLogdatabyW3Svc.Add(LCase(strScope))
+                                    processedScopes.Add(Server.ToString & "|" & LCase(strScope))
                                     Files = Directory.GetFiles(strScope)
                                     If Files IsNot Nothing Then
                                         For Each currentFile As String In Files
@@ -234,6 +235,7 @@ ErrorHandler:
     End Sub
 
     Private Sub ProcessFile2(ByVal SPWebApp As Microsoft.SharePoint.Administration.SPWebApplication, ByVal logFile As String, ByVal dictionary As Object, ByVal Ids As Integer, Optional ByVal fileNumber As Integer = 0)
+        Dim logOpened As Boolean = False
         Try
 
             Dim classi As New WebApplicationReport
@@ -322,6 +324,7 @@ ErrorHandler:
                 End Try
 
                 _logReader.OpenLogFile(logFile, IISLog.IOMode.ForReading, "W3SVC", Ids, "W3C Extended Log File Format")
+                logOpened = True
                 ' The first record is read before the loop, and the next one at the end of
                 ' each pass, so AtEndOfLog is checked before a record is used.
                 _logReader.ReadLogRecord()
@@ -377,10 +380,15 @@ ErrorHandler:
                     _logReader.ReadLogRecord()
                 End While
                 _logReader.CloseLogFiles(IISLog.IOMode.ForReading)
+                logOpened = False
             End If
 
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "ProcessFile()", ex.Message)
+        Finally
+            If logOpened Then
+                _logReader.CloseLogFiles(IISLog.IOMode.ForReading)
+            End If
         End Try
     End Sub
 
@@ -396,6 +404,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Dim fname As String = Nothing
         Dim web As Microsoft.SharePoint.SPWeb = Nothing
+        Dim site As SPSite = Nothing
         Dim siteUrl As String
         Dim webUrl As String
         Dim temp As String
@@ -422,7 +431,8 @@ ErrorHandler:
                     fname = SPWebApp.GetResponseUri(zone).ToString & webUrl
                 End If
 
-                web = New SPSite(fname).OpenWeb
+                site = New SPSite(fname)
+                web = site.OpenWeb
                 If Not web Is Nothing Then
                     temp = web.Url
                 End If
@@ -443,11 +453,15 @@ ErrorHandler:
             End If
         End If
         ' Because On Error uses Resume Next, execution still reaches this block after a
-        ' failure above, so the opened web is always closed and disposed.
+        ' failure above, so the opened web and its site are always closed and disposed.
         If Not web Is Nothing Then
             web.Close()
             web.Dispose()
             web = Nothing
+        End If
+        If Not site Is Nothing Then
+            site.Dispose()
+            site = Nothing
         End If
         Exit Sub
 ErrorHandler:
