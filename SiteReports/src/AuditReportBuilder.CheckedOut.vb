@@ -52,11 +52,11 @@ Partial Public Class AuditReportBuilder
         CurrentActiveFormat = Nothing
         TargetListLogObject = Nothing
         Exit Function
-' Resume Next logs the error and carries on with the following statement. A failing lookup
-' therefore does not stop the remaining comparisons.
+' The handler logs the error and returns an empty string. A failing lookup therefore stops
+' the remaining comparisons.
 Err_Handler:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetActiveLogFileFormat()", Err().Number & vbTab & Err().Description)
-        Resume Next
+        GetActiveLogFileFormat = ""
     End Function
 
     Private Sub CollectCheckedOutInformation()
@@ -141,8 +141,8 @@ Err_Handler:
     End Sub
 
     Private Sub RunCheckedOutReport()
-        ' Errors here are skipped without being logged.
-        On Error Resume Next
+        ' Errors here are logged and then skipped.
+        On Error GoTo Err_Handler
         Me.WriteToLogFile("Working on '" & _siteUrl & "'", 0)
         If _scopeMode = 3 Then
             _web.Lists.IncludeRootFolder = True
@@ -154,5 +154,10 @@ Err_Handler:
             EnumerateLists2(_web, tmp, Nothing, Nothing)
             tmp = Nothing
         End If
+
+        Exit Sub
+Err_Handler:
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "RunCheckedOutReport()", Err().Number & vbTab & Err().Description)
+        Resume Next
     End Sub
 End Class
