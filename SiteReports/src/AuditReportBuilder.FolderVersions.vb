@@ -230,6 +230,8 @@ Partial Public Class AuditReportBuilder
                                                 Exit Sub
                                             End If
 
+                                            objListItemVersion = Nothing
+
                                             If objListItemVersions IsNot Nothing Then
 
                                                 For Each objItemVersion As SPListItemVersion In objListItemVersions
@@ -680,6 +682,7 @@ LabelError:
                 Else
                     BuildAuditReport(_web, _list, AuditEventCreated, "Audit Created Items")
                 End If
+                Err.Clear()
                 AuditEventUpdated = CommonFunctions2.AuditEventTypeFromName("Audit Updated Items")
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name + " - Get Audit Event",
@@ -688,6 +691,7 @@ LabelError:
                 Else
                     BuildAuditReport(_web, _list, AuditEventUpdated, "Audit Updated Items")
                 End If
+                Err.Clear()
                 AuditEventDeleted = CommonFunctions2.AuditEventTypeFromName("Audit Deleted Items")
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name + " - Get Audit Event",
