@@ -260,10 +260,11 @@ Partial Public Class AuditReportBuilder
                                                 ' A UserId of -1 has no user to look up, so the four
                                                 ' profile fields are written as empty strings.
                                                 If UserIDPrm.ToString() <> "-1" Then
+                                                    objUser = Nothing
                                                     objUser = eUsers.GetByID(oSPAuditEntry.UserId)
                                                     ' The System Account gets no profile lookup, and its
                                                     ' fields stay empty.
-                                                    If Not objUser Is Nothing And Not objUser.Name = "System Account" Then
+                                                    If Not objUser Is Nothing AndAlso Not objUser.Name = "System Account" Then
                                                         LoadAdUserDetails(objUser, UserName, DisplayName, Designation, CompanyName, ShowUserName)
                                                     End If
                                                 End If
@@ -287,6 +288,7 @@ Partial Public Class AuditReportBuilder
                                                 End If
                                                 If _reportLabel = "Audit Copied Items" Then
                                                     newRow("Source URL") = oSPAuditEntry.DocLocation
+                                                    objSourceItem = Nothing
                                                     objSourceItem = oSPWeb.GetListItem(oSPAuditEntry.DocLocation)
                                                     If Not objSourceItem Is Nothing Then
                                                         If Not objSourceItem.Name Is Nothing Then
@@ -299,6 +301,7 @@ Partial Public Class AuditReportBuilder
                                                         ' data.
                                                         newRow("Destination URL") = xmlDoc.InnerText
                                                         sourceItem = ""
+                                                        objItem = Nothing
                                                         objItem = oSPWeb.GetListItem(xmlDoc.InnerText)
                                                         sourceItem = objItem.Name
                                                         newRow("Destination Item Name") = sourceItem
@@ -420,9 +423,13 @@ Partial Public Class AuditReportBuilder
 
                                                             ID_Site = oSPAuditEntry.SiteId
 
+                                                            objSPsite_Child = Nothing
+                                                            objSPWeb_Child = Nothing
                                                             objSPsite_Child = New SPSite(ID_Site)
                                                             objSPWeb_Child = objSPsite_Child.OpenWeb()
                                                             newRow("Item Name") = objSPWeb_Child.Title
+                                                            If Not objSPWeb_Child Is Nothing Then objSPWeb_Child.Dispose()
+                                                            If Not objSPsite_Child Is Nothing Then objSPsite_Child.Dispose()
 
                                                         Case SPAuditItemType.Web
                                                             newRow("Item Type") = "Web"
@@ -433,9 +440,13 @@ Partial Public Class AuditReportBuilder
                                                             ' collection.
                                                             ID_Web = oSPAuditEntry.SiteId
 
+                                                            objSPsite_Parent = Nothing
+                                                            objSPWeb_Parent = Nothing
                                                             objSPsite_Parent = New SPSite(ID_Web)
                                                             objSPWeb_Parent = objSPsite_Parent.OpenWeb()
                                                             newRow("Item Name") = objSPWeb_Parent.Title
+                                                            If Not objSPWeb_Parent Is Nothing Then objSPWeb_Parent.Dispose()
+                                                            If Not objSPsite_Parent Is Nothing Then objSPsite_Parent.Dispose()
                                                     End Select
                                                 ElseIf _reportLabel = "Audit Created Items" Then
                                                     If oSPAuditEntry.ItemType = SPAuditItemType.List Then
