@@ -240,6 +240,7 @@ Partial Public Class AuditReportBuilder
     ''' <param name="List">object</param>
     ''' <returns>DataTable</returns>
     Private Function ParseAuditEntries(ByVal web As SPWeb, ByVal List As SPList, ByVal Entries As SPAuditEntryCollection) As DataTable
+        On Error Resume Next
         Dim rootUrl As String = Nothing, men As SPUserCollection = Nothing
         ' Holds one row per local timestamp with the list name from that moment. The GUID column
         ' is left empty here.
