@@ -57,7 +57,7 @@ Partial Public Class AuditReportBuilder
             ' trailing "/" on the root keeps a list at "/Docs" from matching items under
             ' "/DocsArchive".
             itemUrl = "/" & entry.DocLocation
-            If itemUrl.StartsWith(listObj.RootFolder.ServerRelativeUrl & "/", StringComparison.InvariantCultureIgnoreCase) Then
+            If itemUrl.StartsWith(listObj.RootFolder.ServerRelativeUrl & "/", StringComparison.InvariantCultureIgnoreCase) OrElse String.Equals(itemUrl, listObj.RootFolder.ServerRelativeUrl, StringComparison.InvariantCultureIgnoreCase) Then
 
                 If IsTaskRunnerStopped() Then
 
