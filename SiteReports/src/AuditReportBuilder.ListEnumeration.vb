@@ -59,7 +59,6 @@ Partial Public Class AuditReportBuilder
                                     ' and reads the web and list from _web and _list, so both
                                     ' must be set before the call.
                                     If _web IsNot Nothing Then
-                                        _web.Close()
                                         _web = Nothing
                                     End If
                                     If _list IsNot Nothing Then
@@ -243,7 +242,6 @@ Partial Public Class AuditReportBuilder
 
                                             Case "List Visits"
                                                 If _web IsNot Nothing Then
-                                                    _web.Close()
                                                     _web = Nothing
                                                 End If
                                                 If _list IsNot Nothing Then
@@ -270,6 +268,33 @@ Partial Public Class AuditReportBuilder
                                                 WriteFolderSecurity(oWeb, oList, oList.RootFolder)
                                             Case "List Item Security"
                                                 WriteListItemsSecurity(oWeb, oList)
+                                            Case "List Item Summary"
+                                                Dim bReturn As Boolean = False
+                                                bReturn = IsLibrary2(oList)
+                                                If bReturn = True Then
+                                                    WriteListItemSummaryFlat(oWeb, oList)
+                                                Else
+                                                    WriteListItemSummary(oWeb, oList)
+                                                End If
+                                            Case "Effective Permissions of lists", "Effective Permissions of list items"
+                                                If String.Equals(_permissionTargets, "All users/groups in the site collection", StringComparison.InvariantCultureIgnoreCase) Then
+                                                    WriteListUserPermissions(oList, oWeb, sSiteOriginalList)
+                                                ElseIf _permissionTargets.Contains(";") Then
+                                                    Dim arrUsers() As String = Split(_permissionTargets, ";")
+                                                    For intUsers = 0 To UBound(arrUsers)
+                                                        If _reportLabel = "Effective Permissions of lists" Then
+                                                            WriteListPermissions(oWeb, oList, arrUsers(intUsers), "")
+                                                        ElseIf _reportLabel = "Effective Permissions of list items" Then
+                                                            WriteItemEffectivePermissionsInfoIntoDB2(oWeb, oList, arrUsers(intUsers), "")
+                                                        End If
+                                                    Next
+                                                Else
+                                                    If _reportLabel = "Effective Permissions of lists" Then
+                                                        WriteListPermissions(oWeb, oList, _permissionTargets, "")
+                                                    ElseIf _reportLabel = "Effective Permissions of list items" Then
+                                                        WriteItemEffectivePermissionsInfoIntoDB2(oWeb, oList, _permissionTargets, "")
+                                                    End If
+                                                End If
                                             Case "Version History"
                                                 WriteFolderVersions(oWeb, oList, oList.RootFolder)
 
@@ -329,8 +354,11 @@ Partial Public Class AuditReportBuilder
                     Dim oWebNew As SPWeb
                     For Each oWebNew In oWeb.Webs
 
-                        If bAllLists = True Then Exit Sub
-                        If _internalStopProcess() Then Exit Sub
+                        If bAllLists = True OrElse _internalStopProcess() Then
+                            oWebNew.Close()
+                            oWebNew.Dispose()
+                            Exit Sub
+                        End If
                         Dim oSPListCollection1 As SPListCollection
                         oSPListCollection1 = oWebNew.Lists
                         ' The recursive call makes the same URL check on the subsite. A
