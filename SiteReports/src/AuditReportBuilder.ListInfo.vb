@@ -60,11 +60,6 @@ PermissionHandler:
             ' The comparison ignores case, and the first matching list is returned.
             If String.Compare(List.RootFolder.Name, FolderName, True) = 0 Then
                 ListCollection = Nothing
-                If Not ParentWeb Is Nothing Then
-                    ParentWeb.Close()
-                    ParentWeb.Dispose()
-                    ParentWeb = Nothing
-                End If
                 Return List
             End If
         Next
@@ -182,7 +177,7 @@ PermissionHandler:
 
             Case "List Columns", "List Views"
                 If ParentWeb.DoesUserHavePermissions(SPBasePermissions.ViewListItems) = False Then
-                    temp = " - View Pages"
+                    temp = " - View Items"
                 End If
 
             Case "List Permissions", "List Item Security", "Checked Out Documents (Library only)", "List Folders Security", "Audit Visited Items", "Audit Updated Items", "Audit Created Items", "Audit Copied Items", "Audit Renamed Items", "Audit Checked-In Items", "Audit Checked-Out Items", "Audit Deleted Items", "Audit Restored Items", "Audit Profile Changed", "Audit Item Actions", "Audit Custom Events"
@@ -452,7 +447,7 @@ PermissionHandler:
             ' Upper-casing the name skips the Forms folder in any casing, so form pages are not
             ' counted as files.
             If SubFolder.Name.ToUpper() <> "FORMS" Then
-                FileCount = FileCount + SubFolder.Files.Count
+                FileCount = FileCount + CLng(CountFilesInFolder(SubFolder))
             End If
         Next
 
