@@ -37,9 +37,9 @@ Partial Public Class AuditReportGenerator
         For Each folder As SPFolder In folders
             accountType = ""
             query.Folder = folder
-            ' RecursiveAll returns the items of this folder and of every folder beneath it,
+            ' Default returns the items and folders directly in this folder only,
             ' ordered by file name.
-            query.ViewAttributes = "Scope=""RecursiveAll"""
+            query.ViewAttributes = "Scope=""Default"""
             query.Query = "<View><Query><OrderBy><FieldRef Name=""FileLeafRef""/></OrderBy></Query></View>"
             query.ViewXml = "<View><Query><OrderBy><FieldRef Name=""FileLeafRef""/></OrderBy></Query></View>"
             items = list.GetItems(query)
@@ -82,6 +82,8 @@ Partial Public Class AuditReportGenerator
                 'If no group permissions were found, get the effective permissions of the user on the current item.
                 '**********************************************************
                 If breakInheritance Then
+                    permInfo = Nothing
+                    assignmentCount = 0
                     Try
                         ' Failures are swallowed here, and the Nothing check below keeps a missing
                         ' result from producing rows.
@@ -111,11 +113,12 @@ Partial Public Class AuditReportGenerator
                                 assignmentBindings = roleAssignment.RoleDefinitionBindings
                                 bindingCount = assignmentBindings.Count
                                 'Getting Account Type
+                                accountType = String.Empty
                                 Try
                                     ' The account type comes from the site user whose login
                                     ' matches the member: "AD Group" for a domain group, "User"
-                                    ' otherwise. When no site user matches, the value is left as
-                                    ' it was.
+                                    ' otherwise. When no site user matches, the value is left
+                                    ' empty.
                                     userQuery = From siteUser As SPUser In web.SiteUsers Where siteUser.LoginName = roleAssignment.Member.LoginName Select siteUser
                                     For Each matchedUser As SPUser In userQuery
                                         If matchedUser.IsDomainGroup Then
@@ -184,7 +187,7 @@ Partial Public Class AuditReportGenerator
                                     emptyRow = _reportTable.NewRow
                                     emptyRow("Web URL") = web.Url
                                     emptyRow("Web Title") = web.Title
-                                    emptyRow("List Title") = list.Title
+                                    emptyRow("List Name") = list.Title
                                     emptyRow("Item URL") = item.Url
                                     emptyRow("Item Type") = item.ContentType.Name
                                     emptyRow("Item Name") = item.Name
@@ -355,7 +358,7 @@ Partial Public Class AuditReportGenerator
                                     emptyRow = _reportTable.NewRow
                                     emptyRow("Web URL") = web.Url
                                     emptyRow("Web Title") = web.Title
-                                    emptyRow("List Title") = list.Title
+                                    emptyRow("List Name") = list.Title
                                     emptyRow("User/Group") = userOrGroup
                                     emptyRow("Permission inherited from") = IIf(String.Equals(userOrGroup, actualLogin, StringComparison.InvariantCultureIgnoreCase), "Given directly", roleAssignment.Member.Name)
                                     emptyRow("Account Type") = accountType
