@@ -15,8 +15,8 @@ Partial Public Class AuditReportBuilder
         ' arguments. Each recursive call has its own handler.
         On Error GoTo Catch_Folder
         ' This runs once per folder visited, including the starting folder, so iFileCount grows by
-        ' folders, not by files.
-        iFileCount = iFileCount + 1
+        ' the number of files in each folder.
+        iFileCount = iFileCount + oFolder.Files.Count
         Dim oFile As SPFile
         Dim oSubFolder As SPFolder
 
