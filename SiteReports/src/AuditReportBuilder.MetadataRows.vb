@@ -124,7 +124,7 @@ Partial Public Class AuditReportGenerator
                             ' formatted, without reformatting.
                             If IsDate(_Tempspfield) Then
                                 Dim FinalDateTime As DateTime = DateTime.Parse(_Tempspfield)
-                                FinalDateTime.ToLocalTime()
+                                FinalDateTime = FinalDateTime.ToLocalTime()
                                 _Tempspfield = FinalDateTime.ToString
                                 Dim _SchemaBuilding As New XmlDocument
                                 ' Clearing XmlResolver stops the field schema from resolving
@@ -302,8 +302,10 @@ ErrHandler:
             'Adding Child Web Title and List Name Here.
             If (Not String.Equals(_TitleValues, "null", StringComparison.InvariantCultureIgnoreCase)) Then
                 If (Not String.Equals(_currentWeb.ID.ToString(), _TitleValues, StringComparison.InvariantCultureIgnoreCase)) Then
-                    Dim _ItemName As String = _currentWeb.Webs(New Guid(_TitleValues)).Lists(New Guid(_ListIdVal)).GetItemById(Integer.Parse(_ItemIdValues)).Name
-                    Dim _ListName As String = _currentWeb.Webs(New Guid(_TitleValues)).Url & "/" & _currentWeb.Webs(New Guid(_TitleValues)).Lists(New Guid(_ListIdVal)).GetItemById(Integer.Parse(_ItemIdValues)).Url
+                    Dim _SubWeb As SPWeb = _currentWeb.Webs(New Guid(_TitleValues))
+                    Dim _ItemName As String = _SubWeb.Lists(New Guid(_ListIdVal)).GetItemById(Integer.Parse(_ItemIdValues)).Name
+                    Dim _ListName As String = _SubWeb.Url & "/" & _SubWeb.Lists(New Guid(_ListIdVal)).GetItemById(Integer.Parse(_ItemIdValues)).Url
+                    _SubWeb.Dispose()
                     _Relatedlistcollection.Add(_ItemName & "(" & _ListName & ")")
                 Else
                     Dim _ItemName As String = _currentWeb.Lists(New Guid(_ListIdVal)).GetItemById(Integer.Parse(_ItemIdValues)).Name
@@ -405,7 +407,7 @@ Errhandler:
                                 ' does not parse throws, and the Catch stores "" (or "Folder" for
                                 ' DocIcon).
                                 Dim FinalDateTime As DateTime = DateTime.Parse(_FinalContent)
-                                FinalDateTime.ToLocalTime()
+                                FinalDateTime = FinalDateTime.ToLocalTime()
                                 _FinalContent = FinalDateTime.ToString
                                 Dim _AssignFeildDoc As New XmlDocument
                                 _AssignFeildDoc.XmlResolver = Nothing
