@@ -167,7 +167,7 @@ Partial Public Class AuditReportGenerator
                     End If
 
                 Next
-                If oListItem.GetFormattedValue("ContentType") = _contentTypeName Then
+                If String.Equals(oListItem.GetFormattedValue("ContentType"), _contentTypeName, StringComparison.InvariantCultureIgnoreCase) Then
                     _reportTable.Rows.Add(itemrow)
                     If itemrow IsNot Nothing Then
                         itemrow = Nothing
@@ -543,6 +543,7 @@ Private Function FormatFieldValue(ByVal fieldname As String, ByVal cellvalue As 
 SkipError:
         cellvalue = cellvalue
         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "ColumnBasedValueFormatting()", Err.Number & vbTab & Err.Description & vbTab)
+        Return cellvalue
     End Function
 
 End Class
