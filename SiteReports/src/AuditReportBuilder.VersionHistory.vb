@@ -74,7 +74,7 @@ L0:
             logged = False
             For Each sel In selColumns
                 If IsCancelled() Then
-                    Exit For
+                    Exit Sub
                 End If
                 newRow("Web URL") = _web.Url
                 newRow("Web Title") = _web.Title
@@ -291,14 +291,10 @@ L0:
         Next
         Exit Sub
 L1:
-        If position = 0 Then
-            If Err.Number = 91 Then
-                val = val
-            End If
-        ElseIf position = 2 Then
-            If Err.Number = 91 Then
-                val = val
-            End If
+        If position = 0 And Err.Number = 91 Then
+            val = val
+        ElseIf position = 2 And Err.Number = 91 Then
+            val = val
         Else
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetVersionHistoryDetails()", Err.Number & vbTab & Err.Description & vbTab & _web.Url)
         End If
@@ -331,11 +327,14 @@ L1:
             Dim actualList As Microsoft.SharePoint.SPList
             ' Only direct subsites of web are searched.
             For Each w1 As Microsoft.SharePoint.SPWeb In web.Webs
-
-                If Object.Equals(w1.ID, componentInner) Then
-                    actualList = w1.Lists(list1)
-                    nm = actualList.Items(CInt(spListItem)).Name
-                End If
+                Try
+                    If Object.Equals(w1.ID, New Guid(componentInner)) Then
+                        actualList = w1.Lists(list1)
+                        nm = actualList.Items(CInt(spListItem)).Name
+                    End If
+                Finally
+                    w1.Dispose()
+                End Try
             Next
         Catch ex As Exception
 
