@@ -130,7 +130,8 @@ ErrHandler:
         If url.EndsWith("/") Then
             url = Mid(url, 1, Len(url) - 1)
         End If
-        objWeb = New SPSite(Trim(url)).OpenWeb
+        Dim objSite As SPSite = New SPSite(Trim(url))
+        objWeb = objSite.OpenWeb
         ' An empty WebTemplate or a Configuration of -1 counts as no usable web.
         If objWeb.WebTemplate = "" OrElse objWeb.Configuration = -1 Then
             IsValidUrl = False
@@ -148,6 +149,8 @@ ErrHandler:
             objWeb.Dispose()
             objWeb = Nothing
         End If
+        objSite.Dispose()
+        objSite = Nothing
         If Not IsValidUrl Then
             If showMessage Then
                 If ownerForm IsNot Nothing Then
@@ -161,6 +164,10 @@ ErrHandler:
         Exit Function
 
 ErrHandler:
+        If objSite IsNot Nothing Then
+            objSite.Dispose()
+            objSite = Nothing
+        End If
         If showMessage Then
             If ownerForm IsNot Nothing Then
                 MessageBox.Show(ownerForm, "Unable to connect to '" + Trim(url) + "'. " + strMessage, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -182,13 +189,15 @@ ErrHandler:
         If url = "" Then
             Return False
         End If
-        Dim objWeb As SPWeb = New SPSite(url).OpenWeb
+        Dim objSite As SPSite = New SPSite(url)
+        Dim objWeb As SPWeb = objSite.OpenWeb
         If objWeb.WebTemplate = "" OrElse objWeb.Configuration = -1 Then
             If objWeb IsNot Nothing Then
                 objWeb.Close()
                 objWeb.Dispose()
                 objWeb = Nothing
             End If
+            objSite.Dispose()
             Return False
         End If
         If objWeb IsNot Nothing Then
@@ -196,6 +205,7 @@ ErrHandler:
             objWeb.Dispose()
             objWeb = Nothing
         End If
+        objSite.Dispose()
         Return True
 
 ErrHandler:
@@ -203,6 +213,9 @@ ErrHandler:
             objWeb.Close()
             objWeb.Dispose()
             objWeb = Nothing
+        End If
+        If objSite IsNot Nothing Then
+            objSite.Dispose()
         End If
         ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsValidWeb()", Err.Number & vbTab & Err.Description & vbTab & url)
         Return False
@@ -264,6 +277,10 @@ ErrHandler:
                                 If LCase(objList.ParentWeb.Url + "/" + objList.RootFolder.Url) = LCase(url) Then
                                     ' True is returned only here; every other path ends with
                                     ' bValid False.
+                                    Dim objSite As SPSite = objWeb.Site
+                                    objWeb.Close()
+                                    objWeb.Dispose()
+                                    objSite.Dispose()
                                     Return True
                                 End If
                             Next
@@ -320,6 +337,7 @@ ErrHandler:
                 GetCentralAdminName2 = ""
             End If
             If objWeb IsNot Nothing Then
+                objWeb.Site.Dispose()
                 objWeb.Close()
                 objWeb.Dispose()
                 objWeb = Nothing
@@ -396,19 +414,26 @@ ErrHandler:
         End If
         ' With a trailing slash lib_name is empty.
         lib_name = Mid(URL, InStrRev(URL, "/") + 1)
-        objWeb = New SPSite(library).OpenWeb
+        Dim objSite As SPSite = New SPSite(library)
+        objWeb = objSite.OpenWeb
         objList = FindListByRootFolderName(lib_name, objWeb)
         If objWeb IsNot Nothing Then
             objWeb.Close()
             objWeb.Dispose()
             objWeb = Nothing
         End If
+        objSite.Dispose()
+        objSite = Nothing
         If objList Is Nothing Then
             Return False
         End If
         Return IsLibrary3(objList)
 
 ErrHandler:
+        If objSite IsNot Nothing Then
+            objSite.Dispose()
+            objSite = Nothing
+        End If
         ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsValidLibrary()", Err.Number & vbTab & Err.Description & vbTab & URL)
         Return False
     End Function
@@ -582,7 +607,7 @@ ErrHandler:
     ''' <summary>
     ''' Opens the site collection at URL and checks its audit flags for the mask that
     ''' auditSettings maps to. The flags are turned into names by AuditMaskToString, and the
-    ''' mask's name is searched for as a substring. Failures return False.
+    ''' mask's name must equal one of those names as a whole. Failures return False.
     ''' </summary>
     Public Shared Function CheckAuditSettings2(ByVal URL As String, ByVal auditSettings As String) As Boolean
         On Error Resume Next
@@ -607,7 +632,7 @@ ErrHandler:
                 siteAuditFlags = AuditMaskToString(siteAudit.AuditFlags)
                 ' An unrecognized auditSettings gives the zero mask value.
                 maskType = AuditEventToMask(auditSettings)
-                If siteAuditFlags.Contains(maskType.ToString) Then
+                If (", " + siteAuditFlags + ", ").Contains(", " + maskType.ToString + ", ") Then
                     CheckAuditSettings2 = True
                 Else
                     CheckAuditSettings2 = False
@@ -814,6 +839,7 @@ ErrHandler:
             End If
         End If
         If web IsNot Nothing Then
+            web.Site.Dispose()
             web.Close()
             web.Dispose()
             web = Nothing
@@ -834,6 +860,10 @@ ErrHandler:
     Public Shared Function AuditMaskToString(ByRef auditFlag As Double) As String
         Dim vReturnAuditFlags As String = ""
 
+        ' All (-1) is read as every flag listed below.
+        If auditFlag = SPAuditMaskType.All Then
+            auditFlag = 16383
+        End If
         If auditFlag >= 8192 Then
             auditFlag = auditFlag - 8192
             vReturnAuditFlags = vReturnAuditFlags + SPAuditMaskType.Search.ToString + ", "
@@ -1623,7 +1653,7 @@ ErrHandler:
                 Case "Microsoft.SharePoint.SPChangeUser"
                     Try
                         changeUser = change
-                        strObjection = web.SiteUsers(changeUser.Id).LoginName
+                        strObjection = web.SiteUsers.GetByID(changeUser.Id).LoginName
                     Catch ex As Exception
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeUser " + Err.Description, web.Url)
                     End Try
@@ -1640,10 +1670,10 @@ ErrHandler:
                 Case "Microsoft.SharePoint.SPChangeGroup"
                     Try
                         changeGroup = change
-                        spSPGroup = web.Groups(changeGroup.Id)
+                        spSPGroup = web.Groups.GetByID(changeGroup.Id)
                         strObjection = spSPGroup.Name
                         ' The group owner's ID is looked up among the site users.
-                        strModifiedby = web.SiteUsers(spSPGroup.Owner.ID).LoginName
+                        strModifiedby = web.SiteUsers.GetByID(spSPGroup.Owner.ID).LoginName
                     Catch ex As Exception
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetSPChangesDescription()", "Microsoft.SharePoint.SPChangeGroup " + Err.Description, web.Url)
                     End Try
@@ -2026,8 +2056,8 @@ ErrHandler:
                     End If
 
                 Else
-                    ' Daily-only report. Here the date text is split without removing a time
-                    ' part, so it must hold the date alone.
+                    ' Daily-only report. Any time part after the date is dropped before the
+                    ' date text is split.
                     dtCurrentDayHits = logParser.GetUsageData(moduleType, "Current", siteUrl.Trim)
 
                     If dtCurrentDayHits IsNot Nothing AndAlso dtCurrentDayHits.Rows.Count > 0 Then
@@ -2038,7 +2068,7 @@ ErrHandler:
                             If drowCurrentHits IsNot Nothing AndAlso Not IsDBNull(drowCurrentHits("Last Accessed Date")) Then
                                 Dim splitDateStr() As String = Nothing
                                 Dim dateStr As String = ""
-                                dateStr = drowCurrentHits("Last Accessed Date")
+                                dateStr = CStr(drowCurrentHits("Last Accessed Date")).Split(" "c)(0)
 
                                 If dateStr <> String.Empty Then
                                     If dateStr.ToString.Contains("-") Then
