@@ -419,6 +419,8 @@ Partial Public Class AuditReportBuilder
                                             Dim site As SPSite = New SPSite(id)
                                             Dim curWeb As SPWeb = site.OpenWeb()
                                             myNewAuditRow("Item Name") = curWeb.Title
+                                            curWeb.Dispose()
+                                            site.Dispose()
 
                                         Case SPAuditItemType.Web
                                             myNewAuditRow("Item Type") = "Web"
@@ -427,6 +429,8 @@ Partial Public Class AuditReportBuilder
                                             Dim site As SPSite = New SPSite(id)
                                             Dim curWeb As SPWeb = site.OpenWeb()
                                             myNewAuditRow("Item Name") = curWeb.Title
+                                            curWeb.Dispose()
+                                            site.Dispose()
 
 
                                     End Select
