@@ -45,7 +45,7 @@ Partial Public Class SiteReportGenerator
                                                 ' URL.
                                                 If CheckStop() Then Exit While
                                                 url = oDataReader.GetString(2)
-                                                Using oSPWeb As SPWeb = New SPSite(url).OpenWeb()
+                                                Using oSPSite As New SPSite(url), oSPWeb As SPWeb = oSPSite.OpenWeb()
                                                     WriteMonthlyPageHitsSummary(oSPWeb)
                                                 End Using
                                             Catch ex As Exception
@@ -67,7 +67,7 @@ Partial Public Class SiteReportGenerator
                         For Each strUrl As String In Common.ListOfUrlToCalculateData
                             Try
                                 If CheckStop() Then Exit For
-                                Using oSPWeb As SPWeb = New SPSite(strUrl).OpenWeb()
+                                Using oSPSite As New SPSite(strUrl), oSPWeb As SPWeb = oSPSite.OpenWeb()
                                     WriteMonthlyPageHitsSummary(oSPWeb)
                                 End Using
                             Catch ex As Exception
@@ -137,10 +137,11 @@ Partial Public Class SiteReportGenerator
                         constarintcoll = "Select df.name 'Constraint Name' ,t.name 'Table Name',c.NAME 'Column Name'"
                         constarintcoll = constarintcoll & " FROM sys.default_constraints df INNER JOIN sys.tables t ON df.parent_object_id = t.object_id"
                         constarintcoll = constarintcoll & " INNER JOIN sys.columns c ON df.parent_object_id = c.object_id AND df.parent_column_id = c.column_id"
-                        constarintcoll = constarintcoll & " where c.Name = @ColumnName"
+                        constarintcoll = constarintcoll & " where c.Name = @ColumnName and t.name = @TableName"
 
                         Using CMD1 As New SqlCommand(constarintcoll, oConnection)
                             CMD1.Parameters.AddWithValue("@ColumnName", strdelcol)
+                            CMD1.Parameters.AddWithValue("@TableName", "SiteHitsSummaryMonthlyUsage" & Common.TaskTableName)
                             Using DR As SqlDataReader = CMD1.ExecuteReader
                                 If DR.HasRows Then
                                     While DR.Read
