@@ -70,8 +70,7 @@ Partial Public Class SiteReportGenerator
 
                 Dim siteSiteUrl As String = web.ServerRelativeUrl
 
-                sPageHitsCommand = New SqlCommand("Select * from UsagePageHitsTable" & TaskTableName & " where url like @siteUrl", sqlconn2)
-                sPageHitsCommand.Parameters.AddWithValue("@siteUrl", siteSiteUrl & "%")
+                sPageHitsCommand = CreateWebPageHitsCommand("Select *", web, sqlconn2)
                 Using sPageHitsCommand
 
                     PageHitsReader = sPageHitsCommand.ExecuteReader
@@ -253,9 +252,8 @@ Partial Public Class SiteReportGenerator
 
 
                 ' Runs only after the bulk copy succeeds. If anything earlier throws, the records
-                ' stay staged for the next run. The prefix match also covers the pages of subwebs.
-                sPageHitsCommand = New SqlCommand("Delete from UsagePageHitsTable" & TaskTableName & " where url like @siteUrl", sqlconn2)
-                sPageHitsCommand.Parameters.AddWithValue("@siteUrl", siteSiteUrl & "%")
+                ' stay staged for the next run. Only this web's own pages are matched, not those of its subwebs.
+                sPageHitsCommand = CreateWebPageHitsCommand("Delete", web, sqlconn2)
                 Using sPageHitsCommand
                     sPageHitsCommand.ExecuteNonQuery()
 
@@ -270,6 +268,28 @@ Partial Public Class SiteReportGenerator
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteMonthlyPageHitsInfoIntoDBUsingIISLog()", ex.Message + vbTab + web.Url)
         End Try
     End Sub
+
+    ' Builds a command over the staged records of this web's own pages, leaving out its subwebs.
+    Private Function CreateWebPageHitsCommand(ByVal verb As String, ByVal web As SPWeb, ByVal conn As SqlConnection) As SqlCommand
+        Dim cmd As New SqlCommand()
+        Dim webPath As String = web.ServerRelativeUrl.TrimEnd("/"c)
+        Dim filter As String = "(url like @siteUrl or url = @siteExact)"
+        cmd.Parameters.AddWithValue("@siteUrl", webPath & "/%")
+        cmd.Parameters.AddWithValue("@siteExact", webPath)
+        Dim i As Integer = 0
+        For Each subWeb As SPWeb In web.Webs
+            Using subWeb
+                Dim subPath As String = subWeb.ServerRelativeUrl.TrimEnd("/"c)
+                filter = filter & " and not (url like @sub" & i & " or url = @subExact" & i & ")"
+                cmd.Parameters.AddWithValue("@sub" & i, subPath & "/%")
+                cmd.Parameters.AddWithValue("@subExact" & i, subPath)
+            End Using
+            i += 1
+        Next
+        cmd.CommandText = verb & " from UsagePageHitsTable" & TaskTableName & " where " & filter
+        cmd.Connection = conn
+        Return cmd
+    End Function
 
 
 End Class
