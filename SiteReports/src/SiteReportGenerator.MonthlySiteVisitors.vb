@@ -50,7 +50,7 @@ Partial Public Class SiteReportGenerator
                                                 If IfStop Then Exit While
                                                 safewebUrl = dr.GetString(2)
 
-                                                Using safeweb = New Microsoft.SharePoint.SPSite(safewebUrl).OpenWeb
+                                                Using safesite = New Microsoft.SharePoint.SPSite(safewebUrl), safeweb = safesite.OpenWeb
                                                     WriteMonthlySiteVisitorsSummary(safeweb)
                                                 End Using
 
@@ -90,7 +90,7 @@ Partial Public Class SiteReportGenerator
                                 ' As in scope 1, stopping ends only this loop.
                                 If IfStop Then Exit For
 
-                                Using safeweb = New Microsoft.SharePoint.SPSite(safewebUrl).OpenWeb
+                                Using safesite = New Microsoft.SharePoint.SPSite(safewebUrl), safeweb = safesite.OpenWeb
                                     WriteMonthlySiteVisitorsSummary(safeweb)
                                 End Using
 
@@ -185,13 +185,14 @@ Partial Public Class SiteReportGenerator
 
                         ' SQL Server will not drop a column that still has a default
                         ' constraint, so those constraints are removed first. The filter
-                        ' matches on the column name only.
+                        ' matches on the column name within the visitor table.
                         usageColConstraintName = "Select df.name 'Constraint Name' ,t.name 'Table Name',c.NAME 'Column Name'"
                         usageColConstraintName += " FROM sys.default_constraints df INNER JOIN sys.tables t ON df.parent_object_id = t.object_id"
                         usageColConstraintName += " INNER JOIN sys.columns c ON df.parent_object_id = c.object_id AND df.parent_column_id = c.column_id"
-                        usageColConstraintName += " where c.Name = @columnName"
+                        usageColConstraintName += " where c.Name = @columnName and t.name = @TableName"
                         Using SelectCommand = New System.Data.SqlClient.SqlCommand(usageColConstraintName.ToString, globalConnection)
                             SelectCommand.Parameters.AddWithValue("@columnName", col)
+                            SelectCommand.Parameters.AddWithValue("@TableName", "SiteVisitorsMonthlyUsage" & PELMEDOR.Common.TaskTableName)
                             Using dr = SelectCommand.ExecuteReader
                                 If dr.HasRows Then
                                     While dr.Read
