@@ -360,7 +360,7 @@ Partial Public Class SiteReportGenerator
                         If listofcolumnadded.Contains(col) = False Then
                             listofcolumnadded.Add(col)
                         End If
-                        Using alterCmd As New SqlCommand("Alter table PageHitsMonthlyUsage" & Common.TaskTableName & " add  [" & col & "] integer default 0 null ", connection)
+                        Using alterCmd As New SqlCommand("Alter table PageHitsMonthlyUsage" & Common.TaskTableName & " add  [" & col & "] " & If(col = "UserName", "nvarchar(max) null ", "integer default 0 null "), connection)
                             alterCmd.ExecuteNonQuery()
                         End Using
                     End If
@@ -414,6 +414,7 @@ Partial Public Class SiteReportGenerator
                                 If Pelvera.PELMEDOR.Data.DoesTableExistsInDatabase(DbConnection, strTableName, "PopulateAllMonthlyHitsTableEntries()") = True Then
                                     Dim siteMonthlyHitsInsertCmd As String = "Select * into SiteMonthlyHitsTable from " + strTableName
                                     Pelvera.PELMEDOR.Data.ExecuteQuery(siteMonthlyHitsInsertCmd, DbConnection, "PopulateAllMonthlyHitsTableEntries()")
+                                    chk = 1
                                 End If
                             End If
                         Else
@@ -423,7 +424,6 @@ Partial Public Class SiteReportGenerator
                                 PopulateMonthlyHitsTable(strTableName)
                             End If
                         End If
-                        chk = 1
                     Next
                     For Each key As String In _tableNamesByUrl.Keys
                         ' Every source table is dropped once the merge loop ends, whether or not
@@ -442,7 +442,8 @@ Partial Public Class SiteReportGenerator
                                     ' Each key is opened as a site URL. A failure for one site is
                                     ' swallowed so the titles of the other sites are still
                                     ' written.
-                                    web = New SPSite(key).OpenWeb
+                                    Using site As New SPSite(key)
+                                    web = site.OpenWeb
                                     Try
                                         strWebTitle = ""
                                         strWebTitle = web.Title
@@ -454,6 +455,7 @@ Partial Public Class SiteReportGenerator
                                     Finally
                                         If Not web Is Nothing Then web.Dispose()
                                     End Try
+                                    End Using
                                 Catch e
                                 End Try
                             Next
