@@ -51,8 +51,10 @@ Partial Public Class SiteReportGenerator
                                                 End If
                                                 strWebUrl = reader.GetString(2)
 
-                                                Using objWeb As SPWeb = (New SPSite(strWebUrl)).OpenWeb()
-                                                    WriteHitsSummaryFromIisLog(objWeb)
+                                                Using objSite As SPSite = New SPSite(strWebUrl)
+                                                    Using objWeb As SPWeb = objSite.OpenWeb()
+                                                        WriteHitsSummaryFromIisLog(objWeb)
+                                                    End Using
                                                 End Using
                                             Catch ex As Exception
                                                 ' A failure on one web is logged with its URL and
@@ -79,8 +81,10 @@ Partial Public Class SiteReportGenerator
                                 If IsCancelled() Then
                                     Exit For
                                 End If
-                                Using oWeb As SPWeb = (New SPSite(strWebURL)).OpenWeb()
-                                    WriteHitsSummaryFromIisLog(oWeb)
+                                Using oSite As SPSite = New SPSite(strWebURL)
+                                    Using oWeb As SPWeb = oSite.OpenWeb()
+                                        WriteHitsSummaryFromIisLog(oWeb)
+                                    End Using
                                 End Using
                             Catch ex As Exception
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteHitsSummaryInfoIntoDB", "Scope 2 loop", ex.Message)
@@ -184,6 +188,8 @@ ErrorHandler:
 
                     For Each objWeb In oWebs
                         If IsCancelled() Then
+                            objWeb.Dispose()
+                            oSite.Dispose()
                             Exit Sub
                         End If
 
@@ -206,15 +212,18 @@ ErrorHandler:
         Else
             ' Other scopes start at the web at _targetUrl. Scope 2 reaches its subwebs through
             ' recursion in WriteSiteWebPartsInfo.
-            objWeb = (New SPSite(_targetUrl)).OpenWeb()
+            Dim objSite As SPSite = New SPSite(_targetUrl)
+            objWeb = objSite.OpenWeb()
             CheckSitePermissions(objWeb)
             WriteSiteWebPartsInfo(objWeb)
+            objWeb.Dispose()
+            objSite.Dispose()
 
         End If
 
         Exit Sub
 ErrorHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetWebPartsInformation()", Err.Number & vbTab & Err.Description & vbTab & objWeb.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetWebPartsInformation()", Err.Number & vbTab & Err.Description & vbTab & GetWebUrlForLog(objWeb))
         Resume Next
 
 
@@ -267,6 +276,7 @@ ErrorHandler:
                     ' status line is written once per matching file.
                     Dim Heading As Boolean = False
                     If IsCancelled() Then
+                        objSite.Dispose()
                         Exit Sub
                     End If
 
@@ -300,6 +310,7 @@ ErrorHandler:
                     End If
 
                 Next
+                objSite.Dispose()
                 objSite = Nothing
 
                 ' The Web Parts Utilization report never descends into subwebs.
@@ -357,13 +368,17 @@ ErrorHandler:
 
                     For Each objWeb In oWebs
                         If IsCancelled() Then
+                            objWeb.Dispose()
+                            oSite.Dispose()
                             Exit Sub
                         End If
 
                         CheckSitePermissions(objWeb)
 
                         WriteWebPagesInfo(objWeb)
+                        objWeb.Dispose()
                     Next
+                    oSite.Dispose()
                 Next
 
                 oWebApp = Nothing
@@ -372,16 +387,19 @@ ErrorHandler:
         Else
 
 
-            objWeb = (New SPSite(_targetUrl)).OpenWeb()
+            Dim objSite As SPSite = New SPSite(_targetUrl)
+            objWeb = objSite.OpenWeb()
             CheckSitePermissions(objWeb)
             WriteWebPagesInfo(objWeb)
+            objWeb.Dispose()
+            objSite.Dispose()
 
 
         End If
 
         Exit Sub
 ErrorHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetWebPagesInformation()", Err.Number & vbTab & Err.Description & vbTab & objWeb.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetWebPagesInformation()", Err.Number & vbTab & Err.Description & vbTab & GetWebUrlForLog(objWeb))
 
         Resume Next
     End Sub
@@ -547,6 +565,13 @@ ErrorHandler:
         listOfCatalogs.Add(37, oList)
         oList = Nothing
         Return listOfCatalogs
+    End Function
+
+    Private Function GetWebUrlForLog(ByVal web As SPWeb) As String
+        If web Is Nothing Then
+            Return _targetUrl
+        End If
+        Return web.Url
     End Function
 
 End Class
