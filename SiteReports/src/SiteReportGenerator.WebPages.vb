@@ -189,6 +189,11 @@ Partial Public Class SiteReportGenerator
                                             End If
                                         Catch ex As Exception
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteWebPagesInfoIntoDB()- webpage doesnot exist  - " & _reportName, ex.Message & vbTab & currentWeb.Url)
+                                        Finally
+                                            If Not (mgr Is Nothing) Then
+                                                mgr.Web.Dispose()
+                                                mgr.Dispose()
+                                            End If
                                         End Try
                                     Next
                                 Catch ex As Exception
@@ -207,11 +212,15 @@ Partial Public Class SiteReportGenerator
                             ' account can open, so the others are left out of the report.
                             webc = currentWeb.GetSubwebsForCurrentUser
                             For Each wb In webc
-                                If IsCancelled() Then Exit Sub
-                                CheckSitePermissions(wb)
-                                ' Permissions are checked for each subweb before it is
-                                ' reported, and the method recurses through the whole subtree.
-                                WriteWebPagesInfo(wb)
+                                Try
+                                    If IsCancelled() Then Exit Sub
+                                    CheckSitePermissions(wb)
+                                    ' Permissions are checked for each subweb before it is
+                                    ' reported, and the method recurses through the whole subtree.
+                                    WriteWebPagesInfo(wb)
+                                Finally
+                                    wb.Dispose()
+                                End Try
                             Next
                         End If
                     End If
@@ -300,6 +309,7 @@ Partial Public Class SiteReportGenerator
             ' An error stops the loop over databases. The tables already gathered are still
             ' returned.
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "PopulateContentDBRecords()", Err.Number & vbTab & Err.Description)
+            If Not (cn Is Nothing) Then cn.Dispose()
         End Try
         Return ds
     End Function
@@ -349,8 +359,9 @@ L0:
                                         ' A page whose Shared-scope manager reports no web
                                         ' parts still gets one row, with an empty web part
                                         ' title.
-                                        If spli.File.GetLimitedWebPartManager(System.Web.UI.WebControls.WebParts.PersonalizationScope.Shared).WebParts.Count <> 0 Then
-                                            For Each wp As WebPartPages.WebPart In spli.File.GetLimitedWebPartManager(System.Web.UI.WebControls.WebParts.PersonalizationScope.User).WebParts
+                                        Dim lwpm As SPLimitedWebPartManager = spli.File.GetLimitedWebPartManager(System.Web.UI.WebControls.WebParts.PersonalizationScope.Shared)
+                                        If lwpm.WebParts.Count <> 0 Then
+                                            For Each wp As WebPartPages.WebPart In lwpm.WebParts
                                                 Dim drPage As DataRow = _reportTable.NewRow
                                                 drPage("Web Url") = currentWeb.Url
                                                 drPage("Web Title") = currentWeb.Title
@@ -398,6 +409,10 @@ L0:
                                             _reportAdapter.Update(_reportTable)
                                             _reportTable.Rows.Clear()
                                         End If
+                                        If Not (lwpm Is Nothing) Then
+                                            lwpm.Web.Dispose()
+                                            lwpm.Dispose()
+                                        End If
                                     End If
                                 End If
                             End If
@@ -412,9 +427,13 @@ L0:
                         Dim spwc As SPWebCollection
                         spwc = currentWeb.Webs
                         For Each web In spwc
-                            If IsCancelled() Then Exit Sub
+                            If IsCancelled() Then
+                                web.Dispose()
+                                Exit Sub
+                            End If
                             CheckSitePermissions(web)
                             WriteWebPagesInfo(web)
+                            web.Dispose()
                         Next
                         spwc = Nothing
                     End If
