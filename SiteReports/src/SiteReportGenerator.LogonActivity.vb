@@ -212,11 +212,13 @@ errHandler:
                             objWeb = Nothing
                         End If
                     Next
+                    objSite.Dispose()
                 Next
                 objWebApp = Nothing
             End If
         Else
-            objWeb = New SPSite(_targetUrl).OpenWeb()
+            Dim objTargetSite As New SPSite(_targetUrl)
+            objWeb = objTargetSite.OpenWeb()
             CheckSitePermissions(objWeb)
             WriteLogonRecord(objWeb, strFrontEndWebServer, strClientIP, strAction, strUserName, dtLogonDate, dtLogonTime, strAccess)
             If Not objWeb Is Nothing Then
@@ -224,11 +226,12 @@ errHandler:
                 objWeb.Dispose()
                 objWeb = Nothing
             End If
+            If Not objTargetSite Is Nothing Then objTargetSite.Dispose()
         End If
         Exit Sub
 
 errHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteLogonUsersInformation()", CStr(Err.Number) & vbTab & Err.Description & vbTab & objWeb.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteLogonUsersInformation()", CStr(Err.Number) & vbTab & Err.Description & vbTab & If(objWeb Is Nothing, _targetUrl, objWeb.Url))
         Resume Next
     End Sub
 
@@ -287,14 +290,16 @@ errHandler:
                 End If
 
                 'Recursively processing all the subsites
-                If _reportScope = 2 Or _reportScope = 1 Then
-                    ' Only subwebs the current user can reach are visited. Scopes 1 and 2
-                    ' recurse, and any other scope writes only the given web.
+                If _reportScope = 2 Then
+                    ' Only subwebs the current user can reach are visited. Scope 2
+                    ' recurses, scope 1 already visits every web through AllWebs, and any
+                    ' other scope writes only the given web.
                     Dim subWebs As SPWebCollection = currentWeb.GetSubwebsForCurrentUser
                     Dim web As SPWeb
                     For Each web In subWebs
                         CheckSitePermissions(web)
                         WriteLogonRecord(web, strFrontEndWebServer, strClientIP, strAction, strUserName, dtLogonDate, dtLogonTime, strAccess)
+                        web.Dispose()
                     Next
                 End If
             End If
@@ -367,6 +372,7 @@ errHandler:
 
         NotifyMessage("Retrieving details for '" & _targetUrl & "'", 0)
         Dim objWeb As SPWeb = Nothing
+        Dim objTargetSite As SPSite = Nothing
 
         If _reportScope = 1 Then
             Dim objWebApp As SPWebApplication = SPWebApplication.Lookup(New Uri(_targetUrl))
@@ -377,12 +383,16 @@ errHandler:
                     Dim spWebColl As SPWebCollection = objSite.AllWebs
                     For Each objWeb In spWebColl
                         If CheckSignal() Then
+                            objWeb.Dispose()
+                            objSite.Dispose()
                             Exit Sub
                         End If
                         'Get the web 
                         CheckSitePermissions(objWeb)
                         NotifyMessage("Retrieving " & _reportName & " information for '" & IIf(objWeb.Title.ToString() <> "", objWeb.Title, objWeb.Url) & "'", 0)
                         ProcessWebActivity(objWeb)
+                        objWeb.Dispose()
+                        objWeb = Nothing
                     Next
                     ' The site collection is disposed once all of its webs are done.
                     objSite.Dispose()
@@ -391,7 +401,8 @@ errHandler:
                 objWebApp = Nothing
             End If
         Else
-            objWeb = New SPSite(_targetUrl).OpenWeb()
+            objTargetSite = New SPSite(_targetUrl)
+            objWeb = objTargetSite.OpenWeb()
             CheckSitePermissions(objWeb)
             NotifyMessage("Retrieving " & _reportName & " information for '" & IIf(objWeb.Title.ToString() <> "", objWeb.Title, objWeb.Url) & "'", 0)
             ProcessWebActivity(objWeb)
@@ -402,9 +413,10 @@ errHandler:
             objWeb.Dispose()
             objWeb = Nothing
         End If
+        If Not objTargetSite Is Nothing Then objTargetSite.Dispose()
         Exit Sub
 errHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteActivityInformation()", CStr(Err.Number) & vbTab & Err.Description & vbTab & objWeb.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteActivityInformation()", CStr(Err.Number) & vbTab & Err.Description & vbTab & If(objWeb Is Nothing, _targetUrl, objWeb.Url))
         Resume Next
     End Sub
 
@@ -423,10 +435,12 @@ errHandler:
                     Dim web As SPWeb
                     For Each web In subWebs
                         If CheckSignal() Then
+                            web.Dispose()
                             Exit Sub
                         End If
                         CheckSitePermissions(web)
                         ProcessWebActivity(web)
+                        web.Dispose()
                     Next
                 End If
             End If
@@ -520,20 +534,20 @@ errHandler:
                         If objChanges.Count = 1 Then
                             objLastChange = objFirstChange
                         Else
-                            ' A batch no larger than FetchLimit is taken as the last one.
-                            ' Paging continues from chgTokenStart only while the first batch
-                            ' exceeds FetchLimit, and stops at a batch within the limit or at
+                            ' A batch smaller than FetchLimit is taken as the last one.
+                            ' Paging continues with the same query from each batch's last change
+                            ' token while a batch reaches FetchLimit, and stops at a smaller batch or at
                             ' an empty batch. An empty batch keeps the last change of the
                             ' batch before it.
-                            objChnageQuery = New SPChangeQuery(True, True)
-                            objChnageQuery.ChangeTokenStart = chgTokenStart
+                            objChnageQuery.ChangeTokenStart = objChanges.LastChangeToken
                             Do While True
-                                If objChanges.Count <= objChnageQuery.FetchLimit Then
+                                If objChanges.Count < objChnageQuery.FetchLimit Then
                                     ' nItemCount holds the size of the current batch here, so
                                     ' this is that batch's final change.
                                     objLastChange = objChanges(nItemCount - 1)
                                     Exit Do
                                 Else
+                                    objLastChange = objChanges(objChanges.Count - 1)
                                     objChanges = currentWeb.GetChanges(objChnageQuery)
                                     nItemCount = objChanges.Count
                                     objChnageQuery.ChangeTokenStart = objChanges.LastChangeToken
