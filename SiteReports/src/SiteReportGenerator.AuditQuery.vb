@@ -47,7 +47,7 @@ Partial Public Class SiteReportGenerator
             changeLogStartDate = DateAndTime.Now.Date().AddDays(-changeLogNoOfDays)
             changeLogStartDate = changeLogStartDate.Add(maximumallowedtimelimitforsite.TimeOfDay)
             firstDateTime = CommonFunctions.GetFirstDateOfChangeLog(selectedSiteCollectionItem)
-            ' A Date compared with Nothing means DateTime.MinValue. That is the only path that
+            ' A Date compared with Nothing means DateTime.MinValue. That path, like an exception,
             ' returns False.
             If firstDateTime = Nothing Then
                 Return False
@@ -228,9 +228,10 @@ Partial Public Class SiteReportGenerator
             serviceQuery.ChangeTokenStart = service
             serviceQuery.ChangeTokenEnd = serviceEnd
         Catch ex As Exception
-            ' An exception is logged and execution still reaches Return True. The ByRef tokens and
-            ' query keep whatever was assigned before the failure, which may be Nothing.
+            ' An exception is logged and False is returned. The ByRef tokens and query keep
+            ' whatever was assigned before the failure, which may be Nothing.
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetStartAndEndTokens()", Err.Number & vbTab & Err.Description & vbTab & selectedSiteCollectionItem.Url)
+            Return False
         End Try
         Return True
     End Function
@@ -295,7 +296,8 @@ Partial Public Class SiteReportGenerator
             End If
         Else
             Dim web As SPWeb = Nothing
-            web = New SPSite(_targetUrl).OpenWeb()
+            Dim auditSite As SPSite = New SPSite(_targetUrl)
+            web = auditSite.OpenWeb()
 
             CheckSitePermissions(web)
 
@@ -315,6 +317,12 @@ Partial Public Class SiteReportGenerator
                 End If
             End If
 
+            If web IsNot Nothing Then
+                web.Dispose()
+            End If
+            If auditSite IsNot Nothing Then
+                auditSite.Dispose()
+            End If
         End If
         Exit Sub
 errorhandler:
