@@ -128,9 +128,10 @@ Partial Public Class SiteReportGenerator
                     .WriteToLog("SiteReportCategory", "GetPermissionChangedAuditDetails()- Audit Query is nothing 'SecRoleBindInherit' ", Err.Number & vbTab & Err.Description & vbTab & web.Url)
                 End With
             End If
-            ' The second pass runs whether or not the first pass succeeded. It reuses the same
+            ' The second pass runs whether or not the first pass succeeded. It builds a new
             ' query object and sets the range again.
             Err.Clear()
+            auditQuery = New SPAuditQuery(web.Site)
             If Not auditQuery Is Nothing Then
                 ' Second pass: events where permission inheritance was broken.
                 auditQuery.AddEventRestriction(SPAuditEventType.SecRoleBindBreakInherit)
@@ -339,6 +340,7 @@ Partial Public Class SiteReportGenerator
         End If
 
         If Not web Is Nothing Then
+            Dim statusShown As Boolean = False
             For Each entry In entries
                 If IsCancelRequested() = True Then
                     Exit Sub
@@ -366,7 +368,6 @@ Partial Public Class SiteReportGenerator
                     End If
                     _reportAdapter.Update(_reportTable)
                     _reportTable.Rows.Clear()
-                    Dim statusShown As Boolean = False
                     If statusShown = False Then
                         UpdateProgressStatus("Retrieving audit details for '" & entry.DocLocation & "' in '" & web.Title & "'", 0)
                         statusShown = True
