@@ -69,6 +69,7 @@ Partial Public Class SiteReportGenerator
                         Case SPAuditEventType.SecGroupMemberDel
                             reportRow.Item("Action Performed") = "Group Member Deleted"
                     End Select
+                    userName = ""
                     If eventXml IsNot Nothing Then
                         ' An add event carries the member's name directly, while a delete event
                         ' carries only a user id that is resolved against the site users.
@@ -169,6 +170,7 @@ Partial Public Class SiteReportGenerator
                         reportRow.Item("Web Title") = web.Title
                         reportRow.Item("URL") = auditEntry.DocLocation.ToString
 
+                        principalName = ""
                         If eventXml IsNot Nothing Then
                             principalName = CommonFunctions2.GetGroupOrUserName(web, eventXml.ChildNodes(0)("principalid").InnerText)
                         End If
