@@ -621,7 +621,7 @@ Partial Public Class AuditSettingsView
                 'Audit
                 siteAudit = site.Audit
                 If Err.Number <> 0 Then
-                    ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSettings", "GetSiteAuditSettings() - Get Site Audit Info", (Err.Number & vbTab & Err.Description & vbTab & currentUrl))
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditSettings", "GetSiteAuditSettings() - Get Site Audit Info", (Err.Number & vbTab & Err.Description & vbTab & siteUrl))
                 Else
                     With siteAudit
                         auditText = CommonFunctions2.AuditMaskToString(.AuditFlags)
