@@ -169,6 +169,7 @@ Partial Public Class TaskActivityForm
 
             Me.Cursor = Cursors.Default
         Catch ex As Exception
+            Call GridDisplayFunctions2.LockWindowUpdate(0)
             Call ErrorLog.ActiveErrorLogWriter.WriteToLog(ModuleName, "ExportedFilesList_Load()", ex.Message)
 
         End Try
@@ -234,6 +235,7 @@ Partial Public Class TaskActivityForm
 
             Me.Cursor = Cursors.Default
         Catch exception As Exception
+            Call GridDisplayFunctions2.LockWindowUpdate(0)
             Call ErrorLog.ActiveErrorLogWriter.WriteToLog(ModuleName, "DownButton_Click()", exception.Message)
 
         End Try
@@ -280,6 +282,7 @@ Partial Public Class TaskActivityForm
 
             Me.Cursor = Cursors.Default
         Catch exception As Exception
+            Call GridDisplayFunctions2.LockWindowUpdate(0)
             Call ErrorLog.ActiveErrorLogWriter.WriteToLog(ModuleName, "UPButton_Click()", exception.Message)
 
         End Try
