@@ -1581,6 +1581,7 @@ CommonErrHandler:
             LoadReportData()
 
         Catch ex As Exception
+            GridDisplayFunctions2.LockWindowUpdate(0)
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListForm", "ListFormShowEvent()", Err.Number & vbTab & Err.Description)
         End Try
 
