@@ -84,6 +84,30 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub ApplyingToASavedSiteAgainKeepsItsUrlOnce()
+        Dim bin As String = Path.GetDirectoryName(New Uri(GetType(SettingsTests).Assembly.CodeBase).LocalPath)
+        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("SPFR_FARM_FILE")) Then
+            File.Copy(Path.Combine(bin, "SampleFarm.xml"), Path.Combine(Root, "Farm.xml"), True)
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", Path.Combine(Root, "Farm.xml"))
+        End If
+        Dim site As String = "http://localhost/sites/projects"
+        For i As Integer = 1 To 2
+            Using dialog As New SettingsDialog("viewAuditManager")
+                dialog.Show()
+                Find(Of TextBox)(dialog, "txtURL").Text = site
+                Find(Of Button)(dialog, "cmdAdd").PerformClick()
+                Find(Of CheckBox)(dialog, "chkEditItem").Checked = True
+                AnswerMessageBoxes()
+                Find(Of Button)(dialog, "cmdApply").PerformClick()
+            End Using
+        Next
+        Assert.Equal(2, messages.Where(Function(m) m.Contains("configured successfully")).Count())
+        Dim saved As New DataSet()
+        saved.ReadXml(Path.Combine(settingsFolder, "AuditSettingsUrlList.xml"))
+        Assert.Equal(site, saved.Tables(0).Rows(0)("Url"))
+    End Sub
+
+    <Fact>
     Public Sub AboutShowsTheEvaluationStateAndRefusesActivation()
         Dim details As String = ""
         Dim timer As New Timer With {.Interval = 200}
