@@ -101,6 +101,23 @@ Public Class QuickReportsTests
     End Sub
 
     <Fact>
+    Public Sub QuickFilterEqualsMatchesAValueWithABracket()
+        Dim main As Form = OpenReport("Site Summary", "optConnectedandSubSites", "http://localhost")
+        Using cn = Data.OpenConnection(Common.AppDatabaseName, False, "", "QuickReportsTests")
+            Data.ExecuteQuery("UPDATE SiteSummaryTable SET [Web Title] = 'Human Resources [HR]' WHERE [Web URL] = 'http://localhost/hr'", cn, "")
+        End Using
+        WhenShown(Of Form)(
+            Sub(filter)
+                Find(Of ComboBox)(filter, "cmbFieldName").Text = "Web Title"
+                Find(Of ComboBox)(filter, "cmbOperator").Text = "="
+                Find(Of TextBox)(filter, "txtFilter").Text = "Human Resources [HR]"
+                Find(Of Button)(filter, "cmdOK").PerformClick()
+            End Sub, "QuickFilterForm")
+        Click(main, "FilterButton")
+        Assert.Equal(New String() {"http://localhost/hr"}, ColumnValues(ReportGrid(main), "Web URL"))
+    End Sub
+
+    <Fact>
     Public Sub AuditReportTakesThePeriodChosenOnItsScopePage()
         ' The audit farm's site logs a search on 2026-12-07 (see ReportEngineTests).
         Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
