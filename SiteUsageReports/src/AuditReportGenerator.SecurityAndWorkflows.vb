@@ -463,9 +463,9 @@ errHandling:
                                 ' A value of Nothing leaves that column DBNull.
                                 If Not (wfTask(7) Is Nothing) Then DSRow("Task Assigned To") = Mid(wfTask(7).ToString(), InStr(wfTask(7).ToString(), "#") + 1)
                                 If Not (wfTask(1) Is Nothing) Then DSRow("Task Title") = wfTask(1).ToString()
-                                ' CDate parses the text with the current culture before the time
-                                ' zone conversion.
-                                If Not (wfTask(11) Is Nothing) Then DSRow("Due Date") = oWeb.RegionalSettings.TimeZone.UTCToLocalTime(CDate(wfTask(11).ToString()))
+                                ' CDate parses the text with the current culture. The field value
+                                ' is already local time.
+                                If Not (wfTask(11) Is Nothing) Then DSRow("Due Date") = CDate(wfTask(11).ToString())
                                 If Not (wfTask(5) Is Nothing) Then DSRow("Task Status") = wfTask(5).ToString()
                                 If Not (wfTask(15) Is Nothing) Then DSRow("Outcome") = wfTask(15).ToString()
 
