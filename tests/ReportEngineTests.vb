@@ -63,6 +63,14 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub ListWorkflowStatusKeepsTheTasksLocalDueDate()
+        ' The portal's time zone is UTC-8; the task's due date is already its local time.
+        Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "List Workflow Status")
+        Dim due As String() = rows.Select("[Task Title] = 'Please approve Budget.xlsx'").Select(Function(r) CDate(r("Due Date")).ToString("yyyy-MM-dd HH:mm")).ToArray()
+        Assert(due.Length = 1 AndAlso due(0) = "2026-12-17 17:00", String.Join(",", due))
+    End Sub
+
+    <Xunit.Fact>
     Public Sub EffectivePermissionsOfTheNamedUser()
         Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Effective Permissions of sites", "CONTOSO\alice")
         Dim levels As String() = rows.Rows.Cast(Of DataRow)().Where(Function(r) CStr(r("Web URL")) = "http://localhost").Select(Function(r) CStr(r("Permission Levels"))).ToArray()
