@@ -113,10 +113,9 @@ Partial Public Class AuditReportBuilder
                                         nrRow("Task Title") = (CType(task, Microsoft.SharePoint.SPListItem)(1)).ToString
                                     End If
                                     If (CType(task, Microsoft.SharePoint.SPListItem)(11)) IsNot Nothing Then
-                                        ' The stored value goes through its string form and is
-                                        ' treated as UTC before it is converted to the web's local
-                                        ' time.
-                                        nrRow("Due Date") = Web.RegionalSettings.TimeZone.UTCToLocalTime(CDate(((CType(task, Microsoft.SharePoint.SPListItem)(11))).ToString))
+                                        ' The stored value goes through its string form; it is
+                                        ' already the web's local time.
+                                        nrRow("Due Date") = CDate(((CType(task, Microsoft.SharePoint.SPListItem)(11))).ToString)
                                     End If
                                     If (CType(task, Microsoft.SharePoint.SPListItem)(5)) IsNot Nothing Then
                                         nrRow("Task Status") = (CType(task, Microsoft.SharePoint.SPListItem)(5)).ToString
