@@ -27,6 +27,7 @@ Partial Public Class AuditReportGenerator
             Dim webAppN As SPWebApplication = SPWebApplication.Lookup(New Uri(_siteUrl))
 
 
+            Dim operationSite As SPSite = Nothing
             If Common.IISLogBasedUsageReport = True Then
 
                 Dim operationWeb As SPWeb = Nothing
@@ -39,9 +40,10 @@ Partial Public Class AuditReportGenerator
                     'Calculating all web URL List
                     Common.populateWebUrlsResult = Common.populateWebUrlsInvoker.BeginInvoke(webAppN, Nothing, Nothing)
 
-                    ' This web is handed to WebProcessor, which runs asynchronously, and it is
-                    ' not disposed in this method.
-                    operationWeb = (New SPSite(_siteUrl)).OpenWeb()
+                    ' This web is handed to WebProcessor, which runs asynchronously; its site is
+                    ' disposed after the EndInvoke calls further down.
+                    operationSite = New SPSite(_siteUrl)
+                    operationWeb = operationSite.OpenWeb()
                     'call list hit method inside SPsite
                     PendingResult = WebProcessor.BeginInvoke(operationWeb, Nothing, Nothing)
 
@@ -65,10 +67,14 @@ Partial Public Class AuditReportGenerator
             ReportProgress("Retrieving details for '" & _currentWeb.Title & "'", 0)
 
 
-            'Ending the List Async operation
-            WebProcessor.EndInvoke(PendingResult)
-            'End Web App operation
-            Common.populateWebUrlsInvoker.EndInvoke(Common.populateWebUrlsResult)
+            ' Only a started background call is ended.
+            If operationSite IsNot Nothing Then
+                'Ending the List Async operation
+                WebProcessor.EndInvoke(PendingResult)
+                'End Web App operation
+                Common.populateWebUrlsInvoker.EndInvoke(Common.populateWebUrlsResult)
+                operationSite.Dispose()
+            End If
 
             'Populate the URL list
             WriteListHitsInitialIntoDB(_currentWeb, Common.ListOfUrlToCalculateData)
@@ -91,7 +97,7 @@ Partial Public Class AuditReportGenerator
                             If (ShouldCancelCollection() = True) Then
                                 Exit For
                             End If
-                            Using subWeb As SPWeb = (New SPSite(eachURL)).OpenWeb()
+                            Using subSite As New SPSite(eachURL), subWeb As SPWeb = subSite.OpenWeb()
                                 Dim allSubWebLists As SPListCollection = subWeb.Lists
                                 EnumerateLists2(subWeb, allSubWebLists)
                             End Using
@@ -115,7 +121,7 @@ Partial Public Class AuditReportGenerator
                             If (ShouldCancelCollection() = True) Then
                                 Exit For
                             End If
-                            Using subWeb As SPWeb = (New SPSite(eachURL)).OpenWeb()
+                            Using subSite As New SPSite(eachURL), subWeb As SPWeb = subSite.OpenWeb()
                                 Dim allSubWebLists As SPListCollection = subWeb.Lists
                                 EnumerateLists2(subWeb, allSubWebLists)
                             End Using
@@ -179,6 +185,7 @@ Partial Public Class AuditReportGenerator
             If (ShouldCancelCollection() = True) Then
                 Exit Sub
             End If
+            Dim operationSite As SPSite = Nothing
             If Common.IISLogBasedUsageReport = True Then
 
 
@@ -193,7 +200,8 @@ Partial Public Class AuditReportGenerator
                     'Calculating all web URL List
 
                     Common.populateWebUrlsResult = Common.populateWebUrlsInvoker.BeginInvoke(webAppM, Nothing, Nothing)
-                    operationWeb = (New SPSite(_siteUrl)).OpenWeb()
+                    operationSite = New SPSite(_siteUrl)
+                    operationWeb = operationSite.OpenWeb()
                     'call list hit method inside SPsite
                     PendingResult = WebProcessor.BeginInvoke(operationWeb, Nothing, Nothing)
 
@@ -209,10 +217,13 @@ Partial Public Class AuditReportGenerator
                 Exit Sub
             End If
 
-            'Ending the List Async operation
-            WebProcessor.EndInvoke(PendingResult)
-            'End Web App operation
-            Common.populateWebUrlsInvoker.EndInvoke(Common.populateWebUrlsResult)
+            If operationSite IsNot Nothing Then
+                'Ending the List Async operation
+                WebProcessor.EndInvoke(PendingResult)
+                'End Web App operation
+                Common.populateWebUrlsInvoker.EndInvoke(Common.populateWebUrlsResult)
+                operationSite.Dispose()
+            End If
 
             Using newConnection As SqlConnection = Data.OpenConnection(Common.AppDatabaseName)
                 Dim columnListToKeep As List(Of String)
@@ -238,7 +249,7 @@ Partial Public Class AuditReportGenerator
                                     If (ShouldCancelCollection() = True) Then
                                         Exit For
                                     End If
-                                    Using subWeb As SPWeb = (New SPSite(eachURL)).OpenWeb()
+                                    Using subSite As New SPSite(eachURL), subWeb As SPWeb = subSite.OpenWeb()
                                         Dim allSubWebLists As SPListCollection = subWeb.Lists
 
                                         For Each eachList As SPList In allSubWebLists
@@ -262,11 +273,11 @@ Partial Public Class AuditReportGenerator
                                     If (ShouldCancelCollection() = True) Then
                                         Exit For
                                     End If
-                                    Using subWeb As SPWeb = (New SPSite(eachURL)).OpenWeb()
+                                    Using subSite As New SPSite(eachURL), subWeb As SPWeb = subSite.OpenWeb()
                                         Dim allSubWebLists As SPListCollection = subWeb.Lists
 
                                         For Each eachList As SPList In allSubWebLists
-                                            WriteListHitsToDb(web, eachList)
+                                            WriteListHitsToDb(subWeb, eachList)
                                         Next
                                     End Using
                                 Catch ex As Exception
@@ -292,7 +303,7 @@ Partial Public Class AuditReportGenerator
                             For Each eachURL As String In Common.ListOfUrlToCalculateData
                                 Try
 
-                                    Using subWeb As SPWeb = (New SPSite(eachURL)).OpenWeb()
+                                    Using subSite As New SPSite(eachURL), subWeb As SPWeb = subSite.OpenWeb()
                                         ProcessListTemplates(subWeb)
                                     End Using
                                 Catch ex As Exception
