@@ -59,10 +59,10 @@ Partial Public Class AuditReportGenerator
 				Dim yearText As String
 				Dim monthName As String
 				Dim serverRelativeUrl As String = list.RootFolder.ServerRelativeUrl
-				Using command As New SqlCommand("Select * from UsageListHitsTable" & Common.TaskTableName & " where url like @url", connection)
-					' This is a prefix match, so records for the list's root folder and any
-					' URL beneath it are read.
-					command.Parameters.AddWithValue("@url", serverRelativeUrl & "%")
+				Using command As New SqlCommand("Select * from UsageListHitsTable" & Common.TaskTableName & " where (url = @listUrl or url like @url)", connection)
+					' Records for the list's root folder and any URL beneath it are read.
+					command.Parameters.AddWithValue("@listUrl", serverRelativeUrl)
+					command.Parameters.AddWithValue("@url", serverRelativeUrl & "/%")
 					Using reader As SqlDataReader = command.ExecuteReader
 						listServerUrl = list.RootFolder.ServerRelativeUrl
 						If reader.HasRows Then
@@ -205,10 +205,6 @@ Partial Public Class AuditReportGenerator
 			ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListHitsMonthlyInfoIntoDBUsingIISLog()", list.RootFolder.ServerRelativeUrl, ex.Message)
 
 
-		Finally
-			' The web passed in is always disposed here, including when list is Nothing and
-			' the method exits early.
-			web.Dispose()
 		End Try
 	End Sub
 
@@ -289,10 +285,10 @@ Partial Public Class AuditReportGenerator
 								' A failure on one list is ignored so the remaining lists are
 								' still checked.
 								Try
-									' For each selected template, rows are deleted for every
-									' list on this web whose base template differs, matched by
+									' Rows are deleted for every list on this web whose base
+									' template matches none of the selected templates, matched by
 									' list title and web URL.
-									If list.BaseTemplate <> templateType Then
+									If Not templates.Cast(Of SPListTemplate)().Any(Function(t) t.Type = list.BaseTemplate AndAlso Array.IndexOf(templateNames, t.Name) >= 0) Then
 										'we need to delete the remaining entries from the table
 										Using purgeCommand As New SqlCommand("Delete from SiteMonthlyHitsTable where [List Name]=@listName and [Web URL]=@webUrl", _connection)
 											purgeCommand.Parameters.AddWithValue("@listName", list.Title)
