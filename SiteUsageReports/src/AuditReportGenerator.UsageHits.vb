@@ -243,10 +243,10 @@ ErrorHandler:
 
                     webUrl = detailForWeb.ServerRelativeUrl
                     listUrl = documentLib.RootFolder.ServerRelativeUrl
-                    Using sqlCommandGetUsageData As SqlCommand = New SqlCommand("Select * from UsageListHitsTable" & PELMEDOR.Common.TaskTableName & " where url like @listUrl", connection)
-                        ' The appended "%" makes LIKE a prefix match, so the library folder and
-                        ' everything beneath it are included.
-                        sqlCommandGetUsageData.Parameters.AddWithValue("@listUrl", listUrl & "%")
+                    Using sqlCommandGetUsageData As SqlCommand = New SqlCommand("Select * from UsageListHitsTable" & PELMEDOR.Common.TaskTableName & " where (url = @listRootUrl or url like @listUrl)", connection)
+                        ' The library folder and everything beneath it are included.
+                        sqlCommandGetUsageData.Parameters.AddWithValue("@listRootUrl", listUrl)
+                        sqlCommandGetUsageData.Parameters.AddWithValue("@listUrl", listUrl & "/%")
 
                         Dim listHitsAdapter As SqlDataAdapter = New SqlDataAdapter(sqlCommandGetUsageData)
                         Dim commands As SqlCommandBuilder = New SqlCommandBuilder(listHitsAdapter)
