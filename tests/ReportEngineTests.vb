@@ -173,6 +173,21 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub ListHitsLeaveTheHitsUnderALongerListUrl()
+        UseIisLog()
+        ' A list at /Site: the hit on /SitePages/Home.aspx is Site Pages' only.
+        Dim farmFile As String = UseFarmCopy(Sub(farm) farm.Descendants("List").First(Function(l) CStr(l.Attribute("Title")) = "Site Pages").AddAfterSelf(New XElement("List", New XAttribute("Title", "Site"), New XAttribute("Url", "Site"))))
+        Try
+            For Each report As String In {"List Hits", "List Hits - Monthly Usage"}
+                Dim hits As String() = Generate("LIST", 1, "http://localhost", report).Select("[List Name] = 'Site'").Select(Function(r) CStr(r("Total Hits"))).ToArray()
+                Assert(hits.Length = 1 AndAlso hits(0) = "0", report & ": " & String.Join(",", hits))
+            Next
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
+    <Xunit.Fact>
     Public Sub MonthlyUsageReportCountsTheVisitors()
         UseIisLog()
         Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Site Visitors - Monthly Usage")
