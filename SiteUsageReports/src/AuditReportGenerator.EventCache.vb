@@ -333,15 +333,15 @@ ErrorHandler:
                 ' before today. It ends at the newest EventTime in EventCache, not at the current
                 ' time.
                 dReportStartDate = runtime.AddDays(-_reportDays)
-                sQuery = sQuery & " and ec.EventTime >='" & dReportStartDate & "' and ec.EventTime <=(select max(Eventtime) from EventCache)"
+                sQuery = sQuery & " and ec.EventTime >='" & dReportStartDate.ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' and ec.EventTime <=(select max(Eventtime) from EventCache)"
             Else
 
                 dReportStartDate = Pelvera.PELMEDOR.Common.ReportStartDate
                 Dim DateNow As DateTime = Pelvera.PELMEDOR.Common.ReportEndDate
                 ' Ends at 23:59:59 of the end date so events during the whole last day are
-                ' included. Dates are inserted as text in the current culture's format.
+                ' included. The local dates are compared in UTC, as EventTime is stored.
                 dReportEndDate = New DateTime(DateNow.Year, DateNow.Month, DateNow.Day, 23, 59, 59, DateTimeKind.Local)
-                sQuery = sQuery & " and ec.EventTime >='" & dReportStartDate & "' and ec.EventTime <='" & dReportEndDate & "'"
+                sQuery = sQuery & " and ec.EventTime >='" & dReportStartDate.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' and ec.EventTime <='" & dReportEndDate.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
         End If
         Return sQuery
@@ -355,7 +355,7 @@ ErrorHandler:
     ''' Writes one report row per event of the requested kind found in all content databases.
     ''' </summary>
     Private Sub FillChangeLogItems(ByVal oChangeLog As ReportScope)
-        On Error Resume Next
+        On Error GoTo ErrorHandler
         Dim sQuery As String = ""
         Dim oDataTableWebDocuments As DataTable = New DataTable
         Dim htWebTitleAndUrl As Hashtable = New Hashtable
@@ -379,7 +379,7 @@ ErrorHandler:
             StatusUpdater.OnProcessStatusUpdate("Retrieving " & _reportLabel & " information...")
         End If
         ' Maps display name to login name. When two users share a display name, Add raises an
-        ' error that Resume Next skips, so the first login name is kept.
+        ' error that is logged and skipped, so the first login name is kept.
         For Each OSPUser As SPUser In _currentWeb.SiteUsers
             htCurrentUsers.Add(OSPUser.Name, OSPUser.LoginName)
         Next
@@ -511,7 +511,7 @@ ErrorHandler:
     ''' list the enumeration visits.
     ''' </summary>
     Private Sub FillListActivity(ByVal oChangeLog As ReportScope)
-        On Error Resume Next
+        On Error GoTo ErrorHandler
         Dim sQuery As String = ""
         Dim oDataTableWebDocuments As DataTable = New DataTable
         Dim iRowsCount As Integer = 0
@@ -536,7 +536,7 @@ ErrorHandler:
             oDataRowList("list URL") = _currentList.RootFolder.Url
             oDataRowList("list name") = _currentList.Title
 
-            Dim oSelectedListEvents As DataRow() = oDataTableWebDocuments.Select("listid='" & _currentList.ID.ToString & "'")
+            Dim oSelectedListEvents As DataRow() = oDataTableWebDocuments.Select("listid='" & _currentList.ID.ToString & "'", "eventtime asc")
             iRowsCount = oSelectedListEvents.Length
             If iRowsCount > 0 Then
                 FillActivityDetails(oDataRowList, oSelectedListEvents)
