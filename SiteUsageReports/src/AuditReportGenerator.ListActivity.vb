@@ -138,6 +138,7 @@ ErrHand:
                 If web.Webs.Count > 0 Then
                     For Each subweb In web.Webs
                         CountLists(subweb, count)
+                        subweb.Dispose()
                     Next
                 End If
             End If
@@ -159,7 +160,8 @@ ErrHand:
             If Not WebGUIDHashTable.ContainsKey(webGUID) Then
                 WebGuidObj = New Guid(webGUID)
                 siteGuidObj = New Guid(siteGUID)
-                Dim web As SPWeb = New SPSite(siteGuidObj).OpenWeb(WebGuidObj)
+                Dim site As New SPSite(siteGuidObj)
+                Dim web As SPWeb = site.OpenWeb(WebGuidObj)
                 If Not web Is Nothing Then
                     WebUrl = web.Url
                     WebTitle = web.Title
@@ -169,6 +171,8 @@ ErrHand:
                 WebUrlAndTitle = ""
                 WebGuidObj = Nothing
                 siteGuidObj = Nothing
+                If Not web Is Nothing Then web.Dispose()
+                site.Dispose()
                 web = Nothing
             Else
                 WebUrlAndTitle = CStr(WebGUIDHashTable(webGUID))
@@ -237,6 +241,7 @@ ErrHand:
                         If mysub.Webs.Count > 0 Then
                             siteGUIDs = GetSubSitesGUID(mysub, siteGUIDs)
                         End If
+                        mysub.Dispose()
                     End If
                 Next
             End If
