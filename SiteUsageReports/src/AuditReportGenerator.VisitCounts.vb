@@ -47,6 +47,7 @@ Partial Public Class AuditReportGenerator
                 ' For example, a date with three visits, two to item URL A and one to B, gives all
                 ' three rows Total Visit Count 3. The next pass then gives the A rows Visit Count
                 ' 2 and the B row Visit Count 1.
+                Err.Clear()
                 rsTemp = OpenQuery(strSQL, _connection, "", False)
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
@@ -55,7 +56,7 @@ Partial Public Class AuditReportGenerator
                     If rsTemp.Rows.Count > 0 Then
                         drRows = rsTemp.Rows
                         For Each drRow In drRows
-                            If Not IsDBNull(drRow("Visited Date").ToString) Then
+                            If Not IsDBNull(drRow("Visited Date")) Then
                                 ' The hit count comes from count() and goes in unquoted. The date
                                 ' is put inside single quotes as a SQL string literal.
                                 strSQL = "UPDATE " & _tableName & " SET [Total Visit Count] = " & drRow("DatewiseHits") & " WHERE [Visited Date] = '" & drRow("Visited Date") & "'"
@@ -79,6 +80,7 @@ Partial Public Class AuditReportGenerator
 
                 strSQL = "Select [Item URL],[Visited Date], count([Visited Date]) as DatewiseHits from " & _tableName & " Group By [Visited Date],[Item URL]"
 
+                Err.Clear()
                 rsTemp = OpenQuery(strSQL, _connection, "", False)
 
                 If Err.Number <> 0 Then
@@ -87,7 +89,7 @@ Partial Public Class AuditReportGenerator
                     If rsTemp.Rows.Count > 0 Then
                         drRows = rsTemp.Rows
                         For Each drRow In drRows
-                            If Not IsDBNull(drRow("Visited Date").ToString) Then
+                            If Not IsDBNull(drRow("Visited Date")) Then
                                 strSQL = "UPDATE " & _tableName & " SET [Visit Count] = " & drRow("DatewiseHits") & " WHERE [Visited Date] = '" & drRow("Visited Date") & "' and [Item URL] =  " & StringFormat.Quotes(drRow("Item URL"))
                                 Err.Clear()
                                 ExecuteQuery(strSQL, _connection, "GetListItemsVisitsCount(Visited date2)")
@@ -106,6 +108,7 @@ Partial Public Class AuditReportGenerator
             Case "Visited By"
                 strSQL = "Select [Visited By], count([Visited By]) as UserwiseHits from " & _tableName & " Group By [Visited By]"
 
+                Err.Clear()
                 rsTemp = OpenQuery(strSQL, _connection, "", False)
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
@@ -113,7 +116,7 @@ Partial Public Class AuditReportGenerator
                     If rsTemp.Rows.Count > 0 Then
                         drRows = rsTemp.Rows
                         For Each drRow In drRows
-                            If Not IsDBNull(drRow("Visited By").ToString) Then
+                            If Not IsDBNull(drRow("Visited By")) Then
                                 ' Single quotes in the visitor name are doubled so the name stays
                                 ' one SQL string literal. For example, a'b becomes 'a''b'.
                                 strSQL = "UPDATE " & _tableName & " SET [Total Visit Count] = " & drRow("UserwiseHits") & " WHERE [Visited By] = '" & drRow("Visited By").ToString.Replace("'", "''") & "'"
@@ -135,6 +138,7 @@ Partial Public Class AuditReportGenerator
 
                 ' Counts each visitor per Item URL, so all of one visitor's rows for one item
                 ' share the same Visit Count.
+                Err.Clear()
                 rsTemp = OpenQuery(strSQL, _connection, "", False)
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
@@ -142,7 +146,7 @@ Partial Public Class AuditReportGenerator
                     If rsTemp.Rows.Count > 0 Then
                         drRows = rsTemp.Rows
                         For Each drRow In drRows
-                            If Not IsDBNull(drRow("Visited By").ToString) Then
+                            If Not IsDBNull(drRow("Visited By")) Then
                                 strSQL = "UPDATE " & _tableName & " SET [Visit Count] = " & drRow("UserwiseHits") & " WHERE [Visited By] = '" & drRow("Visited By").ToString.Replace("'", "''") & "' and [Item URL] = " & StringFormat.Quotes(drRow("Item URL"))
                                 Err.Clear()
                                 ExecuteQuery(strSQL, _connection, "GetListItemsVisitsCount(Visited by2)")
@@ -163,6 +167,7 @@ Partial Public Class AuditReportGenerator
                 '14/02/2007 - Grouping Item name by url
                 strSQL = "Select [Item URL],[Item Name], count([Item Name]) as TitleHits from " & _tableName & " Group By [Item Name],[Item URL]"
 
+                Err.Clear()
                 rsTitle = OpenQuery(strSQL, _connection, "", False)
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListForm", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
@@ -192,6 +197,7 @@ Partial Public Class AuditReportGenerator
                 ' Item URL.
                 strSQL = "Select [Item Name],[Item Visit URL], count([Item Visit URL]) as TitleHits from " & _tableName & " Group By [Item Name],[Item Visit URL]"
 
+                Err.Clear()
                 rsTitle = OpenQuery(strSQL, _connection, "", False)
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListForm", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
@@ -218,6 +224,7 @@ Partial Public Class AuditReportGenerator
             Case Else
                 strSQL = "Select [Item URL], count([Item URL]) as Hits from " & _tableName & " Group By [Item URL]"
 
+                Err.Clear()
                 rsItemUrl = OpenQuery(strSQL, _connection, "", False)
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
@@ -245,6 +252,7 @@ Partial Public Class AuditReportGenerator
 
                 strSQL = "Select [Item URL],[Item Visit URL], count([Item Visit URL]) as Hits from " & _tableName & " Group By [Item URL],[Item Visit URL]"
 
+                Err.Clear()
                 rsItemUrl = OpenQuery(strSQL, _connection, "", False)
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListForm", "GetListItemsVisitsCount() - Open Recordset", Err.Number & vbTab & Err.Description)
