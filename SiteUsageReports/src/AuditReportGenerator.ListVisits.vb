@@ -276,14 +276,14 @@ ErrorHandler:
                 If Not spFolder Is Nothing Then
                     itemName = spFolder.Name
                     itemUrl = spFolder.Url
-                    ' Two forms of the folder URL are made. The one with "2f"/"2F" turned into
-                    ' "/" is used for the ID lookup. The one returned has "2f"/"2F" removed.
-                    itemUrl = itemUrl.Replace("2f", "/")
-                    itemUrl = itemUrl.Replace("2F", "/")
+                    ' Two forms of the folder URL are made. The one with "%2f"/"%2F" turned into
+                    ' "/" is used for the ID lookup. The one returned has "%2f"/"%2F" removed.
+                    itemUrl = itemUrl.Replace("%2f", "/")
+                    itemUrl = itemUrl.Replace("%2F", "/")
                     iTemId = GetListItemId("", Trim(itemUrl))
                     itemUrl = spFolder.Url
-                    itemUrl = itemUrl.Replace("2f", "")
-                    itemUrl = itemUrl.Replace("2F", "")
+                    itemUrl = itemUrl.Replace("%2f", "")
+                    itemUrl = itemUrl.Replace("%2F", "")
                 End If
 
             End If
@@ -630,7 +630,7 @@ ErrorHandler:
         Catch ex As Exception
             ' The deleted marker depends on this exact message text. Any other failure returns
             ' "" without caching.
-            If ex.Message = "The system cannot find the file specified." Then
+            If ex.Message = "The system cannot find the file specified. (Exception from HRESULT: 0x80070002)" Then
                 resultUrl = "<Item deleted>"
             End If
             'Writes to the Error Logs
