@@ -629,7 +629,7 @@ ExitForDelvedChangeItem:
         ' Joins the recycle bin to AllDocs by document id, limited to this web through @WebId. The
         ' two subqueries take the latest eventcache entry of type 8194 for the document. The
         ' caller reads this column order by position.
-        strSqlSelect = "select d.id,rb.title,d.DirName,rb.deleteuserid,d.size,d.TimeCreated,rb.AuthorId,(select eventtime from eventcache where eventtime = (select max(eventtime) from eventcache where docid=d.id and eventtype=8194)),(select ModifiedBy from eventcache where eventtime = (select max(eventtime) from eventcache where docid=d.id and eventtype=8194)) from Recyclebin rb inner join alldocs d on rb.docid=d.id and d.webid=@WebId"
+        strSqlSelect = "select d.id,rb.title,d.DirName,rb.deleteuserid,d.size,d.TimeCreated,rb.AuthorId,(select top 1 eventtime from eventcache where docid=d.id and eventtype=8194 and eventtime = (select max(eventtime) from eventcache where docid=d.id and eventtype=8194)),(select top 1 ModifiedBy from eventcache where docid=d.id and eventtype=8194 and eventtime = (select max(eventtime) from eventcache where docid=d.id and eventtype=8194)) from Recyclebin rb inner join alldocs d on rb.docid=d.id and d.webid=@WebId"
 
         If spWebApp.ContentDatabases.Count > 0 Then
             Dim spContDb As SPContentDatabase
