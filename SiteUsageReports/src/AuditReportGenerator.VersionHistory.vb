@@ -340,6 +340,7 @@ ErrorHandler:
                                         ' matched version produces rows.
                                         For Each objFileVersion As SPFileVersion In colVersionManager
                                             If ShouldCancelCollection() Then Exit Sub
+                                            colListItemVersion = Nothing
                                             If allVersions IsNot Nothing Then
                                                 For Each objVersion As SPListItemVersion In allVersions
                                                     If objVersion.VersionLabel.ToString() = objFileVersion.VersionLabel.ToString() Then
