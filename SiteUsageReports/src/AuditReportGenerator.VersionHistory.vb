@@ -22,8 +22,7 @@ Partial Public Class AuditReportGenerator
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function GetActiveLogFileFormat(ByVal oLogging As Object) As String
-        ' A failing step is logged and execution resumes at the next statement. The function
-        ' still returns, possibly with a format left unset by the failed step.
+        ' A failing step is logged and the function returns an empty string.
         On Error GoTo ErrorHandler
 
         Dim sServerComment As String = "LocalHost"
@@ -82,7 +81,7 @@ Partial Public Class AuditReportGenerator
 
 ErrorHandler:
         Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetActiveLogFileFormat()", CStr(Err.Number) & vbTab & Err.Description)
-        Resume Next
+        Return ""
     End Function
 
     ''' <summary>
