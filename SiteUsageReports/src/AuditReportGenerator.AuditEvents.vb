@@ -187,9 +187,10 @@ Partial Public Class AuditReportGenerator
                             Select Case spAuditEntry.UserId.ToString
                               Case "-1" : ''DO Nothing
                               Case Else
-                                Dim siteUser As SPUser = spUsers.GetByID(spAuditEntry.UserId)
+                                Dim siteUser As SPUser = Nothing
+                                siteUser = spUsers.GetByID(spAuditEntry.UserId)
                                 ' The built-in System Account is not looked up in the directory.
-                                If Not siteUser Is Nothing And Not siteUser.Name = "System Account" Then
+                                If Not siteUser Is Nothing AndAlso Not siteUser.Name = "System Account" Then
                                   LoadUserDetails(siteUser, fullName, displayName, designation, companyName, isProfileDataAvail)
                                 End If
                             End Select
@@ -304,6 +305,8 @@ Partial Public Class AuditReportGenerator
                                   Dim site As New SPSite(siteGuid)
                                   Dim siteWeb As SPWeb = site.OpenWeb
                                   recRow("Item Name") = siteWeb.Title
+                                  siteWeb.Dispose()
+                                  site.Dispose()
                                 Case SPAuditItemType.Web
                                   recRow("Item Type") = "Web"
                                   recRow("Item Name") = "WebSite"
@@ -311,6 +314,8 @@ Partial Public Class AuditReportGenerator
                                   Dim site As New SPSite(siteGuid)
                                   Dim siteWeb As SPWeb = site.OpenWeb
                                   recRow("Item Name") = siteWeb.Title
+                                  siteWeb.Dispose()
+                                  site.Dispose()
                               End Select
                             Else
                               recRow("Item Type") = [Enum].GetName(GetType(SPAuditItemType), spAuditEntry.ItemType)
