@@ -344,6 +344,8 @@ Partial Public Class AuditReportGenerator
                                                             spSite1 = New SPSite(gSite1)
                                                             SPASPWeb1 = spSite1.OpenWeb
                                                             dtAuditReportRecordset("Item Name") = SPASPWeb1.Title
+                                                            SPASPWeb1.Dispose()
+                                                            spSite1.Dispose()
                                                         Case SPAuditItemType.Web
                                                             ' Resolved the same way as Site entries, from
                                                             ' SiteId, so the name shown is that web's title.
@@ -356,6 +358,8 @@ Partial Public Class AuditReportGenerator
                                                             spSite1 = New SPSite(gSite1)
                                                             SPASPWeb1 = spSite1.OpenWeb
                                                             dtAuditReportRecordset("Item Name") = SPASPWeb1.Title
+                                                            SPASPWeb1.Dispose()
+                                                            spSite1.Dispose()
                                                     End Select
                                                 ElseIf strReportName = "Audit Created Items" Then
                                                     If objAuditEntry.ItemType = SPAuditItemType.List Then
