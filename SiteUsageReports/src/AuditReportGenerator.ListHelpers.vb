@@ -27,6 +27,7 @@ Implements IPermissionReporter
     '-----------------------------------------------------------------------------------------------------------
     Private Function BuildAuditTable(ByVal objWeb As SPWeb, ByVal objList As SPList, ByVal objAuditEntriesDelete As SPAuditEntryCollection) As DataTable
 
+        On Error Resume Next
         Dim objUser As SPUserCollection = Nothing
         Dim objSPAuditEntry As SPAuditEntry = Nothing
         Dim dtAddedItems, dt As DataTable
