@@ -251,9 +251,9 @@ Partial Public Class AuditReportBuilder
         Dim monthEntry As SPAuditEntry = Nothing
         For Each monthEntry In Entries
             rootUrl = "/" & monthEntry.DocLocation
-            ' The same root-folder prefix rule as in CollectAuditRows applies, so both sides of
-            ' the join see the same entries.
-            If (rootUrl.StartsWith(List.RootFolder.ServerRelativeUrl + "/", System.StringComparison.InvariantCultureIgnoreCase)) Then
+            ' List entries are located at the list's root folder itself, so that URL passes as
+            ' well as the URLs under it.
+            If (rootUrl.StartsWith(List.RootFolder.ServerRelativeUrl + "/", System.StringComparison.InvariantCultureIgnoreCase) OrElse String.Equals(rootUrl, List.RootFolder.ServerRelativeUrl, System.StringComparison.InvariantCultureIgnoreCase)) Then
                 If (IsStopped()) Then Exit For
                 Err.Clear()
                 ' The timestamp must be formatted the same way as in CollectAuditRows, or the
