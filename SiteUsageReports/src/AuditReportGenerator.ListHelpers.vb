@@ -50,7 +50,7 @@ Implements IPermissionReporter
             ' The trailing "/" keeps a sibling list with a longer name from matching: root "/Docs"
             ' must not take "/Docs2/a.txt". The prepended slash lets DocLocation line up with the
             ' server-relative root URL, and case is ignored.
-            If ("/" & objSPAuditEntry.DocLocation).StartsWith(objList.RootFolder.ServerRelativeUrl & "/", StringComparison.InvariantCultureIgnoreCase) Then
+            If ("/" & objSPAuditEntry.DocLocation).StartsWith(objList.RootFolder.ServerRelativeUrl & "/", StringComparison.InvariantCultureIgnoreCase) OrElse String.Equals("/" & objSPAuditEntry.DocLocation, objList.RootFolder.ServerRelativeUrl, StringComparison.InvariantCultureIgnoreCase) Then
                 ' Cancelling returns the rows collected so far, not an empty table.
                 If ShouldCancelCollection() Then GoTo NoDataFound
 
