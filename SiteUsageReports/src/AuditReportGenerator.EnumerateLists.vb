@@ -57,11 +57,9 @@ Partial Public Class AuditReportGenerator
                                 Case "List Visits"
                                     ' GetListLastDeletedItems takes no arguments and reads
                                     ' _currentWeb, _currentList and the three caches. They must
-                                    ' all be set before the call. The web held from the previous
-                                    ' list is closed and disposed first.
+                                    ' all be set before the call. The web is the caller's, so it
+                                    ' is not closed here.
                                     If Not _currentWeb Is Nothing Then
-                                        _currentWeb.Close()
-                                        _currentWeb.Dispose()
                                         _currentWeb = Nothing
                                     End If
                                     If Not _currentList Is Nothing Then
@@ -206,14 +204,14 @@ Partial Public Class AuditReportGenerator
                                                 WriteListFileTypes(sWeb, sList)
                                             Case "List Permissions"
                                                 WriteListRoleAssignments(sWeb, sList, False)
+                                            Case "Effective Permissions of lists", "Effective Permissions of list items"
+                                                WriteListEffectivePermissions(sWeb, sList)
                                             Case "List Workflow Settings"
                                                 WriteWorkflowSettings(sWeb, sList)
                                             Case "List Hits"
                                                 WriteListHitsInfo(sWeb, sList)
                                             Case "List Visits"
                                                 If Not _currentWeb Is Nothing Then
-                                                    _currentWeb.Close()
-                                                    _currentWeb.Dispose()
                                                     _currentWeb = Nothing
                                                 End If
                                                 If Not _currentList Is Nothing Then
@@ -308,6 +306,7 @@ Partial Public Class AuditReportGenerator
                             Exit Sub
                         End If
                         If Me.ShouldCancelCollection() Then
+                            subWeb.Dispose()
                             Exit Sub
                         End If
                         Dim subSPListCollection As SPListCollection
