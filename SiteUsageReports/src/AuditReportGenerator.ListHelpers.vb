@@ -166,14 +166,6 @@ Resume Next
             ' Matches on the root folder's URL name, not the display title, ignoring case.
             If String.Compare(objList.RootFolder.Name, sListName, True) = 0 Then
                 objLists = Nothing
-                If objWeb IsNot Nothing Then
-                    ' On a match the caller's web is closed and disposed, so the caller must not
-                    ' use objWeb after a successful lookup. When nothing matches, the web is left
-                    ' open.
-                    objWeb.Close()
-                    objWeb.Dispose()
-                    objWeb = Nothing
-                End If
                 Return objList
             End If
         Next
@@ -294,7 +286,7 @@ ErrorHandling:
                 If Not objWeb.DoesUserHavePermissions(SPBasePermissions.ViewPages) Then sErrorMsg = " - Manage Lists" & vbCrLf & " - View Items" & vbCrLf & " - Browse Directories" & vbCrLf & " - View Pages" & vbCrLf & " - View Usage Data"
                 If Not objWeb.DoesUserHavePermissions(SPBasePermissions.ViewUsageData) Then sErrorMsg = " - Manage Lists" & vbCrLf & " - View Items" & vbCrLf & " - Browse Directories" & vbCrLf & " - View Pages" & vbCrLf & " - View Usage Data"
             Case "List Columns", "List Views"
-                If Not objWeb.DoesUserHavePermissions(SPBasePermissions.ViewListItems) Then sErrorMsg = " - View Pages"
+                If Not objWeb.DoesUserHavePermissions(SPBasePermissions.ViewListItems) Then sErrorMsg = " - View Items"
             Case "List Permissions", "List Item Security", "Checked Out Documents (Library only)", "List Folders Security", "Audit Visited Items", "Audit Updated Items", "Audit Copied Items", "Audit Renamed Items", "Audit Checked-In Items", "Audit Checked-Out Items", "Audit Deleted Items", "Audit Restored Items", "Audit Profile Changed"
                 If Not objWeb.DoesUserHavePermissions(SPBasePermissions.ManageLists) Then sErrorMsg = " - Manage Lists" & vbCrLf & " - View Items" & vbCrLf & " - Browse Directories" & vbCrLf & " - View Pages" & vbCrLf & " - Browse User Information" & vbCrLf & " - Enumerate Permissions"
                 If Not objWeb.DoesUserHavePermissions(SPBasePermissions.ViewListItems) Then sErrorMsg = " - Manage Lists" & vbCrLf & " - View Items" & vbCrLf & " - Browse Directories" & vbCrLf & " - View Pages" & vbCrLf & " - Browse User Information" & vbCrLf & " - Enumerate Permissions"
