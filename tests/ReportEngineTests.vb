@@ -78,6 +78,18 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub ItemEffectivePermissionsWriteEachNestedItemOnce()
+        Dim farmFile As String = UseFarmCopy(Sub(farm) farm.Descendants("Item").First(Function(i) CStr(i.Attribute("Name")) = "Q1 Report.docx").AddAfterSelf(New XElement("Item", New XAttribute("ID", "40"), New XAttribute("Name", "2026"), New XAttribute("FileSystemObjectType", "Folder"), New XElement("Item", New XAttribute("ID", "41"), New XAttribute("Name", "Q2 Report.docx"), New XAttribute("ContentType", "Document")))))
+        Try
+            Dim rows As DataTable = Generate("LIST", 3, "http://localhost/Shared Documents", "Effective Permissions of list items", "CONTOSO\alice")
+            Dim nested As Integer = rows.Select("[Item Name] = 'Q2 Report.docx'").Length, top As Integer = rows.Select("[Item Name] = 'Q1 Report.docx'").Length
+            Assert(top > 0 AndAlso nested = top, "Q1 " & top & ", Q2 " & nested)
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
+    <Xunit.Fact>
     Public Sub SitePermissionsListTheSiteGroupsWithTheirLevels()
         Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Site Permissions")
         Dim groups As String() = rows.Select("[Account Type] = 'SharePoint group'").Select(Function(r) CStr(r("Groups/Users")) & "|" & CStr(r("Permission Levels"))).Distinct().ToArray()
