@@ -132,7 +132,7 @@ Partial Public Class AuditReportBuilder
                             strCheckInComments = FormatColumnValue(strFieldName, strCheckInComments, Nothing)
                             If fieldType = SPFieldType.DateTime Then
                                 Dim objDateTime As DateTime = DateTime.Parse(strCheckInComments)
-                                objDateTime.ToLocalTime()
+                                objDateTime = objDateTime.ToLocalTime()
                                 strCheckInComments = objDateTime.ToString()
                                 Dim xmlDoc1 As XmlDocument = New XmlDocument()
                                 xmlDoc1.LoadXml(oListItem.Fields(strFieldId).SchemaXml)
