@@ -594,13 +594,13 @@ CommonErrHandler:
             reportfields = GridDisplayFunctions2.GetReportFields2(True)
 
             ' Without saved report fields, the columns come from the month list. A custom view
-            ' with all fields selected uses every month; otherwise indices 0 to 11 are used, which
-            ' needs at least twelve entries in MonthList.
+            ' with all fields selected uses every month; otherwise indices 0 to 11 are used, or
+            ' fewer when MonthList holds fewer months.
             If String.IsNullOrEmpty(reportfields) Then
                 If Common.GIsAllFieldsSelectedInCustomView Then
                     reportfields = GetSTSReportFields(0, ReportContext.Current2.MonthList.Count - 1, countfield, isSingle)
                 Else
-                    reportfields = GetSTSReportFields(0, 11, countfield, isSingle)
+                    reportfields = GetSTSReportFields(0, If(ReportContext.Current2.MonthList Is Nothing, 11, Math.Min(11, ReportContext.Current2.MonthList.Count - 1)), countfield, isSingle)
                 End If
 
             End If
