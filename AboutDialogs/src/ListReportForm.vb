@@ -663,14 +663,14 @@ CommonErrHandler:
             ' Build the total hits expression for the rights report
             If checktransgroupfunction Then
 
-                ' Fields "Total Hits|A-1|A-2" give countfield "[A-1]+[A-2]", then "[Total Hits]=
-                ' (Select [A-1]+[A-2] as [Total Hits]) ". That text replaces the plain [Total
-                ' Hits] column in the list.
+                ' Fields "Total Hits|A-1|A-2" give countfield "[A-1]+[A-2]", then " (Select
+                ' [A-1]+[A-2] as [Total Hits]) ". "[Total Hits]=" and that text replace the plain
+                ' [Total Hits] column in the list.
                 If countfield.EndsWith("+") Then
                     countfield = countfield.Remove((countfield.Length - 1))
                 End If
-                countfield = "[Total Hits]= " & "(Select " & countfield & " as [Total Hits]) "
-                grpbyfields = grpbyfields.Replace("[Total Hits]", countfield)
+                countfield = " (Select " & countfield & " as [Total Hits]) "
+                grpbyfields = grpbyfields.Replace("[Total Hits]", "[Total Hits]=" & countfield)
             End If
 
             If (grpbyfields.EndsWith(", ")) Then
