@@ -111,13 +111,18 @@ EH:
         ' is saved and Apply stays enabled.
         If Navigator.Navigate("finish") Then
             Cursor.Current = Cursors.WaitCursor
+            SettingsSaveFailed = False
             ' SaveSettings writes every dirty settings object, not just the current page. It is
             ' skipped while Audit Settings or Profile Manager is shown.
             If Not (SelectedViewName = "Audit Settings" Or SelectedViewName = "Profile Manager") Then
                 SaveSettings()
             End If
             Cursor.Current = Cursors.Default
-            ApplyButton.Enabled = False
+            If SettingsSaveFailed Then
+                MessageBox.Show("Settings could not be saved.", Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Else
+                ApplyButton.Enabled = False
+            End If
         End If
 
     End Sub
