@@ -208,6 +208,30 @@ Public Class TaskManagerTests
     End Sub
 
     <Fact>
+    Public Sub TaskStatusListsRunsAfterOneWithoutEndTime()
+        Dim started As Date = Date.Parse(Date.Now.AddHours(-1).ToString("yyyy-MM-dd HH:mm:ss"))
+        Dim runFolder As String = Path.Combine(settings, "TaskHistory", taskName, started.ToString("yyyy-MM-dd HH.mm.ss"))
+        Directory.CreateDirectory(runFolder)
+        Dim history As New DataTable("TaskHistory")
+        Call New DataSet().Tables.Add(history)
+        DataTableOperations.GetTasksHistoryFields(history)
+        ' A run that stopped before its end and status were written, then a finished run.
+        history.Rows.Add(history.NewRow())
+        history.Rows(0)("Task Name") = taskName : history.Rows(0)("Start Time") = started
+        history.Rows.Add(history.NewRow())
+        history.Rows(1)("Task Name") = taskName : history.Rows(1)("Start Time") = started.AddMinutes(5) : history.Rows(1)("End Time") = started.AddMinutes(7)
+        history.Rows(1)("Task Status") = "Completed Successfully."
+        history.WriteXml(Path.Combine(runFolder, "TaskHistory.xml"))
+
+        Using status As New TaskStatusForm()
+            status.Show()
+            Dim listed As String() = Find(Of DataGridView)(status, "TaskStatusGrid").Rows.Cast(Of DataGridViewRow).Where(Function(r) CStr(r.Cells("TaskNameColumn").Value) = taskName).Select(Function(r) CStr(r.Cells("StatusColumn").Value)).ToArray()
+            Assert.Equal(2, listed.Length)
+            Assert.Contains("Completed Successfully.", listed)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TablesAreListedExportedAndDeleted()
         SqlServerStandIn.Use(Root)
         Dim table As String = "Report" & taskName
