@@ -145,6 +145,7 @@ Public Class ProfileManagerClass
             End If
         Catch ex As Exception
             retVal = False
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ProfileManagerBase", "AddProfile", userName, ex.Message)
         Finally
             If scredt IsNot Nothing Then
                 scredt.Dispose()
