@@ -95,4 +95,16 @@ Public Class PELMEDORTests
         Assert.Equal(0, CInt(Data.ExecuteScalar("SELECT COUNT(*) FROM ListSummaryTable", cn)))
         cn.Close()
     End Sub
+
+    <Fact>
+    Public Sub ListHitsTableIsClearedWithItsUrlList()
+        SqlServerStandIn.Use(Root)
+        Call New DataTableOperations().CheckAndCreateDatabaseAndCommonTables(TestDatabase)
+        Dim cn As SqlConnection = Data.OpenConnection(TestDatabase)
+        DataTableOperations.CreateRequestedDatabaseTable(cn, "List Hits", "List", "ListHitsTable")
+        Assert.True(Data.ExecuteQuery("INSERT INTO ListOfURL ([URL], [AbsoluteUrl]) VALUES ('/site', 'http://farm/site')", cn))
+        Assert.True(DataTableOperations.ClearRequestedTable(cn, "ListHitsTable"))
+        Assert.Equal(0, CInt(Data.ExecuteScalar("SELECT COUNT(*) FROM ListOfURL", cn)))
+        cn.Close()
+    End Sub
 End Class
