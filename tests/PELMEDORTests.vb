@@ -107,4 +107,16 @@ Public Class PELMEDORTests
         Assert.Equal(0, CInt(Data.ExecuteScalar("SELECT COUNT(*) FROM ListOfURL", cn)))
         cn.Close()
     End Sub
+
+    <Fact>
+    Public Sub LastMonthEndsAtTheEndOfItsLastDay()
+        Dim previous As String = Common.CollectDataFor
+        Dim startDate, endDate As DateTime
+        Common.CollectDataFor = "Last Month"
+        CommonFunctions.FindStartAndEndDate(startDate, endDate)
+        Common.CollectDataFor = previous
+        Dim firstOfThisMonth As New Date(Now.Year, Now.Month, 1)
+        Assert.Equal(firstOfThisMonth.AddMonths(-1), startDate)
+        Assert.Equal(firstOfThisMonth.AddSeconds(-1), endDate)
+    End Sub
 End Class
