@@ -119,4 +119,11 @@ Public Class PELMEDORTests
         Assert.Equal(firstOfThisMonth.AddMonths(-1), startDate)
         Assert.Equal(firstOfThisMonth.AddSeconds(-1), endDate)
     End Sub
+
+    <Fact>
+    Public Sub SpecialCharactersAreFoundAndReplaced()
+        Dim name As String = "Farm|Reports"
+        Assert.True(Common.CheckOrReplaceSpecialCharacters(name, True))
+        Assert.Equal("Farm_Reports", name)
+    End Sub
 End Class
