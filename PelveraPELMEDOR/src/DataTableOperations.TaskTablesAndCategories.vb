@@ -70,6 +70,7 @@ Partial Public Class DataTableOperations
             ElseIf tableName = "ListHitsTable" Then
 
                 ExecuteQuery("Drop table UsageHitsTable" & TaskTablename, cn, "")
+                ExecuteQuery("Drop table  ListOfURL" & TaskTablename, cn, "")
             ElseIf tableName = "PageHitsMonthlyUsage" Or tableName = "SiteHitsSummaryMonthlyUsage" Or tableName = "SiteVisitorsMonthlyUsage" Or tableName = "ListHitsMonthlyUsage" Then
                 ExecuteQuery("Drop table UsageHitsTable" & TaskTablename, cn, "")
                 ExecuteQuery("Drop table  ListOfURL" & TaskTablename, cn, "")
