@@ -1930,16 +1930,16 @@ Public Module Common
                 Case ".pdf"
                     fileContentType = "application/pdf"
                     Exit Select
-                ' VB Case blocks do not fall through. .doc, .docx and .ppt hit these empty cases
-                ' and keep the "application/zip" type set above. Unlisted extensions such as
-                ' ".jpg" or ".csv" get "application/octet-stream".
+                ' Unlisted extensions such as ".jpg" or ".csv" get "application/octet-stream".
                 Case ".doc"
+                    fileContentType = "application/msword"
                 Case ".docx"
+                    fileContentType = "application/vnd.openxmlformats-officedocument.wordprocessingml.document"
                 Case ".ppt"
-
+                    fileContentType = "application/vnd.ms-powerpoint"
                     Exit Select
                 Case ".xls"
-                    fileContentType = "text/richtext"
+                    fileContentType = "application/vnd.ms-excel"
                     Exit Select
                 Case Else
                     fileContentType = "application/octet-stream"
