@@ -506,9 +506,14 @@ Module DirectoryServicesHelpers
                 TCC = "image/tiff"
             ElseIf returnedValue = ".pdf" Then
                 TCC = "application/pdf"
-            ElseIf returnedValue = ".doc" OrElse returnedValue = ".docx" OrElse returnedValue = ".ppt" Then
+            ElseIf returnedValue = ".doc" Then
+                TCC = "application/msword"
+            ElseIf returnedValue = ".docx" Then
+                TCC = "application/vnd.openxmlformats-officedocument.wordprocessingml.document"
+            ElseIf returnedValue = ".ppt" Then
+                TCC = "application/vnd.ms-powerpoint"
             ElseIf returnedValue = ".xlsx" Then
-                TCC = "text/richtext"
+                TCC = "application/vnd.openxmlformats-officedocument.spreadsheetml.sheet"
             Else
                 TCC = "application/octet-stream"
             End If
