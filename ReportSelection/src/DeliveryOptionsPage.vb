@@ -1305,10 +1305,10 @@ Partial Public Class DeliveryOptionsPage
     ''' </summary>
     Public Function RetrieveActiveDirectoryUsers2(ByVal eMailIDString As String) As String
         Dim activeDirectoryUserName As String = ""
+        Dim conADusers As OleDb.OleDbConnection = Nothing
         Try
 
             Dim conString As String
-            Dim conADusers As OleDb.OleDbConnection
             Dim da As OleDb.OleDbDataAdapter
             Dim ds As DataSet
             Dim theTable As DataTable
@@ -1529,6 +1529,8 @@ Partial Public Class DeliveryOptionsPage
 
             ErrorLog.ActiveErrorLogWriter.WriteToLog("EmailSettings", "RetrieveActiveDirectoryUsers()", ex.Message)
 
+        Finally
+            If conADusers IsNot Nothing Then conADusers.Close()
         End Try
 
         Return activeDirectoryUserName
