@@ -44,6 +44,13 @@ Partial Public Class AuditReportGenerator
         Dim _sourceSiteUrlZone As SPUrlZone = FindUrlZone(_siteUrl)
         If webApp IsNot Nothing Then
             Dim alternateUrls As SPAlternateUrlCollection = webApp.AlternateUrls
+            Dim processedFolders As New ArrayList()
+            ' The missing-path list and flag are reset once, before the alternate URLs are
+            ' walked, so they describe every zone.
+            If _completedItems.Count > 0 Then
+                _completedItems.Clear()
+            End If
+            _hasMissingPaths = False
 
             For Each alternateUrl As Microsoft.SharePoint.Administration.SPAlternateUrl In alternateUrls
                 Dim alternateUrlZone As SPUrlZone = FindUrlZone(alternateUrl.Uri.ToString())
@@ -71,12 +78,6 @@ Partial Public Class AuditReportGenerator
                         serverName = ""
                         IISLogFilePath = ""
                     Next
-                    ' The missing-path list and flag are reset for each alternate URL that has log
-                    ' paths, so they reflect only the last such zone.
-                    If _completedItems.Count > 0 Then
-                        _completedItems.Clear()
-                    End If
-                    _hasMissingPaths = False
                     For Each getHostName As Object In hshtbl.Keys
                         ' Set per server because ProcessLine2 stamps this shared value into the
                         ' "Front-end Web Server" column of each row.
@@ -104,12 +105,13 @@ Partial Public Class AuditReportGenerator
                             Else
                                 strFilename = IO.Path.Combine(file_name, "W3SVC" & PortNumber)
                             End If
-                            If visitedFolders.Contains(LCase(strFilename)) Then
+                            If visitedFolders.Contains(LCase(strFilename)) OrElse processedFolders.Contains(getHostName.ToString & "|" & LCase(strFilename)) Then
                                 Continue For
                                 'File Path evaluated Twice, thereby counting Error Report Collect IIS Path Error Two times.
                             End If
                             If Directory.Exists(strFilename) Then
                                 visitedFolders.Add(LCase(strFilename))
+                                processedFolders.Add(getHostName.ToString & "|" & LCase(strFilename))
 
                                 Dim arrFiles() As String
                                 Dim file_name1 As String
@@ -253,6 +255,7 @@ errhand:
     ''' </summary>
     Private Sub ProcessFile2(ByVal webApplication As SPWebApplication, ByVal strFilename As String, ByVal SkipLineCount As Object, ByVal PortNumber As Integer, Optional ByVal Extract As Integer = 0)
         Dim CompletedLines As Integer
+        Dim logOpened As Boolean = False
 
 
         Try
@@ -372,6 +375,7 @@ errhand:
 
                 ' Opened as W3C extended format for the W3SVC site on this port.
                 _logReader.OpenLogFile(strFilename, IISLog.IOMode.ForReading, "W3SVC", PortNumber, "W3C Extended Log File Format")
+                logOpened = True
 
 
                 ' Priming read: the loop tests AtEndOfLog and then reads the next record at its
@@ -460,11 +464,16 @@ errhand:
                     _logReader.ReadLogRecord()
                 Loop
                 _logReader.CloseLogFiles(IISLog.IOMode.ForReading)
+                logOpened = False
 
             End If
 
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "ProcessFile()", ex.Message)
+        Finally
+            If logOpened Then
+                _logReader.CloseLogFiles(IISLog.IOMode.ForReading)
+            End If
         End Try
     End Sub
 
