@@ -64,15 +64,17 @@ Partial Public Class AuditReportGenerator
                     If (objActivities.Count = 1) Then
                         objLastActivity = objFirstActivity
                     Else
-                        ' Paging re-queries with all object and change types, moving
-                        ' ChangeTokenStart to each batch's LastChangeToken. A first batch of 1000
-                        ' or fewer takes its last entry and stops. Otherwise the loop ends on an
-                        ' empty batch, and objLastActivity keeps the last change of the last
+                        ' Paging re-queries with all object and change types up to the end token,
+                        ' moving ChangeTokenStart to each batch's LastChangeToken. A batch of fewer
+                        ' than FetchLimit takes its last entry and stops. Otherwise the loop ends on
+                        ' an empty batch, and objLastActivity keeps the last change of the last
                         ' non-empty batch.
                         objQuery = New SPChangeQuery(True, True)
-                        objQuery.ChangeTokenStart = objEndToken
+                        objQuery.ChangeTokenStart = objActivities.LastChangeToken
+                        objQuery.ChangeTokenEnd = objEndToken
                         Do
-                            If objActivities.Count > 1000 Then
+                            If objActivities.Count >= objQuery.FetchLimit Then
+                                objLastActivity = objActivities(objActivities.Count - 1)
                                 objActivities = objList.GetChanges(objQuery)
                                 intChangesCount = objActivities.Count
                                 objQuery.ChangeTokenStart = objActivities.LastChangeToken
