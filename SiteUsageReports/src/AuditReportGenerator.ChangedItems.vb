@@ -150,7 +150,9 @@ Partial Public Class AuditReportGenerator
                             ElseIf spListItem.FileSystemObjectType = SPFileSystemObjectType.Folder Then
                                 sItemName = spListItem.Name
                             End If
-                            sItemName = spListItem.Name
+                            If String.IsNullOrEmpty(sItemName) Then
+                                sItemName = spListItem.Name
+                            End If
 
                             If spListItem.FileSystemObjectType = SPFileSystemObjectType.File Then
                                 If spList.BaseTemplate = SPListTemplateType.DocumentLibrary Or spList.BaseTemplate = SPListTemplateType.PictureLibrary Or spList.BaseTemplate = SPListTemplateType.XMLForm Or spList.BaseTemplate = 130 Or spList.BaseTemplate = 212 Or spList.BaseTemplate = SPListTemplateType.WebPageLibrary Then
