@@ -209,7 +209,7 @@ Partial Public Class AuditReportGenerator
 
         For Each auditEntry In auditEntries
             Dim docLocation As String = "/" & auditEntry.DocLocation
-            If docLocation.StartsWith(list.RootFolder.ServerRelativeUrl & "/", StringComparison.InvariantCultureIgnoreCase) Then
+            If docLocation.StartsWith(list.RootFolder.ServerRelativeUrl & "/", StringComparison.InvariantCultureIgnoreCase) OrElse String.Equals(docLocation, list.RootFolder.ServerRelativeUrl, StringComparison.InvariantCultureIgnoreCase) Then
 
                 If ShouldCancelCollection() = True Then
                     Exit For
