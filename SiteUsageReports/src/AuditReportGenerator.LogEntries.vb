@@ -101,9 +101,9 @@ ErrorHandler:
 #Region " Get Lists Count of Lists Items within a Folder and Files "
 
     ''' <summary>
-    ''' Counts files in the folder and in its direct subfolders only, one level deep, skipping
-    ''' any subfolder named Forms regardless of case. Example: 3 files at the top, subfolder A
-    ''' with 2, Forms with 5 and A/B with 4 gives 5.
+    ''' Counts files in the folder and in all its subfolders, skipping any subfolder named Forms
+    ''' regardless of case. Example: 3 files at the top, subfolder A with 2, Forms with 5 and A/B
+    ''' with 4 gives 9.
     ''' </summary>
     Public Function CountFolderFiles(ByVal oSPFolder As SPFolder) As Object
 
@@ -112,7 +112,7 @@ ErrorHandler:
         itemCount += oSPFolder.Files.Count
         For Each oSubFolder In oSPFolder.SubFolders
             If oSubFolder.Name.ToUpper <> "FORMS" Then
-                itemCount += oSubFolder.Files.Count
+                itemCount += CLng(CountFolderFiles(oSubFolder))
             End If
         Next
         CountFolderFiles = itemCount
