@@ -547,8 +547,9 @@ errhand:
 
 
         ' Reached even after an error above, because Resume Next carries on, so the opened web is
-        ' always closed here.
+        ' always closed here, with the site it was opened from.
         If Not listWeb Is Nothing Then
+            listWeb.Site.Dispose()
             listWeb.Close()
             listWeb.Dispose()
             listWeb = Nothing
