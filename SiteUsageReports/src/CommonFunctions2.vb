@@ -686,7 +686,7 @@ ErrorHandler:
 
     ''' <summary>
     ''' Returns True when the audit flags of the site collection at url include the mask that
-    ''' auditSetting maps to. The test is made against the flag names from AuditMaskToString. An
+    ''' auditSetting maps to. The mask's name must equal one of the flag names from AuditMaskToString. An
     ''' unrecognised setting maps to the enum's zero value. Errors are logged and return False.
     ''' </summary>
     Public Shared Function CheckAuditSettings2(ByVal url As String, ByVal auditSetting As String) As Boolean
@@ -711,7 +711,7 @@ ErrorHandler:
             Else
                 auditFlags = AuditMaskToString(audit.AuditFlags)
                 auditMask = GetAuditMaskType(auditSetting)
-                If auditFlags.Contains(auditMask.ToString) Then
+                If (", " & auditFlags & ", ").Contains(", " & auditMask.ToString & ", ") Then
                     CheckAuditSettings2 = True
                 Else
                     CheckAuditSettings2 = False
