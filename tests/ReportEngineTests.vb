@@ -104,8 +104,8 @@ Public Class ReportEngineTests
 
     ''' <summary>
     ''' The site audit reports other than Audit Settings Changes run only on a site whose audit flags name the
-    ''' report's event (CommonFunctions2.CheckAuditSettings2); the sample farm's sites audit All (-1), which
-    ''' names none, so this farm's site audits searches and views and logs a search and a group member change.
+    ''' report's event (CommonFunctions2.CheckAuditSettings2); this farm's site audits searches and views and
+    ''' logs a search and a group member change.
     ''' </summary>
     <Xunit.Theory>
     <Xunit.InlineData("Audit Search", "budget|Contoso Portal|CONTOSO\alice")>

@@ -930,6 +930,8 @@ ErrorHandler:
     ''' </summary>
     Public Shared Function AuditMaskToString(ByRef mask As Double) As String
         Dim result As String = ""
+        ' All (-1) is read as every flag named below.
+        If mask = SPAuditMaskType.All Then mask = 16383
         If mask >= 8192 Then
             mask = mask - 8192
             result = result + SPAuditMaskType.Search.ToString + ", "
