@@ -486,6 +486,7 @@ Partial Public Class SiteUsageReporter
 
                     End Select
 
+                    strUser = ""
                     If Not xmlMember Is Nothing Then
 
                         ' An add event carries the user name directly. A delete event carries
@@ -498,8 +499,8 @@ Partial Public Class SiteUsageReporter
                             strUser = CommonFunctions2.GetUserById(objSPAllUsers, xmlMember.ChildNodes(0).Item("user").InnerText)
                         End If
 
-                        ' strUser keeps its last value when the event is neither add nor
-                        ' delete.
+                        ' strUser stays empty when the event is neither add nor delete, or
+                        ' when its element is missing.
                         rowReportTable("User Name") = strUser
 
 
