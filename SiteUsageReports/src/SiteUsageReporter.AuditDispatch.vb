@@ -135,6 +135,8 @@ Partial Public Class SiteUsageReporter
 
         '======================== Permission Breaked Inherit ======================================
         Err.Clear()
+        ' A new query, so that the first pass's event restriction does not carry over.
+        qrAudit = New SPAuditQuery(objWeb.Site)
         If qrAudit IsNot Nothing Then
             'Add Query for 'Role Bind BreakInheritance' event 
             qrAudit.AddEventRestriction(SPAuditEventType.SecRoleBindBreakInherit)
