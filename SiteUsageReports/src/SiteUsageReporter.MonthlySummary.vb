@@ -149,10 +149,11 @@ Partial Public Class SiteUsageReporter
                         constraintCmd = "Select df.name 'Constraint Name' ,t.name 'Table Name',c.NAME 'Column Name'"
                         constraintCmd += " FROM sys.default_constraints df INNER JOIN sys.tables t ON df.parent_object_id = t.object_id"
                         constraintCmd += " INNER JOIN sys.columns c ON df.parent_object_id = c.object_id AND df.parent_column_id = c.column_id"
-                        constraintCmd += " where c.Name =@columnName"
+                        constraintCmd += " where c.Name =@columnName and t.name = @TableName"
 
                         Using cmdConstraint As New SqlCommand(constraintCmd, appConnection)
                             cmdConstraint.Parameters.AddWithValue("@columnName", items)
+                            cmdConstraint.Parameters.AddWithValue("@TableName", "SiteHitsSummaryMonthlyUsage" & Pelvera.PELMEDOR.Common.TaskTableName)
                             Using readerConstraint As SqlDataReader = cmdConstraint.ExecuteReader()
                                 If readerConstraint.HasRows Then
                                     While readerConstraint.Read
