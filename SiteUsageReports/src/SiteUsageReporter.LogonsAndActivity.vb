@@ -216,7 +216,7 @@ S_End:
     ''' <summary>
     ''' A row is written when the record's decoded URI stem starts with the root folder URL of any
     ''' list in this web. Only the first matching list counts, so a web gets at most one row per
-    ''' record. Subwebs follow for scopes 1 and 2.
+    ''' record. Subwebs follow for scope 2; scope 1 already walks every web through AllWebs.
     ''' </summary>
     Private Sub WriteSiteLogonUsers(ByVal SPWeb As SPWeb, ByVal ServerName As String, ByVal ClientIP As String, ByVal URIStem As String, ByVal Username As String, ByVal LogonDate As DateTime, ByVal LogonTime As DateTime, ByVal ProtocolStatus As String)
 
@@ -290,7 +290,7 @@ S_End:
                 End If
 
                 'Iterate the sub sites to get the the site logon user details
-                If _reportScope = 2 Or _reportScope = 1 Then
+                If _reportScope = 2 Then
 
                     ' GetSubwebsForCurrentUser returns only the subwebs the running account can
                     ' reach.
