@@ -506,15 +506,13 @@ S_End:
                             'Set _LastChange with the first change as there is only one single change record
                             _LastChange = _FirstChange
                         Else
-                            'Create Change Query Object
-                            _SPChangeQuery = New SPChangeQuery(True, True)
-                            'Set the start token of the Change Query to the End Token of the previous batch
-                            _SPChangeQuery.ChangeTokenStart = SPChangeTokenEnd
+                            'Set the start token of the Change Query to the last token of the previous batch
+                            _SPChangeQuery.ChangeTokenStart = SPChangesCollection.LastChangeToken
                             Do
 
-                                ' A batch of 1000 or fewer changes is treated as the final one,
+                                ' A batch smaller than FetchLimit is treated as the final one,
                                 ' and its last entry becomes the last activity.
-                                If SPChangesCollection.Count <= 1000 Then
+                                If SPChangesCollection.Count < _SPChangeQuery.FetchLimit Then
 
                                     ' _ChangesCount holds the size of the current batch, so
                                     ' _ChangesCount - 1 is its last index. For example, a first
@@ -526,6 +524,7 @@ S_End:
 
                                 Else
 
+                                    _LastChange = SPChangesCollection(SPChangesCollection.Count - 1)
                                     SPChangesCollection = SPWeb.GetChanges(_SPChangeQuery)
                                     _ChangesCount = SPChangesCollection.Count
                                     ' Moving the start token to this batch's last token makes the
