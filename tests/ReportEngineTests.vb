@@ -124,6 +124,47 @@ Public Class ReportEngineTests
     End Sub
 
     ''' <summary>
+    ''' A site's audit flags name the report's event by its whole name only: ChildDelete is not Delete.
+    ''' </summary>
+    <Xunit.Theory>
+    <Xunit.InlineData("ChildDelete", 0)>
+    <Xunit.InlineData("Delete", 1)>
+    Public Sub SiteAuditReportReadsTheAuditFlagsByWholeName(ByVal flags As String, ByVal expected As Integer)
+        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
+        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(Bin, "..", "tests", "data", "engine", "AuditFarm.xml"))
+        Try
+            UseFarmCopy(Sub(farm)
+                            farm.Descendants("Site").First().SetAttributeValue("AuditFlags", flags)
+                            farm.Descendants("Site").First().Add(New XElement("AuditEntry", New XAttribute("Event", "Delete"), New XAttribute("ItemType", "List"), New XAttribute("UserId", "1"), New XAttribute("DocLocation", "Old List"), New XAttribute("Occurred", "2026-11-20T10:00:00")))
+                        End Sub)
+            Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Audit Deleted Lists", "", "Custom", "2026-01-01", "2026-12-31")
+            Assert(rows.Rows.Count = expected, flags & ": " & rows.Rows.Count)
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Two member additions, whose event data names the member by id only: neither row takes a name from the entry before.
+    ''' </summary>
+    <Xunit.Fact>
+    Public Sub GroupMemberChangesTakeNoUserNameFromThePreviousEntry()
+        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
+        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(Bin, "..", "tests", "data", "engine", "AuditFarm.xml"))
+        Try
+            UseFarmCopy(Sub(farm)
+                            farm.Descendants("Site").First().SetAttributeValue("AuditFlags", "SecurityChange")
+                            farm.Descendants("Site").First().Add(New XElement("AuditEntry", New XAttribute("Event", "SecGroupMemberAdd"), New XAttribute("ItemType", "Web"), New XAttribute("UserId", "7"), New XAttribute("DocLocation", ""), New XAttribute("Occurred", "2026-11-16T10:00:00"), New XAttribute("EventData", "<groupid>4</groupid><user>1</user>")))
+                        End Sub)
+            Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Audit Group Member Changes", "", "Custom", "2026-01-01", "2026-12-31")
+            Dim names As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) r("User Name").ToString()).ToArray()
+            Assert(names.Length = 2 AndAlso names.All(Function(n) n = ""), String.Join(",", names))
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' At the audit farm's sub-site: a permission added, then unique permissions on a library, whose row carries
     ''' no permission of its own.
     ''' </summary>
