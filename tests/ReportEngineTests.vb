@@ -124,11 +124,12 @@ Public Class ReportEngineTests
     End Sub
 
     ''' <summary>
-    ''' A site's audit flags name the report's event by its whole name only: ChildDelete is not Delete.
+    ''' A site's audit flags name the report's event by its whole name only: ChildDelete is not Delete; All names every event.
     ''' </summary>
     <Xunit.Theory>
     <Xunit.InlineData("ChildDelete", 0)>
     <Xunit.InlineData("Delete", 1)>
+    <Xunit.InlineData("All", 1)>
     Public Sub SiteAuditReportReadsTheAuditFlagsByWholeName(ByVal flags As String, ByVal expected As Integer)
         Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
         Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(Bin, "..", "tests", "data", "engine", "AuditFarm.xml"))
