@@ -80,6 +80,8 @@ Partial Public Class SiteUsageReporter
             Else
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteAuditDetails() - ", "Audit Settings is not configured for the given URL '" & _siteUrl & "'")
             End If
+            objWeb.Site.Dispose()
+            objWeb.Dispose()
 
         End If
 
