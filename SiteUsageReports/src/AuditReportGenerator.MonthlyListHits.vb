@@ -396,6 +396,8 @@ Partial Public Class AuditReportGenerator
 						If (Not String.IsNullOrEmpty(tableName)) Then
 							If Data.DoesTableExistsInDatabase(_connection, tableName, "PopulateAllMonthlyHitsTableEntries()") Then
 								Data.ExecuteQuery("Select * into SiteMonthlyHitsTable from " & tableName, _connection, "PopulateAllMonthlyHitsTableEntries()")
+								' Later tables are copied into SiteMonthlyHitsTable once it has been created.
+								tableIndex = 1
 							End If
 						End If
 
@@ -406,9 +408,6 @@ Partial Public Class AuditReportGenerator
 						End If
 
 					End If
-					' The flag is set even when the first table was missing, so later tables
-					' are copied only if SiteMonthlyHitsTable already exists.
-					tableIndex = 1
 				Next
 			End If
 		Catch ex As Exception
