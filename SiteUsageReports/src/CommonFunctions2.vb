@@ -337,6 +337,7 @@ ErrorHandler:
             End If
 
             If Not web Is Nothing Then
+                web.Site.Dispose()
                 web.Close()
                 web.Dispose()
                 web = Nothing
