@@ -44,7 +44,8 @@ Partial Public Class AuditReportGenerator
         Dim _sourceSiteUrlZone As SPUrlZone = FindUrlZone(_siteUrl)
         If webApp IsNot Nothing Then
             Dim alternateUrls As SPAlternateUrlCollection = webApp.AlternateUrls
-            Dim processedFolders As New ArrayList()
+            ' Each server's log folder is read once, also when several alternate URLs name it.
+            Dim visitedFolders As New ArrayList()
             ' The missing-path list and flag are reset once, before the alternate URLs are
             ' walked, so they describe every zone.
             If _completedItems.Count > 0 Then
@@ -88,7 +89,6 @@ Partial Public Class AuditReportGenerator
                         logFolders = hshtbl(getHostName).ToString.Split("|"c)
 
                         Array.Sort(logFolders)
-                        Dim visitedFolders As New ArrayList()
                         For folderIndex As Integer = 0 To logFolders.Length - 1
                             strFilename = ""
                             Dim file_name As String = logFolders(folderIndex)
@@ -105,13 +105,12 @@ Partial Public Class AuditReportGenerator
                             Else
                                 strFilename = IO.Path.Combine(file_name, "W3SVC" & PortNumber)
                             End If
-                            If visitedFolders.Contains(LCase(strFilename)) OrElse processedFolders.Contains(getHostName.ToString & "|" & LCase(strFilename)) Then
+                            If visitedFolders.Contains(getHostName.ToString & "|" & LCase(strFilename)) Then
                                 Continue For
                                 'File Path evaluated Twice, thereby counting Error Report Collect IIS Path Error Two times.
                             End If
                             If Directory.Exists(strFilename) Then
-                                visitedFolders.Add(LCase(strFilename))
-                                processedFolders.Add(getHostName.ToString & "|" & LCase(strFilename))
+                                visitedFolders.Add(getHostName.ToString & "|" & LCase(strFilename))
 
                                 Dim arrFiles() As String
                                 Dim file_name1 As String
@@ -158,7 +157,6 @@ Partial Public Class AuditReportGenerator
                             End If
 
                         Next folderIndex
-                        visitedFolders = Nothing
 
 
                         logFolders = Nothing
