@@ -506,14 +506,9 @@ Module GridDisplayFunctions2
                     If My.Forms.MainForm2.mnuOnlyError.Checked Then
                         Dim usrPermErrDlg As New ErrorMessageForm
                         usrPermErrDlg.ShowDialog()
-                        If usrPermErrDlg.DialogResult = DialogResult.Cancel Then
-                            usrPermErrDlg.Close()
-                            usrPermErrDlg.Dispose()
-                            usrPermErrDlg = Nothing
-                        End If
-                        If usrPermErrDlg IsNot Nothing Then
-                            usrPermErrDlg.Dispose()
-                        End If
+                        usrPermErrDlg.Close()
+                        usrPermErrDlg.Dispose()
+                        usrPermErrDlg = Nothing
                     End If
                 Else
                     My.Forms.MainForm2.MnuErrorDetails.Visible = False
@@ -533,14 +528,9 @@ Module GridDisplayFunctions2
                         If My.Forms.MainForm2.mnuOnlyError.Checked Then
                             Dim usrPermErrDlg1 As New ErrorMessageForm
                             usrPermErrDlg1.ShowDialog()
-                            If usrPermErrDlg1.DialogResult = DialogResult.Cancel Then
-                                usrPermErrDlg1.Close()
-                                usrPermErrDlg1.Dispose()
-                                usrPermErrDlg1 = Nothing
-                            End If
-                            If usrPermErrDlg1 IsNot Nothing Then
-                                usrPermErrDlg1.Dispose()
-                            End If
+                            usrPermErrDlg1.Close()
+                            usrPermErrDlg1.Dispose()
+                            usrPermErrDlg1 = Nothing
                         End If
                     End If
                 End If
