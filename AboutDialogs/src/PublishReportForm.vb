@@ -299,8 +299,9 @@ Partial Public Class PublishReportForm
 
         End If
 
-        ' The site, the web and the local stream are released here on the normal path, and in
-        ' ErrorHandler on errors.
+        ' The site, the web and the local stream are released here, also after an error.
+ReleaseAll:
+        On Error Resume Next
         If Not ospweb1 Is Nothing Then
             ospweb1.Close()
             ospweb1.Dispose()
@@ -318,18 +319,7 @@ ErrorHandler:
         Me.StatusUpdater.OnProcessStatusUpdate("Unable to publish", 0)
         MsgBox(Err.Description, MsgBoxStyle.Exclamation, Common.Product._shortName)
         ErrorLog.ActiveErrorLogWriter.WriteToLog("PublishReport", "UploadFiletoLibrary()", Err.Number & vbTab & Err.Description & vbTab & PublishToComboBox.Text)
-        If Not fsExcelFile Is Nothing Then
-            fsExcelFile.Close()
-        End If
-        If Not ospweb1 Is Nothing Then
-            ospweb1.Close()
-            ospweb1.Dispose()
-            ospweb1 = Nothing
-        End If
-        If Not ospsite1 Is Nothing Then
-            ospsite1.Dispose()
-            ospsite1 = Nothing
-        End If
+        Resume ReleaseAll
 
     End Sub
 
