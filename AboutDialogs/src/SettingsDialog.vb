@@ -15,7 +15,6 @@ Public Class SettingsDialog
     Public PublishSettings As New PublishSettings
     Private MyActivatedview As String = ""
     Public SelectedViewName As String
-    Private SettingsSaveFailed As Boolean = False
 
     Public Sub New(Optional ByVal TabToShow As String = "")
         InitializeComponent()
@@ -111,14 +110,14 @@ EH:
         ' is saved and Apply stays enabled.
         If Navigator.Navigate("finish") Then
             Cursor.Current = Cursors.WaitCursor
-            SettingsSaveFailed = False
+            Dim saved As Boolean = True
             ' SaveSettings writes every dirty settings object, not just the current page. It is
             ' skipped while Audit Settings or Profile Manager is shown.
             If Not (SelectedViewName = "Audit Settings" Or SelectedViewName = "Profile Manager") Then
-                SaveSettings()
+                saved = SaveSettings()
             End If
             Cursor.Current = Cursors.Default
-            If SettingsSaveFailed Then
+            If Not saved Then
                 MessageBox.Show("Settings could not be saved.", Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Else
                 ApplyButton.Enabled = False
@@ -131,11 +130,11 @@ EH:
         Try
             If Navigator.Navigate("finish") Then
                 Cursor.Current = Cursors.WaitCursor
-                SettingsSaveFailed = False
+                Dim saved As Boolean = True
                 If Not (SelectedViewName = "Audit Settings" Or SelectedViewName = "Profile Manager") Then
-                    SaveSettings()
+                    saved = SaveSettings()
                 End If
-                If SettingsSaveFailed Then
+                If Not saved Then
                     Cursor.Current = Cursors.Default
                     MessageBox.Show("Settings could not be saved.", Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Else
@@ -154,8 +153,8 @@ EH:
         End Try
     End Sub
 
-    'functions to save setings to xml...
-    Private Sub SaveSettings()
+    'functions to save setings to xml... Returns False when a write failed.
+    Private Function SaveSettings() As Boolean
 
         ' A single Catch covers all categories. If one write throws, the later categories are not
         ' written, and their IsDirty flags stay True for the next save.
@@ -229,10 +228,11 @@ EH:
 
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SharePoint Farm Reporter SettingsDialog", "SaveSettings()", ex.Message)
-            SettingsSaveFailed = True
+            Return False
         End Try
+        Return True
 
-    End Sub
+    End Function
     'function to save Email settings in to task report xml file(ReportExportSettings.xml)
     Private Sub SetTasksReportsExportSettings()
         Dim blnShowMessage As Boolean = True
