@@ -291,9 +291,7 @@ L0:
         Next
         Exit Sub
 L1:
-        If position = 0 And Err.Number = 91 Then
-            val = val
-        ElseIf position = 2 And Err.Number = 91 Then
+        If (position = 0 Or position = 2) And Err.Number = 91 Then
             val = val
         Else
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetVersionHistoryDetails()", Err.Number & vbTab & Err.Description & vbTab & _web.Url)
