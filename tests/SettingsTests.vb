@@ -53,11 +53,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub AuditFlagsAndTrimmingAreSetOnTheSiteInTheFarm()
-        Dim bin As String = Path.GetDirectoryName(New Uri(GetType(SettingsTests).Assembly.CodeBase).LocalPath)
-        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("SPFR_FARM_FILE")) Then
-            File.Copy(Path.Combine(bin, "SampleFarm.xml"), Path.Combine(Root, "Farm.xml"), True)
-            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", Path.Combine(Root, "Farm.xml"))
-        End If
+        UseSampleFarm()
         Dim site As String = "http://localhost/sites/projects"
         Using dialog As New SettingsDialog("viewAuditManager")
             dialog.Show()
@@ -85,11 +81,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub ApplyingToASavedSiteAgainKeepsItsUrlOnce()
-        Dim bin As String = Path.GetDirectoryName(New Uri(GetType(SettingsTests).Assembly.CodeBase).LocalPath)
-        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("SPFR_FARM_FILE")) Then
-            File.Copy(Path.Combine(bin, "SampleFarm.xml"), Path.Combine(Root, "Farm.xml"), True)
-            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", Path.Combine(Root, "Farm.xml"))
-        End If
+        UseSampleFarm()
         Dim site As String = "http://localhost/sites/projects"
         For i As Integer = 1 To 2
             Using dialog As New SettingsDialog("viewAuditManager")
@@ -145,6 +137,15 @@ Public Class SettingsTests
     End Sub
 
     ' ---- helpers ----
+
+    ''' <summary>A copy of the sample farm, unless SPFR_FARM_FILE names a farm already.</summary>
+    Private Shared Sub UseSampleFarm()
+        Dim bin As String = Path.GetDirectoryName(New Uri(GetType(SettingsTests).Assembly.CodeBase).LocalPath)
+        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("SPFR_FARM_FILE")) Then
+            File.Copy(Path.Combine(bin, "SampleFarm.xml"), Path.Combine(Root, "Farm.xml"), True)
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", Path.Combine(Root, "Farm.xml"))
+        End If
+    End Sub
 
     ''' <summary>Selects the page's node, fills its boxes (name, value pairs) and clicks Apply.</summary>
     Private Shared Sub ApplyPage(ByVal dialog As SettingsDialog, ByVal node As String, ByVal values As String())
