@@ -425,10 +425,15 @@ Partial Public Class SiteReportGenerator
 
                         ' get current section variable values
                         intUserID = ostrSecXml.ChildNodes(0).Item("principalid").InnerText
+                        If ostrSecXml.ChildNodes(0).Item("principalid") Is Nothing Then
+                            ' No principal in this entry, so no history applies and the next entry
+                            ' reads its own instead of reusing the cached list.
+                            arrPreviousOldPermissions = New List(Of Integer)
+                            dtPrevAuditTime = DateTime.MinValue
                         ' Execute the below code only if Current userid is different from the previous UserID (i.e for eliminating redundant code execution)
                         ' OR DocLocation is different
                         ' OR Occured time is Different
-                        If intUserID = intPreviousUserID AndAlso oItem.DocLocation = LastDocLocation AndAlso oItem.Occurred = dtPrevAuditTime AndAlso oItem.UserId = intLastOccurredUserID Then
+                        ElseIf intUserID = intPreviousUserID AndAlso oItem.DocLocation = LastDocLocation AndAlso oItem.Occurred = dtPrevAuditTime AndAlso oItem.UserId = intLastOccurredUserID Then
                             ' When principal, location, time and acting user all equal the
                             ' previous entry's, the cached list is reused. That list already holds
                             ' the previous entry's add or remove, so consecutive entries of one
@@ -472,7 +477,11 @@ Partial Public Class SiteReportGenerator
                         If oRow("Event") = "Add Permission" Then
                             arrPreviousOldPermissions.Add(intCurrentEvent)
                         ElseIf oRow("Event") = "Remove Permission" Then
-                            arrPreviousOldPermissions.Remove(intCurrentEvent)
+                            If intCurrentEvent = -1 Then
+                                arrPreviousOldPermissions.Clear()
+                            Else
+                                arrPreviousOldPermissions.Remove(intCurrentEvent)
+                            End If
                         End If
                         ' List.Remove drops only the first occurrence, and Distinct keeps each ID
                         ' once.
