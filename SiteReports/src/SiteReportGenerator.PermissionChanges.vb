@@ -111,7 +111,8 @@ Partial Public Class SiteReportGenerator
                             If Not otemprootElem Is Nothing Then
                                 setName = GetXmlValue(otemprootElem, "principalid")
 
-                                bset = Integer.TryParse(setName, setName)
+                                bset = Integer.TryParse(setName, flag)
+                                setName = flag.ToString()
                                 If bset Then
                                     m_data("Groups/Users") = GetPrincipalName(web, CInt(setName))
                                     m_data("Group/Users ID") = setName
@@ -173,9 +174,9 @@ Partial Public Class SiteReportGenerator
                                 ' "Event" is only set for "ensure added" and "ensure removed". For
                                 ' any other operation both branches are skipped and the new list
                                 ' equals the old one.
-                                If m_data("Event") = "Add Permission" Then
+                                If m_data("Event").ToString() = "Add Permission" Then
                                     RemoveOldPermissions.Add(nRoleDefId)
-                                ElseIf m_data("Event") = "Remove Permission" Then
+                                ElseIf m_data("Event").ToString() = "Remove Permission" Then
                                     ' List.Remove drops only the first occurrence of the role ID.
                                     RemoveOldPermissions.Remove(nRoleDefId)
                                 End If
