@@ -210,15 +210,16 @@ Partial Public Class SiteReportGenerator
                         row("Permission Level ID") = permissionLevelId
                     End If
 
-                    If web.Url.EndsWith("/") Then
-                        web.Url.TrimEnd("/"c)
+                    Dim webUrl As String = web.Url
+                    If webUrl.EndsWith("/") Then
+                        webUrl = webUrl.TrimEnd("/"c)
                     End If
 
                     ' An empty DocLocation reports the web itself. Otherwise the location is
                     ' joined to _targetUrl with exactly one slash, so "/sites/a" and "Lists/Docs"
                     ' give "/sites/a/Lists/Docs".
                     If auditEntry.DocLocation = "" Then
-                        row("Audit Location") = web.Url
+                        row("Audit Location") = webUrl
                     Else
                         If Not _targetUrl.EndsWith("/") Then
                             row("Audit Location") = _targetUrl & "/" & auditEntry.DocLocation
