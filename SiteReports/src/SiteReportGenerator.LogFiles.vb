@@ -142,6 +142,7 @@ ErrorHandler:
                 counter = tempSubWebCounter
                 web.Dispose()
             End Using
+            site.Dispose()
         Next
         sitesCollection = Nothing
         Return counter
@@ -162,7 +163,7 @@ ErrorHandler:
         Dim webTemplateName As String = ""
         For Each webtemplates In webtemplatesc
 
-            If web.WebTemplate.ToString = webtemplates.Name Then
+            If web.WebTemplate.ToString & "#" & web.Configuration.ToString = webtemplates.Name Then
                 webTemplateName = webtemplates.Name
             End If
         Next
