@@ -248,10 +248,11 @@ FinishThisTask:
                 Try
                     Using PelveraCon As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
                         Dim reltiveUrl As String = site.ServerRelativeUrl
-                        Using sqlcmd As SqlCommand = New SqlCommand(("Select [UserName] as [User], [ttotal] as [Total Hits], [rdate] as [Most Recent Day], [rdayhits] as [Most Recent Day Hits], [GetMethodCount] as [Total Page Views] from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where URL like @url "), PelveraCon)
-                            ' The trailing % makes this a prefix match. The result holds rows for
+                        Using sqlcmd As SqlCommand = New SqlCommand(("Select [UserName] as [User], [ttotal] as [Total Hits], [rdate] as [Most Recent Day], [rdayhits] as [Most Recent Day Hits], [GetMethodCount] as [Total Page Views] from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where URL = @url or URL like @urlPrefix "), PelveraCon)
+                            ' The trailing /% makes this a prefix match. The result holds rows for
                             ' this site and for every URL beneath it, one row per returned user.
-                            sqlcmd.Parameters.AddWithValue("@url", reltiveUrl & "%")
+                            sqlcmd.Parameters.AddWithValue("@url", reltiveUrl)
+                            sqlcmd.Parameters.AddWithValue("@urlPrefix", reltiveUrl.TrimEnd("/"c) & "/%")
                             Using adpt As SqlDataAdapter = New SqlDataAdapter(sqlcmd)
                                 adpt.Fill(newDataTable)
                             End Using
@@ -259,17 +260,21 @@ FinishThisTask:
                         ' These rows are deleted right after being read. A sub-site's URL also
                         ' matches its parent's prefix, so whichever site is processed first takes
                         ' those rows, and the other site later finds none.
-                        Using sqlcmd As SqlCommand = New SqlCommand(("Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @url  "), PelveraCon)
-                            sqlcmd.Parameters.AddWithValue("@url", reltiveUrl & "%")
+                        Using sqlcmd As SqlCommand = New SqlCommand(("Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url = @url or url like @urlPrefix  "), PelveraCon)
+                            sqlcmd.Parameters.AddWithValue("@url", reltiveUrl)
+                            sqlcmd.Parameters.AddWithValue("@urlPrefix", reltiveUrl.TrimEnd("/"c) & "/%")
                             sqlcmd.ExecuteNonQuery()
                         End Using
-                        Using sqlcmd As SqlCommand = New SqlCommand(("Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @url  "), PelveraCon)
-                            sqlcmd.Parameters.AddWithValue("@url", reltiveUrl & "%")
+                        Using sqlcmd As SqlCommand = New SqlCommand(("Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url = @url or url like @urlPrefix  "), PelveraCon)
+                            sqlcmd.Parameters.AddWithValue("@url", reltiveUrl)
+                            sqlcmd.Parameters.AddWithValue("@urlPrefix", reltiveUrl.TrimEnd("/"c) & "/%")
                             sqlcmd.ExecuteNonQuery()
                         End Using
                     End Using
                 Catch ex As Exception
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", "IISBased", (ex.Message & vbTab & site.Url))
+                    site.Dispose()
+                    Exit Sub
                 End Try
 
                 Dim statusShown As Boolean = False
@@ -279,6 +284,7 @@ FinishThisTask:
                     ' The usage rows were already deleted above, so cancelling here leaves them
                     ' neither in the usage tables nor in the report.
                     If IsCancellationRequested() Then
+                        site.Dispose()
                         Exit Sub
                     End If
                     IISLogDatas = newDataTable.Rows
@@ -355,6 +361,7 @@ FinishThisTask:
                                 End If
                                 siteUsage = siteCollection.Usage
                                 siteCollection.Dispose()
+                                siteCollection = Nothing
                                 newRow("Storage (MB)") = storageMb
                                 siteSize = 0
                                 newRow("Total Page Views") = TotalPages
@@ -403,13 +410,20 @@ FinishThisTask:
                             End If
                         Catch ex As Exception
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", "Data", (ex.Message & vbTab & site.Url))
+                            newRow = Nothing
+                            If siteCollection IsNot Nothing Then
+                                siteCollection.Dispose()
+                                siteCollection = Nothing
+                            End If
                         End Try
                         ' The row is saved at once and the table is cleared, so _reportTable never
                         ' holds more than one pending row.
-                        _reportTable.Rows.Add(newRow)
-                        newRow = Nothing
-                        _reportAdapter.Update(_reportTable)
-                        _reportTable.Rows.Clear()
+                        If newRow IsNot Nothing Then
+                            _reportTable.Rows.Add(newRow)
+                            newRow = Nothing
+                            _reportAdapter.Update(_reportTable)
+                            _reportTable.Rows.Clear()
+                        End If
                         If Not statusShown Then
                             ReportProgress("Retrieving details for '" & site.Title & "'", 0)
                             statusShown = True
@@ -489,6 +503,7 @@ FinishThisTask:
             GC.Collect()
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", (ex.Message & vbTab & site.Url))
+            site.Dispose()
         End Try
     End Sub
 
