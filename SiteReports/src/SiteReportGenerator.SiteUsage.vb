@@ -104,6 +104,7 @@ Partial Public Class SiteReportGenerator
                                 End If
 
                                 Dim spu As SPSite.UsageInfo = objspsites.Usage
+                                objspsites.Dispose()
                                 dr("Storage (MB)") = storageInMBs
                                 dTotalStorageCal = 0
                                 If Not StorageMbByUrl.ContainsKey(swebRepo.Url) Then StorageMbByUrl.Add(swebRepo.Url, storageInMBs)
@@ -186,6 +187,7 @@ Partial Public Class SiteReportGenerator
                             End If
 
                             Dim spu As SPSite.UsageInfo = objspsites.Usage
+                            objspsites.Dispose()
                             dr("Storage (MB)") = storageInMBs
                             dTotalStorageCal = 0
                             If Not StorageMbByUrl.ContainsKey(swebRepo.Url) Then StorageMbByUrl.Add(swebRepo.Url, storageInMBs)
@@ -216,14 +218,17 @@ Partial Public Class SiteReportGenerator
                     If (_reportScope = 2 Or _reportScope = 1) Then
                         Dim spc As SPWebCollection = swebRepo.GetSubwebsForCurrentUser
                         For Each web As SPWeb In spc
-                            If UsageReportThreadAbort() Then
-                                Exit Sub
-                            Else
-                                CheckSitePermissions(web)
-                                LogInfo("Retrieving " & _reportName & " information for '" & IIf(Not web.Title.ToString = "", web.Title, web.Url) & "'", 0)
-                                SaveUsageReport(web)
-                            End If
-                            web.Dispose()
+                            Try
+                                If UsageReportThreadAbort() Then
+                                    Exit Sub
+                                Else
+                                    CheckSitePermissions(web)
+                                    LogInfo("Retrieving " & _reportName & " information for '" & IIf(Not web.Title.ToString = "", web.Title, web.Url) & "'", 0)
+                                    SaveUsageReport(web)
+                                End If
+                            Finally
+                                web.Dispose()
+                            End Try
                         Next
                         spc = Nothing
                     End If
@@ -238,7 +243,7 @@ Partial Public Class SiteReportGenerator
         End Try
     End Sub
     ''' <summary>
-    ''' Reads imported page-hit rows whose URL starts with this web's server-relative URL and writes
+    ''' Reads imported page-hit rows whose URL is this web's server-relative URL or lies below it, and writes
     ''' them to the report in batches of up to 100. It then deletes those imported rows.
     ''' </summary>
     Private Sub SavePageHitsFromIisLog(ByVal swebRepo As SPWeb)
@@ -250,14 +255,14 @@ Partial Public Class SiteReportGenerator
                         Dim dtIISHitDetails As New DataTable("SiteUsage")
                         Try
 
-                            Dim strWebRepoUrl As String = swebRepo.ServerRelativeUrl
+                            Dim strWebRepoUrl As String = swebRepo.ServerRelativeUrl.TrimEnd("/"c)
                             'To get usage Count 
                             Using connV3 As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
-                                ' LIKE @url + '%' is a prefix match. It takes in pages of sub-webs
-                                ' and of any sibling whose path starts with the same text, so
-                                ' '/sites/hr' also matches '/sites/hr2'. A % or _ in the URL acts
-                                ' as a wildcard.
-                                Using vCmtdV3 As SqlCommand = New SqlCommand("Select DISTINCT URL from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @url + '%' ", conn)
+                                ' url = @url or LIKE @url + '/%' takes in this web's pages and
+                                ' pages of its sub-webs, but not a sibling whose path only starts
+                                ' with the same text, such as '/sites/hr2' for '/sites/hr'. A % or
+                                ' _ in the URL acts as a wildcard.
+                                Using vCmtdV3 As SqlCommand = New SqlCommand("Select DISTINCT URL from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @url or url like @url + '/%') ", conn)
                                     vCmtdV3.Parameters.AddWithValue("@url", strWebRepoUrl)
                                     Try
                                         Using vReadV3 As SqlDataReader = vCmtdV3.ExecuteReader
@@ -300,13 +305,14 @@ Partial Public Class SiteReportGenerator
                                         End Using
                                     Catch vEx As Exception
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WritePageHitsInfoIntoDBasedOnIISLog()", "Reader", vEx.Message)
+                                        Throw
                                     End Try
                                 End Using
                             End Using
                             ' The imported rows for this prefix are deleted once read, so a later
-                            ' run does not count them again. Reader errors are caught above, so
-                            ' this delete still runs after a failed read.
-                            Using insCmtd As New SqlCommand("Delete from UsagePageHitsTable" + Pelvera.PELMEDOR.Common.TaskTableName + " where url like @url + '%'  ", conn)
+                            ' run does not count them again. Reader errors are rethrown above, so
+                            ' this delete is skipped after a failed read.
+                            Using insCmtd As New SqlCommand("Delete from UsagePageHitsTable" + Pelvera.PELMEDOR.Common.TaskTableName + " where (url = @url or url like @url + '/%')  ", conn)
                                 insCmtd.Parameters.AddWithValue("@url", strWebRepoUrl)
                                 insCmtd.ExecuteNonQuery()
                             End Using
@@ -491,10 +497,10 @@ Partial Public Class SiteReportGenerator
                     Dim dtIISHitDetails As New DataTable
                     Try
                         Using conn As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
-                            Dim strWebRepoUrl As String = swebRepo.ServerRelativeUrl
+                            Dim strWebRepoUrl As String = swebRepo.ServerRelativeUrl.TrimEnd("/"c)
                             ' Rows are grouped by user across every URL under the prefix, so one
                             ' user's hits on several sub-webs add up to one row.
-                            Using vCmd As New SqlCommand("Select [UserName] as [User], sum([ttotal]) as [Total Hits], max([rdate]) as [Most Recent Day], sum([rdayhits]) as [Most Recent Day Hits] from UsageSiteHitsTable" + Pelvera.PELMEDOR.Common.TaskTableName + " where URL like @url + '%' group by [UserName] ", conn)
+                            Using vCmd As New SqlCommand("Select [UserName] as [User], sum([ttotal]) as [Total Hits], max([rdate]) as [Most Recent Day], sum([rdayhits]) as [Most Recent Day Hits] from UsageSiteHitsTable" + Pelvera.PELMEDOR.Common.TaskTableName + " where (URL = @url or URL like @url + '/%') group by [UserName] ", conn)
                                 vCmd.Parameters.AddWithValue("@url", strWebRepoUrl)
                                 Dim da As New SqlDataAdapter(vCmd)
                                 Dim command1 As New System.Data.SqlClient.SqlCommandBuilder(da)
@@ -509,11 +515,11 @@ Partial Public Class SiteReportGenerator
                             End If
                             ' Both imported tables are cleared for this prefix, although only
                             ' UsageSiteHitsTable is read above.
-                            Using insCmtd As New SqlCommand("Delete from UsageHitsTable" + Pelvera.PELMEDOR.Common.TaskTableName + " where url like @url + '%'  ", conn)
+                            Using insCmtd As New SqlCommand("Delete from UsageHitsTable" + Pelvera.PELMEDOR.Common.TaskTableName + " where (url = @url or url like @url + '/%')  ", conn)
                                 insCmtd.Parameters.AddWithValue("@url", strWebRepoUrl)
                                 insCmtd.ExecuteNonQuery()
                             End Using
-                            Using insCmtd As New SqlCommand("Delete from UsageSiteHitsTable" + Pelvera.PELMEDOR.Common.TaskTableName + " where url like @url + '%'  ", conn)
+                            Using insCmtd As New SqlCommand("Delete from UsageSiteHitsTable" + Pelvera.PELMEDOR.Common.TaskTableName + " where (url = @url or url like @url + '/%')  ", conn)
                                 insCmtd.Parameters.AddWithValue("@url", strWebRepoUrl)
                                 insCmtd.ExecuteNonQuery()
                             End Using
