@@ -147,14 +147,19 @@ Partial Public Class SiteReportGenerator
           ' each one, and rows already written stay in place.
           Dim subsites As SPWebCollection = site.GetSubwebsForCurrentUser()
           For Each childSite As SPWeb In subsites
-            If CheckIsScanCanceled() Then
-              Return
-            End If
-            CheckSitePermissions(childSite)
-            UpdateStatusLabel("Retrieving " & _reportName & " information for '" & IIf(childSite.Title.ToString <> "", childSite.Title, childSite.Url) & "'", 0)
-            WriteSiteVisitorsInfoIntoDB2(childSite)
-            ' Each child is disposed here once its rows are written.
-            childSite.Dispose()
+            Try
+              If CheckIsScanCanceled() Then
+                Return
+              End If
+              CheckSitePermissions(childSite)
+              UpdateStatusLabel("Retrieving " & _reportName & " information for '" & IIf(childSite.Title.ToString <> "", childSite.Title, childSite.Url) & "'", 0)
+              WriteSiteVisitorsInfoIntoDB2(childSite)
+            Catch ex As Exception
+              ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteVisitorsInfoIntoDBBasedOnUsageData()", ex.Message + vbTab + childSite.Url)
+            Finally
+              ' Each child is disposed here once its rows are written.
+              childSite.Dispose()
+            End Try
           Next
           subsites = Nothing
         End If
@@ -174,6 +179,7 @@ Partial Public Class SiteReportGenerator
         siteUsageApapter = Nothing
         sqlCommandBuilder = Nothing
         If (siteUsageDataTable Is Nothing) Then
+          site.Dispose()
           Return
         End If
         Dim siteUsageRows As DataRowCollection = siteUsageDataTable.Rows
@@ -235,6 +241,8 @@ Partial Public Class SiteReportGenerator
           Dim subsites As SPWebCollection = site.GetSubwebsForCurrentUser()
           For Each childSite As SPWeb In subsites
             If CheckIsScanCanceled() Then
+              childSite.Dispose()
+              site.Dispose()
               Return
             End If
             CheckSitePermissions(childSite)
@@ -268,11 +276,12 @@ Partial Public Class SiteReportGenerator
             ' once. With no matching rows every column comes back NULL. Most Recent Day Hits
             ' sums rdayhits only on the latest rdate among the matching rows.
             Dim selectCommand As SqlCommand = New SqlCommand("Select  sum([ttotal]) as [Total Hits], max([rdate]) as [Most Recent Day], (select sum([rdayhits]) " & _
-                                                             "FROM [UsageSiteHitsTable" & Common.TaskTableName & "] where rdate = (select MAX(rdate )from [UsageSiteHitsTable" & Common.TaskTableName & "] where URL like @SiteUrlPattern  ) and URL like @SiteUrlPattern)as [Most Recent Day Hits] " & _
-                                                             " from UsageSiteHitsTable" & Common.TaskTableName & " where URL like @SiteUrlPattern ", connection)
-            ' The pattern is a prefix match, so "/sites/a" also takes in rows under
-            ' "/sites/a/b".
-            selectCommand.Parameters.AddWithValue("@SiteUrlPattern", SiteRelativeURL & "%")
+                                                             "FROM [UsageSiteHitsTable" & Common.TaskTableName & "] where rdate = (select MAX(rdate )from [UsageSiteHitsTable" & Common.TaskTableName & "] where (URL = @SiteUrl or URL like @SiteUrlPattern)  ) and (URL = @SiteUrl or URL like @SiteUrlPattern))as [Most Recent Day Hits] " & _
+                                                             " from UsageSiteHitsTable" & Common.TaskTableName & " where (URL = @SiteUrl or URL like @SiteUrlPattern) ", connection)
+            ' The path matches itself and rows below it, so "/sites/a" also takes in rows under
+            ' "/sites/a/b", but not "/sites/ab".
+            selectCommand.Parameters.AddWithValue("@SiteUrl", SiteRelativeURL)
+            selectCommand.Parameters.AddWithValue("@SiteUrlPattern", SiteRelativeURL.TrimEnd("/"c) & "/%")
             Using selectCommand
               siteUsageApapter = New SqlDataAdapter(selectCommand)
               sqlCommandBuilder = New SqlCommandBuilder(siteUsageApapter)
@@ -281,13 +290,15 @@ Partial Public Class SiteReportGenerator
             ' The rows just summed are deleted from both hit tables, so a later call whose
             ' pattern covers this path does not count them again. The select must run first; if
             ' it throws, the catch skips both deletes and the rows stay.
-            Dim usagerowDeleteCommand As SqlCommand = New SqlCommand("Delete from UsageHitsTable" & Common.TaskTableName & " where url like @SiteUrlPattern  ", connection)
-            usagerowDeleteCommand.Parameters.AddWithValue("@SiteUrlPattern", SiteRelativeURL & "%")
+            Dim usagerowDeleteCommand As SqlCommand = New SqlCommand("Delete from UsageHitsTable" & Common.TaskTableName & " where (url = @SiteUrl or url like @SiteUrlPattern)  ", connection)
+            usagerowDeleteCommand.Parameters.AddWithValue("@SiteUrl", SiteRelativeURL)
+            usagerowDeleteCommand.Parameters.AddWithValue("@SiteUrlPattern", SiteRelativeURL.TrimEnd("/"c) & "/%")
             Using usagerowDeleteCommand
               usagerowDeleteCommand.ExecuteNonQuery()
             End Using
-            Dim usagesiterowDeleteCommand As SqlCommand = New SqlCommand("Delete from UsageSiteHitsTable" & Common.TaskTableName & " where url like @SiteUrlPattern  ", connection)
-            usagesiterowDeleteCommand.Parameters.AddWithValue("@SiteUrlPattern", SiteRelativeURL & "%")
+            Dim usagesiterowDeleteCommand As SqlCommand = New SqlCommand("Delete from UsageSiteHitsTable" & Common.TaskTableName & " where (url = @SiteUrl or url like @SiteUrlPattern)  ", connection)
+            usagesiterowDeleteCommand.Parameters.AddWithValue("@SiteUrl", SiteRelativeURL)
+            usagesiterowDeleteCommand.Parameters.AddWithValue("@SiteUrlPattern", SiteRelativeURL.TrimEnd("/"c) & "/%")
             Using usagesiterowDeleteCommand
               usagesiterowDeleteCommand.ExecuteNonQuery()
             End Using
@@ -362,7 +373,7 @@ Partial Public Class SiteReportGenerator
         End If
       End If
       ' The site passed in is disposed here. The caller must not touch it after this call.
-      site.Dispose()
+      If site IsNot Nothing Then site.Dispose()
     Catch ex As Exception
       ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteHitsSummaryInfoIntoDBBasedOnIISLog()", ex.Message + vbTab + site.Url)
     End Try
