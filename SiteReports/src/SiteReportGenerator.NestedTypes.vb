@@ -132,10 +132,10 @@ Partial Public Class SiteReportGenerator
                     ' result holds the hour as text, and the subtraction below turns it back
                     ' into a number implicitly.
                     result = minutes \ 60
-                    result = result - 12 & " PM"
+                    result = IIf(minutes \ 60 = 12, 12, result - 12) & " PM"
                 Else
                     result = minutes \ 60
-                    result = result & " AM"
+                    result = IIf(minutes \ 60 = 0, 12, result) & " AM"
                 End If
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("WorkHour()", ex.Message)
