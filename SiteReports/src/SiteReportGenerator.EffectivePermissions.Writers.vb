@@ -132,8 +132,8 @@ Partial Public Class SiteUsageReporter
                 ' Substring match, not equality: a group named "Owners" also matches the user
                 ' "Team Owners". Runs of non-ASCII characters in the group name become one
                 ' space before the test. A name made only of such characters reduces to an
-                ' empty string, which every userName contains.
-                sitegroupenum = From sitegrp As SPGroup In web.Groups Where userName.Contains(System.Text.RegularExpressions.Regex.Replace(sitegrp.Name, "[^\x00-\x7F]+", " ").Trim()) = True Select sitegrp
+                ' empty string and matches no user.
+                sitegroupenum = From sitegrp As SPGroup In web.Groups Let grpName As String = System.Text.RegularExpressions.Regex.Replace(sitegrp.Name, "[^\x00-\x7F]+", " ").Trim() Where grpName <> "" AndAlso userName.Contains(grpName) = True Select sitegrp
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteEffectivePermissionsInfoIntoDB()", "get chkGroup", ex.Message, web.Url)
             End Try
@@ -259,11 +259,12 @@ Partial Public Class SiteUsageReporter
                                         End If
                                         ' Each row is saved as soon as it is added and the
                                         ' table is then cleared, so _reportTable holds at most
-                                        ' one row. If Update throws, Clear is skipped, the row
-                                        ' stays pending and the next Update sends it again.
+                                        ' one row. If Update throws, the handler clears the row
+                                        ' so it is not sent again with later rows.
                                         _reportAdapter.Update(_reportTable)
                                         _reportTable.Rows.Clear()
                                     Catch ex As Exception
+                                        _reportTable.Rows.Clear()
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount>0", ex.Message)
                                     End Try
                                 Next
@@ -273,6 +274,9 @@ Partial Public Class SiteUsageReporter
                                     dr_Child = Me._reportTable.NewRow()
                                     dr_Child("Web URL") = web.Url
                                     dr_Child("Web Title") = web.Title
+                                    If String.IsNullOrEmpty(Displayname) AndAlso userName <> "" Then
+                                        Displayname = userName
+                                    End If
                                     dr_Child("User/Group") = Displayname
                                     dr_Child("Permission inherited from") = IIf(String.Equals(userName, userChk, StringComparison.InvariantCultureIgnoreCase) = True, "Given directly", _RoleAssignment.Member.Name)
                                     dr_Child("Account Type") = AccountType
