@@ -120,12 +120,15 @@ Partial Public Class SiteReportGenerator
                     For Each objSPWeb In oWebCollection
                         ' Exit Sub ends the whole report, not only the current site collection.
                         If IsCurrentItemSkipped() Then
+                            objSPWeb.Dispose()
+                            oSPSite.Dispose()
                             Exit Sub
                         End If
                         CheckSitePermissions(objSPWeb)
                         ' When the title is empty, the status line shows the URL instead.
                         WriteWorkingString("Retrieving " & _reportName & " information for '" & IIf(Not objSPWeb.Title.ToString = "", objSPWeb.Title, objSPWeb.Url) & "'", 0)
-                        WriteSiteSummaryRow(objSPWeb)
+                        ' The root web's row walks the subsites, so the other webs are not written here.
+                        If objSPWeb.IsRootWeb Then WriteSiteSummaryRow(objSPWeb)
                         If objSPWeb IsNot Nothing Then
                             objSPWeb.Close()
                             objSPWeb.Dispose()
@@ -138,7 +141,8 @@ Partial Public Class SiteReportGenerator
                 objSPWebApplication = Nothing
             End If
         Else
-            objSPWeb = New Microsoft.SharePoint.SPSite(_targetUrl).OpenWeb()
+            Dim objSPSite As Microsoft.SharePoint.SPSite = New Microsoft.SharePoint.SPSite(_targetUrl)
+            objSPWeb = objSPSite.OpenWeb()
             CheckSitePermissions(objSPWeb)
             WriteWorkingString("Retrieving " & _reportName & " information for '" & IIf(Not objSPWeb.Title.ToString = "", objSPWeb.Title, objSPWeb.Url) & "'", 0)
             WriteSiteSummaryRow(objSPWeb)
@@ -147,10 +151,15 @@ Partial Public Class SiteReportGenerator
                 objSPWeb.Dispose()
                 objSPWeb = Nothing
             End If
+            If objSPSite IsNot Nothing Then
+                objSPSite.Dispose()
+            End If
         End If
         Exit Sub
 ErrorHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteSummaryInformation()", Err.Number & vbTab & Err.Description & vbTab & objSPWeb.Url)
+        Dim strErrorUrl As String = _targetUrl
+        If objSPWeb IsNot Nothing Then strErrorUrl = objSPWeb.Url
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteSummaryInformation()", Err.Number & vbTab & Err.Description & vbTab & strErrorUrl)
         Resume Next
     End Sub
 
@@ -241,9 +250,11 @@ ErrorHandler:
                         CheckSitePermissions(subWeb)
                         ' Exit Sub leaves only this level of the recursion.
                         If IsCurrentItemSkipped() Then
+                            subWeb.Dispose()
                             Exit Sub
                         End If
                         WriteSiteSummaryRow(subWeb)
+                        subWeb.Dispose()
                     Next
                     spWebCol = Nothing
                 End If
@@ -455,6 +466,7 @@ ErrorHandler:
                     'Check Error
                     If Err.Number <> 0 Then
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetFolderSize() - File enumeration", Err.Number & vbTab & Err.Description & vbTab & _currentUrl & " - " & spFolder.Name)
+                        Err.Clear()
                     ElseIf Not (objSPFile Is Nothing) Then
                         ' Files that do not exist add nothing to the sum.
                         If objSPFile.Exists Then
