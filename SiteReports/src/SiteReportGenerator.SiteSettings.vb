@@ -175,6 +175,7 @@ ErrHandler:
                         If objWebsite.Webs.Count > 0 Then
                             strguidtext = GetSubSitesGUID(objWebsite, strguidtext)
                         End If
+                        objWebsite.Dispose()
                     End If
                 Next
             End If
@@ -195,20 +196,22 @@ ErrHandler:
         On Error GoTo ErrHandler
         LogInformation("Retrieving details for '" & _targetUrl & "'", 0)
         Dim spwWeb As SPWeb = Nothing
+        Dim spsTargetSite As SPSite = Nothing
         If _reportScope = 1 Then
             Dim spWebApp As SPWebApplication = SPWebApplication.Lookup(New Uri(_targetUrl))
             If Not spWebApp Is Nothing Then
                 Dim collSites As SPSiteCollection = spWebApp.Sites
                 For Each spsSite As SPSite In collSites
                     Dim collWebsite As SPWebCollection = spsSite.AllWebs
-                    ' AllWebs yields every web in the site collection, subsites included, and
-                    ' each is written as a row here.
+                    ' AllWebs yields every web in the site collection, subsites included; the
+                    ' root web's row walks the subsites, so only the root web is written here.
                     For Each spwWeb In collWebsite
                         If IsCancelRequestReceived() Then Exit Sub
                         CheckSitePermissions(spwWeb)
                         ' A web with an empty title is shown by its URL instead.
                         LogInformation("Retrieving " & _reportName & " information for '" & IIf(spwWeb.Title.ToString() <> "", spwWeb.Title, spwWeb.Url) & "'", 0)
-                        WriteSiteSettingsRow(spwWeb)
+                        If spwWeb.IsRootWeb Then WriteSiteSettingsRow(spwWeb)
+                        spwWeb.Dispose()
                     Next
                     collWebsite = Nothing
                     spsSite.Dispose()
@@ -217,7 +220,8 @@ ErrHandler:
                 spWebApp = Nothing
             End If
         Else
-            spwWeb = (New SPSite(_targetUrl)).OpenWeb()
+            spsTargetSite = New SPSite(_targetUrl)
+            spwWeb = spsTargetSite.OpenWeb()
             CheckSitePermissions(spwWeb)
             LogInformation("Retrieving " & _reportName & " information for '" & IIf(spwWeb.Title.ToString() <> "", spwWeb.Title, spwWeb.Url) & "'", 0)
             WriteSiteSettingsRow(spwWeb)
@@ -227,11 +231,12 @@ ErrHandler:
             spwWeb.Dispose()
             spwWeb = Nothing
         End If
+        If Not spsTargetSite Is Nothing Then spsTargetSite.Dispose()
         Exit Sub
 ' Errors are logged and execution resumes at the next statement, so one failing web does not stop
 ' the rest of the report.
 ErrHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteSettingsInformation()", Err.Number & vbTab & Err.Description & vbTab & spwWeb.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteSettingsInformation()", Err.Number & vbTab & Err.Description & vbTab & If(spwWeb Is Nothing, _targetUrl, spwWeb.Url))
         Resume Next
     End Sub
 
@@ -340,6 +345,7 @@ ErrHandler:
 
         LogInformation("Retrieving details for '" & _targetUrl & "'", 0)
         Dim spwWeb As SPWeb = Nothing
+        Dim spsTargetSite As SPSite = Nothing
         If _reportScope = 1 Then
             Dim spWebApp As SPWebApplication = SPWebApplication.Lookup(New Uri(_targetUrl))
             If Not spWebApp Is Nothing Then
@@ -366,13 +372,16 @@ ErrHandler:
                             MarqueeRunner.OnTaskRunnerMarquee(False)
                         End If
                         LogInformation("Retrieving " & _reportName & " information for '" & IIf(spwWeb.Title.ToString() <> "", spwWeb.Title, spwWeb.Url) & "'", intProgress)
-                        WriteSiteSecurityRow(spwWeb)
+                        If spwWeb.IsRootWeb Then WriteSiteSecurityRow(spwWeb)
+                        spwWeb.Dispose()
                     Next
+                    spsSite.Dispose()
                 Next
                 spWebApp = Nothing
             End If
         Else
-            spwWeb = (New SPSite(_targetUrl)).OpenWeb()
+            spsTargetSite = New SPSite(_targetUrl)
+            spwWeb = spsTargetSite.OpenWeb()
             CheckSitePermissions(spwWeb)
             ' Scope 3 sets no denominator, so progress is reported as 0 for the single web;
             ' other scopes count every web in the site collection.
@@ -399,9 +408,10 @@ ErrHandler:
             spwWeb.Dispose()
             spwWeb = Nothing
         End If
+        If Not spsTargetSite Is Nothing Then spsTargetSite.Dispose()
         Exit Sub
 ErrHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteSecurityInformation()", Err.Number & vbTab & Err.Description & vbTab & spwWeb.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteSecurityInformation()", Err.Number & vbTab & Err.Description & vbTab & If(spwWeb Is Nothing, _targetUrl, spwWeb.Url))
         Resume Next
     End Sub
 
@@ -428,8 +438,8 @@ ErrHandler:
                 drwResultRow("Allow Unsafe Updates") = spworkWeb.AllowUnsafeUpdates
                 drwResultRow("Authentication Mode") = spworkWeb.AuthenticationMode.ToString()
                 drwResultRow("Has External Security Provider") = spworkWeb.HasExternalSecurityProvider
-                drwResultRow("Inherits Role Assignments") = spworkWeb.HasUniqueRoleAssignments
-                drwResultRow("Inherits Role Definitions") = spworkWeb.HasUniqueRoleDefinitions
+                drwResultRow("Inherits Role Assignments") = Not spworkWeb.HasUniqueRoleAssignments
+                drwResultRow("Inherits Role Definitions") = Not spworkWeb.HasUniqueRoleDefinitions
                 drwResultRow("Request Access Enabled") = spworkWeb.RequestAccessEnabled
                 drwResultRow("Request Access E-Mail") = spworkWeb.RequestAccessEmail
                 ' This method does not clear the table; Update by default accepts the rows it
@@ -453,6 +463,7 @@ ErrHandler:
                         If IsCancelRequestReceived() Then Exit Sub
                         CheckSitePermissions(spwWeb)
                         WriteSiteSecurityRow(spwWeb)
+                        spwWeb.Dispose()
                     Next
                 End If
             End If
@@ -472,6 +483,7 @@ ErrHandler:
         On Error GoTo ErrHandler
         LogInformation("Retrieving details for '" & _targetUrl & "'", 0)
         Dim spwWeb As SPWeb = Nothing
+        Dim spsTargetSite As SPSite = Nothing
         ' Same scope rules as the other collectors; in scope 1 each web is disposed right
         ' after its rows are written.
         If _reportScope = 1 Then
@@ -484,7 +496,7 @@ ErrHandler:
                         If IsCancelRequestReceived() Then Exit Sub
                         CheckSitePermissions(spwWeb)
                         LogInformation("Retrieving " & _reportName & " information for '" & IIf(spwWeb.Title.ToString() <> "", spwWeb.Title, spwWeb.Url) & "'", 0)
-                        WriteContentTypeRows(spwWeb)
+                        If spwWeb.IsRootWeb Then WriteContentTypeRows(spwWeb)
                         spwWeb.Dispose()
                     Next
                     collWebsite = Nothing
@@ -494,7 +506,8 @@ ErrHandler:
                 spWebApp = Nothing
             End If
         Else
-            spwWeb = (New SPSite(_targetUrl)).OpenWeb()
+            spsTargetSite = New SPSite(_targetUrl)
+            spwWeb = spsTargetSite.OpenWeb()
             CheckSitePermissions(spwWeb)
             LogInformation("Retrieving " & _reportName & " information for '" & IIf(spwWeb.Title.ToString() <> "", spwWeb.Title, spwWeb.Url) & "'", 0)
             WriteContentTypeRows(spwWeb)
@@ -504,9 +517,10 @@ ErrHandler:
             spwWeb.Dispose()
             spwWeb = Nothing
         End If
+        If Not spsTargetSite Is Nothing Then spsTargetSite.Dispose()
         Exit Sub
 ErrHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteContentTypesInformation()", Err.Number & vbTab & Err.Description & vbTab & spwWeb.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteContentTypesInformation()", Err.Number & vbTab & Err.Description & vbTab & If(spwWeb Is Nothing, _targetUrl, spwWeb.Url))
         Resume Next
     End Sub
 
