@@ -29,6 +29,7 @@ Partial Public Class SiteReportGenerator
         Dim siteCollection As Microsoft.SharePoint.Administration.SPSiteCollection
         Dim site As System.Collections.IEnumerator
         Dim webSite As System.Collections.IEnumerator
+        Dim targetSite As Microsoft.SharePoint.SPSite = Nothing
         If _reportScope = 1 Then
 
             ' When no web application serves the URL, Lookup yields Nothing and scope 1 writes no
@@ -52,7 +53,7 @@ Partial Public Class SiteReportGenerator
                         End If
                         Me.CheckSitePermissions(currentWeb)
                         WriteToDetailsLogFile("Retrieving " & _reportName & " information for '" & IIf(currentWeb.Title.ToString() <> "", currentWeb.Title, currentWeb.Url) & "'", 0)
-                        WriteSitePermissionLevels(currentWeb)
+                        If currentWeb.IsRootWeb Then WriteSitePermissionLevels(currentWeb)
                         ' Each SPWeb from AllWebs and each SPSite from Sites is a separate object
                         ' holding unmanaged resources, so it is disposed as soon as its rows are
                         ' written.
@@ -73,7 +74,8 @@ Partial Public Class SiteReportGenerator
                 webApplication = Nothing
             End If
         Else
-            currentWeb = New Microsoft.SharePoint.SPSite(_targetUrl).OpenWeb()
+            targetSite = New Microsoft.SharePoint.SPSite(_targetUrl)
+            currentWeb = targetSite.OpenWeb()
             Me.CheckSitePermissions(currentWeb)
             WriteToDetailsLogFile("Retrieving " & _reportName & " information for '" & IIf(currentWeb.Title.ToString() <> "", currentWeb.Title, currentWeb.Url) & "'", 0)
             WriteSitePermissionLevels(currentWeb)
@@ -83,10 +85,11 @@ Partial Public Class SiteReportGenerator
             currentWeb.Dispose()
             currentWeb = Nothing
         End If
+        If Not targetSite Is Nothing Then targetSite.Dispose()
         Exit Sub
 L0:
         ' Log fields are tab separated: error number, description, web URL.
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSitePermissionLevelsInformation()", Err.Number & vbTab & Err.Description & vbTab & currentWeb.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSitePermissionLevelsInformation()", Err.Number & vbTab & Err.Description & vbTab & If(currentWeb Is Nothing, _targetUrl, currentWeb.Url))
         Resume Next
     End Sub
 
@@ -191,6 +194,7 @@ L0:
         Dim siteCollection As Microsoft.SharePoint.Administration.SPSiteCollection
         Dim site As System.Collections.IEnumerator
         Dim webSite As System.Collections.IEnumerator
+        Dim targetSite As Microsoft.SharePoint.SPSite = Nothing
         If _reportScope = 1 Then
 
             webApplication = SPWebApplication.Lookup(New Uri(_targetUrl))
@@ -210,7 +214,7 @@ L0:
                         End If
                         Me.CheckSitePermissions(currentWeb)
                         WriteToDetailsLogFile("Retrieving " & _reportName & " information for '" & IIf(currentWeb.Title.ToString() <> "", currentWeb.Title, currentWeb.Url) & "'", 0)
-                        WriteSiteColumnsInfo(currentWeb)
+                        If currentWeb.IsRootWeb Then WriteSiteColumnsInfo(currentWeb)
                         currentWeb.Dispose()
                     End While
                     If TypeOf webSite Is System.IDisposable Then
@@ -226,7 +230,8 @@ L0:
                 webApplication = Nothing
             End If
         Else
-            currentWeb = New Microsoft.SharePoint.SPSite(_targetUrl).OpenWeb()
+            targetSite = New Microsoft.SharePoint.SPSite(_targetUrl)
+            currentWeb = targetSite.OpenWeb()
             Me.CheckSitePermissions(currentWeb)
             If _reportScope <> 3 Then
                 WriteToDetailsLogFile("Retrieving " & _reportName & " information for '" & IIf(currentWeb.Title.ToString() <> "", currentWeb.Title, currentWeb.Url) & "'", 0)
@@ -238,9 +243,10 @@ L0:
             currentWeb.Dispose()
             currentWeb = Nothing
         End If
+        If Not targetSite Is Nothing Then targetSite.Dispose()
         Exit Sub
 L0:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteColumnsInformation()", Err.Number & vbTab & Err.Description & vbTab & currentWeb.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteColumnsInformation()", Err.Number & vbTab & Err.Description & vbTab & If(currentWeb Is Nothing, _targetUrl, currentWeb.Url))
         Resume Next
     End Sub
 
@@ -312,6 +318,7 @@ L0:
                             End If
                             Me.CheckSitePermissions(currWeb)
                             Me.WriteSiteColumnsInfo(currWeb)
+                            currWeb.Dispose()
                         Next
                         currWebs = Nothing
                     End If
@@ -341,6 +348,7 @@ L0:
         Dim siteCollection As Microsoft.SharePoint.Administration.SPSiteCollection
         Dim site As System.Collections.IEnumerator
         Dim webSite As System.Collections.IEnumerator
+        Dim targetSite As Microsoft.SharePoint.SPSite = Nothing
 
         If _reportScope = 1 Then
 
@@ -359,11 +367,13 @@ L0:
                         ' Here a stop leaves the whole export at once, whereas the other two
                         ' exports only leave the current site collection.
                         If IsJobStopped() Then
+                            currentWeb.Dispose()
+                            currentSite.Dispose()
                             Exit Sub
                         End If
                         Me.CheckSitePermissions(currentWeb)
                         WriteToDetailsLogFile("Retrieving " & _reportName & " information for '" & IIf(currentWeb.Title.ToString() <> "", currentWeb.Title, currentWeb.Url) & "'", 0)
-                        WriteSitePermissions(currentWeb)
+                        If currentWeb.IsRootWeb Then WriteSitePermissions(currentWeb)
                         currentWeb.Dispose()
                     End While
                     If TypeOf webSite Is System.IDisposable Then
@@ -379,7 +389,8 @@ L0:
                 webApplication = Nothing
             End If
         Else
-            currentWeb = New Microsoft.SharePoint.SPSite(_targetUrl).OpenWeb()
+            targetSite = New Microsoft.SharePoint.SPSite(_targetUrl)
+            currentWeb = targetSite.OpenWeb()
             Me.CheckSitePermissions(currentWeb)
 
             If _reportScope = 1 Then
@@ -413,9 +424,10 @@ L0:
             currentWeb.Dispose()
             currentWeb = Nothing
         End If
+        If Not targetSite Is Nothing Then targetSite.Dispose()
         Exit Sub
 L0:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSitePermissionsInformation()", Err.Number & vbTab & Err.Description & vbTab & currentWeb.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSitePermissionsInformation()", Err.Number & vbTab & Err.Description & vbTab & If(currentWeb Is Nothing, _targetUrl, currentWeb.Url))
         Resume Next
     End Sub
 
