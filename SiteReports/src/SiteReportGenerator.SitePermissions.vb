@@ -163,6 +163,14 @@ Err_Handler:
                             ' Cancellation is polled before each web, so an abort stops between
                             ' webs.
                             If CheckCancelStatus() Then
+                                SiteWeb.Dispose()
+                                If TypeOf SubwebEnum Is IDisposable Then
+                                    TryCast(SubwebEnum, IDisposable).Dispose()
+                                End If
+                                Site.Dispose()
+                                If TypeOf SiteEnum Is IDisposable Then
+                                    TryCast(SiteEnum, IDisposable).Dispose()
+                                End If
                                 Exit Sub
                             End If
 
@@ -191,7 +199,8 @@ Err_Handler:
             End If
         Else
             ' For scopes other than 1 the report starts at the web the URL points to.
-            SiteWeb = (New SPSite(_targetUrl)).OpenWeb()
+            Dim TargetSite As New SPSite(_targetUrl)
+            SiteWeb = TargetSite.OpenWeb()
 
             CheckSitePermissions(SiteWeb)
 
@@ -199,6 +208,7 @@ Err_Handler:
             ProcessWebPermissions(SiteWeb)
 
             SiteWeb.Dispose()
+            TargetSite.Dispose()
         End If
 
         If Not SiteWeb Is Nothing Then
@@ -209,7 +219,7 @@ Err_Handler:
         Exit Sub
 Err_Handler:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", _
-            "GetSitePermissionsInformation()", CStr(Err.Number) & vbTab & Err.Description & vbTab & SiteWeb.Url)
+            "GetSitePermissionsInformation()", CStr(Err.Number) & vbTab & Err.Description & vbTab & If(SiteWeb Is Nothing, _targetUrl, SiteWeb.Url))
         Resume Next
     End Sub
 #End Region
@@ -353,7 +363,7 @@ Err_Handler:
                                                 Dim roleDefinition1 As SPRoleDefinition = CType(enumr.Current, SPRoleDefinition)
                                                 perlev = ""
                                                 perlev = roleDefinition1.Name
-                                                AddInvitedUsersFeatureStatusRow(SiteWeb, SPUsr.Name, accounttype, perlev, Nothing, supername, True)
+                                                AddInvitedUsersFeatureStatusRow(SiteWeb, SPUsr.Name, accounttype, perlev, Nothing, grp.ToString(), True)
                                             End While
                                             If TypeOf enumr Is IDisposable Then
                                                 TryCast(enumr, IDisposable).Dispose()
@@ -454,7 +464,7 @@ Err_Handler:
         ' Site-collection features are only checked on the root web. Every subweb gets "No" in
         ' this column, whatever the site collection has activated.
         If (SiteWeb.IsRootWeb) Then
-            Using site As SPSite = SiteWeb.Site
+            Dim site As SPSite = SiteWeb.Site
                 ' With no features activated the answer is "No" without a lookup.
                 If (site.Features.Count > 0) Then
                     If (Not site.Features(enterpriseSiteCollSettings__) Is Nothing) Then
@@ -465,7 +475,6 @@ Err_Handler:
                 Else
                     consitrows("Enterprise Site Collection Features") = "No"
                 End If
-            End Using
         Else
             consitrows("Enterprise Site Collection Features") = "No"
         End If
@@ -553,7 +562,8 @@ Err_Handler:
                 WebApp = Nothing
             End If
         Else
-            SiteWeb = (New SPSite(_targetUrl)).OpenWeb()
+            Dim TargetSite As New SPSite(_targetUrl)
+            SiteWeb = TargetSite.OpenWeb()
             CheckSitePermissions(SiteWeb)
             ' Scope 3 logs nothing here. WriteSiteGroupsAndUsers logs per web instead.
             If _reportScope <> 3 Then
@@ -561,6 +571,7 @@ Err_Handler:
             End If
 
             WriteSiteGroupsAndUsers(SiteWeb)
+            TargetSite.Dispose()
         End If
 
 
