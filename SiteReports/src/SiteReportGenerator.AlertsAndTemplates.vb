@@ -21,6 +21,7 @@ Partial Public Class SiteReportGenerator
         On Error GoTo ErrorHandler
         Me.UpdateStatus("Retrieving details for '" & _targetUrl & "'", 0)
         Dim web As SPWeb = Nothing
+        Dim targetSite As SPSite = Nothing
 
         If _reportScope = 1 Then
             ' The URL is resolved to its web application, and every web of every site collection
@@ -37,10 +38,13 @@ Partial Public Class SiteReportGenerator
                         ' A True result ends the whole walk, not just this web, so every remaining
                         ' site collection and web is skipped.
                         If Me.CheckLoggedInUserhasPermissiononWeb() Then
+                            web.Dispose()
+                            site.Dispose()
                             Exit Sub
                         End If
                         CheckSitePermissions(web)
-                        Me.WriteSiteAlertsToDb(web)
+                        ' The root web's alerts walk the subwebs, so the other webs are not written here.
+                        If web.IsRootWeb Then Me.WriteSiteAlertsToDb(web)
                         Me.UpdateStatus("Retrieving " & _reportName & " information for '" & IIf(web.Title.ToString() <> "", web.Title, web.Url) & "'", 0)
                         ' Each web is disposed as soon as it has been written, so only one is open
                         ' at a time while enumerating large collections.
@@ -55,7 +59,8 @@ Partial Public Class SiteReportGenerator
             End If
         Else
             ' Scopes 2 and 3 open just the web the URL points to.
-            web = New SPSite(_targetUrl).OpenWeb()
+            targetSite = New SPSite(_targetUrl)
+            web = targetSite.OpenWeb()
             CheckSitePermissions(web)
             ' For scope 3 the per-site status line is left out, so only the opening "Retrieving
             ' details" message is shown.
@@ -69,9 +74,13 @@ Partial Public Class SiteReportGenerator
             web.Dispose()
             web = Nothing
         End If
+        If Not targetSite Is Nothing Then
+            targetSite.Dispose()
+            targetSite = Nothing
+        End If
         Exit Sub
 ErrorHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteAlertsInformation()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteAlertsInformation()", Err.Number & vbTab & Err.Description & vbTab & If(web Is Nothing, _targetUrl, web.Url))
         Resume Next
     End Sub
 
@@ -114,16 +123,17 @@ ErrorHandler:
                         strItemName = alert.Item.Name
                         dr("Item Name") = strItemName
                     Else
+                        strItemName = ""
                         dr("Item Name") = strItemName
                     End If
                     dr("List URL") = alert.List.RootFolder.ServerRelativeUrl
                     strListName = alert.List.Title
                     dr("List Name") = strListName
                     Dim alertProperties As SPPropertyBag = alert.Properties
-                    Dim intScope As Integer = 0
+                    Dim intScope As Integer = -1
                     ' Maps the alert's filter index to its text. Values outside 0 to 3 leave the
                     ' filter column empty, and a non-numeric value fails into the handler with the
-                    ' same result.
+                    ' same result. A missing filterindex converts to 0, "Anything changes".
                     intScope = CInt(alertProperties("filterindex"))
                     If intScope = 0 Then
                         dr("Alert Filter") = "Anything changes"
@@ -195,6 +205,8 @@ ErrorHandler:
                 ' Each web is disposed right after its templates are written.
                 For Each web In allWebs
                     If Me.CheckLoggedInUserhasPermissiononWeb() Then
+                        web.Dispose()
+                        site.Dispose()
                         Exit Sub
                     End If
                     CheckSitePermissions(web)
@@ -210,7 +222,7 @@ ErrorHandler:
         End If
         Exit Sub
 ErrorHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetListTemplatesInformation()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetListTemplatesInformation()", Err.Number & vbTab & Err.Description & vbTab & If(web Is Nothing, _targetUrl, web.Url))
         Resume Next
     End Sub
 
@@ -304,6 +316,7 @@ ErrorHandler:
         Me.UpdateStatus("Retrieving details for '" & _targetUrl & "'", 0)
         Dim web As SPWeb = Nothing
         Dim Webapp As SPWebApplication
+        Dim targetSite As SPSite = Nothing
         If _reportScope = 1 Then
             Webapp = SPWebApplication.Lookup(New Uri(_targetUrl))
             If Not Webapp Is Nothing Then
@@ -328,7 +341,8 @@ ErrorHandler:
         Else
             ' Opens the web for scopes 2 and 3. Scope 1 instead walks every web of the web
             ' application below.
-            web = New SPSite(_targetUrl).OpenWeb()
+            targetSite = New SPSite(_targetUrl)
+            web = targetSite.OpenWeb()
             CheckSitePermissions(web)
             If _reportScope <> 3 Then
                 Me.UpdateStatus("Retrieving " & _reportName & " information for '" & IIf(web.Title.ToString() <> "", web.Title, web.Url) & "'", 0)
@@ -340,9 +354,13 @@ ErrorHandler:
             web.Dispose()
             web = Nothing
         End If
+        If Not targetSite Is Nothing Then
+            targetSite.Dispose()
+            targetSite = Nothing
+        End If
         Exit Sub
 ErrorHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetPageHitsInformation()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetPageHitsInformation()", Err.Number & vbTab & Err.Description & vbTab & If(web Is Nothing, _targetUrl, web.Url))
         Resume Next
     End Sub
     'Collect The Url For Page Hits Report Based on Chosen Scope and Subwebs If Scope = 2
