@@ -184,7 +184,7 @@ Partial Public Class SiteReportGenerator
 
                                             ' Each listed URL opens its own web, which is
                                             ' disposed once its hits are saved.
-                                            Using web As SPWeb = (New SPSite(update)).OpenWeb()
+                                            Using siteCollection As New SPSite(update), web As SPWeb = siteCollection.OpenWeb()
 
                                                 SavePageHitsFromIisLog(web)
                                             End Using
@@ -216,7 +216,7 @@ Partial Public Class SiteReportGenerator
                         For Each lineCount As String In Common.ListOfUrlToCalculateData
                             If Terminated() Then Exit For
                             Try
-                                Using Web As SPWeb = New SPSite(lineCount).OpenWeb()
+                                Using siteCollection As New SPSite(lineCount), Web As SPWeb = siteCollection.OpenWeb()
 
 
                                     SavePageHitsFromIisLog(Web)
@@ -274,7 +274,7 @@ Partial Public Class SiteReportGenerator
                                             If Terminated() Then Exit While
                                             update = rdr.GetString(2)
 
-                                            Using web As SPWeb = (New SPSite(update)).OpenWeb()
+                                            Using siteCollection As New SPSite(update), web As SPWeb = siteCollection.OpenWeb()
                                                 WriteMonthlyPageHits(web)
                                             End Using
                                         Catch ex As Exception
@@ -297,7 +297,7 @@ Partial Public Class SiteReportGenerator
                     For Each lineCount As String In Common.ListOfUrlToCalculateData
                         Try
                             If Terminated() Then Exit For
-                            Using Web As SPWeb = New SPSite(lineCount).OpenWeb()
+                            Using siteCollection As New SPSite(lineCount), Web As SPWeb = siteCollection.OpenWeb()
 
                                 WriteMonthlyPageHits(Web)
 
@@ -354,9 +354,10 @@ Partial Public Class SiteReportGenerator
                         sSql1 = "Select df.name 'Constraint Name' ,t.name 'Table Name',c.NAME 'Column Name'"
                         sSql1 = sSql1 + " FROM sys.default_constraints df INNER JOIN sys.tables t ON df.parent_object_id = t.object_id"
                         sSql1 = sSql1 + " INNER JOIN sys.columns c ON df.parent_object_id = c.object_id AND df.parent_column_id = c.column_id"
-                        sSql1 = sSql1 + " where c.Name = @columnName"
+                        sSql1 = sSql1 + " where c.Name = @columnName and df.parent_object_id = OBJECT_ID(@tableName)"
                         Using cmd1 As New SqlCommand(sSql1, _connection)
                             cmd1.Parameters.AddWithValue("@columnName", column)
+                            cmd1.Parameters.AddWithValue("@tableName", "PageHitsMonthlyUsage" + Common.TaskTableName)
                             Using dr1 As SqlDataReader = cmd1.ExecuteReader
                                 If dr1.HasRows = True Then
                                     While dr1.Read
