@@ -29,10 +29,10 @@ Partial Public Class SiteReportGenerator
                     End If
                 End While
             End Using
-            ' Adds any source column the destination lacks before the copy. With no
-            ' ColumnMappings, SqlBulkCopy maps columns by position, so the source column order
-            ' must also match the destination order.
+            ' Adds any source column the destination lacks before the copy. Each source column
+            ' is mapped by name, so the source column order need not match the destination.
             For Each column As DataColumn In sourceTable.Columns
+                bulkCopy.ColumnMappings.Add(column.ColumnName, column.ColumnName)
                 If Not existingColumns.ContainsKey(column.ColumnName) Then
                     ' Int32 maps to Int and DateTime to datetime. Every other type becomes
                     ' nvarchar(MAX); a Long column, for example, is stored as text.
@@ -153,14 +153,17 @@ Partial Public Class SiteReportGenerator
                         End If
                     End Try
                     Dim summaryTable As DataTable
+                    Dim summaryRead As Boolean = False
                     summaryTable = Nothing
                     ' The select list follows the table's own column order. The positional
                     ' mapping of the bulk copy below depends on that order.
                     selectQuery = " SELECT " & selectColumns & " FROM SiteMonthlyHitsTable" & groupByColumns
-                    summaryTable = Pelvera.PELMEDOR.Data.OpenQuery(selectQuery, DbConnection, "CalculateHitsSummary()", False)
+                    summaryTable = Pelvera.PELMEDOR.Data.OpenQuery(selectQuery, DbConnection, "CalculateHitsSummary()", summaryRead)
                     ' The summary is read into memory before the delete. From here until
                     ' WriteToServer completes, the summed rows exist only in summaryTable.
-                    Pelvera.PELMEDOR.Data.ExecuteQuery("Delete from SiteMonthlyHitsTable", DbConnection, "")
+                    If summaryRead Then
+                        Pelvera.PELMEDOR.Data.ExecuteQuery("Delete from SiteMonthlyHitsTable", DbConnection, "")
+                    End If
                     If summaryTable IsNot Nothing Then
                         If summaryTable.Rows.Count > 0 Then
                             Dim bulkCopy As New SqlBulkCopy(DbConnection)
@@ -270,6 +273,7 @@ Partial Public Class SiteReportGenerator
                         ' The cancellation check returns from this level only. Every enclosing
                         ' level checks again on its next sub web.
                         If IsTaskCancelled() Then
+                            subWeb.Dispose()
                             Return
                         End If
                         CheckSitePermissions(subWeb)
@@ -277,6 +281,7 @@ Partial Public Class SiteReportGenerator
                         If Not (web.Url.EndsWith("/Sites") Or web.Url.EndsWith("/sites")) Then
                             ProcessMonthlyPageHitsInfo2(subWeb, False)
                         End If
+                        subWeb.Dispose()
                     Next
                     subWebs = Nothing
                 End If
@@ -313,6 +318,8 @@ L0:
                     allWebs = site.AllWebs
                     For Each web In allWebs
                         If IsTaskCancelled() Then
+                            web.Dispose()
+                            site.Dispose()
                             Return
                         End If
                         CheckSitePermissions(web)
@@ -328,7 +335,8 @@ L0:
             End If
         Else
             ' Every other scope starts from the single web at _targetUrl.
-            web = New SPSite(_targetUrl).OpenWeb()
+            site = New SPSite(_targetUrl)
+            web = site.OpenWeb()
             CheckSitePermissions(web)
             ' Scope 3 reports 0 percent. Otherwise the first call on a site collection of 40
             ' webs gives 1 / 40 * 100 = 2.5. CInt rounds half to even, so that becomes 2.
@@ -356,9 +364,13 @@ L0:
             web.Dispose()
             web = Nothing
         End If
+        If _reportScope <> 1 AndAlso site IsNot Nothing Then
+            site.Dispose()
+            site = Nothing
+        End If
         Exit Sub
 L0:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteVisitorsInformation()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteVisitorsInformation()", Err.Number & vbTab & Err.Description & vbTab & If(web Is Nothing, _targetUrl, web.Url))
         Resume Next
     End Sub
 
@@ -399,7 +411,7 @@ L0:
                                                     Exit While
                                                 End If
                                                 absoluteUrl = reader.GetString(2)
-                                                Using siteWeb As SPWeb = New SPSite(absoluteUrl).OpenWeb()
+                                                Using siteCollection As New SPSite(absoluteUrl), siteWeb As SPWeb = siteCollection.OpenWeb()
                                                     SaveSiteVisitors(siteWeb)
                                                 End Using
                                             Catch ex As Exception
@@ -423,7 +435,7 @@ L0:
                                 If IsTaskCancelled() Then
                                     Exit For
                                 End If
-                                Using siteWeb As SPWeb = New SPSite(webUrl).OpenWeb()
+                                Using siteCollection As New SPSite(webUrl), siteWeb As SPWeb = siteCollection.OpenWeb()
                                     SaveSiteVisitors(siteWeb)
                                 End Using
                             Catch ex As Exception
@@ -480,7 +492,8 @@ L0:
                 webApplication = Nothing
             End If
         Else
-            web = New SPSite(_targetUrl).OpenWeb()
+            site = New SPSite(_targetUrl)
+            web = site.OpenWeb()
             CheckSitePermissions(web)
             ' Scope 3 reports 0 percent. Other scopes report _processedCount divided by the
             ' site collection's web count, rounded half to even by CInt.
@@ -507,9 +520,13 @@ L0:
             web.Dispose()
             web = Nothing
         End If
+        If _reportScope <> 1 AndAlso site IsNot Nothing Then
+            site.Dispose()
+            site = Nothing
+        End If
         Exit Sub
 L0:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteHitsSummaryInformation()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteHitsSummaryInformation()", Err.Number & vbTab & Err.Description & vbTab & If(web Is Nothing, _targetUrl, web.Url))
         Resume Next
     End Sub
 
