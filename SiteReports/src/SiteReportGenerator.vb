@@ -126,11 +126,13 @@ Partial Public Class SiteReportGenerator
                         For Each site As SPSite In CType(siteColls, IEnumerable(Of SPSite)).Reverse
 
                             Using web As SPWeb = site.RootWeb
-                                ' Exit For on cancel still reaches the list clear and the
-                                ' table drop below.
-                                If PerformCancel() Then Exit For
-                                Me.CheckSitePermissions(web)
-                                Me.ProcessWebReport(web)
+                                ' On cancel the remaining site collections are skipped but
+                                ' still disposed, and the list clear and the table drop below
+                                ' still run.
+                                If Not PerformCancel() Then
+                                    Me.CheckSitePermissions(web)
+                                    Me.ProcessWebReport(web)
+                                End If
                             End Using
                             ' Each site collection is disposed as soon as its root web is
                             ' done, so only one is held open at a time.
@@ -180,10 +182,10 @@ Partial Public Class SiteReportGenerator
         Else
             ' Single-site scope: only the web at _targetUrl is reported, and it is disposed
             ' when the Using block ends.
-            Using rootWeb As SPWeb = (New SPSite(_targetUrl)).OpenWeb()
+            Using rootSite As New SPSite(_targetUrl), rootWeb As SPWeb = rootSite.OpenWeb()
                 If PerformCancel() Then Return
                 Me.CheckSitePermissions(rootWeb)
-                If (Common.GReportName = "Page Hits" Or Common.GReportName = "Page Hits - Monthly Usage" Or Common.GReportName = "Site Hits Summary - Monthly Usage" Or Common.GReportName = "Site Visitors - Monthly Usage") Then
+                If Not WorkerResult Is Nothing And (_reportName = "Page Hits" Or _reportName = "Page Hits - Monthly Usage" Or _reportName = "Site Hits Summary - Monthly Usage" Or _reportName = "Site Visitors - Monthly Usage") Then
                     Me.ReportWorker.EndInvoke(WorkerResult)
                     Common.populateWebUrlsInvoker.EndInvoke(Common.populateWebUrlsResult)
                     WritePageHitsInitial(rootWeb, Common.ListOfUrlToCalculateData)
@@ -235,6 +237,11 @@ Partial Public Class SiteReportGenerator
         'logic for Adding site usage summary data after calculating 
         If (_reportName = "Site Usage Summary") And Common.CheckIISLogUsageSettings() = True Then
             SaveSiteSummary()
+        End If
+        If webS IsNot Nothing Then
+            Dim ownerSite As SPSite = webS.Site
+            webS.Dispose()
+            ownerSite.Dispose()
         End If
         Return
 ExceptionErrorHandler:
