@@ -25,9 +25,9 @@ Partial Public Class WebApplicationReport : Implements IPermissionReporter
         Try
             Dim timeZoneNodes As XmlNodeList
 
-            ' The file path is the drive from GetSharePointInstallPath2 plus a fixed folder. An
-            ' empty farmPath makes the path relative.
-            xmldoc.Load(farmPath & "\Program Files\Common Files\Microsoft Shared\web server extensions\12\CONFIG\timezone.xml")
+            ' The file path is the drive from GetSharePointInstallPath2 plus the folder for the
+            ' farm's major version. An empty farmPath makes the path relative.
+            xmldoc.Load(farmPath & "\Program Files\Common Files\Microsoft Shared\web server extensions\" & SPFarm.Local.BuildVersion.Major.ToString & "\CONFIG\timezone.xml")
             timeZoneNodes = xmldoc.DocumentElement.GetElementsByTagName("TimeZones")
 
             Dim xmlp As XmlNode
