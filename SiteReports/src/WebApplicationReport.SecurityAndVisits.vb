@@ -363,7 +363,7 @@ ErrHndl:
         Exit Sub
 
 ErrHndl:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageVisitsInformation()", Err.Number & vbTab & Err.Description & vbTab & webapp.GetResponseUri(urlZone).ToString())
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageVisitsInformation()", Err.Number & vbTab & Err.Description & vbTab & If(webapp Is Nothing, _siteUrl, webapp.GetResponseUri(urlZone).ToString()))
         Resume Next
     End Sub
 
@@ -480,6 +480,7 @@ err_GetLogFiles:
             Do While Not _iisLogReader.AtEndOfLog And _continueReading
 
                 If CheckTaskStatus() Then
+                    _iisLogReader.CloseLogFiles(IISLog.IOMode.ForReading)
                     Exit Sub
                 End If
 
