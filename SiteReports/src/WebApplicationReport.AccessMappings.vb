@@ -135,8 +135,8 @@ Err_level:
                                Try
                                    ' Each row is added, sent by Update, then cleared, so the
                                    ' table holds at most one row and each Update inserts just
-                                   ' that row. If Update throws, Clear is skipped and the row
-                                   ' stays pending, so the next Update sends it again.
+                                   ' that row. If Update throws, the row is logged and cleared
+                                   ' in the handler, so the next Update does not send it again.
                                    _reportTable.Rows.Add(Row)
                                    If Not Row Is Nothing Then
                                        Row = Nothing
@@ -152,6 +152,7 @@ Err_level:
                                    End If
                                Catch ex As Exception
                                    Call ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteAlternateAccessMappingsIntoDB", "Table Updation", ex.Message)
+                                   _reportTable.Rows.Clear()
                                End Try
 
                            End If
