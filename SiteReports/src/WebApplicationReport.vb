@@ -165,6 +165,7 @@ Partial Public Class WebApplicationReport
                 ' Exit While is used here instead of Exit Sub, so the enumerator disposal
                 ' after the loop still runs when the report is cancelled.
                 If CheckReportCancel() Then
+                    siteCollection.Dispose()
                     Exit While
                 End If
 
@@ -192,7 +193,7 @@ ErrHandler:
 
         ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionQuotasAndLocksInformation()",
                                                  CInt(Err.Number) & vbTab & Err.Description & vbTab & _
-                                                 spWebApplication.GetResponseUri(currentZone).ToString())
+                                                 If(spWebApplication Is Nothing, _siteUrl, spWebApplication.GetResponseUri(currentZone).ToString()))
 
         ' After logging, execution continues with the statement after the one that failed, so
         ' one bad site does not end the export.
@@ -362,6 +363,7 @@ ErrHandler:
                             CheckWebPermissions(spWebForCentralAdmin, spWebApplication, True)
                             If Not siteCollection Is Nothing Then
                                 SaveWorkflowTemplates(spWebApplication, siteCollection)
+                                siteCollection.Dispose()
                             End If
 
                         End While
@@ -473,8 +475,10 @@ ErrHandler:
 
             Dim spWorkflowTemplates As SPWorkflowTemplateCollection
             Dim dataRow As DataRow
+            Dim spTemplateWeb As SPWeb
 
-            spWorkflowTemplates = spSite.OpenWeb.WorkflowTemplates
+            spTemplateWeb = spSite.OpenWeb
+            spWorkflowTemplates = spTemplateWeb.WorkflowTemplates
             Dim isConnectingMsgDisplayed As Boolean
             isConnectingMsgDisplayed = False
             Dim currentZone As SPUrlZone
@@ -513,7 +517,7 @@ ErrHandler:
                 ' Shown on the first template only, so a site that has no templates shows no
                 ' message.
                 If Not isConnectingMsgDisplayed Then
-                    UpdateTaskExplorer("Retrieving " & _reportName & " information for '" & spSite.OpenWeb.Title & "' in ' " & spWebApp.Name & "'", 0)
+                    UpdateTaskExplorer("Retrieving " & _reportName & " information for '" & spTemplateWeb.Title & "' in ' " & spWebApp.Name & "'", 0)
                     isConnectingMsgDisplayed = True
                 End If
             End While
@@ -521,6 +525,9 @@ ErrHandler:
                 TryCast(wfTemplateEnum, IDisposable).Dispose()
             End If
             spWorkflowTemplates = Nothing
+            If Not spTemplateWeb Is Nothing Then
+                spTemplateWeb.Dispose()
+            End If
 
         End If
 
@@ -855,7 +862,7 @@ ErrHandler:
             dataRow("Security Validation Expires") = spWebApp.FormDigestSettings.Expires
             ' Filled only when the security validation digest expires.
             If spWebApp.FormDigestSettings.Expires Then
-                dataRow("Security Validation Timeout (in mins)") = spWebApp.FormDigestSettings.Timeout.Minutes
+                dataRow("Security Validation Timeout (in mins)") = CInt(spWebApp.FormDigestSettings.Timeout.TotalMinutes)
             End If
 
             ' To get Send Login Credentials By E-mail information
