@@ -118,6 +118,7 @@ Partial Public Class WebApplicationReport
             Do While (Not _iisLogReader.AtEndOfLog) And _continueReading
 
                 If IsCancelled() Then
+                    _iisLogReader.CloseLogFiles(IISLog.IOMode.ForReading)
                     Exit Sub
                 End If
                 lineCount += 1
@@ -390,7 +391,7 @@ ErrorHandler:
                                                 processedDirectories.Add(LCase(directoryPath))
                                                 logFiles = Directory.GetFiles(directoryPath)
 
-                                                If Not logFiles Is Nothing Then
+                                                If logFiles.Length > 0 Then
 
                                                     ' The progress total and count start again for each
                                                     ' folder.
