@@ -181,8 +181,10 @@ Partial Public Class WebApplicationReport
         ' module IDs read above.
         varWebAppLogID = sp_WebApp.LogPluginClsid
 
-        'Find the appropriate Log id match.
-        If varWebAppLogID = varXXXX_Common_Log_ID Then
+        'Find the appropriate Log id match. An id that could not be read matches none.
+        If IsNothing(varWebAppLogID) Then
+            sLogFormat = ""
+        ElseIf varWebAppLogID = varXXXX_Common_Log_ID Then
             sLogFormat = sNCSA_Common_Log
         ElseIf varWebAppLogID = varMicrosoft_IIS_Log_ID Then
             sLogFormat = sMicrosoft_IIS_Log
@@ -234,6 +236,12 @@ ErrHandler:
                     Next
                 Catch ex As Exception
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationFeaturesInformation()- Collect details for each web application", ex.Message & vbTab & objSPWebApplication.GetResponseUri(objSPUrlZone).ToString)
+                End Try
+                Try
+                    objSPWebApplication = SPAdministrationWebApplication.Local
+                    CollectWebApplicationFeatures(objSPWebApplication)
+                Catch ex As Exception
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationFeaturesInformation()- central admin", ex.Message)
                 End Try
                 objSPWebApplicationCollection = Nothing
             Else
@@ -337,6 +345,10 @@ ErrHandler:
                                         ' web application only; the outer loop moves on to the
                                         ' next web application.
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionFeaturesInformation()-get site in site collection", ex.Message & vbTab & objSPSite.Url)
+                                        If Not objSPSite Is Nothing Then
+                                            objSPSite.Dispose()
+                                            objSPSite = Nothing
+                                        End If
                                     End Try
                                     objSPSiteCollection = Nothing
                                 End If
@@ -405,7 +417,7 @@ ErrHandler:
                         ' In this branch, the permission check for the current site has
                         ' already run before the cancel request is seen.
                         If Me.Cancel Then
-                            Exit Sub
+                            Exit For
                         End If
                         'get the site feature
                         CollectSiteFeatures(objSPWebApplication, objSPSite)
@@ -415,7 +427,7 @@ ErrHandler:
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionFeaturesInformation()- for connected webapplication, get site in site collection", ex.Message & vbTab & objSPSite.Url)
                 End Try
             Catch ex As Exception
-                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionFeaturesInformation()- for connected webapplication", ex.Message & vbTab & objSPWebApplication.GetResponseUri(objSPUrlZone).ToString)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionFeaturesInformation()- for connected webapplication", ex.Message & vbTab & _siteUrl)
             End Try
             objSPWebApplication = Nothing
             objSPSiteCollection = Nothing
