@@ -232,6 +232,7 @@ Partial Public Class AuditReportGenerator
                 Else
                     FillAuditReport(_currentWeb, _currentList, spAuditEventType, "Audit Created Items")
                 End If
+                Err.Clear()
                 spAuditEventType1 = CommonFunctions2.GetAuditEventType("Audit Updated Items")
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", MethodBase.GetCurrentMethod.Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
@@ -239,6 +240,7 @@ Partial Public Class AuditReportGenerator
                     FillAuditReport(_currentWeb, _currentList, spAuditEventType1, "Audit Updated Items")
                 End If
 
+                Err.Clear()
                 spAuditEventType1 = CommonFunctions2.GetAuditEventType("Audit Deleted Items")
                 If Err.Number <> 0 Then
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", MethodBase.GetCurrentMethod.Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
