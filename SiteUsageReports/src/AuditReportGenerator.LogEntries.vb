@@ -307,13 +307,18 @@ ErrorHandler:
                     Else
                         Dim ViewIDString As String = ""
 
-                        If sListItemURL.Contains("&") Then
-                            ' The view id is the first parameter: text up to the first "&",
+                        Dim sViewQuery As String = sListItemURL
+                        If Not sListItemURL.StartsWith("View=") AndAlso sListItemURL.Contains("&View=") Then
+                            sViewQuery = sListItemURL.Substring(sListItemURL.IndexOf("&View=") + 1)
+                        End If
+
+                        If sViewQuery.Contains("&") Then
+                            ' The view id is the View parameter: text up to the next "&",
                             ' minus the five characters of "View=", with encoded braces
                             ' removed and "%2d" turned into "-".
-                            ViewIDString = sListItemURL.Substring(0, sListItemURL.IndexOf("&"))
+                            ViewIDString = sViewQuery.Substring(0, sViewQuery.IndexOf("&"))
                         Else
-                            ViewIDString = sListItemURL
+                            ViewIDString = sViewQuery
                         End If
 
                         ViewIDString = ViewIDString.Substring(5)
@@ -682,6 +687,9 @@ ErrorHandler:
 
         Dim oLfStream As New FileStream(sLogFilePath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
         Dim oLfReader As New StreamReader(oLfStream)
+        If oLfReader Is Nothing Then
+            Exit Sub
+        End If
         Dim iIndex As Integer
 
         iIndex = 1
