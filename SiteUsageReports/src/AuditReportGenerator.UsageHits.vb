@@ -27,6 +27,7 @@ Partial Public Class AuditReportGenerator
         ' below does nothing.
         Dim iisLogFiles(-1) As String
         Dim iisLogContents() As String
+        Dim hadError As Boolean = False
         ' Any failing statement is logged by ErrorHandler and execution carries on with the
         ' statement after it, so one bad line or file does not stop the remaining files.
         On Error GoTo ErrorHandler
@@ -81,6 +82,7 @@ Partial Public Class AuditReportGenerator
             ' 1 of 3 gives 33. The loop never runs when iterationcount is 0.
             progressvalue = CInt((filecount * 100) / iterationcount)
 
+            hadError = False
             iisLogContents = IO.File.ReadAllLines(iisLogFile)
 
             'Get index of the fields header line
@@ -140,10 +142,12 @@ Partial Public Class AuditReportGenerator
                 End If
             Next
 
+            Dim headerFailed As Boolean = hadError
             For logLineIndex As Integer = 1 To iisLogContents.Length - 1
-                If Not String.IsNullOrEmpty(Trim(iisLogContents(logLineIndex))) Then
+                If Not headerFailed AndAlso Not String.IsNullOrEmpty(Trim(iisLogContents(logLineIndex))) Then
 
                     If Not iisLogContents(logLineIndex).StartsWith("#") Then
+                        hadError = False
                         finalQueryString = ""
                         listUri = ""
                         finalQueryUser = ""
@@ -166,7 +170,7 @@ Partial Public Class AuditReportGenerator
 
                         ' Only these two exact labels write anything. Any other label reads the
                         ' files and records nothing.
-                        If _reportLabel = "List Visits" Then
+                        If Not hadError AndAlso _reportLabel = "List Visits" Then
                             If Not String.IsNullOrEmpty(finalQueryUser) Then
                                 ' The W3C log format writes "-" for an empty field, so a request
                                 ' with no user name is not counted as a visit.
@@ -176,7 +180,7 @@ Partial Public Class AuditReportGenerator
 
                                 End If
                             End If
-                        ElseIf _reportLabel = "Last Deleted Items (Library only)" Then
+                        ElseIf Not hadError AndAlso _reportLabel = "Last Deleted Items (Library only)" Then
                             ' Deleted items are recorded for every data line, whatever the user
                             ' field holds.
                             WriteDeletedItemsToDb(objWebapp, finalQueryUser, startDate, finalQueryString, startTime)
@@ -212,6 +216,7 @@ ErrorHandler:
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "CreateSQLTemporaryTablesAndLoadIISLogData()", Err.Description, "IIS log File: " & detailFilePath, _
                                                         "Total files: " & iterationcount & " , Current file count: " & filecount)
         End If
+        hadError = True
         Resume Next
     End Sub
 
@@ -335,6 +340,7 @@ ErrorHandler:
 
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListHitsInfoIntoDBBasedOnIISLog()", ex.Message & vbTab & detailForWeb.Url)
+            detailForWeb.Dispose()
         End Try
 
     End Sub
@@ -517,6 +523,7 @@ ErrorHandler:
 
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListHitsInfoIntoDBBasedOnUsageData()", ex.Message & vbTab & detailForWeb.Url)
+            detailForWeb.Dispose()
         End Try
     End Sub
 
