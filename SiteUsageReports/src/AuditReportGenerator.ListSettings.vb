@@ -587,6 +587,7 @@ ErrLine:
         If _reportScope = 2 Or _reportScope = 1 Then
             colSW = objWeb.GetSubwebsForCurrentUser
             For Each objUW In colSW
+                objUW.Dispose()
                 If ShouldCancelCollection() Then Return
             Next
         End If
