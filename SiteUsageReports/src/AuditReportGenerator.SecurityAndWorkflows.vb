@@ -128,9 +128,9 @@ errHandling:
             webApplicationURL = ""
             listItemURL = ""
             If oWeb.IsRootWeb Then
-                webApplicationURL = oWeb.Url
+                webApplicationURL = New Uri(oWeb.Url).GetLeftPart(UriPartial.Authority)
             Else
-                webApplicationURL = oWeb.Site.RootWeb.Url
+                webApplicationURL = New Uri(oWeb.Site.RootWeb.Url).GetLeftPart(UriPartial.Authority)
             End If
             flagHeader = False
             ' One row is written per role assignment. An item with no assignments writes no rows
@@ -143,7 +143,7 @@ errHandling:
                 DSRow("Base Template") = oList.BaseTemplate.ToString()
                 DSRow("List Name") = oList.Title
                 If IsLibrary2(oList) = True Then
-                    ' The server-relative path is prefixed with the root web URL worked out above.
+                    ' The server-relative path is prefixed with the scheme and host worked out above.
                     listItemURL = webApplicationURL & oItem.File.ServerRelativeUrl
                     DSRow("Item URL") = listItemURL
                     DSRow("Item Name") = oItem.Name
