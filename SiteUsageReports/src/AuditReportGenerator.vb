@@ -278,7 +278,7 @@ ErrorHandler:
         ' display in ReportProgress.
         ReportProgress("Preparing to collect information. Please wait.", Nothing)
 
-        If _connection IsNot Nothing And _connection.State = ConnectionState.Open Then
+        If _connection IsNot Nothing AndAlso _connection.State = ConnectionState.Open Then
 
             ' Report names must match these strings exactly. An unmatched name opens the table but
             ' collects nothing.
