@@ -159,11 +159,11 @@ ErrHandler:
     ''' <returns>Web Template Name</returns>
     Private Function GetWebTemplateName(ByVal oSPWeb As SPWeb) As String
         ' Templates are read for LCID 1033. An empty string is returned when no template name
-        ' equals the web's WebTemplate value.
+        ' equals the web's WebTemplate and Configuration value ("NAME#config").
         Dim oSiteWebTemplates As SPWebTemplateCollection = oSPWeb.Site.GetWebTemplates(1033)
         Dim ssiteTemplateName As String = ""
         For Each oSPWebTemp As SPWebTemplate In oSiteWebTemplates
-            If oSPWeb.WebTemplate.ToString = oSPWebTemp.Name Then
+            If oSPWeb.WebTemplate.ToString & "#" & oSPWeb.Configuration.ToString = oSPWebTemp.Name Then
                 ssiteTemplateName = oSPWebTemp.Name
             End If
         Next
