@@ -475,7 +475,7 @@ Partial Public Class SiteUsageReporter
                 If timeInMins = 0 Then
                     timeInHrs = "12 AM"
                     workAt = timeInHrs
-                ElseIf timeInMins = 720 Then
+                ElseIf timeInMins \ 60 = 12 Then
                     timeInHrs = "12 PM"
                     workAt = timeInHrs
                 ElseIf timeInMins > 720 Then
