@@ -43,8 +43,10 @@ Partial Public Class SiteUsageReporter
 
                                                     ' Column 2 is AbsoluteUrl in the select above.
                                                     StrWebName = rdrListOfUrls.GetString(2)
-                                                    Using o1 As SPWeb = (New SPSite(StrWebName)).OpenWeb
-                                                        WritePageHitsForWeb(o1)
+                                                    Using s1 As New SPSite(StrWebName)
+                                                        Using o1 As SPWeb = s1.OpenWeb
+                                                            WritePageHitsForWeb(o1)
+                                                        End Using
                                                     End Using
                                                 Catch ex As Exception
                                                     ' A failure on one web is logged, and the loop goes
@@ -73,8 +75,10 @@ Partial Public Class SiteUsageReporter
                                         'exit if user clicked on cancel in the progress bar
                                         Exit For
                                     End If
-                                    Using o1 As SPWeb = (New SPSite(WebAppUrl)).OpenWeb
-                                        WritePageHitsForWeb(o1)
+                                    Using s1 As New SPSite(WebAppUrl)
+                                        Using o1 As SPWeb = s1.OpenWeb
+                                            WritePageHitsForWeb(o1)
+                                        End Using
                                     End Using
                                 Catch ex As Exception
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteMonthlySiteVisitorsInfoIntoDB", "Scope 2 loop", ex.Message)
