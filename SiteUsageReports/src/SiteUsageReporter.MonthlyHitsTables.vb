@@ -100,8 +100,9 @@ Partial Public Class SiteUsageReporter
                                     ColumnsNameList.Add(monthName + year)
                                 End If
 
-                                pageHitsTable.Rows.Add(WebURL, WebTitle, pageURL, _
-                                userName, accessDateTime.ToShortDateString, datareader.GetInt32(3), 1)
+                                Dim newPageRow As DataRow = pageHitsTable.Rows.Add(WebURL, WebTitle, pageURL, _
+                                userName, accessDateTime.ToShortDateString, datareader.GetInt32(3))
+                                newPageRow(monthName + year) = 1
                             Else
                                 pageURL = datareader.GetString(0)
                                 userName = datareader.GetString(1)
@@ -284,7 +285,9 @@ Partial Public Class SiteUsageReporter
                         End If
                     End If
 
-                    tempCount = 1
+                    If Pelvera.PELMEDOR.Data.DoesTableExistsInDatabase(_dbConnection, "SiteMonthlyHitsTable", "PopulateAllMonthlyHitsTableEntries()") Then
+                        tempCount = 1
+                    End If
                 Next
                 For Each WebId As String In _resultsByUrl.Keys
                     ' Source tables are dropped once merged. From here on, SiteMonthlyHitsTable
@@ -302,7 +305,8 @@ Partial Public Class SiteUsageReporter
                             ' A web that cannot be opened is skipped so that the other titles are
                             ' still filled in.
                             Try
-                                Dim spContentWeb As SPWeb = New SPSite(WebUrl).OpenWeb()
+                                Using spContentSite As New SPSite(WebUrl)
+                                Dim spContentWeb As SPWeb = spContentSite.OpenWeb()
                                 Using spContentWeb
                                     Dim WebTitile As String = ""
                                     WebTitile = spContentWeb.Title
@@ -315,6 +319,7 @@ Partial Public Class SiteUsageReporter
                                         End Using
                                     End If
 
+                                End Using
                                 End Using
                             Catch ex As Exception
 
@@ -378,9 +383,11 @@ Partial Public Class SiteUsageReporter
                     If (sourceTable.Rows.Count > 1000) Then
                         sqlCopyObject.BatchSize = 1000
                     End If
-                    ' No column mappings are set, so SqlBulkCopy matches columns by position. Each
-                    ' merged table must list its columns in the same order as
-                    ' SiteMonthlyHitsTable, with any added columns at the end.
+                    ' Columns are mapped by name, so each merged table may list its columns in
+                    ' any order and may lack some of the target's columns.
+                    For Each sourceColumn As DataColumn In sourceTable.Columns
+                        sqlCopyObject.ColumnMappings.Add(sourceColumn.ColumnName, sourceColumn.ColumnName)
+                    Next
                     sqlCopyObject.WriteToServer(sourceTable)
                 End If
 
