@@ -87,6 +87,7 @@ Partial Public Class SiteUsageReporter
                             ' Subwebs are never treated as root webs.
                             Me.ProcessMonthlyPageHitsInfo2(subWeb, False)
                         End If
+                        subWeb.Dispose()
                     Next
                     subWebs = Nothing
                 End If
@@ -106,6 +107,7 @@ L0:
         On Error GoTo L0
 
         Dim currentWeb As SPWeb = Nothing
+        Dim site As SPSite = Nothing
 
         Me.UpdateProgressStatus2("Retrieving details for '" + Me._siteUrl + "'", 0)
 
@@ -161,7 +163,7 @@ L0:
         Else
 
             ' For scopes other than 1, only the web at _siteUrl is processed.
-            Dim site As SPSite = New SPSite(Me._siteUrl)
+            site = New SPSite(Me._siteUrl)
 
             currentWeb = site.OpenWeb
 
@@ -189,9 +191,14 @@ L0:
 
         End If
 
+        If Not (site Is Nothing) Then
+            site.Dispose()
+            site = Nothing
+        End If
+
         Exit Sub
 L0:
-        Call Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteVisitorsInformation()", Err.Number & vbTab & Err.Description & vbTab & currentWeb.Url)
+        Call Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteVisitorsInformation()", Err.Number & vbTab & Err.Description & vbTab & If(currentWeb Is Nothing, Me._siteUrl, currentWeb.Url))
         Resume Next
     End Sub
 
@@ -228,8 +235,10 @@ L0:
                                                 ' blocks.
                                                 If Me.NeedToCancelReportDataCollection2 Then Exit Sub
                                                 webUrl = dr.GetString(2)
-                                                Using web As SPWeb = New SPSite(webUrl).OpenWeb
-                                                    Me.WriteUsageFromIisLog(web)
+                                                Using site As New SPSite(webUrl)
+                                                    Using web As SPWeb = site.OpenWeb
+                                                        Me.WriteUsageFromIisLog(web)
+                                                    End Using
                                                 End Using
 
                                             Catch ex As Exception
@@ -254,8 +263,10 @@ L0:
                         For Each webUrl In Pelvera.PELMEDOR.Common.ListOfUrlToCalculateData
                             Try
                                 If Me.NeedToCancelReportDataCollection2 Then Exit Sub
-                                Using web As SPWeb = New SPSite(webUrl).OpenWeb
-                                    Me.WriteUsageFromIisLog(web)
+                                Using site As New SPSite(webUrl)
+                                    Using web As SPWeb = site.OpenWeb
+                                        Me.WriteUsageFromIisLog(web)
+                                    End Using
                                 End Using
 
                             Catch ex As Exception
@@ -306,8 +317,10 @@ L0:
                                             Try
                                                 If Me.NeedToCancelReportDataCollection2 Then Exit Sub
                                                 webUrl = dr.GetString(2)
-                                                Using web As SPWeb = New SPSite(webUrl).OpenWeb
-                                                    Me.WriteSiteHitsSummaryFromIisLog(web)
+                                                Using site As New SPSite(webUrl)
+                                                    Using web As SPWeb = site.OpenWeb
+                                                        Me.WriteSiteHitsSummaryFromIisLog(web)
+                                                    End Using
                                                 End Using
 
                                             Catch ex As Exception
@@ -332,8 +345,10 @@ L0:
                         For Each webUrl In Pelvera.PELMEDOR.Common.ListOfUrlToCalculateData
                             Try
                                 If Me.NeedToCancelReportDataCollection2 Then Exit Sub
-                                Using web As SPWeb = New SPSite(webUrl).OpenWeb
-                                    Me.WriteSiteHitsSummaryFromIisLog(web)
+                                Using site As New SPSite(webUrl)
+                                    Using web As SPWeb = site.OpenWeb
+                                        Me.WriteSiteHitsSummaryFromIisLog(web)
+                                    End Using
                                 End Using
 
                             Catch ex As Exception
@@ -527,6 +542,7 @@ L0:
                         End If
                     End If
                 Next
+                os.Dispose()
                 os = Nothing
 
                 If Not (Me._reportName = "Web Parts Utilization") Then
@@ -622,11 +638,13 @@ L0:
 
             currentWeb.Dispose()
 
+            site.Dispose()
+
         End If
 
         Exit Sub
 L0:
-        Call Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetWebPagesInformation()", Err.Number & vbTab & Err.Description & vbTab & currentWeb.Url)
+        Call Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetWebPagesInformation()", Err.Number & vbTab & Err.Description & vbTab & If(currentWeb Is Nothing, Me._siteUrl, currentWeb.Url))
 
         Resume Next
     End Sub
