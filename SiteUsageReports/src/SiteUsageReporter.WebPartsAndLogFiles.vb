@@ -44,9 +44,10 @@ Partial Public Class SiteUsageReporter
                     For Each subWeb In subWebs
                         ' Cancelling stops the walk before the next sub-site; rows for sites
                         ' already written stay in the database.
-                        If NeedToCancelReportDataCollection2() = True Then Exit Sub
+                        If NeedToCancelReportDataCollection2() = True Then subWeb.Dispose() : Exit Sub
                         CheckSitePermission2(subWeb)
                         WriteRecycleBinSummary(subWeb)
+                        subWeb.Dispose()
                     Next
                     subWebs = Nothing
                 End If
