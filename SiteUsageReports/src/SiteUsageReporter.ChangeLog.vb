@@ -22,6 +22,7 @@ Partial Public Class SiteUsageReporter
         Dim siteSubwebCount As Long
         Dim changeCount As Integer
         Dim changes As SPChangeCollection = Nothing
+        Dim pageChanges As SPChangeCollection
         Dim usageRows As DataRowCollection
         Dim usageRow As DataRow
         Dim usageTable As DataTable
@@ -129,21 +130,25 @@ Partial Public Class SiteUsageReporter
                             Else
                                 ' GetChanges returns changes in batches of at most 1000, the
                                 ' default fetch limit. A full batch means more may follow, so
-                                ' the query restarts from that batch's last token. Only a
-                                ' batch with fewer than 1000 entries supplies the last change,
+                                ' the query restarts from that batch's last token. The last
+                                ' entry of the final non-empty batch supplies the last change,
                                 ' while firstChange stays the first entry of the first batch.
+                                pageChanges = changes
                                 Do
-                                    If changes.Count < 1000 Then
-                                        lastChange = changes(changes.Count - 1)
+                                    If pageChanges.Count < 1000 Then
+                                        If pageChanges.Count > 0 Then
+                                            lastChange = pageChanges(pageChanges.Count - 1)
+                                        End If
                                         Exit Do
                                     End If
-                                    query.ChangeTokenStart = changes.LastChangeToken
-                                    changes = Nothing
+                                    lastChange = pageChanges(pageChanges.Count - 1)
+                                    query.ChangeTokenStart = pageChanges.LastChangeToken
+                                    pageChanges = Nothing
                                     changeCount = 0
-                                    changes = web.GetChanges(query)
+                                    pageChanges = web.GetChanges(query)
                                     ' After paging, changeCount holds only the size of the
                                     ' final batch, not a running total.
-                                    changeCount = changes.Count
+                                    changeCount = pageChanges.Count
                                 Loop
                             End If
 
@@ -174,7 +179,7 @@ Partial Public Class SiteUsageReporter
                             ' nor fetched again. If that single change was a delete, nothing
                             ' was fetched and the last-activity transaction and user stay
                             ' empty.
-                            If changeCount <> 1 Then
+                            If lastChange IsNot firstChange Then
                                 itemName = ""
                                 itemPath = ""
                                 userName = ""
@@ -502,6 +507,7 @@ ErrorHandler:
             End If
         End If
 
+        _reportTable.Rows.Add(reportRow)
         _reportAdapter.Update(_reportTable)
         ' Clearing after the update keeps the table from growing from one web to the next.
         _reportTable.Rows.Clear()
@@ -601,7 +607,7 @@ ErrorHandler:
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetStartAndEndTokens()", "Job not started at given date")
                         ElseIf firstChangeLogDate.Date = startDate Then
                             startDate = firstChangeLogDate
-                        ElseIf firstChangeLogDate.Date > startDate And firstChangeLogDate.Date < endDate.Date Then
+                        ElseIf firstChangeLogDate.Date > startDate And firstChangeLogDate.Date <= endDate.Date Then
                             startDate = firstChangeLogDate
                         End If
                     ElseIf _dateRangeOption = "Last Week" Then
