@@ -83,7 +83,21 @@ Partial Public Class SiteUsageReporter
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetReportInformation()", "This report Report Name: " & _reportName & " requires IIS log file directories to be configured to collect data. IIS log file directories are not configured yet.")
             End If
         End If
-        If NeedToCancelReportDataCollection2() Then Exit Sub
+        If NeedToCancelReportDataCollection2() Then
+            ' currentWeb is set only when the asynchronous collection was started above.
+            If currentWeb IsNot Nothing Then
+                CollectCallback.EndInvoke(CollectResult)
+                Common.populateWebUrlsInvoker.EndInvoke(Common.populateWebUrlsResult)
+                Using sqlCn As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.AppDatabaseName, False, "", "")
+                    Dim scratchTableName As String = "UsagePageHitsTable"
+                    If _reportName = "Site Usage Summary" Or _reportName = "Site Visitors" Or _reportName = "Site Hits Summary" Then scratchTableName = "UsageSiteHitsTable"
+                    Using sqlCmdDropTable As SqlClient.SqlCommand = New SqlCommand("Drop table " & scratchTableName & Common.TaskTableName & "", sqlCn)
+                        sqlCmdDropTable.ExecuteNonQuery()
+                    End Using
+                End Using
+            End If
+            GoTo ReleaseWeb
+        End If
 
         ' Scope 1 walks every site collection of the web application; any other value reports
         ' only the web at _siteUrl.
@@ -104,10 +118,12 @@ Partial Public Class SiteUsageReporter
                         ' Visits site collections from last to first; with Count 3 the indexes
                         ' are 2, 1, 0.
                         For index As Integer = siteCollection.Count - 1 To 0 Step -1
-                            Using spWeb As SPWeb = siteCollection(index).RootWeb
+                            Dim indexedSite As SPSite = siteCollection(index)
+                            Using spWeb As SPWeb = indexedSite.RootWeb
                                 ' Cancelling exits inside the Using block, so the RootWeb is
                                 ' still disposed; the scratch table below is still dropped.
                                 If NeedToCancelReportDataCollection2() Then
+                                    indexedSite.Dispose()
                                     Exit For
                                 End If
 
@@ -117,7 +133,7 @@ Partial Public Class SiteUsageReporter
 
                             ' Each site collection is disposed as soon as its report is
                             ' written, so only one stays open at a time.
-                            siteCollection.Item(index).Dispose()
+                            indexedSite.Dispose()
                             currentWebUrl = ""
                             currentSPWeb = Nothing
                         Next
@@ -165,13 +181,13 @@ Partial Public Class SiteUsageReporter
             End If
 
         Else
-            Using spWeb As SPWeb = (New SPSite(_siteUrl)).OpenWeb()
+            Using singleSite As SPSite = New SPSite(_siteUrl), spWeb As SPWeb = singleSite.OpenWeb()
                 If Common.GReportName = "Page Hits" Or Common.GReportName = "Page Hits - Monthly Usage" Or Common.GReportName = "Site Hits Summary - Monthly Usage" Or Common.GReportName = "Site Visitors - Monthly Usage" Then
                     CollectCallback.EndInvoke(CollectResult)
                     Common.populateWebUrlsInvoker.EndInvoke(Common.populateWebUrlsResult)
                     ' Checked after the asynchronous calls have finished, so nothing is left
                     ' running when this exits.
-                    If NeedToCancelReportDataCollection2() Then Exit Sub
+                    If NeedToCancelReportDataCollection2() Then GoTo ReleaseWeb
                     MovePageHitsToUsageTable(spWeb, Common.ListOfUrlToCalculateData)
                     ProcessSiteReport(spWeb, False)
                     Common.ListOfUrlToCalculateData.Clear()
@@ -185,13 +201,13 @@ Partial Public Class SiteUsageReporter
                         CollectCallback.EndInvoke(CollectResult)
                         MoveSiteHitsToUsageTable(currentWeb, Common.ListOfUrlToCalculateData)
                     End If
-                    If NeedToCancelReportDataCollection2() Then Exit Sub
+                    If NeedToCancelReportDataCollection2() Then GoTo ReleaseWeb
                     ' issuspendUsage is passed ByRef, so the called writer can change it.
                     ProcessSiteReport(spWeb, issuspendUsage)
                 End If
             End Using
         End If
-        If NeedToCancelReportDataCollection2() Then Exit Sub
+        If NeedToCancelReportDataCollection2() Then GoTo ReleaseWeb
         ' The site-hits scratch table is dropped only after every site has been processed,
         ' because MoveSiteHitsToUsageTable and the per-site writers run before this point.
         If (_reportName = "Site Usage Summary" Or _reportName = "Site Visitors" Or _reportName = "Site Hits Summary") And Common.IISLogBasedUsageReport Then
@@ -222,6 +238,13 @@ Partial Public Class SiteUsageReporter
         If _reportName = "Site Usage Summary" Then
             SaveSummaryRow()
 
+        End If
+ReleaseWeb:
+        If currentWeb IsNot Nothing Then
+            Dim openedSite As SPSite = currentWeb.Site
+            currentWeb.Dispose()
+            openedSite.Dispose()
+            currentWeb = Nothing
         End If
         Exit Sub
 ErrorHandler:
