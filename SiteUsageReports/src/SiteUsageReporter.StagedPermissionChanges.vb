@@ -71,6 +71,8 @@ Partial Public Class SiteUsageReporter
               intPrincipalID = Convert.ToInt32(xdPermissionChangeXMLDoc.ChildNodes(0)("principalid").InnerText)
             ElseIf xdPermissionChangeXMLDoc.ChildNodes(0)("groupid") Is Nothing = False Then
               intPrincipalID = Convert.ToInt32(xdPermissionChangeXMLDoc.ChildNodes(0)("groupid").InnerText)
+            Else
+              intPrincipalID = 0
             End If
             dtOccured = spEntry.Occurred
             intUserID = spEntry.UserId
@@ -98,6 +100,8 @@ Partial Public Class SiteUsageReporter
             End Select
             If xdPermissionChangeXMLDoc.FirstChild("roleid") Is Nothing = False Then
               strRoles = xdPermissionChangeXMLDoc.FirstChild("roleid").InnerText
+            Else
+              strRoles = ""
             End If
             ' An entry is merged only when principal, URL, time, acting user and event all equal
             ' the last inserted entry. Its role is then appended to that staged row instead of
@@ -127,7 +131,7 @@ Partial Public Class SiteUsageReporter
                 ' Both the update and the insert pass Occurred through DateTime.ToString. This
                 ' drops fractions of a second, and the update's match on Occurred relies on the
                 ' two conversions agreeing.
-                sqlPermissionChangeUpdateCommand.Parameters.AddWithValue("@Occurred", dtOccured.ToString)
+                sqlPermissionChangeUpdateCommand.Parameters.AddWithValue("@Occurred", dtOccured.ToString("s", System.Globalization.CultureInfo.InvariantCulture))
                 sqlPermissionChangeUpdateCommand.Parameters.AddWithValue("@UserID", intUserID)
                 sqlPermissionChangeUpdateCommand.Parameters.AddWithValue("@EventName", strEvent)
                 Try
@@ -145,7 +149,7 @@ Partial Public Class SiteUsageReporter
             ' This key is what the next entry is compared against to decide whether it is
             ' merged.
             intPrincipalIDOld = intPrincipalID
-            strDocURLOld = spEntry.DocLocation
+            strDocURLOld = strDocURL
             dtOccuredOld = spEntry.Occurred
             intUserIDOld = spEntry.UserId
             strEventData = strEvent
@@ -172,7 +176,7 @@ Partial Public Class SiteUsageReporter
               sqlPermissionChangeFirstInsertCommand.Parameters.AddWithValue("@URL", If(strDocURL, ""))
               sqlPermissionChangeFirstInsertCommand.Parameters.AddWithValue("@PrincipalID", intPrincipalID)
               sqlPermissionChangeFirstInsertCommand.Parameters.AddWithValue("@EventName", strEvent)
-              sqlPermissionChangeFirstInsertCommand.Parameters.AddWithValue("@Occurred", dtOccured.ToString)
+              sqlPermissionChangeFirstInsertCommand.Parameters.AddWithValue("@Occurred", dtOccured.ToString("s", System.Globalization.CultureInfo.InvariantCulture))
               sqlPermissionChangeFirstInsertCommand.Parameters.AddWithValue("@Roles", strRoles)
               sqlPermissionChangeFirstInsertCommand.Parameters.AddWithValue("@OldRoles", strOldRole)
               sqlPermissionChangeFirstInsertCommand.Parameters.AddWithValue("@UserID", intUserID)
@@ -209,12 +213,12 @@ Partial Public Class SiteUsageReporter
             Try
               spGroupNew = spWebParam.Groups.GetByID(Convert.ToInt32(strGroupUserID))
             Catch ex As Exception
-              spUser = spWebParam.Users.GetByID(CInt(strGroupUserID))
+              If strGroupUserID <> "0" Then spUser = spWebParam.Users.GetByID(CInt(strGroupUserID))
             End Try
             If Not spGroupNew Is Nothing Then
               drNewPermissionChangeRow("Groups/Users") = spGroupNew.Name
             Else
-              drNewPermissionChangeRow("Groups/Users") = spUser.Name
+              drNewPermissionChangeRow("Groups/Users") = If(spUser Is Nothing, "", spUser.Name)
             End If
             drNewPermissionChangeRow("Group/Users ID") = Convert.ToInt32(strGroupUserID)
             drNewPermissionChangeRow("Event") = dtPermissionChangesInfo(2)
@@ -258,8 +262,8 @@ Partial Public Class SiteUsageReporter
             End If
             drNewPermissionChangeRow("New Permission") = strPermission
             Dim strUserId As String = CStr(dtPermissionChangesInfo(6))
-            ' The acting user is resolved among the site's users by the audit entry's user id.
-            drNewPermissionChangeRow("Performed By") = spWebParam.Users.GetByID(Convert.ToInt32(strUserId)).Name
+            ' The acting user is resolved among the site collection's users by the audit entry's user id.
+            drNewPermissionChangeRow("Performed By") = spWebParam.SiteUsers.GetByID(Convert.ToInt32(strUserId)).Name
             ' Each report row is saved on its own. Rows written before a later failure stay
             ' written.
             Me._reportTable.Rows.Add(drNewPermissionChangeRow)
@@ -414,7 +418,7 @@ Partial Public Class SiteUsageReporter
                         ' existing row by time. Document-level changes never alter the table
                         ' here.
                         If strDocURL = "" Then
-                          Dim drPermissionChangeExists() As DataRow = dtPermissionChanges.Select("OccurredDate='" & dtOccuredPermissionsChanges.ToString & "'")
+                          Dim drPermissionChangeExists() As DataRow = dtPermissionChanges.Select("OccurredDate='" & dtOccuredPermissionsChanges.ToString & "' AND GrouporUserID='" & strPrincipalID & "'")
                           If Not drPermissionChangeExists Is Nothing And drPermissionChangeExists.Length > 0 Then
                             bIsDateMatches = True
                             Dim drPermissionChange As DataRow = drPermissionChangeExists(0)
@@ -437,8 +441,8 @@ Partial Public Class SiteUsageReporter
                           ' "-1" clears the whole list.
                           If xdPermissionChangeXMLDoc.ChildNodes(0)("operation").InnerText = "ensure added" Then
                             liListofAuditEntryPermissionChanges.Add(strFinalRole)
-                            ' The result goes to the first row for this principal, which need
-                            ' not be the row matched by date above.
+                            ' The result goes to the first row for this principal, which is
+                            ' the row matched by date and principal above.
                             Dim drPermissionChangeExists() As DataRow = dtPermissionChanges.Select("GrouporUserID='" & strPrincipalID & "'")
                             If Not drPermissionChangeExists Is Nothing And drPermissionChangeExists.Length > 0 Then
                               Dim drPermissionChange As DataRow = drPermissionChangeExists(0)
