@@ -261,7 +261,7 @@ Partial Public Class SiteUsageReporter
 
     ''' <summary>
     ''' Rebuilds the state of one permission level from create and modify audit entries of the
-    ''' whole site collection, up to datStartdate. The table holds at most one row per ID, and a
+    ''' whole site collection, before datStartdate. The table holds at most one row per ID, and a
     ''' matching entry overwrites the row from an earlier one. The result ends with the data of
     ''' the last matching entry in collection order. The table is returned empty when nothing
     ''' matches or a step fails, so callers get zero rows from their Select.
@@ -345,9 +345,10 @@ Partial Public Class SiteUsageReporter
 
                                         ' Get Permission ID.
                                         strRoleID = xmlRole.ChildNodes(0).Item("id").InnerText()
-                                        ' Entries for other permission levels are skipped.
-                                        ' Only the requested ID is cached.
-                                        If strRoleID = strPermissionLevelID Then
+                                        ' Entries for other permission levels, and entries at
+                                        ' or after the given time, are skipped. Only the
+                                        ' requested ID is cached.
+                                        If strRoleID = strPermissionLevelID AndAlso objAuditEntry.Occurred < datStartdate Then
 
 
                                             rowsPermPermissionLevel = dtPermOldBasePermission.Select("PermissionLevelID='" & strRoleID & "'")
