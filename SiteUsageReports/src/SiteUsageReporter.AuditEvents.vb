@@ -18,7 +18,7 @@ Partial Public Class SiteUsageReporter
         Try
             objWebUsers = objWeb.SiteUsers
         Catch Err As Exception
-            VI.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteVisitedAuditInfoIntoDB() - Get User Name", Err.Message & vbTab & objWeb.Url)
+            VI.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteVisitedAuditInfoIntoDB() - Get User Name", Err.Message & vbTab & If(objWeb Is Nothing, "", objWeb.Url))
         End Try
 
         Dim objAudit As SPAuditEntry
@@ -61,6 +61,7 @@ Partial Public Class SiteUsageReporter
                         End If
                     Catch Err As Exception
                         VI.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteVisitedAuditInfoIntoDB() - Update Recordset", Err.Message + vbTab & objWeb.Url)
+                        Me._reportTable.RejectChanges()
                     End Try
                 Next
                 objWebUsers = Nothing
