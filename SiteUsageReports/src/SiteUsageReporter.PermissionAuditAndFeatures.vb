@@ -68,13 +68,17 @@ Partial Public Class SiteUsageReporter
                     drRow("URL") = objAuditEntry.DocLocation
 
                     ''Get group or user name of the principal
+                    ddeUser = ""
                     If Not xmlDocument Is Nothing Then
                         ' The first "principalid" element under the wrapper is resolved to a group
                         ' or user name on this web.
+                        xmlElement = Nothing
                         xmlElement = xmlDocument.ChildNodes(0)("principalid")
-                        oldOnNew = xmlElement.InnerText
-                        ddeUser = CommonFunctions2.GetGroupOrUserName(objWeb, oldOnNew)
-                        xmlElement.InnerText = oldOnNew
+                        If Not xmlElement Is Nothing Then
+                            oldOnNew = xmlElement.InnerText
+                            ddeUser = CommonFunctions2.GetGroupOrUserName(objWeb, oldOnNew)
+                            xmlElement.InnerText = oldOnNew
+                        End If
                     End If
                     drRow("Groups/Users") = ddeUser
 
@@ -98,6 +102,7 @@ Partial Public Class SiteUsageReporter
                     _reportAdapter.Update(_reportTable)
                     If Err.Number Then
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSitePermissionChangedAuditInfoIntoDB() - Update Recordset", Err.Number & vbTab & Err.Description & vbTab & objWeb.Url)
+                        _reportTable.RejectChanges()
                     End If
                 End If
             Next
@@ -411,10 +416,13 @@ Partial Public Class SiteUsageReporter
                                 ' Permission is checked before recursing; each subsite is disposed
                                 ' only after its whole subtree is done. The caller's web is not
                                 ' disposed here.
-                                CheckSitePermission2(xyz)
-                                If NeedToCancelReportDataCollection2() Then Exit Sub
-                                GetSiteFeaturesFromWeb2(xyz)
-                                xyz.Dispose()
+                                Try
+                                    CheckSitePermission2(xyz)
+                                    If NeedToCancelReportDataCollection2() Then Exit Sub
+                                    GetSiteFeaturesFromWeb2(xyz)
+                                Finally
+                                    xyz.Dispose()
+                                End Try
                             Next
 
                         Catch ex As Exception
@@ -487,7 +495,10 @@ Partial Public Class SiteUsageReporter
             If _reportScope = 2 Or _reportScope = 1 Then
                 subWebs = objWeb.GetSubwebsForCurrentUser
                 For Each subWeb In subWebs
-                    If NeedToCancelReportDataCollection2() = True Then Exit Sub
+                    If NeedToCancelReportDataCollection2() = True Then
+                        subWeb.Dispose()
+                        Exit Sub
+                    End If
                     CheckSitePermission2(subWeb)
                     WriteSiteRegionalSettingsInfoIntoDB2(subWeb)
                     subWeb.Dispose()
