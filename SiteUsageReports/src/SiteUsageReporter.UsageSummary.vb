@@ -72,10 +72,10 @@ Partial Public Class SiteUsageReporter
                         End Using
                     End Using
                 Catch ex As Exception
-                    ' A failed read or delete is only logged. Processing then continues with
-                    ' whatever objTable holds, and an empty table produces the zero-usage row
-                    ' below.
+                    ' A failed read or delete is logged, and no row is written for this web.
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", "IISBased", ex.Message & Chr(9) & objWeb.Url)
+                    objWeb.Dispose()
+                    Return
                 End Try
 
                 Dim IteerationNeeded As Boolean = False
@@ -84,6 +84,7 @@ Partial Public Class SiteUsageReporter
                     Dim columnCount As Integer
                     ' Cancellation is checked once per site, before any row is written.
                     If NeedToCancelReportDataCollection2() Then
+                        objWeb.Dispose()
                         Return
                     End If
                     datatableStore = objTable.Rows
@@ -174,6 +175,7 @@ Partial Public Class SiteUsageReporter
                                 End If
 
                                 usage = objSite.Usage
+                                objSite.Dispose()
                                 row("Storage (MB)") = dStroageUsed
                                 Storagedecimal = 0.0000
 
@@ -234,14 +236,15 @@ Partial Public Class SiteUsageReporter
 
                         Catch ex As Exception
                             ' A failure while building a row is logged with the web URL, and the
-                            ' loop still goes on to add and save the row.
+                            ' partly built row is not saved.
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", "Data", ex.Message & Chr(9) & objWeb.Url)
+                            row = Nothing
                         End Try
 
                         ' Each row is saved at once and the table is cleared, so _reportTable
                         ' never holds more than one pending row. The adapter's insert command does
                         ' the actual write.
-                        _reportTable.Rows.Add(row)
+                        If row IsNot Nothing Then _reportTable.Rows.Add(row)
                         row = Nothing
                         _reportAdapter.Update(_reportTable)
                         _reportTable.Rows.Clear()
@@ -349,6 +352,7 @@ Partial Public Class SiteUsageReporter
             ' Any error not caught earlier ends processing for this web only. The web URL is
             ' logged so the failing site can be found.
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", exp.Message & Chr(9) & objWeb.Url)
+            objWeb.Dispose()
         End Try
     End Sub
 #End Region
@@ -465,6 +469,7 @@ Partial Public Class SiteUsageReporter
                                 dStroageUsed = Convert.ToDouble(storagedecimal)
                             End If
                             usage = objSite.Usage
+                            objSite.Dispose()
                             row("Storage (MB)") = dStroageUsed
                             storagedecimal = 0.0000
 
@@ -516,9 +521,9 @@ Partial Public Class SiteUsageReporter
                         row = Nothing
                     Next
                 End If
-                ' The placeholder row is written only when GetUsageData returns Nothing. A table
-                ' that is returned but empty writes no row for this web.
-                If (objTable Is Nothing) Then
+                ' The placeholder row is written when GetUsageData returns Nothing or a table
+                ' with no rows.
+                If (objTable Is Nothing OrElse objTable.Rows.Count = 0) Then
 
                     row = Nothing
                     row = _reportTable.NewRow
@@ -607,6 +612,8 @@ Partial Public Class SiteUsageReporter
                         ' Cancellation is checked before each sub-web, so a cancel stops the walk
                         ' between sub-webs.
                         If (NeedToCancelReportDataCollection2()) Then
+                            subWeb.Dispose()
+                            objWeb.Dispose()
                             Return
                         End If
 
