@@ -40,6 +40,7 @@ Partial Public Class SiteUsageReporter
                 If (iisWeb Is Nothing = False) AndAlso CommonFunctions2.IsValidUrl(iisWeb.Url, _includeSubsites, False, Nothing) Then
 
                     Table = New DataTable("SiteUsage")
+                    Dim flushed As Boolean = False
 
                     Try
                         Dim webRelUrl As String
@@ -52,13 +53,14 @@ Partial Public Class SiteUsageReporter
                         Dim selConnection As SqlClient.SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
 
                         Try
-                            selCommand = "Select DISTINCT URL from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @webUrl "
+                            selCommand = "Select DISTINCT URL from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @webRel or url like @webUrl) "
 
 
                             cmd = New SqlClient.SqlCommand(selCommand, conn)
-                            ' This is a prefix match: the server-relative URL followed by %
+                            ' This is a prefix match: the server-relative URL itself, or followed by /%,
                             ' covers this site's pages and those of every subsite below it.
-                            cmd.Parameters.AddWithValue("@webUrl", webRelUrl & "%")
+                            cmd.Parameters.AddWithValue("@webRel", webRelUrl)
+                            cmd.Parameters.AddWithValue("@webUrl", webRelUrl.TrimEnd("/"c) & "/%")
 
                             Try
                                 reader = cmd.ExecuteReader()
@@ -100,6 +102,7 @@ Partial Public Class SiteUsageReporter
                                         If Table.Rows.Count >= 100 Then
                                             WritePageHitsDetailsIntoDbFromWorkTable(iisWeb, Table)
                                             Table.Rows.Clear()
+                                            flushed = True
                                         End If
 
                                     End While
@@ -114,6 +117,7 @@ Partial Public Class SiteUsageReporter
                                 Dim objErrorWriter As IErrorLogWriter
                                 objErrorWriter = Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter
                                 objErrorWriter.WriteToLog("SiteReportCategory", "WritePageHitsInfoIntoDBasedOnIISLog()", "Reader", ex.Message)
+                                Throw
 
                             Finally
 
@@ -132,10 +136,11 @@ Partial Public Class SiteUsageReporter
                         ' removes every work-table row under the prefix.
                         Dim deleteCmd As SqlClient.SqlCommand
                         Dim deleteCommand As String
-                        deleteCommand = "Delete from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @webUrl  "
+                        deleteCommand = "Delete from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @webRel or url like @webUrl)  "
 
                         deleteCmd = New SqlClient.SqlCommand(deleteCommand, conn)
-                        deleteCmd.Parameters.AddWithValue("@webUrl", webRelUrl & "%")
+                        deleteCmd.Parameters.AddWithValue("@webRel", webRelUrl)
+                        deleteCmd.Parameters.AddWithValue("@webUrl", webRelUrl.TrimEnd("/"c) & "/%")
                         Try
                             deleteCmd.ExecuteNonQuery()
                         Finally
@@ -152,7 +157,9 @@ Partial Public Class SiteUsageReporter
                     End Try
                     ' This runs even when nothing was read. An empty table makes the writer
                     ' add a single zero-hits record for the site.
-                    WritePageHitsDetailsIntoDbFromWorkTable(iisWeb, Table)
+                    If Table.Rows.Count > 0 OrElse Not flushed Then
+                        WritePageHitsDetailsIntoDbFromWorkTable(iisWeb, Table)
+                    End If
                     Table.Rows.Clear()
                 End If
             End Using
@@ -216,8 +223,11 @@ Partial Public Class SiteUsageReporter
                         ' Each record is saved as soon as it is added. Clear must follow
                         ' Update, because clearing first would drop the row unsaved. This
                         ' keeps _reportTable empty between records.
-                        _reportAdapter.Update(_reportTable)
-                        _reportTable.Rows.Clear()
+                        Try
+                            _reportAdapter.Update(_reportTable)
+                        Finally
+                            _reportTable.Rows.Clear()
+                        End Try
                     Next
                 Else
                     ' A site with no rows still gets one record, with a null file URL and date
@@ -238,8 +248,11 @@ Partial Public Class SiteUsageReporter
                     If (record IsNot Nothing) Then
                         record = Nothing
                     End If
-                    _reportAdapter.Update(_reportTable)
-                    _reportTable.Rows.Clear()
+                    Try
+                        _reportAdapter.Update(_reportTable)
+                    Finally
+                        _reportTable.Rows.Clear()
+                    End Try
                 End If
 
                 If (rows IsNot Nothing) Then
@@ -343,6 +356,8 @@ Partial Public Class SiteUsageReporter
                         ' Cancellation is checked before each subsite, and leaving here skips
                         ' the remaining subsites.
                         If NeedToCancelReportDataCollection2() Then
+                            webData.Dispose()
+                            web.Dispose()
                             Exit Sub
                         End If
                         CheckSitePermission2(webData)
@@ -387,6 +402,7 @@ Partial Public Class SiteUsageReporter
                 Table = New DataTable
                 Table = web.GetUsageData(SPUsageReportType.user, SPUsagePeriodType.lastMonth)
                 If Table Is Nothing Then
+                    web.Dispose()
                     Exit Sub
                 End If
 
@@ -462,6 +478,8 @@ Partial Public Class SiteUsageReporter
                     Dim subWebs As SPWebCollection = web.GetSubwebsForCurrentUser
                     For Each iisWeb As SPWeb In subWebs
                         If NeedToCancelReportDataCollection2() Then
+                            iisWeb.Dispose()
+                            web.Dispose()
                             Exit Sub
                         End If
                         CheckSitePermission2(iisWeb)
@@ -520,10 +538,11 @@ Partial Public Class SiteUsageReporter
                         ' turns into a zero-hits record. For example, rows (5, d1, 1) and (8,
                         ' d2, 2) give 13, d2, 2, because only rows dated d2 count toward the
                         ' recent-day hits.
-                        selCommand = "Select  sum([ttotal]) as [Total Hits], max([rdate]) as [Most Recent Day], (select sum([rdayhits]) FROM [UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & "] where rdate = (select MAX(rdate )from [UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & "] where URL like @webUrl  ) and URL like @webUrl)as [Most Recent Day Hits]  from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where URL like @webUrl "
+                        selCommand = "Select  sum([ttotal]) as [Total Hits], max([rdate]) as [Most Recent Day], (select sum([rdayhits]) FROM [UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & "] where rdate = (select MAX(rdate )from [UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & "] where (URL = @webRel or URL like @webUrl)  ) and (URL = @webRel or URL like @webUrl))as [Most Recent Day Hits]  from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (URL = @webRel or URL like @webUrl) "
 
                         cmd = New SqlClient.SqlCommand(selCommand, SqlConnection1)
-                        cmd.Parameters.AddWithValue("@webUrl", webRelUrl & "%")
+                        cmd.Parameters.AddWithValue("@webRel", webRelUrl)
+                        cmd.Parameters.AddWithValue("@webUrl", webRelUrl.TrimEnd("/"c) & "/%")
 
                         Try
                             adap = New SqlClient.SqlDataAdapter(cmd)
@@ -543,9 +562,10 @@ Partial Public Class SiteUsageReporter
                         ' Both work tables are cleared for the prefix only after the aggregate
                         ' has been read into Table1. They share one connection, and a failure
                         ' in this delete skips the next one and is logged below.
-                        deleteCommand = "Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @webUrl  "
+                        deleteCommand = "Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @webRel or url like @webUrl)  "
                         deleteCmd = New SqlClient.SqlCommand(deleteCommand, SqlConnection1)
-                        deleteCmd.Parameters.AddWithValue("@webUrl", webRelUrl & "%")
+                        deleteCmd.Parameters.AddWithValue("@webRel", webRelUrl)
+                        deleteCmd.Parameters.AddWithValue("@webUrl", webRelUrl.TrimEnd("/"c) & "/%")
                         Try
                             deleteCmd.ExecuteNonQuery()
                         Finally
@@ -555,10 +575,11 @@ Partial Public Class SiteUsageReporter
                             End If
                         End Try
 
-                        deleteCommand = "Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @webUrl  "
+                        deleteCommand = "Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @webRel or url like @webUrl)  "
 
                         deleteCmd = New SqlClient.SqlCommand(deleteCommand, SqlConnection1)
-                        deleteCmd.Parameters.AddWithValue("@webUrl", webRelUrl & "%")
+                        deleteCmd.Parameters.AddWithValue("@webRel", webRelUrl)
+                        deleteCmd.Parameters.AddWithValue("@webUrl", webRelUrl.TrimEnd("/"c) & "/%")
                         Try
                             deleteCmd.ExecuteNonQuery()
                         Finally
