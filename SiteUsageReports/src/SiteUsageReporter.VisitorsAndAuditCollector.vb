@@ -106,6 +106,8 @@ Partial Public Class SiteUsageReporter
                         ' Cancelling stops before the next subsite, so the remaining subsites
                         ' are not visited.
                         If NeedToCancelReportDataCollection2() Then
+                            subWeb.Dispose()
+                            web.Dispose()
                             Return
                         End If
                         CheckSitePermission2(subWeb)
@@ -140,6 +142,7 @@ Partial Public Class SiteUsageReporter
         Dim workTable As DataTable
         Dim serverRelativeUrl As String
         Dim commandBuilder As SqlCommandBuilder
+        Dim detailsWritten As Boolean = False
         Try
             If web IsNot Nothing AndAlso CommonFunctions2.IsValidUrl(web.Url, _includeSubsites, False, Nothing) Then
                 workTable = New DataTable()
@@ -161,6 +164,7 @@ Partial Public Class SiteUsageReporter
                         If workTable.Rows.Count >= 100 Then
                             WriteWorkTableDetails(web, workTable)
                             workTable.Rows.Clear()
+                            detailsWritten = True
                         End If
 
                         'Remove the processed hits
@@ -176,8 +180,10 @@ Partial Public Class SiteUsageReporter
                 Catch ex As Exception
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", "IISBased", ex.Message & vbTab & web.Url)
                 End Try
-                WriteWorkTableDetails(web, workTable)
-                workTable.Rows.Clear()
+                If Not detailsWritten Then
+                    WriteWorkTableDetails(web, workTable)
+                    workTable.Rows.Clear()
+                End If
             End If
             ' The web passed in is disposed here, so callers must not use it after this call.
             web.Dispose()
