@@ -44,8 +44,12 @@ Partial Public Class SiteUsageReporter
                     Dim subWebs As SPWebCollection = o.GetSubwebsForCurrentUser()
                     If NeedToCancelReportDataCollection2() Then Exit Sub
                     For Each subWeb As SPWeb In subWebs
-                        size = GetWebSizeFromContentDatabases(subWeb, False)
-                        cumulative = cumulative + size
+                        Try
+                            size = GetWebSizeFromContentDatabases(subWeb, False)
+                            cumulative = cumulative + size
+                        Finally
+                            subWeb.Dispose()
+                        End Try
                     Next
                     ' Decimal rounding to two places rounds halves to even. Example: 12.345
                     ' becomes 12.34 and 12.3456 becomes 12.35.
@@ -302,7 +306,10 @@ Partial Public Class SiteUsageReporter
                 For Each subw As SPWeb In o.GetSubwebsForCurrentUser()
                     CheckSitePermission2(subw)
 
-                    If NeedToCancelReportDataCollection2() Then Exit Sub
+                    If NeedToCancelReportDataCollection2() Then
+                        subw.Dispose()
+                        Exit Sub
+                    End If
                     WriteSiteInventory(subw)
                     subw.Dispose()
 
@@ -539,11 +546,15 @@ L0:
 
                         CheckSitePermission2(subw)
 
-                        If NeedToCancelReportDataCollection2() Then Exit Sub
+                        If NeedToCancelReportDataCollection2() Then
+                            subw.Dispose()
+                            Exit Sub
+                        End If
                         If Not String.IsNullOrEmpty(_marqueeText) Then
                             TaskRunnerEvents.OnTaskRunnerMarquee(False)
                         End If
                         WriteSiteSummaryInfo(subw)
+                        subw.Dispose()
 
                     Next
 
