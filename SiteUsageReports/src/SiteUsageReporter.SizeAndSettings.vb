@@ -195,6 +195,8 @@ L0:
                 For Each oSPFile In oSPFiles
                     If Err.Number <> 0 Then
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetFolderSize() - File enumeration", Err.Number & vbTab & Err.Description & vbTab & _currentLocation & " - " & pobjContext.Name)
+                        'Reset the error source
+                        Err.Clear()
                     ElseIf Not oSPFile Is Nothing Then
                         ' Files that do not exist are skipped and add nothing.
                         If oSPFile.Exists Then
@@ -460,6 +462,7 @@ L0:
                         ' Cancellation is checked before each subweb, so a cancel stops the
                         ' walk before the next subweb is written.
                         If NeedToCancelReportDataCollection2() Then
+                            objSubweb.Dispose()
                             Exit Sub
                         End If
                         CheckSitePermission2(objSubweb)
@@ -501,8 +504,8 @@ L0:
                 dr("Allow Unsafe Updates") = pobjContext.AllowUnsafeUpdates
                 dr("Authentication Mode") = pobjContext.AuthenticationMode.ToString
                 dr("Has External Security Provider") = pobjContext.HasExternalSecurityProvider
-                dr("Inherits Role Assignments") = pobjContext.HasUniqueRoleAssignments
-                dr("Inherits Role Definitions") = pobjContext.HasUniqueRoleDefinitions
+                dr("Inherits Role Assignments") = Not pobjContext.HasUniqueRoleAssignments
+                dr("Inherits Role Definitions") = Not pobjContext.HasUniqueRoleDefinitions
                 dr("Request Access Enabled") = pobjContext.RequestAccessEnabled
                 dr("Request Access E-Mail") = pobjContext.RequestAccessEmail
                 _reportTable.Rows.Add(dr)
@@ -523,6 +526,7 @@ L0:
                     objSubwebs = pobjContext.GetSubwebsForCurrentUser()
                     For Each objSubweb In objSubwebs
                         If NeedToCancelReportDataCollection2() Then
+                            objSubweb.Dispose()
                             Exit Sub
                         End If
                         CheckSitePermission2(objSubweb)
