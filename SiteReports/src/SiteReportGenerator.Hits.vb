@@ -478,6 +478,8 @@ L0:
                     allWebs = site.AllWebs
                     For Each web In allWebs
                         If IsTaskCancelled() Then
+                            web.Dispose()
+                            site.Dispose()
                             Return
                         End If
                         CheckSitePermissions(web)
