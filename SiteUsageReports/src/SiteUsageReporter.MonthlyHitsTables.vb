@@ -475,13 +475,14 @@ Partial Public Class SiteUsageReporter
                 End Try
 
                 Dim sumMonthDataTable As DataTable = Nothing
+                Dim summaryRead As Boolean = False
                 ' The select list follows the table's own column order, so the positional bulk
                 ' copy back into SiteMonthlyHitsTable lines up.
                 finalQuery = " SELECT " & selectClause & " FROM SiteMonthlyHitsTable" & groupByClause
-                sumMonthDataTable = Pelvera.PELMEDOR.Data.OpenQuery(finalQuery, _dbConnection, "CalculateHitsSummary()", False)
+                sumMonthDataTable = Pelvera.PELMEDOR.Data.OpenQuery(finalQuery, _dbConnection, "CalculateHitsSummary()", summaryRead)
                 ' The summary is already in memory, so the rows can be replaced by their totals.
                 ' If the bulk copy below fails, the table stays empty.
-                Pelvera.PELMEDOR.Data.ExecuteQuery("Delete from SiteMonthlyHitsTable", _dbConnection, "")
+                If summaryRead Then Pelvera.PELMEDOR.Data.ExecuteQuery("Delete from SiteMonthlyHitsTable", _dbConnection, "")
                 If Not sumMonthDataTable Is Nothing Then
                     If sumMonthDataTable.Rows.Count > 0 Then
                         Dim sqlCopyObject As New SqlBulkCopy(_dbConnection)
