@@ -45,11 +45,12 @@ Partial Public Class SiteUsageReporter
 
 
                 Dim ufurl As String = s.ServerRelativeUrl
-                ' The prefix match on the server-relative URL also picks up pages of any web
-                ' whose URL starts with the same text. Reader columns are read by position: 0
+                ' The match on the server-relative URL also picks up pages of the web's
+                ' sub-sites. Reader columns are read by position: 0
                 ' is the page URL, 2 the access time and 3 the hit count.
-                Using sqlcmnd1 As New SqlCommand("Select * from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @url  ", sqlConnection)
-                    sqlcmnd1.Parameters.AddWithValue("@url", ufurl & "%")
+                Using sqlcmnd1 As New SqlCommand("Select * from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url = @web or url like @url  ", sqlConnection)
+                    sqlcmnd1.Parameters.AddWithValue("@web", ufurl)
+                    sqlcmnd1.Parameters.AddWithValue("@url", ufurl.TrimEnd("/"c) & "/%")
                     Using reader As SqlDataReader = sqlcmnd1.ExecuteReader()
                         If reader.HasRows Then
                             While reader.Read()
@@ -179,8 +180,9 @@ Partial Public Class SiteUsageReporter
                 ' Raw rows are deleted only after the bulk copy has returned. If anything
                 ' earlier throws, they stay for the next run. The same LIKE pattern targets
                 ' the rows that were read.
-                Using Slctcmd As New SqlCommand("Delete from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @url  ", sqlConnection)
-                    Slctcmd.Parameters.AddWithValue("@url", ufurl & "%")
+                Using Slctcmd As New SqlCommand("Delete from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url = @web or url like @url  ", sqlConnection)
+                    Slctcmd.Parameters.AddWithValue("@web", ufurl)
+                    Slctcmd.Parameters.AddWithValue("@url", ufurl.TrimEnd("/"c) & "/%")
                     Slctcmd.ExecuteNonQuery()
                 End Using
 
