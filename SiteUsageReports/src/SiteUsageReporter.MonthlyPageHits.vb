@@ -269,9 +269,10 @@ Partial Public Class SiteUsageReporter
 
                                 ' Values are assigned by column position, so this argument
                                 ' order must follow the column order built above: Web Url, Web
-                                ' Title, Page URL, Last Accessed Date, Total Hits, then the
-                                ' month columns.
-                                MyworksTempTable.Rows.Add(siteurl, sitTitle, SDR.GetString(0), afterConversionTime.ToShortDateString, SDR.GetInt32(3), 1)
+                                ' Title, Page URL, Last Accessed Date, Total Hits. The count of 1
+                                ' goes into this record's month column.
+                                Dim newPageRow As DataRow = MyworksTempTable.Rows.Add(siteurl, sitTitle, SDR.GetString(0), afterConversionTime.ToShortDateString, SDR.GetInt32(3))
+                                newPageRow(gettingProperMonthName & gettingYear) = 1
 
                             Else
                                 Dim PageUrl As String = SDR.GetString(0)
