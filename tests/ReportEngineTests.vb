@@ -219,6 +219,18 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub PageHitsLeaveThePagesUnderALongerSiteUrl()
+        UseIisLog()
+        ' /hrx only starts with the text of the sub-site /hr: its page is not one of Human Resources' pages.
+        IO.File.AppendAllLines(IO.Path.Combine(Root, "iislogs", "W3SVC1", "u_ex261210.log"), {
+            "2026-12-10 10:00:02 127.0.0.1 GET /hr/Pages/Home.aspx - 80 CONTOSO\alice 10.0.0.5 Mozilla/5.0 200 0 0 15",
+            "2026-12-10 10:00:03 127.0.0.1 GET /hrx/Pages/Home.aspx - 80 CONTOSO\alice 10.0.0.5 Mozilla/5.0 200 0 0 15"})
+        Dim rows As DataTable = Generate("SITE", 3, "http://localhost/hr", "Page Hits")
+        Dim pages As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) r("File Url").ToString()).ToArray()
+        Assert(pages.Length = 1 AndAlso pages(0).ToLowerInvariant() = "/hr/pages/home.aspx", String.Join(",", pages))
+    End Sub
+
+    <Xunit.Fact>
     Public Sub ListHitsReportCountsTheHitsOfEachList()
         UseIisLog()
         Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "List Hits")
