@@ -188,7 +188,7 @@ ErrRoutine:
                         Dim subWebs As Microsoft.SharePoint.SPWebCollection = thatWeb.GetSubwebsForCurrentUser
                         Dim subWeb As Microsoft.SharePoint.SPWeb
                         For Each subWeb In subWebs
-                            If NeedToCancelReportDataCollection2() = True Then Exit Sub
+                            If NeedToCancelReportDataCollection2() = True Then subWeb.Dispose() : Exit Sub
                             CheckSitePermission2(subWeb)
                             WriteWebPartsUtilization(subWeb)
                             ' Each sub-site is disposed only after its own sub-tree has been
