@@ -53,7 +53,7 @@ Partial Public Class SiteUsageReporter
                                             UrlofSite = SDR.GetString(2)
 
 
-                                            Using SPweblist As SPWeb = (New SPSite(UrlofSite)).OpenWeb()
+                                            Using siteCollection As New SPSite(UrlofSite), SPweblist As SPWeb = siteCollection.OpenWeb()
 
                                                 ProcessWebPageHits(SPweblist)
 
@@ -88,7 +88,7 @@ Partial Public Class SiteUsageReporter
                             If NeedToCancelReportDataCollection2() Then
                                 Exit For
                             End If
-                            Using SPweblist As SPWeb = (New SPSite(url)).OpenWeb()
+                            Using siteCollection As New SPSite(url), SPweblist As SPWeb = siteCollection.OpenWeb()
                                 ProcessWebPageHits(SPweblist)
                             End Using
 
