@@ -42,7 +42,7 @@ Partial Public Class SiteUsageReporter
                                                     Exit Sub
                                                 End If
                                                 webserverurl = dr.GetString(2)
-                                                Using objtempSPWeb = New SPSite(webserverurl).OpenWeb
+                                                Using siteCollection As New SPSite(webserverurl), objtempSPWeb = siteCollection.OpenWeb
                                                     WritePageHitsFromIisLog(objtempSPWeb)
                                                 End Using
 
@@ -72,7 +72,7 @@ Partial Public Class SiteUsageReporter
                                     If NeedToCancelReportDataCollection2() Then
                                         Exit Sub
                                     End If
-                                    Using objtempSPWeb = New SPSite(url).OpenWeb
+                                    Using siteCollection As New SPSite(url), objtempSPWeb = siteCollection.OpenWeb
                                         WritePageHitsFromIisLog(objtempSPWeb)
                                     End Using
                                 Catch ex3 As Exception
