@@ -207,11 +207,12 @@ Partial Public Class SiteUsageReporter
 
                                     If bWhole OrElse urlList.Contains(webserverurl) Then
 
-                                        ' The match is on a prefix, so "/sites/a" also takes
-                                        ' rows of "/sites/abc", and a root path of "/" takes
-                                        ' every remaining row.
-                                        Using cmdGetUsersTotalHitTable As New SqlCommand("Insert into UsagePageHitsTable" & Common.TaskTableName & " select * from UsageHitsTable" & Common.TaskTableName & " where [URL] like @UrlPath + '%'", connection)
+                                        ' The match takes the path and the paths below it, so
+                                        ' "/sites/a" does not take rows of "/sites/abc", and a
+                                        ' root path of "/" takes every remaining row.
+                                        Using cmdGetUsersTotalHitTable As New SqlCommand("Insert into UsagePageHitsTable" & Common.TaskTableName & " select * from UsageHitsTable" & Common.TaskTableName & " where [URL] = @UrlPath or [URL] like @UrlPrefix", connection)
                                             cmdGetUsersTotalHitTable.Parameters.AddWithValue("@UrlPath", abspath)
+                                            cmdGetUsersTotalHitTable.Parameters.AddWithValue("@UrlPrefix", abspath.TrimEnd("/"c) & "/%")
                                             method = "Populating usage information from hits"
                                             ' Allows 300 seconds instead of the 30-second
                                             ' default, since a prefix copy over a large hits
@@ -224,8 +225,9 @@ Partial Public Class SiteUsageReporter
                                     ' The delete runs for every listed URL, even when it was
                                     ' not selected, so hits under webs outside the chosen
                                     ' scope are removed without being copied.
-                                    Using cmdDeleteUsersTotalHitsTable As New SqlCommand("delete from UsageHitsTable" & Common.TaskTableName & " where [URL] like @UrlPath + '%'", connection)
+                                    Using cmdDeleteUsersTotalHitsTable As New SqlCommand("delete from UsageHitsTable" & Common.TaskTableName & " where [URL] = @UrlPath or [URL] like @UrlPrefix", connection)
                                         cmdDeleteUsersTotalHitsTable.Parameters.AddWithValue("@UrlPath", abspath)
+                                        cmdDeleteUsersTotalHitsTable.Parameters.AddWithValue("@UrlPrefix", abspath.TrimEnd("/"c) & "/%")
                                         method = "Flushing hits once the usage is retrieved"
                                         cmdDeleteUsersTotalHitsTable.CommandTimeout = 300
                                         cmdDeleteUsersTotalHitsTable.ExecuteNonQuery()
@@ -279,14 +281,16 @@ Partial Public Class SiteUsageReporter
                                         ' select * needs UsersTotalHitsTable to have the same
                                         ' six columns, in the same order, as the table created
                                         ' above.
-                                        Using command As New SqlCommand("Insert into UsageSiteHitsTable" & Common.TaskTableName & " select * from UsersTotalHitsTable" & Common.TaskTableName & " where [URL] like @UrlPath + '%'", connection)
+                                        Using command As New SqlCommand("Insert into UsageSiteHitsTable" & Common.TaskTableName & " select * from UsersTotalHitsTable" & Common.TaskTableName & " where [URL] = @UrlPath or [URL] like @UrlPrefix", connection)
                                             command.Parameters.AddWithValue("@UrlPath", abspath)
+                                            command.Parameters.AddWithValue("@UrlPrefix", abspath.TrimEnd("/"c) & "/%")
                                             command.ExecuteNonQuery()
                                         End Using
                                     End If
 
-                                    Using command As New SqlCommand("delete from UsersTotalHitsTable" & Common.TaskTableName & " where [URL] like @UrlPath + '%'", connection)
+                                    Using command As New SqlCommand("delete from UsersTotalHitsTable" & Common.TaskTableName & " where [URL] = @UrlPath or [URL] like @UrlPrefix", connection)
                                         command.Parameters.AddWithValue("@UrlPath", abspath)
+                                        command.Parameters.AddWithValue("@UrlPrefix", abspath.TrimEnd("/"c) & "/%")
                                         command.ExecuteNonQuery()
                                     End Using
                                 Catch ex As Exception
