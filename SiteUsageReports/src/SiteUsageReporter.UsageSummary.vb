@@ -45,12 +45,12 @@ Partial Public Class SiteUsageReporter
                     ' A connection is opened for each web and closed before any report rows are
                     ' written.
                     Using objConnection As SqlClient.SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
-                        strSiteRelativeUrl = objWeb.ServerRelativeUrl
-                        ' Rows are matched by URL prefix, so a site's figures include rows logged
-                        ' under any URL that starts with its server-relative URL. The column order
+                        strSiteRelativeUrl = objWeb.ServerRelativeUrl.TrimEnd("/"c)
+                        ' Rows are matched by path, so a site's figures include rows logged under
+                        ' its server-relative URL and the URLs below it. The column order
                         ' matters: later code reads index 1 as Total Hits and index 4 as Total
                         ' Page Views.
-                        Using objSqlCommand As New System.Data.SqlClient.SqlCommand("Select [UserName] as [User], [ttotal] as [Total Hits], [rdate] as [Most Recent Day], [rdayhits] as [Most Recent Day Hits], [GetMethodCount] as [Total Page Views] from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where URL like @SiteUrl + '%' ", objConnection)
+                        Using objSqlCommand As New System.Data.SqlClient.SqlCommand("Select [UserName] as [User], [ttotal] as [Total Hits], [rdate] as [Most Recent Day], [rdayhits] as [Most Recent Day Hits], [GetMethodCount] as [Total Page Views] from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (URL = @SiteUrl or URL like @SiteUrl + '/%') ", objConnection)
                             objSqlCommand.Parameters.AddWithValue("@SiteUrl", strSiteRelativeUrl)
                             Using SqlDataAdapter As New SqlClient.SqlDataAdapter(objSqlCommand)
                                 SqlDataAdapter.Fill(objTable)
@@ -59,14 +59,14 @@ Partial Public Class SiteUsageReporter
 
                         ' The delete runs only after the select has filled objTable, so the rows
                         ' just read are consumed and not counted again on a later run. The same
-                        ' prefix match applies, so deleting for a parent site also removes rows
+                        ' path match applies, so deleting for a parent site also removes rows
                         ' stored under its sub-site URLs.
-                        Using objSqlCommandd As New System.Data.SqlClient.SqlCommand("Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @SiteUrl + '%'  ", objConnection)
+                        Using objSqlCommandd As New System.Data.SqlClient.SqlCommand("Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @SiteUrl or url like @SiteUrl + '/%')  ", objConnection)
                             objSqlCommandd.Parameters.AddWithValue("@SiteUrl", strSiteRelativeUrl)
                             objSqlCommandd.ExecuteNonQuery()
                         End Using
 
-                        Using objSqlCommandd As New System.Data.SqlClient.SqlCommand("Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @SiteUrl + '%'  ", objConnection)
+                        Using objSqlCommandd As New System.Data.SqlClient.SqlCommand("Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @SiteUrl or url like @SiteUrl + '/%')  ", objConnection)
                             objSqlCommandd.Parameters.AddWithValue("@SiteUrl", strSiteRelativeUrl)
                             objSqlCommandd.ExecuteNonQuery()
                         End Using
