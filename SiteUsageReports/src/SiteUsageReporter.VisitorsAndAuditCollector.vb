@@ -148,13 +148,13 @@ Partial Public Class SiteUsageReporter
                 workTable = New DataTable()
                 Try
                     Using connection As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
-                        serverRelativeUrl = web.ServerRelativeUrl
+                        serverRelativeUrl = If(web.ServerRelativeUrl, String.Empty).TrimEnd("/"c)
 
                         'Read the hits of the site
-                        Using selectCommand As SqlCommand = New SqlCommand("Select [UserName] as [User], sum([ttotal]) as [Total Hits], max([rdate]) as [Most Recent Day], sum([rdayhits]) as [Most Recent Day Hits] from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where URL like @Url + '%' group by [UserName] ", connection)
-                            ' A null ServerRelativeUrl becomes an empty prefix, which matches
-                            ' every row.
-                            selectCommand.Parameters.AddWithValue("@Url", If(serverRelativeUrl, String.Empty))
+                        Using selectCommand As SqlCommand = New SqlCommand("Select [UserName] as [User], sum([ttotal]) as [Total Hits], max([rdate]) as [Most Recent Day], sum([rdayhits]) as [Most Recent Day Hits] from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (URL = @Url or URL like @Url + '/%') group by [UserName] ", connection)
+                            ' The site's own path and the paths below it are read, not a
+                            ' sibling's path that only starts with the same text.
+                            selectCommand.Parameters.AddWithValue("@Url", serverRelativeUrl)
                             adapter = New SqlDataAdapter(selectCommand)
                             commandBuilder = New SqlCommandBuilder(adapter)
                             adapter.Fill(workTable)
@@ -168,12 +168,12 @@ Partial Public Class SiteUsageReporter
                         End If
 
                         'Remove the processed hits
-                        Using deleteHitsCommand As SqlCommand = New SqlCommand("Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @Url + '%'  ", connection)
-                            deleteHitsCommand.Parameters.AddWithValue("@Url", If(serverRelativeUrl, String.Empty))
+                        Using deleteHitsCommand As SqlCommand = New SqlCommand("Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @Url or url like @Url + '/%')  ", connection)
+                            deleteHitsCommand.Parameters.AddWithValue("@Url", serverRelativeUrl)
                             deleteHitsCommand.ExecuteNonQuery()
                         End Using
-                        Using deleteSiteHitsCommand As SqlCommand = New SqlCommand("Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url like @Url + '%'  ", connection)
-                            deleteSiteHitsCommand.Parameters.AddWithValue("@Url", If(serverRelativeUrl, String.Empty))
+                        Using deleteSiteHitsCommand As SqlCommand = New SqlCommand("Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @Url or url like @Url + '/%')  ", connection)
+                            deleteSiteHitsCommand.Parameters.AddWithValue("@Url", serverRelativeUrl)
                             deleteSiteHitsCommand.ExecuteNonQuery()
                         End Using
                     End Using
