@@ -179,6 +179,8 @@ Partial Public Class SiteUsageReporter
                     End Using
                 Catch ex As Exception
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", "IISBased", ex.Message & vbTab & web.Url)
+                    web.Dispose()
+                    Return
                 End Try
                 If Not detailsWritten Then
                     WriteWorkTableDetails(web, workTable)
