@@ -308,6 +308,7 @@ Partial Public Class SiteUsageReporter
                     End If
 
                     usage = objSite.Usage
+                    objSite.Dispose()
                     row1("Storage (MB)") = dStroageUsed
                     Storagedecimal = 0.0000
 
@@ -391,6 +392,7 @@ Partial Public Class SiteUsageReporter
                 If (Not objTable Is Nothing AndAlso objTable.Rows.Count > 0) Then
                     Dim columnCount As Integer
                     If NeedToCancelReportDataCollection2() Then
+                        objWeb.Dispose()
                         Return
                     End If
 
@@ -572,6 +574,7 @@ Partial Public Class SiteUsageReporter
                     End If
 
                     usage = objSite.Usage
+                    objSite.Dispose()
                     row("Storage (MB)") = dStroageUsed
                     Storagedecimal = 0.0000
 
@@ -632,6 +635,7 @@ Partial Public Class SiteUsageReporter
             GC.Collect()
         Catch exp As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteUsageInfoIntoDBBasedOnUsageData()", exp.Message & Chr(9) & objWeb.Url)
+            objWeb.Dispose()
         End Try
     End Sub
 #End Region
