@@ -66,11 +66,12 @@ Partial Public Class AuditReportGenerator
                 If uriQuery.Contains("RootFolder=") Then
                     ParseFolderQuery(uriQuery, itemURL, itemName, contextID)
                 Else
-                    Dim tempUrl As String = ""
-                    If uriQuery.Contains("&") Then
-                        tempUrl = uriQuery.Substring(0, (uriQuery.IndexOf("&")))
-                    Else
-                        tempUrl = uriQuery
+                    Dim tempUrl As String = uriQuery
+                    If uriQuery.StartsWith("FolderCTID=") AndAlso uriQuery.Contains("&View=") Then
+                        tempUrl = uriQuery.Substring(uriQuery.IndexOf("&View=") + 1)
+                    End If
+                    If tempUrl.Contains("&") Then
+                        tempUrl = tempUrl.Substring(0, (tempUrl.IndexOf("&")))
                     End If
                     ' This drops the five characters of "View=" and turns the encoded braces
                     ' and dashes back into a GUID string. For example
