@@ -159,11 +159,12 @@ errHandler:
                     If (strQueryString.Contains("RootFolder=")) Then
                         ResolveFolderFromQuery(strQueryString, strActualItemUrl, strItemTitle, itemId)
                     Else
-                        Dim s As String = ""
-                        If strQueryString.Contains("&") Then
-                            s = strQueryString.Substring(0, strQueryString.IndexOf("&"))
-                        Else
-                            s = strQueryString
+                        Dim s As String = strQueryString
+                        If strQueryString.StartsWith("FolderCTID=") AndAlso strQueryString.Contains("&View=") Then
+                            s = strQueryString.Substring(strQueryString.IndexOf("&View=") + 1)
+                        End If
+                        If s.Contains("&") Then
+                            s = s.Substring(0, s.IndexOf("&"))
                         End If
                         ' Substring(5) drops the five characters of "View=", so
                         ' "View=%7b<guid>%7d&SortField=Title" becomes "%7b<guid>%7d"; the
@@ -461,6 +462,9 @@ errHandler:
         On Error GoTo errHandler
         Dim logFileStream As New FileStream(FilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
         Dim logStreamReader As New StreamReader(logFileStream)
+        If logStreamReader Is Nothing Then
+            Exit Sub
+        End If
         Dim count As Integer = 1
         While Not logStreamReader.EndOfStream 'Read the entire file
             Array.Resize(arrContent, count) 'Add the content of the file to array variable
