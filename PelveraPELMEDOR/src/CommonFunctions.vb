@@ -2036,15 +2036,16 @@ ErrorHandler:
                     ' user and date, and the join keeps only the sum for that latest date.
                     cm.CommandText = "insert into UsersTotalHitsTable" & Common.TaskTableName & " select @webUrl,a.UserName,a.ttotal,a.rdate,b.rdayhits,a.GetMethodCount from " & _
                                      " (SELECT [UserName],sum([TotalHits]) as ttotal,sum([GetMethodCount]) as GetMethodCount,max(RecentDate) as rdate FROM [UsageHitsTable" & Common.TaskTableName & _
-                                    "] where URL like @webUrlPattern group by [UserName]) a " & _
+                                    "] where (URL = @webPath or URL like @webUrlPattern) group by [UserName]) a " & _
                                 " left outer join (select  [UserName],[RecentDate],sum([RecentDayHits]) as rdayhits FROM [UsageHitsTable" & Common.TaskTableName & "]  " & _
-                                " where URL like @webUrlPattern group by [UserName],[RecentDate]) b " & _
+                                " where (URL = @webPath or URL like @webUrlPattern) group by [UserName],[RecentDate]) b " & _
                                 " on a.userName=b.UserName and a.Rdate=b.RecentDate"
                     cm.Parameters.AddWithValue("@webUrl", webUrl)
-                    ' The trailing % makes the web path a prefix match. Pages of sub-webs
-                    ' below this path are included unless an earlier call already removed
-                    ' them.
-                    cm.Parameters.AddWithValue("@webUrlPattern", webUrl & "%")
+                    ' The web's path and the paths below it match, not a sibling whose path
+                    ' only starts with the same text. Pages of sub-webs below this path are
+                    ' included unless an earlier call already removed them.
+                    cm.Parameters.AddWithValue("@webPath", webUrl)
+                    cm.Parameters.AddWithValue("@webUrlPattern", webUrl.TrimEnd("/"c) & "/%")
                     cm.ExecuteNonQuery()
                 End Using
             End Using
@@ -2053,9 +2054,10 @@ ErrorHandler:
             ' first web processed whose path is a prefix of the hit's URL. WriteUsageDetails
             ' decides that order.
             Using sqlCn As SqlClient.SqlConnection = OpenConnection(Common.AppDatabaseName, False, "", "")
-                strSql = "Delete from [UsageHitsTable" & Common.TaskTableName & "] where URL like @webUrlPattern"
+                strSql = "Delete from [UsageHitsTable" & Common.TaskTableName & "] where (URL = @webPath or URL like @webUrlPattern)"
                 Using cm As New SqlClient.SqlCommand(strSql, sqlCn)
-                    cm.Parameters.AddWithValue("@webUrlPattern", webUrl & "%")
+                    cm.Parameters.AddWithValue("@webPath", webUrl)
+                    cm.Parameters.AddWithValue("@webUrlPattern", webUrl.TrimEnd("/"c) & "/%")
                     cm.ExecuteNonQuery()
                 End Using
             End Using
