@@ -254,6 +254,23 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub UsageReportsLeaveTheHitsOfASiblingWithALongerPath()
+        UseIisLog()
+        ' A web at /hrdocs beside /hr, and listed before it: bob's hit there is not /hr's.
+        IO.File.AppendAllLines(IO.Path.Combine(Root, "iislogs", "W3SVC1", "u_ex261210.log"), {
+            "2026-12-10 10:00:03 127.0.0.1 GET /hrdocs/SitePages/Home.aspx - 80 CONTOSO\bob 10.0.0.6 Mozilla/5.0 200 0 0 15"})
+        Dim farmFile As String = UseFarmCopy(Sub(farm) farm.Descendants("Web").First(Function(w) CStr(w.Attribute("ServerRelativeUrl")) = "/hr").AddBeforeSelf(New XElement("Web", New XAttribute("ServerRelativeUrl", "/hrdocs"), New XAttribute("Title", "HR Documents"), New XAttribute("WebTemplate", "STS"))))
+        Try
+            For Each report As String In {"Site Usage Summary", "Site Visitors"}
+                Dim bob As String() = Generate("SITE", 2, "http://localhost", report).Select("[User] = 'CONTOSO\bob'").Select(Function(r) CStr(r("Web URL"))).ToArray()
+                Assert(bob.Length = 1 AndAlso bob(0) = "http://localhost/hrdocs", report & ": " & String.Join(",", bob))
+            Next
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
+    <Xunit.Fact>
     Public Sub MonthlyUsageReportCountsTheVisitors()
         UseIisLog()
         Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Site Visitors - Monthly Usage")
