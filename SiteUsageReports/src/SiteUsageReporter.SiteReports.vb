@@ -206,7 +206,7 @@ ErrorHandler:
             Dim ESITEFEATURE_ENTERPRISEWEB As New System.Guid("0806D127-06E6-447a-980E-2E90B03101B8")
             Dim ESITEFEATURE_PREMIUM_WEB As New System.Guid("8581A8A7-CF16-4770-AC54-260265DDB0B2")
             If SPWeb.IsRootWeb = True Then
-                Using curSPSite As SPSite = SPWeb.Site
+                Dim curSPSite As SPSite = SPWeb.Site
                     If curSPSite.Features.Count > 0 Then
                         ' The site collection feature is looked up only from the root web.
                         ' Every subweb reports "No" for it in the Else branch below.
@@ -219,7 +219,6 @@ ErrorHandler:
                     Else
                         currentDRow("Enterprise Site Collection Features") = "No"
                     End If
-                End Using
             Else
                 currentDRow("Enterprise Site Collection Features") = "No"
             End If
