@@ -104,7 +104,7 @@ Partial Public Class SiteUsageReporter
                                         For Each curRoleDefBinding As SPRoleDefinition In roleDefBindings
                                             sPermissionLevel = ""
                                             sPermissionLevel = curRoleDefBinding.Name
-                                            AddInvitedUserRow(currentSPWeb, curSPUser.Name, sAcctItemType, sPermissionLevel, Nothing, MaxTimeExceeded, sAcctName, True)
+                                            AddInvitedUserRow(currentSPWeb, curSPUser.Name, sAcctItemType, sPermissionLevel, Nothing, MaxTimeExceeded, sLogin.ToString(), True)
                                         Next
                                     End If
                                 Next
