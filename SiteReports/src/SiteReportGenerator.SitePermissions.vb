@@ -583,7 +583,7 @@ Err_Handler:
         Exit Sub
 Err_Handler:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", _
-            "GetSiteGroupsandUsersInformation()", CStr(Err.Number) & vbTab & Err.Description & vbTab & SiteWeb.Url)
+            "GetSiteGroupsandUsersInformation()", CStr(Err.Number) & vbTab & Err.Description & vbTab & If(SiteWeb Is Nothing, _targetUrl, SiteWeb.Url))
         Resume Next
     End Sub
 #End Region
