@@ -539,6 +539,14 @@ Err_Handler:
                     While (SubwebEnum.MoveNext)
                         SiteWeb = SubwebEnum.Current
                         If CheckCancelStatus() Then
+                            SiteWeb.Dispose()
+                            If TypeOf SubwebEnum Is IDisposable Then
+                                TryCast(SubwebEnum, IDisposable).Dispose()
+                            End If
+                            Site.Dispose()
+                            If TypeOf SiteEnum Is IDisposable Then
+                                TryCast(SiteEnum, IDisposable).Dispose()
+                            End If
                             Exit Sub
                         End If
 
