@@ -287,6 +287,7 @@ Partial Public Class SiteUsageReporter
                                     _reportAdapter.Update(_reportTable)
                                     _reportTable.Rows.Clear()
                                 Catch ex As Exception
+                                    _reportTable.Rows.Clear()
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteEffectivePermissionsInfoIntoDB()", "Insert definitionCount=0", ex.Message)
                                 End Try
                             End If
