@@ -527,6 +527,7 @@ Partial Public Class AuditReportGenerator
             WriteFolderPermissions(listClass.RootFolder.SubFolders, SPQuerys, strUserOrGRoupName, listClass, webClass)
 
         Catch ex As Exception
+            _reportTable.Rows.Clear()
             'Write Error message into error log file in case of error happened
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteItemEffectivePermissionsInfoIntoDB()", Err.Number & vbTab & ex.Message & vbTab & strUserOrGRoupName & vbTab & webClass.Url)
         End Try
