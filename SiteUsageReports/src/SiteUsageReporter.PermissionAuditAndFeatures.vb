@@ -168,6 +168,7 @@ Partial Public Class SiteUsageReporter
                     _reportAdapter.Update(_reportTable)
                     If Err.Number Then
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSitePermissionInheritanceChangedAuditInfoIntoDB() - Update Recordset", Err.Number & vbTab & Err.Description & vbTab & objWeb.Url)
+                        _reportTable.RejectChanges()
                     End If
                 End If
             Next
@@ -249,6 +250,7 @@ Partial Public Class SiteUsageReporter
                     _reportAdapter.Update(_reportTable)
                     If Err.Number Then
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSitePermissionLevelAuditInfoIntoDB() - Update Recordset", Err.Number & vbTab & Err.Description & vbTab & objWeb.Url)
+                        _reportTable.RejectChanges()
                     End If
                 End If
 
