@@ -472,7 +472,7 @@ Partial Public Class SiteUsageReporter
             Dim workAt As String
             Dim timeInHrs As String = "12 AM"
             Try
-                If timeInMins = 0 Then
+                If timeInMins \ 60 = 0 Then
                     timeInHrs = "12 AM"
                     workAt = timeInHrs
                 ElseIf timeInMins \ 60 = 12 Then
