@@ -182,6 +182,28 @@ Public Class ReportEngineTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A permission level created before the range and modified in it: the modify row's old base permissions are
+    ''' those the level was created with, not its own new ones.
+    ''' </summary>
+    <Xunit.Fact>
+    Public Sub PermissionLevelModifyShowsTheEarlierPermissionsAsOld()
+        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
+        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(Bin, "..", "tests", "data", "engine", "AuditFarm.xml"))
+        Try
+            UseFarmCopy(Sub(farm)
+                            Dim site As XElement = farm.Descendants("Site").First(Function(s) s.Attribute("Url").Value = "http://localhost/sites/audit")
+                            site.Add(New XElement("AuditEntry", New XAttribute("Event", "SecRoleDefCreate"), New XAttribute("ItemType", "Web"), New XAttribute("UserId", "1"), New XAttribute("DocLocation", "sites/audit"), New XAttribute("Occurred", "2025-06-01T10:00:00"), New XAttribute("EventData", "<id>1073741840</id><name>Review</name><perm>1</perm>")))
+                            site.Add(New XElement("AuditEntry", New XAttribute("Event", "SecRoleDefModify"), New XAttribute("ItemType", "Web"), New XAttribute("UserId", "1"), New XAttribute("DocLocation", "sites/audit"), New XAttribute("Occurred", "2026-11-18T10:00:00"), New XAttribute("EventData", "<id>1073741840</id><name>Review</name><perm>2049</perm>")))
+                        End Sub)
+            Dim rows As DataTable = Generate("SITE", 3, "http://localhost/sites/audit", "Audit Permission Level Changes", "", "Custom", "2026-01-01", "2026-12-31")
+            Dim found As String = String.Join(",", rows.Rows.Cast(Of DataRow)().Select(Function(r) r("Event").ToString() & "|" & r("Old Base Permissions").ToString() & "|" & r("New Base Permissions").ToString()))
+            Assert(found = "Modify|ViewListItems|ViewListItems, ManageLists", found)
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
     <Xunit.Fact>
     Public Sub ListAuditReportKeepsToTheCustomRange()
         Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "Audit Visited Items", "", "Custom", "2026-12-06", "2026-12-31")
