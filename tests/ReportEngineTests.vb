@@ -77,6 +77,27 @@ Public Class ReportEngineTests
         Assert(levels.Contains("Contribute"), String.Join(",", levels))
     End Sub
 
+    ''' <summary>
+    ''' A site group named in non-Latin letters only, with a level on the web: it is not taken for the named user,
+    ''' whose own permissions are written.
+    ''' </summary>
+    <Xunit.Fact>
+    Public Sub EffectivePermissionsTakeNoNonLatinGroupForTheUser()
+        Dim name As String = ChrW(&H427) & ChrW(&H438) & ChrW(&H442)
+        Dim farmFile As String = UseFarmCopy(Sub(farm)
+                                                 Dim site As XElement = farm.Descendants("Site").First(Function(s) CStr(s.Attribute("Url")) = "http://localhost")
+                                                 site.Elements("Group").Last().AddAfterSelf(New XElement("Group", New XAttribute("ID", "9"), New XAttribute("Name", name), New XAttribute("Owner", "Portal Owners")))
+                                                 site.Element("Web").Elements("RoleAssignment").Last().AddAfterSelf(New XElement("RoleAssignment", New XAttribute("Principal", name), New XAttribute("Roles", "Read")))
+                                             End Sub)
+        Try
+            Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Effective Permissions of sites", "CONTOSO\alice")
+            Dim found As String() = rows.Rows.Cast(Of DataRow)().Where(Function(r) CStr(r("Web URL")) = "http://localhost").Select(Function(r) r("User/Group").ToString() & "|" & r("Permission Levels").ToString()).ToArray()
+            Assert(found.Contains("CONTOSO\alice|Contribute") AndAlso Not found.Any(Function(f) f.StartsWith(name)), String.Join(",", found))
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
     <Xunit.Fact>
     Public Sub ItemEffectivePermissionsWriteEachNestedItemOnce()
         Dim farmFile As String = UseFarmCopy(Sub(farm) farm.Descendants("Item").First(Function(i) CStr(i.Attribute("Name")) = "Q1 Report.docx").AddAfterSelf(New XElement("Item", New XAttribute("ID", "40"), New XAttribute("Name", "2026"), New XAttribute("FileSystemObjectType", "Folder"), New XElement("Item", New XAttribute("ID", "41"), New XAttribute("Name", "Q2 Report.docx"), New XAttribute("ContentType", "Document")))))
