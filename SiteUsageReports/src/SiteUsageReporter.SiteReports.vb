@@ -460,6 +460,7 @@ ErrorHandler:
                         listItemName = alert.Item.Name
                         curRowData("Item Name") = listItemName
                     Else
+                        listItemName = ""
                         curRowData("Item Name") = listItemName
                     End If
                     ' The list URL is server-relative, taken from the list's root folder.
@@ -470,9 +471,9 @@ ErrorHandler:
 
                     Dim AlertProperties As SPPropertyBag = alert.Properties
 
-                    Dim filterValue As Integer = 0
+                    Dim filterValue As Integer = -1
                     ' A missing filterindex converts to 0 and reads as "Anything changes".
-                    ' Values outside 0 to 3 leave the Alert Filter column empty.
+                    ' Values outside 0 to 3, or not numeric, leave the Alert Filter column empty.
                     filterValue = CInt(AlertProperties("filterindex"))
 
                     If (filterValue = 0) Then
