@@ -145,7 +145,7 @@ ErrHandler:
             row("Security Validation Enabled") = spWebApplication.FormDigestSettings.Enabled
             row("Security Validation Expires") = spWebApplication.FormDigestSettings.Expires
             If spWebApplication.FormDigestSettings.Expires Then
-                row("Security Validation Timeout (in mins)") = spWebApplication.FormDigestSettings.Timeout.Minutes
+                row("Security Validation Timeout (in mins)") = CInt(spWebApplication.FormDigestSettings.Timeout.TotalMinutes)
             End If
             row("Send Login Credentials By E-Mail") = spWebApplication.SendLoginCredentialsByEmail
             row("Event Handlers Enabled") = spWebApplication.EventHandlersEnabled
