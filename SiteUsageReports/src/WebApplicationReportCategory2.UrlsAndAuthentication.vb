@@ -67,6 +67,7 @@ Partial Public Class WebApplicationReportCategory2
                                 End If
                             Catch ex As Exception
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteAlternateAccessMappingsIntoDB", "Table Updation", ex.Message)
+                                _reportTable.Rows.Clear()
                             End Try
                         End If
                     Next
