@@ -226,7 +226,7 @@ ErrorHandler:
         System.GC.Collect()
         Exit Sub
 ErrorHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageVisitsInformation()", Err.Number & vbTab & Err.Description & vbTab & CurrentWebApplication.GetResponseUri(CurrentUrlZone).ToString)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageVisitsInformation()", Err.Number & vbTab & Err.Description & vbTab & If(CurrentWebApplication Is Nothing, _targetUrl, CurrentWebApplication.GetResponseUri(CurrentUrlZone).ToString))
         Resume Next
     End Sub
 
@@ -340,7 +340,10 @@ ErrorHandler:
                 ' The loop ends at the end of the log, when ContinueProcessing becomes False, or
                 ' on cancellation.
                 Do While Not .AtEndOfLog And ContinueProcessing = True
-                    If ShouldCancel() Then Exit Sub
+                    If ShouldCancel() Then
+                        .CloseLogFiles(IISLog.IOMode.ForReading)
+                        Exit Sub
+                    End If
                     IntStage = IntStage + 1
                     ' IntStage counts the records read from this file so far and reaches
                     ' ProcessLogLine as its log entry number in the progress text.
