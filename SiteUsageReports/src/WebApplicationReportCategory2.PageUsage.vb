@@ -135,7 +135,7 @@ Partial Public Class WebApplicationReportCategory2
                                             If Directory.Exists(iisLogPath) Then
                                                 wfeEntry.Add(LCase(iisLogPath))
                                                 Dim files() As String = System.IO.Directory.GetFiles(iisLogPath)
-                                                If files IsNot Nothing Then
+                                                If files.Length > 0 Then
                                                     ' The progress counters are reset for every log
                                                     ' folder, so they show progress within the current
                                                     ' folder only.
@@ -190,8 +190,8 @@ Partial Public Class WebApplicationReportCategory2
                                                     files = Nothing
 
                                                 Else
-                                                    ' The folder exists but no file list came back. It
-                                                    ' is recorded under _pendingItems.
+                                                    ' The folder exists but holds no files. It is
+                                                    ' recorded under _pendingItems.
                                                     _hasErrors = True
                                                     _pendingItems.Add(iisLogPath)
                                                 End If
@@ -388,6 +388,9 @@ Partial Public Class WebApplicationReportCategory2
         oActLogModuleType = webAppSettings.LogPluginClsid
 
         Select Case oActLogModuleType
+            ' A plugin id that could not be read matches no module.
+            Case Nothing
+                sOut = ""
             Case sModType1
                 sOut = sModName1
             Case sModType2
@@ -453,6 +456,8 @@ error_handler:
                 Catch ex As Exception
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationFeaturesInformation()- Collect details for each web application", ex.Message & vbTab & wa.GetResponseUri(webAppweburl).ToString())
                 End Try
+                ' Central Administration is not in the content service's collection.
+                CollectWebApplicationFeatures(SPAdministrationWebApplication.Local)
                 webAppColl = Nothing
             Else
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationFeaturesInformation()", "Web application collection is nothing")
