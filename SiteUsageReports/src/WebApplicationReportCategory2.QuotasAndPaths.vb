@@ -141,7 +141,7 @@ Partial Public Class WebApplicationReportCategory2
 Err:
         ' The web application's response URL for the resolved zone is logged along with the error
         ' number and text.
-        Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionQuotasAndLocksInformation()", Err.Number & vbTab & Err.Description & vbTab & webApplication.GetResponseUri(urlZone).ToString)
+        Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionQuotasAndLocksInformation()", Err.Number & vbTab & Err.Description & vbTab & If(webApplication Is Nothing, _targetUrl, webApplication.GetResponseUri(urlZone).ToString))
         Resume Next
     End Sub
 
@@ -277,6 +277,7 @@ Err:
                             CheckWebPermissions(web, webApplication, True)
                             If Not siteCollection Is Nothing Then
                                 WriteWorkflowTemplateRows(webApplication, siteCollection)
+                                siteCollection.Dispose()
                             End If
 
                         Next
@@ -347,7 +348,7 @@ Err:
         Exit Sub
 
 Err:
-        Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionWorkflowTemplatesInformation()", Err.Number & vbTab & Err.Description & vbTab & webApplication.GetResponseUri(urlZone).ToString)
+        Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionWorkflowTemplatesInformation()", Err.Number & vbTab & Err.Description & vbTab & If(webApplication Is Nothing, _targetUrl, webApplication.GetResponseUri(urlZone).ToString))
         Resume Next
     End Sub
     ''' <summary>
@@ -361,7 +362,8 @@ Err:
 
             ' This gives one row per workflow template available to the site collection's root
             ' web. A site with no templates writes no rows and sends no progress message.
-            Dim wtc As Shpt.Workflow.SPWorkflowTemplateCollection = siteCollection.OpenWeb.WorkflowTemplates
+            Dim templateWeb As SPWeb = siteCollection.OpenWeb
+            Dim wtc As Shpt.Workflow.SPWorkflowTemplateCollection = templateWeb.WorkflowTemplates
 
             Dim isHeading As Boolean = False
             For Each wtp As Microsoft.SharePoint.Workflow.SPWorkflowTemplate In wtc
@@ -399,6 +401,7 @@ Err:
             Next
 
             wtc = Nothing
+            templateWeb.Dispose()
         End If
         Exit Sub
 
