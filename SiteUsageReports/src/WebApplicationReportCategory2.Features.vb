@@ -149,7 +149,7 @@ Partial Public Class WebApplicationReportCategory2
                   ' In this branch the permission check runs before the cancellation check for
                   ' each site.
                   If ShouldCancel() Then
-                     Exit Sub
+                     Exit For
                   End If
 
                   _processedCount += 1
@@ -163,7 +163,7 @@ Partial Public Class WebApplicationReportCategory2
                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionFeaturesInformation()- for connected webapplication, get site in site collection", ex.Message + vbTab + Site.Url)
             End Try
          Catch ex As Exception
-            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionFeaturesInformation()- for connected webapplication", ex.Message + vbTab + webApp.GetResponseUri(SPZone).ToString)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionFeaturesInformation()- for connected webapplication", ex.Message + vbTab + Me._targetUrl)
          End Try
          webApp = Nothing
          SiteCollection = Nothing
