@@ -40,6 +40,13 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub SiteSecuritySaysARootWebInheritsNoPermissions()
+        Dim row As DataRow = Generate("SITE", 3, "http://localhost", "Site Security").Rows(0)
+        Dim inherited As String = row("Inherits Role Assignments").ToString() & "|" & row("Inherits Role Definitions").ToString()
+        Assert(inherited = "False|False", inherited)
+    End Sub
+
+    <Xunit.Fact>
     Public Sub SiteCollectionInventoryWritesTheUIVersion()
         Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Site Collection Inventory")
         Dim versions As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) r("UI version").ToString()).ToArray()
