@@ -47,6 +47,22 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub ContentAlertsTakeNoItemNameFromTheAlertBefore()
+        ' The item alert comes before the list alert on the same web.
+        Dim farmFile As String = UseFarmCopy(Sub(farm)
+                                                 Dim listAlert As XElement = farm.Descendants("Alert").First()
+                                                 listAlert.Remove()
+                                                 farm.Descendants("Alert").First().AddAfterSelf(listAlert)
+                                             End Sub)
+        Try
+            Dim names As String() = Generate("SITE", 3, "http://localhost", "Content Alerts").Rows.Cast(Of DataRow)().Select(Function(r) r("Alert Title").ToString() & "|" & r("Item Name").ToString()).ToArray()
+            Assert(names.Contains("Shared Documents|"), String.Join(",", names))
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
+    <Xunit.Fact>
     Public Sub SiteCollectionInventoryWritesTheUIVersion()
         Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Site Collection Inventory")
         Dim versions As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) r("UI version").ToString()).ToArray()
