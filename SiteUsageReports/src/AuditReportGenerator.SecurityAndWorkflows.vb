@@ -229,9 +229,9 @@ errHandling:
             webApplicationUrl = ""
             listFolderUrl = ""
             If oFolder.ParentWeb.IsRootWeb Then
-                webApplicationUrl = oFolder.ParentWeb.Url
+                webApplicationUrl = New Uri(oFolder.ParentWeb.Url).GetLeftPart(UriPartial.Authority)
             Else
-                webApplicationUrl = oFolder.ParentWeb.Site.RootWeb.Url
+                webApplicationUrl = New Uri(oFolder.ParentWeb.Site.RootWeb.Url).GetLeftPart(UriPartial.Authority)
             End If
             flagHeader = False
             If Not oSPRoleAssignments Is Nothing Then
@@ -242,7 +242,7 @@ errHandling:
                     DSRow("Base Template") = oList.BaseTemplate.ToString()
                     DSRow("List Name") = oList.Title
                     DSRow("Folder Name") = oFolder.Name
-                    ' The folder URL is the root web URL followed by the folder's server-relative
+                    ' The folder URL is the scheme and host followed by the folder's server-relative
                     ' path.
                     listFolderUrl = webApplicationUrl & oFolder.ServerRelativeUrl
                     DSRow("Folder URL") = listFolderUrl
