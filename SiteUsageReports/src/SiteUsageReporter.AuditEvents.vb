@@ -117,6 +117,7 @@ Partial Public Class SiteUsageReporter
                     Me._reportTable.Rows.Add(dataRow)
                     dataRow = Nothing
                     Me._reportAdapter.Update(Me._reportTable)
+                    If Err.Number <> 0 Then Me._reportTable.RejectChanges()
                     If Not bIsStartMsgDisplayed Then
                         Me.UpdateProgressStatus2("Retrieving audit details for '" & objSPAudit.DocLocation & "' in '" & objWeb.Title & "'", 0)
                         bIsStartMsgDisplayed = True
@@ -232,6 +233,7 @@ Partial Public Class SiteUsageReporter
                     Me._reportTable.Rows.Add(dataRow)
                     dataRow = Nothing
                     Me._reportAdapter.Update(Me._reportTable)
+                    If Err.Number <> 0 Then Me._reportTable.RejectChanges()
                     If Not bIsStartMsgDisplayed Then
                         Me.UpdateProgressStatus2("Retrieving search audit details in '" & objWeb.Title & "'", 0)
                         bIsStartMsgDisplayed = True
@@ -303,6 +305,7 @@ Partial Public Class SiteUsageReporter
                     Me._reportTable.Rows.Add(dataRow)
                     dataRow = Nothing
                     Me._reportAdapter.Update(Me._reportTable)
+                    If Err.Number <> 0 Then Me._reportTable.RejectChanges()
                     If Err.Number <> 0 Then VI.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteGroupCreatedandDeletedAuditInfoIntoDB() - Update Recordset", Err.Number & vbTab & Err.Description & vbTab & objWeb.Url)
                 End If
             Next
@@ -366,6 +369,7 @@ Partial Public Class SiteUsageReporter
                     Me._reportTable.Rows.Add(dataRow)
                     dataRow = Nothing
                     Me._reportAdapter.Update(Me._reportTable)
+                    If Err.Number <> 0 Then Me._reportTable.RejectChanges()
                     If Err.Number <> 0 Then VI.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteGroupMemberAddedandDeletedAuditInfoIntoDB() - Update Recordset", Err.Number & vbTab & Err.Description & vbTab & objWeb.Url)
                 End If
             Next
