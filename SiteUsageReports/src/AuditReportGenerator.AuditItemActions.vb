@@ -401,15 +401,14 @@ Partial Public Class AuditReportGenerator
                                                                 Dim s1 As Integer = Integer.Parse(strItemName.Substring(0, strItemName.IndexOf("_")))
                                                                 Dim newlyPostedItem As SPListItem = loopList.GetItemById(s1)
                                                                 ' If parsing the ID or fetching the item fails, the
-                                                                ' name from the lookup row is kept.
+                                                                ' error is logged and the name from the lookup row is kept.
                                                                 If Err.Number <> 0 Then
+                                                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "Audit Created Items - " & strItemName & " - " & iGUID.ToString, CStr(Err.Number) & vbTab & Err.Description & vbTab & oBasicSPWeb.Url)
                                                                     strItemName = strItemName1
                                                                 ElseIf Err.Number = 0 Then
                                                                     If Not (newlyPostedItem Is Nothing) Then
                                                                         strItemName = newlyPostedItem.Name
                                                                     End If
-                                                                Else
-                                                                    ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "Audit Created Items - " & strItemName & " - " & iGUID.ToString, CStr(Err.Number) & vbTab & Err.Description & vbTab & oBasicSPWeb.Url)
                                                                 End If
                                                             End If
                                                             Err.Clear()
