@@ -198,6 +198,7 @@ Partial Public Class AuditReportGenerator
     ''' stops early when collection is cancelled.
     ''' </summary>
     Private Function CollectListEntries(ByVal web As SPWeb, ByVal list As SPList, ByVal auditEntries As SPAuditEntryCollection) As DataTable
+        On Error Resume Next
         Dim auditEntry As SPAuditEntry = Nothing
         Dim resultTable As DataTable
         Dim siteUsers As SPUserCollection
