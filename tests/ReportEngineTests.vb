@@ -134,6 +134,13 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub ItemSecurityUnderAManagedPathNamesTheItemsUrlOnce()
+        Dim rows As DataTable = Generate("LIST", 3, "http://localhost/sites/projects/Shared Documents", "List Item Security")
+        Dim urls As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Item URL"))).Distinct().ToArray()
+        Assert(urls.Length = 1 AndAlso urls(0) = "http://localhost/sites/projects/Shared Documents/Plan.docx", String.Join(",", urls))
+    End Sub
+
+    <Xunit.Fact>
     Public Sub SitePermissionsListTheSiteGroupsWithTheirLevels()
         Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Site Permissions")
         Dim groups As String() = rows.Select("[Account Type] = 'SharePoint group'").Select(Function(r) CStr(r("Groups/Users")) & "|" & CStr(r("Permission Levels"))).Distinct().ToArray()
