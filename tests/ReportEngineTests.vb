@@ -262,6 +262,28 @@ Public Class ReportEngineTests
         Assert(items.Length = 1 AndAlso items(0) = "Shared Documents/Budget.xlsx", String.Join(",", items))
     End Sub
 
+    ''' <summary>
+    ''' Two list updates, the first with event data that is not well-formed: the item updated at the second's time still takes its name.
+    ''' </summary>
+    <Xunit.Fact>
+    Public Sub ItemActionsAuditKeepsTheNamesPastUnreadableEventData()
+        Dim farmFile As String = UseFarmCopy(Sub(farm) farm.Descendants("AuditEntry").First().AddBeforeSelf(
+            New XElement("AuditEntry", New XAttribute("Event", "Update"), New XAttribute("ItemType", "List"), New XAttribute("UserId", "7"), New XAttribute("DocLocation", "Shared Documents"), New XAttribute("Occurred", "2026-11-05T10:00:00"), New XAttribute("EventData", "<name>Agenda.docx</name")),
+            New XElement("AuditEntry", New XAttribute("Event", "Update"), New XAttribute("ItemType", "List"), New XAttribute("UserId", "7"), New XAttribute("DocLocation", "Shared Documents"), New XAttribute("Occurred", "2026-11-06T10:00:00"), New XAttribute("EventData", "<name>Minutes.docx</name>")),
+            New XElement("AuditEntry", New XAttribute("Event", "Update"), New XAttribute("ItemType", "ListItem"), New XAttribute("ItemId", "0b5e8c1a-2f3d-4e6a-9b7c-1d2e3f4a5b6c"), New XAttribute("UserId", "7"), New XAttribute("DocLocation", "Shared Documents/Minutes.docx"), New XAttribute("Occurred", "2026-11-06T10:00:00"))))
+        ' The date range as the task runner sets it for the list-level lookups.
+        Dim collectFor As String = Pelvera.PELMEDOR.Common.CollectDataFor
+        Pelvera.PELMEDOR.Common.CollectDataFor = "Custom"
+        Try
+            Dim rows As DataTable = Generate("LIST", 3, "http://localhost/Shared Documents", "Audit Item Actions", "", "Custom", "2026-01-01", "2026-12-31")
+            Dim names As String() = rows.Select("[Action] = 'Updated' AND [Item Type] = 'ListItem'").Select(Function(r) r("Item Name").ToString()).ToArray()
+            Assert(names.Length = 1 AndAlso names(0) = "Minutes.docx", String.Join(",", names))
+        Finally
+            Pelvera.PELMEDOR.Common.CollectDataFor = collectFor
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
     <Xunit.Fact>
     Public Sub VersionHistoryWritesEachFieldOfEachVersion()
         Dim rows As DataTable = Generate("LIST", 3, "http://localhost/Shared Documents", "Version History")
