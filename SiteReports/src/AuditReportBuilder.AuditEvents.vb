@@ -494,6 +494,7 @@ Partial Public Class AuditReportBuilder
 
             End If
 
+            Err.Clear()
             itemSelected = "Audit Updated Items"
             auditEvent = CommonFunctions2.AuditEventTypeFromName(itemSelected)
 
@@ -506,6 +507,7 @@ Partial Public Class AuditReportBuilder
 
             End If
 
+            Err.Clear()
             itemSelected = "Audit Deleted Items"
             auditEvent = CommonFunctions2.AuditEventTypeFromName(itemSelected)
 
