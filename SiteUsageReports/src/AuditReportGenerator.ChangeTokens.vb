@@ -112,9 +112,9 @@ Partial Public Class AuditReportGenerator
                             End If
                         End If
                     End If
-                    ' When exactly one change was found, the strings are not cleared, so the Last
+                    ' When the only change is the first one, the strings are not cleared, so the Last
                     ' Activity columns repeat the First Activity details.
-                    If intChangesCount <> 1 Then
+                    If Not objLastActivity Is objFirstActivity Then
                         strItemName = String.Empty
                         strItemUrl = String.Empty
                         strUserName = String.Empty
@@ -479,9 +479,10 @@ e:
                 End If
             End If
             ' This is reached only when every step succeeded; any exception makes the function
-            ' return False with no log entry.
+            ' return False after writing an error log entry.
             TryGetStartAndEndTokens = True
         Catch ex As Exception
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetStartAndEndTokens()", ex.Message & vbTab & objWeb.Url)
         End Try
     End Function
 
