@@ -444,6 +444,7 @@ ErrHand:
                             ' the other three types recurse through every level.
                             AddListActivityRows(web, reportgeneratetype)
                         End If
+                        web.Dispose()
                     Next
                 End If
             End If
