@@ -150,6 +150,7 @@ ErrorHandler:
         End If
 
         If Not web Is Nothing Then
+            web.Site.Dispose()
             web.Close()
             web.Dispose()
             web = Nothing
@@ -193,6 +194,7 @@ ErrorHandler:
         Dim web As SPWeb = New SPSite(url).OpenWeb()
         If web.WebTemplate = "" OrElse web.Configuration = -1 Then
             If Not web Is Nothing Then
+                web.Site.Dispose()
                 web.Close()
                 web.Dispose()
                 web = Nothing
@@ -201,6 +203,7 @@ ErrorHandler:
         End If
 
         If Not web Is Nothing Then
+            web.Site.Dispose()
             web.Close()
             web.Dispose()
             web = Nothing
@@ -210,6 +213,7 @@ ErrorHandler:
 ErrorHandler:
         ' web is Nothing here when opening the site itself failed.
         If Not web Is Nothing Then
+            web.Site.Dispose()
             web.Close()
             web.Dispose()
             web = Nothing
@@ -279,6 +283,9 @@ ErrorHandler:
                         ' never matches.
                         If LCase(list.ParentWeb.Url & "/" & list.RootFolder.Url) = LCase(url) Then
                             lists = Nothing
+                            web.Site.Dispose()
+                            web.Close()
+                            web.Dispose()
                             Return True
                         End If
                     Next
@@ -418,6 +425,7 @@ ErrorHandler:
             list = FindListByFolderName(folderName, web)
 
             If Not web Is Nothing Then
+                web.Site.Dispose()
                 web.Close()
                 web.Dispose()
                 web = Nothing
@@ -913,6 +921,7 @@ ErrorHandler:
         End If
 
         If Not web Is Nothing Then
+            web.Site.Dispose()
             web.Close()
             web.Dispose()
             web = Nothing
@@ -2397,6 +2406,7 @@ ExitProcessing:
                                     ' inside the loop and the remaining keys are still tried.
                                     adapter.Update(monthlyHits)
                                 Catch ex As Exception
+                                    monthlyHits.RejectChanges()
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "AddPageUrlsIntoMonthlyHitsTable()-1", ex.Message)
                                 End Try
 
