@@ -2366,6 +2366,7 @@ ErrHandler:
                                     ' calling it once per row inserts each row once.
                                     monthlydataAdapter.Update(dtcompleteData)
                                 Catch ex As Exception
+                                    dtcompleteData.RejectChanges()
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "AddPageUrlsIntoMonthlyHitsTable()-1", ex.Message)
                                 End Try
                                 dataarray = Nothing
