@@ -184,6 +184,7 @@ S_End:
                             SPWeb = Nothing
                         End If
                     Next
+                    SPSiteEntry.Dispose()
                 Next
 
                 WebApplEntry = Nothing
@@ -197,6 +198,7 @@ S_End:
             WriteSiteLogonUsers(SPWeb, ServerName, ClientIP, URIStem, UserName, LogonDate, LogonTime, ProtocolStatus)
 
             If SPWeb IsNot Nothing Then
+                SPWeb.Site.Dispose()
                 SPWeb.Close()
                 SPWeb.Dispose()
                 SPWeb = Nothing
@@ -325,6 +327,11 @@ S_End:
             EnumerateLists3(_WebApplSiteCollection, _Sitecollectiontable1)
         Catch ex As System.Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetAllLists()", ex.Message)
+        Finally
+            If _WebApplSiteCollection IsNot Nothing Then
+                _WebApplSiteCollection.Site.Dispose()
+                _WebApplSiteCollection.Dispose()
+            End If
         End Try
     End Sub
 
