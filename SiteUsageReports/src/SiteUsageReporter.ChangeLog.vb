@@ -295,9 +295,10 @@ Partial Public Class SiteUsageReporter
                     Else
                         Do
                             If changes.Count < 1000 Then
-                                lastChange = changes(changeCount - 1)
+                                If changeCount > 0 Then lastChange = changes(changeCount - 1)
                                 Exit Do
                             End If
+                            lastChange = changes(changeCount - 1)
                             query.ChangeTokenStart = changes.LastChangeToken
                             changes = Nothing
                             changeCount = 0
@@ -356,7 +357,7 @@ Partial Public Class SiteUsageReporter
                         End If
                     End If
 
-                    If changeCount <> 1 Then
+                    If lastChange IsNot firstChange Then
                         itemName = ""
                         itemPath = ""
                         userName = ""
@@ -453,9 +454,10 @@ ErrorHandler:
                 Else
                     Do
                         If changes.Count < 1000 Then
-                            lastChange = changes(changeCount - 1)
+                            If changeCount > 0 Then lastChange = changes(changeCount - 1)
                             Exit Do
                         End If
+                        lastChange = changes(changeCount - 1)
                         query.ChangeTokenStart = changes.LastChangeToken
                         changes = Nothing
                         changeCount = 0
@@ -480,7 +482,7 @@ ErrorHandler:
                     End If
                 End If
 
-                If changeCount <> 1 Then
+                If lastChange IsNot firstChange Then
                     itemName = ""
                     itemPath = ""
                     userName = ""
