@@ -358,7 +358,7 @@ e:
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetStartAndEndTokens()", "Job not started at given date")
                     ElseIf ChangeLogReportsAvailableSinceDate.Date = StartDate Then
                         StartDate = ChangeLogReportsAvailableSinceDate
-                    ElseIf ChangeLogReportsAvailableSinceDate.Date > StartDate And ChangeLogReportsAvailableSinceDate.Date < EndDate.Date Then
+                    ElseIf ChangeLogReportsAvailableSinceDate.Date > StartDate And ChangeLogReportsAvailableSinceDate.Date <= EndDate.Date Then
                         StartDate = ChangeLogReportsAvailableSinceDate
                     End If
                 ElseIf _dateRangeOption = "Last Week" Then
