@@ -586,10 +586,10 @@ errHandler:
 
                         End If
 
-                        ' With exactly one change, the first change's details are reused for
+                        ' When the only change is the first one, its details are reused for
                         ' the Last columns. If that change was a Delete, no details were
                         ' fetched, so only the Last Activity Date is filled.
-                        If nItemCount <> 1 Then
+                        If Not objLastChange Is objFirstChange Then
                             strAction = ""
                             strAccess = ""
                             strLoginName = ""
