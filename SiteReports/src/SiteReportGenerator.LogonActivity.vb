@@ -324,6 +324,11 @@ errHandler:
             CollectWebListPaths(objWeb, hashMap)
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetAllLists()", ex.Message)
+        Finally
+            If objWeb IsNot Nothing Then
+                objWeb.Site.Dispose()
+                objWeb.Dispose()
+            End If
         End Try
     End Sub
 
