@@ -65,6 +65,7 @@ Partial Public Class SiteReportGenerator
             CheckSitePermissions(mySPWeb)
             WriteRecycleBinSummaryToDb(mySPWeb)
             UpdateStatus("Retrieving Recycle Bin Summary information for '" & IIf(mySPWeb.Title.ToString <> "", mySPWeb.Title, mySPWeb.Url) & "'", mPercentage)
+            mySPWeb.Site.Dispose()
         End If
         ' At this point mySPWeb holds either the last web enumerated or the single web opened
         ' above.
@@ -116,6 +117,7 @@ ErrorHandler:
             CheckSitePermissions(mySPWeb)
             UpdateStatus("Retrieving " & _reportName & " information for '" & IIf(mySPWeb.Title.ToString <> "", mySPWeb.Title, mySPWeb.Url) & "'", 0)
             WriteWebPartsUtilizationToDb(mySPWeb)
+            mySPWeb.Site.Dispose()
         End If
         If Not mySPWeb Is Nothing Then
             mySPWeb.Close()
