@@ -126,7 +126,7 @@ Partial Public Class AuditReportBuilder
                                 "GetStartAndEndTokens()", "Job not started at given date")
                             ElseIf datFirstChangeDate.Date = datStartTokenDate Then
                                 datStartTokenDate = datFirstChangeDate
-                            ElseIf datFirstChangeDate.Date > datStartTokenDate And datFirstChangeDate.Date < datEndDate.Date Then
+                            ElseIf datFirstChangeDate.Date > datStartTokenDate And datFirstChangeDate.Date <= datEndDate.Date Then
                                 datStartTokenDate = datFirstChangeDate
                             End If
 

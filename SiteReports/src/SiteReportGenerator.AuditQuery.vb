@@ -110,7 +110,7 @@ Partial Public Class SiteReportGenerator
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetStartAndEndTokens()", "Job not started at given date")
                     ElseIf firstDateTime.Date = currentTime Then
                         currentTime = firstDateTime
-                    ElseIf (firstDateTime.Date > currentTime) And (firstDateTime.Date < endTime.Date) Then
+                    ElseIf (firstDateTime.Date > currentTime) And (firstDateTime.Date <= endTime.Date) Then
                         currentTime = firstDateTime
                     End If
 
