@@ -135,13 +135,14 @@ Partial Public Class AuditReportGenerator
                                     Else
                                         FillAuditReport(sWeb, sList, events3, "Audit Created Items")
                                     End If
-                                    ' Err is not cleared again before this lookup or the next one.
+                                    Err.Clear()
                                     events3 = CommonFunctions2.GetAuditEventType("Audit Updated Items")
                                     If Not Err.Number = 0 Then
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
                                     Else
                                         FillAuditReport(sWeb, sList, events3, "Audit Updated Items")
                                     End If
+                                    Err.Clear()
                                     events3 = CommonFunctions2.GetAuditEventType("Audit Deleted Items")
                                     If Not Err.Number = 0 Then
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
@@ -276,12 +277,14 @@ Partial Public Class AuditReportGenerator
                                                 Else
                                                     FillAuditReport(sWeb, sList, events3, "Audit Created Items")
                                                 End If
+                                                Err.Clear()
                                                 events3 = CommonFunctions2.GetAuditEventType("Audit Updated Items")
                                                 If Not Err.Number = 0 Then
                                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
                                                 Else
                                                     FillAuditReport(sWeb, sList, events3, "Audit Updated Items")
                                                 End If
+                                                Err.Clear()
                                                 events3 = CommonFunctions2.GetAuditEventType("Audit Deleted Items")
                                                 If Not Err.Number = 0 Then
                                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
