@@ -219,11 +219,11 @@ ErrorHandler:
 
             itemURL = ""
             Dim webURL As String = ""
-            ' Item URLs are the root web URL followed by the server-relative path.
+            ' Item URLs are the scheme and host followed by the server-relative path.
             If web.IsRootWeb Then
-                webURL = web.Url
+                webURL = New Uri(web.Url).GetLeftPart(UriPartial.Authority)
             Else
-                webURL = web.Site.RootWeb.Url
+                webURL = New Uri(web.Site.RootWeb.Url).GetLeftPart(UriPartial.Authority)
             End If
             ' Declared inside the item loop, so the status line appears once per item.
             Dim flag As Boolean = False
@@ -322,9 +322,9 @@ ErrorHandler:
             itemURL = ""
 
             If myFolder.ParentWeb.IsRootWeb Then
-                webURL = myFolder.ParentWeb.Url
+                webURL = New Uri(myFolder.ParentWeb.Url).GetLeftPart(UriPartial.Authority)
             Else
-                webURL = myFolder.ParentWeb.Site.RootWeb.Url
+                webURL = New Uri(myFolder.ParentWeb.Site.RootWeb.Url).GetLeftPart(UriPartial.Authority)
             End If
 
             Dim flag As Boolean = False
