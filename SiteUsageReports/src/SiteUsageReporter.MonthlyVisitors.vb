@@ -244,8 +244,8 @@ Partial Public Class SiteUsageReporter
                                                     ' LIKE treats % and _ inside the path as wildcards,
                                                     ' so a prefix can match more page rows than its
                                                     ' literal text.
-                                                    Using cmd As New SqlClient.SqlCommand("insert into SiteVisitorsMonthlyUsage" & Common.TaskTableName & "   select [Web URL],[Web Title],[UserName], MAX([Last Accessed Date]) as [Last Accessed Date],SUM([Total Hits]) as [Total Hits]," & SumCol & " FROM [PageHitsMonthlyUsage" & Common.TaskTableName & "]   where [Page URL] like @PageUrl + '%' group by [Web URL],[Web Title],[username]  ", cn)
-                                                        cmd.Parameters.AddWithValue("@PageUrl", AbsPath)
+                                                    Using cmd As New SqlClient.SqlCommand("insert into SiteVisitorsMonthlyUsage" & Common.TaskTableName & "   select [Web URL],[Web Title],[UserName], MAX([Last Accessed Date]) as [Last Accessed Date],SUM([Total Hits]) as [Total Hits]," & SumCol & " FROM [PageHitsMonthlyUsage" & Common.TaskTableName & "]   where ([Page URL] = @PageUrl or [Page URL] like @PageUrl + '/%') group by [Web URL],[Web Title],[username]  ", cn)
+                                                        cmd.Parameters.AddWithValue("@PageUrl", AbsPath.TrimEnd("/"c))
                                                         cmd.ExecuteNonQuery()
                                                     End Using
 
@@ -255,8 +255,8 @@ Partial Public Class SiteUsageReporter
                                                     ' prefixes is counted only under the first one
                                                     ' processed, so list order decides which web it goes
                                                     ' to.
-                                                    Using cmd1 As New SqlClient.SqlCommand("Delete from PageHitsMonthlyUsage" & Common.TaskTableName & " where [page url] like @PageUrl + '%' ", cn)
-                                                        cmd1.Parameters.AddWithValue("@PageUrl", AbsPath)
+                                                    Using cmd1 As New SqlClient.SqlCommand("Delete from PageHitsMonthlyUsage" & Common.TaskTableName & " where ([page url] = @PageUrl or [page url] like @PageUrl + '/%') ", cn)
+                                                        cmd1.Parameters.AddWithValue("@PageUrl", AbsPath.TrimEnd("/"c))
                                                         cmd1.ExecuteNonQuery()
                                                     End Using
                                                 Catch ex As Exception
@@ -290,13 +290,13 @@ Partial Public Class SiteUsageReporter
 
                                     AbsoluteWebAppPatah = webApplicationUrl.AbsolutePath
 
-                                    Using cmd As New SqlClient.SqlCommand("insert into SiteVisitorsMonthlyUsage" & Common.TaskTableName & "   select [Web URL],[Web Title],[UserName], MAX([Last Accessed Date]) as [Last Accessed Date],SUM([Total Hits]) as [Total Hits]," & SumCol & " FROM [PageHitsMonthlyUsage" & Common.TaskTableName & "]   where [Page URL] like @PageUrl + '%' group by [Web URL],[Web Title],[username]  ", cn)
-                                        cmd.Parameters.AddWithValue("@PageUrl", AbsoluteWebAppPatah)
+                                    Using cmd As New SqlClient.SqlCommand("insert into SiteVisitorsMonthlyUsage" & Common.TaskTableName & "   select [Web URL],[Web Title],[UserName], MAX([Last Accessed Date]) as [Last Accessed Date],SUM([Total Hits]) as [Total Hits]," & SumCol & " FROM [PageHitsMonthlyUsage" & Common.TaskTableName & "]   where ([Page URL] = @PageUrl or [Page URL] like @PageUrl + '/%') group by [Web URL],[Web Title],[username]  ", cn)
+                                        cmd.Parameters.AddWithValue("@PageUrl", AbsoluteWebAppPatah.TrimEnd("/"c))
                                         cmd.ExecuteNonQuery()
                                     End Using
 
-                                    Using cmd1 As New SqlClient.SqlCommand("Delete from PageHitsMonthlyUsage" & Common.TaskTableName & " where [page url] like @PageUrl + '%' ", cn)
-                                        cmd1.Parameters.AddWithValue("@PageUrl", AbsoluteWebAppPatah)
+                                    Using cmd1 As New SqlClient.SqlCommand("Delete from PageHitsMonthlyUsage" & Common.TaskTableName & " where ([page url] = @PageUrl or [page url] like @PageUrl + '/%') ", cn)
+                                        cmd1.Parameters.AddWithValue("@PageUrl", AbsoluteWebAppPatah.TrimEnd("/"c))
                                         cmd1.ExecuteNonQuery()
                                     End Using
 
@@ -317,13 +317,13 @@ Partial Public Class SiteUsageReporter
 
                         ' Scope 3 matches on the web's server-relative URL instead of a path
                         ' parsed from an absolute address.
-                        Using cmdsumcol As New SqlClient.SqlCommand("insert into SiteVisitorsMonthlyUsage" & Common.TaskTableName & "   select [Web URL],[Web Title],[UserName], MAX([Last Accessed Date]) as [Last Accessed Date],SUM([Total Hits]) as [Total Hits]," & SumCol & " FROM [PageHitsMonthlyUsage" & Common.TaskTableName & "]   where [Page URL] like @PageUrl + '%' group by [Web URL],[Web Title],[username]  ", cn)
-                            cmdsumcol.Parameters.AddWithValue("@PageUrl", ServerRelativeUrl)
+                        Using cmdsumcol As New SqlClient.SqlCommand("insert into SiteVisitorsMonthlyUsage" & Common.TaskTableName & "   select [Web URL],[Web Title],[UserName], MAX([Last Accessed Date]) as [Last Accessed Date],SUM([Total Hits]) as [Total Hits]," & SumCol & " FROM [PageHitsMonthlyUsage" & Common.TaskTableName & "]   where ([Page URL] = @PageUrl or [Page URL] like @PageUrl + '/%') group by [Web URL],[Web Title],[username]  ", cn)
+                            cmdsumcol.Parameters.AddWithValue("@PageUrl", ServerRelativeUrl.TrimEnd("/"c))
                             cmdsumcol.ExecuteNonQuery()
                         End Using
 
-                        Using cmd1 As New SqlClient.SqlCommand("Delete from PageHitsMonthlyUsage" & Common.TaskTableName & " where [page url] like @PageUrl + '%' ", cn)
-                            cmd1.Parameters.AddWithValue("@PageUrl", ServerRelativeUrl)
+                        Using cmd1 As New SqlClient.SqlCommand("Delete from PageHitsMonthlyUsage" & Common.TaskTableName & " where ([page url] = @PageUrl or [page url] like @PageUrl + '/%') ", cn)
+                            cmd1.Parameters.AddWithValue("@PageUrl", ServerRelativeUrl.TrimEnd("/"c))
                             cmd1.ExecuteNonQuery()
                         End Using
 
