@@ -304,7 +304,7 @@ ErrRoutine:
                                 ' entry is a file path, so CollectLogFiles treats it as a single
                                 ' file.
                                 logFiles = System.IO.Directory.GetFiles(filePath)
-                                If Not logFiles Is Nothing Then
+                                If logFiles.Length > 0 Then
                                     Dim logFileCount As Integer = 0
                                     logFileCount = logFiles.Length ' Get all files
                                     For Each fPath As String In logFiles
