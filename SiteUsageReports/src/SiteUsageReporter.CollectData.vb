@@ -161,6 +161,7 @@ Partial Public Class SiteUsageReporter
                         For Each spSite As SPSite In siteCollection
                             Using spWeb As SPWeb = spSite.RootWeb
                                 If NeedToCancelReportDataCollection2() Then
+                                    spSite.Dispose()
                                     Exit For
                                 End If
 
