@@ -75,7 +75,7 @@ Partial Public Class SiteUsageReporter
                     For Each subWeb As SPWeb In subWebs
                         ' Exit Sub leaves only this level of the recursion. Each caller level
                         ' sees the cancellation at its own next check.
-                        If Me.NeedToCancelReportDataCollection2() = True Then Exit Sub
+                        If Me.NeedToCancelReportDataCollection2() = True Then subWeb.Dispose() : Exit Sub
                         Me.CheckSitePermission2(subWeb)
 
 
@@ -127,7 +127,7 @@ L0:
 
                     For Each currentWeb In allWebs
 
-                        If Me.NeedToCancelReportDataCollection2() = True Then Exit Sub
+                        If Me.NeedToCancelReportDataCollection2() = True Then currentWeb.Dispose() : siteCollection.Dispose() : Exit Sub
                         Me.CheckSitePermission2(currentWeb)
 
                         ' The marquee is switched off only when marquee text was set, and this
@@ -504,7 +504,7 @@ L0:
                 Dim oss As SPList = os.GetCatalog(SPListTemplateType.WebPartCatalog)
                 Dim itemss As SPListItemCollection = oss.Items()
                 For Each itemsphyperlink As SPListItem In itemss
-                    If Me.NeedToCancelReportDataCollection2() = True Then Exit Sub
+                    If Me.NeedToCancelReportDataCollection2() = True Then os.Dispose() : Exit Sub
                     Dim bMainTitleCheck As Boolean = False
                     ' Only names ending in lowercase ".dwp" or ".webpart" are reported. Other
                     ' gallery files are skipped.
@@ -551,7 +551,7 @@ L0:
 
                         Dim subWebs As SPWebCollection = currentWeb.GetSubwebsForCurrentUser
                         For Each subWeb As SPWeb In subWebs
-                            If Me.NeedToCancelReportDataCollection2() = True Then Exit Sub
+                            If Me.NeedToCancelReportDataCollection2() = True Then subWeb.Dispose() : Exit Sub
                             Me.CheckSitePermission2(subWeb)
                             Me.WriteSiteWebPartsInfoIntoDB2(subWeb)
                             ' Each subweb is disposed only after its own recursion has
@@ -604,7 +604,7 @@ L0:
                     ' collection once all its webs are done.
                     For Each currentWeb In allWebs
 
-                        If Me.NeedToCancelReportDataCollection2() = True Then Exit Sub
+                        If Me.NeedToCancelReportDataCollection2() = True Then currentWeb.Dispose() : siteCollection.Dispose() : Exit Sub
                         Me.CheckSitePermission2(currentWeb)
                         Me.WriteWebPagesInfo(currentWeb)
 
