@@ -253,6 +253,7 @@ Partial Public Class SiteReportGenerator
                 If (swebRepo IsNot Nothing) Then
                     If CommonFunctions2.IsValidUrl(swebRepo.Url, _includeHidden, False, Nothing) Then
                         Dim dtIISHitDetails As New DataTable("SiteUsage")
+                        Dim flushed As Boolean = False
                         Try
 
                             Dim strWebRepoUrl As String = swebRepo.ServerRelativeUrl.TrimEnd("/"c)
@@ -299,6 +300,7 @@ Partial Public Class SiteReportGenerator
                                                 End Using
                                                 If dtIISHitDetails.Rows.Count >= 100 Then
                                                     WritePageHitsDetailsIntoDbFromWorkTable(swebRepo, dtIISHitDetails)
+                                                    flushed = True
                                                     dtIISHitDetails.Rows.Clear()
                                                 End If
                                             End While
@@ -321,9 +323,9 @@ Partial Public Class SiteReportGenerator
 
                         End Try
                         ' Writes the rows left after the last 100-row batch. An empty table
-                        ' produces the placeholder row. This call runs even when the Try above
+                        ' produces the placeholder row when no batch was written. This call runs even when the Try above
                         ' failed.
-                        WritePageHitsDetailsIntoDbFromWorkTable(swebRepo, dtIISHitDetails)
+                        If dtIISHitDetails.Rows.Count > 0 OrElse Not flushed Then WritePageHitsDetailsIntoDbFromWorkTable(swebRepo, dtIISHitDetails)
                         dtIISHitDetails.Rows.Clear()
 
                     End If
@@ -495,6 +497,7 @@ Partial Public Class SiteReportGenerator
             If (swebRepo IsNot Nothing) Then
                 If CommonFunctions2.IsValidUrl(swebRepo.Url, _includeHidden, False, Nothing) Then
                     Dim dtIISHitDetails As New DataTable
+                    Dim flushed As Boolean = False
                     Try
                         Using conn As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
                             Dim strWebRepoUrl As String = swebRepo.ServerRelativeUrl.TrimEnd("/"c)
@@ -507,10 +510,11 @@ Partial Public Class SiteReportGenerator
                                 da.Fill(dtIISHitDetails)
                             End Using
                             ' Fill runs only once, so every row is already loaded. With 100 or
-                            ' more rows they are written here, and the call after the Try receives
-                            ' an empty table.
+                            ' more rows they are written here, and the call after the Try is skipped for
+                            ' the empty table.
                             If dtIISHitDetails.Rows.Count >= 100 Then
                                 WriteVisitorDetails(swebRepo, dtIISHitDetails)
+                                flushed = True
                                 dtIISHitDetails.Rows.Clear()
                             End If
                             ' Both imported tables are cleared for this prefix, although only
@@ -527,7 +531,7 @@ Partial Public Class SiteReportGenerator
                     Catch vEx As Exception
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteUsageInfoIntoDBBasedOnIISLog()", "IISBased", vEx.Message + vbTab + swebRepo.Url)
                     End Try
-                    WriteVisitorDetails(swebRepo, dtIISHitDetails)
+                    If dtIISHitDetails.Rows.Count > 0 OrElse Not flushed Then WriteVisitorDetails(swebRepo, dtIISHitDetails)
                     dtIISHitDetails.Rows.Clear()
                 End If
             End If
