@@ -81,6 +81,7 @@ Partial Public Class SiteUsageReporter
                     Dim CurrChilds As SPWebCollection = ChkWeb.GetSubwebsForCurrentUser()
                     For Each CurrChild As SPWeb In CurrChilds
                         If NeedToCancelReportDataCollection2() Then
+                            CurrChild.Dispose()
                             Exit Sub
                         End If
                         Me.CheckSitePermission2(CurrChild)
@@ -153,25 +154,30 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                     If _reportScope = 2 Or _reportScope = 1 Then
                         Dim CurrChilds As SPWebCollection = ChkWeb.GetSubwebsForCurrentUser()
                         For Each CurrChild As SPWeb In CurrChilds
-                            If NeedToCancelReportDataCollection2() Then
-                                Exit Sub
-                            End If
-                            Me.CheckSitePermission2(CurrChild)
+                            Try
+                                If NeedToCancelReportDataCollection2() Then
+                                    Exit Sub
+                                End If
+                                Me.CheckSitePermission2(CurrChild)
 
-                            ' The percentage is only tracked in the site-column walk. It
-                            ' counts sub-sites entered, and at a total of zero it stays 0,
-                            ' which avoids dividing by zero. For example, 3 of 12 gives 25,
-                            ' and 1 of 3 gives 33.33, stored as 33.
-                            If _totalCount > 0 Then
-                                _processedCount2 += 1
-                                ItemCompletionPercentge = (_processedCount2 / _totalCount) * 100
-                            Else
-                                _processedCount2 += 0
-                                ItemCompletionPercentge = 0
-                            End If
+                                ' The percentage is only tracked in the site-column walk. It
+                                ' counts sub-sites entered, and at a total of zero it stays 0,
+                                ' which avoids dividing by zero. For example, 3 of 12 gives 25,
+                                ' and 1 of 3 gives 33.33, stored as 33.
+                                If _totalCount > 0 Then
+                                    _processedCount2 += 1
+                                    ItemCompletionPercentge = (_processedCount2 / _totalCount) * 100
+                                Else
+                                    _processedCount2 += 0
+                                    ItemCompletionPercentge = 0
+                                End If
 
-                            Me.WriteSiteColumnsInfoIntoDB2(CurrChild)
-                            CurrChild.Dispose()
+                                Me.WriteSiteColumnsInfoIntoDB2(CurrChild)
+                            Catch childEx As Exception
+                                ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteColumnsInfoIntoDB()", childEx.Message)
+                            Finally
+                                CurrChild.Dispose()
+                            End Try
                         Next
 
                         CurrChilds = Nothing
