@@ -216,11 +216,16 @@ Partial Public Class SiteUsageReporter
         End If
         ' The web is opened and closed at once, without further use. A site URL that cannot be
         ' reached fails here and is logged with that URL.
-        Dim objSPWeb As SPWeb = New SPSite(_siteUrl).OpenWeb()
+        Dim objSPSite As SPSite = New SPSite(_siteUrl)
+        Dim objSPWeb As SPWeb = objSPSite.OpenWeb()
         If (objSPWeb IsNot Nothing) Then
             objSPWeb.Close()
             objSPWeb.Dispose()
             objSPWeb = Nothing
+        End If
+        If (objSPSite IsNot Nothing) Then
+            objSPSite.Dispose()
+            objSPSite = Nothing
         End If
         If Not _dbConnection Is Nothing Then
             ' All report work needs an open connection. If it is closed or missing, nothing is
