@@ -219,6 +219,7 @@ Partial Public Class WebApplicationReportCategory2
 
                         Catch ex As Exception
 
+                            _hasErrors = True
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageUsageInformation()", "Alturl", ex.Message)
 
                         End Try
@@ -437,10 +438,10 @@ error_handler:
                 _totalCount = webAppColl.Count
                 _processedCount = 0
 
-                ' A single try wraps the loop, so an exception in one web application stops
-                ' the remaining ones from being listed.
-                Try
-                    For Each wa In webAppColl
+                ' A try wraps each web application, so an exception in one web application is
+                ' logged and the remaining ones are still listed.
+                For Each wa In webAppColl
+                    Try
 
                         _processedCount = _processedCount + 1
                         If (_totalCount = 0) Then
@@ -452,10 +453,10 @@ error_handler:
                         End If
                         CollectWebApplicationFeatures(wa)
                         wa = Nothing
-                    Next
-                Catch ex As Exception
-                    ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationFeaturesInformation()- Collect details for each web application", ex.Message & vbTab & wa.GetResponseUri(webAppweburl).ToString())
-                End Try
+                    Catch ex As Exception
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationFeaturesInformation()- Collect details for each web application", ex.Message & vbTab & If(wa IsNot Nothing, wa.Name, ""))
+                    End Try
+                Next
                 ' Central Administration is not in the content service's collection.
                 CollectWebApplicationFeatures(SPAdministrationWebApplication.Local)
                 webAppColl = Nothing
@@ -491,7 +492,7 @@ error_handler:
                     waName = wa.Name
                 End If
             Catch ex As Exception
-                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationFeatures()- get web application name", ex.Message & vbTab & wa.GetResponseUri(webAppweburl).ToString())
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationFeatures()- get web application name", ex.Message & vbTab & wa.Name)
             End Try
             ' The name lookup and the feature listing are caught separately. If the name
             ' cannot be read, the features are still written with an empty name.
