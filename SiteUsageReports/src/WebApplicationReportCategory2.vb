@@ -492,6 +492,7 @@ ErrorHandler:
                         End If
                         WriteAlternateUrlMappings(eachWebApplication)
                         percentCompleted = CInt((_processedCount / _totalCount) * 100)
+                        ReportProgress("Retrieving " & ReportName & " information for " & eachWebApplication.Name, percentCompleted)
                         ' In task mode this turns off the task runner's marquee once a web
                         ' application has been written.
                         If Not String.IsNullOrEmpty(_marqueeText) Then
