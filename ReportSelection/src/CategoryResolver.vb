@@ -71,7 +71,7 @@ Partial Public Class ReportSettings
 End Class
 Public Class CategoryResolver
   Private Const REPORT_MANAGER As String = "ReportManager"
-  Public Declare Function LockWindowUpdate Lib "user32" (ByVal p0 As Long) As Long
+  Public Declare Function LockWindowUpdate Lib "user32" (ByVal p0 As IntPtr) As Integer
   ''' <summary>
   ''' One instance shared by every caller, so changing a property here changes it for all readers.
   ''' </summary>
