@@ -252,6 +252,9 @@ Try
                 Try
                     If processStatusUpdater.IsCancelRequested Then
                         processStatusUpdater.CancelProcess()
+                        TargetTree.BeginInvoke(New VoidHandler(Sub()
+                                                                   TargetTree.EndUpdate()
+                                                               End Sub))
                         Exit Sub
                     End If
 
@@ -445,6 +448,11 @@ Try
 
                         Catch ex As Exception
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("frmConnect", "LoadSubsites", "enumeration", ex.Message)
+                        Finally
+                            If Not chWeb Is Nothing Then
+                                chWeb.Dispose()
+                                chWeb = Nothing
+                            End If
                         End Try
                     Next
 
@@ -686,7 +694,8 @@ bSecurity = True
 Message = vbCrLf & vbCrLf & "- Basic rights (View Pages, Browse Directories, Manage Lists) are enabled for the corresponding web application" & vbCrLf & "- Currently logged on user account has basic rights (View Pages, Browse Directories, Manage Lists) in the respective site"
 
 
-Dim spWeb As SPWeb = New SPSite(strSiteURL).OpenWeb()
+Dim spSite As SPSite = New SPSite(strSiteURL)
+Dim spWeb As SPWeb = spSite.OpenWeb()
 
 If Not spWeb Is Nothing Then
 
@@ -717,11 +726,17 @@ If Not spWeb Is Nothing Then
     CheckPermission2 = bSecurity
 
 End If
+If Not spSite Is Nothing Then
+    spSite.Dispose()
+    spSite = Nothing
+End If
 Exit Function
 
 ' Any error from opening the site or checking rights lands here, is shown and logged, and the site
 ' is treated as inaccessible.
 ErrHandler:
+If Not spWeb Is Nothing Then spWeb.Dispose()
+If Not spSite Is Nothing Then spSite.Dispose()
 Message = Err.Description & vbCrLf & vbCrLf & "Please ensure currently logged on user has permission to access the database."
 MsgBox(Message, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, Product._shortName)
 ErrorLog.ActiveErrorLogWriter.WriteToLog("frmConnect", "CheckPermission()", Err.Description)
@@ -844,17 +859,17 @@ Try
                 Dim validate As String = _options.Value
 
 
-                ' Only the upper-case option values are matched here. Any other value leaves OK
-                ' disabled, even though SetTitleAndScopeLevel also accepts the mixed-case forms.
+                ' The option values matched here are the same forms SetTitleAndScopeLevel accepts.
+                ' Any other value leaves OK disabled.
                 Select Case validate
 
 
-                    Case "WEBAPPLICATION"
+                    Case "WEBAPPLICATION", "Web Application"
                         If strArry(2) = "VirtualServer" Then
                             OkButton.Enabled = True
                         End If
 
-                    Case "SITE"
+                    Case "SITE", "Site"
                         If strArry(2) = "VirtualServer" And _options.Level = 1 Then
                             OkButton.Enabled = True
                         ElseIf strArry(2) = "Site" And _options.Level = 2 Then
@@ -865,7 +880,7 @@ Try
                             OkButton.Enabled = False
                         End If
 
-                    Case "LIST"
+                    Case "LIST", "List"
                         If strArry(2) = "Site" And _options.Level = 1 Then
                             OkButton.Enabled = True
                         ElseIf strArry(2) = "Site" And _options.Level = 2 Then
@@ -1028,7 +1043,12 @@ Private Sub NameOption_Click(ByVal eventSender As System.Object, ByVal eventArgs
 Me.Cursor = Cursors.WaitCursor
 ' Node text is fixed when nodes are built, so switching between name and title rebuilds the whole
 ' tree.
-processStatusUpdater.StartProcess(Nothing, "Root", Nothing)
+bIsCancelWhileRefeshing = True
+Try
+    processStatusUpdater.StartProcess(Nothing, "Root", Nothing)
+Finally
+    bIsCancelWhileRefeshing = False
+End Try
 Me.Cursor = Cursors.Default
 
 End Sub
@@ -1036,7 +1056,12 @@ End Sub
 Private Sub TitleOption_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles TitleOption.Click
 
 Me.Cursor = Cursors.WaitCursor
-processStatusUpdater.StartProcess(Nothing, "Root", Nothing)
+bIsCancelWhileRefeshing = True
+Try
+    processStatusUpdater.StartProcess(Nothing, "Root", Nothing)
+Finally
+    bIsCancelWhileRefeshing = False
+End Try
 Me.Cursor = Cursors.Default
 
 End Sub
