@@ -595,9 +595,9 @@ Public Class CriteriaForm2
                 ' the "=" date list is showing instead of the text box.
                 If FilterValueTextBox.Visible = True Then
                     If InStr(FilterValueTextBox.Text, " ") = 0 Then
-                        ' A date with no space has no time part, so midnight is appended to form a
-                        ' full date-time literal between # signs.
-                        strCriteria = prefix & "[" & FieldCombo.Text & "] " & OperatorCombo.Text & " #" & FilterValueTextBox.Text & " 12:00:00 AM#"
+                        ' A date with no space has no time part, so the end of the day (for > and <=)
+                        ' or midnight is appended to form a full date-time literal between # signs.
+                        strCriteria = prefix & "[" & FieldCombo.Text & "] " & OperatorCombo.Text & " #" & FilterValueTextBox.Text & If(OperatorCombo.Text = ">" Or OperatorCombo.Text = "<=", " 11:59:59 PM#", " 12:00:00 AM#")
                     Else
                         strCriteria = prefix & "[" & FieldCombo.Text & "] " & OperatorCombo.Text & " #" & FilterValueTextBox.Text & "#"
                     End If
@@ -650,6 +650,9 @@ Public Class CriteriaForm2
             End If
             length = Len(str)
             start = InStrRev(str, "'")
+            If start = 0 Then
+                start = Len(str.TrimEnd(")"c))
+            End If
         End If
         GetStrPos = length - start
     End Function
@@ -1129,8 +1132,10 @@ Public Class CriteriaForm2
                         Dim permissionString As String = ""
                         permissionString = Common.CheckUserPermissionInSharePoint()
                         If permissionString = "" Then
-                            Using SiteObject As SPWeb = New SPSite(CType(SPAdministrationWebApplication.Local, SPWebApplication).GetResponseUri(SPUrlZone.Default).ToString).OpenWeb()
-                                dtCreatedDate = SiteObject.Created
+                            Using SiteCollection As SPSite = New SPSite(CType(SPAdministrationWebApplication.Local, SPWebApplication).GetResponseUri(SPUrlZone.Default).ToString)
+                                Using SiteObject As SPWeb = SiteCollection.OpenWeb()
+                                    dtCreatedDate = SiteObject.Created
+                                End Using
                             End Using
                             n_CngLogMaxDays = (Date.Now.Date - dtCreatedDate.Date).Days
                         Else
