@@ -576,6 +576,7 @@ Public Module DatabaseManager
             End If
 
         Catch ex As Exception
+            bUpdated = False
             ErrorLog.ActiveErrorLogWriter.WriteToLog(CLS_NAME, "SetTasksReportsExportSettings()", ex.Message)
         End Try
         Return bUpdated
@@ -639,6 +640,9 @@ Public Module DatabaseManager
 
                 For r = 0 To cdReportList.Items.Count - 1
                     Dim strDgReportCriteria As String = Trim(cdReportList.Items(r).ToString())
+                    sScope = Nothing : sCriteria = Nothing : sURL = Nothing : sName = Nothing : sListTemplate = Nothing : sAccounts = Nothing
+                    sDays = Nothing : sExportPath = Nothing : iExportFormat = Nothing : sGroupBy = Nothing : sCollectData = Nothing : sMetadataSetting = Nothing
+                    strSmtpServerName = "" : strEmailAttachmentFormat = "" : strEmailSenderAddress = "" : strEmailOutboundAddress = "" : strEmailSubject = "" : strEmailBodyText = "" : bHasZipStatus = False
                     ' A report with no scope level is treated as a custom report, and its saved
                     ' definition is read from CustomReportSettings.xml.
                     If Trim(ReportManager.GetReportScopeLevel(strDgReportCriteria)) = "" Then
@@ -678,8 +682,8 @@ Public Module DatabaseManager
                                 If Not (IsDBNull(dr("List Template"))) Then sListTemplate = dr("List Template").ToString
                                 If Not (IsDBNull(dr("Group By"))) Then sGroupBy = dr("Group By").ToString
                                 If Not (IsDBNull(dr("Collect Data For"))) Then sCollectData = dr("Collect Data For").ToString
-                                Dim sStart As Date
-                                Dim sEnd As Date
+                                Dim sStart As Date = Nothing
+                                Dim sEnd As Date = Nothing
                                 If Not (IsDBNull(dr("Start Date"))) Then Try : sStart = DateTime.Parse(dr("Start Date").ToString) : Catch ex As Exception : End Try
                                 If Not (IsDBNull(dr("End Date"))) Then Try : sEnd = DateTime.Parse(dr("End Date").ToString) : Catch ex As Exception : End Try
 
@@ -715,7 +719,7 @@ Public Module DatabaseManager
                     End Try
 
                     If File.Exists(CommonAppDataPath & "\SharePoint Farm Reporter Settings\" & "ReportExportSettings.xml") = True Then
-                        Dim strDeliveryOption As String
+                        Dim strDeliveryOption As String = Nothing
 
                         dsExportValues.ReadXml(CommonAppDataPath & "\SharePoint Farm Reporter Settings\" & "ReportExportSettings.xml")
                         dtExportSetting = dsExportValues.Tables("ReportExportSettings")
@@ -730,16 +734,16 @@ Public Module DatabaseManager
                         If Not (IsDBNull(drNew("Export Format"))) Then iExportFormat = drNew("Export Format").ToString
 
                         If Not (IsDBNull(drNew("IsDeliverReport"))) Then strDeliveryOption = drNew("IsDeliverReport").ToString
-                        Dim sPublishPath As String
-                        Dim sPublishFormat As String
-                        Dim sPublishOption As String
+                        Dim sPublishPath As String = Nothing
+                        Dim sPublishFormat As String = Nothing
+                        Dim sPublishOption As String = Nothing
                         If Not (IsDBNull(drNew("Publish Path"))) Then sPublishPath = drNew("Publish Path").ToString
                         If Not (IsDBNull(drNew("Publish Format"))) Then sPublishFormat = drNew("Publish Format").ToString
                         If Not (IsDBNull(drNew("Publish Option"))) Then sPublishOption = drNew("Publish Option").ToString
 
-                        Dim sFileOption As String
-                        Dim sFileNameMask As String
-                        Dim sHeaderNameMasks As String
+                        Dim sFileOption As String = Nothing
+                        Dim sFileNameMask As String = Nothing
+                        Dim sHeaderNameMasks As String = Nothing
 
                         If Not (IsDBNull(drNew("File Options"))) Then sFileOption = drNew("File Options")
                         If Not (IsDBNull(drNew("File Name Mask"))) Then sFileNameMask = drNew("File Name Mask").ToString
@@ -805,6 +809,7 @@ Public Module DatabaseManager
             End If
 
         Catch ex As Exception
+            notConnect = False
             ErrorLog.ActiveErrorLogWriter.WriteToLog(CLS_NAME, "GetTaskDetailsFromDB()", ex.Message)
         End Try
 
@@ -914,7 +919,7 @@ Public Module DatabaseManager
         CopyTaskProperties2(strSourceTaskName, strDestinationTaskName)
         CopyTaskReportSettings(strSourceTaskName, strDestinationTaskName)
         CopyTaskExportSettings2(strSourceTaskName, strDestinationTaskName)
-        GetTaskScheduleDetails2(strSourceTaskName, strDestinationTaskName, objTaskSchedule)
+        CopyTaskSettings = GetTaskScheduleDetails2(strSourceTaskName, strDestinationTaskName, objTaskSchedule)
 
     End Function
 
@@ -1111,8 +1116,8 @@ Public Module DatabaseManager
             objScheduleTask = objTaskManager.Job(strSourceTaskName)
 
             If Err.Number <> 0 Then
-                ErrorLog.ActiveErrorLogWriter.WriteToLog(CLS_NAME, "GetTaskScheduleDetails() - " & TaskName, Err.Description)
-                MessageBox.Show("Unable to find the scheduled task '" & TaskName & "'. It may be renamed or deleted by the user.", "Collecting Task properties")
+                ErrorLog.ActiveErrorLogWriter.WriteToLog(CLS_NAME, "GetTaskScheduleDetails() - " & strSourceTaskName, Err.Description)
+                MessageBox.Show("Unable to find the scheduled task '" & strSourceTaskName & "'. It may be renamed or deleted by the user.", "Collecting Task properties")
             ElseIf (Not objScheduleTask Is Nothing) Then
                 GetTaskScheduleDetails2 = True
 
@@ -1270,7 +1275,7 @@ Public Module DatabaseManager
                     Case 7
                         objSchedule.ScheduleType = 7
                         lngDays = objSaveTaskSchedule.Days
-                        objScheduleTask.SetTaskIdleTime(lngDays, lngDays)
+                        objScheduleTask.SetTaskIdleTime(lngDays, objSaveTaskSchedule.Week)
                     Case Else
 
                 End Select
@@ -1294,8 +1299,8 @@ Public Module DatabaseManager
                             objSchedule.SetRepeatTask(objSaveTaskSchedule.RepeatTimesValues, objSaveTaskSchedule.RepeatTimes, objSaveTaskSchedule.RepeatUntil)
                             objValue1 = objSaveTaskSchedule.RepeatTimesValues
                             objValue2 = objSaveTaskSchedule.RepeatTimes
-                            lngDays = objSaveTaskSchedule.RepeatUntil
-                            objSchedule.SetRepeatTask(objValue1, objValue2, lngDays)
+                            objValue3 = objSaveTaskSchedule.RepeatUntil
+                            objSchedule.SetRepeatTask(objValue1, objValue2, objValue3)
                         Else
                             ' Zero repeat values switch repeating off. GetTaskScheduleDetails2
                             ' treats a job as repeating only when both repeat values are non-zero.
