@@ -7,6 +7,7 @@ Public Class DatabaseTablesForm
         Try
             'Check whether the application database exists.
             If Pelvera.PELMEDOR.Data.DoesDatabaseExists(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "") = True Then
+                If Not Connection Is Nothing Then Connection.Dispose()
                 Connection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "DatabaseTables_Load")
                 ' A missing or unopened connection leaves the grid empty and logs nothing.
                 If Not Connection Is Nothing AndAlso Connection.State = ConnectionState.Open Then
@@ -17,7 +18,7 @@ Public Class DatabaseTablesForm
                     ' Doubling "]" keeps the database name inside the bracketed identifier. USE is
                     ' needed because sys.tables lists only the current database's tables.
                     TablesCommand.CommandText = "USE [" + Pelvera.PELMEDOR.Common.AppDatabaseName.Replace("]", "]]") + "]; SELECT Name FROM sys.tables"
-                    Dim TablesAdapter As New System.Data.SqlClient.SqlDataAdapter(TablesCommand)
+                    Using TablesAdapter As New System.Data.SqlClient.SqlDataAdapter(TablesCommand)
 
                     Dim TablesDataSet As New System.Data.DataSet
 
@@ -26,12 +27,26 @@ Public Class DatabaseTablesForm
                     TablesGrid.DataSource = TablesDataSet
                     ' This name must match the table name passed to Fill.
                     TablesGrid.DataMember = "DatabaseTables"
+                    End Using
 
                 End If
             End If
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("DatabaseTablesDialog", "cmdOK_Click()", ex.Message)
+        Finally
+            If Not TablesCommand Is Nothing Then
+                TablesCommand.Dispose()
+                TablesCommand = Nothing
+            End If
         End Try
+    End Sub
+
+    ''' <summary>Delete and Export use the connection after Load, so it is released with the form.</summary>
+    Private Sub DatabaseTablesForm_Closed(ByVal sender As Object, ByVal e As EventArgs) Handles Me.FormClosed, Me.Disposed
+        If Not Connection Is Nothing Then
+            Connection.Dispose()
+            Connection = Nothing
+        End If
     End Sub
 
     ''' <summary>The names of the tables whose check box is ticked.</summary>
