@@ -528,6 +528,8 @@ Public Class ListScopeUrlPage
     ''' </summary>
     Private Sub cmdListTypes_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles GetListTypesButton.Click
         On Error GoTo err
+        Dim listSite As SPSite = Nothing
+        Dim wb As SPWeb = Nothing
         Me.Cursor = Cursors.WaitCursor
         If ListTypeComboBox.Text <> "" Then
             If Me.DoesPageContainValidData5 Then
@@ -537,7 +539,8 @@ Public Class ListScopeUrlPage
                 Dim webUrl As String = System.Web.HttpUtility.UrlDecode(ListUrlComboBox.Text)
                 Dim clListTemplate As SPListTemplate
                 Dim clListTemplateCollection As SPListTemplateCollection
-                Dim wb As SPWeb = New SPSite(webUrl).OpenWeb()
+                listSite = New SPSite(webUrl)
+                wb = listSite.OpenWeb()
                 clListTemplateCollection = wb.ListTemplates
                 ' "All" is always item 0, and SelectedIndex 0 below selects it.
                 Me.ListTypeComboBox.Items.Add("All")
@@ -563,6 +566,14 @@ Public Class ListScopeUrlPage
             End If
         End If
         Me.Cursor = Cursors.Default
+        If Not wb Is Nothing Then
+            wb.Dispose()
+            wb = Nothing
+        End If
+        If Not listSite Is Nothing Then
+            listSite.Dispose()
+            listSite = Nothing
+        End If
         Exit Sub
 err:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListScopeURLPage", "cmdListTypes_Click()", Err.Number & vbTab & Err.Description)
@@ -851,6 +862,7 @@ err:
     ''' its previous list.
     ''' </summary>
     Private Sub GetMetadataViewOrContentType()
+        Dim metadataSite As SPSite = Nothing
         Try
             MetadataNameComboBox.Items.Clear()
             MetadataNameComboBox.Text = ""
@@ -863,7 +875,8 @@ err:
                     Dim webUrl As String
                     webUrl = String.Empty
                     webUrl = System.Web.HttpUtility.UrlDecode(ListUrlComboBox.Text)
-                    web = New SPSite(webUrl).OpenWeb()
+                    metadataSite = New SPSite(webUrl)
+                    web = metadataSite.OpenWeb()
 
                     Dim front As String
                     front = String.Empty
@@ -879,11 +892,6 @@ err:
                     For Each sp0 In spla
                         If String.Compare(sp0.RootFolder.Name, front, True) = 0 Then
                             spla = Nothing
-                            If Not web Is Nothing Then
-                                web.Close()
-                                web.Dispose()
-                                web = Nothing
-                            End If
                             spl = sp0
                         End If
                     Next
@@ -923,6 +931,15 @@ err:
             End If
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListScopeURLPage", "GetMetadataViewOrContentType()", ex.Message)
+        Finally
+            If Not web Is Nothing Then
+                web.Close()
+                web.Dispose()
+                web = Nothing
+            End If
+            If Not metadataSite Is Nothing Then
+                metadataSite.Dispose()
+            End If
         End Try
     End Sub
 
@@ -1123,6 +1140,7 @@ error1:
                         End If
                     Next
                 End If
+                frm.Dispose()
                 If UsersListBox.Items.Count <> 0 Then
                     RemoveUserButton.Enabled = True
                 Else : RemoveUserButton.Enabled = False
