@@ -121,6 +121,8 @@ Public Class MetadataFormatDialog
 
 
     Private Sub GetMetadataViewOrContentTypeFromList()
+        Dim site As SPSite = Nothing
+        Dim web As SPWeb = Nothing
 
         Try
 
@@ -133,7 +135,8 @@ Public Class MetadataFormatDialog
             Dim siteURL As String = String.Empty
             siteURL = Me.ListUrl
 
-            Dim web As SPWeb = New SPSite(siteURL).OpenWeb()
+            site = New SPSite(siteURL)
+            web = site.OpenWeb()
 
 
             Dim listTitle As String = String.Empty
@@ -148,13 +151,8 @@ Public Class MetadataFormatDialog
             For Each list As SPList In lists
                 ' Matches the root folder name case-insensitively, not the display title.
                 If String.Compare(list.RootFolder.Name, listTitle, True) = 0 Then
-                    ' The web is released once the list is found, and the loop exits right after.
+                    ' The loop exits once the list is found; the web is released when the lookup ends.
                     lists = Nothing
-                    If Not web Is Nothing Then
-                        web.Close()
-                        web.Dispose()
-                        web = Nothing
-                    End If
                     objList = list
                     Exit For
                 End If
@@ -196,6 +194,15 @@ Public Class MetadataFormatDialog
         Catch ex As Exception
             ' Any failure is only logged; the box keeps whatever items were added before it.
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListScopeURLPage", "GetMetadataViewOrContentType()", ex.Message)
+        Finally
+            If Not web Is Nothing Then
+                web.Close()
+                web.Dispose()
+                web = Nothing
+            End If
+            If Not site Is Nothing Then
+                site.Dispose()
+            End If
         End Try
 
     End Sub
