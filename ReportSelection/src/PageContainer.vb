@@ -77,9 +77,10 @@ Public Class PageContainer
             statusTracker = New ReportStatusPage(False)
             AddPage(statusTracker)
         Catch ex As Exception
-            ' If any step throws, the remaining pages are not added. The pages already added stay,
-            ' and only the message is logged.
+            ' If any step throws, the remaining pages are not added. The message is logged and
+            ' the exception is passed on to the caller.
             ErrorLog.ActiveErrorLogWriter.WriteToLog("PageContainer", "Initialize()", ex.Message)
+            Throw
         End Try
 
     End Sub
