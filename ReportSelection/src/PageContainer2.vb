@@ -39,9 +39,10 @@ Partial Public Class PageContainer2
             Me.AddPage(CType(SummaryPage, ReportPageBase))
 
         Catch Ex As Exception
-            ' Only the message is logged; pages added before the failure stay in the container and
-            ' construction continues.
+            ' Only the message is logged; the exception is then rethrown so the caller sees
+            ' that construction failed.
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("PageContainer", "Initialize()", Ex.Message)
+            Throw
         End Try
     End Sub
 
