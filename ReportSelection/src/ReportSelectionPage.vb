@@ -389,9 +389,10 @@ Public Class ReportSelectionPage
             ' On an exception, the IsSaving and settings updates below are skipped.
             Return False
         End Try
-        ' This runs for rejected selections too, acting on the IsDirty value left by an earlier
-        ' call. A changed report clears FilePath and QuerySelect so the previous report's query is
+        ' Rejected selections return here and leave the saved settings untouched. A changed report
+        ' clears FilePath and QuerySelect so the previous report's query is
         ' not carried over. Reselecting the same report keeps them and sets IsSaving.
+        If Not Reportvalidated Then Return False
         If DatabaseManager.IsDirty = False Then
             DatabaseManager.IsSaving = False
             CategoryResolver.DefaultSettings.FilePath = ""
