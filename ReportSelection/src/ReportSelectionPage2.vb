@@ -327,6 +327,7 @@ Public Class ReportSelectionPage2
             ' Only the message is logged, and the tree keeps whatever nodes were added before the
             ' failure.
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportSelectionPage", "LoadReports()", ex.Message)
+            ReportsTree.EndUpdate()
 
         End Try
     End Sub
@@ -616,6 +617,7 @@ Public Class ReportSelectionPage2
 
             ' The cursor is restored on both the normal and the failure path.
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportSelectionPage", "LoadReportFields()", ex.Message)
+            FieldsTree.EndUpdate()
             'Reactivate the default cursor
             Me.Cursor = Cursors.Default
 
