@@ -30,7 +30,7 @@ Public Class ReportSelectionPage3
         ElseIf Not Common.GSelectedReportNode Is Nothing Then
             ' A current selection whose text differs from the last generated report is replaced by
             ' it, so the last generated report takes precedence.
-            If Not Common.GSelectedReportNode.Text = LoadLastGeneratedReportName.lastSelectedReportName.Text Then
+            If Not LoadLastGeneratedReportName.lastSelectedReportName Is Nothing AndAlso Not Common.GSelectedReportNode.Text = LoadLastGeneratedReportName.lastSelectedReportName.Text Then
                 Common.GSelectedReportNode = LoadLastGeneratedReportName.lastSelectedReportName
             End If
         End If
@@ -121,7 +121,9 @@ errGate:
             reportkeyName = CType(e.Node.Parent.Tag, String)
 
             FieldsTree.Nodes.Clear()
+            reportkeyName = ""
             reportkeyName = DataTableOperations.getReportkeyName(e.Node.Text)
+            If reportkeyName = "" Then Exit Sub
             FillTreeWithFields(e.Node.Text, reportkeyName, False, e.Node.Parent.Text)
 
             m_reportWiz.Value = reportkeyName
