@@ -65,7 +65,7 @@ ErrorHandler:
     End Sub
 
     Private Sub Cancel_Button_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Cancel_Button.Click
-        If (FinishButton.Text <> "OK") Then
+        If (FinishButton.Text.Replace("&", "") <> "OK") Then
             Me.DialogResult = Windows.Forms.DialogResult.Cancel
         Else
             Me.DialogResult = Windows.Forms.DialogResult.Abort
