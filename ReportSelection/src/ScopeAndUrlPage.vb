@@ -944,8 +944,12 @@ Partial Public Class ScopeAndUrlPage
                     ' option the user picked survives leaving and re-entering the page.
                     If DatabaseManager.ScheduleEnabled = False Then
                         ConnectedSiteOnlyOption.Checked = True
+                        _ScopeLevel = Replace(ConnectedSiteOnlyOption.Text, "&", "")
+                    ElseIf ConnectedAndSubSitesOption.Checked = True Then
+                        _ScopeLevel = Replace(ConnectedAndSubSitesOption.Text, "&", "")
+                    Else
+                        _ScopeLevel = Replace(ConnectedSiteOnlyOption.Text, "&", "")
                     End If
-                    _ScopeLevel = Replace(ConnectedSiteOnlyOption.Text, "&", "")
             End Select
         Catch Excp As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ScopeandURLPage", "SetSiteOptionsStatus()", Excp.Message)
@@ -1315,10 +1319,10 @@ Partial Public Class ScopeAndUrlPage
         End If
         Select Case node.Value
             Case "WEB APPLICATION"
-                ' The web application value is rewritten without the space before GetScopeLevel
-                ' and the browse dialog receive it.
-                node.Value = "WEBAPPLICATION"
+                ' The web application value is rewritten without the space after GetScopeLevel
+                ' reads it and before the browse dialog receives it.
                 node.Level = GetScopeLevel(node.Value)
+                node.Value = "WEBAPPLICATION"
                 ShowWebApplicationBrowseDialog(node)
             Case "SITE"
                 node.Level = GetScopeLevel(node.Value)
@@ -1777,6 +1781,7 @@ Err_IsValidListData:
                 End If
                 ScopeAndUrlGrid.Item("Accounts", ScopeAndUrlGrid.SelectedRows(0).Index).Value = userSelection._selectedLogins
             End If
+            userSelection.Dispose()
             Exit Sub
         Else
             MsgBox("Please select or enter a valid URL.", MsgBoxStyle.Exclamation, Common.Product._shortName)
@@ -1796,7 +1801,7 @@ Err_UserSettingsButton_Click:
     Private Function GetScopeForUserSettingsDialog(ByVal OutputOption As String, ByVal ScopeName As String) As Integer
         Select Case OutputOption
             Case "Effective Permissions of sites"
-                If AllWebApplicationsOption.Checked = True Then
+                If AllSitesInWebApplicationOption.Checked = True Then
                     Return 1
                 ElseIf ConnectedAndSubSitesOption.Checked = True Then
                     Return 2
