@@ -420,6 +420,7 @@ Public Class SiteAreaScopeUrlPage
                                                 valid = True
 
                                             End If
+                                            tempSites.Dispose()
                                         Next
                                     End If
                                 End If
@@ -461,7 +462,10 @@ Public Class SiteAreaScopeUrlPage
                                 End If
                             Else
                                 Dim webWS As SPWeb = Nothing
-                                webWS = New SPSite(SiteUrlBox.Text).OpenWeb()
+                                Using siteWS As New SPSite(SiteUrlBox.Text)
+                                    webWS = siteWS.OpenWeb()
+                                    webWS.Dispose()
+                                End Using
 
                             End If
                         Else
@@ -597,7 +601,7 @@ L0:
         If (String.Equals(GReportName, nodeData.Label)) Then
             If CollectDataFor = "" Then
 
-                DateRangeSelector.SelectedIndex = 4
+                DateRangeSelector.Text = "Last N Days"
             ElseIf CollectDataFor = "Last N Days" Then
 
                 DateRangeSelector.Text = "Last N Days"
@@ -631,9 +635,7 @@ L0:
 
 
         Else
-            ' SelectedIndex 4 is "Last N Days" in the default list but "This Month" in the monthly
-            ' usage list.
-            DateRangeSelector.SelectedIndex = 4
+            DateRangeSelector.Text = "Last N Days"
         End If
 
         ReportNameLabel.Text = nodeData.Label
@@ -844,6 +846,7 @@ L0:
                     Next
 
                 End If
+                fvform.Dispose()
 
                 UsersList.Visible = True
                 UsersList.Enabled = True
