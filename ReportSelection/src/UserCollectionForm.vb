@@ -125,6 +125,9 @@ Public Class UserCollectionForm
                     userInfoList = web.GetListFromUrl(web.Url + "/_catalogs/users/simple.aspx")
                     processStatusUpdater.OnProcessStatusUpdate("Retrieving AD group collection for the site collection '" + web.Title + "'", 50)
                     LoadUsersInformationIntoGrid(userInfoList, web, arrUpdatedADUsersGroups)
+                    web.Dispose()
+                    site.Dispose()
+                    If processCancelled Then Exit For
                 Next
             End If
         Else
@@ -138,9 +141,12 @@ Public Class UserCollectionForm
                     processStatusUpdater.OnProcessStatusUpdate("Retrieving AD group collection...", 100)
                     ' Only the root web holds the site collection's user list, so the remaining
                     ' webs are not enumerated.
+                    web.Dispose()
                     Exit For
                 End If
+                web.Dispose()
             Next
+            site.Dispose()
         End If
 
         Me.Cursor = Cursors.Default
@@ -172,6 +178,7 @@ Err_GetGroupAndUserCollection:
         Dim OfficeFieldID As Guid = listEvents.GetFieldByInternalName("Office").Id
         Dim ContentTypeFieldID As Guid = listEvents.GetFieldByInternalName("ContentType").Id
         For Each item As Microsoft.SharePoint.SPListItem In oUserItemCollection
+            If processCancelled Then Exit For
             ' Rows.Contains looks up the table's primary key, so the caller must give UsersTable a
             ' primary key holding login names, or accounts already present get added again.
             If Not UsersTable.Rows.Contains(item(NameFieldID).ToString) Then
@@ -191,6 +198,7 @@ Err_GetGroupAndUserCollection:
             End If
         Next
         For Each oGroup As Microsoft.SharePoint.SPUser In parentWeb.SiteUsers
+            If processCancelled Then Exit For
             ' Only directory groups are expanded; ordinary users and site groups come from the
             ' user list above.
             If oGroup.IsDomainGroup Then
