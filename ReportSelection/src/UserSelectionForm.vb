@@ -41,8 +41,9 @@ Public Class UserSelectionForm
         InitializeGrid()
         ' Any failure while reading the site ends setup early. The form then keeps whatever state
         ' was set before the failure, starting from the designer's, where All users is checked.
+        Dim web As SPWeb = Nothing
         Try
-            Dim web As SPWeb = Get_Web(ParamSharePointWebsiteURL, _searchScope, ParamisBothClaimsEnabled)
+            web = Get_Web(ParamSharePointWebsiteURL, _searchScope, ParamisBothClaimsEnabled)
             ' This is the site collection's user information list; every list lookup in this form
             ' reads from it.
             Dim userList As SPList = web.GetListFromUrl(web.Url & "/_catalogs/users/simple.aspx")
@@ -82,7 +83,7 @@ Public Class UserSelectionForm
                         End If
                     Next
                 End If
-            Else
+            ElseIf _preselectedUsers <> "" Then
                 Dim UserDisplayNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Name").Id
                 Dim filteredListItems = (From listItem As SPListItem In userList.Items Where String.Equals(listItem(UserDisplayNameGUID).ToString(), _preselectedUsers, StringComparison.InvariantCultureIgnoreCase)).Select(Function(listItem) listItem)
                 Dim boolisValueFound As Boolean = False
@@ -128,6 +129,8 @@ Public Class UserSelectionForm
                 SelectAllCheckBox.Visible = False
             End If
         Catch ex As Exception
+        Finally
+            If web IsNot Nothing Then web.Site.Dispose()
         End Try
     End Sub
 
@@ -158,6 +161,7 @@ Public Class UserSelectionForm
                 UserGrid.DataSource = _userTable
             End If
         Next
+        webvar.Site.Dispose()
     End Sub
 
     Private Function Get_Web(ByVal ParamWebURL As String, ByVal ParamWebAppType As Integer, ByVal ParamisBothClaimsEnabled As Boolean) As SPWeb
@@ -271,6 +275,7 @@ Public Class UserSelectionForm
 
     Private Sub LoadAdgroups(ByVal callingObject As System.Object, ByVal eventParameter As System.EventArgs) Handles LoadUsersButton.Click
         On Error GoTo ErrHandler
+        _cancelRequested = False
         Dim gridColumn As System.Windows.Forms.DataGridViewColumn
         ' All columns are made visible again because removing the last row hides every column.
         For Each gridColumn In UserGrid.Columns
@@ -293,6 +298,9 @@ Public Class UserSelectionForm
                         siteUserList = ParentWeb.GetListFromUrl(ParentWeb.Url + "/_catalogs/users/simple.aspx")
                         statusUpdater.OnProcessStatusUpdate("Retrieving AD group Collection for the site collection '" + ParentWeb.Title + "'", 50)
                         GetADgroups(siteUserList, ParentWeb, Grouplist)
+                        ParentWeb.Dispose()
+                        MySite.Dispose()
+                        If _cancelRequested Then Exit For
                     Next
                 End If
             Else
@@ -307,6 +315,7 @@ Public Class UserSelectionForm
                         Exit For
                     End If
                 Next
+                site.Dispose()
             End If
             Me.Cursor = Cursors.Default
             UserGrid.Columns(0).Visible = True
@@ -354,6 +363,7 @@ ErrHandler: ErrorLog.ActiveErrorLogWriter.WriteToLog("PRUserSettings", "Loaduser
 
     Private Sub Processstart(ByVal callingObject As System.Object, ByVal eventParameter As ProcessStartEventArgs) Handles statusUpdater.ProcessStart
         On Error GoTo ErrHandler
+        _cancelRequested = False
         Dim Grouplist As New List(Of String)
         statusUpdater.OnProcessStatusUpdate("Retrieving group collection...", 0)
         If _searchScope = 1 Then
@@ -367,6 +377,7 @@ ErrHandler: ErrorLog.ActiveErrorLogWriter.WriteToLog("PRUserSettings", "Loaduser
                     siteUserList = ParentWeb.GetListFromUrl(ParentWeb.Url + "/_catalogs/users/simple.aspx")
                     statusUpdater.OnProcessStatusUpdate("Retrieving AD group Collection for the site collection '" + ParentWeb.Title + "'", 50)
                     GetADgroups(siteUserList, ParentWeb, Grouplist)
+                    If _cancelRequested Then Exit For
                 Next
             End If
         Else
@@ -384,6 +395,8 @@ ErrHandler: ErrorLog.ActiveErrorLogWriter.WriteToLog("PRUserSettings", "Loaduser
                     Exit For
                 End If
             Next
+            RootWeb.Dispose()
+            site.Dispose()
         End If
         Me.Cursor = Cursors.Default
         Exit Sub
@@ -438,6 +451,7 @@ ErrHandler:
         ' Every domain group among the site users is expanded through the directory into
         ' _userTable. The settings are read again for each group.
         For Each sharepointgroup As SPUser In outerweb.SiteUsers
+            If _cancelRequested Then Exit For
             If sharepointgroup.IsDomainGroup Then
                 Dim ActiveDirectoryNamingContext As String = ""
                 Dim ActiveDirectoryUserName As String = ""
