@@ -89,7 +89,7 @@ Partial Public Class VirtualServerScopeUrlPage
         If browser.DialogResult = DialogResult.OK Then
             VirtualServerCombo.Items.Add(browser.SelectedTarget)
         End If
-        If VirtualServerCombo.Items.Count > 0 Then
+        If browser.DialogResult = DialogResult.OK AndAlso VirtualServerCombo.Items.Count > 0 Then
             VirtualServerCombo.SelectedItem = browser.SelectedTarget
             ' This must follow the SelectedItem change, which raises TextChanged and sets the flag
             ' to True. Clearing it lets a browsed target skip the IsWebApplicationUrl check below.
