@@ -192,8 +192,10 @@ Module DirectoryServicesHelpers
 
         Catch ex As Exception
             WriteToLogFile(mModuleName, "GetDefalutNamingContextEX", ex.Message, gErrorLogFileName)
+            strAdsPath = String.Empty
 
         Finally
+            If rootDSE IsNot Nothing Then rootDSE.Close()
             GetDefalutNamingContextEX = strAdsPath
         End Try
 
@@ -248,7 +250,7 @@ Module DirectoryServicesHelpers
                 strLDAPFilterString = "(&(mailnickname=*)(|(&(objectCategory=group)(!(homeMDB=*))(!(msExchHomeServerName=*)))))"
             ElseIf String.Compare(RecipientObjectClassName, "Contact", True) = 0 Then
                 strLDAPFilterString = "(&(objectCategory=person)(objectClass=contact))"
-            ElseIf String.Compare(RecipientObjectClassName, "Public Folder") = 0 Then
+            ElseIf String.Compare(RecipientObjectClassName, "Public Folder", True) = 0 Then
                 strLDAPFilterString = "(&(objectCategory=publicFolder)(objectClass=publicFolder)(|(homeMDB=*)(msExchHomeServerName=*)))"
             Else
                 ' Unlike the single-class filters, the combined filter requires mailnickname for
@@ -320,6 +322,7 @@ Module DirectoryServicesHelpers
                                                          ByVal strDataBaseName As String, ByVal sqlServerName As String, ByVal sqluserName As String, ByVal sqluserPassword As String, Optional ByVal errorMessage As String = "") As Boolean
         Dim objDataset As New DataSet
         Dim strMsg As String = String.Empty
+        Dim blnExported As Boolean = False
         Dim objReportExporter As ScheduleExporter = Nothing
         Dim _MDSchemaInfo As Object = Nothing
         Dim ReportParameters As New Dictionary(Of String, String)()
@@ -352,12 +355,13 @@ Module DirectoryServicesHelpers
                 ' A failed export is logged and execution still reaches EndCustomExportprocess
                 ' below, so the closing step runs even after a failed export.
                 objReportExporter.ScheduleReportExportSQL(_MDSchemaInfo, strExportQuery, strDataBaseName, sqlServerName, AuthenticationMode, sqluserName, sqluserPassword, errorMessage)
+                blnExported = True
             Catch ex As Exception
                 WriteToLogFile(mModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
                 'continue execution
             End Try
             objReportExporter.EndCustomExportprocess(_MDSchemaInfo)
-            ShowReportViewerInNonInteractiveMode = False
+            ShowReportViewerInNonInteractiveMode = blnExported
             Cursor.Current = Cursors.WaitCursor
         Catch ex As Exception
             WriteToLogFile(mModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
@@ -373,6 +377,7 @@ Module DirectoryServicesHelpers
                                                          ByVal IsEval As Boolean, ByVal EvalCount As Integer, _
                                                          ByVal ReportHeaders As List(Of MailHeader), _
                                                          ByVal strExportQuery As String, ByVal strMDBFileName As String) As Boolean
+        Dim blnExported As Boolean = False
         Dim objDataset As New DataSet
         Dim objReportExporter As ScheduleExporter = Nothing
         Dim _MDSchemaInfo As Object = Nothing
@@ -402,12 +407,13 @@ Module DirectoryServicesHelpers
                 ' As in the SQL variant, an export failure is logged and the closing step below
                 ' still runs.
                 objReportExporter.ScheduleReportExportMDB(_MDSchemaInfo, strMDBFileName, strExportQuery)
+                blnExported = True
             Catch ex As Exception
                 WriteToLogFile(mModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
                 'continue execution
             End Try
             objReportExporter.EndCustomExportprocess(_MDSchemaInfo)
-            ShowReportViewerInNonInteractiveModeUsingMDB = False
+            ShowReportViewerInNonInteractiveModeUsingMDB = blnExported
             Cursor.Current = Cursors.WaitCursor
         Catch ex As Exception
             WriteToLogFile(mModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
