@@ -18,7 +18,7 @@ Public Class CustomCSVExport
     Public Property InputFileName() As String
 
     ''' <summary>
-    ''' Keys and values are stored already wrapped by DblQuotes in AddReportHeader.
+    ''' Keys and values are stored as given; StartReportProcessing wraps them by DblQuotes.
     ''' </summary>
     Public Property ReportHeaders() As New Dictionary(Of String, String)
 
@@ -45,7 +45,7 @@ Public Class CustomCSVExport
         Try
             ' Dictionary.Add throws on a duplicate header name. That error is caught and
             ' logged, so the first value is kept.
-            ReportHeaders.Add(DblQuotes(HeaderName), DblQuotes(HeaderValue))
+            ReportHeaders.Add(HeaderName, HeaderValue)
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, ClassName_P, "AddReportHeader")
         End Try
@@ -62,7 +62,7 @@ Public Class CustomCSVExport
     ''' Wraps the text form of the value in double quotes. A DBNull value gives "".
     ''' </summary>
     Public Function DblQuotes(ByVal data As Object) As String
-        Return """" & data.ToString & """"
+        Return """" & data.ToString.Replace("""", """""") & """"
     End Function
 
 #Region "Appending Data"
@@ -139,6 +139,7 @@ Public Class CustomCSVExport
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, ClassName_P, "AppendDataReaderforSQL")
+            If CSVWriter IsNot Nothing Then CSVWriter.Dispose()
         End Try
     End Sub
 
@@ -200,6 +201,7 @@ Public Class CustomCSVExport
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, ClassName_P, "AppendDataReaderforMDB")
+            If CSVWriter IsNot Nothing Then CSVWriter.Dispose()
         End Try
     End Sub
 
@@ -274,19 +276,19 @@ Public Class CustomCSVExport
 
                     ' Once any earlier call reached the evaluation limit, every remaining row
                     ' is skipped, though the loop still runs over them.
-                    If Not EvalLimiter Then
+                    If Not EvalLimiter AndAlso Not row.IsNewRow Then
 
                         If Not DataAvailable Then DataAvailable = True
                         For colIndex As Integer = 0 To grd.Columns.Count - 1
                             If grd.Columns.Count >= 1 Then
                                 ' Cells are read by index, so each row gives one cell for each
                                 ' column in the header line.
-                                If row.Cells(colIndex).Value.ToString().Contains(vbCrLf) = True Then
+                                If Convert.ToString(row.Cells(colIndex).Value).Contains(vbCrLf) = True Then
                                     Dim cellData As String = String.Empty
-                                    cellData = row.Cells(colIndex).Value.ToString().Replace(vbCrLf, " ")
+                                    cellData = Convert.ToString(row.Cells(colIndex).Value).Replace(vbCrLf, " ")
                                     sb.Append(DblQuotes(cellData)).Append(",")
                                 Else
-                                    sb.Append(DblQuotes(row.Cells(colIndex).Value.ToString())).Append(",")
+                                    sb.Append(DblQuotes(Convert.ToString(row.Cells(colIndex).Value))).Append(",")
                                 End If
                             End If
                         Next
