@@ -216,6 +216,7 @@ Public Class CustomHTMLExport
             ' Errors are logged and not rethrown, so the caller cannot tell a failed export from a
             ' finished one.
             WriteToLog(Err.Number, Err.Description, _classname, "AppendDataReaderforMDB")
+            If HTMLWriter IsNot Nothing Then HTMLWriter.Close()
 
         End Try
     End Sub
@@ -300,6 +301,7 @@ Public Class CustomHTMLExport
             HTMLWriter.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, _classname, "AppendDataReaderforSql")
+            If HTMLWriter IsNot Nothing Then HTMLWriter.Close()
         End Try
     End Sub
 
@@ -321,7 +323,9 @@ Public Class CustomHTMLExport
 
                 ' Closes the data table opened by StartReportProcessing, and then the body and
                 ' document.
-                .WriteLine("   </Table>")
+                If DataAvailable Then
+                    .WriteLine("   </Table>")
+                End If
                 .WriteLine("   <Br/>")
                 .WriteLine("   <Br/><Font style='width:100%;background-color:#ffeee0;text-align:center'>End of report</Font>")
                 .WriteLine(" </Body>")
@@ -450,7 +454,7 @@ Public Class CustomHTMLExport
                 For Each row In objRecords.Rows
                     ' Once the evaluation limit has been reached, here or in an earlier Append
                     ' call, the remaining rows are skipped and nothing more is written.
-                    If Not EvalLimiter Then
+                    If Not EvalLimiter AndAlso Not row.IsNewRow Then
                         If Not DataAvailable Then
                             DataAvailable = True
                         End If
