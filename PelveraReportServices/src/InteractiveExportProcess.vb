@@ -244,9 +244,16 @@ Public Class InteractiveExportProcess
             For Each column As DataColumn In dt.Columns
                 lstFields.Add(column.ColumnName.ToString)
             Next
-            ' With no rows, nothing is appended and EndReportProcessing is not called for any
-            ' format.
+            ' With no rows, nothing is appended, but EndReportProcessing is still called so the
+            ' output is closed.
             If dr Is Nothing OrElse Not dr.HasRows() Then
+                If objExportSettingsInfo.ExportFormat = "HTML" Then
+                    co.EndReportProcessing()
+                ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
+                    cn.EndReportProcessing()
+                ElseIf objExportSettingsInfo.ExportFormat = "XLS" Or objExportSettingsInfo.ExportFormat = "XLSX" Then
+                    cp.EndReportProcessing()
+                End If
             Else
                 ' The reader is handed over already positioned on the first row.
                 dr.Read()
@@ -270,6 +277,9 @@ Public Class InteractiveExportProcess
 
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strModuleName, "ExportFromGridView")
+        Finally
+            If dr IsNot Nothing Then dr.Close()
+            If con IsNot Nothing Then con.Close()
         End Try
     End Sub
     ''' <summary>
@@ -423,6 +433,9 @@ Public Class InteractiveExportProcess
             con.Close()
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strModuleName, "ExportFromGridView")
+        Finally
+            If dr IsNot Nothing Then dr.Close()
+            If con IsNot Nothing Then con.Close()
         End Try
 
 
