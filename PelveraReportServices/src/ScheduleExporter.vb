@@ -138,6 +138,8 @@ L0:
     Sub ScheduleReportExportSQL(ByVal CustomformatObject As Object, ByVal SQLQuery As String, ByVal DatabaseName As String, _
                                ByVal SqlServername As String, ByVal AuthenticationMode As AuthenticationMode, _
                                ByVal UserName As String, ByVal Password As String, Optional ByVal errorMessage As String = "")
+        Dim dr As SqlDataReader = Nothing
+        Dim cn As New SqlConnection
         Try
             Dim strAdditionalInfo As String = String.Empty
             Dim num As Object = New Object
@@ -166,10 +168,8 @@ L0:
             objExportSettingInfo1.CurrentDateTime = CurrentDateTime
             objExportSettingInfo1.ReportHeadervalues = ReportHeadervalues
 
-            Dim dr As SqlDataReader = Nothing
             Dim strConnection As String = String.Empty
             Dim cmd As New SqlCommand
-            Dim cn As New SqlConnection
             Dim mColl As New List(Of String)
 
             ' Only SqlServerAuthentication sends the user name and password. Every other mode uses the
@@ -211,6 +211,10 @@ L0:
         Catch ex1 As Exception
             Dim num As Integer = Err.Number
             WriteToLog(num.ToString(), ex1.Message, modName, "ScheduleReportExportSQL")
+            Throw
+        Finally
+            If dr IsNot Nothing Then dr.Close()
+            If cn IsNot Nothing Then cn.Close()
         End Try
     End Sub
 
@@ -220,6 +224,8 @@ L0:
         Dim ErrorProc As String = ""
         Dim ColName() As String = Nothing
         Dim blnErrOccured As Boolean = False
+        Dim OleCnn As New OleDbConnection
+        Dim dr As OleDbDataReader = Nothing
 
         Try
             Dim ErrNumber As Int16 = 0
@@ -239,9 +245,7 @@ L0:
             Cursor.Current = Cursors.WaitCursor
 
 
-            Dim OleCnn As New OleDbConnection
             Dim OleCmd As New OleDbCommand
-            Dim dr As OleDbDataReader
             Dim mColl As New List(Of String)
             Dim Conn As String = String.Empty
             ' The Jet 4.0 OLE DB provider is available only to 32-bit processes.
@@ -271,6 +275,10 @@ L0:
         Catch ex1 As Exception
             Dim errNum As Integer = Err.Number
             WriteToLog(errNum.ToString(), ex1.Message, modName, "ScheduleReportExportMDB")
+            Throw
+        Finally
+            If dr IsNot Nothing Then dr.Close()
+            If OleCnn IsNot Nothing Then OleCnn.Close()
         End Try
     End Sub
 
