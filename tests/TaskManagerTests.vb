@@ -318,6 +318,29 @@ Public Class TaskManagerTests
         Assert.True(DatabaseManager.ReportTemplateExists(name))
     End Sub
 
+    <Fact>
+    Public Sub LoadedReportsKeepTheirOwnEmptySettings()
+        ' Two reports of one task: the second has no URL, export or publish path.
+        Dim saved As DataGridView = MainForm3.NewTaskGrid()
+        saved.Rows.Add() : saved.Rows.Add()
+        For Each cell As String() In {({"ReportName", "Site Summary"}), ({"URL", "http://localhost/hr"}), ({"ExportPath", Root}), ({"PublishPath", "http://localhost/Shared Documents"})}
+            saved.Rows(0).Cells(cell(0)).Value = cell(1)
+        Next
+        saved.Rows(1).Cells("ReportName").Value = "Site Settings"
+        ReportManager.ReportGrid = saved
+        ReportManager.LastStatusMessage = taskName
+        ReportManager.TaskWriteSucceeded = False
+        Assert.True(ReportManager.WriteTaskDetailsToDatabase(1))
+        DatabaseManager.TaskName = taskName
+        Dim loaded As DataGridView = MainForm3.NewTaskGrid()
+        DatabaseManager.LoadTaskDetailsFromDb(loaded)
+        DatabaseManager.TaskName = ""
+        Dim second As DataGridViewRow = loaded.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("ReportName").Value) = "Site Settings")
+        For Each column As String In {"URL", "ExportPath", "PublishPath"}
+            Assert.Equal("", If(CStr(second.Cells(column).Value), ""))
+        Next
+    End Sub
+
     ' ---- helpers ----
 
     Private Shared Sub CreateTable(ByVal table As String)
