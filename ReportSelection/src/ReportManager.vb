@@ -794,6 +794,6 @@ Public Class ReportManager
     End Structure
 
 
-    Public Declare Function LockWindowUpdate Lib "user32" (ByVal hwndLock As Long) As Long
+    Public Declare Function LockWindowUpdate Lib "user32" (ByVal hwndLock As IntPtr) As Integer
 
 End Class
