@@ -15,7 +15,7 @@ Module GridDisplayFunctions2
     Public _pendingReportName As String
     Public _gridLoaded As Boolean
 
-    Public Declare Function LockWindowUpdate Lib "user32" (ByVal hwndLock As Long) As Long
+    Public Declare Function LockWindowUpdate Lib "user32" (ByVal hwndLock As IntPtr) As Integer
     Private gIsCancelClicked As Boolean
 
     Private gNumberOfRecordsInFilter As Integer
