@@ -52,6 +52,20 @@ Public Class ReportSelectionTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DateFilterAfterADayLeavesThatDayOut()
+        DatabaseManager.ReportLoadedFromFile = False
+        Using criteria As New CriteriaForm2("SITE", "Site Summary", "http://localhost/hr", NewTaskGrid(), "")
+            criteria.Show()
+            Dim field As ComboBox = Find(Of ComboBox)(criteria, "cmbField")
+            field.SelectedIndex = field.Items.IndexOf("Created Date")
+            Find(Of ComboBox)(criteria, "cmbOperator").Text = ">"
+            Find(Of TextBox)(criteria, "txtFilterValue").Text = "1/5/2026"
+            Find(Of Button)(criteria, "cmdAND").PerformClick()
+            Assert.Equal("[Created Date] > #1/5/2026 11:59:59 PM#", CStr(Find(Of ListBox)(criteria, "lstCriteria").Items(0)))
+        End Using
+    End Sub
+
     ''' <summary>
     ''' The task's report grid as the window hosting the task wizard keeps it: one column per value
     ''' the wizard's pages and DatabaseManager read and write, the report name first.
