@@ -1579,10 +1579,10 @@ L0:
 
         Dim customReports As ProgressForm
         Dim showSettings As Boolean = False
-        customReports = New ProgressForm()
-        ' The flag is set before any check and is not reset in this method.
-        Common.IsCustomReportButtonClicked = True
         Try
+            customReports = New ProgressForm()
+            ' The flag is set before any check and is not reset in this method.
+            Common.IsCustomReportButtonClicked = True
             If Not System.IO.File.Exists(Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\ServerSettings.xml") Then
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "CustomReportsButton_Click()", "XML file ServerSettings.xml is not available")
                 showSettings = True
