@@ -359,11 +359,10 @@ Partial Public Class DeliveryOptionsPage
                 End If
 
                 ExportFolderBrowserDialog.Description = "Select the place where you want to export the selected report. Then click OK button"
-                ExportFolderBrowserDialog.ShowDialog()
-
-                ' The dialog result is not checked. On Cancel, the text box gets whatever
-                ' SelectedPath held, which is the current path when that path existed.
-                ExportPathTextBox.Text = ExportFolderBrowserDialog.SelectedPath
+                ' Only an OK result replaces the path; Cancel keeps the current text.
+                If ExportFolderBrowserDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                    ExportPathTextBox.Text = ExportFolderBrowserDialog.SelectedPath
+                End If
 
             End Using
 
