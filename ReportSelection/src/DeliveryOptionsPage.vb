@@ -568,19 +568,20 @@ Partial Public Class DeliveryOptionsPage
 
         End If
 
+        Dim savedDeliverExport As String = ReportManager.CurrentReport.isDeliverExport
         If ReportManager.SuppressRefresh = True Then
             DeliverWhenEmptyCheckBox.Checked = True
         End If
         ' An empty value or "Yes" checks the box, and any other value clears it, overriding the
         ' SuppressRefresh default above. Each assignment raises CheckedChanged, which writes "Yes"
         ' or "No" straight back to the report.
-        If ReportManager.CurrentReport.isDeliverExport = "" Then
+        If savedDeliverExport = "" Then
 
             DeliverWhenEmptyCheckBox.Checked = True
 
         Else
 
-            If ReportManager.CurrentReport.isDeliverExport <> "Yes" Then
+            If savedDeliverExport <> "Yes" Then
 
                 DeliverWhenEmptyCheckBox.Checked = False
 
