@@ -1121,6 +1121,10 @@ Partial Public Class DeliveryOptionsPage
 
             frm = Nothing
 
+        Else
+
+            frm.Dispose()
+
         End If
 
     End Sub
@@ -1187,6 +1191,7 @@ Partial Public Class DeliveryOptionsPage
         End If
 
 
+        ce.Dispose()
         ce = Nothing
 
     End Sub
@@ -1478,6 +1483,7 @@ Partial Public Class DeliveryOptionsPage
 
                                     concatenatednames = ""
 
+                                    checkNames.Dispose()
                                     checkNames = Nothing
 
                                 Else
@@ -1486,6 +1492,7 @@ Partial Public Class DeliveryOptionsPage
 
                                     activeDirectoryUserName = activeDirectoryUserName & SelectedUser & ";"
                                     Me.AddRecipientToTextBox(SelectedUser, False)
+                                    checkNames.Dispose()
 
                                 End If
 
