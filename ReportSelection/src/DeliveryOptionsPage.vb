@@ -1349,6 +1349,7 @@ Partial Public Class DeliveryOptionsPage
 
                     SelectedUser = ""
                     adaccountemailid = ""
+                    concatenatednames = ""
                     duplicateAddress = True
                     strUserName = Trim(strUserName)
 
@@ -1382,9 +1383,9 @@ Partial Public Class DeliveryOptionsPage
                         theTable = ds.Tables("ADUsers")
 
 
-                        ' Any match clears the whole To box. The matched names are then added back
-                        ' through AddRecipientToTextBox.
-                        If theTable.Rows.Count > 0 Then
+                        ' A match found before any entry has been gathered clears the whole To box.
+                        ' The matched names are then added back through AddRecipientToTextBox.
+                        If theTable.Rows.Count > 0 And activeDirectoryUserName = "" Then
 
                             Me.ToAddressTextBox.Text = ""
 
@@ -1438,7 +1439,7 @@ Partial Public Class DeliveryOptionsPage
                                 Next
 
                                 If concatenatednames.EndsWith(";") Then
-                                    concatenatednames.Remove(concatenatednames.Length - 1, 1)
+                                    concatenatednames = concatenatednames.Remove(concatenatednames.Length - 1, 1)
                                 End If
 
                             Else
