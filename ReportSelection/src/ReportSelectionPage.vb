@@ -267,6 +267,7 @@ Public Class ReportSelectionPage
             ReportTree.EndUpdate()
         Catch ex As Exception
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("CRReportSelectionPage", "LoadReports()", ex.Message)
+            ReportTree.EndUpdate()
         End Try
     End Sub
 
@@ -335,6 +336,7 @@ Public Class ReportSelectionPage
             Me.Cursor = Cursors.Default
         Catch ex As Exception
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("CRReportSelectionPage", "LoadReports()", ex.Message)
+            FieldsTree.EndUpdate()
             Me.Cursor = Cursors.Default
         End Try
     End Sub
