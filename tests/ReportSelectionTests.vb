@@ -66,6 +66,20 @@ Public Class ReportSelectionTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub QuickReportsWizardReopensAtTheReportPickedBefore()
+        LoadLastGeneratedReportName.lastSelectedReportName = Nothing
+        Using wizard As New ReportWizardForm()
+            wizard.Show()
+            Dim tree As TreeView = Find(Of TreeView)(wizard.ReportPage, "Tvw_Reports")
+            tree.SelectedNode = FindNode(tree.Nodes, "Site Summary")
+        End Using
+        Using wizard As New ReportWizardForm()
+            wizard.Show()
+            Assert.Equal("Site Summary", Find(Of TreeView)(wizard.ReportPage, "Tvw_Reports").SelectedNode.Text)
+        End Using
+    End Sub
+
     ''' <summary>
     ''' The task's report grid as the window hosting the task wizard keeps it: one column per value
     ''' the wizard's pages and DatabaseManager read and write, the report name first.
