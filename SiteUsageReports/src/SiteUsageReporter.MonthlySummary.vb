@@ -49,7 +49,7 @@ Partial Public Class SiteUsageReporter
                                                     Exit While
                                                 End If
                                                 writtenURL = reader1.GetString(2)
-                                                Using WEB As SPWeb = New SPSite(writtenURL).OpenWeb()
+                                                Using siteCollection As New SPSite(writtenURL), WEB As SPWeb = siteCollection.OpenWeb()
                                                     WriteMonthlySiteHitsSummaryInfoIntoDBUsingIISLog2(WEB)
                                                 End Using
 
@@ -76,7 +76,7 @@ Partial Public Class SiteUsageReporter
                                 If NeedToCancelReportDataCollection2() = True Then
                                     Exit For
                                 End If
-                                Using WEB As SPWeb = New SPSite(strurl).OpenWeb()
+                                Using siteCollection As New SPSite(strurl), WEB As SPWeb = siteCollection.OpenWeb()
                                     WriteMonthlySiteHitsSummaryInfoIntoDBUsingIISLog2(WEB)
                                 End Using
 
