@@ -326,6 +326,21 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub PageHitsTakeAnUnderscoreInASiteUrlAsItself()
+        UseIisLog()
+        ' A web at /h_ beside /hr: its pattern /h_/% must not take (and flush) /hr's page.
+        IO.File.AppendAllLines(IO.Path.Combine(Root, "iislogs", "W3SVC1", "u_ex261210.log"), {
+            "2026-12-10 10:00:02 127.0.0.1 GET /hr/Pages/Home.aspx - 80 CONTOSO\alice 10.0.0.5 Mozilla/5.0 200 0 0 15"})
+        Dim farmFile As String = UseFarmCopy(Sub(farm) farm.Descendants("Web").First(Function(w) CStr(w.Attribute("ServerRelativeUrl")) = "/hr").AddAfterSelf(New XElement("Web", New XAttribute("ServerRelativeUrl", "/h_"), New XAttribute("Title", "H"), New XAttribute("WebTemplate", "STS"))))
+        Try
+            Dim pages As String() = Generate("SITE", 3, "http://localhost/hr", "Page Hits").Rows.Cast(Of DataRow)().Select(Function(r) r("File Url").ToString()).ToArray()
+            Assert(pages.Length = 1 AndAlso pages(0).ToLowerInvariant() = "/hr/pages/home.aspx", String.Join(",", pages))
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
+    <Xunit.Fact>
     Public Sub ListHitsReportCountsTheHitsOfEachList()
         UseIisLog()
         Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "List Hits")

@@ -208,11 +208,12 @@ Partial Public Class SiteUsageReporter
                                     If bWhole OrElse urlList.Contains(webserverurl) Then
 
                                         ' The match takes the path and the paths below it, so
-                                        ' "/sites/a" does not take rows of "/sites/abc", and a
-                                        ' root path of "/" takes every remaining row.
-                                        Using cmdGetUsersTotalHitTable As New SqlCommand("Insert into UsagePageHitsTable" & Common.TaskTableName & " select * from UsageHitsTable" & Common.TaskTableName & " where [URL] = @UrlPath or [URL] like @UrlPrefix", connection)
+                                        ' "/sites/a" does not take rows of "/sites/abc", nor
+                                        ' "/sites/a_b" those of "/sites/axb", and a root path of
+                                        ' "/" takes every remaining row.
+                                        Using cmdGetUsersTotalHitTable As New SqlCommand("Insert into UsagePageHitsTable" & Common.TaskTableName & " select * from UsageHitsTable" & Common.TaskTableName & " where [URL] = @UrlPath or [URL] like @UrlPrefix escape '\'", connection)
                                             cmdGetUsersTotalHitTable.Parameters.AddWithValue("@UrlPath", abspath)
-                                            cmdGetUsersTotalHitTable.Parameters.AddWithValue("@UrlPrefix", abspath.TrimEnd("/"c) & "/%")
+                                            cmdGetUsersTotalHitTable.Parameters.AddWithValue("@UrlPrefix", UrlsBelow(abspath))
                                             method = "Populating usage information from hits"
                                             ' Allows 300 seconds instead of the 30-second
                                             ' default, since a prefix copy over a large hits
@@ -225,9 +226,9 @@ Partial Public Class SiteUsageReporter
                                     ' The delete runs for every listed URL, even when it was
                                     ' not selected, so hits under webs outside the chosen
                                     ' scope are removed without being copied.
-                                    Using cmdDeleteUsersTotalHitsTable As New SqlCommand("delete from UsageHitsTable" & Common.TaskTableName & " where [URL] = @UrlPath or [URL] like @UrlPrefix", connection)
+                                    Using cmdDeleteUsersTotalHitsTable As New SqlCommand("delete from UsageHitsTable" & Common.TaskTableName & " where [URL] = @UrlPath or [URL] like @UrlPrefix escape '\'", connection)
                                         cmdDeleteUsersTotalHitsTable.Parameters.AddWithValue("@UrlPath", abspath)
-                                        cmdDeleteUsersTotalHitsTable.Parameters.AddWithValue("@UrlPrefix", abspath.TrimEnd("/"c) & "/%")
+                                        cmdDeleteUsersTotalHitsTable.Parameters.AddWithValue("@UrlPrefix", UrlsBelow(abspath))
                                         method = "Flushing hits once the usage is retrieved"
                                         cmdDeleteUsersTotalHitsTable.CommandTimeout = 300
                                         cmdDeleteUsersTotalHitsTable.ExecuteNonQuery()
@@ -281,16 +282,16 @@ Partial Public Class SiteUsageReporter
                                         ' select * needs UsersTotalHitsTable to have the same
                                         ' six columns, in the same order, as the table created
                                         ' above.
-                                        Using command As New SqlCommand("Insert into UsageSiteHitsTable" & Common.TaskTableName & " select * from UsersTotalHitsTable" & Common.TaskTableName & " where [URL] = @UrlPath or [URL] like @UrlPrefix", connection)
+                                        Using command As New SqlCommand("Insert into UsageSiteHitsTable" & Common.TaskTableName & " select * from UsersTotalHitsTable" & Common.TaskTableName & " where [URL] = @UrlPath or [URL] like @UrlPrefix escape '\'", connection)
                                             command.Parameters.AddWithValue("@UrlPath", abspath)
-                                            command.Parameters.AddWithValue("@UrlPrefix", abspath.TrimEnd("/"c) & "/%")
+                                            command.Parameters.AddWithValue("@UrlPrefix", UrlsBelow(abspath))
                                             command.ExecuteNonQuery()
                                         End Using
                                     End If
 
-                                    Using command As New SqlCommand("delete from UsersTotalHitsTable" & Common.TaskTableName & " where [URL] = @UrlPath or [URL] like @UrlPrefix", connection)
+                                    Using command As New SqlCommand("delete from UsersTotalHitsTable" & Common.TaskTableName & " where [URL] = @UrlPath or [URL] like @UrlPrefix escape '\'", connection)
                                         command.Parameters.AddWithValue("@UrlPath", abspath)
-                                        command.Parameters.AddWithValue("@UrlPrefix", abspath.TrimEnd("/"c) & "/%")
+                                        command.Parameters.AddWithValue("@UrlPrefix", UrlsBelow(abspath))
                                         command.ExecuteNonQuery()
                                     End Using
                                 Catch ex As Exception
@@ -307,6 +308,14 @@ Partial Public Class SiteUsageReporter
         End Try
 
     End Sub
+
+    ''' <summary>
+    ''' The LIKE pattern (ESCAPE '\') of the URLs below a path: a "_", "%" or "[" in the path
+    ''' matches only itself.
+    ''' </summary>
+    Private Shared Function UrlsBelow(ByVal path As String) As String
+        Return path.TrimEnd("/"c).Replace("\", "\\").Replace("%", "\%").Replace("_", "\_").Replace("[", "\[") & "/%"
+    End Function
 
 #End Region
 End Class
