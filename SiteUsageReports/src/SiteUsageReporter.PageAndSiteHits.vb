@@ -53,14 +53,14 @@ Partial Public Class SiteUsageReporter
                         Dim selConnection As SqlClient.SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
 
                         Try
-                            selCommand = "Select DISTINCT URL from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @webRel or url like @webUrl) "
+                            selCommand = "Select DISTINCT URL from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @webRel or url like @webUrl escape '\') "
 
 
                             cmd = New SqlClient.SqlCommand(selCommand, conn)
                             ' This is a prefix match: the server-relative URL itself, or followed by /%,
                             ' covers this site's pages and those of every subsite below it.
                             cmd.Parameters.AddWithValue("@webRel", webRelUrl)
-                            cmd.Parameters.AddWithValue("@webUrl", webRelUrl.TrimEnd("/"c) & "/%")
+                            cmd.Parameters.AddWithValue("@webUrl", UrlsBelow(webRelUrl))
 
                             Try
                                 reader = cmd.ExecuteReader()
@@ -136,11 +136,11 @@ Partial Public Class SiteUsageReporter
                         ' removes every work-table row under the prefix.
                         Dim deleteCmd As SqlClient.SqlCommand
                         Dim deleteCommand As String
-                        deleteCommand = "Delete from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @webRel or url like @webUrl)  "
+                        deleteCommand = "Delete from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @webRel or url like @webUrl escape '\')  "
 
                         deleteCmd = New SqlClient.SqlCommand(deleteCommand, conn)
                         deleteCmd.Parameters.AddWithValue("@webRel", webRelUrl)
-                        deleteCmd.Parameters.AddWithValue("@webUrl", webRelUrl.TrimEnd("/"c) & "/%")
+                        deleteCmd.Parameters.AddWithValue("@webUrl", UrlsBelow(webRelUrl))
                         Try
                             deleteCmd.ExecuteNonQuery()
                         Finally
@@ -538,11 +538,11 @@ Partial Public Class SiteUsageReporter
                         ' turns into a zero-hits record. For example, rows (5, d1, 1) and (8,
                         ' d2, 2) give 13, d2, 2, because only rows dated d2 count toward the
                         ' recent-day hits.
-                        selCommand = "Select  sum([ttotal]) as [Total Hits], max([rdate]) as [Most Recent Day], (select sum([rdayhits]) FROM [UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & "] where rdate = (select MAX(rdate )from [UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & "] where (URL = @webRel or URL like @webUrl)  ) and (URL = @webRel or URL like @webUrl))as [Most Recent Day Hits]  from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (URL = @webRel or URL like @webUrl) "
+                        selCommand = "Select  sum([ttotal]) as [Total Hits], max([rdate]) as [Most Recent Day], (select sum([rdayhits]) FROM [UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & "] where rdate = (select MAX(rdate )from [UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & "] where (URL = @webRel or URL like @webUrl escape '\')  ) and (URL = @webRel or URL like @webUrl escape '\'))as [Most Recent Day Hits]  from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (URL = @webRel or URL like @webUrl escape '\') "
 
                         cmd = New SqlClient.SqlCommand(selCommand, SqlConnection1)
                         cmd.Parameters.AddWithValue("@webRel", webRelUrl)
-                        cmd.Parameters.AddWithValue("@webUrl", webRelUrl.TrimEnd("/"c) & "/%")
+                        cmd.Parameters.AddWithValue("@webUrl", UrlsBelow(webRelUrl))
 
                         Try
                             adap = New SqlClient.SqlDataAdapter(cmd)
@@ -562,10 +562,10 @@ Partial Public Class SiteUsageReporter
                         ' Both work tables are cleared for the prefix only after the aggregate
                         ' has been read into Table1. They share one connection, and a failure
                         ' in this delete skips the next one and is logged below.
-                        deleteCommand = "Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @webRel or url like @webUrl)  "
+                        deleteCommand = "Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @webRel or url like @webUrl escape '\')  "
                         deleteCmd = New SqlClient.SqlCommand(deleteCommand, SqlConnection1)
                         deleteCmd.Parameters.AddWithValue("@webRel", webRelUrl)
-                        deleteCmd.Parameters.AddWithValue("@webUrl", webRelUrl.TrimEnd("/"c) & "/%")
+                        deleteCmd.Parameters.AddWithValue("@webUrl", UrlsBelow(webRelUrl))
                         Try
                             deleteCmd.ExecuteNonQuery()
                         Finally
@@ -575,11 +575,11 @@ Partial Public Class SiteUsageReporter
                             End If
                         End Try
 
-                        deleteCommand = "Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @webRel or url like @webUrl)  "
+                        deleteCommand = "Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @webRel or url like @webUrl escape '\')  "
 
                         deleteCmd = New SqlClient.SqlCommand(deleteCommand, SqlConnection1)
                         deleteCmd.Parameters.AddWithValue("@webRel", webRelUrl)
-                        deleteCmd.Parameters.AddWithValue("@webUrl", webRelUrl.TrimEnd("/"c) & "/%")
+                        deleteCmd.Parameters.AddWithValue("@webUrl", UrlsBelow(webRelUrl))
                         Try
                             deleteCmd.ExecuteNonQuery()
                         Finally
