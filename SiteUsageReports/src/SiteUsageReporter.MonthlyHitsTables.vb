@@ -63,9 +63,9 @@ Partial Public Class SiteUsageReporter
                 Dim tempSiteURL As String = spCurrentweb.ServerRelativeUrl
 
                 ' Columns are read by position: url, user, access time, hits.
-                Using selectCmd As New SqlCommand("Select * from UsagePageHitsTable" & Common.TaskTableName & " where url = @site or url like @url  ", tempConnection)
+                Using selectCmd As New SqlCommand("Select * from UsagePageHitsTable" & Common.TaskTableName & " where url = @site or url like @url escape '\'  ", tempConnection)
                     selectCmd.Parameters.AddWithValue("@site", tempSiteURL)
-                    selectCmd.Parameters.AddWithValue("@url", tempSiteURL.TrimEnd("/"c) & "/%")
+                    selectCmd.Parameters.AddWithValue("@url", UrlsBelow(tempSiteURL))
                     Using datareader As SqlDataReader = selectCmd.ExecuteReader()
 
                         Dim pageURL As String = String.Empty
@@ -243,9 +243,9 @@ Partial Public Class SiteUsageReporter
                 ' a later run does not count them twice. Because it is a prefix match, pages of
                 ' subsites are included. If anything above throws, this delete is skipped and the
                 ' rows remain for the next run.
-                Using deleteCmd As New SqlCommand("Delete from UsagePageHitsTable" & Common.TaskTableName & " where url = @site or url like @url  ", tempConnection)
+                Using deleteCmd As New SqlCommand("Delete from UsagePageHitsTable" & Common.TaskTableName & " where url = @site or url like @url escape '\'  ", tempConnection)
                     deleteCmd.Parameters.AddWithValue("@site", tempSiteURL)
-                    deleteCmd.Parameters.AddWithValue("@url", tempSiteURL.TrimEnd("/"c) & "/%")
+                    deleteCmd.Parameters.AddWithValue("@url", UrlsBelow(tempSiteURL))
                     deleteCmd.ExecuteNonQuery()
                 End Using
 
