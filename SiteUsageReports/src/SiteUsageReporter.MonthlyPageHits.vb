@@ -239,9 +239,9 @@ Partial Public Class SiteUsageReporter
                 ' The prefix also matches pages of subsites, and "/" for a root web matches
                 ' every row. Matched rows are deleted after loading, so the order in which
                 ' webs are processed decides which web a page is counted under.
-                Using SelectQuery As New SqlClient.SqlCommand("Select * from UsagePageHitsTable" & Common.TaskTableName & " where url = @Url or url like @UrlPrefix  ", TopReportDBConnection)
+                Using SelectQuery As New SqlClient.SqlCommand("Select * from UsagePageHitsTable" & Common.TaskTableName & " where url = @Url or url like @UrlPrefix escape '\'  ", TopReportDBConnection)
                     SelectQuery.Parameters.AddWithValue("@Url", LocalWebUrl)
-                    SelectQuery.Parameters.AddWithValue("@UrlPrefix", LocalWebUrl.TrimEnd("/"c) & "/%")
+                    SelectQuery.Parameters.AddWithValue("@UrlPrefix", UrlsBelow(LocalWebUrl))
 
 
                     Using SDR As SqlClient.SqlDataReader = SelectQuery.ExecuteReader()
@@ -414,9 +414,9 @@ Partial Public Class SiteUsageReporter
 
                 ' This runs only after WriteToServer returns. Any earlier exception jumps to
                 ' the catch and leaves the raw rows for the next run.
-                Using deletion As New SqlCommand("Delete from UsagePageHitsTable" & Common.TaskTableName & " where url = @Url or url like @UrlPrefix  ", TopReportDBConnection)
+                Using deletion As New SqlCommand("Delete from UsagePageHitsTable" & Common.TaskTableName & " where url = @Url or url like @UrlPrefix escape '\'  ", TopReportDBConnection)
                     deletion.Parameters.AddWithValue("@Url", LocalWebUrl)
-                    deletion.Parameters.AddWithValue("@UrlPrefix", LocalWebUrl.TrimEnd("/"c) & "/%")
+                    deletion.Parameters.AddWithValue("@UrlPrefix", UrlsBelow(LocalWebUrl))
                     deletion.ExecuteNonQuery()
                 End Using
             End Using
