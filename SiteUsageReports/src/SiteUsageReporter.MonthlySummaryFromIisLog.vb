@@ -48,9 +48,9 @@ Partial Public Class SiteUsageReporter
                 ' The match on the server-relative URL also picks up pages of the web's
                 ' sub-sites. Reader columns are read by position: 0
                 ' is the page URL, 2 the access time and 3 the hit count.
-                Using sqlcmnd1 As New SqlCommand("Select * from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url = @web or url like @url  ", sqlConnection)
+                Using sqlcmnd1 As New SqlCommand("Select * from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url = @web or url like @url escape '\'  ", sqlConnection)
                     sqlcmnd1.Parameters.AddWithValue("@web", ufurl)
-                    sqlcmnd1.Parameters.AddWithValue("@url", ufurl.TrimEnd("/"c) & "/%")
+                    sqlcmnd1.Parameters.AddWithValue("@url", UrlsBelow(ufurl))
                     Using reader As SqlDataReader = sqlcmnd1.ExecuteReader()
                         If reader.HasRows Then
                             While reader.Read()
@@ -180,9 +180,9 @@ Partial Public Class SiteUsageReporter
                 ' Raw rows are deleted only after the bulk copy has returned. If anything
                 ' earlier throws, they stay for the next run. The same LIKE pattern targets
                 ' the rows that were read.
-                Using Slctcmd As New SqlCommand("Delete from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url = @web or url like @url  ", sqlConnection)
+                Using Slctcmd As New SqlCommand("Delete from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url = @web or url like @url escape '\'  ", sqlConnection)
                     Slctcmd.Parameters.AddWithValue("@web", ufurl)
-                    Slctcmd.Parameters.AddWithValue("@url", ufurl.TrimEnd("/"c) & "/%")
+                    Slctcmd.Parameters.AddWithValue("@url", UrlsBelow(ufurl))
                     Slctcmd.ExecuteNonQuery()
                 End Using
 
