@@ -221,8 +221,9 @@ Partial Public Class SiteUsageReporter
                                             ' INSERT without a column list fills the summary
                                             ' columns by position, so this select list must
                                             ' follow the summary table's column order.
-                                            Using cmdi As New SqlCommand("insert into SiteHitsSummaryMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " select [Web URL],[Web Title],SUM([Total Hits]) as [TotalHits]" + usagepagehitssumquery + " " + "from PageHitsMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " where ([page url] = @pageUrl or [page url] like @pageUrl + '/%')  group by [Web URL],[Web Title]", appConnection)
+                                            Using cmdi As New SqlCommand("insert into SiteHitsSummaryMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " select [Web URL],[Web Title],SUM([Total Hits]) as [TotalHits]" + usagepagehitssumquery + " " + "from PageHitsMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " where ([page url] = @pageUrl or [page url] like @pageUrlBelow escape '\')  group by [Web URL],[Web Title]", appConnection)
                                                 cmdi.Parameters.AddWithValue("@pageUrl", writtenURL.TrimEnd("/"c))
+                                                cmdi.Parameters.AddWithValue("@pageUrlBelow", UrlsBelow(writtenURL))
                                                 cmdi.ExecuteNonQuery()
                                             End Using
 
@@ -231,8 +232,9 @@ Partial Public Class SiteUsageReporter
                                             ' so a later URL whose path is a prefix of this one
                                             ' sums only the pages left over and no page is
                                             ' counted twice.
-                                            Using cmd1 As New SqlCommand("Delete from PageHitsMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " where ([page url] = @pageUrl or [page url] like @pageUrl + '/%') ", appConnection)
+                                            Using cmd1 As New SqlCommand("Delete from PageHitsMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " where ([page url] = @pageUrl or [page url] like @pageUrlBelow escape '\') ", appConnection)
                                                 cmd1.Parameters.AddWithValue("@pageUrl", writtenURL.TrimEnd("/"c))
+                                                cmd1.Parameters.AddWithValue("@pageUrlBelow", UrlsBelow(writtenURL))
                                                 cmd1.ExecuteNonQuery()
                                             End Using
 
@@ -257,14 +259,16 @@ Partial Public Class SiteUsageReporter
                                 ' the server-relative path and the paths below it.
                                 Dim myurl As Uri = New Uri(strurl)
                                 Dim writtenURL As String = myurl.AbsolutePath
-                                Using cmd As New SqlCommand("insert into SiteHitsSummaryMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " select [Web URL],[Web Title],SUM([Total Hits]) as [Total Hits]" + usagepagehitssumquery + " " + "from PageHitsMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " where ([page url] = @pageUrl or [page url] like @pageUrl + '/%')  group by [Web URL],[Web Title]", appConnection)
+                                Using cmd As New SqlCommand("insert into SiteHitsSummaryMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " select [Web URL],[Web Title],SUM([Total Hits]) as [Total Hits]" + usagepagehitssumquery + " " + "from PageHitsMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " where ([page url] = @pageUrl or [page url] like @pageUrlBelow escape '\')  group by [Web URL],[Web Title]", appConnection)
                                     cmd.Parameters.AddWithValue("@pageUrl", writtenURL.TrimEnd("/"c))
+                                    cmd.Parameters.AddWithValue("@pageUrlBelow", UrlsBelow(writtenURL))
                                     cmd.ExecuteNonQuery()
                                 End Using
 
 
-                                Using cmd1 As New SqlCommand("Delete from PageHitsMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " where ([page url] = @pageUrl or [page url] like @pageUrl + '/%') ", appConnection)
+                                Using cmd1 As New SqlCommand("Delete from PageHitsMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " where ([page url] = @pageUrl or [page url] like @pageUrlBelow escape '\') ", appConnection)
                                     cmd1.Parameters.AddWithValue("@pageUrl", writtenURL.TrimEnd("/"c))
+                                    cmd1.Parameters.AddWithValue("@pageUrlBelow", UrlsBelow(writtenURL))
                                     cmd1.ExecuteNonQuery()
                                 End Using
 
@@ -281,13 +285,15 @@ Partial Public Class SiteUsageReporter
                     ' ServerRelativeUrl is already a path from the server root, so no Uri
                     ' parsing is needed here.
                     writtenurl = spSubweb.ServerRelativeUrl
-                    Using cmd As New SqlCommand("insert into SiteHitsSummaryMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " select [Web URL],[Web Title],SUM([Total Hits]) as [Total Hits]" + usagepagehitssumquery + " " + "from PageHitsMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " where ([page url] = @pageUrl or [page url] like @pageUrl + '/%')  group by [Web URL],[Web Title]", appConnection)
+                    Using cmd As New SqlCommand("insert into SiteHitsSummaryMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " select [Web URL],[Web Title],SUM([Total Hits]) as [Total Hits]" + usagepagehitssumquery + " " + "from PageHitsMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " where ([page url] = @pageUrl or [page url] like @pageUrlBelow escape '\')  group by [Web URL],[Web Title]", appConnection)
                         cmd.Parameters.AddWithValue("@pageUrl", writtenurl.TrimEnd("/"c))
+                        cmd.Parameters.AddWithValue("@pageUrlBelow", UrlsBelow(writtenurl))
                         cmd.ExecuteNonQuery()
                     End Using
 
-                    Using cmd1 As New SqlCommand("Delete from PageHitsMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " where ([page url] = @pageUrl or [page url] like @pageUrl + '/%') ", appConnection)
+                    Using cmd1 As New SqlCommand("Delete from PageHitsMonthlyUsage" + Pelvera.PELMEDOR.Common.TaskTableName + " where ([page url] = @pageUrl or [page url] like @pageUrlBelow escape '\') ", appConnection)
                         cmd1.Parameters.AddWithValue("@pageUrl", writtenurl.TrimEnd("/"c))
+                        cmd1.Parameters.AddWithValue("@pageUrlBelow", UrlsBelow(writtenurl))
                         cmd1.ExecuteNonQuery()
                     End Using
 
