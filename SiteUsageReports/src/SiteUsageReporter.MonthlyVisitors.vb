@@ -241,11 +241,10 @@ Partial Public Class SiteUsageReporter
                                                     Dim webappurl As New Uri(StrWebName)
                                                     AbsPath = webappurl.AbsolutePath
 
-                                                    ' LIKE treats % and _ inside the path as wildcards,
-                                                    ' so a prefix can match more page rows than its
-                                                    ' literal text.
-                                                    Using cmd As New SqlClient.SqlCommand("insert into SiteVisitorsMonthlyUsage" & Common.TaskTableName & "   select [Web URL],[Web Title],[UserName], MAX([Last Accessed Date]) as [Last Accessed Date],SUM([Total Hits]) as [Total Hits]," & SumCol & " FROM [PageHitsMonthlyUsage" & Common.TaskTableName & "]   where ([Page URL] = @PageUrl or [Page URL] like @PageUrl + '/%') group by [Web URL],[Web Title],[username]  ", cn)
+                                                    ' A % or _ inside the path matches only itself.
+                                                    Using cmd As New SqlClient.SqlCommand("insert into SiteVisitorsMonthlyUsage" & Common.TaskTableName & "   select [Web URL],[Web Title],[UserName], MAX([Last Accessed Date]) as [Last Accessed Date],SUM([Total Hits]) as [Total Hits]," & SumCol & " FROM [PageHitsMonthlyUsage" & Common.TaskTableName & "]   where ([Page URL] = @PageUrl or [Page URL] like @PageUrlBelow escape '\') group by [Web URL],[Web Title],[username]  ", cn)
                                                         cmd.Parameters.AddWithValue("@PageUrl", AbsPath.TrimEnd("/"c))
+                                                        cmd.Parameters.AddWithValue("@PageUrlBelow", UrlsBelow(AbsPath))
                                                         cmd.ExecuteNonQuery()
                                                     End Using
 
@@ -255,8 +254,9 @@ Partial Public Class SiteUsageReporter
                                                     ' prefixes is counted only under the first one
                                                     ' processed, so list order decides which web it goes
                                                     ' to.
-                                                    Using cmd1 As New SqlClient.SqlCommand("Delete from PageHitsMonthlyUsage" & Common.TaskTableName & " where ([page url] = @PageUrl or [page url] like @PageUrl + '/%') ", cn)
+                                                    Using cmd1 As New SqlClient.SqlCommand("Delete from PageHitsMonthlyUsage" & Common.TaskTableName & " where ([page url] = @PageUrl or [page url] like @PageUrlBelow escape '\') ", cn)
                                                         cmd1.Parameters.AddWithValue("@PageUrl", AbsPath.TrimEnd("/"c))
+                                                        cmd1.Parameters.AddWithValue("@PageUrlBelow", UrlsBelow(AbsPath))
                                                         cmd1.ExecuteNonQuery()
                                                     End Using
                                                 Catch ex As Exception
@@ -290,13 +290,15 @@ Partial Public Class SiteUsageReporter
 
                                     AbsoluteWebAppPatah = webApplicationUrl.AbsolutePath
 
-                                    Using cmd As New SqlClient.SqlCommand("insert into SiteVisitorsMonthlyUsage" & Common.TaskTableName & "   select [Web URL],[Web Title],[UserName], MAX([Last Accessed Date]) as [Last Accessed Date],SUM([Total Hits]) as [Total Hits]," & SumCol & " FROM [PageHitsMonthlyUsage" & Common.TaskTableName & "]   where ([Page URL] = @PageUrl or [Page URL] like @PageUrl + '/%') group by [Web URL],[Web Title],[username]  ", cn)
+                                    Using cmd As New SqlClient.SqlCommand("insert into SiteVisitorsMonthlyUsage" & Common.TaskTableName & "   select [Web URL],[Web Title],[UserName], MAX([Last Accessed Date]) as [Last Accessed Date],SUM([Total Hits]) as [Total Hits]," & SumCol & " FROM [PageHitsMonthlyUsage" & Common.TaskTableName & "]   where ([Page URL] = @PageUrl or [Page URL] like @PageUrlBelow escape '\') group by [Web URL],[Web Title],[username]  ", cn)
                                         cmd.Parameters.AddWithValue("@PageUrl", AbsoluteWebAppPatah.TrimEnd("/"c))
+                                        cmd.Parameters.AddWithValue("@PageUrlBelow", UrlsBelow(AbsoluteWebAppPatah))
                                         cmd.ExecuteNonQuery()
                                     End Using
 
-                                    Using cmd1 As New SqlClient.SqlCommand("Delete from PageHitsMonthlyUsage" & Common.TaskTableName & " where ([page url] = @PageUrl or [page url] like @PageUrl + '/%') ", cn)
+                                    Using cmd1 As New SqlClient.SqlCommand("Delete from PageHitsMonthlyUsage" & Common.TaskTableName & " where ([page url] = @PageUrl or [page url] like @PageUrlBelow escape '\') ", cn)
                                         cmd1.Parameters.AddWithValue("@PageUrl", AbsoluteWebAppPatah.TrimEnd("/"c))
+                                        cmd1.Parameters.AddWithValue("@PageUrlBelow", UrlsBelow(AbsoluteWebAppPatah))
                                         cmd1.ExecuteNonQuery()
                                     End Using
 
@@ -317,13 +319,15 @@ Partial Public Class SiteUsageReporter
 
                         ' Scope 3 matches on the web's server-relative URL instead of a path
                         ' parsed from an absolute address.
-                        Using cmdsumcol As New SqlClient.SqlCommand("insert into SiteVisitorsMonthlyUsage" & Common.TaskTableName & "   select [Web URL],[Web Title],[UserName], MAX([Last Accessed Date]) as [Last Accessed Date],SUM([Total Hits]) as [Total Hits]," & SumCol & " FROM [PageHitsMonthlyUsage" & Common.TaskTableName & "]   where ([Page URL] = @PageUrl or [Page URL] like @PageUrl + '/%') group by [Web URL],[Web Title],[username]  ", cn)
+                        Using cmdsumcol As New SqlClient.SqlCommand("insert into SiteVisitorsMonthlyUsage" & Common.TaskTableName & "   select [Web URL],[Web Title],[UserName], MAX([Last Accessed Date]) as [Last Accessed Date],SUM([Total Hits]) as [Total Hits]," & SumCol & " FROM [PageHitsMonthlyUsage" & Common.TaskTableName & "]   where ([Page URL] = @PageUrl or [Page URL] like @PageUrlBelow escape '\') group by [Web URL],[Web Title],[username]  ", cn)
                             cmdsumcol.Parameters.AddWithValue("@PageUrl", ServerRelativeUrl.TrimEnd("/"c))
+                            cmdsumcol.Parameters.AddWithValue("@PageUrlBelow", UrlsBelow(ServerRelativeUrl))
                             cmdsumcol.ExecuteNonQuery()
                         End Using
 
-                        Using cmd1 As New SqlClient.SqlCommand("Delete from PageHitsMonthlyUsage" & Common.TaskTableName & " where ([page url] = @PageUrl or [page url] like @PageUrl + '/%') ", cn)
+                        Using cmd1 As New SqlClient.SqlCommand("Delete from PageHitsMonthlyUsage" & Common.TaskTableName & " where ([page url] = @PageUrl or [page url] like @PageUrlBelow escape '\') ", cn)
                             cmd1.Parameters.AddWithValue("@PageUrl", ServerRelativeUrl.TrimEnd("/"c))
+                            cmd1.Parameters.AddWithValue("@PageUrlBelow", UrlsBelow(ServerRelativeUrl))
                             cmd1.ExecuteNonQuery()
                         End Using
 
