@@ -50,8 +50,9 @@ Partial Public Class SiteUsageReporter
                         ' its server-relative URL and the URLs below it. The column order
                         ' matters: later code reads index 1 as Total Hits and index 4 as Total
                         ' Page Views.
-                        Using objSqlCommand As New System.Data.SqlClient.SqlCommand("Select [UserName] as [User], [ttotal] as [Total Hits], [rdate] as [Most Recent Day], [rdayhits] as [Most Recent Day Hits], [GetMethodCount] as [Total Page Views] from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (URL = @SiteUrl or URL like @SiteUrl + '/%') ", objConnection)
+                        Using objSqlCommand As New System.Data.SqlClient.SqlCommand("Select [UserName] as [User], [ttotal] as [Total Hits], [rdate] as [Most Recent Day], [rdayhits] as [Most Recent Day Hits], [GetMethodCount] as [Total Page Views] from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (URL = @SiteUrl or URL like @SiteUrlBelow escape '\') ", objConnection)
                             objSqlCommand.Parameters.AddWithValue("@SiteUrl", strSiteRelativeUrl)
+                            objSqlCommand.Parameters.AddWithValue("@SiteUrlBelow", UrlsBelow(strSiteRelativeUrl))
                             Using SqlDataAdapter As New SqlClient.SqlDataAdapter(objSqlCommand)
                                 SqlDataAdapter.Fill(objTable)
                             End Using
@@ -61,13 +62,15 @@ Partial Public Class SiteUsageReporter
                         ' just read are consumed and not counted again on a later run. The same
                         ' path match applies, so deleting for a parent site also removes rows
                         ' stored under its sub-site URLs.
-                        Using objSqlCommandd As New System.Data.SqlClient.SqlCommand("Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @SiteUrl or url like @SiteUrl + '/%')  ", objConnection)
+                        Using objSqlCommandd As New System.Data.SqlClient.SqlCommand("Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @SiteUrl or url like @SiteUrlBelow escape '\')  ", objConnection)
                             objSqlCommandd.Parameters.AddWithValue("@SiteUrl", strSiteRelativeUrl)
+                            objSqlCommandd.Parameters.AddWithValue("@SiteUrlBelow", UrlsBelow(strSiteRelativeUrl))
                             objSqlCommandd.ExecuteNonQuery()
                         End Using
 
-                        Using objSqlCommandd As New System.Data.SqlClient.SqlCommand("Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @SiteUrl or url like @SiteUrl + '/%')  ", objConnection)
+                        Using objSqlCommandd As New System.Data.SqlClient.SqlCommand("Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @SiteUrl or url like @SiteUrlBelow escape '\')  ", objConnection)
                             objSqlCommandd.Parameters.AddWithValue("@SiteUrl", strSiteRelativeUrl)
+                            objSqlCommandd.Parameters.AddWithValue("@SiteUrlBelow", UrlsBelow(strSiteRelativeUrl))
                             objSqlCommandd.ExecuteNonQuery()
                         End Using
                     End Using
