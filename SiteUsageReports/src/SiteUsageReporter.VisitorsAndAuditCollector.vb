@@ -151,10 +151,11 @@ Partial Public Class SiteUsageReporter
                         serverRelativeUrl = If(web.ServerRelativeUrl, String.Empty).TrimEnd("/"c)
 
                         'Read the hits of the site
-                        Using selectCommand As SqlCommand = New SqlCommand("Select [UserName] as [User], sum([ttotal]) as [Total Hits], max([rdate]) as [Most Recent Day], sum([rdayhits]) as [Most Recent Day Hits] from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (URL = @Url or URL like @Url + '/%') group by [UserName] ", connection)
+                        Using selectCommand As SqlCommand = New SqlCommand("Select [UserName] as [User], sum([ttotal]) as [Total Hits], max([rdate]) as [Most Recent Day], sum([rdayhits]) as [Most Recent Day Hits] from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (URL = @Url or URL like @UrlBelow escape '\') group by [UserName] ", connection)
                             ' The site's own path and the paths below it are read, not a
                             ' sibling's path that only starts with the same text.
                             selectCommand.Parameters.AddWithValue("@Url", serverRelativeUrl)
+                            selectCommand.Parameters.AddWithValue("@UrlBelow", UrlsBelow(serverRelativeUrl))
                             adapter = New SqlDataAdapter(selectCommand)
                             commandBuilder = New SqlCommandBuilder(adapter)
                             adapter.Fill(workTable)
@@ -168,12 +169,14 @@ Partial Public Class SiteUsageReporter
                         End If
 
                         'Remove the processed hits
-                        Using deleteHitsCommand As SqlCommand = New SqlCommand("Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @Url or url like @Url + '/%')  ", connection)
+                        Using deleteHitsCommand As SqlCommand = New SqlCommand("Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @Url or url like @UrlBelow escape '\')  ", connection)
                             deleteHitsCommand.Parameters.AddWithValue("@Url", serverRelativeUrl)
+                            deleteHitsCommand.Parameters.AddWithValue("@UrlBelow", UrlsBelow(serverRelativeUrl))
                             deleteHitsCommand.ExecuteNonQuery()
                         End Using
-                        Using deleteSiteHitsCommand As SqlCommand = New SqlCommand("Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @Url or url like @Url + '/%')  ", connection)
+                        Using deleteSiteHitsCommand As SqlCommand = New SqlCommand("Delete from UsageSiteHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @Url or url like @UrlBelow escape '\')  ", connection)
                             deleteSiteHitsCommand.Parameters.AddWithValue("@Url", serverRelativeUrl)
+                            deleteSiteHitsCommand.Parameters.AddWithValue("@UrlBelow", UrlsBelow(serverRelativeUrl))
                             deleteSiteHitsCommand.ExecuteNonQuery()
                         End Using
                     End Using
