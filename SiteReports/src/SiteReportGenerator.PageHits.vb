@@ -63,12 +63,13 @@ Partial Public Class SiteReportGenerator
                                     newWebUrl = newUri.AbsolutePath
                                     newWebUrl = HttpUtility.UrlDecode(newWebUrl)
                                     If FilterbyUser OrElse lstUserWise.Contains(webUrl) Then
-                                        ' The match is a prefix LIKE, so "/sites/a" also takes
-                                        ' rows of "/sites/ab". The "select *" needs
+                                        ' The match takes the path and the paths below it, so
+                                        ' "/sites/a" does not take rows of "/sites/ab". The "select *" needs
                                         ' UsageHitsTable to have the same column count and
                                         ' order as the layout created above.
-                                        Using sqlCom As New SqlCommand("Insert into UsagePageHitsTable" + Common.TaskTableName + " select * from UsageHitsTable" + Common.TaskTableName + " where [URL] like @url + '%'", connection)
+                                        Using sqlCom As New SqlCommand("Insert into UsagePageHitsTable" + Common.TaskTableName + " select * from UsageHitsTable" + Common.TaskTableName + " where ([URL] = @url or [URL] like @urlBelow escape '\')", connection)
                                             sqlCom.Parameters.AddWithValue("@url", newWebUrl)
+                                            sqlCom.Parameters.AddWithValue("@urlBelow", UrlsBelow(newWebUrl))
                                             sqlCom.ExecuteNonQuery()
                                         End Using
                                     End If
@@ -76,8 +77,9 @@ Partial Public Class SiteReportGenerator
                                     ' Rows under every listed site leave UsageHitsTable, so a
                                     ' shorter selected prefix processed later cannot pick them
                                     ' up.
-                                    Using sqlCom As New SqlCommand("delete from UsageHitsTable" + Common.TaskTableName + " where [URL] like @url + '%'", connection)
+                                    Using sqlCom As New SqlCommand("delete from UsageHitsTable" + Common.TaskTableName + " where ([URL] = @url or [URL] like @urlBelow escape '\')", connection)
                                         sqlCom.Parameters.AddWithValue("@url", newWebUrl)
+                                        sqlCom.Parameters.AddWithValue("@urlBelow", UrlsBelow(newWebUrl))
                                         sqlCom.ExecuteNonQuery()
                                     End Using
                                 Catch ex As Exception
@@ -128,13 +130,15 @@ Partial Public Class SiteReportGenerator
                                         ' the six columns of UsageSiteHitsTable in count and
                                         ' order. As with page hits, an unselected site's rows
                                         ' are still deleted below.
-                                        Using sqlCom As New SqlCommand("Insert into UsageSiteHitsTable" + Common.TaskTableName + " select * from UsersTotalHitsTable" + Common.TaskTableName + " where [URL] like @url + '%'", connection)
+                                        Using sqlCom As New SqlCommand("Insert into UsageSiteHitsTable" + Common.TaskTableName + " select * from UsersTotalHitsTable" + Common.TaskTableName + " where ([URL] = @url or [URL] like @urlBelow escape '\')", connection)
                                             sqlCom.Parameters.AddWithValue("@url", newUrl)
+                                            sqlCom.Parameters.AddWithValue("@urlBelow", UrlsBelow(newUrl))
                                             sqlCom.ExecuteNonQuery()
                                         End Using
                                     End If
-                                    Using sqlCom As New SqlCommand("delete from UsersTotalHitsTable" + Common.TaskTableName + " where [URL] like @url + '%'", connection)
+                                    Using sqlCom As New SqlCommand("delete from UsersTotalHitsTable" + Common.TaskTableName + " where ([URL] = @url or [URL] like @urlBelow escape '\')", connection)
                                         sqlCom.Parameters.AddWithValue("@url", newUrl)
+                                        sqlCom.Parameters.AddWithValue("@urlBelow", UrlsBelow(newUrl))
                                         sqlCom.ExecuteNonQuery()
                                     End Using
                                 Catch ex As Exception
@@ -400,6 +404,13 @@ Partial Public Class SiteReportGenerator
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The LIKE pattern (ESCAPE '\') of the URLs below a path: a "_", "%" or "[" in the path
+    ''' matches only itself.
+    ''' </summary>
+    Private Shared Function UrlsBelow(ByVal path As String) As String
+        Return path.TrimEnd("/"c).Replace("\", "\\").Replace("%", "\%").Replace("_", "\_").Replace("[", "\[") & "/%"
+    End Function
 #End Region
 
 End Class
