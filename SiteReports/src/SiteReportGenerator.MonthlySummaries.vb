@@ -51,10 +51,11 @@ Partial Public Class SiteReportGenerator
             webTitle = web.Title
             Using connection As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.AppDatabaseName, False, "", "")
                 Dim serverrelativeUrl As String = web.ServerRelativeUrl
-                Using insertCmd As New SqlCommand("Select * from UsagePageHitsTable" & Common.TaskTableName & " where url like @url  ", connection)
-                    ' LIKE with a trailing % matches every page under this path, including
-                    ' subsites. Any % or _ inside the URL also acts as a wildcard.
-                    insertCmd.Parameters.AddWithValue("@url", serverrelativeUrl & "%")
+                Using insertCmd As New SqlCommand("Select * from UsagePageHitsTable" & Common.TaskTableName & " where url = @web or url like @url escape '\'  ", connection)
+                    ' The path itself and every page below it match, including subsites, not a
+                    ' sibling's path that only starts with the same text.
+                    insertCmd.Parameters.AddWithValue("@web", serverrelativeUrl)
+                    insertCmd.Parameters.AddWithValue("@url", UrlsBelow(serverrelativeUrl))
                     Using reader As SqlDataReader = insertCmd.ExecuteReader
                         If reader.HasRows Then
                             While reader.Read
@@ -198,8 +199,9 @@ Partial Public Class SiteReportGenerator
                 ' Staging rows are deleted only after the bulk copy has returned. If any earlier
                 ' step throws, the catch skips this delete, the rows stay, and the next run counts
                 ' them again.
-                Using deleteCmd As New SqlCommand("Delete from UsagePageHitsTable" & Common.TaskTableName & " where url like @url  ", connection)
-                    deleteCmd.Parameters.AddWithValue("@url", serverrelativeUrl & "%")
+                Using deleteCmd As New SqlCommand("Delete from UsagePageHitsTable" & Common.TaskTableName & " where url = @web or url like @url escape '\'  ", connection)
+                    deleteCmd.Parameters.AddWithValue("@web", serverrelativeUrl)
+                    deleteCmd.Parameters.AddWithValue("@url", UrlsBelow(serverrelativeUrl))
                     deleteCmd.ExecuteNonQuery()
                 End Using
             End Using
@@ -259,8 +261,9 @@ Partial Public Class SiteReportGenerator
             webTitle = web.Title
             Using connection As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.AppDatabaseName, False, "", "")
                 Dim serverrelativeUrl As String = web.ServerRelativeUrl
-                Using insertCmd As New SqlCommand("Select * from UsagePageHitsTable" & Common.TaskTableName & " where url like @url  ", connection)
-                    insertCmd.Parameters.AddWithValue("@url", serverrelativeUrl & "%")
+                Using insertCmd As New SqlCommand("Select * from UsagePageHitsTable" & Common.TaskTableName & " where url = @web or url like @url escape '\'  ", connection)
+                    insertCmd.Parameters.AddWithValue("@web", serverrelativeUrl)
+                    insertCmd.Parameters.AddWithValue("@url", UrlsBelow(serverrelativeUrl))
                     Using reader As SqlDataReader = insertCmd.ExecuteReader
                         Dim strPage As String = String.Empty
                         While reader.Read
@@ -379,8 +382,9 @@ Partial Public Class SiteReportGenerator
                 worktable.Rows.Clear()
                 ' This runs after the bulk copy so the same staging rows are not counted twice. A
                 ' failure earlier in the method leaves them in place.
-                Using deleteCmd As New SqlCommand("Delete from UsagePageHitsTable" & Common.TaskTableName & " where url like @url  ", connection)
-                    deleteCmd.Parameters.AddWithValue("@url", serverrelativeUrl & "%")
+                Using deleteCmd As New SqlCommand("Delete from UsagePageHitsTable" & Common.TaskTableName & " where url = @web or url like @url escape '\'  ", connection)
+                    deleteCmd.Parameters.AddWithValue("@web", serverrelativeUrl)
+                    deleteCmd.Parameters.AddWithValue("@url", UrlsBelow(serverrelativeUrl))
                     deleteCmd.ExecuteNonQuery()
                 End Using
             End Using
