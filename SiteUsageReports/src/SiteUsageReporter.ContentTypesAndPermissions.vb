@@ -232,6 +232,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                     Dim CurrChilds As SPWebCollection = ChkWeb.GetSubwebsForCurrentUser()
                     For Each CurrChild As SPWeb In CurrChilds
                         If NeedToCancelReportDataCollection2() Then
+                            CurrChild.Dispose()
                             Exit Sub
                         End If
                         Me.CheckSitePermission2(CurrChild)
@@ -447,6 +448,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                         Dim CurrChilds As SPWebCollection = ChkWeb.GetSubwebsForCurrentUser()
                         For Each CurrChild As SPWeb In CurrChilds
                             If NeedToCancelReportDataCollection2() Then
+                                CurrChild.Dispose()
                                 Exit Sub
                             End If
                             Me.WriteSitePermissionsInfoIntoDB2(CurrChild, False)
