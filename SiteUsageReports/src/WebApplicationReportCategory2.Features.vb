@@ -70,15 +70,23 @@ Partial Public Class WebApplicationReportCategory2
                         If SiteCollection IsNot Nothing Then
                            Try
                               For Each Site In SiteCollection
-                                 If ShouldCancel() Then
-                                    Exit Sub
-                                 End If
-                                 ' Permissions are checked on the root web before the site's
-                                 ' features are written.
-                                 Me.CheckWebPermissions(Site.OpenWeb, webApp, True)
-                                 If Site IsNot Nothing Then
-                                    WriteSiteFeatures(webApp, Site)
-                                 End If
+                                 Try
+                                    If ShouldCancel() Then
+                                       Exit Sub
+                                    End If
+                                    ' Permissions are checked on the root web before the site's
+                                    ' features are written.
+                                    Using rootWeb As SPWeb = Site.OpenWeb
+                                       Me.CheckWebPermissions(rootWeb, webApp, True)
+                                    End Using
+                                    If Site IsNot Nothing Then
+                                       WriteSiteFeatures(webApp, Site)
+                                    End If
+                                 Finally
+                                    If Site IsNot Nothing Then
+                                       Site.Dispose()
+                                    End If
+                                 End Try
                               Next
                            Catch ex As Exception
                               ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionFeaturesInformation()-get site in site collection", ex.Message + vbTab + Site.Url)
@@ -93,7 +101,7 @@ Partial Public Class WebApplicationReportCategory2
                webApps = Nothing
             End If
          Catch ex As Exception
-            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionFeaturesInformation()", ex.Message + vbTab + webApp.GetResponseUri(SPZone).ToString)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionFeaturesInformation()", ex.Message + vbTab + If(webApp IsNot Nothing, webApp.GetResponseUri(SPZone).ToString, ""))
          End Try
          webApp = Nothing
          ' Site still refers to the last site collection enumerated by the loop.
@@ -118,8 +126,11 @@ Partial Public Class WebApplicationReportCategory2
 
                      If Site IsNot Nothing Then
 
-                        Me.CheckWebPermissions(Site.OpenWeb, webApp, True)
+                        Using rootWeb As SPWeb = Site.OpenWeb
+                           Me.CheckWebPermissions(rootWeb, webApp, True)
+                        End Using
                         WriteSiteFeatures(webApp, Site)
+                        Site.Dispose()
                      End If
                   Next
                Catch ex As Exception
@@ -145,19 +156,25 @@ Partial Public Class WebApplicationReportCategory2
             SiteCollection = webApp.Sites
             Try
                For Each Site In SiteCollection
-                  Me.CheckWebPermissions(Site.OpenWeb, webApp, True)
-                  ' In this branch the permission check runs before the cancellation check for
-                  ' each site.
-                  If ShouldCancel() Then
-                     Exit For
-                  End If
+                  Try
+                     Using rootWeb As SPWeb = Site.OpenWeb
+                        Me.CheckWebPermissions(rootWeb, webApp, True)
+                     End Using
+                     ' In this branch the permission check runs before the cancellation check for
+                     ' each site.
+                     If ShouldCancel() Then
+                        Exit For
+                     End If
 
-                  _processedCount += 1
-                  If _totalCount = 0 Then
-                     _totalCount = 1
-                  End If
+                     _processedCount += 1
+                     If _totalCount = 0 Then
+                        _totalCount = 1
+                     End If
 
-                  WriteSiteFeatures(webApp, Site)
+                     WriteSiteFeatures(webApp, Site)
+                  Finally
+                     Site.Dispose()
+                  End Try
                Next
             Catch ex As Exception
                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionFeaturesInformation()- for connected webapplication, get site in site collection", ex.Message + vbTab + Site.Url)
@@ -398,7 +415,7 @@ Partial Public Class WebApplicationReportCategory2
       webApp = Nothing
       Exit Sub
 GetWebApplicationPageVisitsInformation_Error:
-      ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageVisitsInformation()", Err.Number & vbTab & Err.Description & vbTab & webApp.GetResponseUri(SPZone).ToString)
+      ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageVisitsInformation()", Err.Number & vbTab & Err.Description & vbTab & If(webApp IsNot Nothing, webApp.GetResponseUri(SPZone).ToString, ""))
       Resume Next
    End Sub
 
