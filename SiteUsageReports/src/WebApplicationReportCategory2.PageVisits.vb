@@ -140,7 +140,7 @@ ErrorHandler:
         End If
         Exit Sub
 ErrorHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationWebPartPagesSecurityInformation()", Err.Number & vbTab & Err.Description & vbTab & CurrentWebApplication.Name)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationWebPartPagesSecurityInformation()", Err.Number & vbTab & Err.Description & vbTab & If(CurrentWebApplication Is Nothing, _targetUrl, CurrentWebApplication.Name))
         Resume Next
     End Sub
 
@@ -298,6 +298,7 @@ ErrorHandler:
 
         On Error GoTo ErrorHandler
         Dim IsValid As Boolean = False
+        Dim Opening As Boolean = False
         If Common.ReportDaysOptionSelected = True Then
             'Check If Report Days is selected on Report Criteria
 
@@ -332,14 +333,16 @@ ErrorHandler:
             ' "D:\Logs\W3SVC1\a.log".
             Me.LogFileName = Microsoft.VisualBasic.Mid(Path, InStrRev(Path, "\") + 1)
             With LogReader
+                Opening = True
                 .OpenLogFile(Path, IISLog.IOMode.ForReading, "W3SVC", CurrentPort, "W3C Extended Log File Format")
+                Opening = False
                 ' The first record is read before the loop so AtEndOfLog reflects it; each pass
                 ' handles the current record and then advances.
                 .ReadLogRecord()
                 Dim IntStage As Integer = 0
                 ' The loop ends at the end of the log, when ContinueProcessing becomes False, or
                 ' on cancellation.
-                Do While Not .AtEndOfLog And ContinueProcessing = True
+                Do While IsValid AndAlso Not .AtEndOfLog And ContinueProcessing = True
                     If ShouldCancel() Then
                         .CloseLogFiles(IISLog.IOMode.ForReading)
                         Exit Sub
@@ -357,6 +360,8 @@ ErrorHandler:
         Exit Sub
 ErrorHandler:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "ProcessFile()", Err.Number & vbTab & Err.Description)
+        ' A file that cannot be opened is skipped rather than read.
+        If Opening Then IsValid = False
         Resume Next
 
     End Sub
