@@ -65,7 +65,9 @@ Partial Public Class WebApplicationReportCategory2
                             If (ShouldCancel()) Then
                                 Exit Sub
                             End If
-                            CheckWebPermissions(siteCollection.OpenWeb, webApplication, True)
+                            Dim rootWeb As SPWeb = siteCollection.OpenWeb
+                            CheckWebPermissions(rootWeb, webApplication, True)
+                            rootWeb.Dispose()
 
                             If Not siteCollection Is Nothing Then
                                 WriteSiteQuotaRow(webApplication, siteCollection)
@@ -73,6 +75,7 @@ Partial Public Class WebApplicationReportCategory2
                                     StatusUpdateSource.OnTaskRunnerMarquee(False)
                                 End If
                             End If
+                            siteCollection.Dispose()
                         Next
                     End If
                 Next
@@ -89,12 +92,15 @@ Partial Public Class WebApplicationReportCategory2
 
                 For Each siteCollection In siteCollections
                     If Not siteCollection Is Nothing Then
-                        CheckWebPermissions(siteCollection.OpenWeb, webApplication, True)
+                        Dim rootWeb As SPWeb = siteCollection.OpenWeb
+                        CheckWebPermissions(rootWeb, webApplication, True)
+                        rootWeb.Dispose()
                         WriteSiteQuotaRow(webApplication, siteCollection)
 
                         If Not String.IsNullOrEmpty(_marqueeText) Then
                             StatusUpdateSource.OnTaskRunnerMarquee(False)
                         End If
+                        siteCollection.Dispose()
                     End If
 
                 Next
@@ -111,7 +117,9 @@ Partial Public Class WebApplicationReportCategory2
 
             For Each siteCollection In siteCollections
 
-                CheckWebPermissions(siteCollection.OpenWeb, webApplication, True)
+                Dim rootWeb As SPWeb = siteCollection.OpenWeb
+                CheckWebPermissions(rootWeb, webApplication, True)
+                rootWeb.Dispose()
                 If (ShouldCancel()) Then
                     ' Exit For here, unlike the farm branch, still lets the cleanup after the loop
                     ' run when the user cancels.
@@ -129,6 +137,7 @@ Partial Public Class WebApplicationReportCategory2
                     _totalCount = 1
                 End If
 
+                siteCollection.Dispose()
             Next
 
             siteCollections = Nothing
@@ -266,15 +275,16 @@ Err:
                             StatusUpdateSource.OnTaskRunnerMarquee(False)
                         End If
 
-                        ' One root web is opened per site collection to check permissions. The
-                        ' variable web ends up holding only the last one opened, which is closed
-                        ' after the loops.
+                        ' One root web is opened per site collection to check permissions, and
+                        ' each is disposed as soon as its check is done.
                         For Each siteCollection In siteCollections
                             If (ShouldCancel()) Then
                                 Exit Sub
                             End If
                             web = siteCollection.OpenWeb
                             CheckWebPermissions(web, webApplication, True)
+                            web.Dispose()
+                            web = Nothing
                             If Not siteCollection Is Nothing Then
                                 WriteWorkflowTemplateRows(webApplication, siteCollection)
                                 siteCollection.Dispose()
@@ -296,8 +306,10 @@ Err:
                     If Not siteCollection Is Nothing Then
                         web = siteCollection.OpenWeb
                         CheckWebPermissions(web, webApplication, True)
+                        web.Dispose()
+                        web = Nothing
                         WriteWorkflowTemplateRows(webApplication, siteCollection)
-
+                        siteCollection.Dispose()
                     End If
 
                 Next
@@ -314,9 +326,10 @@ Err:
 
             _totalCount = siteCollections.Count
             _processedCount = 0
-            ' Cancellation here exits the whole method, skipping the closing of web below.
+            ' Cancellation here exits the whole method; each root web is already disposed by then.
             For Each siteCollection In siteCollections
                 If (ShouldCancel()) Then
+                    siteCollection.Dispose()
                     Exit Sub
                 End If
 
@@ -327,7 +340,10 @@ Err:
 
                 web = siteCollection.OpenWeb
                 CheckWebPermissions(web, webApplication, True)
+                web.Dispose()
+                web = Nothing
                 WriteWorkflowTemplateRows(webApplication, siteCollection)
+                siteCollection.Dispose()
 
                 If Not String.IsNullOrEmpty(_marqueeText) Then
                     StatusUpdateSource.OnTaskRunnerMarquee(False)
