@@ -183,9 +183,9 @@ ErrorHandler:
     End Sub
 
     ''' <summary>
-    ''' Returns the Name attribute of the child at position timeZoneIndex under the first TimeZones
-    ''' element of timezone.xml. The index is a position among child nodes, not an attribute match.
-    ''' Any failure, including an index past the end, is logged and returns "".
+    ''' Returns the Name attribute of the child whose ID attribute equals timeZoneIndex under the
+    ''' first TimeZones element of timezone.xml.
+    ''' Any failure, including an ID with no matching child, is logged and returns "".
     ''' </summary>
     Private Function GetTimeZoneName(ByVal timeZoneIndex As Short, ByVal installPath As String, ByVal spWebApplication As SPWebApplication) As String
 
@@ -201,7 +201,7 @@ ErrorHandler:
             Dim timeZonesNode, timeZoneNode As XmlNode
             Dim timeZonesList As XmlNodeList = xmlDoc.DocumentElement.GetElementsByTagName("TimeZones")
             timeZonesNode = timeZonesList(0)
-            timeZoneNode = timeZonesNode.ChildNodes(timeZoneIndex)
+            timeZoneNode = timeZonesNode.SelectSingleNode("*[@ID='" & timeZoneIndex & "']")
             timeZoneName = timeZoneNode.Attributes("Name").Value
         Catch ex As Exception
             ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetTimeZone()", ex.Message + " - " + spWebApplication.GetResponseUri(zone).ToString())
