@@ -161,6 +161,8 @@ Partial Public Class WebApplicationReportCategory2
                                             End If
                                         Catch ex As Exception
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteAlternateAccessMappingsExternalResourceInformationIntoDB", "Table Updation", ex.Message)
+                                        Finally
+                                            _reportTable.Rows.Clear()
                                         End Try
                                         WebApp = Nothing
                                     End If
@@ -408,6 +410,7 @@ ErrorHandler:
                             End If
                         Catch ex As Exception
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteAuthenticationProviderSettingsInformationIntoDB()", "Table Upadtion", ex.Message)
+                            _reportTable.Rows.Clear()
                         End Try
                     End If
                 Next
