@@ -33,9 +33,9 @@ Partial Public Class WebApplicationReport : Implements IPermissionReporter
             Dim xmlp As XmlNode
             xmlp = timeZoneNodes(0)
             Dim child As XmlNode
-            ' tzIndex is a zero-based position among the first TimeZones element's children. Any
-            ' failure, including an out-of-range index, is logged and gives "".
-            child = xmlp.ChildNodes(tzIndex)
+            ' tzIndex is the ID attribute of one of the first TimeZones element's children. Any
+            ' failure, including an ID no child has, is logged and gives "".
+            child = xmlp.SelectSingleNode("*[@ID='" & tzIndex & "']")
             Return child.Attributes.Item("Name").Value
 
         Catch ex As Exception
