@@ -245,6 +245,7 @@ Err_level:
                                                End If
                                            Catch ex As Exception
                                                Call ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteAlternateAccessMappingsExternalResourceInformationIntoDB", "Table Updation", ex.Message)
+                                               _reportTable.Rows.Clear()
                                            End Try
 
 
@@ -479,6 +480,7 @@ Err_level:
                                End If
                            Catch ex As Exception
                                Call ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteAuthenticationProviderSettingsInformationIntoDB()", "Table Upadtion", ex.Message)
+                               _reportTable.Rows.Clear()
                            End Try
                        End If
                    Next
