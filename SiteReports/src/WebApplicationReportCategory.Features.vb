@@ -227,16 +227,16 @@ ErrHandler:
             objSPWebApplicationCollection = SPWebService.ContentService.WebApplications()
             If Not objSPWebApplicationCollection Is Nothing Then
                 'Enumerates Objects of all the WebApplication in the collection and get the information of webapplicaiton by calling the function
-                Try
-                    ' An exception from any web application ends the loop, and the remaining
-                    ' web applications are not collected.
-                    For Each objSPWebApplication In objSPWebApplicationCollection
+                ' A try wraps each web application, so an exception in one web application is
+                ' logged and the remaining ones are still collected.
+                For Each objSPWebApplication In objSPWebApplicationCollection
+                    Try
                         Me.Status("Retrieving " & _reportName & " information for '" & objSPWebApplication.Name & "'", 0)
                         CollectWebApplicationFeatures(objSPWebApplication)
-                    Next
-                Catch ex As Exception
-                    ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationFeaturesInformation()- Collect details for each web application", ex.Message & vbTab & objSPWebApplication.GetResponseUri(objSPUrlZone).ToString)
-                End Try
+                    Catch ex As Exception
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationFeaturesInformation()- Collect details for each web application", ex.Message & vbTab & If(objSPWebApplication IsNot Nothing, objSPWebApplication.Name, ""))
+                    End Try
+                Next
                 Try
                     objSPWebApplication = SPAdministrationWebApplication.Local
                     CollectWebApplicationFeatures(objSPWebApplication)
@@ -272,7 +272,7 @@ ErrHandler:
                     sWebApplicationName = objSPWebApplication.Name
                 End If
             Catch ex As Exception
-                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationFeatures()- get web application name", ex.Message & vbTab & objSPWebApplication.GetResponseUri(objSPUrlZone).ToString)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationFeatures()- get web application name", ex.Message & vbTab & objSPWebApplication.Name)
             End Try
             Try
                 'get the features of webapplication and call the function WriteFeatureInfo to collect feature information
@@ -331,7 +331,9 @@ ErrHandler:
                                             End If
                                             ' The permission check for a site runs before its
                                             ' features are collected.
-                                            CheckWebPermissions(objSPSite.OpenWeb, objSPWebApplication, True)
+                                            Using rootWeb As SPWeb = objSPSite.OpenWeb
+                                                CheckWebPermissions(rootWeb, objSPWebApplication, True)
+                                            End Using
                                             If Not objSPSite Is Nothing Then
                                                 'get the site collection feature
                                                 CollectSiteFeatures(objSPWebApplication, objSPSite)
@@ -360,7 +362,7 @@ ErrHandler:
                     objSPWebApplicationCollection = Nothing
                 End If
             Catch ex As Exception
-                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionFeaturesInformation()", ex.Message & vbTab & objSPWebApplication.GetResponseUri(objSPUrlZone).ToString)
+                ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionFeaturesInformation()", ex.Message & vbTab & If(objSPWebApplication IsNot Nothing, objSPWebApplication.GetResponseUri(objSPUrlZone).ToString, ""))
             End Try
             objSPWebApplication = Nothing
             objSPSiteCollection = Nothing
@@ -385,7 +387,9 @@ ErrHandler:
                                 Exit For
                             End If
                             If Not objSPSite Is Nothing Then
-                                CheckWebPermissions(objSPSite.OpenWeb, objSPWebApplication, True)
+                                Using rootWeb As SPWeb = objSPSite.OpenWeb
+                                    CheckWebPermissions(rootWeb, objSPWebApplication, True)
+                                End Using
                                 CollectSiteFeatures(objSPWebApplication, objSPSite)
                                 objSPSite.Dispose()
                             End If
@@ -413,7 +417,9 @@ ErrHandler:
                 Try
                     'enumerate the site in sitecollection
                     For Each objSPSite In objSPSiteCollection
-                        CheckWebPermissions(objSPSite.OpenWeb, objSPWebApplication, True)
+                        Using rootWeb As SPWeb = objSPSite.OpenWeb
+                            CheckWebPermissions(rootWeb, objSPWebApplication, True)
+                        End Using
                         ' In this branch, the permission check for the current site has
                         ' already run before the cancel request is seen.
                         If Me.Cancel Then
