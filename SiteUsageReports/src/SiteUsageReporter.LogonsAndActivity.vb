@@ -33,6 +33,7 @@ Partial Public Class SiteUsageReporter
         Dim endTime As String
         Dim FileName As String
         IsParseAllowed = False
+        Dim Opening As Boolean = False
         FileName = Mid(_CurrentLogfilePath, InStrRev(_CurrentLogfilePath, "\") + 1)
 
         'Check whether the request web application logfile is within  specified days or date range
@@ -67,11 +68,13 @@ Partial Public Class SiteUsageReporter
         If IsParseAllowed Then
 
             'Open the log file and write usage information to report table
+            Opening = True
             _logParser.OpenLogFile(_CurrentLogfilePath, IISLog.IOMode.ForReading, "W3SVC", WebappInstance, "W3C Extended Log File Format")
+            Opening = False
             ' The first record is read before the loop and the next one at the end of each pass,
             ' so AtEndOfLog is tested after every read.
             _logParser.ReadLogRecord()
-            Do While Not _logParser.AtEndOfLog And _cancelRequested
+            Do While IsParseAllowed AndAlso Not _logParser.AtEndOfLog And _cancelRequested
 
                 Dim Username As String = ""
                 Dim ProtocolStatus As String = ""
@@ -141,6 +144,8 @@ Partial Public Class SiteUsageReporter
         Exit Sub
 S_End:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "ProcessFile()", Err.Number & vbTab & Err.Description & vbTab)
+        ' A file that cannot be opened is skipped rather than read.
+        If Opening Then IsParseAllowed = False
         Resume Next
     End Sub
 
