@@ -436,6 +436,7 @@ err_GetLogFiles:
 
         On Error GoTo err_ProcessFile
         Dim bProcessFile As Boolean = False
+        Dim Opening As Boolean = False
         If Common.ReportDaysOptionSelected Then
 
             ' The report day count is refreshed from Common.ReportDays only when the range has
@@ -472,12 +473,14 @@ err_GetLogFiles:
 
             ' The log is opened for the W3SVC service site given by intInstanceId, in W3C extended
             ' format.
+            Opening = True
             _iisLogReader.OpenLogFile(strLogFileName, IISLog.IOMode.ForReading, "W3SVC", intInstanceId, "W3C Extended Log File Format")
+            Opening = False
 
             ' The first record is read before the loop and the next one after each record is
             ' processed, so AtEndOfLog is checked before every record is handled.
             _iisLogReader.ReadLogRecord()
-            Do While Not _iisLogReader.AtEndOfLog And _continueReading
+            Do While bProcessFile AndAlso Not _iisLogReader.AtEndOfLog And _continueReading
 
                 If CheckTaskStatus() Then
                     _iisLogReader.CloseLogFiles(IISLog.IOMode.ForReading)
@@ -494,6 +497,8 @@ err_GetLogFiles:
 
 err_ProcessFile:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "ProcessFile()", Err.Number & vbTab & Err.Description)
+        ' A file that cannot be opened is skipped rather than read.
+        If Opening Then bProcessFile = False
         Resume Next
 
 
