@@ -31,6 +31,7 @@ Partial Public Class WebApplicationReport
 
 
         Dim processThisFile As Boolean = False
+        Dim Opening As Boolean = False
 
 
         Dim pathParts() As String
@@ -111,11 +112,13 @@ Partial Public Class WebApplicationReport
 
         If processThisFile Then
             _currentLogFileName = Mid(logFilePath, InStrRev(logFilePath, "\") + 1)
+            Opening = True
             _iisLogReader.OpenLogFile(logFilePath, IISLog.IOMode.ForReading, "W3SVC", siteId, "W3C Extended Log File Format")
+            Opening = False
             ' This is a priming read. The loop tests AtEndOfLog before handling each record, and
             ' the next record is read at the bottom of the loop.
             _iisLogReader.ReadLogRecord()
-            Do While (Not _iisLogReader.AtEndOfLog) And _continueReading
+            Do While processThisFile AndAlso (Not _iisLogReader.AtEndOfLog) And _continueReading
 
                 If IsCancelled() Then
                     _iisLogReader.CloseLogFiles(IISLog.IOMode.ForReading)
@@ -177,6 +180,8 @@ Partial Public Class WebApplicationReport
 ErrorHandler:
         ' The log entry uses the name "ProcessFile()".
         ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "ProcessFile()", Err.Number & vbTab & Err.Description)
+        ' A file that cannot be opened is skipped rather than read.
+        If Opening Then processThisFile = False
         Resume Next
 
     End Sub
