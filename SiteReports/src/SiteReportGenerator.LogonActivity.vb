@@ -84,6 +84,7 @@ errHandler:
 
         Dim dtLogonDate, dt As Date
         Dim bInDateTimeInterval As Boolean = False
+        Dim Opening As Boolean = False
 
         ' There are two modes: a window of DaysBack days counted back from today's UTC date,
         ' or an inclusive start and end date. A whole file is first filtered by its last write
@@ -116,9 +117,11 @@ errHandler:
         If bInDateTimeInterval Then
             ' The first ReadLogRecord loads a record so that AtEndOfLog reflects it before the
             ' loop starts.
+            Opening = True
             _logReader.OpenLogFile(strLogFilePath, IISLog.IOMode.ForReading, "W3SVC", nWebSiteNumber, "W3C Extended Log File Format")
+            Opening = False
             _logReader.ReadLogRecord()
-            While (Not (_logReader.AtEndOfLog)) And _isRunning
+            While bInDateTimeInterval AndAlso (Not (_logReader.AtEndOfLog)) And _isRunning
                 ' Fields are reset for each record so that a missing value does not carry over
                 ' from the previous line.
                 strAccess = ""
@@ -177,6 +180,8 @@ errHandler:
         Exit Sub
 errHandler:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "ProcessFile()", CStr(Err.Number) & vbTab & Err.Description & vbTab)
+        ' A file that cannot be opened is skipped rather than read.
+        If Opening Then bInDateTimeInterval = False
         Resume Next
     End Sub
 
