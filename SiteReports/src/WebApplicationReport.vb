@@ -86,7 +86,9 @@ Partial Public Class WebApplicationReport
                             If CheckReportCancel() Then
                                 Exit Sub
                             End If
-                            CheckWebPermissions(siteCollection.OpenWeb, spWebApplication, True)
+                            Dim rootWeb As SPWeb = siteCollection.OpenWeb
+                            CheckWebPermissions(rootWeb, spWebApplication, True)
+                            rootWeb.Dispose()
                             If Not siteCollection Is Nothing Then
                                 SaveQuotasAndLocks(spWebApplication, siteCollection)
                                 siteCollection.Dispose()
@@ -121,7 +123,9 @@ Partial Public Class WebApplicationReport
                     siteCollection = spSiteEnum.Current
                     If Not siteCollection Is Nothing Then
 
-                        CheckWebPermissions(siteCollection.OpenWeb, spWebApplication, True)
+                        Dim rootWeb As SPWeb = siteCollection.OpenWeb
+                        CheckWebPermissions(rootWeb, spWebApplication, True)
+                        rootWeb.Dispose()
 
                         SaveQuotasAndLocks(spWebApplication, siteCollection)
                         If Not String.IsNullOrEmpty(_marqueeText) Then
@@ -161,7 +165,9 @@ Partial Public Class WebApplicationReport
             While spSiteEnum.MoveNext()
                 siteCollection = spSiteEnum.Current
 
-                CheckWebPermissions(siteCollection.OpenWeb, spWebApplication, True)
+                Dim rootWeb As SPWeb = siteCollection.OpenWeb
+                CheckWebPermissions(rootWeb, spWebApplication, True)
+                rootWeb.Dispose()
                 ' Exit While is used here instead of Exit Sub, so the enumerator disposal
                 ' after the loop still runs when the report is cancelled.
                 If CheckReportCancel() Then
