@@ -156,7 +156,7 @@ Partial Public Class WebApplicationReport
         gspwebapp = Nothing
         Exit Sub
 ErrorHandler:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageVisitsInformation()", Err.Number & vbTab & Err.Description & vbTab & gspwebapp.GetResponseUri(GURLZone).ToString)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageVisitsInformation()", Err.Number & vbTab & Err.Description & vbTab & If(gspwebapp IsNot Nothing, gspwebapp.GetResponseUri(GURLZone).ToString, ""))
         Resume Next
     End Sub
     Private Sub WriteBlockedFileTypesInfo(ByRef GSPWebApp As SPWebApplication)
