@@ -631,9 +631,7 @@ err:
         End If
         If String.Equals(Common.GReportName, wizcollectpgobj.Label) Then
             If Common.CollectDataFor = "" Then
-                ' In the default list, index 4 is "Last N Days". In the "List Hits - Monthly
-                ' Usage" list, index 4 is "This Month".
-                DateRangeComboBox.SelectedIndex = 4
+                DateRangeComboBox.Text = "Last N Days"
             ElseIf Common.CollectDataFor = "Last N Days" Then
                 DateRangeComboBox.Text = "Last N Days"
                 NumberOfDaysTextBox.Text = Common.ReportDays.ToString()
@@ -654,7 +652,7 @@ err:
                 End If
             Else : DateRangeComboBox.Text = Common.CollectDataFor
             End If
-        Else : DateRangeComboBox.SelectedIndex = 4
+        Else : DateRangeComboBox.Text = "Last N Days"
         End If
 
         Dim IsdatedaterangenecResports As Boolean
