@@ -90,9 +90,7 @@ Public Class CriteriaForm2
             End If
             ' Restore the last saved date range
             If Common.gdaterange = "" Then
-                ' Index 4 is "Last N Days" in the designer list but "This Month" in the monthly
-                ' list loaded above.
-                DateRangeCombo.SelectedIndex = 4
+                DateRangeCombo.Text = "Last N Days"
             ElseIf Common.gdaterange = "Custom" Then
                 ' The range is stored as "Custom" but shown as "Custom Date".
                 DateRangeCombo.Text = "Custom Date"
