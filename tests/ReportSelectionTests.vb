@@ -141,4 +141,18 @@ Public Class ReportSelectionTests
         Assert.Contains("SharePointFarmReporterTaskRunner.exe", job)
         Assert.Contains("Weekly HR", job)
     End Sub
+
+    <Fact>
+    Public Sub MonthlyUsageReportOpensOnLastNDays()
+        Dim settings As String = Path.Combine(_appData, "SharePoint Farm Reporter Settings")
+        Directory.CreateDirectory(settings)
+        File.WriteAllText(Path.Combine(settings, "IISLogFilesDirectory.xml"), "<IISLogFilesPath><IISLogFilePathTable><Front-end_x0020_Web_x0020_Server>WFE</Front-end_x0020_Web_x0020_Server></IISLogFilePathTable></IISLogFilesPath>")
+        Using wizard As New ReportWizardForm()
+            wizard.Show()
+            Dim tree As TreeView = Find(Of TreeView)(wizard.ReportPage, "Tvw_Reports")
+            tree.SelectedNode = FindNode(tree.Nodes, "Page Hits - Monthly Usage")
+            wizard.ReportPage.MoveTo(MoveDirection.Forward)
+            Assert.Equal("Last N Days", Find(Of ComboBox)(wizard.ReportPage.GetCurrentPage(), "cmb_N_Days").Text)
+        End Using
+    End Sub
 End Class
