@@ -155,4 +155,12 @@ Public Class ReportSelectionTests
             Assert.Equal("Last N Days", Find(Of ComboBox)(wizard.ReportPage.GetCurrentPage(), "cmb_N_Days").Text)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub UserSelectionWithNothingPreselectedOpensOnAllUsers()
+        Using form As New UserSelectionForm("http://localhost/hr", 3, "Effective Permissions of sites", Nothing, Nothing, "", False)
+            Assert.Equal(0, form._userTable.Rows.Count)
+            Assert.True(Find(Of RadioButton)(form, "AllUsersRadioButton").Checked)
+        End Using
+    End Sub
 End Class
