@@ -163,4 +163,25 @@ Public Class ReportSelectionTests
             Assert.True(Find(Of RadioButton)(form, "AllUsersRadioButton").Checked)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub TaskWizardKeepsTheSubSitesScopeAfterGoingBack()
+        Using host As New Form()
+            Dim wizard As New PageContainer(NewTaskGrid(), False, False) With {.Dock = DockStyle.Fill}
+            host.Controls.Add(wizard)
+            host.Show()
+            wizard.Start()
+            Dim tree As TreeView = Find(Of TreeView)(wizard.CurrentPage, "tvwReports")
+            tree.SelectedNode = FindNode(tree.Nodes, "Site Summary")
+            Assert.True(wizard.MoveTo(MoveDirection.Forward))
+            Find(Of RadioButton)(wizard.CurrentPage, "optConnectedandSubSites").PerformClick()
+            Find(Of ComboBox)(wizard.CurrentPage, "cmbSiteURL").Text = "http://localhost/hr"
+            Assert.True(wizard.MoveTo(MoveDirection.Forward))
+            Assert.True(wizard.MoveTo(MoveDirection.Backward))
+            Find(Of ComboBox)(wizard.CurrentPage, "cmbSiteURL").Text = "http://localhost"
+            Assert.True(wizard.MoveTo(MoveDirection.Forward))
+            Dim rows As DataRowCollection = ReportManager.CurrentReport.ScopeAndUrlTable.Rows
+            Assert.Equal("Connected site and its sub-sites", rows(rows.Count - 1)(0).ToString())
+        End Using
+    End Sub
 End Class
