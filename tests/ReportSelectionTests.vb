@@ -142,15 +142,17 @@ Public Class ReportSelectionTests
         Assert.Contains("Weekly HR", job)
     End Sub
 
-    <Fact>
-    Public Sub MonthlyUsageReportOpensOnLastNDays()
+    <Theory>
+    <InlineData("Page Hits - Monthly Usage")>
+    <InlineData("List Hits - Monthly Usage")>
+    Public Sub MonthlyUsageReportOpensOnLastNDays(ByVal report As String)
         Dim settings As String = Path.Combine(_appData, "SharePoint Farm Reporter Settings")
         Directory.CreateDirectory(settings)
         File.WriteAllText(Path.Combine(settings, "IISLogFilesDirectory.xml"), "<IISLogFilesPath><IISLogFilePathTable><Front-end_x0020_Web_x0020_Server>WFE</Front-end_x0020_Web_x0020_Server></IISLogFilePathTable></IISLogFilesPath>")
         Using wizard As New ReportWizardForm()
             wizard.Show()
             Dim tree As TreeView = Find(Of TreeView)(wizard.ReportPage, "Tvw_Reports")
-            tree.SelectedNode = FindNode(tree.Nodes, "Page Hits - Monthly Usage")
+            tree.SelectedNode = FindNode(tree.Nodes, report)
             wizard.ReportPage.MoveTo(MoveDirection.Forward)
             Assert.Equal("Last N Days", Find(Of ComboBox)(wizard.ReportPage.GetCurrentPage(), "cmb_N_Days").Text)
         End Using
