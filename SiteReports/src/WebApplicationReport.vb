@@ -367,6 +367,8 @@ ErrHandler:
                             spWebForCentralAdmin = siteCollection.OpenWeb
 
                             CheckWebPermissions(spWebForCentralAdmin, spWebApplication, True)
+                            spWebForCentralAdmin.Dispose()
+                            spWebForCentralAdmin = Nothing
                             If Not siteCollection Is Nothing Then
                                 SaveWorkflowTemplates(spWebApplication, siteCollection)
                                 siteCollection.Dispose()
@@ -401,6 +403,8 @@ ErrHandler:
 
                         spWebForCentralAdmin = siteCollection.OpenWeb
                         CheckWebPermissions(spWebForCentralAdmin, spWebApplication, True)
+                        spWebForCentralAdmin.Dispose()
+                        spWebForCentralAdmin = Nothing
                         SaveWorkflowTemplates(spWebApplication, siteCollection)
 
                         siteCollection.Dispose()
@@ -437,6 +441,8 @@ ErrHandler:
                 spWebForCentralAdmin = siteCollection.OpenWeb
 
                 CheckWebPermissions(spWebForCentralAdmin, spWebApplication, True)
+                spWebForCentralAdmin.Dispose()
+                spWebForCentralAdmin = Nothing
                 SaveWorkflowTemplates(spWebApplication, siteCollection)
 
                 siteCollection.Dispose()
