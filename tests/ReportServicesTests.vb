@@ -184,4 +184,19 @@ Public Class ReportServicesTests
         Assert.False(ad.GetEMailAddressForADObjects("Nobody Here", mail))
         Assert.Equal("", mail)
     End Sub
+
+    ''' <summary>
+    ''' A CSV cell that holds double quotes keeps them, doubled, inside its quoted field.
+    ''' </summary>
+    <Fact>
+    Public Sub CsvExportDoublesQuotesInCells()
+        Dim csv As New CustomCSVExport With {.InputFileName = Path.Combine(fx.WorkFolder, "Quotes.CSV")}
+        Dim table As New DataTable()
+        table.Columns.Add("Title")
+        table.Rows.Add("The ""A"" Team")
+        csv.StartReportProcessing()
+        csv.AppendDataFromDatatable(table)
+        csv.EndReportProcessing()
+        Assert.Contains("""The """"A"""" Team""", File.ReadAllLines(csv.InputFileName))
+    End Sub
 End Class
