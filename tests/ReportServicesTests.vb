@@ -199,4 +199,24 @@ Public Class ReportServicesTests
         csv.EndReportProcessing()
         Assert.Contains("""The """"A"""" Team""", File.ReadAllLines(csv.InputFileName))
     End Sub
+
+    ''' <summary>
+    ''' The CSV export of a grid writes its rows, an empty cell as "", and not the grid's new-row
+    ''' placeholder.
+    ''' </summary>
+    <Fact>
+    Public Sub CsvExportOfGridWritesRowsButNotNewRow()
+        Dim csv As New CustomCSVExport With {.InputFileName = Path.Combine(fx.WorkFolder, "Grid.CSV")}
+        Using grid As New DataGridView()
+            grid.Columns.Add("Title", "Title")
+            grid.Columns.Add("Owner", "Owner")
+            grid.Rows.Add("Sales", Nothing)
+            csv.StartReportProcessing()
+            csv.AppendDataFromGridView(grid)
+            csv.EndReportProcessing()
+        End Using
+        Dim lines As String() = File.ReadAllLines(csv.InputFileName)
+        Assert.Contains("""Sales"",""""", lines)
+        Assert.DoesNotContain("""""," & """""", lines)
+    End Sub
 End Class
