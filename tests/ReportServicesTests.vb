@@ -219,4 +219,17 @@ Public Class ReportServicesTests
         Assert.Contains("""Sales"",""""", lines)
         Assert.DoesNotContain("""""," & """""", lines)
     End Sub
+
+    ''' <summary>
+    ''' An HTML export without rows closes each table it opened once.
+    ''' </summary>
+    <Fact>
+    Public Sub HtmlExportWithoutRowsClosesTablesOnce()
+        Dim html As New CustomHTMLExport With {.InputFileName = Path.Combine(fx.WorkFolder, "Empty.HTML")}
+        html.StartReportProcessing()
+        html.AppendDataFromDataTable(New DataTable())
+        html.EndReportProcessing()
+        Dim text As String = File.ReadAllText(html.InputFileName)
+        Assert.Equal(Regex.Matches(text, "<Table").Count, Regex.Matches(text, "</Table>").Count)
+    End Sub
 End Class
