@@ -232,4 +232,15 @@ Public Class ReportServicesTests
         Dim text As String = File.ReadAllText(html.InputFileName)
         Assert.Equal(Regex.Matches(text, "<Table").Count, Regex.Matches(text, "</Table>").Count)
     End Sub
+
+    ''' <summary>
+    ''' A query that fails reaches the caller of the export (the task runner counts the task as
+    ''' failed), rather than passing for a finished export.
+    ''' </summary>
+    <Fact>
+    Public Sub ExportOfFailingQueryReachesCaller()
+        Dim exporter As Object = Nothing
+        Dim export As New Main("SPFR", "SPFR", "1.0", fx.WorkFolder, Path.Combine(fx.WorkFolder, "error.log"), True, "Failing", Now.ToString(), exporter, New Dictionary(Of String, String), 2, "CSV", False)
+        Assert.ThrowsAny(Of SqlException)(Sub() export.ExportReportsInteractivewithSQL(exporter, "SELECT Name FROM NoSuchTable", ReportServicesFixture.Database, ReportServicesFixture.SqlServer, mGlob.AuthenticationMode.SqlServerAuthentication, fx.SqlUser, fx.SqlPassword))
+    End Sub
 End Class
