@@ -34,7 +34,7 @@ namespace SharePointFarmReporterProfileManager
             Pelvera.PELMEDOR.Common.InitializeApplicationInfo();
             // The log writer must exist before the try block, because every branch below,
             // including the catch, writes to the active log writer.
-            CreateErrorLogFile2(Common.CommonAppDataPath + @"\Log");
+            CreateErrorLogFile(Common.CommonAppDataPath + @"\Log");
             int exitCode = 0;
 
             try
@@ -102,7 +102,7 @@ namespace SharePointFarmReporterProfileManager
         /// Configures the product log writer, including its headers, signalling and output folder.
         /// It returns true even if configuration throws.
         /// </summary>
-        public static bool CreateErrorLogFile2(string logPath)
+        public static bool CreateErrorLogFile(string logPath)
         {
             try
             {
