@@ -113,11 +113,9 @@ namespace MyServices
             [DebuggerHidden]
             private void Dispose__Instance__<T>(ref T instance)
             {
-                T local;
                 // Resetting the reference to default releases it, so the next access creates a
                 // fresh instance.
-                local = default(T);
-                instance = local;
+                instance = default(T);
             }
         }
 
