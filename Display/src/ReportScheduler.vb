@@ -2693,47 +2693,47 @@ ErrHand:
     ''' </summary>
     Public Structure ExportedReportDetail
         Public ReportName As String
-        Public ReportCategory As String
-        Public ReportGroupName As String
         Public ReportUrl As String
+        Public ReportScope As String
+        Public ListTemplate As String
         Public Criteria As String
-        Public ReportSite As String
+        Public GroupByField As String
         Public DateRangeDays As Integer
         Public DateRangeType As String
         Public StartDate As DateTime
         Public EndDate As DateTime
-        Public Recipients As String
-        Public EmailSubject As String
-        Public FileName As String
-        Public ServerName As String
-        Public OutputFolder As String
-        Public ExportStatus As String
-        Public ErrorMessage As String
+        Public ExportedPath As String
+        Public ExportedFormat As String
+        Public PublishedPath As String
+        Public IsDeliverReport As String
+        Public PublishedFormat As String
+        Public PublishedOption As String
+        Public LogFilePath As String
         Public StatusMessage As String
-        Public PublishedUrl As String
-        Public ErrorLogPath As String
+        Public EmailRecipients As String
+        Public AttachmentFormat As String
 
-        Public Sub New(ByVal reportName As String, ByVal reportCategory As String, ByVal reportGroupName As String, ByVal reportUrl As String, ByVal criteria As String, ByVal reportSite As String, ByVal dateRangeDays As Integer, ByVal dateRangeType As String, ByVal startDate As DateTime, ByVal endDate As DateTime, ByVal recipients As String, ByVal emailSubject As String, ByVal serverName As String, ByVal fileName As String, ByVal outputFolder As String, ByVal exportStatus As String, ByVal errorMessage As String, ByVal statusMessage As String, ByVal publishedUrl As String, ByVal errorLogPath As String)
+        Public Sub New(ByVal reportName As String, ByVal reportUrl As String, ByVal reportScope As String, ByVal listTemplate As String, ByVal criteria As String, ByVal groupByField As String, ByVal dateRangeDays As Integer, ByVal dateRangeType As String, ByVal startDate As DateTime, ByVal endDate As DateTime, ByVal exportedPath As String, ByVal exportedFormat As String, ByVal isDeliverReport As String, ByVal publishedPath As String, ByVal publishedFormat As String, ByVal publishedOption As String, ByVal logFilePath As String, ByVal statusMessage As String, ByVal emailRecipients As String, ByVal attachmentFormat As String)
             Me.ReportName = reportName
-            Me.ReportCategory = reportCategory
-            Me.ReportGroupName = reportGroupName
             Me.ReportUrl = reportUrl
+            Me.ReportScope = reportScope
+            Me.ListTemplate = listTemplate
             Me.Criteria = criteria
-            Me.ReportSite = reportSite
+            Me.GroupByField = groupByField
             Me.DateRangeDays = dateRangeDays
             Me.DateRangeType = dateRangeType
             Me.StartDate = startDate
             Me.EndDate = endDate
-            Me.Recipients = recipients
-            Me.EmailSubject = emailSubject
-            Me.FileName = fileName
-            Me.OutputFolder = outputFolder
-            Me.ExportStatus = exportStatus
-            Me.ErrorMessage = errorMessage
+            Me.ExportedPath = exportedPath
+            Me.ExportedFormat = exportedFormat
+            Me.PublishedPath = publishedPath
+            Me.PublishedFormat = publishedFormat
+            Me.PublishedOption = publishedOption
+            Me.LogFilePath = logFilePath
             Me.StatusMessage = statusMessage
-            Me.ServerName = serverName
-            Me.PublishedUrl = publishedUrl
-            Me.ErrorLogPath = errorLogPath
+            Me.IsDeliverReport = isDeliverReport
+            Me.EmailRecipients = emailRecipients
+            Me.AttachmentFormat = attachmentFormat
         End Sub
     End Structure
 

@@ -334,32 +334,28 @@ Public Class TaskRunnerForm
 
             If dttTaskHistory IsNot Nothing Then
                 If Not Repair Then
-                    ' Each exported report becomes one finished row. Columns are filled from
-                    ' properties whose names differ from theirs: for example URL takes
-                    ' ReportCategory and List Template takes ReportUrl.
-                    ' FillCanceledReportsDetails2 relies on the same pairing when it compares
-                    ' ReportCategory with a scheduled report's ReportUrl, so change both together.
+                    ' Each exported report becomes one finished row.
                     If ReportScheduler.ExportedReports.Count > 0 Then
                         For ReportCount As Integer = 0 To ReportScheduler.ExportedReports.Count - 1
                             drwTaskHistory = dttTaskHistory.NewRow()
                             drwTaskHistory("Task Name") = ReportScheduler.TaskName
                             drwTaskHistory("Report Name") = ReportScheduler.ExportedReports(ReportCount).ReportName
                             drwTaskHistory("Start Time") = ReportScheduler.LastRunStart
-                            drwTaskHistory("Exported Path") = ReportScheduler.ExportedReports(ReportCount).Recipients
-                            drwTaskHistory("Exported Format") = ReportScheduler.ExportedReports(ReportCount).EmailSubject
-                            drwTaskHistory("IsDeliverReport") = ReportScheduler.ExportedReports(ReportCount).ServerName
+                            drwTaskHistory("Exported Path") = ReportScheduler.ExportedReports(ReportCount).ExportedPath
+                            drwTaskHistory("Exported Format") = ReportScheduler.ExportedReports(ReportCount).ExportedFormat
+                            drwTaskHistory("IsDeliverReport") = ReportScheduler.ExportedReports(ReportCount).IsDeliverReport
                             drwTaskHistory("End Time") = ReportScheduler.LastRunEnd
-                            drwTaskHistory("Published Path") = ReportScheduler.ExportedReports(ReportCount).FileName
-                            drwTaskHistory("Published Format") = ReportScheduler.ExportedReports(ReportCount).OutputFolder
-                            drwTaskHistory("Published Option") = ReportScheduler.ExportedReports(ReportCount).ExportStatus
-                            drwTaskHistory("Email Outbound Address") = ReportScheduler.ExportedReports(ReportCount).PublishedUrl
-                            drwTaskHistory("Email Attachment Format") = ReportScheduler.ExportedReports(ReportCount).ErrorLogPath
-                            drwTaskHistory("Log File Path") = ReportScheduler.ExportedReports(ReportCount).ErrorMessage
-                            drwTaskHistory("URL") = ReportScheduler.ExportedReports(ReportCount).ReportCategory
-                            drwTaskHistory("Scope") = ReportScheduler.ExportedReports(ReportCount).ReportGroupName
-                            drwTaskHistory("List Template") = ReportScheduler.ExportedReports(ReportCount).ReportUrl
+                            drwTaskHistory("Published Path") = ReportScheduler.ExportedReports(ReportCount).PublishedPath
+                            drwTaskHistory("Published Format") = ReportScheduler.ExportedReports(ReportCount).PublishedFormat
+                            drwTaskHistory("Published Option") = ReportScheduler.ExportedReports(ReportCount).PublishedOption
+                            drwTaskHistory("Email Outbound Address") = ReportScheduler.ExportedReports(ReportCount).EmailRecipients
+                            drwTaskHistory("Email Attachment Format") = ReportScheduler.ExportedReports(ReportCount).AttachmentFormat
+                            drwTaskHistory("Log File Path") = ReportScheduler.ExportedReports(ReportCount).LogFilePath
+                            drwTaskHistory("URL") = ReportScheduler.ExportedReports(ReportCount).ReportUrl
+                            drwTaskHistory("Scope") = ReportScheduler.ExportedReports(ReportCount).ReportScope
+                            drwTaskHistory("List Template") = ReportScheduler.ExportedReports(ReportCount).ListTemplate
                             drwTaskHistory("Criteria") = ReportScheduler.ExportedReports(ReportCount).Criteria
-                            drwTaskHistory("Group By") = ReportScheduler.ExportedReports(ReportCount).ReportSite
+                            drwTaskHistory("Group By") = ReportScheduler.ExportedReports(ReportCount).GroupByField
                             drwTaskHistory("Days") = ReportScheduler.ExportedReports(ReportCount).DateRangeDays
                             drwTaskHistory("Run As User") = strRunAsUser
                             drwTaskHistory("Database Name") = ReportScheduler.DatabaseServer
@@ -431,21 +427,21 @@ Public Class TaskRunnerForm
                         drwUpdatedTaskHistory("Task Name") = ReportScheduler.TaskName
                         drwUpdatedTaskHistory("Report Name") = ReportScheduler.ExportedReports(ReportCount).ReportName
                         drwUpdatedTaskHistory("Start Time") = ReportScheduler.LastRunStart
-                        drwUpdatedTaskHistory("Exported Path") = ReportScheduler.ExportedReports(ReportCount).Recipients
-                        drwUpdatedTaskHistory("Exported Format") = ReportScheduler.ExportedReports(ReportCount).EmailSubject
-                        drwUpdatedTaskHistory("IsDeliverReport") = ReportScheduler.ExportedReports(ReportCount).ServerName
+                        drwUpdatedTaskHistory("Exported Path") = ReportScheduler.ExportedReports(ReportCount).ExportedPath
+                        drwUpdatedTaskHistory("Exported Format") = ReportScheduler.ExportedReports(ReportCount).ExportedFormat
+                        drwUpdatedTaskHistory("IsDeliverReport") = ReportScheduler.ExportedReports(ReportCount).IsDeliverReport
                         drwUpdatedTaskHistory("End Time") = ReportScheduler.NoDateValue
-                        drwUpdatedTaskHistory("Published Path") = ReportScheduler.ExportedReports(ReportCount).FileName
-                        drwUpdatedTaskHistory("Published Format") = ReportScheduler.ExportedReports(ReportCount).OutputFolder
-                        drwUpdatedTaskHistory("Email Outbound Address") = ReportScheduler.ExportedReports(ReportCount).PublishedUrl
-                        drwUpdatedTaskHistory("Email Attachment Format") = ReportScheduler.ExportedReports(ReportCount).ErrorLogPath
-                        drwUpdatedTaskHistory("Published Option") = ReportScheduler.ExportedReports(ReportCount).ExportStatus
-                        drwUpdatedTaskHistory("Log File Path") = ReportScheduler.ExportedReports(ReportCount).ErrorMessage
-                        drwUpdatedTaskHistory("URL") = ReportScheduler.ExportedReports(ReportCount).ReportCategory
-                        drwUpdatedTaskHistory("Scope") = ReportScheduler.ExportedReports(ReportCount).ReportGroupName
-                        drwUpdatedTaskHistory("List Template") = ReportScheduler.ExportedReports(ReportCount).ReportUrl
+                        drwUpdatedTaskHistory("Published Path") = ReportScheduler.ExportedReports(ReportCount).PublishedPath
+                        drwUpdatedTaskHistory("Published Format") = ReportScheduler.ExportedReports(ReportCount).PublishedFormat
+                        drwUpdatedTaskHistory("Email Outbound Address") = ReportScheduler.ExportedReports(ReportCount).EmailRecipients
+                        drwUpdatedTaskHistory("Email Attachment Format") = ReportScheduler.ExportedReports(ReportCount).AttachmentFormat
+                        drwUpdatedTaskHistory("Published Option") = ReportScheduler.ExportedReports(ReportCount).PublishedOption
+                        drwUpdatedTaskHistory("Log File Path") = ReportScheduler.ExportedReports(ReportCount).LogFilePath
+                        drwUpdatedTaskHistory("URL") = ReportScheduler.ExportedReports(ReportCount).ReportUrl
+                        drwUpdatedTaskHistory("Scope") = ReportScheduler.ExportedReports(ReportCount).ReportScope
+                        drwUpdatedTaskHistory("List Template") = ReportScheduler.ExportedReports(ReportCount).ListTemplate
                         drwUpdatedTaskHistory("Criteria") = ReportScheduler.ExportedReports(ReportCount).Criteria
-                        drwUpdatedTaskHistory("Group By") = ReportScheduler.ExportedReports(ReportCount).ReportSite
+                        drwUpdatedTaskHistory("Group By") = ReportScheduler.ExportedReports(ReportCount).GroupByField
                         drwUpdatedTaskHistory("Days") = ReportScheduler.ExportedReports(ReportCount).DateRangeDays
                         drwUpdatedTaskHistory("Database Name") = ReportScheduler.DatabaseServer
                         drwUpdatedTaskHistory("Collect Data For") = ReportScheduler.ExportedReports(ReportCount).DateRangeType
@@ -505,9 +501,7 @@ Public Class TaskRunnerForm
             If ReportScheduler.ExportedReports IsNot Nothing AndAlso ReportScheduler.ExportedReports.Count > 0 Then
                 RepCount = ReportScheduler.ExportedReports.Count - 1
                 If ReportScheduler.ExportedReports(RepCount).ReportName <> "" Then
-                    ' ReportCategory carries the report's URL here, the same value written to the
-                    ' URL column below.
-                    DeleteInitiallyAddedRecord(ReportScheduler.ExportedReports(RepCount).ReportName, ReportScheduler.ExportedReports(RepCount).ReportCategory)
+                    DeleteInitiallyAddedRecord(ReportScheduler.ExportedReports(RepCount).ReportName, ReportScheduler.ExportedReports(RepCount).ReportUrl)
                 End If
             End If
 
@@ -529,19 +523,19 @@ Public Class TaskRunnerForm
                     drwUpdatedTaskHistory("Task Name") = ReportScheduler.TaskName
                     drwUpdatedTaskHistory("Report Name") = ReportScheduler.ExportedReports(RepCount).ReportName
                     drwUpdatedTaskHistory("Start Time") = ReportScheduler.LastRunStart
-                    drwUpdatedTaskHistory("Exported Path") = ReportScheduler.ExportedReports(RepCount).Recipients
-                    drwUpdatedTaskHistory("Exported Format") = ReportScheduler.ExportedReports(RepCount).EmailSubject
+                    drwUpdatedTaskHistory("Exported Path") = ReportScheduler.ExportedReports(RepCount).ExportedPath
+                    drwUpdatedTaskHistory("Exported Format") = ReportScheduler.ExportedReports(RepCount).ExportedFormat
 
                     drwUpdatedTaskHistory("End Time") = ReportScheduler.NoDateValue
-                    drwUpdatedTaskHistory("Published Path") = ReportScheduler.ExportedReports(RepCount).FileName
-                    drwUpdatedTaskHistory("Published Format") = ReportScheduler.ExportedReports(RepCount).OutputFolder
-                    drwUpdatedTaskHistory("Published Option") = ReportScheduler.ExportedReports(RepCount).ExportStatus
-                    drwUpdatedTaskHistory("Log File Path") = ReportScheduler.ExportedReports(RepCount).ErrorMessage
-                    drwUpdatedTaskHistory("URL") = ReportScheduler.ExportedReports(RepCount).ReportCategory
-                    drwUpdatedTaskHistory("Scope") = ReportScheduler.ExportedReports(RepCount).ReportGroupName
-                    drwUpdatedTaskHistory("List Template") = ReportScheduler.ExportedReports(RepCount).ReportUrl
+                    drwUpdatedTaskHistory("Published Path") = ReportScheduler.ExportedReports(RepCount).PublishedPath
+                    drwUpdatedTaskHistory("Published Format") = ReportScheduler.ExportedReports(RepCount).PublishedFormat
+                    drwUpdatedTaskHistory("Published Option") = ReportScheduler.ExportedReports(RepCount).PublishedOption
+                    drwUpdatedTaskHistory("Log File Path") = ReportScheduler.ExportedReports(RepCount).LogFilePath
+                    drwUpdatedTaskHistory("URL") = ReportScheduler.ExportedReports(RepCount).ReportUrl
+                    drwUpdatedTaskHistory("Scope") = ReportScheduler.ExportedReports(RepCount).ReportScope
+                    drwUpdatedTaskHistory("List Template") = ReportScheduler.ExportedReports(RepCount).ListTemplate
                     drwUpdatedTaskHistory("Criteria") = ReportScheduler.ExportedReports(RepCount).Criteria
-                    drwUpdatedTaskHistory("Group By") = ReportScheduler.ExportedReports(RepCount).ReportSite
+                    drwUpdatedTaskHistory("Group By") = ReportScheduler.ExportedReports(RepCount).GroupByField
                     drwUpdatedTaskHistory("Days") = ReportScheduler.ExportedReports(RepCount).DateRangeDays
                     drwUpdatedTaskHistory("Collect Data For") = ReportScheduler.ExportedReports(RepCount).DateRangeType
                     drwUpdatedTaskHistory("Start Date") = ReportScheduler.ExportedReports(RepCount).StartDate
@@ -839,9 +833,7 @@ Public Class TaskRunnerForm
 
             For iTaskCount = 0 To ReportScheduler.ScheduledReports.Count - 1
                 For iReportsCount = 0 To ReportScheduler.ExportedReports.Count - 1
-                    ' ReportCategory is compared with ReportUrl because it carries the report URL;
-                    ' the history writes it to the URL column.
-                    If ReportScheduler.ExportedReports(iReportsCount).ReportName = ReportScheduler.ScheduledReports(iTaskCount).ReportName And ReportScheduler.ExportedReports(iReportsCount).ReportCategory = ReportScheduler.ScheduledReports(iTaskCount).ReportUrl Then
+                    If ReportScheduler.ExportedReports(iReportsCount).ReportName = ReportScheduler.ScheduledReports(iTaskCount).ReportName And ReportScheduler.ExportedReports(iReportsCount).ReportUrl = ReportScheduler.ScheduledReports(iTaskCount).ReportUrl Then
                         bFound = True
                         Exit For
                     Else
