@@ -635,7 +635,7 @@ Module ReportScheduler
                                     reportName = ScheduledReports(reportIndex).ReportName
 
                                     'Add the specified values to the report title dictionary against the relevant keys
-                                    Dim headerParts() As String = Settings.TemplateText.Split(">"c)
+                                    Dim headerParts() As String = Settings.HeaderNameMasks.Split(">"c)
                                     ' Splitting on ">" removes each closing bracket, so
                                     ' "Report Name: <Report Name> Scope: <Scope>" gives
                                     ' "Report Name: <Report Name", "Scope: <Scope" and "".
@@ -803,7 +803,7 @@ Module ReportScheduler
                                         Dim publishTitles As Dictionary(Of String, String) = Nothing
                                         publishTitles = New Dictionary(Of String, String)
                                         Try
-                                            Dim publishHeaderParts() As String = Settings.TemplateText.Split(">"c)
+                                            Dim publishHeaderParts() As String = Settings.HeaderNameMasks.Split(">"c)
                                             Dim publishHeaders As List(Of String)
                                             publishHeaders = New List(Of String)
                                             For Each header As String In publishHeaderParts
@@ -857,7 +857,7 @@ Module ReportScheduler
                                 CommonFunctions.CheckOrReplaceSPSpecialCharacters(publishName, True)
 
                                 If recordCount > 0 Or (recordCount = 0 And String.Equals(ScheduledReports(reportIndex).DeliverWhenEmpty, "Yes")) Then
-                                    PublishReport(exportDirPath & "\" & publishName & "." & publishFormat, Settings.PublishUrl, publishFormat, Settings.ReportFileName, publishName)
+                                    PublishReport(exportDirPath & "\" & publishName & "." & publishFormat, Settings.PublishUrl, publishFormat, Settings.PublishOption, publishName)
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("Published Report Name : " & publishName & " , URL : " & ScheduledReports(reportIndex).ReportUrl, "")
                                 End If
 
@@ -964,7 +964,7 @@ Module ReportScheduler
                                     Dim smtpServerName As String = ""
                                     Dim senderAddress As String = ""
                                     Common.GetEmailSettings(smtpServerName, senderAddress)
-                                    mailStatus = Common.PRSendEmailUsingMailer(True, Path.Combine(ErrorLog.ActiveErrorLogWriter.ErrorLogPath, ErrorLog.ActiveErrorLogWriter.ErrorLogFile), Not IsLicenseInvalid, EvaluationRecordLimit, Environment.MachineName, reportLevel, emailReportGroup, Settings.ReportName, attachmentName, ScheduledReports(reportIndex).ReportScope, reportUrl, criteriaText, emailListTemplate, emailReportName, ScheduledReports(reportIndex).DateRangeDays, ScheduledReports(reportIndex).DateRangeType, ScheduledReports(reportIndex).DateRangeStart, ScheduledReports(reportIndex).DateRangeEnd, smtpServerName, senderAddress, Settings.EmailRecipients, Settings.EmailSubject, Settings.EmailBody, attachmentFormat, exportDirPath, Settings.IncludeHeaders, Settings.TemplateText, recordCount, exportQuery, SqlAuthenticationMode, Common.AppDatabaseName, SqlServerName, SqlUserName, SqlPassword, noRecordsMessage, attachmentReportName, ScheduledReports(reportIndex).ListFilter, ScheduledReports(reportIndex).SiteFilter, ScheduledReports(reportIndex).ReportDescription)
+                                    mailStatus = Common.PRSendEmailUsingMailer(True, Path.Combine(ErrorLog.ActiveErrorLogWriter.ErrorLogPath, ErrorLog.ActiveErrorLogWriter.ErrorLogFile), Not IsLicenseInvalid, EvaluationRecordLimit, Environment.MachineName, reportLevel, emailReportGroup, Settings.ReportName, attachmentName, ScheduledReports(reportIndex).ReportScope, reportUrl, criteriaText, emailListTemplate, emailReportName, ScheduledReports(reportIndex).DateRangeDays, ScheduledReports(reportIndex).DateRangeType, ScheduledReports(reportIndex).DateRangeStart, ScheduledReports(reportIndex).DateRangeEnd, smtpServerName, senderAddress, Settings.EmailRecipients, Settings.EmailSubject, Settings.EmailBody, attachmentFormat, exportDirPath, Settings.IsZipNeeded, Settings.HeaderNameMasks, recordCount, exportQuery, SqlAuthenticationMode, Common.AppDatabaseName, SqlServerName, SqlUserName, SqlPassword, noRecordsMessage, attachmentReportName, ScheduledReports(reportIndex).ListFilter, ScheduledReports(reportIndex).SiteFilter, ScheduledReports(reportIndex).ReportDescription)
                                     ' Only success is logged. The other statuses are ignored
                                     ' here.
                                     Select Case mailStatus
@@ -1090,7 +1090,7 @@ Module ReportScheduler
             End If
             ' The history reads ScheduledReports(reportIndex), so the list must not be cleared
             ' before every report has been recorded.
-            DumpExportedReportDetails(Settings.ReportName, exportDirPath, exportFormat, Settings.ReportOwnerEmail, publishedUrl, publishFormat, Settings.ReportFileName, ErrorLog.ActiveErrorLogWriter.ErrorLogFile, ScheduledReports(reportIndex).ReportUrl, ScheduledReports(reportIndex).ReportScope, ScheduledReports(reportIndex).Criteria, ScheduledReports(reportIndex).ListTemplate, ScheduledReports(reportIndex).GroupByField, ScheduledReports(reportIndex).DateRangeDays, ScheduledReports(reportIndex).DateRangeType, ScheduledReports(reportIndex).DateRangeStart, ScheduledReports(reportIndex).DateRangeEnd, ExportStatusMessage, Settings.EmailRecipients, Settings.AttachmentFormat)
+            DumpExportedReportDetails(Settings.ReportName, exportDirPath, exportFormat, Settings.IsDeliverReport, publishedUrl, publishFormat, Settings.PublishOption, ErrorLog.ActiveErrorLogWriter.ErrorLogFile, ScheduledReports(reportIndex).ReportUrl, ScheduledReports(reportIndex).ReportScope, ScheduledReports(reportIndex).Criteria, ScheduledReports(reportIndex).ListTemplate, ScheduledReports(reportIndex).GroupByField, ScheduledReports(reportIndex).DateRangeDays, ScheduledReports(reportIndex).DateRangeType, ScheduledReports(reportIndex).DateRangeStart, ScheduledReports(reportIndex).DateRangeEnd, ExportStatusMessage, Settings.EmailRecipients, Settings.AttachmentFormat)
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog(TaskScheduleName, "ExportReport()", ex.Message & "-" & Settings.ReportName)
         Finally
@@ -2218,7 +2218,7 @@ ErrHand:
 
     ''' <summary>
     ''' "Single File" gives "&lt;level&gt;-&lt;report name&gt;", such as "Site-Site Summary".
-    ''' Otherwise the name is assembled from the space-separated tokens in ReportColumns. Any
+    ''' Otherwise the name is assembled from the space-separated tokens in FileNameMask. Any
     ''' error returns the name built so far, which may be empty.
     ''' </summary>
     Private Function GetReportName(ByVal reportCount As Integer, ByVal reportLevel As String, ByVal fileNameParts As String) As String
@@ -2235,7 +2235,7 @@ ErrHand:
 
                 ' fieldValues has 31 slots indexed by the raw token position, including the
                 ' empty tokens produced by double spaces.
-                Dim nameParts() As String = Settings.ReportColumns.Split(" "c)
+                Dim nameParts() As String = Settings.FileNameMask.Split(" "c)
                 Dim compactIndex As Integer = -1
                 Dim partIndex As Integer
                 Dim valueIndex As Integer
@@ -2652,11 +2652,11 @@ ErrHand:
         Public ExportFormat As String
         Public PublishUrl As String
         Public PublishFormat As String
-        Public ReportFileName As String
+        Public PublishOption As String
         Public FileMode As String
-        Public ReportOwnerEmail As String
-        Public ReportColumns As String
-        Public TemplateText As String
+        Public IsDeliverReport As String
+        Public FileNameMask As String
+        Public HeaderNameMasks As String
         Public EmailSubject As String
         Public EmailBody As String
         Public EmailRecipients As String
@@ -2664,27 +2664,27 @@ ErrHand:
         Public EmailReplyTo As String
         Public EmailBcc As String
         Public AttachmentFormat As String
-        Public IncludeHeaders As Boolean
+        Public IsZipNeeded As Boolean
 
-        Public Sub New(ByVal reportName As String, ByVal reportSubtitle As String, ByVal outputFolder As String, ByVal exportFormat As String, ByVal reportOwnerEmail As String, ByVal publishUrl As String, ByVal publishFormat As String, ByVal reportFileName As String, ByVal fileMode As String, ByVal reportColumns As String, ByVal templateText As String, ByVal emailSubject As String, ByVal emailBody As String, ByVal emailRecipients As String, ByVal emailCc As String, ByVal emailReplyTo As String, ByVal emailBcc As String, ByVal attachmentFormat As String, ByVal includeHeaders As Boolean)
+        Public Sub New(ByVal reportName As String, ByVal reportSubtitle As String, ByVal outputFolder As String, ByVal exportFormat As String, ByVal isDeliverReport As String, ByVal publishUrl As String, ByVal publishFormat As String, ByVal publishOption As String, ByVal fileMode As String, ByVal fileNameMask As String, ByVal headerNameMasks As String, ByVal emailSubject As String, ByVal emailBody As String, ByVal emailRecipients As String, ByVal emailCc As String, ByVal emailReplyTo As String, ByVal emailBcc As String, ByVal attachmentFormat As String, ByVal isZipNeeded As Boolean)
             Me.ReportName = reportName
             Me.ReportSubtitle = reportSubtitle
             Me.OutputFolder = outputFolder
             Me.ExportFormat = exportFormat
             Me.PublishUrl = publishUrl
             Me.PublishFormat = publishFormat
-            Me.ReportFileName = reportFileName
+            Me.PublishOption = publishOption
             Me.FileMode = fileMode
-            Me.ReportColumns = reportColumns
-            Me.TemplateText = templateText
-            Me.ReportOwnerEmail = reportOwnerEmail
+            Me.FileNameMask = fileNameMask
+            Me.HeaderNameMasks = headerNameMasks
+            Me.IsDeliverReport = isDeliverReport
             Me.EmailSubject = emailSubject
             Me.EmailBody = emailBody
             Me.EmailRecipients = emailRecipients
             Me.EmailCc = emailCc
             Me.EmailBcc = emailBcc
             Me.AttachmentFormat = attachmentFormat
-            Me.IncludeHeaders = includeHeaders
+            Me.IsZipNeeded = isZipNeeded
         End Sub
     End Structure
 

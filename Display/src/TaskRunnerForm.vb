@@ -868,7 +868,7 @@ Public Class TaskRunnerForm
                                                ReportScheduler.ScheduledReports(taskCount).DateRangeDays, ReportScheduler.ScheduledReports(taskCount).DateRangeType, _
                                                ReportScheduler.ScheduledReports(taskCount).DateRangeStart, ReportScheduler.ScheduledReports(taskCount).DateRangeEnd, _
                                                ReportScheduler.Settings.OutputFolder, ReportScheduler.Settings.ExportFormat, ReportScheduler.ScheduledReports(taskCount).DeliverWhenEmpty, _
-                                               ReportScheduler.Settings.PublishUrl, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.ReportFileName, _
+                                               ReportScheduler.Settings.PublishUrl, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.PublishOption, _
                                                ErrorLog.ActiveErrorLogWriter.ErrorLogFile, _
                                                 "Evaluation period expired.", ReportScheduler.Settings.EmailRecipients, ReportScheduler.Settings.AttachmentFormat))
                 ReportScheduler.TaskOwnerName = "Evaluation period expired."
@@ -880,7 +880,7 @@ Public Class TaskRunnerForm
                                                   ReportScheduler.ScheduledReports(taskCount).DateRangeDays, ReportScheduler.ScheduledReports(taskCount).DateRangeType, _
                                                   ReportScheduler.ScheduledReports(taskCount).DateRangeStart, ReportScheduler.ScheduledReports(taskCount).DateRangeEnd, _
                                                   ReportScheduler.Settings.OutputFolder, ReportScheduler.Settings.ExportFormat, ReportScheduler.ScheduledReports(taskCount).DeliverWhenEmpty, _
-                                                  ReportScheduler.Settings.PublishUrl, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.ReportFileName, _
+                                                  ReportScheduler.Settings.PublishUrl, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.PublishOption, _
                                                   ErrorLog.ActiveErrorLogWriter.ErrorLogFile, _
                                                    "Running", ReportScheduler.Settings.EmailRecipients, ReportScheduler.Settings.AttachmentFormat))
                 Else
@@ -890,7 +890,7 @@ Public Class TaskRunnerForm
                                                  ReportScheduler.ScheduledReports(taskCount).DateRangeDays, ReportScheduler.ScheduledReports(taskCount).DateRangeType, _
                                                  ReportScheduler.ScheduledReports(taskCount).DateRangeStart, ReportScheduler.ScheduledReports(taskCount).DateRangeEnd, _
                                                  ReportScheduler.Settings.OutputFolder, ReportScheduler.Settings.ExportFormat, ReportScheduler.ScheduledReports(taskCount).DeliverWhenEmpty, _
-                                                 ReportScheduler.Settings.PublishUrl, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.ReportFileName, _
+                                                 ReportScheduler.Settings.PublishUrl, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.PublishOption, _
                                                  ErrorLog.ActiveErrorLogWriter.ErrorLogFile, _
                                                   " -> Canceled by the user.", ReportScheduler.Settings.EmailRecipients, ReportScheduler.Settings.AttachmentFormat))
                     ReportScheduler.TaskOwnerName = " -> Canceled by the user."
