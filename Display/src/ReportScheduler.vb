@@ -1300,19 +1300,19 @@ Module ReportScheduler
     End Function
 
     ''' <summary>
-    ''' A blank publish file name clears the URL, and a blank export format clears the folder.
+    ''' A blank publish option clears the URL, and a blank export format clears the folder.
     ''' Errors are only logged, so a failed entry is silently missing from ExportedReports.
     ''' </summary>
-    Private Sub DumpExportedReportDetails(ByVal reportName As String, ByVal outputFolder As String, ByVal exportFormat As String, ByVal ownerEmail As String, ByVal publishedUrl As String, ByVal publishFormat As String, ByVal publishFileName As String, ByVal errorLogFile As String, ByVal reportUrl As String, ByVal reportScope As String, ByVal criteria As String, ByVal listTemplate As String, ByVal groupByField As String, ByVal dateRangeDays As Integer, ByVal dateRangeType As String, ByVal startDate As Date, ByVal endDate As Date, ByVal statusMessage As String, ByVal recipients As String, ByVal attachmentFormat As String)
+    Private Sub DumpExportedReportDetails(ByVal reportName As String, ByVal outputFolder As String, ByVal exportFormat As String, ByVal isDeliverReport As String, ByVal publishedUrl As String, ByVal publishFormat As String, ByVal publishOption As String, ByVal errorLogFile As String, ByVal reportUrl As String, ByVal reportScope As String, ByVal criteria As String, ByVal listTemplate As String, ByVal groupByField As String, ByVal dateRangeDays As Integer, ByVal dateRangeType As String, ByVal startDate As Date, ByVal endDate As Date, ByVal statusMessage As String, ByVal recipients As String, ByVal attachmentFormat As String)
         Try
-            If Trim(publishFileName) = "" Then
+            If Trim(publishOption) = "" Then
                 publishedUrl = ""
             End If
             If Settings.ExportFormat = "" Then
                 outputFolder = ""
             End If
 
-            ExportedReports.Add(New ExportedReportDetail(reportName, reportUrl, reportScope, listTemplate, criteria, groupByField, dateRangeDays, dateRangeType, startDate, endDate, outputFolder, exportFormat, ownerEmail, publishedUrl, publishFormat, publishFileName, errorLogFile, statusMessage, recipients, attachmentFormat))
+            ExportedReports.Add(New ExportedReportDetail(reportName, reportUrl, reportScope, listTemplate, criteria, groupByField, dateRangeDays, dateRangeType, startDate, endDate, outputFolder, exportFormat, isDeliverReport, publishedUrl, publishFormat, publishOption, errorLogFile, statusMessage, recipients, attachmentFormat))
             AppServices.Forms.ScheduleForm.SaveReportStatus()
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog(TaskScheduleName, "DumpExportedReportDetails()", ex.Message)
@@ -2309,10 +2309,10 @@ ErrHand:
     ''' An empty URL does nothing. An upload failure is added to ExportStatusMessage on a new
     ''' line.
     ''' </summary>
-    Public Function PublishReport(ByVal exportedFilePath As String, ByVal publishUrl As String, ByVal publishFormat As String, ByVal publishDomain As String, ByVal publishFileName As String) As Boolean
+    Public Function PublishReport(ByVal exportedFilePath As String, ByVal publishUrl As String, ByVal publishFormat As String, ByVal publishOption As String, ByVal publishFileName As String) As Boolean
         Dim result As Boolean
         If publishUrl.Length > 0 Then
-            Dim isUploaded As Boolean = DataTableOperations.UploadFiletoLibrary(exportedFilePath, publishUrl, publishFormat, publishDomain, publishFileName)
+            Dim isUploaded As Boolean = DataTableOperations.UploadFiletoLibrary(exportedFilePath, publishUrl, publishFormat, publishOption, publishFileName)
             If Not isUploaded Then
                 If ExportStatusMessage = "" Then
                     ExportStatusMessage = UnableToPublishMessage
