@@ -57,7 +57,7 @@ Module ReportScheduler
     Public AdHocReportName As String
     Public LastExportFile As String
     Public CustomFieldsText As String
-    Public TaskOwnerName As String
+    Public TaskStatus As String
     Private ZipBasePath As String
     Public TaskName As String
     Public ConnectionName As String

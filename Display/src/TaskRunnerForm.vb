@@ -308,9 +308,9 @@ Public Class TaskRunnerForm
             ' This runs in both modes. It targets the rows of this run whose End Time is
             ' NoDateValue, which is what the Repair branch and SaveReportStatus write.
             DeleteInitiallyAddedRecords()
-            ' TaskOwnerName serves below as the task status text. It is cleared so that the report
-            ' loop or the empty branch sets it afresh for this run.
-            ReportScheduler.TaskOwnerName = ""
+            ' TaskStatus is cleared so that the report loop or the empty branch sets it afresh for
+            ' this run.
+            ReportScheduler.TaskStatus = ""
             'Environment.UserDomainName holds the current domain name
             'Environment.UserName holds the current user name.
             Dim strRunAsUser As String = Environment.UserDomainName & "\" & Environment.UserName
@@ -366,9 +366,9 @@ Public Class TaskRunnerForm
                             If ReportScheduler.ExportedReports(ReportCount).StatusMessage <> "" Then
                                 drwTaskHistory("Report Status") = ReportScheduler.ExportedReports(ReportCount).StatusMessage
                                 If ReportScheduler.ExportedReports(ReportCount).StatusMessage = "Evaluation period expired." Then
-                                    ReportScheduler.TaskOwnerName = "Evaluation period expired."
+                                    ReportScheduler.TaskStatus = "Evaluation period expired."
                                 Else
-                                    ReportScheduler.TaskOwnerName = "Incomplete."
+                                    ReportScheduler.TaskStatus = "Incomplete."
 
                                 End If
                             Else
@@ -403,9 +403,9 @@ Public Class TaskRunnerForm
                         drwUpdatedTaskHistory("End Time") = ReportScheduler.LastRunEnd
                         drwUpdatedTaskHistory("Log File Path") = ReportScheduler.ErrorLogWriter.ErrorLogFile
                         drwUpdatedTaskHistory("Database Name") = ReportScheduler.DatabaseServer
-                        If ReportScheduler.TaskOwnerName = "" Then
-                            ReportScheduler.TaskOwnerName = "Terminated with errors."
-                            drwUpdatedTaskHistory("Task Status") = ReportScheduler.TaskOwnerName
+                        If ReportScheduler.TaskStatus = "" Then
+                            ReportScheduler.TaskStatus = "Terminated with errors."
+                            drwUpdatedTaskHistory("Task Status") = ReportScheduler.TaskStatus
                             'Calling UpdateTaskStatus2 with EndTime parameter
                             UpdateTaskStatus2(EndTime)
 
@@ -461,16 +461,16 @@ Public Class TaskRunnerForm
             If Not Repair Then
                 continueExport = True
 
-                If ReportScheduler.TaskOwnerName = "" Then
+                If ReportScheduler.TaskStatus = "" Then
                     If continueExport Then
-                        ReportScheduler.TaskOwnerName = "Completed Successfully."
+                        ReportScheduler.TaskStatus = "Completed Successfully."
 
                     Else
-                        ReportScheduler.TaskOwnerName = "Incomplete."
+                        ReportScheduler.TaskStatus = "Incomplete."
                     End If
 
                 End If
-                ReportScheduler.TaskOwnerName = "Completed Successfully."
+                ReportScheduler.TaskStatus = "Completed Successfully."
 
                 'Calling UpdateTaskStatus2 with EndTime parameter
                 UpdateTaskStatus2(EndTime)
@@ -566,7 +566,7 @@ Public Class TaskRunnerForm
     End Sub
 
     ''' <summary>
-    ''' Sets Task Status to TaskOwnerName on every row whose Task Name, Start Time and End Time
+    ''' Sets Task Status to TaskStatus on every row whose Task Name, Start Time and End Time
     ''' equal this run's name, start and the given EndTime. Rows written with another end time, such
     ''' as in-progress rows with NoDateValue, are matched only when that value is passed. Nothing
     ''' happens when the file does not exist.
@@ -597,7 +597,7 @@ Public Class TaskRunnerForm
                     For Each drwTaskHistory In dttTaskHistory.Rows
 
                         If drwTaskHistory("Task Name") = ReportScheduler.TaskName AndAlso drwTaskHistory("Start Time") = ReportScheduler.LastRunStart AndAlso drwTaskHistory("End Time") = EndTime Then
-                            dttTaskHistory.Rows(CurRow)("Task Status") = ReportScheduler.TaskOwnerName
+                            dttTaskHistory.Rows(CurRow)("Task Status") = ReportScheduler.TaskStatus
                         End If
 
                         CurRow = CurRow + 1
@@ -854,7 +854,7 @@ Public Class TaskRunnerForm
     ''' <summary>
     ''' GetTaskReportPropertiesTo is called first because the entry takes its export, publish and
     ''' e-mail values from ReportScheduler.Settings, which must hold this report's settings.
-    ''' Evaluation expiry wins over NotstartedFired. TaskOwnerName is set for expiry and cancel but
+    ''' Evaluation expiry wins over NotstartedFired. TaskStatus is set for expiry and cancel but
     ''' left alone for "Running".
     ''' </summary>
     Private Sub AddingTaskDetailsToGridTaskHistoryList(ByVal taskCount As Integer, ByVal evalPeriodExpired As Boolean, ByVal NotstartedFired As Boolean)
@@ -871,7 +871,7 @@ Public Class TaskRunnerForm
                                                ReportScheduler.Settings.PublishUrl, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.PublishOption, _
                                                ErrorLog.ActiveErrorLogWriter.ErrorLogFile, _
                                                 "Evaluation period expired.", ReportScheduler.Settings.EmailRecipients, ReportScheduler.Settings.AttachmentFormat))
-                ReportScheduler.TaskOwnerName = "Evaluation period expired."
+                ReportScheduler.TaskStatus = "Evaluation period expired."
             Else
                 If NotstartedFired = True Then
                     ReportScheduler.ExportedReports.Add(New ReportScheduler.ExportedReportDetail(ReportScheduler.ScheduledReports(taskCount).ReportName, ReportScheduler.ScheduledReports(taskCount).ReportUrl, _
@@ -893,7 +893,7 @@ Public Class TaskRunnerForm
                                                  ReportScheduler.Settings.PublishUrl, ReportScheduler.Settings.PublishFormat, ReportScheduler.Settings.PublishOption, _
                                                  ErrorLog.ActiveErrorLogWriter.ErrorLogFile, _
                                                   " -> Canceled by the user.", ReportScheduler.Settings.EmailRecipients, ReportScheduler.Settings.AttachmentFormat))
-                    ReportScheduler.TaskOwnerName = " -> Canceled by the user."
+                    ReportScheduler.TaskStatus = " -> Canceled by the user."
                 End If
             End If
         Catch ex As Exception
