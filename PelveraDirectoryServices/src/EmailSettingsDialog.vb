@@ -74,10 +74,10 @@ Public Class EmailSettingsDialog
 
     Private Sub SendButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles SendButton.Click
         Dim server As String = ServerTextBox.Text.Trim()
-        Dim sender2 As String = FromTextBox.Text.Trim()
+        Dim senderAddress As String = FromTextBox.Text.Trim()
         Dim status As String = String.Empty
         Dim result As EMailStaus
-        If server = "" OrElse sender2 = "" OrElse ToTextBox.Text.Trim() = "" Then
+        If server = "" OrElse senderAddress = "" OrElse ToTextBox.Text.Trim() = "" Then
             MessageBox.Show("Enter the SMTP server, the sender and at least one recipient.", ProductShortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Return
         End If
@@ -92,7 +92,7 @@ Public Class EmailSettingsDialog
             End If
             If address <> "" Then recipients.Add(address)
         Next
-        Dim objMailer As New Mailer(ProductLongName, ProductShortName, ProductShortVersion, ReportName, ExportPath, ErrorLogFileName, IsevalPeriod, EValRecordCount, server, sender2)
+        Dim objMailer As New Mailer(ProductLongName, ProductShortName, ProductShortVersion, ReportName, ExportPath, ErrorLogFileName, IsevalPeriod, EValRecordCount, server, senderAddress)
         If ReportHeaders IsNot Nothing Then
             For Each header As MailHeader In ReportHeaders
                 objMailer.AddReportHeader(header.Header_Name, header.Header_Value)
@@ -107,7 +107,7 @@ Public Class EmailSettingsDialog
         Cursor = Cursors.Default
         If result = EMailStaus.Success Then
             SMTPServerName = server
-            FromAddress = sender2
+            FromAddress = senderAddress
             DialogResult = DialogResult.OK
         Else
             MessageBox.Show("The mail was not sent. Check the SMTP server and the addresses." & vbCrLf & status, ProductShortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
