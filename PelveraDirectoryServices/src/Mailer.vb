@@ -177,7 +177,7 @@ Public Class Mailer
     ''' Show the send mail dialog
     ''' </summary>
     Public Function ShowEmailDialog(ByVal exportQuery As String, ByVal Authenticationmode As Pelvera.ReportServices.mGlob.AuthenticationMode, ByVal DatabaseName As String, ByVal sqlservername As String, ByVal sqluserName As String, ByVal sqluserpassword As String, Optional ByVal errorMessage As String = "") As EMailStaus
-        Dim bDialogCanceled As EMailStaus = EMailStaus.None
+        Dim dialogStatus As EMailStaus = EMailStaus.None
         Dim dialogEmailSettings As EmailSettingsDialog
 
         Try
@@ -208,11 +208,11 @@ Public Class Mailer
                 ' returns Cancel. Any other result is treated as success, and the server and From
                 ' address from the dialog are kept for later sends.
                 If .ShowDialog() = Windows.Forms.DialogResult.Cancel Then
-                    bDialogCanceled = EMailStaus.Cancel
+                    dialogStatus = EMailStaus.Cancel
                 Else
                     m_SMTPServerName = .SMTPServerName
                     m_FromAddress = .FromAddress
-                    bDialogCanceled = EMailStaus.Success
+                    dialogStatus = EMailStaus.Success
                 End If
                 dialogEmailSettings.Dispose()
             End With
@@ -220,17 +220,17 @@ Public Class Mailer
         Catch ex As Exception
             Common.WriteToLogFile(CLASSNAME, "ShowCheckNameDialog", ex.Message, m_ErrorLogFileName)
             ' Any exception while building or showing the dialog yields Failure.
-            bDialogCanceled = EMailStaus.Failure
+            dialogStatus = EMailStaus.Failure
 
         End Try
-        Return bDialogCanceled
+        Return dialogStatus
     End Function
 
     ''' <summary>
     ''' Show Email Dialog For MDB
     ''' </summary>
     Public Function ShowEmailDialogForMDB(ByVal exportQuery As String, ByVal MDBFileName As String) As EMailStaus
-        Dim bDialogCanceled As EMailStaus = EMailStaus.None
+        Dim dialogStatus As EMailStaus = EMailStaus.None
         Dim dialogEmailSettings As EmailSettingsDialog
 
         Try
@@ -251,21 +251,21 @@ Public Class Mailer
                 .MDBFileName = MDBFileName
                 .IsMDBDatabase = True
                 If .ShowDialog() = Windows.Forms.DialogResult.Cancel Then
-                    bDialogCanceled = EMailStaus.Cancel
+                    dialogStatus = EMailStaus.Cancel
                 Else
                     m_SMTPServerName = .SMTPServerName
                     m_FromAddress = .FromAddress
-                    bDialogCanceled = EMailStaus.Success
+                    dialogStatus = EMailStaus.Success
                 End If
                 dialogEmailSettings.Dispose()
             End With
 
         Catch ex As Exception
             Common.WriteToLogFile(CLASSNAME, "ShowCheckNameDialog", ex.Message, m_ErrorLogFileName)
-            bDialogCanceled = EMailStaus.Failure
+            dialogStatus = EMailStaus.Failure
 
         End Try
-        Return bDialogCanceled
+        Return dialogStatus
     End Function
 
     ''' <summary>
