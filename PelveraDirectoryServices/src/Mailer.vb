@@ -332,7 +332,7 @@ Public Class Mailer
                                                 ByVal sqluserPassword As String, _
                                                 Optional ByRef MailDeliveryStatus As String = "") As EMailStaus
         ' This overload passes no errorMessage, an empty AttachmentFormat and no zip. The delivery
-        ' status comes back through HError.
+        ' status comes back through MailDeliveryStatus.
         Return SendMailInNonInteractiveMode(ToAddress, _
                                                 MailSubject, _
                                                 MailBodyText, _
@@ -341,7 +341,7 @@ Public Class Mailer
                                                 strDataBaseName, _
                                                 sqlServerName, _
                                                 sqluserName, _
-                                                sqluserPassword, "", "", HError:=MailDeliveryStatus)
+                                                sqluserPassword, "", "", MailDeliveryStatus:=MailDeliveryStatus)
     End Function
 
     ''' <summary>
@@ -372,7 +372,7 @@ Public Class Mailer
                                                 ByVal MailSubject As String, _
                                                 ByVal MailBodyText As String, _
                                                 ByVal exportQuery As String, ByVal AuthenticationMode As Pelvera.ReportServices.mGlob.AuthenticationMode, ByVal DataBaseName As String, ByVal sqlserverName As String, ByVal sqluserName As String, ByVal sqluserPassword As String, _
-                                            Optional ByVal errorMessage As String = "", Optional ByVal AttachmentFormat As String = "", Optional ByVal IsZipNeed As Boolean = False, Optional ByRef HError As String = "") As EMailStaus
+                                            Optional ByVal errorMessage As String = "", Optional ByVal AttachmentFormat As String = "", Optional ByVal IsZipNeed As Boolean = False, Optional ByRef MailDeliveryStatus As String = "") As EMailStaus
         Dim strError As String = String.Empty
         Dim sZipFileName As String
         Try
@@ -476,7 +476,7 @@ Public Class Mailer
             ' This runs on every exit, including the early Returns, so the caller's status string
             ' always holds what SendEmailMessage reported. It stays empty when no send was
             ' attempted.
-            HError = strError
+            MailDeliveryStatus = strError
         End Try
     End Function
 
@@ -490,7 +490,7 @@ Public Class Mailer
                                             ByVal MDBFileName As String, _
                                             Optional ByVal AttachmentFormat As String = "", _
                                                 Optional ByVal IsZipNeed As Boolean = False, _
-                                            Optional ByRef HError As String = "") As EMailStaus
+                                            Optional ByRef MailDeliveryStatus As String = "") As EMailStaus
         Dim strError As String = String.Empty
         Dim sZipFileName As String
         ' This mirrors SendMailInNonInteractiveMode step by step and differs only in the export
@@ -567,7 +567,7 @@ Public Class Mailer
             Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", ex1.Message, m_ErrorLogFileName)
             Return EMailStaus.Failure
         Finally
-            HError = strError
+            MailDeliveryStatus = strError
         End Try
     End Function
 
