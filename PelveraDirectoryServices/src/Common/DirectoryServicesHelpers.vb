@@ -472,7 +472,7 @@ Module DirectoryServicesHelpers
     ''' <remarks></remarks>
     Private Sub AddFileToZip(ByVal filename As String, ByVal pathName As String, ByVal doczip As System.IO.Packaging.Package, ByVal strErrorLogFilePath As String)
 
-        Dim TCC As String
+        Dim contentType As String
         Dim strSourceFilePath As String
         Dim strSourcefile As String = ""
         Dim strfilePath As String = ""
@@ -494,44 +494,44 @@ Module DirectoryServicesHelpers
                 doczip.DeletePart(relationshipUri)
             End If
 
-            TCC = "application/zip"
+            contentType = "application/zip"
             ' The extension test is case-insensitive, but only the exact spellings listed match,
             ' so ".jpg" and ".tif" get application/octet-stream.
-            Dim returnedValue As String = System.IO.Path.GetExtension(pathName).ToLower()
-            If returnedValue = ".xml" Then
-                TCC = "text/xml"
-            ElseIf returnedValue = ".txt" Then
-                TCC = "text/plain"
-            ElseIf returnedValue = ".rtf" Then
-                TCC = "application/rtf"
-            ElseIf returnedValue = ".gif" Then
-                TCC = "image/gif"
-            ElseIf returnedValue = ".jpeg" Then
-                TCC = "image/jpeg"
-            ElseIf returnedValue = ".tiff" Then
-                TCC = "image/tiff"
-            ElseIf returnedValue = ".pdf" Then
-                TCC = "application/pdf"
-            ElseIf returnedValue = ".doc" Then
-                TCC = "application/msword"
-            ElseIf returnedValue = ".docx" Then
-                TCC = "application/vnd.openxmlformats-officedocument.wordprocessingml.document"
-            ElseIf returnedValue = ".ppt" Then
-                TCC = "application/vnd.ms-powerpoint"
-            ElseIf returnedValue = ".xlsx" Then
-                TCC = "application/vnd.openxmlformats-officedocument.spreadsheetml.sheet"
+            Dim extension As String = System.IO.Path.GetExtension(pathName).ToLower()
+            If extension = ".xml" Then
+                contentType = "text/xml"
+            ElseIf extension = ".txt" Then
+                contentType = "text/plain"
+            ElseIf extension = ".rtf" Then
+                contentType = "application/rtf"
+            ElseIf extension = ".gif" Then
+                contentType = "image/gif"
+            ElseIf extension = ".jpeg" Then
+                contentType = "image/jpeg"
+            ElseIf extension = ".tiff" Then
+                contentType = "image/tiff"
+            ElseIf extension = ".pdf" Then
+                contentType = "application/pdf"
+            ElseIf extension = ".doc" Then
+                contentType = "application/msword"
+            ElseIf extension = ".docx" Then
+                contentType = "application/vnd.openxmlformats-officedocument.wordprocessingml.document"
+            ElseIf extension = ".ppt" Then
+                contentType = "application/vnd.ms-powerpoint"
+            ElseIf extension = ".xlsx" Then
+                contentType = "application/vnd.openxmlformats-officedocument.spreadsheetml.sheet"
             Else
-                TCC = "application/octet-stream"
+                contentType = "application/octet-stream"
             End If
 
-            Dim openfile As System.IO.Packaging.PackagePart = doczip.CreatePart(relationshipUri, TCC, CompressionOption.Normal)
+            Dim part As System.IO.Packaging.PackagePart = doczip.CreatePart(relationshipUri, contentType, CompressionOption.Normal)
 
             ' The whole file is read into memory before being written to the part, so memory use
             ' grows with the largest file zipped.
             Dim rawByte() As Byte =
                                    IO.File.ReadAllBytes(pathName)
 
-            openfile.GetStream().Write(rawByte, 0, rawByte.Length)
+            part.GetStream().Write(rawByte, 0, rawByte.Length)
         Catch ex As Exception
             WriteToLogFile(mModuleName, "AddFileToZip", ex.Message, strErrorLogFilePath)
         End Try
