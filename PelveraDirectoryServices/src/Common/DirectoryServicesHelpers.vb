@@ -324,7 +324,7 @@ Module DirectoryServicesHelpers
         Dim strMsg As String = String.Empty
         Dim blnExported As Boolean = False
         Dim objReportExporter As ScheduleExporter = Nothing
-        Dim _MDSchemaInfo As Object = Nothing
+        Dim objCustomformat As Object = Nothing
         Dim ReportParameters As New Dictionary(Of String, String)()
         Try
 
@@ -345,7 +345,7 @@ Module DirectoryServicesHelpers
                     System.IO.Directory.CreateDirectory(strTimeStampFolderPath)
                 End If
 
-                objReportExporter = New ScheduleExporter(strProductLongName, strProductShortName, strProductShortVersion, strTimeStampFolderPath, strErrorLogFileName, IsEval, strReportName, DateTime.Now.ToString(), strExportFormat, _MDSchemaInfo, ReportParameters, EvalCount)
+                objReportExporter = New ScheduleExporter(strProductLongName, strProductShortName, strProductShortVersion, strTimeStampFolderPath, strErrorLogFileName, IsEval, strReportName, DateTime.Now.ToString(), strExportFormat, objCustomformat, ReportParameters, EvalCount)
             Catch ex As Exception
                 WriteToLogFile(mModuleName, "ShowReportViewerInNonInteractiveMode-objReportExporter", ex.Message, strErrorLogFileName)
                 'continue execution
@@ -354,13 +354,13 @@ Module DirectoryServicesHelpers
             Try
                 ' A failed export is logged and execution still reaches EndCustomExportprocess
                 ' below, so the closing step runs even after a failed export.
-                objReportExporter.ScheduleReportExportSQL(_MDSchemaInfo, strExportQuery, strDataBaseName, sqlServerName, AuthenticationMode, sqluserName, sqluserPassword, errorMessage)
+                objReportExporter.ScheduleReportExportSQL(objCustomformat, strExportQuery, strDataBaseName, sqlServerName, AuthenticationMode, sqluserName, sqluserPassword, errorMessage)
                 blnExported = True
             Catch ex As Exception
                 WriteToLogFile(mModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
                 'continue execution
             End Try
-            objReportExporter.EndCustomExportprocess(_MDSchemaInfo)
+            objReportExporter.EndCustomExportprocess(objCustomformat)
             ShowReportViewerInNonInteractiveMode = blnExported
             Cursor.Current = Cursors.WaitCursor
         Catch ex As Exception
@@ -380,7 +380,7 @@ Module DirectoryServicesHelpers
         Dim blnExported As Boolean = False
         Dim objDataset As New DataSet
         Dim objReportExporter As ScheduleExporter = Nothing
-        Dim _MDSchemaInfo As Object = Nothing
+        Dim objCustomformat As Object = Nothing
         Dim ReportParameters As New Dictionary(Of String, String)()
         Try
 
@@ -397,7 +397,7 @@ Module DirectoryServicesHelpers
                     System.IO.Directory.CreateDirectory(strTimeStampFolderPath)
                 End If
 
-                objReportExporter = New ScheduleExporter(strProductLongName, strProductShortName, strProductShortVersion, strTimeStampFolderPath, strErrorLogFileName, IsEval, strReportName, DateTime.Now.ToString(), strExportFormat, _MDSchemaInfo, ReportParameters, EvalCount)
+                objReportExporter = New ScheduleExporter(strProductLongName, strProductShortName, strProductShortVersion, strTimeStampFolderPath, strErrorLogFileName, IsEval, strReportName, DateTime.Now.ToString(), strExportFormat, objCustomformat, ReportParameters, EvalCount)
             Catch ex As Exception
                 WriteToLogFile(mModuleName, "ShowReportViewerInNonInteractiveMode-objReportExporter", ex.Message, strErrorLogFileName)
                 'continue execution
@@ -406,13 +406,13 @@ Module DirectoryServicesHelpers
             Try
                 ' As in the SQL variant, an export failure is logged and the closing step below
                 ' still runs.
-                objReportExporter.ScheduleReportExportMDB(_MDSchemaInfo, strMDBFileName, strExportQuery)
+                objReportExporter.ScheduleReportExportMDB(objCustomformat, strMDBFileName, strExportQuery)
                 blnExported = True
             Catch ex As Exception
                 WriteToLogFile(mModuleName, "ShowReportViewerInNonInteractiveMode", ex.Message, strErrorLogFileName)
                 'continue execution
             End Try
-            objReportExporter.EndCustomExportprocess(_MDSchemaInfo)
+            objReportExporter.EndCustomExportprocess(objCustomformat)
             ShowReportViewerInNonInteractiveModeUsingMDB = blnExported
             Cursor.Current = Cursors.WaitCursor
         Catch ex As Exception
