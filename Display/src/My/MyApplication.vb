@@ -90,9 +90,7 @@ Namespace My
                 End If
                 ' An empty name is left as it is and is not encoded.
                 If Common.TaskTableName <> "" Then
-                    Dim strInputString As String
-                    strInputString = Me.ReplaceChar_PP(Common.TaskTableName)
-                    Common.TaskTableName = strInputString
+                    Common.TaskTableName = Me.ReplaceChar_PP(Common.TaskTableName)
                 End If
 
                 Pelvera.PELMEDOR.Common.CheckOrReplaceSpecialCharacters(ReportScheduler.DatabaseServer, True)
