@@ -127,7 +127,7 @@ Namespace My
         Private Function ReplaceChar_PP(ByVal strInput As String) As String
             Dim strOut As String = ""
 
-            Dim strConvert2() As String = {"q", "w", "e", "r", "t", "y", "u", "i", "o", "p", "a", "s", "d", "f", "g", "h", "j", "k", _
+            Dim allowedCharacters() As String = {"q", "w", "e", "r", "t", "y", "u", "i", "o", "p", "a", "s", "d", "f", "g", "h", "j", "k", _
              "l", "z", "x", "c", "v", "b", "n", "m", "0", "1", "2", "3", "4", "5", "6", "7", "8", "9", "Q", "W", "E", "R", "T", _
              "Y", "U", "I", "O", "P", "A", "S", "D", "F", "G", "H", "J", "K", "L", "Z", "X", "C", "V", "B", "N", "M"}
 
@@ -136,7 +136,7 @@ Namespace My
             Dim cOut As String = ""
             Dim strHexNum As String
             list = New List(Of String)()
-            list.AddRange(strConvert2)
+            list.AddRange(allowedCharacters)
             For Each cVal As Char In cArray
                 ' The test is case-sensitive and only lets ASCII letters and digits pass
                 ' unchanged. Each other character becomes "x00" followed by its character code in
