@@ -624,10 +624,10 @@ Public Class TaskRunnerForm
 
     ''' <summary>
     ''' Removes this run's in-progress row for one report, matched on task name, start time, report
-    ''' name and URL, with End Time equal to NoDateValue. ReportCounter is the report name and
+    ''' name and URL, with End Time equal to NoDateValue. reportName is the report name and
     ''' URLParameter its URL. Finished rows of the run carry a real end time and are kept.
     ''' </summary>
-    Private Sub DeleteInitiallyAddedRecord(ByVal ReportCounter As String, ByVal URLParameter As String)
+    Private Sub DeleteInitiallyAddedRecord(ByVal reportName As String, ByVal URLParameter As String)
         Dim dtsTaskHistory As New DataSet
         Dim dttTaskHistory As New DataTable("TaskHistory")
 
@@ -646,7 +646,7 @@ Public Class TaskRunnerForm
                 ' Single quotes in the values are doubled because the filter uses DataTable.Select
                 ' syntax, where a quote ends a string literal. A report named Team's Docs becomes
                 ' 'Team''s Docs'.
-                Dim drwCommandTaskHistory As DataRow() = dttTaskHistory.Select("[Task Name]='" & Replace(ReportScheduler.TaskName, "'", "''") & "' AND [Start Time]='" & sampStr & "' AND [End Time]='#" & sampEndStr & "#' AND [Report Name]='" & Replace(ReportCounter, "'", "''") & "' AND [URL]='" & Replace(URLParameter, "'", "''") & "'")
+                Dim drwCommandTaskHistory As DataRow() = dttTaskHistory.Select("[Task Name]='" & Replace(ReportScheduler.TaskName, "'", "''") & "' AND [Start Time]='" & sampStr & "' AND [End Time]='#" & sampEndStr & "#' AND [Report Name]='" & Replace(reportName, "'", "''") & "' AND [URL]='" & Replace(URLParameter, "'", "''") & "'")
                 Dim drcTaskHistory As DataRow
 
                 ' The loop walks the array returned by Select, so removing rows from the table
