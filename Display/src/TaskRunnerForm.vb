@@ -641,12 +641,12 @@ Public Class TaskRunnerForm
                 dtsTaskHistory.ReadXml(ReportScheduler.TaskHistoryFilePath)
                 dttTaskHistory = dtsTaskHistory.Tables("TaskHistory")
                 'Status Checking
-                Dim sampStr As String = FormatDateTimeForQuery(ReportScheduler.LastRunStart.ToString("yyyy-MM-dd HH.mm.ss"))
-                Dim sampEndStr As String = FormatDateTimeForQuery(ReportScheduler.NoDateValue.ToString("yyyy-MM-dd HH.mm.ss"))
+                Dim startTimeText As String = FormatDateTimeForQuery(ReportScheduler.LastRunStart.ToString("yyyy-MM-dd HH.mm.ss"))
+                Dim endTimeText As String = FormatDateTimeForQuery(ReportScheduler.NoDateValue.ToString("yyyy-MM-dd HH.mm.ss"))
                 ' Single quotes in the values are doubled because the filter uses DataTable.Select
                 ' syntax, where a quote ends a string literal. A report named Team's Docs becomes
                 ' 'Team''s Docs'.
-                Dim drwCommandTaskHistory As DataRow() = dttTaskHistory.Select("[Task Name]='" & Replace(ReportScheduler.TaskName, "'", "''") & "' AND [Start Time]='" & sampStr & "' AND [End Time]='#" & sampEndStr & "#' AND [Report Name]='" & Replace(reportName, "'", "''") & "' AND [URL]='" & Replace(URLParameter, "'", "''") & "'")
+                Dim drwCommandTaskHistory As DataRow() = dttTaskHistory.Select("[Task Name]='" & Replace(ReportScheduler.TaskName, "'", "''") & "' AND [Start Time]='" & startTimeText & "' AND [End Time]='#" & endTimeText & "#' AND [Report Name]='" & Replace(reportName, "'", "''") & "' AND [URL]='" & Replace(URLParameter, "'", "''") & "'")
                 Dim drcTaskHistory As DataRow
 
                 ' The loop walks the array returned by Select, so removing rows from the table
@@ -688,9 +688,9 @@ Public Class TaskRunnerForm
                 dtsTaskHistory.ReadXml(ReportScheduler.TaskHistoryFilePath)
                 dttTaskHistory = dtsTaskHistory.Tables("TaskHistory")
                 'Status Checking
-                Dim sampStr As String = FormatDateTimeForQuery(ReportScheduler.LastRunStart.ToString("yyyy-MM-dd HH.mm.ss"))
-                Dim sampEndStr As String = FormatDateTimeForQuery(ReportScheduler.NoDateValue.ToString("yyyy-MM-dd HH.mm.ss"))
-                Dim drwCommandTaskHistory As DataRow() = dttTaskHistory.Select("[Task Name]='" & Replace(ReportScheduler.TaskName, "'", "''") & "' AND [Start Time]='" & sampStr & "' AND [End Time]='#" & sampEndStr & "#'")
+                Dim startTimeText As String = FormatDateTimeForQuery(ReportScheduler.LastRunStart.ToString("yyyy-MM-dd HH.mm.ss"))
+                Dim endTimeText As String = FormatDateTimeForQuery(ReportScheduler.NoDateValue.ToString("yyyy-MM-dd HH.mm.ss"))
+                Dim drwCommandTaskHistory As DataRow() = dttTaskHistory.Select("[Task Name]='" & Replace(ReportScheduler.TaskName, "'", "''") & "' AND [Start Time]='" & startTimeText & "' AND [End Time]='#" & endTimeText & "#'")
                 Dim drcTaskHistory As DataRow
 
                 For Each drcTaskHistory In drwCommandTaskHistory
