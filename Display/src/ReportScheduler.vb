@@ -964,7 +964,7 @@ Module ReportScheduler
                                     Dim smtpServerName As String = ""
                                     Dim senderAddress As String = ""
                                     Common.GetEmailSettings(smtpServerName, senderAddress)
-                                    mailStatus = Common.PRSendEmailUsingMailer(True, Path.Combine(ErrorLog.ActiveErrorLogWriter.ErrorLogPath, ErrorLog.ActiveErrorLogWriter.ErrorLogFile), Not IsLicenseInvalid, EvaluationRecordLimit, Environment.MachineName, reportLevel, emailReportGroup, Settings.ReportName, attachmentName, ScheduledReports(reportIndex).ReportScope, reportUrl, criteriaText, emailListTemplate, emailReportName, ScheduledReports(reportIndex).DateRangeDays, ScheduledReports(reportIndex).DateRangeType, ScheduledReports(reportIndex).DateRangeStart, ScheduledReports(reportIndex).DateRangeEnd, smtpServerName, senderAddress, Settings.EmailRecipients, Settings.EmailSubject, Settings.EmailBody, attachmentFormat, exportDirPath, Settings.IsZipNeeded, Settings.HeaderNameMasks, recordCount, exportQuery, SqlAuthenticationMode, Common.AppDatabaseName, SqlServerName, SqlUserName, SqlPassword, noRecordsMessage, attachmentReportName, ScheduledReports(reportIndex).ListFilter, ScheduledReports(reportIndex).SiteFilter, ScheduledReports(reportIndex).ReportDescription)
+                                    mailStatus = Common.PRSendEmailUsingMailer(True, Path.Combine(ErrorLog.ActiveErrorLogWriter.ErrorLogPath, ErrorLog.ActiveErrorLogWriter.ErrorLogFile), Not IsLicenseInvalid, EvaluationRecordLimit, Environment.MachineName, reportLevel, emailReportGroup, Settings.ReportName, attachmentName, ScheduledReports(reportIndex).ReportScope, reportUrl, criteriaText, emailListTemplate, emailReportName, ScheduledReports(reportIndex).DateRangeDays, ScheduledReports(reportIndex).DateRangeType, ScheduledReports(reportIndex).DateRangeStart, ScheduledReports(reportIndex).DateRangeEnd, smtpServerName, senderAddress, Settings.EmailRecipients, Settings.EmailSubject, Settings.EmailBody, attachmentFormat, exportDirPath, Settings.IsZipNeeded, Settings.HeaderNameMasks, recordCount, exportQuery, SqlAuthenticationMode, Common.AppDatabaseName, SqlServerName, SqlUserName, SqlPassword, noRecordsMessage, attachmentReportName, ScheduledReports(reportIndex).MetadataFormat, ScheduledReports(reportIndex).ViewName, ScheduledReports(reportIndex).Accounts)
                                     ' Only success is logged. The other statuses are ignored
                                     ' here.
                                     Select Case mailStatus
@@ -1580,14 +1580,14 @@ Module ReportScheduler
                 If Not IsAdHocExport Then
                     currentReport = Trim(ScheduledReports(reportIndex).ReportName)
                     criteria = Trim(ScheduledReports(reportIndex).Criteria)
-                    fieldList = DataTableOperations.GetFields(GetReportLevel(currentReport), currentReport, False, ScheduledReports(reportIndex).ReportUrl, ScheduledReports(reportIndex).SiteFilter, ScheduledReports(reportIndex).ListFilter)
+                    fieldList = DataTableOperations.GetFields(GetReportLevel(currentReport), currentReport, False, ScheduledReports(reportIndex).ReportUrl, ScheduledReports(reportIndex).ViewName, ScheduledReports(reportIndex).MetadataFormat)
                 Else
                     currentReport = Trim(AdHocReportName)
                     criteria = Trim(ScheduledReports(reportIndex).Criteria)
                     ' For ad hoc exports only these two reports use the stored field list. All
                     ' other reports use the chosen fields, one per line in CustomFieldsText.
                     If currentReport = "Managed Metadata Collection" Or currentReport = "List Item Metadata" Then
-                        fieldList = DataTableOperations.GetFields(GetReportLevel(currentReport), currentReport, False, ScheduledReports(reportIndex).ReportUrl, ScheduledReports(reportIndex).SiteFilter, ScheduledReports(reportIndex).ListFilter)
+                        fieldList = DataTableOperations.GetFields(GetReportLevel(currentReport), currentReport, False, ScheduledReports(reportIndex).ReportUrl, ScheduledReports(reportIndex).ViewName, ScheduledReports(reportIndex).MetadataFormat)
                     Else
                         fieldList = CustomFieldsText.Replace(vbCrLf, "|")
                     End If
@@ -2611,8 +2611,8 @@ ErrHand:
         Public ReportScope As String
         Public ReportStatus As String
         Public DeliverWhenEmpty As String
-        Public SiteFilter As String
-        Public ListFilter As String
+        Public ViewName As String
+        Public MetadataFormat As String
         Public ListTemplate As String
         Public Criteria As String
         Public GroupByField As String
@@ -2620,9 +2620,9 @@ ErrHand:
         Public DateRangeType As String
         Public DateRangeStart As Date
         Public DateRangeEnd As Date
-        Public ReportDescription As String
+        Public Accounts As String
 
-        Public Sub New(ByVal reportName As String, ByVal reportUrl As String, ByVal reportScope As String, ByVal listTemplate As String, ByVal criteria As String, ByVal groupByField As String, ByVal deliverWhenEmpty As String, ByVal dateRangeDays As Integer, ByVal siteFilter As String, ByVal listFilter As String, ByVal reportDescription As String, ByVal dateRangeType As String, ByVal dateRangeStart As Date, ByVal dateRangeEnd As Date)
+        Public Sub New(ByVal reportName As String, ByVal reportUrl As String, ByVal reportScope As String, ByVal listTemplate As String, ByVal criteria As String, ByVal groupByField As String, ByVal deliverWhenEmpty As String, ByVal dateRangeDays As Integer, ByVal viewName As String, ByVal metadataFormat As String, ByVal accounts As String, ByVal dateRangeType As String, ByVal dateRangeStart As Date, ByVal dateRangeEnd As Date)
             Me.ReportName = reportName
             Me.ReportUrl = reportUrl
             Me.ReportScope = reportScope
@@ -2634,9 +2634,9 @@ ErrHand:
             Me.DateRangeType = dateRangeType
             Me.DateRangeStart = dateRangeStart
             Me.DateRangeEnd = dateRangeEnd
-            Me.ReportDescription = reportDescription
-            Me.SiteFilter = siteFilter
-            Me.ListFilter = listFilter
+            Me.Accounts = accounts
+            Me.ViewName = viewName
+            Me.MetadataFormat = metadataFormat
         End Sub
     End Structure
 
