@@ -920,14 +920,14 @@ Public Class TaskRunnerForm
         Dim listTemplate As String
         Dim metadataSettings As String
         Dim reportName As String
-        Dim permission As String
-        Dim documents As String
+        Dim reportScope As String
+        Dim reportUrl As String
         Dim accounts As String
-        Dim taskName As String = ""
+        Dim viewName As String = ""
         metadataSettings = ""
         reportName = ""
-        documents = ""
-        permission = ""
+        reportUrl = ""
+        reportScope = ""
         listTemplate = ""
         criteria = ""
         groupBy = ""
@@ -952,12 +952,12 @@ Public Class TaskRunnerForm
                 ' Quotes in the task name are doubled for the Select filter syntax.
                 For Each drwTaskReportSettings In dttTaskReportSettings.Select("[Task Name] = '" & Replace(ReportScheduler.TaskName, "'", "''") & "'")
                     If Not IsDBNull(drwTaskReportSettings("Report Name")) Then reportName = drwTaskReportSettings("Report Name")
-                    If Not IsDBNull(drwTaskReportSettings("URL")) Then documents = drwTaskReportSettings("URL")
-                    If Not IsDBNull(drwTaskReportSettings("Scope")) Then permission = drwTaskReportSettings("Scope")
+                    If Not IsDBNull(drwTaskReportSettings("URL")) Then reportUrl = drwTaskReportSettings("URL")
+                    If Not IsDBNull(drwTaskReportSettings("Scope")) Then reportScope = drwTaskReportSettings("Scope")
                     If Not IsDBNull(drwTaskReportSettings("List Template")) Then listTemplate = drwTaskReportSettings("List Template")
                     If Not IsDBNull(drwTaskReportSettings("Criteria")) Then criteria = drwTaskReportSettings("Criteria")
                     If Not IsDBNull(drwTaskReportSettings("IsDeliverReport")) Then iIsDeliverReport = drwTaskReportSettings("IsDeliverReport")
-                    If Not IsDBNull(drwTaskReportSettings("Name")) Then taskName = drwTaskReportSettings("Name")
+                    If Not IsDBNull(drwTaskReportSettings("Name")) Then viewName = drwTaskReportSettings("Name")
                     If Not IsDBNull(drwTaskReportSettings("Metadata Settings")) Then metadataSettings = drwTaskReportSettings("Metadata Settings")
                     If Not IsDBNull(drwTaskReportSettings("Group By")) Then groupBy = drwTaskReportSettings("Group By")
                     If Not IsDBNull(drwTaskReportSettings("Days")) Then days = drwTaskReportSettings("Days")
@@ -976,21 +976,21 @@ Public Class TaskRunnerForm
                     End Try
 
                     If Not IsDBNull(drwTaskReportSettings("Accounts")) Then accounts = drwTaskReportSettings("Accounts")
-                    ReportScheduler.ScheduledReports.Add(New ReportScheduler.ScheduledReportInfo(reportName, documents, permission, listTemplate, _
-                                               criteria, groupBy, iIsDeliverReport, days, taskName, metadataSettings, _
+                    ReportScheduler.ScheduledReports.Add(New ReportScheduler.ScheduledReportInfo(reportName, reportUrl, reportScope, listTemplate, _
+                                               criteria, groupBy, iIsDeliverReport, days, viewName, metadataSettings, _
                                                accounts, collectData, currentStartDate, currentEndDate))
 
                     ' The text fields and days are reset after each row so a null column in the
                     ' next row does not take this row's value.
                     reportName = ""
-                    documents = ""
-                    permission = ""
+                    reportUrl = ""
+                    reportScope = ""
                     listTemplate = ""
                     criteria = ""
                     groupBy = ""
                     days = 0
                     iIsDeliverReport = ""
-                    taskName = ""
+                    viewName = ""
                     metadataSettings = ""
                     accounts = ""
                     collectData = ""
