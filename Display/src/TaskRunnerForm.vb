@@ -1164,7 +1164,7 @@ Public Class TaskRunnerForm
     Public Sub CollectData2()
         Dim iReportDetailCount As Integer
         Dim completedReportsCount As Long
-        Dim bScope As Integer
+        Dim scopeCode As Integer
         MyBase.Refresh()
         Dim allReportSuccess As Boolean
         allReportSuccess = False
@@ -1274,14 +1274,14 @@ Public Class TaskRunnerForm
                                 Select Case TaskReportCategoryName
                                     Case "Web Application"
                                         Dim objWebApp As SiteUsageReports.WebApplicationReportCategory2 = Nothing
-                                        bScope = GetScopeCode("Web Application", ReportScheduler.ScheduledReports(iReportDetailCount).ReportScope)
+                                        scopeCode = GetScopeCode("Web Application", ReportScheduler.ScheduledReports(iReportDetailCount).ReportScope)
                                         Try
 
                                             ' CType raises InvalidCastException if the factory
                                             ' returns another collector type. That is caught below
                                             ' like any factory failure, and the report is marked
                                             ' unsuccessful.
-                                            objWebApp = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseServer, "WEBAPPLICATION", bScope, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, "", ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "Default", "", ""), SiteUsageReports.WebApplicationReportCategory2)
+                                            objWebApp = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseServer, "WEBAPPLICATION", scopeCode, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, "", ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "Default", "", ""), SiteUsageReports.WebApplicationReportCategory2)
                                             CollectDataFor = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType
                                             ReportDays = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays
                                             ReportStartDate = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart
@@ -1376,11 +1376,11 @@ Public Class TaskRunnerForm
                                         ' A site URL that does not exist fails the report without
                                         ' a log entry.
                                         If SiteUsageReports.CommonFunctions2.IsValidWeb2(ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl) Then
-                                            bScope = GetScopeCode("Site", ReportScheduler.ScheduledReports(iReportDetailCount).ReportScope)
+                                            scopeCode = GetScopeCode("Site", ReportScheduler.ScheduledReports(iReportDetailCount).ReportScope)
                                             Try
 
                                                 'Object Creation for the corresponding report category
-                                                objSiteCollection = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseServer, "SITE", bScope, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, "", ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "", "", ReportScheduler.ScheduledReports(iReportDetailCount).Accounts), SiteUsageReports.SiteUsageReporter)
+                                                objSiteCollection = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseServer, "SITE", scopeCode, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, "", ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "", "", ReportScheduler.ScheduledReports(iReportDetailCount).Accounts), SiteUsageReports.SiteUsageReporter)
                                                 CollectDataFor = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType
                                                 ReportDays = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays
                                                 ReportStartDate = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart
@@ -1461,11 +1461,11 @@ Public Class TaskRunnerForm
 
                                     Case "List"
 
-                                        bScope = GetScopeCode("List", ReportScheduler.ScheduledReports(iReportDetailCount).ReportScope)
+                                        scopeCode = GetScopeCode("List", ReportScheduler.ScheduledReports(iReportDetailCount).ReportScope)
                                         ' List scopes 1 and 2 cover a site, so the URL is checked
                                         ' with UrlExists. Scope 3 and unknown scope 0 browse the
                                         ' URL as a list path.
-                                        If (bScope = 1 Or bScope = 2) Then
+                                        If (scopeCode = 1 Or scopeCode = 2) Then
                                             boolListExist = SiteUsageReports.CommonFunctions2.IsValidWeb2(ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl)
                                         Else
                                             boolListExist = SiteUsageReports.CommonFunctions2.IsValidList2(ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, True, True)
@@ -1476,7 +1476,7 @@ Public Class TaskRunnerForm
                                             Dim objList As SiteUsageReports.AuditReportGenerator = Nothing
                                             Try
 
-                                                objList = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseServer, "LIST", bScope, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, ReportScheduler.ScheduledReports(iReportDetailCount).ListTemplate, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, ReportScheduler.ScheduledReports(iReportDetailCount).ViewName, ReportScheduler.ScheduledReports(iReportDetailCount).MetadataFormat, ReportScheduler.ScheduledReports(iReportDetailCount).Accounts), SiteUsageReports.AuditReportGenerator)
+                                                objList = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseServer, "LIST", scopeCode, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, ReportScheduler.ScheduledReports(iReportDetailCount).ListTemplate, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, ReportScheduler.ScheduledReports(iReportDetailCount).ViewName, ReportScheduler.ScheduledReports(iReportDetailCount).MetadataFormat, ReportScheduler.ScheduledReports(iReportDetailCount).Accounts), SiteUsageReports.AuditReportGenerator)
                                                 CollectDataFor = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType
                                                 ReportDays = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays
                                                 ReportStartDate = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart
@@ -1597,7 +1597,7 @@ Public Class TaskRunnerForm
                                     .Add("@pTaskTableName", SqlDbType.VarChar).Value = TaskTableName
                                     .Add("@pReportCategory", SqlDbType.VarChar).Value = TaskReportCategoryName
                                     .Add("@pReportName", SqlDbType.VarChar).Value = strText
-                                    .Add("@pScope", SqlDbType.VarChar).Value = bScope
+                                    .Add("@pScope", SqlDbType.VarChar).Value = scopeCode
                                 End With
                                 sqlCmd.ExecuteNonQuery()
                             End Using
