@@ -1122,9 +1122,9 @@ Public Class TaskRunnerForm
     ''' text or category gives 0. For example, GetScopeCode("Site", "Connected site only") returns
     ''' 3. The ByRef arguments are not changed.
     ''' </summary>
-    Public Function GetScopeCode(ByRef permission As String, ByRef listSiteSelected As String) As Integer
+    Public Function GetScopeCode(ByRef reportCategory As String, ByRef listSiteSelected As String) As Integer
         Dim fidScope As Integer = 0
-        Select Case permission
+        Select Case reportCategory
             Case "Web Application"
                 fidScope = CInt(IIf(listSiteSelected = "All web applications", 1, 0))
             Case "Site"
