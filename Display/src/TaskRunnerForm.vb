@@ -33,7 +33,7 @@ Public Class TaskRunnerForm
     ''' <summary>
     ''' Written by the status update handler and read by CollectData2 for the task details update.
     ''' </summary>
-    Dim strText As String = ""
+    Dim lastReportName As String = ""
     ''' <summary>
     ''' The worker thread runs PELMEDORSchedule_Shown. A Thread object can be started only once, so
     ''' this form runs exactly one task; a second Start raises ThreadStateException.
@@ -1576,11 +1576,11 @@ Public Class TaskRunnerForm
 
                         'Update the task details of the current report in the database
                         Try
-                            ' strText holds the last non-empty report name from a status event,
+                            ' lastReportName holds the last non-empty report name from a status event,
                             ' which CollectData2 sent as "Report Name : <name>". The prefix is
                             ' stripped, so "Report Name : Page Visits" becomes "Page Visits". The
                             ' result is used as ReportName and to find the table name.
-                            strText = strText.Replace("Report Name : ", "")
+                            lastReportName = lastReportName.Replace("Report Name : ", "")
                             Dim sConn As New SqlConnection
                             sConn = OpenConnection(ReportScheduler.DatabaseServer, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "")
                             ' The UPDATE uses parameters, so task and report names containing
@@ -1593,10 +1593,10 @@ Public Class TaskRunnerForm
                             Using sqlCmd As New SqlCommand(sQuery, sConn)
                                 With sqlCmd.Parameters
                                     .Add("@pTaskName", SqlDbType.VarChar).Value = ReportScheduler.TaskName
-                                    .Add("@pTableName", SqlDbType.VarChar).Value = GetTableName(TaskReportCategoryName, strText)
+                                    .Add("@pTableName", SqlDbType.VarChar).Value = GetTableName(TaskReportCategoryName, lastReportName)
                                     .Add("@pTaskTableName", SqlDbType.VarChar).Value = TaskTableName
                                     .Add("@pReportCategory", SqlDbType.VarChar).Value = TaskReportCategoryName
-                                    .Add("@pReportName", SqlDbType.VarChar).Value = strText
+                                    .Add("@pReportName", SqlDbType.VarChar).Value = lastReportName
                                     .Add("@pScope", SqlDbType.VarChar).Value = scopeCode
                                 End With
                                 sqlCmd.ExecuteNonQuery()
@@ -1759,7 +1759,7 @@ Public Class TaskRunnerForm
         Try
             If Not String.IsNullOrEmpty(e.ReportName) Then
                 ReportNameLabel.Text = e.ReportName
-                strText = e.ReportName
+                lastReportName = e.ReportName
             End If
             If Not String.IsNullOrEmpty(e.SourceText) Then
                 StatusLabel.Text = e.SourceText
