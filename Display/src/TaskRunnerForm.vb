@@ -35,10 +35,10 @@ Public Class TaskRunnerForm
     ''' </summary>
     Dim lastReportName As String = ""
     ''' <summary>
-    ''' The worker thread runs PELMEDORSchedule_Shown. A Thread object can be started only once, so
+    ''' The worker thread runs RunScheduledTask. A Thread object can be started only once, so
     ''' this form runs exactly one task; a second Start raises ThreadStateException.
     ''' </summary>
-    Dim thDataCollection As New Thread(AddressOf PELMEDORSchedule_Shown)
+    Dim thDataCollection As New Thread(AddressOf RunScheduledTask)
     Dim CancelCallBackFunction As New EnableDelegate(AddressOf TaskRunnerCancelEventButtonMarquee)
     Dim CanBool As Boolean = False
     Dim ExitCallBack As New ExitDelegate(AddressOf ExitApplication)
@@ -91,7 +91,7 @@ Public Class TaskRunnerForm
                 StartTimeLabel.Text = "Start Time : " & DateAndTime.Now.ToLongDateString & " " & DateAndTime.Now.ToLongTimeString
                 Me.Text = "SharePoint Farm Reporter - Task Status of '" & ReportScheduler.TaskName & "'"
                 ' PrepareRun is called before the worker exists, so what it sets up is in place
-                ' when PELMEDORSchedule_Shown starts.
+                ' when RunScheduledTask starts.
                 ReportScheduler.PrepareRun()
                 ReportProgressBar.Style = ProgressBarStyle.Marquee
                 ReportProgressBar.MarqueeAnimationSpeed = 60
@@ -201,7 +201,7 @@ Public Class TaskRunnerForm
     ''' report collection, export and history. Whatever happens, the Finally block ends the
     ''' application, so this process never runs more than one task.
     ''' </summary>
-    Private Sub PELMEDORSchedule_Shown()
+    Private Sub RunScheduledTask()
         Try
             Refresh()
 
@@ -1038,7 +1038,7 @@ Public Class TaskRunnerForm
 
     ''' <summary>
     ''' Any non-empty version string lets the run go on. An empty string or an exception sets
-    ''' IsScheduledRun to False, which PELMEDORSchedule_Shown treats as lack of access and logs.
+    ''' IsScheduledRun to False, which RunScheduledTask treats as lack of access and logs.
     ''' ExtraMessage keeps the version text.
     ''' </summary>
     Private Sub CheckSharpointVersion()
