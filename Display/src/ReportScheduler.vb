@@ -70,7 +70,7 @@ Module ReportScheduler
 
     Private Const TaskScheduleName As String = "SharePoint Farm Reporter Schedule"  'Constant Variable holding the schedule name
 
-    Public ExtraMessage As String = ""
+    Public SharePointVersion As String = ""
     ''' <summary>
     ''' Parallel lists: entry i of ReportNameCounts belongs to name i of ReportNameHistory.
     ''' Nothing in this module clears them.

@@ -1039,13 +1039,13 @@ Public Class TaskRunnerForm
     ''' <summary>
     ''' Any non-empty version string lets the run go on. An empty string or an exception sets
     ''' IsScheduledRun to False, which RunScheduledTask treats as lack of access and logs.
-    ''' ExtraMessage keeps the version text.
+    ''' SharePointVersion keeps the version text.
     ''' </summary>
     Private Sub CheckSharpointVersion()
         Try
-            ReportScheduler.ExtraMessage = Pelvera.PELMEDOR.CommonFunctions.GetSharePointVersionNumber()
+            ReportScheduler.SharePointVersion = Pelvera.PELMEDOR.CommonFunctions.GetSharePointVersionNumber()
 
-            If ReportScheduler.ExtraMessage.Length > 0 Then
+            If ReportScheduler.SharePointVersion.Length > 0 Then
 
                 ReportScheduler.IsScheduledRun = True
             Else
