@@ -16,7 +16,7 @@ Module ReportScheduler
     Public ErrorLogWriter As IErrorLogWriter
     Public LastRunStart As DateTime
     Public LastRunEnd As DateTime
-    Public IsScheduledRun As Boolean
+    Public IsSharePointAvailable As Boolean
 
     'Name and version constants
     Public Const ProductName As String = "SharePoint Farm Reporter"

@@ -225,9 +225,9 @@ Public Class TaskRunnerForm
                     CheckSharpointVersion()
                 End If
 
-                ' IsScheduledRun is set by CheckSharpointVersion just above. It is True only when
+                ' IsSharePointAvailable is set by CheckSharpointVersion just above. It is True only when
                 ' a non-empty version string came back.
-                If ReportScheduler.IsScheduledRun Then
+                If ReportScheduler.IsSharePointAvailable Then
 
                     'Retrieve the report details of the task
                     PrepareReportCollection()
@@ -1038,7 +1038,7 @@ Public Class TaskRunnerForm
 
     ''' <summary>
     ''' Any non-empty version string lets the run go on. An empty string or an exception sets
-    ''' IsScheduledRun to False, which RunScheduledTask treats as lack of access and logs.
+    ''' IsSharePointAvailable to False, which RunScheduledTask treats as lack of access and logs.
     ''' SharePointVersion keeps the version text.
     ''' </summary>
     Private Sub CheckSharpointVersion()
@@ -1047,14 +1047,14 @@ Public Class TaskRunnerForm
 
             If ReportScheduler.SharePointVersion.Length > 0 Then
 
-                ReportScheduler.IsScheduledRun = True
+                ReportScheduler.IsSharePointAvailable = True
             Else
-                ReportScheduler.IsScheduledRun = False
+                ReportScheduler.IsSharePointAvailable = False
             End If
 
         Catch ex As Exception
 
-            ReportScheduler.IsScheduledRun = False
+            ReportScheduler.IsSharePointAvailable = False
 
         End Try
     End Sub
