@@ -61,7 +61,7 @@ Module ReportScheduler
     Private ZipBasePath As String
     Public TaskName As String
     Public ConnectionName As String
-    Public DatabaseServer As String
+    Public DatabaseName As String
     Public ReportRunDate As String
     Public PublishedFileName As String
     Public ScheduleTaskName As String
@@ -355,7 +355,7 @@ Module ReportScheduler
                     End If
 
                     'Create Connection
-                    connection = Pelvera.PELMEDOR.Data.OpenConnection(DatabaseServer, IsRunNow, TaskName, "Schedule-ExportReport()")
+                    connection = Pelvera.PELMEDOR.Data.OpenConnection(DatabaseName, IsRunNow, TaskName, "Schedule-ExportReport()")
                     If Not connection Is Nothing Then
                         If connection.State = ConnectionState.Open Then
                             isMonthlyUsageReport = False

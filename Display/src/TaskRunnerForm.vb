@@ -358,7 +358,7 @@ Public Class TaskRunnerForm
                             drwTaskHistory("Group By") = ReportScheduler.ExportedReports(ReportCount).GroupByField
                             drwTaskHistory("Days") = ReportScheduler.ExportedReports(ReportCount).DateRangeDays
                             drwTaskHistory("Run As User") = strRunAsUser
-                            drwTaskHistory("Database Name") = ReportScheduler.DatabaseServer
+                            drwTaskHistory("Database Name") = ReportScheduler.DatabaseName
                             ' A non-empty StatusMessage is the failure or cancel text for that
                             ' report and goes into Report Status. It also marks the task
                             ' "Incomplete.", except for evaluation expiry, which is recorded as
@@ -402,7 +402,7 @@ Public Class TaskRunnerForm
                         drwUpdatedTaskHistory("Start Time") = ReportScheduler.LastRunStart
                         drwUpdatedTaskHistory("End Time") = ReportScheduler.LastRunEnd
                         drwUpdatedTaskHistory("Log File Path") = ReportScheduler.ErrorLogWriter.ErrorLogFile
-                        drwUpdatedTaskHistory("Database Name") = ReportScheduler.DatabaseServer
+                        drwUpdatedTaskHistory("Database Name") = ReportScheduler.DatabaseName
                         If ReportScheduler.TaskStatus = "" Then
                             ReportScheduler.TaskStatus = "Terminated with errors."
                             drwUpdatedTaskHistory("Task Status") = ReportScheduler.TaskStatus
@@ -443,7 +443,7 @@ Public Class TaskRunnerForm
                         drwUpdatedTaskHistory("Criteria") = ReportScheduler.ExportedReports(ReportCount).Criteria
                         drwUpdatedTaskHistory("Group By") = ReportScheduler.ExportedReports(ReportCount).GroupByField
                         drwUpdatedTaskHistory("Days") = ReportScheduler.ExportedReports(ReportCount).DateRangeDays
-                        drwUpdatedTaskHistory("Database Name") = ReportScheduler.DatabaseServer
+                        drwUpdatedTaskHistory("Database Name") = ReportScheduler.DatabaseName
                         drwUpdatedTaskHistory("Collect Data For") = ReportScheduler.ExportedReports(ReportCount).DateRangeType
                         drwUpdatedTaskHistory("Start Date") = ReportScheduler.ExportedReports(ReportCount).StartDate
                         drwUpdatedTaskHistory("End Date") = ReportScheduler.ExportedReports(ReportCount).EndDate
@@ -1076,7 +1076,7 @@ Public Class TaskRunnerForm
         Dim objDreError As DataRow
         Try
 
-            sqlConn = OpenConnection(ReportScheduler.DatabaseServer, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "")
+            sqlConn = OpenConnection(ReportScheduler.DatabaseName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "")
             If (Not sqlConn Is Nothing) AndAlso sqlConn.State = ConnectionState.Open Then
 
                 ' The TaskTableName suffix makes the table specific to this task, so errors of
@@ -1179,7 +1179,7 @@ Public Class TaskRunnerForm
         Try
             ' The database and common tables are checked once before the loop and again for every
             ' report. A failure is logged and the loop still runs.
-            objTableOperations.CheckAndCreateDatabaseAndCommonTables(ReportScheduler.DatabaseServer, ReportScheduler.IsRunNow, ReportScheduler.TaskName)
+            objTableOperations.CheckAndCreateDatabaseAndCommonTables(ReportScheduler.DatabaseName, ReportScheduler.IsRunNow, ReportScheduler.TaskName)
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog(MODULE_NAME, "CollectData()", ex.Message)
         Finally
@@ -1200,7 +1200,7 @@ Public Class TaskRunnerForm
                     continueExport = False
                     loopTableOperations = New DataTableOperations()
                     Try
-                        loopTableOperations.CheckAndCreateDatabaseAndCommonTables(ReportScheduler.DatabaseServer, ReportScheduler.IsRunNow, ReportScheduler.TaskName)
+                        loopTableOperations.CheckAndCreateDatabaseAndCommonTables(ReportScheduler.DatabaseName, ReportScheduler.IsRunNow, ReportScheduler.TaskName)
                     Catch ex As Exception
                         ErrorLog.ActiveErrorLogWriter.WriteToLog(MODULE_NAME, "CollectData()-loop", ex.Message)
                     Finally
@@ -1262,10 +1262,10 @@ Public Class TaskRunnerForm
                                     ReportScheduler.IsAdHocExport = True
                                     ReportSelection.DatabaseManager.LoadCustomReportSettings(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName, ReportScheduler.AdHocReportName, ReportScheduler.CustomFieldsText, ReportScheduler.LastExportFile)
                                     TaskReportCategoryName = ReportScheduler.GetReportLevel(ReportScheduler.AdHocReportName)
-                                    Call CreateRequestedDatabaseTable(ReportScheduler.DatabaseServer, ReportScheduler.AdHocReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, ReportScheduler.ScheduledReports(iReportDetailCount).ViewName, ReportScheduler.ScheduledReports(iReportDetailCount).MetadataFormat)
+                                    Call CreateRequestedDatabaseTable(ReportScheduler.DatabaseName, ReportScheduler.AdHocReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, ReportScheduler.ScheduledReports(iReportDetailCount).ViewName, ReportScheduler.ScheduledReports(iReportDetailCount).MetadataFormat)
                                 Else
                                     ReportScheduler.IsAdHocExport = False
-                                    Call CreateRequestedDatabaseTable(ReportScheduler.DatabaseServer, ReportScheduler.ScheduledReports(iReportDetailCount).ReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, ReportScheduler.ScheduledReports(iReportDetailCount).ViewName, ReportScheduler.ScheduledReports(iReportDetailCount).MetadataFormat)
+                                    Call CreateRequestedDatabaseTable(ReportScheduler.DatabaseName, ReportScheduler.ScheduledReports(iReportDetailCount).ReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, ReportScheduler.ScheduledReports(iReportDetailCount).ViewName, ReportScheduler.ScheduledReports(iReportDetailCount).MetadataFormat)
 
                                 End If
 
@@ -1281,7 +1281,7 @@ Public Class TaskRunnerForm
                                             ' returns another collector type. That is caught below
                                             ' like any factory failure, and the report is marked
                                             ' unsuccessful.
-                                            objWebApp = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseServer, "WEBAPPLICATION", scopeCode, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, "", ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "Default", "", ""), SiteUsageReports.WebApplicationReportCategory2)
+                                            objWebApp = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseName, "WEBAPPLICATION", scopeCode, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, "", ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "Default", "", ""), SiteUsageReports.WebApplicationReportCategory2)
                                             CollectDataFor = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType
                                             ReportDays = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays
                                             ReportStartDate = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart
@@ -1380,7 +1380,7 @@ Public Class TaskRunnerForm
                                             Try
 
                                                 'Object Creation for the corresponding report category
-                                                objSiteCollection = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseServer, "SITE", scopeCode, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, "", ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "", "", ReportScheduler.ScheduledReports(iReportDetailCount).Accounts), SiteUsageReports.SiteUsageReporter)
+                                                objSiteCollection = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseName, "SITE", scopeCode, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, "", ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "", "", ReportScheduler.ScheduledReports(iReportDetailCount).Accounts), SiteUsageReports.SiteUsageReporter)
                                                 CollectDataFor = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType
                                                 ReportDays = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays
                                                 ReportStartDate = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart
@@ -1476,7 +1476,7 @@ Public Class TaskRunnerForm
                                             Dim objList As SiteUsageReports.AuditReportGenerator = Nothing
                                             Try
 
-                                                objList = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseServer, "LIST", scopeCode, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, ReportScheduler.ScheduledReports(iReportDetailCount).ListTemplate, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, ReportScheduler.ScheduledReports(iReportDetailCount).ViewName, ReportScheduler.ScheduledReports(iReportDetailCount).MetadataFormat, ReportScheduler.ScheduledReports(iReportDetailCount).Accounts), SiteUsageReports.AuditReportGenerator)
+                                                objList = CType(SiteUsageReports.ReportFactory.CreateReportCategory(ReportScheduler.DatabaseName, "LIST", scopeCode, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, ReportScheduler.ScheduledReports(iReportDetailCount).ListTemplate, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays, ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType, CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart), CStr(ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeEnd), True, ReportScheduler.IsRunNow, ReportScheduler.TaskName, ReportScheduler.ScheduledReports(iReportDetailCount).ViewName, ReportScheduler.ScheduledReports(iReportDetailCount).MetadataFormat, ReportScheduler.ScheduledReports(iReportDetailCount).Accounts), SiteUsageReports.AuditReportGenerator)
                                                 CollectDataFor = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeType
                                                 ReportDays = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeDays
                                                 ReportStartDate = ReportScheduler.ScheduledReports(iReportDetailCount).DateRangeStart
@@ -1582,7 +1582,7 @@ Public Class TaskRunnerForm
                             ' result is used as ReportName and to find the table name.
                             lastReportName = lastReportName.Replace("Report Name : ", "")
                             Dim sConn As New SqlConnection
-                            sConn = OpenConnection(ReportScheduler.DatabaseServer, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "")
+                            sConn = OpenConnection(ReportScheduler.DatabaseName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "")
                             ' The UPDATE uses parameters, so task and report names containing
                             ' quotes need no escaping. A failure here is logged and does not stop
                             ' the export.
@@ -1629,10 +1629,10 @@ Public Class TaskRunnerForm
                         ' loop ends.
                         ErrorLog.ActiveErrorLogWriter.WriteToLog(MODULE_NAME, "CollectData()", "Data collection has been canceled")
                         If ReportScheduler.IsAdHocExport Then
-                            clearTaskTable(ReportScheduler.DatabaseServer, ReportScheduler.AdHocReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName)
+                            clearTaskTable(ReportScheduler.DatabaseName, ReportScheduler.AdHocReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName)
                             Exit For
                         End If
-                        clearTaskTable(ReportScheduler.DatabaseServer, ReportScheduler.ScheduledReports(iReportDetailCount).ReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName)
+                        clearTaskTable(ReportScheduler.DatabaseName, ReportScheduler.ScheduledReports(iReportDetailCount).ReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName)
                         Exit For
                     End If
 
@@ -1643,9 +1643,9 @@ Public Class TaskRunnerForm
 
                     If continueExport Then
                         If ReportScheduler.IsAdHocExport Then
-                            clearTaskTable(ReportScheduler.DatabaseServer, ReportScheduler.AdHocReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName)
+                            clearTaskTable(ReportScheduler.DatabaseName, ReportScheduler.AdHocReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName)
                         Else
-                            clearTaskTable(ReportScheduler.DatabaseServer, ReportScheduler.ScheduledReports(iReportDetailCount).ReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName)
+                            clearTaskTable(ReportScheduler.DatabaseName, ReportScheduler.ScheduledReports(iReportDetailCount).ReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName)
                         End If
 
                     Else

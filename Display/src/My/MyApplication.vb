@@ -79,7 +79,7 @@ Namespace My
                 ' the folder name and the task table name.
                 ReportScheduler.RunDateFolderName = ReportScheduler.LastRunStart.ToString("yyyy-MM-dd HH.mm.ss")
                 'Create the task table name based on the current date time.
-                ReportScheduler.DatabaseServer = Pelvera.PELMEDOR.Common.AppDatabaseName
+                ReportScheduler.DatabaseName = Pelvera.PELMEDOR.Common.AppDatabaseName
                 'Added for Serial Run purpose
                 If ReportScheduler.IsRunNow Then
                     ' The "RN" marker gives a run-now table a different name from a scheduled run
@@ -93,7 +93,7 @@ Namespace My
                     Common.TaskTableName = Me.ReplaceChar_PP(Common.TaskTableName)
                 End If
 
-                Pelvera.PELMEDOR.Common.CheckOrReplaceSpecialCharacters(ReportScheduler.DatabaseServer, True)
+                Pelvera.PELMEDOR.Common.CheckOrReplaceSpecialCharacters(ReportScheduler.DatabaseName, True)
 
                 ' On a licence failure the method returns before IsExportRunning is set to True.
                 If Not ReportScheduler.CheckLicense() Then
