@@ -1,9 +1,9 @@
 Namespace AppState
 Public Class ApplicationState
 
-    Public IsConfigured As Boolean = False
-    Public IsLoggingReady As Boolean = False
-    Public IsCancelled As Boolean = False
+    Public CleanupExportedReports As Boolean = False
+    Public CleanupWorkerFiles As Boolean = False
+    Public UninstallProduct As Boolean = False
     ''' <summary>
     ''' Shared paths are assigned during application startup, before logging is set up.
     ''' </summary>

@@ -37,15 +37,14 @@ Public Class MainForm
     End Sub
 
     ''' <summary>
-    ''' The view saves its choices into the ApplicationState: IsLoggingReady holds the tasks option,
-    ''' IsConfigured the exported reports option and IsCancelled the uninstall option.
+    ''' The view saves its choices into the ApplicationState.
     ''' </summary>
     Private Sub FinishButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles FinishButton.Click
         If Not _navigator.Navigate("finish") Then Exit Sub
         Cursor = Cursors.WaitCursor
         CleanUp()
         Cursor = Cursors.Default
-        If _uninstallInformation.IsCancelled Then My.Application._shouldUninstall = True
+        If _uninstallInformation.UninstallProduct Then My.Application._shouldUninstall = True
         Close()
     End Sub
 
@@ -61,7 +60,7 @@ Public Class MainForm
     ''' </summary>
     Private Sub CleanUp()
         Dim dataPath As String = ApplicationState.AppDataDirectory
-        If _uninstallInformation.IsLoggingReady Then
+        If _uninstallInformation.CleanupWorkerFiles Then
             Try
                 For Each database As DataRow In Data.GetAllApplicationDatabases().Rows
                     Data.DeleteDB(CStr(database("name")))
@@ -91,7 +90,7 @@ Public Class MainForm
             DeleteFolder(dataPath & "\SharePoint Farm Reporter Settings\TaskHistory")
             DeleteFolder(dataPath & "\Log")
         End If
-        If _uninstallInformation.IsConfigured Then DeleteFolder(dataPath & "\Export")
+        If _uninstallInformation.CleanupExportedReports Then DeleteFolder(dataPath & "\Export")
     End Sub
 
     Private Sub DeleteFolder(ByVal folder As String)

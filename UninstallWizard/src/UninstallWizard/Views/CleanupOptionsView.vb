@@ -59,9 +59,9 @@ Friend Class CleanupOptionsView
 
     Public Overloads Overrides Sub Save()
         Try
-            _UninstallInformation.IsConfigured = CleanupExportedReportsOption.Checked
-            _UninstallInformation.IsLoggingReady = CleanupWorkerFilesOption.Checked
-            _UninstallInformation.IsCancelled = UninstallProductOption.Checked
+            _UninstallInformation.CleanupExportedReports = CleanupExportedReportsOption.Checked
+            _UninstallInformation.CleanupWorkerFiles = CleanupWorkerFilesOption.Checked
+            _UninstallInformation.UninstallProduct = UninstallProductOption.Checked
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("CleanupOptionsView", "Save", ex.Message)
         Finally
