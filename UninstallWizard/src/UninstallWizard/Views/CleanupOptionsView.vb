@@ -9,8 +9,8 @@ Friend Class CleanupOptionsView
 
     Private _UninstallInformation As ApplicationState
 
-    Friend Sub New(ByVal TitleProvider As String, ByVal uninstallInformation As ApplicationState)
-        MyBase.New(TitleProvider)
+    Friend Sub New(ByVal viewName As String, ByVal uninstallInformation As ApplicationState)
+        MyBase.New(viewName)
         _UninstallInformation = uninstallInformation
         'This call is required by the Windows Form Designer.
         InitializeComponent()
