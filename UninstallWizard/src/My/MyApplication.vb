@@ -97,8 +97,7 @@ Partial Friend Class MyApplication
         ApplicationState.AppDataDirectory = Common.CommonAppDataPath
 
         If (Not String.IsNullOrEmpty(Common.dataRetrievalError)) Then
-            Dim loProduct As Common.ProductInfo = Common.Product
-            MessageBox.Show(loProduct._shortName + " is unable to proceed." & Chr(13) & Chr(10) & Chr(13) & Chr(10) & _
+            MessageBox.Show(Common.Product._shortName + " is unable to proceed." & Chr(13) & Chr(10) & Chr(13) & Chr(10) & _
                              "The following error occurred while retrieving application log folder path information:" & Chr(13) & Chr(10) & Common.dataRetrievalError, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 
             e.Cancel = True
