@@ -139,8 +139,8 @@ Public Class CustomHTMLExport
         Dim RowValues As String
         Dim ColumnHasNullValue As Boolean = False
         Dim Firstrowtobeappended1 As Boolean = False
-        Dim _headers As String
-        Dim _field As String
+        Dim header As String
+        Dim column As String
         RowValues = Nothing
 
         Try
@@ -152,11 +152,11 @@ Public Class CustomHTMLExport
                 If Not IsReportInitialized Then
                     IsReportInitialized = True
                     ' Headers serve both as column titles and as column names for
-                    ' dataReader(_field). Each entry must match a column in the result set, and
+                    ' dataReader(column). Each entry must match a column in the result set, and
                     ' the list order sets the column order.
-                    For Each _headers In Headers
+                    For Each header In Headers
                         If Headers.Count >= 1 Then
-                            HTMLWriter.WriteLine("     <Th>" & _headers & "</Th>")
+                            HTMLWriter.WriteLine("     <Th>" & header & "</Th>")
                         End If
                     Next
                     HTMLWriter.WriteLine("    </Tr>")
@@ -168,9 +168,9 @@ Public Class CustomHTMLExport
                         DataAvailable = True
                     End If
                     .WriteLine("    <Tr Class='Tr'>")
-                    For Each _field In Headers
+                    For Each column In Headers
                         If Headers.Count >= 1 Then
-                            If IsDBNull(dataReader(_field).ToString()) Then
+                            If IsDBNull(dataReader(column).ToString()) Then
                                 ' Less-than and greater-than are escaped before CrLf becomes
                                 ' <Br/>, so the inserted break tag is not escaped itself. For
                                 ' example, "a<b" CrLf "c" becomes "a&lt;b<Br/>c".
@@ -182,7 +182,7 @@ Public Class CustomHTMLExport
                                 End If
                                 .WriteLine("     <Td >" & FieldText.ToString() & "</Td>")
                             Else
-                                FieldText.Append(Replace(Replace(Replace(dataReader(_field).ToString(), "<", "&lt;"), ">", "&gt;"), ControlChars.CrLf, "<Br/>"))
+                                FieldText.Append(Replace(Replace(Replace(dataReader(column).ToString(), "<", "&lt;"), ">", "&gt;"), ControlChars.CrLf, "<Br/>"))
                                 If FieldText.ToString() = "" Then
                                     FieldText.Append("&nbsp;")
                                 End If
@@ -233,8 +233,8 @@ Public Class CustomHTMLExport
         Dim RowValues As String
         Dim ColumnHasNullValue As Boolean = False
         Dim Firstrowtobeappended1 As Boolean = False
-        Dim _headers As String
-        Dim _field As String
+        Dim header As String
+        Dim column As String
         RowValues = Nothing
 
         Try
@@ -248,9 +248,9 @@ Public Class CustomHTMLExport
                 'Assign headers if don't have column header then put blank
                 If Not IsReportInitialized Then
                     IsReportInitialized = True
-                    For Each _headers In Headers
+                    For Each header In Headers
                         If Headers.Count >= 1 Then
-                            HTMLWriter.WriteLine("     <Th>" & _headers & "</Th>")
+                            HTMLWriter.WriteLine("     <Th>" & header & "</Th>")
                         End If
                     Next
                     HTMLWriter.WriteLine("    </Tr>")
@@ -264,16 +264,16 @@ Public Class CustomHTMLExport
                     End If
 
                     .WriteLine("    <Tr Class='Tr'>")
-                    For Each _field In Headers
+                    For Each column In Headers
                         If Headers.Count >= 1 Then
-                            If IsDBNull(dataReader(_field).ToString()) Then
+                            If IsDBNull(dataReader(column).ToString()) Then
                                 FieldText.Append(Replace(Replace(Replace("", "<", "&lt;"), ">", "&gt;"), ControlChars.CrLf, "<Br/>"))
                                 If FieldText.ToString() = "" Then
                                     FieldText.Append("&nbsp;")
                                 End If
                                 .WriteLine("     <Td >" & FieldText.ToString() & "</Td>")
                             Else
-                                FieldText.Append(Replace(Replace(Replace(dataReader(_field).ToString(), "<", "&lt;"), ">", "&gt;"), ControlChars.CrLf, "<Br/>"))
+                                FieldText.Append(Replace(Replace(Replace(dataReader(column).ToString(), "<", "&lt;"), ">", "&gt;"), ControlChars.CrLf, "<Br/>"))
                                 If FieldText.ToString() = "" Then
                                     FieldText.Append("&nbsp;")
                                 End If
@@ -433,7 +433,7 @@ Public Class CustomHTMLExport
         ' columns taken from the grid instead of a header list.
         Dim recordCount As Long
         Dim FieldText As New StringBuilder
-        Dim dr As DataGridViewColumn
+        Dim column As DataGridViewColumn
         Dim row As DataGridViewRow
         Try
             HTMLWriter = New StreamWriter(InputFileName, True)
@@ -443,9 +443,9 @@ Public Class CustomHTMLExport
                     IsReportInitialized = True
                     ' Column header text is used as each heading, and every grid column is
                     ' exported in column order.
-                    For Each dr In objRecords.Columns
+                    For Each column In objRecords.Columns
                         If objRecords.Columns.Count >= 1 Then
-                            HTMLWriter.WriteLine("     <Th>" & dr.HeaderText & "</Th>")
+                            HTMLWriter.WriteLine("     <Th>" & column.HeaderText & "</Th>")
                         End If
                     Next
                     HTMLWriter.WriteLine("    </Tr>")
@@ -508,7 +508,7 @@ Public Class CustomHTMLExport
         Dim FieldText As New StringBuilder
 
         Dim count As Integer
-        Dim dr As DataColumn
+        Dim column As DataColumn
         Dim row As DataRow
         Try
             HTMLWriter = New StreamWriter(InputFileName, True)
@@ -516,9 +516,9 @@ Public Class CustomHTMLExport
                 'Assign headers if the datatable doesn't have column header then put blank
                 If Not IsReportInitialized Then
                     IsReportInitialized = True
-                    For Each dr In objRecords.Columns
+                    For Each column In objRecords.Columns
                         If objRecords.Columns.Count >= 1 Then
-                            HTMLWriter.WriteLine("     <Th>" & dr.ColumnName & "</Th>")
+                            HTMLWriter.WriteLine("     <Th>" & column.ColumnName & "</Th>")
                         End If
                     Next
                     HTMLWriter.WriteLine("    </Tr>")
