@@ -11,9 +11,9 @@ Public Class InteractiveExportProcess
     ''' One field per format. Each export path puts a new instance here before use, so headers added
     ''' by an earlier export are not reused.
     ''' </summary>
-    Private cn As New CustomCSVExport
-    Private co As New CustomHTMLExport
-    Private cp As New CustomExcelExport
+    Private csvExport As New CustomCSVExport
+    Private htmlExport As New CustomHTMLExport
+    Private excelExport As New CustomExcelExport
     Const strModuleName As String = "Pelvera.ReportServices - InteractiveExportProcess"
 #End Region
 #Region "Public Variable to used With InteractiveExportprocess Class"
@@ -35,8 +35,8 @@ Public Class InteractiveExportProcess
             Dim strValue As String = String.Empty
 
             If objExportSettingsInfo.ExportFormat = "HTML" Then
-                co = New CustomHTMLExport
-                With co
+                htmlExport = New CustomHTMLExport
+                With htmlExport
                     .ReportHeaders.Add("Report Name", objExportSettingsInfo.ReportName)
                     If Not String.IsNullOrEmpty(objExportSettingsInfo.ReportGenerateDate) Then _
                .ReportHeaders.Add("Generated on", objExportSettingsInfo.ReportGenerateDate)
@@ -61,8 +61,8 @@ Public Class InteractiveExportProcess
                     .StartReportProcessing()
                 End With
             ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
-                cn = New CustomCSVExport
-                With cn
+                csvExport = New CustomCSVExport
+                With csvExport
 
 
                     ' The CSV key has a trailing colon, so here a custom "Report Name" key does
@@ -87,8 +87,8 @@ Public Class InteractiveExportProcess
                     .StartReportProcessing()
                 End With
             ElseIf objExportSettingsInfo.ExportFormat = "XLS" Or objExportSettingsInfo.ExportFormat = "XLSX" Then
-                cp = New CustomExcelExport
-                With cp
+                excelExport = New CustomExcelExport
+                With excelExport
                     .ReportHeaders.Add("Report Name", objExportSettingsInfo.ReportName)
                     If Not String.IsNullOrEmpty(objExportSettingsInfo.ReportGenerateDate) Then _
                     .ReportHeaders.Add("Generated on", objExportSettingsInfo.ReportGenerateDate)
@@ -118,18 +118,18 @@ Public Class InteractiveExportProcess
             ' Appending and closing are separate passes on the same format test, so the exporter
             ' chosen above is the one that receives the data.
             If objExportSettingsInfo.ExportFormat = "HTML" Then
-                co.AppendDataFromGridView(objExportSettingsInfo.Grd)
+                htmlExport.AppendDataFromGridView(objExportSettingsInfo.Grd)
             ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
-                cn.AppendDataFromGridView(objExportSettingsInfo.Grd)
+                csvExport.AppendDataFromGridView(objExportSettingsInfo.Grd)
             ElseIf objExportSettingsInfo.ExportFormat = "XLS" Or objExportSettingsInfo.ExportFormat = "XLSX" Then
-                cp.AppendDataFromGridView(objExportSettingsInfo.Grd)
+                excelExport.AppendDataFromGridView(objExportSettingsInfo.Grd)
             End If
             If objExportSettingsInfo.ExportFormat = "HTML" Then
-                co.EndReportProcessing()
+                htmlExport.EndReportProcessing()
             ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
-                cn.EndReportProcessing()
+                csvExport.EndReportProcessing()
             ElseIf objExportSettingsInfo.ExportFormat = "XLS" Or objExportSettingsInfo.ExportFormat = "XLSX" Then
-                cp.EndReportProcessing()
+                excelExport.EndReportProcessing()
             End If
         Catch ex As Exception
             ' Errors are logged and not rethrown, so the caller gets no signal that the file was
@@ -155,8 +155,8 @@ Public Class InteractiveExportProcess
             Dim strValue1 As String = String.Empty
 
             If objExportSettingsInfo.ExportFormat = "HTML" Then
-                co = New CustomHTMLExport
-                With co
+                htmlExport = New CustomHTMLExport
+                With htmlExport
                     .ReportHeaders.Add("Report Name", objExportSettingsInfo.ReportName)
                     If Not String.IsNullOrEmpty(objExportSettingsInfo.ReportGenerateDate) Then _
                     .ReportHeaders.Add("Generated on", objExportSettingsInfo.ReportGenerateDate)
@@ -176,8 +176,8 @@ Public Class InteractiveExportProcess
                     .StartReportProcessing()
                 End With
             ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
-                cn = New CustomCSVExport
-                With cn
+                csvExport = New CustomCSVExport
+                With csvExport
 
                     .ReportHeaders.Add("Report Name:", objExportSettingsInfo.ReportName)
                     If Not String.IsNullOrEmpty(objExportSettingsInfo.ReportGenerateDate) Then _
@@ -199,8 +199,8 @@ Public Class InteractiveExportProcess
                     .StartReportProcessing()
                 End With
             ElseIf objExportSettingsInfo.ExportFormat = "XLS" Or objExportSettingsInfo.ExportFormat = "XLSX" Then
-                cp = New CustomExcelExport
-                With cp
+                excelExport = New CustomExcelExport
+                With excelExport
                     .ReportHeaders.Add("Report Name", objExportSettingsInfo.ReportName)
                     If Not String.IsNullOrEmpty(objExportSettingsInfo.ReportGenerateDate) Then _
                     .ReportHeaders.Add("Generated on", objExportSettingsInfo.ReportGenerateDate)
@@ -248,25 +248,25 @@ Public Class InteractiveExportProcess
             ' output is closed.
             If dr Is Nothing OrElse Not dr.HasRows() Then
                 If objExportSettingsInfo.ExportFormat = "HTML" Then
-                    co.EndReportProcessing()
+                    htmlExport.EndReportProcessing()
                 ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
-                    cn.EndReportProcessing()
+                    csvExport.EndReportProcessing()
                 ElseIf objExportSettingsInfo.ExportFormat = "XLS" Or objExportSettingsInfo.ExportFormat = "XLSX" Then
-                    cp.EndReportProcessing()
+                    excelExport.EndReportProcessing()
                 End If
             Else
                 ' The reader is handed over already positioned on the first row.
                 dr.Read()
 
                 If objExportSettingsInfo.ExportFormat = "HTML" Then
-                    co.AppendDatareaderforMDB(dr, lstFields)
-                    co.EndReportProcessing()
+                    htmlExport.AppendDatareaderforMDB(dr, lstFields)
+                    htmlExport.EndReportProcessing()
                 ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
-                    cn.AppendDatareaderforMDB(dr, lstFields)
-                    cn.EndReportProcessing()
+                    csvExport.AppendDatareaderforMDB(dr, lstFields)
+                    csvExport.EndReportProcessing()
                 ElseIf objExportSettingsInfo.ExportFormat = "XLS" Or objExportSettingsInfo.ExportFormat = "XLSX" Then
-                    cp.AppendDatareaderforMDB(dr, lstFields)
-                    cp.EndReportProcessing()
+                    excelExport.AppendDatareaderforMDB(dr, lstFields)
+                    excelExport.EndReportProcessing()
                 End If
             End If
             dr.Close()
@@ -299,8 +299,8 @@ Public Class InteractiveExportProcess
             Dim strKey As String
             Dim strValue1 As String = String.Empty
             If objExportSettingsInfo.ExportFormat = "HTML" Then
-                co = New CustomHTMLExport
-                With co
+                htmlExport = New CustomHTMLExport
+                With htmlExport
                     .ReportHeaders.Add("Report Name", objExportSettingsInfo.ReportName)
                     If Not String.IsNullOrEmpty(objExportSettingsInfo.ReportGenerateDate) Then _
                     .ReportHeaders.Add("Generated on", objExportSettingsInfo.ReportGenerateDate)
@@ -320,8 +320,8 @@ Public Class InteractiveExportProcess
                     .StartReportProcessing()
                 End With
             ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
-                cn = New CustomCSVExport
-                With cn
+                csvExport = New CustomCSVExport
+                With csvExport
 
                     .ReportHeaders.Add("Report Name:", objExportSettingsInfo.ReportName)
                     If Not String.IsNullOrEmpty(objExportSettingsInfo.ReportGenerateDate) Then _
@@ -343,8 +343,8 @@ Public Class InteractiveExportProcess
                     .StartReportProcessing()
                 End With
             ElseIf objExportSettingsInfo.ExportFormat = "XLS" Or objExportSettingsInfo.ExportFormat = "XLSX" Then
-                cp = New CustomExcelExport
-                With cp
+                excelExport = New CustomExcelExport
+                With excelExport
 
                     .ReportHeaders.Add("Report Name", objExportSettingsInfo.ReportName)
                     If Not String.IsNullOrEmpty(objExportSettingsInfo.ReportGenerateDate) Then _
@@ -415,14 +415,14 @@ Public Class InteractiveExportProcess
                 ' Unlike the Access path, the reader is passed before any Read, and
                 ' EndReportProcessing runs even when the query returns no rows.
                 If objExportSettingsInfo.ExportFormat = "HTML" Then
-                    co.AppendDatareaderforSQL(dr, lstFields, "")
-                    co.EndReportProcessing()
+                    htmlExport.AppendDatareaderforSQL(dr, lstFields, "")
+                    htmlExport.EndReportProcessing()
                 ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
-                    cn.AppendDatareaderforSQL(dr, lstFields, "")
-                    cn.EndReportProcessing()
+                    csvExport.AppendDatareaderforSQL(dr, lstFields, "")
+                    csvExport.EndReportProcessing()
                 ElseIf objExportSettingsInfo.ExportFormat = "XLS" Or objExportSettingsInfo.ExportFormat = "XLSX" Then
-                    cp.AppendDatareaderforSQL(dr, lstFields, "")
-                    cp.EndReportProcessing()
+                    excelExport.AppendDatareaderforSQL(dr, lstFields, "")
+                    excelExport.EndReportProcessing()
                 End If
                 cmd = Nothing
             End If
@@ -448,8 +448,8 @@ Public Class InteractiveExportProcess
         Try
 
             If objExportSettingsInfo.ExportFormat = "HTML" Then
-                co = New CustomHTMLExport
-                With co
+                htmlExport = New CustomHTMLExport
+                With htmlExport
                     .ReportHeaders.Add("Report Name", objExportSettingsInfo.ReportName)
                     If Not String.IsNullOrEmpty(objExportSettingsInfo.ReportGenerateDate) Then _
                     .ReportHeaders.Add("Generated on", objExportSettingsInfo.ReportGenerateDate)
@@ -476,8 +476,8 @@ Public Class InteractiveExportProcess
                     .StartReportProcessing()
                 End With
             ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
-                cn = New CustomCSVExport
-                With cn
+                csvExport = New CustomCSVExport
+                With csvExport
 
 
                     .ReportHeaders.Add("Report Name:", objExportSettingsInfo.ReportName)
@@ -501,8 +501,8 @@ Public Class InteractiveExportProcess
                     .StartReportProcessing()
                 End With
             ElseIf objExportSettingsInfo.ExportFormat = "XLS" Or objExportSettingsInfo.ExportFormat = "XLSX" Then
-                cp = New CustomExcelExport
-                With cp
+                excelExport = New CustomExcelExport
+                With excelExport
                     .ReportHeaders.Add("Report Name", objExportSettingsInfo.ReportName)
                     If Not String.IsNullOrEmpty(objExportSettingsInfo.ReportGenerateDate) Then _
                     .ReportHeaders.Add("Generated on", objExportSettingsInfo.ReportGenerateDate)
@@ -526,18 +526,18 @@ Public Class InteractiveExportProcess
             End If
 
             If objExportSettingsInfo.ExportFormat = "HTML" Then
-                co.AppendDataFromGridView(objExportSettingsInfo.Grd)
+                htmlExport.AppendDataFromGridView(objExportSettingsInfo.Grd)
             ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
-                cn.AppendDataFromGridView(objExportSettingsInfo.Grd)
+                csvExport.AppendDataFromGridView(objExportSettingsInfo.Grd)
             ElseIf objExportSettingsInfo.ExportFormat = "XLS" Or objExportSettingsInfo.ExportFormat = "XLSX" Then
-                cp.AppendDataFromGridView(objExportSettingsInfo.Grd)
+                excelExport.AppendDataFromGridView(objExportSettingsInfo.Grd)
             End If
             If objExportSettingsInfo.ExportFormat = "HTML" Then
-                co.EndReportProcessing()
+                htmlExport.EndReportProcessing()
             ElseIf objExportSettingsInfo.ExportFormat = "CSV" Then
-                cn.EndReportProcessing()
+                csvExport.EndReportProcessing()
             ElseIf objExportSettingsInfo.ExportFormat = "XLS" Or objExportSettingsInfo.ExportFormat = "XLSX" Then
-                cp.EndReportProcessing()
+                excelExport.EndReportProcessing()
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, Err.Description, strModuleName, "ProcessGridViewContents")
