@@ -152,7 +152,7 @@ Public Class InteractiveExportProcess
         Try
             mGlob.ReportFormat = objExportSettingsInfo.ExportFormat
             Dim strKey As String
-            Dim strValue1 As String = String.Empty
+            Dim strValue As String = String.Empty
 
             If objExportSettingsInfo.ExportFormat = "HTML" Then
                 htmlExport = New CustomHTMLExport
@@ -162,8 +162,8 @@ Public Class InteractiveExportProcess
                     .ReportHeaders.Add("Generated on", objExportSettingsInfo.ReportGenerateDate)
                     If objExportSettingsInfo.ReportHeadervalues.Count <> 0 Then
                         For Each strKey In objExportSettingsInfo.ReportHeadervalues.Keys
-                            objExportSettingsInfo.ReportHeadervalues.TryGetValue(strKey, strValue1)
-                            If Not .ReportHeaders.ContainsKey(strKey) Then .ReportHeaders.Add(strKey, strValue1)
+                            objExportSettingsInfo.ReportHeadervalues.TryGetValue(strKey, strValue)
+                            If Not .ReportHeaders.ContainsKey(strKey) Then .ReportHeaders.Add(strKey, strValue)
                         Next
                     End If
                     .ReportName = objExportSettingsInfo.ReportName
@@ -185,8 +185,8 @@ Public Class InteractiveExportProcess
                     If objExportSettingsInfo.ReportHeadervalues.Count <> 0 Then
 
                         For Each strKey In objExportSettingsInfo.ReportHeadervalues.Keys
-                            objExportSettingsInfo.ReportHeadervalues.TryGetValue(strKey, strValue1)
-                            If Not .ReportHeaders.ContainsKey(strKey) Then .ReportHeaders.Add(strKey, strValue1)
+                            objExportSettingsInfo.ReportHeadervalues.TryGetValue(strKey, strValue)
+                            If Not .ReportHeaders.ContainsKey(strKey) Then .ReportHeaders.Add(strKey, strValue)
                         Next
                     End If
                     .ReportName = objExportSettingsInfo.ReportName
@@ -207,8 +207,8 @@ Public Class InteractiveExportProcess
                     If objExportSettingsInfo.ReportHeadervalues.Count <> 0 Then
 
                         For Each strKey In objExportSettingsInfo.ReportHeadervalues.Keys
-                            objExportSettingsInfo.ReportHeadervalues.TryGetValue(strKey, strValue1)
-                            If Not .ReportHeaders.ContainsKey(strKey) Then .ReportHeaders.Add(strKey, strValue1)
+                            objExportSettingsInfo.ReportHeadervalues.TryGetValue(strKey, strValue)
+                            If Not .ReportHeaders.ContainsKey(strKey) Then .ReportHeaders.Add(strKey, strValue)
                         Next
                     End If
                     .Reportname = objExportSettingsInfo.ReportName
@@ -297,7 +297,7 @@ Public Class InteractiveExportProcess
         Try
             mGlob.ReportFormat = objExportSettingsInfo.ExportFormat
             Dim strKey As String
-            Dim strValue1 As String = String.Empty
+            Dim strValue As String = String.Empty
             If objExportSettingsInfo.ExportFormat = "HTML" Then
                 htmlExport = New CustomHTMLExport
                 With htmlExport
@@ -306,8 +306,8 @@ Public Class InteractiveExportProcess
                     .ReportHeaders.Add("Generated on", objExportSettingsInfo.ReportGenerateDate)
                     If objExportSettingsInfo.ReportHeadervalues.Count <> 0 Then
                         For Each strKey In objExportSettingsInfo.ReportHeadervalues.Keys
-                            objExportSettingsInfo.ReportHeadervalues.TryGetValue(strKey, strValue1)
-                            If Not .ReportHeaders.ContainsKey(strKey) Then .ReportHeaders.Add(strKey, strValue1)
+                            objExportSettingsInfo.ReportHeadervalues.TryGetValue(strKey, strValue)
+                            If Not .ReportHeaders.ContainsKey(strKey) Then .ReportHeaders.Add(strKey, strValue)
                         Next
                     End If
                     .ReportName = objExportSettingsInfo.ReportName
@@ -329,8 +329,8 @@ Public Class InteractiveExportProcess
                     If objExportSettingsInfo.ReportHeadervalues.Count <> 0 Then
 
                         For Each strKey In objExportSettingsInfo.ReportHeadervalues.Keys
-                            objExportSettingsInfo.ReportHeadervalues.TryGetValue(strKey, strValue1)
-                            If Not .ReportHeaders.ContainsKey(strKey) Then .ReportHeaders.Add(strKey, strValue1)
+                            objExportSettingsInfo.ReportHeadervalues.TryGetValue(strKey, strValue)
+                            If Not .ReportHeaders.ContainsKey(strKey) Then .ReportHeaders.Add(strKey, strValue)
                         Next
                     End If
                     .ReportName = objExportSettingsInfo.ReportName
@@ -352,8 +352,8 @@ Public Class InteractiveExportProcess
                     If objExportSettingsInfo.ReportHeadervalues.Count <> 0 Then
 
                         For Each strKey In objExportSettingsInfo.ReportHeadervalues.Keys
-                            objExportSettingsInfo.ReportHeadervalues.TryGetValue(strKey, strValue1)
-                            If Not .ReportHeaders.ContainsKey(strKey) Then .ReportHeaders.Add(strKey, strValue1)
+                            objExportSettingsInfo.ReportHeadervalues.TryGetValue(strKey, strValue)
+                            If Not .ReportHeaders.ContainsKey(strKey) Then .ReportHeaders.Add(strKey, strValue)
                         Next
                     End If
                     .Reportname = objExportSettingsInfo.ReportName
