@@ -12,7 +12,7 @@ Public Class ScheduleExporter
     Private objcustomHTML As New CustomHTMLExport
     Private objcustomxls As New CustomExcelExport
 
-    Private objExportSettingInfo1 As ExportSettingsInfo = Nothing
+    Private objExportSettingInfo As ExportSettingsInfo = Nothing
     Private objdatareaderSQL As Object = Nothing
     Private objdatareaderSQLPre2008 As Object = Nothing
 
@@ -156,17 +156,17 @@ L0:
 
             ' This takes a snapshot of the current settings for this run. ReportHeadervalues is
             ' shared by reference, not copied.
-            objExportSettingInfo1 = New ExportSettingsInfo
-            objExportSettingInfo1.ReportName = ReportName
-            objExportSettingInfo1.ReportGenerateDate = ReportGenerateDate
-            objExportSettingInfo1.ErrorLogFilePath = ErrLogFilePath
-            objExportSettingInfo1.ApplicationName = ApplicationName
-            objExportSettingInfo1.ApplicationVersion = ApplicationVersion
-            objExportSettingInfo1.ApplicationDirectoryPath = ApplicationDirectoryPath
-            objExportSettingInfo1.IsEval = IsEval
-            objExportSettingInfo1.MaxEvalRecordCount = MaxEvalRecordCount
-            objExportSettingInfo1.CurrentDateTime = CurrentDateTime
-            objExportSettingInfo1.ReportHeadervalues = ReportHeadervalues
+            objExportSettingInfo = New ExportSettingsInfo
+            objExportSettingInfo.ReportName = ReportName
+            objExportSettingInfo.ReportGenerateDate = ReportGenerateDate
+            objExportSettingInfo.ErrorLogFilePath = ErrLogFilePath
+            objExportSettingInfo.ApplicationName = ApplicationName
+            objExportSettingInfo.ApplicationVersion = ApplicationVersion
+            objExportSettingInfo.ApplicationDirectoryPath = ApplicationDirectoryPath
+            objExportSettingInfo.IsEval = IsEval
+            objExportSettingInfo.MaxEvalRecordCount = MaxEvalRecordCount
+            objExportSettingInfo.CurrentDateTime = CurrentDateTime
+            objExportSettingInfo.ReportHeadervalues = ReportHeadervalues
 
             Dim strConnection As String = String.Empty
             Dim cmd As New SqlCommand
@@ -230,17 +230,17 @@ L0:
         Try
             Dim ErrNumber As Int16 = 0
             Dim i As Integer
-            objExportSettingInfo1 = New ExportSettingsInfo
-            objExportSettingInfo1.ReportName = ReportName
-            objExportSettingInfo1.ReportGenerateDate = ReportGenerateDate
-            objExportSettingInfo1.ErrorLogFilePath = ErrLogFilePath
-            objExportSettingInfo1.ApplicationName = ApplicationName
-            objExportSettingInfo1.ApplicationVersion = ApplicationVersion
-            objExportSettingInfo1.ApplicationDirectoryPath = ApplicationDirectoryPath
-            objExportSettingInfo1.IsEval = IsEval
-            objExportSettingInfo1.MaxEvalRecordCount = MaxEvalRecordCount
-            objExportSettingInfo1.CurrentDateTime = CurrentDateTime
-            objExportSettingInfo1.ReportHeadervalues = ReportHeadervalues
+            objExportSettingInfo = New ExportSettingsInfo
+            objExportSettingInfo.ReportName = ReportName
+            objExportSettingInfo.ReportGenerateDate = ReportGenerateDate
+            objExportSettingInfo.ErrorLogFilePath = ErrLogFilePath
+            objExportSettingInfo.ApplicationName = ApplicationName
+            objExportSettingInfo.ApplicationVersion = ApplicationVersion
+            objExportSettingInfo.ApplicationDirectoryPath = ApplicationDirectoryPath
+            objExportSettingInfo.IsEval = IsEval
+            objExportSettingInfo.MaxEvalRecordCount = MaxEvalRecordCount
+            objExportSettingInfo.CurrentDateTime = CurrentDateTime
+            objExportSettingInfo.ReportHeadervalues = ReportHeadervalues
 
             Cursor.Current = Cursors.WaitCursor
 
