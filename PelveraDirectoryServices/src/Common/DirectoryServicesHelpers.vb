@@ -473,7 +473,7 @@ Module DirectoryServicesHelpers
     Private Sub AddFileToZip(ByVal filename As String, ByVal pathName As String, ByVal doczip As System.IO.Packaging.Package, ByVal strErrorLogFilePath As String)
 
         Dim contentType As String
-        Dim strSourceFilePath As String
+        Dim partName As String
         Dim strSourcefile As String = ""
         Dim strfilePath As String = ""
         Try
@@ -481,17 +481,17 @@ Module DirectoryServicesHelpers
                 ' Part names come from the file name only, with spaces turned into underscores,
                 ' e.g. "Weekly Report.pdf" becomes part "/Weekly_Report.pdf"; "a b.txt" and
                 ' "a_b.txt" therefore collide and the later one replaces the earlier.
-                strSourceFilePath = filename.Replace(" ", "_")
+                partName = filename.Replace(" ", "_")
             Else
-                strSourceFilePath = filename
+                partName = filename
             End If
 
-            Dim relationshipUri As Uri = System.IO.Packaging.PackUriHelper.CreatePartUri(New Uri(strSourceFilePath, UriKind.Relative))
+            Dim partUri As Uri = System.IO.Packaging.PackUriHelper.CreatePartUri(New Uri(partName, UriKind.Relative))
 
             ' Deleting an existing part first is what lets a later file with the same part name
             ' win; CreatePart throws when the URI is already taken.
-            If doczip.PartExists(relationshipUri) Then
-                doczip.DeletePart(relationshipUri)
+            If doczip.PartExists(partUri) Then
+                doczip.DeletePart(partUri)
             End If
 
             contentType = "application/zip"
@@ -524,7 +524,7 @@ Module DirectoryServicesHelpers
                 contentType = "application/octet-stream"
             End If
 
-            Dim part As System.IO.Packaging.PackagePart = doczip.CreatePart(relationshipUri, contentType, CompressionOption.Normal)
+            Dim part As System.IO.Packaging.PackagePart = doczip.CreatePart(partUri, contentType, CompressionOption.Normal)
 
             ' The whole file is read into memory before being written to the part, so memory use
             ' grows with the largest file zipped.
