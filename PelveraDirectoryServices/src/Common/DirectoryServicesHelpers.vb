@@ -545,7 +545,7 @@ Module DirectoryServicesHelpers
     ''' <returns>True or false</returns>
     ''' <remarks></remarks>
     Public Function ZipFilesAndFolders(ByVal itemToZip As String, ByVal zipFilePath As String, ByVal strErrorLogFileName As String) As Boolean
-        Dim arrSpliter As Char = ";"
+        Dim separator As Char = ";"
         Try
             Dim file As FileInfo
             ZipFilesAndFolders = False
@@ -569,7 +569,7 @@ Module DirectoryServicesHelpers
             ' itemToZip is a semicolon-separated list, e.g. "C:\Out\Daily;C:\Out\summary.txt";
             ' entries that exist as neither folder nor file, including empty ones from ";;", are
             ' skipped without logging.
-            For Each strFile As String In itemToZip.Split(arrSpliter)
+            For Each strFile As String In itemToZip.Split(separator)
                 If System.IO.Directory.Exists(strFile) Then
                     ZipFolderName = strFile
                     AddFilesAndFolder(strFile, validpackage, strErrorLogFileName)
