@@ -26,12 +26,12 @@ Public Class TaskRunnerForm
     Dim ErrorLogPath As String = ""
     Dim TaskDelivery As Object = Nothing
     ''' <summary>
-    ''' Shared between methods: CollectData2 sets it per report from the export result, and
+    ''' Shared between methods: CollectData sets it per report from the export result, and
     ''' SaveTaskHistory reuses it when building statuses.
     ''' </summary>
     Dim continueExport As Boolean = False
     ''' <summary>
-    ''' Written by the status update handler and read by CollectData2 for the task details update.
+    ''' Written by the status update handler and read by CollectData for the task details update.
     ''' </summary>
     Dim lastReportName As String = ""
     ''' <summary>
@@ -68,7 +68,7 @@ Public Class TaskRunnerForm
 
     ''' <summary>
     ''' Because eventSource is WithEvents, setting it wires this form's handlers to the given
-    ''' source. If it is never set, PrepareReportCollection and CollectData2 create one.
+    ''' source. If it is never set, PrepareReportCollection and CollectData create one.
     ''' </summary>
     Public WriteOnly Property TaskRunnerEventSource As TaskRunnerStatusUpdateEventSource
         Set(value As TaskRunnerStatusUpdateEventSource)
@@ -232,11 +232,11 @@ Public Class TaskRunnerForm
                     'Retrieve the report details of the task
                     PrepareReportCollection()
 
-                    'CollectData2() will initiate the process of collecting data for the reports selected for the task.
-                    CollectData2()
+                    'CollectData() will initiate the process of collecting data for the reports selected for the task.
+                    CollectData()
 
                     'Fill the Cancelled Reports Data
-                    FillCanceledReportsDetails2(False, False)
+                    FillCanceledReportsDetails(False, False)
 
                     'Add Task History Details in the TaskHistory.xml file
                     SaveTaskHistory(False)
@@ -390,7 +390,7 @@ Public Class TaskRunnerForm
                         Next
                         'Write the Dataset to the TaskHistory.xml file.
                         dtsTaskHistory.Tables(0).WriteXml(ReportScheduler.TaskHistoryFilePath)
-                        ' EndTime takes LastRunEnd so that UpdateTaskStatus2 finds the rows just
+                        ' EndTime takes LastRunEnd so that UpdateTaskStatus finds the rows just
                         ' written by task name, start time and this end time.
                         EndTime = ReportScheduler.LastRunEnd
                     Else
@@ -406,8 +406,8 @@ Public Class TaskRunnerForm
                         If ReportScheduler.TaskStatus = "" Then
                             ReportScheduler.TaskStatus = "Terminated with errors."
                             drwUpdatedTaskHistory("Task Status") = ReportScheduler.TaskStatus
-                            'Calling UpdateTaskStatus2 with EndTime parameter
-                            UpdateTaskStatus2(EndTime)
+                            'Calling UpdateTaskStatus with EndTime parameter
+                            UpdateTaskStatus(EndTime)
 
                         End If
                         dttTaskHistory.Rows.Add(drwUpdatedTaskHistory)
@@ -472,8 +472,8 @@ Public Class TaskRunnerForm
                 End If
                 ReportScheduler.TaskStatus = "Completed Successfully."
 
-                'Calling UpdateTaskStatus2 with EndTime parameter
-                UpdateTaskStatus2(EndTime)
+                'Calling UpdateTaskStatus with EndTime parameter
+                UpdateTaskStatus(EndTime)
             End If
 
         Catch ex As Exception
@@ -571,7 +571,7 @@ Public Class TaskRunnerForm
     ''' as in-progress rows with NoDateValue, are matched only when that value is passed. Nothing
     ''' happens when the file does not exist.
     ''' </summary>
-    Public Sub UpdateTaskStatus2(ByVal EndTime As DateTime)
+    Public Sub UpdateTaskStatus(ByVal EndTime As DateTime)
         'Updates the status for the corresponding task name / start time / end time
         Dim dtsTaskHistory As New DataSet
         Dim dttTaskHistory As New DataTable("TaskHistory")
@@ -713,7 +713,7 @@ Public Class TaskRunnerForm
 
     ''' <summary>
     ''' Loads this task's reports into ScheduledReports. An event source is created when none was
-    ''' supplied through TaskRunnerEventSource, because the status update below and CollectData2
+    ''' supplied through TaskRunnerEventSource, because the status update below and CollectData
     ''' raise events on it.
     ''' </summary>
     Public Sub PrepareReportCollection()
@@ -727,7 +727,7 @@ Public Class TaskRunnerForm
         eventSource.OnTaskRunnerStatusUpdate("Collecting report details from database...", 0)
 
         'Retrieves the report details based on the task name.
-        GetTaskReportsDetails2()
+        GetTaskReportsDetails()
     End Sub
 
 #End Region
@@ -824,7 +824,7 @@ Public Class TaskRunnerForm
     ''' for B and C. Entries added here are searched on later iterations, so a report scheduled
     ''' twice with the same name and URL gets one entry.
     ''' </summary>
-    Public Sub FillCanceledReportsDetails2(Optional ByVal evalPeriodExpired As Boolean = False, Optional ByVal NotstartedeFired As Boolean = False)
+    Public Sub FillCanceledReportsDetails(Optional ByVal evalPeriodExpired As Boolean = False, Optional ByVal NotstartedeFired As Boolean = False)
         Dim iReportsCount As Integer
         Dim bFound As Boolean = False
         Dim iTaskCount As Integer
@@ -904,10 +904,10 @@ Public Class TaskRunnerForm
 
     ''' <summary>
     ''' Reads ReportSettings.xml and adds one ScheduledReportInfo per row whose Task Name equals the
-    ''' current task, in file order. A missing file adds nothing, which CollectData2 later logs as
+    ''' current task, in file order. A missing file adds nothing, which CollectData later logs as
     ''' "Reports Count is 0". ScheduledReports must already exist, since entries are added to it.
     ''' </summary>
-    Public Sub GetTaskReportsDetails2()
+    Public Sub GetTaskReportsDetails()
         Dim collectData As String
         Dim currentEndDate As DateTime
         Dim currentStartDate As DateTime
@@ -1159,9 +1159,9 @@ Public Class TaskRunnerForm
     ''' work table, collects data through the collector for its category, exports the report and
     ''' updates progress. Cancellation is checked once at the start of each report. A canceled run
     ''' clears the current report's table and stops, and the reports not reached are recorded later
-    ''' by FillCanceledReportsDetails2.
+    ''' by FillCanceledReportsDetails.
     ''' </summary>
-    Public Sub CollectData2()
+    Public Sub CollectData()
         Dim iReportDetailCount As Integer
         Dim completedReportsCount As Long
         Dim scopeCode As Integer
@@ -1577,7 +1577,7 @@ Public Class TaskRunnerForm
                         'Update the task details of the current report in the database
                         Try
                             ' lastReportName holds the last non-empty report name from a status event,
-                            ' which CollectData2 sent as "Report Name : <name>". The prefix is
+                            ' which CollectData sent as "Report Name : <name>". The prefix is
                             ' stripped, so "Report Name : Page Visits" becomes "Page Visits". The
                             ' result is used as ReportName and to find the table name.
                             lastReportName = lastReportName.Replace("Report Name : ", "")
@@ -1725,7 +1725,7 @@ Public Class TaskRunnerForm
 
     ''' <summary>
     ''' Sets the same flag as CanCancel, so a cancel raised through eventSource from elsewhere also
-    ''' stops CollectData2 before its next report. The Cancel button state is changed through
+    ''' stops CollectData before its next report. The Cancel button state is changed through
     ''' Invoke, on the thread that owns the form.
     ''' </summary>
     Private Sub eventSource_TaskRunnerCancel(sender As Object, bEnabled As Boolean) Handles eventSource.TaskRunnerCancel
@@ -1770,7 +1770,7 @@ Public Class TaskRunnerForm
                 ReportProgressBar.Value = e.PercentageCompleted
             Catch ex As Exception
             End Try
-            ' CollectData2 sets this after each report to a value from 0 to 100.
+            ' CollectData sets this after each report to a value from 0 to 100.
             OverallProgressBar.Value = TaskOverAllPercentageCompleted
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog(MODULE_NAME, "TaskRunnerStatusUpdate()", "Percentage Completed: " & CStr(e.PercentageCompleted), ex.Message)
