@@ -1492,7 +1492,7 @@ Module ReportScheduler
     ''' <param name="fieldName">The Field name without Brackets</param>
     ''' <returns>The Field DataType</returns>
     ''' <remarks>Used in Report Criteria and Export Criteria processor</remarks>
-    Public Function GetFieldDataType2(ByVal reportCategory As String, ByVal tableName As String, ByVal fieldName As String) As String
+    Public Function GetFieldDataType(ByVal reportCategory As String, ByVal tableName As String, ByVal fieldName As String) As String
         ' Unlike the other helpers, this lookup logs its inputs on every call. A category not
         ' listed here leaves the table empty, the lookup below throws, and an empty string is
         ' returned.
@@ -2468,7 +2468,7 @@ ErrHand:
     ''' <param name="publishUrl">Publish library URL</param>
     ''' <returns>True is Valid SharePoint Library; False is not Valid SharePoint Library</returns>
     ''' <remarks>SharePoint library URL should start with "http://" or "https://"</remarks>
-    Public Function IsValidLibraryToPublish2(ByVal publishUrl As String) As Object
+    Public Function IsValidLibraryToPublish(ByVal publishUrl As String) As Object
         Dim result As Boolean = True
         Try
             If Trim(publishUrl) = "" Then

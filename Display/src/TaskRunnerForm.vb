@@ -1237,7 +1237,7 @@ Public Class TaskRunnerForm
                             ' A later one is checked only while isDeliveryPathSuccess is False,
                             ' and an e-mail address counts as valid without any check.
                             If Not isDeliveryPathSuccess AndAlso ReportScheduler.Settings.PublishUrl <> "" Then
-                                If CBool(ReportScheduler.IsValidLibraryToPublish2(ReportScheduler.Settings.PublishUrl)) Then
+                                If CBool(ReportScheduler.IsValidLibraryToPublish(ReportScheduler.Settings.PublishUrl)) Then
                                     isDeliveryPathSuccess = True
                                 Else
                                     ReportScheduler.ExportStatusMessage += vbCrLf & vbCrLf & " -> Unable to publish the report in the specified url. Refer the log file."
