@@ -1070,10 +1070,10 @@ Public Class TaskRunnerForm
         Dim sqlConn As SqlConnection = Nothing
         dttTaskHistoryError = Nothing
         WebApp = ""
-        Dim SQLResult As String
-        Dim SiteSource As String = ""
-        SQLResult = ""
-        Dim objDreError As DataRow
+        Dim resolution As String
+        Dim webUrl As String = ""
+        resolution = ""
+        Dim errorRow As DataRow
         Try
 
             sqlConn = OpenConnection(ReportScheduler.DatabaseName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, "")
@@ -1092,12 +1092,12 @@ Public Class TaskRunnerForm
 
                     End If
 
-                    For Each objDreError In dttTaskHistoryError.Rows
-                        If Not IsDBNull(objDreError("Web Application")) Then WebApp = objDreError("Web Application")
-                        If Not IsDBNull(objDreError("Web URL")) Then SiteSource = objDreError("Web URL")
-                        If Not IsDBNull(objDreError("Resolution")) Then SQLResult = objDreError("Resolution")
+                    For Each errorRow In dttTaskHistoryError.Rows
+                        If Not IsDBNull(errorRow("Web Application")) Then WebApp = errorRow("Web Application")
+                        If Not IsDBNull(errorRow("Web URL")) Then webUrl = errorRow("Web URL")
+                        If Not IsDBNull(errorRow("Resolution")) Then resolution = errorRow("Resolution")
 
-                        ReportScheduler.ExportStatusMessage = ReportScheduler.ExportStatusMessage & vbCrLf & vbCrLf & "  Application : " & WebApp & vbCrLf & vbCrLf & "  URL : '" & SiteSource & "'" & vbCrLf & vbCrLf & "  Resolution : " & SQLResult
+                        ReportScheduler.ExportStatusMessage = ReportScheduler.ExportStatusMessage & vbCrLf & vbCrLf & "  Application : " & WebApp & vbCrLf & vbCrLf & "  URL : '" & webUrl & "'" & vbCrLf & vbCrLf & "  Resolution : " & resolution
                     Next
                 End If
 
