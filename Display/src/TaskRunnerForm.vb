@@ -40,7 +40,7 @@ Public Class TaskRunnerForm
     ''' </summary>
     Dim thDataCollection As New Thread(AddressOf RunScheduledTask)
     Dim CancelCallBackFunction As New EnableDelegate(AddressOf TaskRunnerCancelEventButtonMarquee)
-    Dim CanBool As Boolean = False
+    Dim cancelReceived As Boolean = False
     Dim ExitCallBack As New ExitDelegate(AddressOf ExitApplication)
     Private Delegate Sub ExitDelegate()
     Private Delegate Sub ProgressStyleDelegate(ByVal style As ProgressBarStyle)
@@ -1731,7 +1731,7 @@ Public Class TaskRunnerForm
     Private Sub eventSource_TaskRunnerCancel(sender As Object, bEnabled As Boolean) Handles eventSource.TaskRunnerCancel
         Try
             IsDataCollectionCanceled = True
-            CanBool = True
+            cancelReceived = True
             StatusLabel.Text = "Task canceled by the user. Finishing process... Please wait..."
             Invoke(CancelCallBackFunction, New Object() {bEnabled})
         Catch ex As Exception
