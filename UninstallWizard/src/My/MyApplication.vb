@@ -59,7 +59,7 @@ Partial Friend Class MyApplication
 
                 ' This is reached only if starting the edition uninstall throws. The user is sent
                 ' to Add/Remove Programs, and a failure to open it is ignored.
-                MessageBox.Show("SharePoint Farm Reporter Uninstall Wizard is unable to invoke Windows Installer program to remove SharePoint Farm Reporter application" & Chr(13) & Chr(10) & Chr(13) & Chr(10) & ex.Message & "Please uninstall SharePoint Farm Reporter application manually using 'Add/Remove programs' applet available in the Control Panel", "SharePoint Farm Reporter Uninstall Wizard", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MessageBox.Show("SharePoint Farm Reporter Uninstall Wizard is unable to invoke Windows Installer program to remove SharePoint Farm Reporter application" & vbCrLf & vbCrLf & ex.Message & "Please uninstall SharePoint Farm Reporter application manually using 'Add/Remove programs' applet available in the Control Panel", "SharePoint Farm Reporter Uninstall Wizard", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Try
                     Diagnostics.Process.Start("control.exe", "appwiz.cpl")
                 Catch
@@ -97,8 +97,8 @@ Partial Friend Class MyApplication
         ApplicationState.AppDataDirectory = Common.CommonAppDataPath
 
         If (Not String.IsNullOrEmpty(Common.dataRetrievalError)) Then
-            MessageBox.Show(Common.Product._shortName + " is unable to proceed." & Chr(13) & Chr(10) & Chr(13) & Chr(10) & _
-                             "The following error occurred while retrieving application log folder path information:" & Chr(13) & Chr(10) & Common.dataRetrievalError, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show(Common.Product._shortName + " is unable to proceed." & vbCrLf & vbCrLf & _
+                             "The following error occurred while retrieving application log folder path information:" & vbCrLf & Common.dataRetrievalError, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Error)
 
             e.Cancel = True
             Exit Sub
@@ -200,7 +200,7 @@ Partial Friend Class MyApplication
 
         Try
             Dim ex As Exception = e.Exception
-            MessageBox.Show("The following error occurred: " & Chr(13) & Chr(10) & Chr(13) & Chr(10) & ex.Message, "SharePoint Farm Reporter Uninstall Wizard", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            MessageBox.Show("The following error occurred: " & vbCrLf & vbCrLf & ex.Message, "SharePoint Farm Reporter Uninstall Wizard", MessageBoxButtons.OK, MessageBoxIcon.Warning)
 
             If (ErrorLog.ActiveErrorLogWriter IsNot Nothing) Then
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("Startup", "OnThreadException", ex)
@@ -216,7 +216,7 @@ Partial Friend Class MyApplication
         Try
 
             Dim ex As Exception = e.Exception
-            MessageBox.Show("An unhandled exception occurred: " & Chr(13) & Chr(10) & Chr(13) & Chr(10) & ex.Message, "SharePoint Farm Reporter Uninstall Wizard", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            MessageBox.Show("An unhandled exception occurred: " & vbCrLf & vbCrLf & ex.Message, "SharePoint Farm Reporter Uninstall Wizard", MessageBoxButtons.OK, MessageBoxIcon.Warning)
 
             If (ErrorLog.ActiveErrorLogWriter IsNot Nothing) Then
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("Startup", "OnUnhandledException", ex)
