@@ -425,10 +425,10 @@ Module DirectoryServicesHelpers
     ''' Takes the directory, gets all files, all sub directory and invokes itself.
     ''' </summary>
     ''' <param name="strDirectoryPath">Directory path</param>
-    ''' <param name="doczip">Object of the zip file</param>
+    ''' <param name="zipPackage">Object of the zip file</param>
     ''' <param name="strErrorLogFilePath">Error log file path</param>
     ''' <remarks></remarks>
-    Private Sub AddFilesAndFolder(ByVal strDirectoryPath As String, ByVal doczip As System.IO.Packaging.Package, ByVal strErrorLogFilePath As String)
+    Private Sub AddFilesAndFolder(ByVal strDirectoryPath As String, ByVal zipPackage As System.IO.Packaging.Package, ByVal strErrorLogFilePath As String)
         Dim strFilename As String = ""
         Dim strFile As String
         Dim strDirectory As String
@@ -437,7 +437,7 @@ Module DirectoryServicesHelpers
                 If System.IO.Directory.GetFiles(strDirectoryPath).Length > 0 Then
                     For Each strFile In System.IO.Directory.GetFiles(strDirectoryPath)
                         strFilename = System.IO.Path.GetFileName(strFile)
-                        AddFileToZip(strFilename, strFile, doczip, strErrorLogFilePath)
+                        AddFileToZip(strFilename, strFile, zipPackage, strErrorLogFilePath)
 
                     Next
                 End If
@@ -448,13 +448,13 @@ Module DirectoryServicesHelpers
                         ' archive is flat; a same-named file deeper in the tree replaces the
                         ' earlier part, e.g. "Out\a.csv" then "Out\Sub\a.csv" leaves only the
                         ' second.
-                        AddFilesAndFolder(strDirectory, doczip, strErrorLogFilePath)
+                        AddFilesAndFolder(strDirectory, zipPackage, strErrorLogFilePath)
                     Next
                 End If
             Else
                 If System.IO.File.Exists(strDirectoryPath) Then
                     strFilename = System.IO.Path.GetFileName(strDirectoryPath)
-                    AddFileToZip(strFilename, strDirectoryPath, doczip, strErrorLogFilePath)
+                    AddFileToZip(strFilename, strDirectoryPath, zipPackage, strErrorLogFilePath)
                 End If
             End If
 
@@ -467,10 +467,10 @@ Module DirectoryServicesHelpers
     ''' </summary>
     ''' <param name="filename">File Name</param>
     ''' <param name="pathName">File Path</param>
-    ''' <param name="doczip">Object of the zip file</param>
+    ''' <param name="zipPackage">Object of the zip file</param>
     ''' <param name="strErrorLogFilePath">Error log file path</param>
     ''' <remarks></remarks>
-    Private Sub AddFileToZip(ByVal filename As String, ByVal pathName As String, ByVal doczip As System.IO.Packaging.Package, ByVal strErrorLogFilePath As String)
+    Private Sub AddFileToZip(ByVal filename As String, ByVal pathName As String, ByVal zipPackage As System.IO.Packaging.Package, ByVal strErrorLogFilePath As String)
 
         Dim contentType As String
         Dim partName As String
@@ -490,8 +490,8 @@ Module DirectoryServicesHelpers
 
             ' Deleting an existing part first is what lets a later file with the same part name
             ' win; CreatePart throws when the URI is already taken.
-            If doczip.PartExists(partUri) Then
-                doczip.DeletePart(partUri)
+            If zipPackage.PartExists(partUri) Then
+                zipPackage.DeletePart(partUri)
             End If
 
             contentType = "application/zip"
@@ -524,7 +524,7 @@ Module DirectoryServicesHelpers
                 contentType = "application/octet-stream"
             End If
 
-            Dim part As System.IO.Packaging.PackagePart = doczip.CreatePart(partUri, contentType, CompressionOption.Normal)
+            Dim part As System.IO.Packaging.PackagePart = zipPackage.CreatePart(partUri, contentType, CompressionOption.Normal)
 
             ' The whole file is read into memory before being written to the part, so memory use
             ' grows with the largest file zipped.
@@ -565,25 +565,25 @@ Module DirectoryServicesHelpers
             ' The output is an Open Packaging Conventions package, so besides the zipped files it
             ' always holds a [Content_Types].xml entry. An empty zipFilePath makes this call
             ' throw, which returns False.
-            Dim validpackage As Package = Package.Open(zipFilePath, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.ReadWrite)
+            Dim zipPackage As Package = Package.Open(zipFilePath, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.ReadWrite)
             ' itemToZip is a semicolon-separated list, e.g. "C:\Out\Daily;C:\Out\summary.txt";
             ' entries that exist as neither folder nor file, including empty ones from ";;", are
             ' skipped without logging.
             For Each strFile As String In itemToZip.Split(separator)
                 If System.IO.Directory.Exists(strFile) Then
                     ZipFolderName = strFile
-                    AddFilesAndFolder(strFile, validpackage, strErrorLogFileName)
+                    AddFilesAndFolder(strFile, zipPackage, strErrorLogFileName)
                 ElseIf System.IO.File.Exists(strFile) Then
                     file = New FileInfo(strFile)
                     ZipFolderName = file.Directory.FullName
-                    AddFilesAndFolder(strFile, validpackage, strErrorLogFileName)
+                    AddFilesAndFolder(strFile, zipPackage, strErrorLogFileName)
                 End If
             Next
             ' True is set before Flush and Close, but a failure in either falls to the catch and
             ' turns the result back to False; the archive is only complete once Close has run.
             ZipFilesAndFolders = True
-            validpackage.Flush()
-            validpackage.Close()
+            zipPackage.Flush()
+            zipPackage.Close()
         Catch ex As Exception
             ZipFilesAndFolders = False
             WriteToLogFile(mModuleName, "ZipFilesAndFolders", ex.Message, strErrorLogFileName)
