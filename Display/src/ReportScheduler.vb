@@ -55,7 +55,7 @@ Module ReportScheduler
 
     Public IsAdHocExport As Boolean
     Public AdHocReportName As String
-    Public LastExportFile As String
+    Public CustomReportCriteria As String
     Public CustomFieldsText As String
     Public TaskStatus As String
     Private ZipBasePath As String

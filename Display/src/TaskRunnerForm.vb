@@ -1260,7 +1260,7 @@ Public Class TaskRunnerForm
 
                                 If TaskReportCategoryName = "" Then
                                     ReportScheduler.IsAdHocExport = True
-                                    ReportSelection.DatabaseManager.LoadCustomReportSettings(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName, ReportScheduler.AdHocReportName, ReportScheduler.CustomFieldsText, ReportScheduler.LastExportFile)
+                                    ReportSelection.DatabaseManager.LoadCustomReportSettings(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName, ReportScheduler.AdHocReportName, ReportScheduler.CustomFieldsText, ReportScheduler.CustomReportCriteria)
                                     TaskReportCategoryName = ReportScheduler.GetReportLevel(ReportScheduler.AdHocReportName)
                                     Call CreateRequestedDatabaseTable(ReportScheduler.DatabaseName, ReportScheduler.AdHocReportName, TaskReportCategoryName, ReportScheduler.IsRunNow, ReportScheduler.TaskName, TaskTableName, ReportScheduler.ScheduledReports(iReportDetailCount).ReportUrl, ReportScheduler.ScheduledReports(iReportDetailCount).ViewName, ReportScheduler.ScheduledReports(iReportDetailCount).MetadataFormat)
                                 Else
