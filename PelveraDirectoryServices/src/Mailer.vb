@@ -610,8 +610,8 @@ Public Class Mailer
         Dim zipSuccessful As Boolean
         Dim sDelimiter As Char = ";"
         Dim returnMsg As String = ""
-        Dim bodyMessage As String = "<br /><br /><br /><hr color=""#0000ff"" style=""font-size: 12pt; font-family: Times New Roman"" /><span style=""font-size: 10pt; font-family: Tahoma"">This is automatically generated mail from " + m_ProductLongName + " v" + m_ProductShortVersion + " (" + m_ProductShortName + "). Please visit </span><a href=""http://www.pelvera.com/""><span style=""font-size: 10pt; font-family: Tahoma"">www.pelvera.com</span></a><span style=""font-size: 10pt; font-family: Tahoma""> for updates and more products.</span>"
-        Dim bodyMessageText As String = vbCrLf & vbCrLf & vbCrLf & "This is automatically generated mail from " & m_ProductLongName & " " & m_ProductShortVersion & " " & "(" & m_ProductShortName & "). Please visit www.pelvera.com for updates and more products."
+        Dim htmlFooter As String = "<br /><br /><br /><hr color=""#0000ff"" style=""font-size: 12pt; font-family: Times New Roman"" /><span style=""font-size: 10pt; font-family: Tahoma"">This is automatically generated mail from " + m_ProductLongName + " v" + m_ProductShortVersion + " (" + m_ProductShortName + "). Please visit </span><a href=""http://www.pelvera.com/""><span style=""font-size: 10pt; font-family: Tahoma"">www.pelvera.com</span></a><span style=""font-size: 10pt; font-family: Tahoma""> for updates and more products.</span>"
+        Dim plainFooter As String = vbCrLf & vbCrLf & vbCrLf & "This is automatically generated mail from " & m_ProductLongName & " " & m_ProductShortVersion & " " & "(" & m_ProductShortName & "). Please visit www.pelvera.com for updates and more products."
 
         Try
             zipSuccessful = False
@@ -644,9 +644,9 @@ Public Class Mailer
                 ' The plain view gets the caller's text plus the product footer. The HTML view
                 ' gets the same text with line feeds turned into "<br />", plus the HTML footer.
                 ' No other character is converted, so the text goes into the HTML as it stands.
-                Dim plainView As AlternateView = AlternateView.CreateAlternateViewFromString(MailBodyText + bodyMessageText, Nothing, "text/plain")
+                Dim plainView As AlternateView = AlternateView.CreateAlternateViewFromString(MailBodyText + plainFooter, Nothing, "text/plain")
                 Dim modifiedBodyTextWithHtml As String = MailBodyText.Replace(vbLf, "<br />")
-                Dim htmlView As AlternateView = AlternateView.CreateAlternateViewFromString(modifiedBodyTextWithHtml + bodyMessage, Nothing, "text/html")
+                Dim htmlView As AlternateView = AlternateView.CreateAlternateViewFromString(modifiedBodyTextWithHtml + htmlFooter, Nothing, "text/html")
                 SentMessage.AlternateViews.Add(plainView)
                 SentMessage.AlternateViews.Add(htmlView)
 
