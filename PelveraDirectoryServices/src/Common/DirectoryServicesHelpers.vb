@@ -160,7 +160,7 @@ Module DirectoryServicesHelpers
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function GetDefalutNamingContextEX(ByVal ServerName As String, ByVal strUserName As String, ByVal strPassword As String) As String
-        Dim strValue As String = String.Empty
+        Dim namingContext As String = String.Empty
         Dim strAdsPath As String = String.Empty
         Dim rootDSE As DirectoryEntry = Nothing
         GetDefalutNamingContextEX = String.Empty
@@ -177,12 +177,12 @@ Module DirectoryServicesHelpers
             If OpenDirectoryEntryObject(strAdsPath, strUserName, strPassword, AuthenticationTypes.Secure, rootDSE) Then
                 ' This property read is where the bind actually happens; an unreachable server,
                 ' bad credentials or a missing attribute throws here and is caught below.
-                strValue = rootDSE.Properties("defaultNamingContext").Item(0).ToString()
-                If Not String.IsNullOrEmpty(strValue) Then
+                namingContext = rootDSE.Properties("defaultNamingContext").Item(0).ToString()
+                If Not String.IsNullOrEmpty(namingContext) Then
                     If String.IsNullOrEmpty(ServerName) Then
-                        strAdsPath = "LDAP://" & strValue
+                        strAdsPath = "LDAP://" & namingContext
                     Else
-                        strAdsPath = "LDAP://" & ServerName & "/" & strValue
+                        strAdsPath = "LDAP://" & ServerName & "/" & namingContext
                     End If
                     rootDSE.Close()
                     rootDSE = Nothing
