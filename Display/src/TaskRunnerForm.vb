@@ -916,7 +916,7 @@ Public Class TaskRunnerForm
         Dim dtsTaskReportSettings As New DataSet
         Dim dttTaskReportSettings As New DataTable("ReportSettings")
         Dim groupBy As String
-        Dim iIsDeliverReport As String = ""
+        Dim isDeliverReport As String = ""
         Dim listTemplate As String
         Dim metadataSettings As String
         Dim reportName As String
@@ -956,7 +956,7 @@ Public Class TaskRunnerForm
                     If Not IsDBNull(drwTaskReportSettings("Scope")) Then reportScope = drwTaskReportSettings("Scope")
                     If Not IsDBNull(drwTaskReportSettings("List Template")) Then listTemplate = drwTaskReportSettings("List Template")
                     If Not IsDBNull(drwTaskReportSettings("Criteria")) Then criteria = drwTaskReportSettings("Criteria")
-                    If Not IsDBNull(drwTaskReportSettings("IsDeliverReport")) Then iIsDeliverReport = drwTaskReportSettings("IsDeliverReport")
+                    If Not IsDBNull(drwTaskReportSettings("IsDeliverReport")) Then isDeliverReport = drwTaskReportSettings("IsDeliverReport")
                     If Not IsDBNull(drwTaskReportSettings("Name")) Then viewName = drwTaskReportSettings("Name")
                     If Not IsDBNull(drwTaskReportSettings("Metadata Settings")) Then metadataSettings = drwTaskReportSettings("Metadata Settings")
                     If Not IsDBNull(drwTaskReportSettings("Group By")) Then groupBy = drwTaskReportSettings("Group By")
@@ -977,7 +977,7 @@ Public Class TaskRunnerForm
 
                     If Not IsDBNull(drwTaskReportSettings("Accounts")) Then accounts = drwTaskReportSettings("Accounts")
                     ReportScheduler.ScheduledReports.Add(New ReportScheduler.ScheduledReportInfo(reportName, reportUrl, reportScope, listTemplate, _
-                                               criteria, groupBy, iIsDeliverReport, days, viewName, metadataSettings, _
+                                               criteria, groupBy, isDeliverReport, days, viewName, metadataSettings, _
                                                accounts, collectData, currentStartDate, currentEndDate))
 
                     ' The text fields and days are reset after each row so a null column in the
@@ -989,7 +989,7 @@ Public Class TaskRunnerForm
                     criteria = ""
                     groupBy = ""
                     days = 0
-                    iIsDeliverReport = ""
+                    isDeliverReport = ""
                     viewName = ""
                     metadataSettings = ""
                     accounts = ""
