@@ -1154,7 +1154,7 @@ Public Module Common
             dirEnt = New System.DirectoryServices.DirectoryEntry(adsPath)
 
             If userName <> "" Then
-                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(1, userName)
+                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(Common.ADUserNameFormat, userName)
                 dirEnt.Password = password
                 dirEnt.AuthenticationType = System.DirectoryServices.AuthenticationTypes.Secure
             End If
@@ -1176,7 +1176,7 @@ Public Module Common
             Try
                 dirEnt = New System.DirectoryServices.DirectoryEntry(adsPath)
                 If userName <> "" Then
-                    dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(1, userName)
+                    dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(Common.ADUserNameFormat, userName)
                     dirEnt.Password = password
                     dirEnt.AuthenticationType = System.DirectoryServices.AuthenticationTypes.Secure
                 End If
@@ -1202,7 +1202,7 @@ Public Module Common
                                             dirEnt = New System.DirectoryServices.DirectoryEntry(adsPath)
 
                                             If userName <> "" Then
-                                                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(1, userName)
+                                                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(Common.ADUserNameFormat, userName)
                                                 dirEnt.Password = password
                                                 dirEnt.AuthenticationType = System.DirectoryServices.AuthenticationTypes.Secure
                                             End If
@@ -1339,7 +1339,7 @@ Public Module Common
             dirEnt = New System.DirectoryServices.DirectoryEntry(adsPath)
 
             If userName <> "" Then
-                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(1, userName)
+                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(Common.ADUserNameFormat, userName)
                 dirEnt.Password = password
                 dirEnt.AuthenticationType = System.DirectoryServices.AuthenticationTypes.Secure
             End If
@@ -1361,7 +1361,7 @@ Public Module Common
             Try
                 dirEnt = New System.DirectoryServices.DirectoryEntry(adsPath)
                 If userName <> "" Then
-                    dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(1, userName)
+                    dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(Common.ADUserNameFormat, userName)
                     dirEnt.Password = password
                     dirEnt.AuthenticationType = System.DirectoryServices.AuthenticationTypes.Secure
                 End If
@@ -1393,7 +1393,7 @@ Public Module Common
                                             dirEnt = New System.DirectoryServices.DirectoryEntry(adsPath)
 
                                             If userName <> "" Then
-                                                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(1, userName)
+                                                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(Common.ADUserNameFormat, userName)
                                                 dirEnt.Password = password
                                                 dirEnt.AuthenticationType = System.DirectoryServices.AuthenticationTypes.Secure
                                             End If
@@ -2879,7 +2879,7 @@ Public Module Common
             dirEnt = New System.DirectoryServices.DirectoryEntry(adsPath)
 
             If userName <> "" Then
-                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(1, userName)
+                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(Common.ADUserNameFormat, userName)
                 dirEnt.Password = password
                 dirEnt.AuthenticationType = System.DirectoryServices.AuthenticationTypes.Secure
             End If
@@ -2900,7 +2900,7 @@ Public Module Common
                 Try
                     dirEnt = New System.DirectoryServices.DirectoryEntry(adsPath)
                     If userName <> "" Then
-                        dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(1, userName)
+                        dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(Common.ADUserNameFormat, userName)
                         dirEnt.Password = password
                         dirEnt.AuthenticationType = System.DirectoryServices.AuthenticationTypes.Secure
                     End If
@@ -3045,7 +3045,7 @@ Public Module Common
             dirEnt = New System.DirectoryServices.DirectoryEntry(adsPath)
 
             If userName <> "" Then
-                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(1, userName)
+                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(Common.ADUserNameFormat, userName)
                 dirEnt.Password = password
                 dirEnt.AuthenticationType = System.DirectoryServices.AuthenticationTypes.Secure
             End If
@@ -3063,7 +3063,7 @@ Public Module Common
                 Try
                     dirEnt = New System.DirectoryServices.DirectoryEntry(adsPath)
                     If userName <> "" Then
-                        dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(1, userName)
+                        dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(Common.ADUserNameFormat, userName)
                         dirEnt.Password = password
                         dirEnt.AuthenticationType = System.DirectoryServices.AuthenticationTypes.Secure
                     End If
@@ -3183,7 +3183,7 @@ Public Module Common
             dirEnt = New System.DirectoryServices.DirectoryEntry(adsPath)
 
             If userName <> "" Then
-                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(1, userName)
+                dirEnt.Username = CommonFunctions.GetUserNameinADORNTFormat(Common.ADUserNameFormat, userName)
                 dirEnt.Password = password
                 dirEnt.AuthenticationType = System.DirectoryServices.AuthenticationTypes.Secure
             End If
