@@ -1657,7 +1657,7 @@ Public Module Common
             For HitSubValue = 0 To AuthortyAuthority Step +1
                 If HitSubValue < AuthortyAuthority Then
                     Idx = 8 + (HitSubValue * 4)
-                    BinValue = CType(System.BitConverter.ToUInt32(userSid, Idx), UInteger)
+                    BinValue = System.BitConverter.ToUInt32(userSid, Idx)
                     sidVal.Append("-")
                     sidVal.Append(BinValue.ToString)
                 End If
@@ -1987,7 +1987,7 @@ Public Module Common
 
                             If part.Contains(".") Then
                                 Dim address As String() = part.Split("."c)
-                                If address(0).ToString = "" Or address(1).ToString = "" Then
+                                If address(0) = "" Or address(1) = "" Then
                                     validEmailAddress = False
                                     If showMessageBox = True Then
                                         MessageBox.Show("Invalid E-mail address format-'" & emailAddress & "'", Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -2673,8 +2673,8 @@ Public Module Common
                     ' Only temp(1) is used, so text after a second ": " is dropped: "Run: 10: 30"
                     ' gives the value "10".
                     temp = strArray(counter).Split(New [String]() {": "}, StringSplitOptions.None)
-                    Dim header As String = temp(0).ToString()
-                    Dim headerData As String = temp(1).ToString()
+                    Dim header As String = temp(0)
+                    Dim headerData As String = temp(1)
                     headerData = headerData.Replace("<Report Category>", newClassifyreportCategory)
                     headerData = headerData.Replace("<Report Name>", reportName)
                     headerData = headerData.Replace("<Scope>", reportScope)
@@ -2686,7 +2686,7 @@ Public Module Common
                     headerData = headerData.Replace("<Metadata Settings>", metadataSetting)
                     headerData = headerData.Replace("<Name>", viewname)
                     headerData = headerData.Replace("<Accounts>", userName)
-                    mailer.AddReportHeader(header.ToString, headerData)
+                    mailer.AddReportHeader(header, headerData)
                 Next
             End If
             If isSchedule Then
