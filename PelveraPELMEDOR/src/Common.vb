@@ -590,8 +590,7 @@ Public Module Common
         GetSharePointVersion = ""
         Try
             objKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Shared Tools\Web Server Extensions\15.0")
-            Dim strKey As String = CStr(objKey.GetValue("Version"))
-            GetSharePointVersion = strKey
+            GetSharePointVersion = CStr(objKey.GetValue("Version"))
         Catch ex As Exception
             GetSharePointVersion = ex.Message
         Finally
