@@ -1583,22 +1583,22 @@ Public Module Common
         Dim strAcctName As String = ""
         ' This array holds 101 bytes. GetBinaryForm needs room for the whole SID from offset 0,
         ' and a binary SID is at most 68 bytes, so any SID fits.
-        Dim lblSID(100) As Byte
+        Dim sidBytes(100) As Byte
         Dim lookupResult As Integer
         Dim intUse As Short
 
         Try
             bRetVal = False
-            SID.GetBinaryForm(lblSID, 0)
+            SID.GetBinaryForm(sidBytes, 0)
 
             ' This first call passes empty buffers, and its result is overwritten straight away.
             ' The lookup that counts is the second one, made after both buffers are padded to 255
             ' characters.
-            lookupResult = LookupAccountSid(ServerName, lblSID, strAcctName, Len(strAcctName), strDomainName, Len(strDomainName), intUse)
+            lookupResult = LookupAccountSid(ServerName, sidBytes, strAcctName, Len(strAcctName), strDomainName, Len(strDomainName), intUse)
             strAcctName = StrDup(255, " ")
             strDomainName = StrDup(255, " ")
 
-            lookupResult = LookupAccountSid(ServerName, lblSID, strAcctName, Len(strAcctName), strDomainName, Len(strDomainName), intUse)
+            lookupResult = LookupAccountSid(ServerName, sidBytes, strAcctName, Len(strAcctName), strDomainName, Len(strDomainName), intUse)
 
             If lookupResult Then
                 ' The API leaves a null-terminated string in each padded buffer, and only the text
