@@ -1214,8 +1214,8 @@ Public Module Common
                                                 ' throw, and the raw "CN=..." text is what gets
                                                 ' added.
                                                 memberName = memberName.Substring(memberName.IndexOf("CN=") + 3, memberName.Length - 3)
-                                                Dim calledType As Type = GetType(System.Security.Principal.NTAccount)
-                                                Dim calledObject As System.Security.Principal.IdentityReference = Nothing
+                                                Dim ntAccountType As Type = GetType(System.Security.Principal.NTAccount)
+                                                Dim ntAccount As System.Security.Principal.IdentityReference = Nothing
                                                 Dim sidObject As System.Security.Principal.SecurityIdentifier = Nothing
                                                 Try
                                                     ' For ordinary names the SecurityIdentifier
@@ -1225,14 +1225,14 @@ Public Module Common
                                                     ' SIDs are translated to an NTAccount name.
                                                     sidObject = New System.Security.Principal.SecurityIdentifier(memberName)
                                                     If sidObject.IsAccountSid() Then
-                                                        calledObject = sidObject.Translate(calledType)
-                                                        memberName = calledObject.ToString()
+                                                        ntAccount = sidObject.Translate(ntAccountType)
+                                                        memberName = ntAccount.ToString()
                                                     End If
                                                 Catch ex As Exception
                                                     ErrorLog.ActiveErrorLogWriter.WriteToLog(s_SOURCENAME, "GetADGroupMembers()", "Error in finding name of SID", ex.Message, memberName)
                                                 End Try
-                                                calledType = Nothing
-                                                calledObject = Nothing
+                                                ntAccountType = Nothing
+                                                ntAccount = Nothing
                                                 sidObject = Nothing
                                                 dirEnt = Nothing
                                             Catch ex As Exception
@@ -1305,9 +1305,9 @@ Public Module Common
         Dim accountType1 As String
         Dim userSid As Byte()
         Dim accountSid As System.Security.Principal.SecurityIdentifier
-        Dim calledObject As System.Security.Principal.IdentityReference
+        Dim ntAccount As System.Security.Principal.IdentityReference
         Dim sidObject As System.Security.Principal.SecurityIdentifier
-        Dim calledType As Type
+        Dim ntAccountType As Type
         Dim tempString As String()
 
         ' "DOMAIN\Group" is reduced to "Group" because the filter below matches the name attribute
@@ -1429,12 +1429,12 @@ Public Module Common
                                                 office = office
                                             End If
                                             sidObject = Nothing
-                                            calledType = GetType(System.Security.Principal.NTAccount)
+                                            ntAccountType = GetType(System.Security.Principal.NTAccount)
                                             Try
                                                 sidObject = New System.Security.Principal.SecurityIdentifier(memberName)
                                                 If sidObject.IsAccountSid() Then
-                                                    calledObject = sidObject.Translate(calledType)
-                                                    memberName = calledObject.ToString()
+                                                    ntAccount = sidObject.Translate(ntAccountType)
+                                                    memberName = ntAccount.ToString()
                                                 End If
                                             Catch ex As Exception
 
@@ -1444,8 +1444,8 @@ Public Module Common
                                             ' "Account Unknown(...)" rather than staying empty.
                                             ConvertSIDToAccountName(accountSid, GCName, loginName, "")
 
-                                            calledType = Nothing
-                                            calledObject = Nothing
+                                            ntAccountType = Nothing
+                                            ntAccount = Nothing
                                             sidObject = Nothing
                                             dirEnt = Nothing
                                         Catch ex As Exception
@@ -1522,7 +1522,7 @@ Public Module Common
                                         office = office
                                     End If
                                     sidObject = Nothing
-                                    calledType = GetType(System.Security.Principal.NTAccount)
+                                    ntAccountType = GetType(System.Security.Principal.NTAccount)
                                     userSid = CType(userEntry.Properties("objectSid").Value, Byte())
                                     accountSid = New System.Security.Principal.SecurityIdentifier(CType(userEntry.Properties("ObjectSid").Value, Byte()), 0)
                                     account = CStr(userEntry.Properties("sAMAccountName").Value)
