@@ -1630,7 +1630,7 @@ Public Module Common
 
     Private Function ConvertByteToString(ByVal userSid As Byte()) As Object
         Dim sidVal As New System.Text.StringBuilder
-        Dim Idx, AuthortyAuthority, HitSubValue As Integer
+        Dim Idx, subAuthorityCount, subAuthorityIndex As Integer
         Dim DecValue As Long
         Dim BinValue As UInteger
         Dim BinValueStr As String
@@ -1648,14 +1648,14 @@ Public Module Common
                 sidVal.Append(DecValue.ToString())
             End If
             'Next physical <<SubAuthorityCount>> 4-byte unions
-            AuthortyAuthority = System.Convert.ToInt32(userSid(7))
+            subAuthorityCount = System.Convert.ToInt32(userSid(7))
             Idx = 0
-            'loop until SubAuthorityCount so we get AuthortyAuthority subvalues.
-            HitSubValue = 0
+            'loop until subAuthorityCount so we get that many subvalues.
+            subAuthorityIndex = 0
 
-            For HitSubValue = 0 To AuthortyAuthority Step +1
-                If HitSubValue < AuthortyAuthority Then
-                    Idx = 8 + (HitSubValue * 4)
+            For subAuthorityIndex = 0 To subAuthorityCount Step +1
+                If subAuthorityIndex < subAuthorityCount Then
+                    Idx = 8 + (subAuthorityIndex * 4)
                     BinValue = System.BitConverter.ToUInt32(userSid, Idx)
                     sidVal.Append("-")
                     sidVal.Append(BinValue.ToString)
