@@ -1753,13 +1753,13 @@ Public Module Common
                     ' Attachments are cleared after a successful send. The Finally then disposes
                     ' the attachment, which releases the export or zip file.
                     mail.Attachments.Clear()
-                Catch [of] As System.Net.Mail.SmtpFailedRecipientsException
+                Catch failedRecipientsException As System.Net.Mail.SmtpFailedRecipientsException
                     sendStatus = False
-                    ErrorLog.ActiveErrorLogWriter.WriteToLog(s_SOURCENAME, "SendEmail()", [of].Message)
+                    ErrorLog.ActiveErrorLogWriter.WriteToLog(s_SOURCENAME, "SendEmail()", failedRecipientsException.Message)
                     smtpRecipientsString = "Failed to deliver message to following recipients."
-                    For i As Integer = 0 To [of].InnerExceptions.Length - 1
-                        ErrorLog.ActiveErrorLogWriter.WriteToLog(s_SOURCENAME, "SendEmail()", "Failed to deliver message to " & [of].InnerExceptions(i).FailedRecipient)
-                        smtpRecipientsString = smtpRecipientsString & vbCrLf & [of].InnerExceptions(i).FailedRecipient
+                    For i As Integer = 0 To failedRecipientsException.InnerExceptions.Length - 1
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog(s_SOURCENAME, "SendEmail()", "Failed to deliver message to " & failedRecipientsException.InnerExceptions(i).FailedRecipient)
+                        smtpRecipientsString = smtpRecipientsString & vbCrLf & failedRecipientsException.InnerExceptions(i).FailedRecipient
                     Next
                 Catch ex As System.Net.Mail.SmtpException
                     sendStatus = False
