@@ -2545,8 +2545,8 @@ Public Module Common
             If (String.Equals(reportCategory, "List", System.StringComparison.InvariantCultureIgnoreCase)) Then
                 If (customReportName = "List Item Metadata") Then
                     mailer.AddReportHeader("Metadata Settings", metadataSetting)
-                    Dim i As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
-                    Dim myTI As System.Globalization.TextInfo = i.TextInfo
+                    Dim culture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
+                    Dim myTI As System.Globalization.TextInfo = culture.TextInfo
                     ' ToTitleCase follows the thread culture: "all documents" becomes "All
                     ' Documents", while words written entirely in capitals are left as they are.
                     Dim myName As String = myTI.ToTitleCase(viewName)
@@ -2620,8 +2620,8 @@ Public Module Common
             If (String.Equals(reportCategory, "List", System.StringComparison.InvariantCultureIgnoreCase)) Then
                 If (customReportName = "List Item Metadata") Then
                     metadataSetting = metadataSettings
-                    Dim i As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
-                    Dim myTI As System.Globalization.TextInfo = i.TextInfo
+                    Dim culture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
+                    Dim myTI As System.Globalization.TextInfo = culture.TextInfo
                     Dim myName As String = myTI.ToTitleCase(name)
                     viewname = myName
                 End If
