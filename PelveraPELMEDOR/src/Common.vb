@@ -1131,7 +1131,7 @@ Public Module Common
         Dim dirEnt As System.DirectoryServices.DirectoryEntry = Nothing
         Dim dirSearcher As System.DirectoryServices.DirectorySearcher = Nothing
         Dim adsPath As String = ""
-        Dim naminContext As String = ""
+        Dim namingContext As String = ""
         Dim findPropertiesFilter As String = ""
         Dim propertiesToLoad As String()
         Try
@@ -1159,17 +1159,17 @@ Public Module Common
             End If
             'Naming context
             Try
-                naminContext = dirEnt.Properties("DefaultNamingContext").Value.ToString
+                namingContext = dirEnt.Properties("DefaultNamingContext").Value.ToString
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog(s_SOURCENAME, "GetADGroupMembers()", "Error in retrieving naming context", ex.Message, adsPath)
             End Try
 
             adsPath = "GC://" & GCName
-            If naminContext <> "" Then
+            If namingContext <> "" Then
                 If GCName <> "" Then
                     adsPath = adsPath & "/"
                 End If
-                adsPath = adsPath & naminContext
+                adsPath = adsPath & namingContext
             End If
             dirEnt = Nothing
             Try
@@ -1286,7 +1286,7 @@ Public Module Common
     Public Sub GetADGroupMembersTraversal(ByVal GCName As String, ByVal userName As String, ByVal password As String, ByVal groupName As String, ByVal sidValue As String, ByRef memberCollection As List(Of String), ByVal isDataTableRequired As Boolean, Optional ByRef dTable As DataTable = Nothing, Optional ByVal isDomainGroup As Boolean = False)
         Dim loginName As String
         Dim adsPath As String
-        Dim naminContext As String
+        Dim namingContext As String
         Dim department As String
         Dim dirEnt As System.DirectoryServices.DirectoryEntry = Nothing
         Dim dirSearcher As System.DirectoryServices.DirectorySearcher = Nothing
@@ -1321,7 +1321,7 @@ Public Module Common
         department = ""
         office = ""
         adsPath = ""
-        naminContext = ""
+        namingContext = ""
         propertiesToLoad = New String() {"name", "member", "sAMAccountName", "givenName", "sn", "department", "physicalDeliveryOfficeName", "objectCategory"}
         ' Matching on name returns every object with that name, groups and users alike. The
         ' recursive call relies on this to find user members.
@@ -1344,17 +1344,17 @@ Public Module Common
             End If
             'Naming context
             Try
-                naminContext = dirEnt.Properties("DefaultNamingContext").Value.ToString
+                namingContext = dirEnt.Properties("DefaultNamingContext").Value.ToString
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog(s_SOURCENAME, "GetADGroupMembersTraversal()", "Error in retrieving naming context", ex.Message, adsPath)
             End Try
 
             adsPath = "GC://" & GCName
-            If naminContext <> "" Then
+            If namingContext <> "" Then
                 If GCName <> "" Then
                     adsPath = adsPath & "/"
                 End If
-                adsPath = adsPath & naminContext
+                adsPath = adsPath & namingContext
             End If
             dirEnt = Nothing
             Try
@@ -2846,7 +2846,7 @@ Public Module Common
         Dim dirEnt As System.DirectoryServices.DirectoryEntry = Nothing
         Dim dirSearcher As System.DirectoryServices.DirectorySearcher = Nothing
         Dim adsPath As String = ""
-        Dim naminContext As String = ""
+        Dim namingContext As String = ""
 
         Dim findPropertiesFilter As String
         Dim protertiesToLoad As String() = Nothing
@@ -2885,15 +2885,15 @@ Public Module Common
             'Naming context
             Try
 
-                naminContext = dirEnt.Properties("DefaultNamingContext").Value.ToString
+                namingContext = dirEnt.Properties("DefaultNamingContext").Value.ToString
 
 
                 adsPath = "GC://" & GCName
-                If naminContext <> "" Then
+                If namingContext <> "" Then
                     If GCName <> "" Then
                         adsPath = adsPath & "/"
                     End If
-                    adsPath = adsPath & naminContext
+                    adsPath = adsPath & namingContext
                 End If
                 dirEnt = Nothing
                 Try
@@ -3016,7 +3016,7 @@ Public Module Common
         Dim dirEnt As System.DirectoryServices.DirectoryEntry = Nothing
         Dim dirSearcher As System.DirectoryServices.DirectorySearcher = Nothing
         Dim adsPath As String = String.Empty
-        Dim naminContext As String = ""
+        Dim namingContext As String = ""
         Dim findPropertiesFilter As String = ""
         Dim protertiesToLoad As String() = Nothing
 
@@ -3050,13 +3050,13 @@ Public Module Common
             End If
             'Naming context
             Try
-                naminContext = dirEnt.Properties("DefaultNamingContext").Value.ToString
+                namingContext = dirEnt.Properties("DefaultNamingContext").Value.ToString
                 adsPath = "LDAP://" & GCName
-                If naminContext <> "" Then
+                If namingContext <> "" Then
                     If GCName <> "" Then
                         adsPath = adsPath & "/"
                     End If
-                    adsPath = adsPath & naminContext
+                    adsPath = adsPath & namingContext
                 End If
                 dirEnt = Nothing
                 Try
@@ -3167,11 +3167,11 @@ Public Module Common
     Public Function IsDirectoryServiceNamingContextValid(ByVal gcname As String, ByVal userName As String, ByVal password As String, ByVal callingFunction As String) As Boolean
         Dim adsPath As String
         Dim dirEnt As System.DirectoryServices.DirectoryEntry
-        Dim naminContext As String
+        Dim namingContext As String
         Try
             adsPath = ""
             dirEnt = Nothing
-            naminContext = ""
+            namingContext = ""
 
             adsPath = "GC://" & gcname
             If gcname <> "" Then
@@ -3188,7 +3188,7 @@ Public Module Common
             End If
             'Naming context
             Try
-                naminContext = dirEnt.Properties("DefaultNamingContext").Value.ToString
+                namingContext = dirEnt.Properties("DefaultNamingContext").Value.ToString
                 Return True
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog(s_SOURCENAME, "IsDirectoryServiceNamingContextValid()", "Error in retrieving naming context", ex.Message, adsPath & " - Calling Function - " & callingFunction)
