@@ -2849,19 +2849,19 @@ Public Module Common
         Dim namingContext As String = ""
 
         Dim findPropertiesFilter As String
-        Dim protertiesToLoad As String() = Nothing
+        Dim propertiesToLoad As String() = Nothing
 
         findPropertiesFilter = Nothing
 
         If isTraversal Then
-            protertiesToLoad = New String() {"name", "member", "sAMAccountName", "givenName", "sn", "department", "physicalDeliveryOfficeName", "displayName", "objectCategory"}
+            propertiesToLoad = New String() {"name", "member", "sAMAccountName", "givenName", "sn", "department", "physicalDeliveryOfficeName", "displayName", "objectCategory"}
             If isSAMAccountRequired Then
                 findPropertiesFilter = "(sAMAccountName=" & spuserName & ")"
             Else
                 findPropertiesFilter = "(name=" & spuserName & ")"
             End If
         Else
-            protertiesToLoad = New String() {"name", "displayName", "title", "company"}
+            propertiesToLoad = New String() {"name", "displayName", "title", "company"}
             findPropertiesFilter = "(&(objectClass=user)(objectSid=" & sidValue & "))"
         End If
 
@@ -2905,7 +2905,7 @@ Public Module Common
                     End If
                     Try
                         'find properties
-                        dirSearcher = New System.DirectoryServices.DirectorySearcher(dirEnt, findPropertiesFilter, protertiesToLoad)
+                        dirSearcher = New System.DirectoryServices.DirectorySearcher(dirEnt, findPropertiesFilter, propertiesToLoad)
                         Try
                             Dim objSearchResult As System.DirectoryServices.SearchResultCollection = Nothing
                             Try
@@ -3018,17 +3018,17 @@ Public Module Common
         Dim adsPath As String = String.Empty
         Dim namingContext As String = ""
         Dim findPropertiesFilter As String = ""
-        Dim protertiesToLoad As String() = Nothing
+        Dim propertiesToLoad As String() = Nothing
 
         If isTraversal Then
-            protertiesToLoad = New String() {"name", "member", "sAMAccountName", "givenName", "sn", "department", "physicalDeliveryOfficeName", "objectCategory", "displayName"}
+            propertiesToLoad = New String() {"name", "member", "sAMAccountName", "givenName", "sn", "department", "physicalDeliveryOfficeName", "objectCategory", "displayName"}
             If isSAMAccountRequired Then
                 findPropertiesFilter = "(sAMAccountName=" & spuserName & ")"
             Else
                 findPropertiesFilter = "(name=" & spuserName & ")"
             End If
         Else
-            protertiesToLoad = New String() {"name", "displayName", "title", "company"}
+            propertiesToLoad = New String() {"name", "displayName", "title", "company"}
 
             findPropertiesFilter = "(&(objectClass=user)(objectSid=" & sidValue & "))"
         End If
@@ -3068,7 +3068,7 @@ Public Module Common
                     End If
                     Try
                         'find properties
-                        dirSearcher = New System.DirectoryServices.DirectorySearcher(dirEnt, findPropertiesFilter, protertiesToLoad)
+                        dirSearcher = New System.DirectoryServices.DirectorySearcher(dirEnt, findPropertiesFilter, propertiesToLoad)
                         Try
                             Dim objSearchResult As System.DirectoryServices.SearchResultCollection = Nothing
                             Try
