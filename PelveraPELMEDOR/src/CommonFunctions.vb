@@ -1375,7 +1375,7 @@ ErrorHandler:
     ''' <returns>DateTime</returns>
     ''' <remarks></remarks>
     Public Function GetFirstChangeTime(ByVal changes As SPChangeCollection) As DateTime
-        Dim toke As String() = Nothing
+        Dim tokenParts As String() = Nothing
         Dim change As SPChange = Nothing
         Dim ctoken As String
         Try
@@ -1386,8 +1386,8 @@ ErrorHandler:
                 ' The token string is split on ";", and its fourth field is read as DateTime
                 ' ticks for the change time.
                 ctoken = change.ChangeToken.ToString
-                toke = ctoken.Split(";")
-                Dim time As New DateTime(Convert.ToInt64(toke(3)))
+                tokenParts = ctoken.Split(";")
+                Dim time As New DateTime(Convert.ToInt64(tokenParts(3)))
                 Return time
             End If
         Catch ex As Exception
