@@ -1272,12 +1272,10 @@ ErrorHandler:
     ''' <remarks></remarks>
     Public Function GetSharePointVersionNumber() As String
         Dim retValue As String
-        Dim SpVersion As String = ""
         Try
             ' Reading the local central administration application needs farm access. On
             ' failure "" is returned and a permission hint is logged.
-            SpVersion = SPAdministrationWebApplication.Local.Version.ToString()
-            retValue = SpVersion
+            retValue = SPAdministrationWebApplication.Local.Version.ToString()
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog(CommonFunctions.MODULE_NAME, _
                                       "GetSharePointVersionNumber()", _
@@ -1387,8 +1385,7 @@ ErrorHandler:
                 ' ticks for the change time.
                 ctoken = change.ChangeToken.ToString
                 tokenParts = ctoken.Split(";")
-                Dim time As New DateTime(Convert.ToInt64(tokenParts(3)))
-                Return time
+                Return New DateTime(Convert.ToInt64(tokenParts(3)))
             End If
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog(CommonFunctions.MODULE_NAME, "GetFirstChangeTime", ex.Message)
