@@ -1453,9 +1453,9 @@ ErrorHandler:
                     ' For all web applications, the creation date of the central
                     ' administration root web in the default zone is used.
                     If Common.GReportScope = "All web applications" Then
-                        Dim isPermissionError As String = ""
-                        isPermissionError = Common.CheckUserPermissionInSharePoint
-                        If isPermissionError = "" Then
+                        Dim permissionError As String = ""
+                        permissionError = Common.CheckUserPermissionInSharePoint
+                        If permissionError = "" Then
                             Dim spWebApplicationLocal As SPWebApplication = SPAdministrationWebApplication.Local
                             Using oSite As SPSite = New SPSite(spWebApplicationLocal.GetResponseUri(SPUrlZone.Default).ToString)
                                 Using oWeb As SPWeb = oSite.OpenWeb
