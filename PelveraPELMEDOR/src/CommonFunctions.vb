@@ -1637,7 +1637,7 @@ ErrorHandler:
                     ' Every counter starts at 1, the value a row gets for this record alone.
                     Dim total As Integer = 1
                     Dim recentDayHits As Integer = 1
-                    Dim lastNinetyhits As Integer = 1
+                    Dim last31DayHits As Integer = 1
                     Dim getMethodCount As Integer = 1
                     If row IsNot Nothing Then
 
@@ -1661,9 +1661,9 @@ ErrorHandler:
                         ' end date.
                         webcreateddate = DateTime.Now.AddDays(-31)
                         If logDate.Date >= webcreateddate.Date Then
-                            lastNinetyhits = CInt(row("Last31DayHits") + 1)
+                            last31DayHits = CInt(row("Last31DayHits") + 1)
                         Else
-                            lastNinetyhits = CInt(row("Last31DayHits"))
+                            last31DayHits = CInt(row("Last31DayHits"))
                         End If
                         ' The GET count grows only for page views by a named user.
                         If IsPageViewcomplaince And logUsername <> "System" Then
@@ -1673,7 +1673,7 @@ ErrorHandler:
                         row("TotalHits") = total
                         row("RecentDate") = recentDate.Date
                         row("RecentDayHits") = recentDayHits
-                        row("Last31Dayhits") = lastNinetyhits
+                        row("Last31Dayhits") = last31DayHits
                         If IsPageViewcomplaince And logUsername <> "System" Then
                             row("GetMethodCount") = getMethodCount
                         End If
@@ -1685,10 +1685,10 @@ ErrorHandler:
                         If IsPageViewcomplaince And logUsername <> "System" Then
                             logDate = myLog.DateTime()
                             If logUsername = "System" And Not Common.SystemActivityForUsageReport Then
-                                reportdtTable.Rows.Add(logUriStem, logUsername, total, logDate.Date, recentDayHits, lastNinetyhits, getMethodCount)
+                                reportdtTable.Rows.Add(logUriStem, logUsername, total, logDate.Date, recentDayHits, last31DayHits, getMethodCount)
                             ElseIf logUsername = "System" And Common.SystemActivityForUsageReport Then
                             Else
-                                reportdtTable.Rows.Add(logUriStem, logUsername, total, logDate.Date, recentDayHits, lastNinetyhits, getMethodCount)
+                                reportdtTable.Rows.Add(logUriStem, logUsername, total, logDate.Date, recentDayHits, last31DayHits, getMethodCount)
 
                             End If
                         Else
@@ -1698,10 +1698,10 @@ ErrorHandler:
                             ' it is True, no row is created for "System" and those hits are
                             ' never counted.
                             If logUsername = "System" And Not Common.SystemActivityForUsageReport Then
-                                reportdtTable.Rows.Add(logUriStem, logUsername, total, logDate.Date, recentDayHits, lastNinetyhits, 0)
+                                reportdtTable.Rows.Add(logUriStem, logUsername, total, logDate.Date, recentDayHits, last31DayHits, 0)
                             ElseIf logUsername = "System" And Common.SystemActivityForUsageReport Then
                             Else
-                                reportdtTable.Rows.Add(logUriStem, logUsername, total, logDate.Date, recentDayHits, lastNinetyhits, 0)
+                                reportdtTable.Rows.Add(logUriStem, logUsername, total, logDate.Date, recentDayHits, last31DayHits, 0)
 
                             End If
                         End If
