@@ -1643,7 +1643,7 @@ ErrorHandler:
 
                         total = CInt(row("TotalHits") + 1)
                         Dim recentDate As DateTime
-                        Dim webcreateddate As DateTime
+                        Dim last31DaysStart As DateTime
                         ' RecentDate holds the latest day seen for the pair, and RecentDayHits
                         ' the hits on that day. A later day resets the count to 1, the same
                         ' day adds 1, and an earlier day leaves both unchanged.
@@ -1659,8 +1659,8 @@ ErrorHandler:
                         End If
                         ' The cutoff is 31 days before the current time, not before the report
                         ' end date.
-                        webcreateddate = DateTime.Now.AddDays(-31)
-                        If logDate.Date >= webcreateddate.Date Then
+                        last31DaysStart = DateTime.Now.AddDays(-31)
+                        If logDate.Date >= last31DaysStart.Date Then
                             last31DayHits = CInt(row("Last31DayHits") + 1)
                         Else
                             last31DayHits = CInt(row("Last31DayHits"))
