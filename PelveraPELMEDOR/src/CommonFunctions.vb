@@ -1579,8 +1579,8 @@ ErrorHandler:
             ' A new CultureInfo instance is built because the current culture's NumberFormat
             ' cannot be changed. With NumberDecimalDigits set to 0, the "n" format prints
             ' 12345 as "12,345" under en-US, with no decimals.
-            Dim currentUICulture As Globalization.CultureInfo = New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name, False)
-            Dim LogNumberFormatInfo As System.Globalization.NumberFormatInfo = currentUICulture.NumberFormat
+            Dim logCulture As Globalization.CultureInfo = New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name, False)
+            Dim LogNumberFormatInfo As System.Globalization.NumberFormatInfo = logCulture.NumberFormat
             LogNumberFormatInfo.NumberDecimalDigits = 0
             Dim logUriStem As String
             Dim logUsername As String
@@ -2131,8 +2131,8 @@ ErrorHandler:
             Dim logDate As DateTime
             Dim ReportURI As New Uri(Common.GReportURL)
             Dim rootURL As String = System.Web.HttpUtility.UrlDecode(ReportURI.AbsolutePath)
-            Dim currentUICulture As Globalization.CultureInfo = New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name, False)
-            Dim LogNumberFormatInfo As System.Globalization.NumberFormatInfo = currentUICulture.NumberFormat
+            Dim logCulture As Globalization.CultureInfo = New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name, False)
+            Dim LogNumberFormatInfo As System.Globalization.NumberFormatInfo = logCulture.NumberFormat
             LogNumberFormatInfo.NumberDecimalDigits = 0
             Dim logUriStem As String
             Dim logUsername As String
