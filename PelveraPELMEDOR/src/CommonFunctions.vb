@@ -1756,7 +1756,7 @@ ErrorHandler:
     Public Sub WriteUsageDetails(ByVal WebApp As SPWebApplication)
         Try
 
-            Dim currrecord As String
+            Dim webPath As String
             ' Blocks until the asynchronous call behind populateWebUrlsInvoker has ended, so
             ' ListOfURL is fully written before it is read. An exception from that call
             ' surfaces here and goes to the outer handler, and no web is processed.
@@ -1771,16 +1771,16 @@ ErrorHandler:
                             ' A failure on one row is logged and the loop goes on to the next
                             ' web.
                             Try
-                                currrecord = String.Empty
-                                Dim introURL As String = rdr.GetString(0)
-                                Dim uri As New Uri(introURL)
+                                webPath = String.Empty
+                                Dim absoluteUrl As String = rdr.GetString(0)
+                                Dim uri As New Uri(absoluteUrl)
                                 ' Only the URL-decoded path is kept, to compare with the
                                 ' decoded paths stored in the URL column of UsageHitsTable.
                                 ' Host and zone are dropped.
-                                currrecord = uri.AbsolutePath
-                                currrecord = System.Web.HttpUtility.UrlDecode(currrecord)
-                                If Not String.IsNullOrEmpty(currrecord) Then
-                                    UpdateUsageTotalHitsTable(currrecord)
+                                webPath = uri.AbsolutePath
+                                webPath = System.Web.HttpUtility.UrlDecode(webPath)
+                                If Not String.IsNullOrEmpty(webPath) Then
+                                    UpdateUsageTotalHitsTable(webPath)
                                 End If
                             Catch ex As Exception
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "WriteUsageDetails()", "WebUrl might be null", ex.Message)
