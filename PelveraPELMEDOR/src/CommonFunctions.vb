@@ -1927,35 +1927,35 @@ ErrorHandler:
             listOfURLTable.Columns.Add("URL", Type.GetType("System.String"))
             listOfURLTable.Columns.Add("AbsoluteUrl", Type.GetType("System.String"))
             Dim siteCollection As SPSiteCollection = application.Sites
-            Dim listOfSPSite As SPSite = Nothing
+            Dim applicationSite As SPSite = Nothing
             ' Sites are reopened in the zone of the report URL, so each web's Url uses the
             ' same alternate access zone as the report site.
             Dim currentZone As SPUrlZone = FindUrlZone(Common.GReportURL)
-            For Each listOfSPSite In siteCollection
+            For Each applicationSite In siteCollection
                 Try
                     Try
-                        Using site As SPSite = New SPSite(listOfSPSite.ID, currentZone)
+                        Using site As SPSite = New SPSite(applicationSite.ID, currentZone)
                             Dim webDetails As SPWebCollection
                             webDetails = site.AllWebs
 
-                            Dim listOfSPWeb As SPWeb = Nothing
+                            Dim web As SPWeb = Nothing
                             Dim cnt As Integer = 0
-                            For Each listOfSPWeb In webDetails
+                            For Each web In webDetails
 
                                 Try
                                     ' Nothing for id lets the AutoIncrement column fill it.
                                     ' The three values must follow the column order of
                                     ' ListOfURL, because the bulk copy maps by position.
-                                    listOfURLTable.Rows.Add(Nothing, listOfSPWeb.ServerRelativeUrl, listOfSPWeb.Url)
+                                    listOfURLTable.Rows.Add(Nothing, web.ServerRelativeUrl, web.Url)
                                     cnt = cnt + 1
                                 Catch ex As Exception
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "PopulateWebUrlsIntoDatabase", "Web enumeration", ex.Message)
                                 Finally
                                     ' Each web from AllWebs is disposed as soon as its URL is
                                     ' stored.
-                                    If Not listOfSPWeb Is Nothing Then
-                                        listOfSPWeb.Dispose()
-                                        listOfSPWeb = Nothing
+                                    If Not web Is Nothing Then
+                                        web.Dispose()
+                                        web = Nothing
                                     End If
 
                                     ' This sits in Finally so it also runs after a failed row.
@@ -1974,9 +1974,9 @@ ErrorHandler:
                 Finally
                     ' Each site from the collection is disposed after its webs are read,
                     ' whether or not reading failed.
-                    If Not listOfSPSite Is Nothing Then
-                        listOfSPSite.Dispose()
-                        listOfSPSite = Nothing
+                    If Not applicationSite Is Nothing Then
+                        applicationSite.Dispose()
+                        applicationSite = Nothing
                     End If
                 End Try
             Next
