@@ -1997,10 +1997,10 @@ ErrorHandler:
             Dim filePath As String = configPath + "\SharePoint Farm Reporter Settings\CustomSettings.xml"
             If File.Exists(filePath) Then
 
-                Using robj As New StreamReader(filePath)
+                Using reader As New StreamReader(filePath)
                     Dim deserializer As New XmlSerializer(GetType(CustomConfiguration))
-                    customSettings = CType(deserializer.Deserialize(robj), CustomConfiguration)
-                    robj.Close()
+                    customSettings = CType(deserializer.Deserialize(reader), CustomConfiguration)
+                    reader.Close()
                 End Using
             End If
         Catch ex As Exception
