@@ -2346,7 +2346,7 @@ ErrorHandler:
     Public Function GetReportMaximumWeeks(ByVal ReportName As String, ByVal url As String) As Integer
         Try
 
-            Dim maxMonths As Integer
+            Dim maxWeeks As Integer
             Dim webcreateddate As DateTime
             Select Case ReportName
                 Case "List Hits - Monthly Usage", "Site Visitors - Monthly Usage",
@@ -2355,11 +2355,11 @@ ErrorHandler:
                     ' CInt rounds to the nearest whole number, and halves go to the even
                     ' number. 10 days give 1 week and 11 days give 2. Other names and failures
                     ' give 0.
-                    maxMonths = CInt(((Date.Now.Date - webcreateddate.Date).Days) / 7)
+                    maxWeeks = CInt(((Date.Now.Date - webcreateddate.Date).Days) / 7)
                 Case Else
 
             End Select
-            Return maxMonths
+            Return maxWeeks
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog(CommonFunctions.MODULE_NAME, "GetReportMaximumWeeks()", ex.Message)
         End Try
