@@ -2611,12 +2611,12 @@ ErrorHandler:
 
     Public Function checkODBCAndCustomLoggingEnabledOrNot() As Boolean
         Dim subKeyValue As String
-        Dim valueIsSet1 As Boolean
+        Dim canReadKey As Boolean
         Try
             Dim subKeyNames As New List(Of String)
             subKeyValue = "Software\Microsoft\InetStp\Components"
-            valueIsSet1 = CanReadRegistryKey(subKeyValue)
-            If valueIsSet1 = True Then
+            canReadKey = CanReadRegistryKey(subKeyValue)
+            If canReadKey = True Then
                 ' Opens the local machine hive through the remote registry call, using this
                 ' machine's name. A missing key gives Nothing, and the next call throws; that
                 ' is logged and gives False.
