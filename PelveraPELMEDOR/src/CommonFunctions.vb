@@ -2488,14 +2488,14 @@ ErrorHandler:
         Dim DescriptionTable As DataTable
         Dim dtr As DataRow
         Try
-            Using oOledb As SqlClient.SqlConnection = OpenConnection(Common.AppDatabaseName, False, "", "")
+            Using connection As SqlClient.SqlConnection = OpenConnection(Common.AppDatabaseName, False, "", "")
                 ' The table is created on first use.
-                If Not DoesTableExistsInDatabase(oOledb, "UserErrorDescriptionTable" & Common.TaskTableName, "") Then
-                    Using cmd As New SqlClient.SqlCommand("create table UserErrorDescriptionTable" & Common.TaskTableName & "([Event ID] varchar(100),[Cause] varchar(max)) ", oOledb)
+                If Not DoesTableExistsInDatabase(connection, "UserErrorDescriptionTable" & Common.TaskTableName, "") Then
+                    Using cmd As New SqlClient.SqlCommand("create table UserErrorDescriptionTable" & Common.TaskTableName & "([Event ID] varchar(100),[Cause] varchar(max)) ", connection)
                         cmd.ExecuteNonQuery()
                     End Using
                 End If
-                sqlDataAdapter = New SqlClient.SqlDataAdapter("SELECT * FROM UserErrorDescriptionTable" & Common.TaskTableName, oOledb)
+                sqlDataAdapter = New SqlClient.SqlDataAdapter("SELECT * FROM UserErrorDescriptionTable" & Common.TaskTableName, connection)
                 ' The command builder derives from the SELECT the INSERT that Update runs
                 ' below. Only inserts are needed, so the table needs no key.
                 sqlComBuilder = New SqlClient.SqlCommandBuilder(sqlDataAdapter)
