@@ -169,7 +169,7 @@ Public Class Data
     ''' Always connects to the bdc instance on the local machine with Windows authentication. On
     ''' failure it returns an unopened connection rather than Nothing, so callers must check State.
     ''' </summary>
-    Public Shared Function OpenConnection66(ByVal databaseName As String) As SqlConnection
+    Public Shared Function OpenLocalBdcConnection(ByVal databaseName As String) As SqlConnection
         Dim cm As SqlCommand = New SqlCommand
         Dim cn As New SqlConnection
         Try
