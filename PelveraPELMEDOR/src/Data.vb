@@ -266,7 +266,7 @@ Public Class Data
         Dim schedule_DatabaseName As String = ""
         Dim schedule_WebsiteUrl As String = ""
         Zap = False
-        Dim gCarrier_new As System.Data.DataRow = Nothing
+        Dim historyRow As System.Data.DataRow = Nothing
         Dim taskhistoryXMLFileName As String = ""
         Dim folderPath As String = ""
         Try
@@ -287,11 +287,11 @@ Public Class Data
                     If Not dt Is Nothing Then
                         ' A TaskHistory table with no rows throws here, which returns False and
                         ' skips the folder deletion below.
-                        gCarrier_new = dt.Rows(0)
-                        If (IsDBNull(gCarrier_new("Database Name")) = False) Then
-                            schedule_DatabaseName = gCarrier_new.Item("Database Name")
+                        historyRow = dt.Rows(0)
+                        If (IsDBNull(historyRow("Database Name")) = False) Then
+                            schedule_DatabaseName = historyRow.Item("Database Name")
                         End If
-                        gCarrier_new = Nothing
+                        historyRow = Nothing
                         Zap = True
                         dt.Dispose()
                         dt = Nothing
