@@ -439,7 +439,7 @@ Public Class Data
         Dim cmd As SqlCommand
         Dim dr As SqlClient.SqlDataReader = Nothing
         Dim DoesTableExists As Boolean = False
-        Dim arrytbl As ArrayList = New ArrayList
+        Dim tableNames As ArrayList = New ArrayList
         Try
             If Not connection Is Nothing AndAlso connection.State = ConnectionState.Open Then
                 cmd = New SqlClient.SqlCommand
@@ -452,7 +452,7 @@ Public Class Data
                     Dim TName As String = ""
                     While dr.Read
                         TName = dr.Item(0).ToString
-                        arrytbl.Add(TName)
+                        tableNames.Add(TName)
                         TName = ""
                     End While
                     ' The reader is closed before any drop, because a connection cannot run
@@ -461,12 +461,12 @@ Public Class Data
                         dr.Close()
                         dr = Nothing
                     End If
-                    For Each tbl As String In arrytbl
+                    For Each tbl As String In tableNames
                         ' A failed drop is logged by ExecuteQuery and the loop goes on with the
                         ' next name.
                         ExecuteQuery("Drop table" & " [" & Replace(tbl, "]", "]]") & "]", connection, "DeleteSQLTablesForTheGivenPattern()")
                     Next
-                    arrytbl = Nothing
+                    tableNames = Nothing
                 End If
             End If
         Catch ex As Exception
