@@ -573,9 +573,9 @@ L0:
                                     ' run, so the web's creation time becomes the start time.
                                     If lastRunTime = DateTime.MinValue Then
                                         isJobNeverRunYet = True
-                                        Using web1 = site.OpenWeb()
-                                            If Not web1 Is Nothing Then
-                                                startTimeBasedOnlastRunTime = web1.Created
+                                        Using web = site.OpenWeb()
+                                            If Not web Is Nothing Then
+                                                startTimeBasedOnlastRunTime = web.Created
                                             End If
                                         End Using
                                         breakCall = True
@@ -592,9 +592,9 @@ L0:
                                                     startTimeBasedOnlastRunTime = lastRunTime.Subtract(webApp.ChangeLogRetentionPeriod)
                                                 End If
                                             Else
-                                                Using web2 = site.OpenWeb()
-                                                    If Not web2 Is Nothing Then
-                                                        startTimeBasedOnlastRunTime = web2.Created
+                                                Using web = site.OpenWeb()
+                                                    If Not web Is Nothing Then
+                                                        startTimeBasedOnlastRunTime = web.Created
                                                     End If
                                                 End Using
                                             End If
