@@ -625,8 +625,7 @@ L0:
         If Not site Is Nothing Then
             webApp = site.WebApplication
             If Not webApp Is Nothing Then
-                Dim retentionActualValue = webApp.ChangeLogRetentionPeriod
-                returnVAlue = retentionActualValue.Days
+                returnVAlue = webApp.ChangeLogRetentionPeriod.Days
             End If
         End If
         If Not site Is Nothing Then site.Dispose()
