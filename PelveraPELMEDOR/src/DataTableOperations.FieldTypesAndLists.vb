@@ -153,7 +153,7 @@ Partial Public Class DataTableOperations
         End If
         Try
             Dim _field As String = ""
-            Dim bt As String = ""
+            Dim tableColumns As String = ""
             Dim _datatype As String = ""
 
             ' Only these exact spellings of a category select a table set. Any other value
@@ -177,15 +177,15 @@ Partial Public Class DataTableOperations
                 Return _fieldDatatype
             End If
             If _availableTablesAndQueries.ContainsKey(tableName) Then
-                bt = ""
+                tableColumns = ""
                 _datatype = ""
                 ' The brackets make the search below match a whole column name. For example,
                 ' "[Name]" does not match "[List Name]", although "Name" would.
                 fieldName = "[" & fieldName & "]"
-                bt = CStr(_availableTablesAndQueries.Item(tableName))
+                tableColumns = CStr(_availableTablesAndQueries.Item(tableName))
                 ' Splitting on commas gives one "[Column] Type" entry per element, often with
                 ' a leading space, for example " [List Size (in MB)] Float".
-                _fields = bt.Split(",")
+                _fields = tableColumns.Split(",")
                 Dim num As Integer
 
                 For num = 0 To _fields.Length - 1
