@@ -270,7 +270,7 @@ Partial Public Class DataTableOperations
             ' The root folder must be loaded with the list collection, because the lookup
             ' compares RootFolder.Name for every list.
             _web.Lists.IncludeRootFolder = True
-            _currentList = GetListFromInternalName1(_web, _listName)
+            _currentList = GetListFromInternalName(_web, _listName)
             If _currentList Is Nothing Then
                 _web.Dispose()
             End If
@@ -291,7 +291,7 @@ ex:
     ''' disposed before returning, so callers must not use that SPWeb afterwards. When there is
     ''' no match, the web is left open.
     ''' </summary>
-    Public Shared Function GetListFromInternalName1(ByVal web As SPWeb, ByVal listName As String) As SPList
+    Public Shared Function GetListFromInternalName(ByVal web As SPWeb, ByVal listName As String) As SPList
         On Error GoTo ex
         Dim _list As SPList
         Dim _listCollection As SPListCollection = Nothing
