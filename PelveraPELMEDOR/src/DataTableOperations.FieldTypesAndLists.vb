@@ -335,7 +335,6 @@ ex:
     ''' Hashtable.Add throw.
     ''' </summary>
     Public Shared Function checkValidNames(ByVal name As String, ByVal collection As Queue, ByVal index As Integer, ByVal hashCollection As Hashtable) As String
-        Dim _tempVar As String = ""
 
         ' A name already in use has its part after the last underscore replaced, if it has one.
         If collection.Contains(name) Then
@@ -350,8 +349,7 @@ ex:
             name = name & "_" & index.ToString
             ' The function recurses until it builds a name not in the queue. The number rises
             ' by one each time, for example "Report_2", then "Report_3".
-            _tempVar = checkValidNames(name, collection, index, hashCollection)
-            name = _tempVar
+            name = checkValidNames(name, collection, index, hashCollection)
         Else
             name = name
             ' hashCollection and the queue are updated together, so both always hold the same
