@@ -11,7 +11,7 @@ Partial Public Class DataTableOperations
     ''' needed because names contain spaces, slashes, hyphens and parentheses. Column order is
     ''' the order written in the string.
     ''' </summary>
-    Private Shared Function ListTablesAndQueries(Optional ByVal list As Microsoft.SharePoint.SPList = Nothing, Optional ByVal previewTableName As String = "", Optional ByVal previewQuery As String = "", Optional ByVal exportedFromPreview As String = "", Optional ByVal exportedFileName As String = "") As Hashtable
+    Private Shared Function ListTablesAndQueries(Optional ByVal list As Microsoft.SharePoint.SPList = Nothing, Optional ByVal url As String = "", Optional ByVal view As String = "", Optional ByVal metadataFormat As String = "", Optional ByVal reportName As String = "") As Hashtable
 
         Dim tablesAndQueries As New Hashtable
 
@@ -104,7 +104,7 @@ Partial Public Class DataTableOperations
             ' audit tables, plus [Event Name] and [Event Data] of up to 2500 characters.
             tablesAndQueries.Add("ListAuditCustomEventsTable", " [Web URL] nVarchar(2500), [Web Title] nVarchar(1250), [List Name] nVarchar(1250), [Item URL] nVarchar(1250), [Item Type] nVarchar(1250), [Item Name] nVarchar(1250), [Event Name] nVarchar(2500), [Event Data] nVarchar(2500),[Occurred] DateTime, [Performed By] nVarchar(1250),[Performed By ID] nVarchar(1250)")
 
-            If exportedFileName = "List Item Metadata" Or Common.GReportName = "List Item Metadata" Then
+            If reportName = "List Item Metadata" Or Common.GReportName = "List Item Metadata" Then
             End If
 
         Catch ex As Exception
@@ -117,7 +117,7 @@ Partial Public Class DataTableOperations
         Return tablesAndQueries
     End Function
 
-    Private Shared Function WebApplicationTablesAndQueries(Optional ByVal defaultContentDatabase As String = "") As Hashtable
+    Private Shared Function WebApplicationTablesAndQueries(Optional ByVal url As String = "") As Hashtable
         Dim tablesAndQueries As New Hashtable
 
         ' As in ListTablesAndQueries, a duplicate key makes Add throw, and the entries after
