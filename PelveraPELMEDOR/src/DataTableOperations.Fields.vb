@@ -323,21 +323,21 @@ Partial Public Class DataTableOperations
                             ' view. viewName is then replaced by that view's real title, so the
                             ' log messages below show the actual name.
                             If String.Equals(viewName, "Default", StringComparison.InvariantCultureIgnoreCase) Or String.Equals(viewName, "") Then
-                                For Each lit As SPView In viewColl
-                                    If lit.DefaultView = True Then
-                                        viewName = lit.Title
-                                        viewFields = lit.ViewFields
+                                For Each listView As SPView In viewColl
+                                    If listView.DefaultView = True Then
+                                        viewName = listView.Title
+                                        viewFields = listView.ViewFields
                                     End If
                                 Next
                             Else
                                 ' The view title is matched without regard to case, and the loop
                                 ' does not stop at the first hit. If several views share a title,
                                 ' the last one wins.
-                                For Each lit As SPView In viewColl
-                                    If String.Equals(lit.Title, viewName, StringComparison.InvariantCultureIgnoreCase) Then
+                                For Each listView As SPView In viewColl
+                                    If String.Equals(listView.Title, viewName, StringComparison.InvariantCultureIgnoreCase) Then
                                         ' This keeps the view's own casing for the log messages.
-                                        viewName = lit.Title
-                                        viewFields = lit.ViewFields
+                                        viewName = listView.Title
+                                        viewFields = listView.ViewFields
                                     End If
                                 Next
                             End If
