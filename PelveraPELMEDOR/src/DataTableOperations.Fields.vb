@@ -387,7 +387,7 @@ Partial Public Class DataTableOperations
                                     For Each element As String In TempQueue
                                         ' The queue keeps insertion order, so the headings follow
                                         ' the view's field order.
-                                        columns = columns + element.ToString() + "|"
+                                        columns = columns + element + "|"
                                     Next
                                     ' The check at the end of the Try logs this case again when
                                     ' metadataFormat is "View".
@@ -438,7 +438,7 @@ Partial Public Class DataTableOperations
 
                                 ' Headings follow the field order of the content type.
                                 For Each element As String In TempQueue
-                                    columns = columns + element.ToString() + "|"
+                                    columns = columns + element + "|"
                                 Next
                                 If (hashTable.Count = 0) Then
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("DataTableOperations", "GetFields()", "The Given Content Type '" + viewName + "' is Not Found for the list '" + list.Title + "'")
