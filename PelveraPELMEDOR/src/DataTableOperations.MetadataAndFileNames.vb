@@ -223,14 +223,14 @@ Partial Public Class DataTableOperations
                 End If
                 Dim siteCollection As SPSite
                 Dim siteCollectionList As Administration.SPSiteCollection
-                Dim webs As SPWeb = Nothing
+                Dim web As SPWeb = Nothing
                 Dim webApp As Administration.SPWebApplication = Administration.SPWebApplication.Lookup(New Uri(url))
                 siteCollectionList = webApp.Sites
                 If siteCollectionList.Count <> 0 Then
 
                     'To get total number of Taxonomy term set
                     For Each siteCollection In siteCollectionList
-                        webs = siteCollection.OpenWeb()
+                        web = siteCollection.OpenWeb()
                         LoadTaxonomyTermTotals(webApp, siteCollection)
                         taxonomyTermLevelCollection.Sort()
                     Next
