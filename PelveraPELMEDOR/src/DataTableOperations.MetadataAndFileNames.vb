@@ -389,9 +389,9 @@ Err:
                             rowArray.Add(group.Name)
                             rowArray.Add(termSet.Name)
                             rowArray.Add(term.Name)
-                            Dim terms1 As TermCollection = term.Terms
-                            If terms1.Count > 0 Then
-                                GetTermNameCollection(terms1, rowArray)
+                            Dim childTerms As TermCollection = term.Terms
+                            If childTerms.Count > 0 Then
+                                GetTermNameCollection(childTerms, rowArray)
                                 ' Clears what GetTermNameCollection left behind (store, group, set
                                 ' and this term) so the next top-level term starts empty. The
                                 ' top-level term itself is not counted, because its children
@@ -400,7 +400,7 @@ Err:
                             End If
                             columCollectionCount = 0
 
-                            If terms1.Count = 0 Then
+                            If childTerms.Count = 0 Then
                                 If rowArray.Count > 0 Then
                                     termTotals.Add(rowArray.Count)
                                     rowArray.Clear()
