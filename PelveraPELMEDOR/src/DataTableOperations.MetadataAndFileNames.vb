@@ -294,25 +294,23 @@ Err:
 
     Public Shared Sub GetTermNameCollection(ByVal termCollection As TermCollection, ByVal rowArray As ArrayList)
         On Error GoTo Err
-        Dim arr1 As New ArrayList
-        arr1 = rowArray
         For Each t As Term In termCollection
-            arr1.Add(t.Name)
-            ' arr1 is the caller's rowArray itself, not a copy, so every name added here is seen
+            rowArray.Add(t.Name)
+            ' rowArray is the caller's list itself, not a copy, so every name added here is seen
             ' by the caller. Each term at every depth records its full path length, not only leaf
             ' terms.
-            termTotals.Add(arr1.Count)
+            termTotals.Add(rowArray.Count)
             If t.TermsCount > 0 Then
                 columCollectionCount += 1
                 ' Recursion depth equals term depth. columCollectionCount counts terms with
                 ' children until the caller resets it after each top-level term.
-                GetTermNameCollection(t.Terms, arr1)
+                GetTermNameCollection(t.Terms, rowArray)
             End If
             ' Removes this term's name once its subtree is done so the next sibling starts from
             ' the parent path. With the caller's four leading entries the count is above 1, so the
             ' removal runs.
-            If arr1.Count > 1 Then
-                arr1.RemoveAt(arr1.Count - 1)
+            If rowArray.Count > 1 Then
+                rowArray.RemoveAt(rowArray.Count - 1)
                 Continue For
             End If
         Next
