@@ -68,7 +68,7 @@ Partial Public Class DataTableOperations
                 For Each fieldName As String In fieldQueue
                     ' Queue order keeps the view's field order. Every metadata column is
                     ' nVarchar(3999).
-                    fieldCollectionStructure = (String.Format("{0}[{1}] nVarchar(3999), ", fieldCollectionStructure, fieldName.ToString().Replace("]", "]]")))
+                    fieldCollectionStructure = (String.Format("{0}[{1}] nVarchar(3999), ", fieldCollectionStructure, fieldName.Replace("]", "]]")))
                 Next
             Else
                 Dim columns As String = "[Web URL] nVarchar(2500), [Web Title] nVarchar(1250), [List URL] nVarchar(2500), [List Name] nVarchar(1250), [Item URL] nVarchar(1250),  [Item Name] nVarchar(1250), "
@@ -118,7 +118,7 @@ Partial Public Class DataTableOperations
                             End If
                         Next
                         For Each fieldName As String In fieldQueue
-                            fieldCollectionStructure = (String.Format("{0}[{1}] nVarchar(3999), ", fieldCollectionStructure, fieldName.ToString().Replace("]", "]]")))
+                            fieldCollectionStructure = (String.Format("{0}[{1}] nVarchar(3999), ", fieldCollectionStructure, fieldName.Replace("]", "]]")))
                         Next
                     Catch ex As Exception
                         If duplicateNameTable.Count = 0 Then
