@@ -16,7 +16,7 @@ Partial Public Class DataTableOperations
     ''' <remarks></remarks>
     Public Shared Function ListMetadataCollections(ByVal list As SPList, ByVal view As String, ByVal metadataFormat As String) As String
         Dim fieldCollectionStructure As String = ""
-        Dim flag As Boolean = False
+        Dim fieldSourceFound As Boolean = False
         Dim duplicateNameTable As New Hashtable
 
         If fieldCollectionStructure = "" Then
@@ -35,14 +35,14 @@ Partial Public Class DataTableOperations
             fieldQueue = New Queue()
             ' Only a "View" request with a matching view takes this branch. A "View" request whose
             ' view is missing falls to the Else branch, collects no fields, and is returned empty
-            ' by the check on flag at the end.
+            ' by the check on fieldSourceFound at the end.
             If Not viewFieldCollection Is Nothing And metadataFormat = "View" Then
-                flag = True
+                fieldSourceFound = True
                 ' Six fixed columns lead every structure. Each entry ends with ", " so the next
                 ' can be appended, and the final ", " is trimmed before returning.
                 fieldCollectionStructure = "[Web URL] nVarchar(2500), [Web Title] nVarchar(1250), [List URL] nVarchar(2500), [List Name] nVarchar(1250), [Item URL] nVarchar(1250),  [Item Name] nVarchar(1250), "
                 For j As Integer = 0 To viewFieldCollection.Count - 1
-                    flag = True
+                    fieldSourceFound = True
                     ' View fields hold internal names, but columns are named by display title.
                     Dim fieldName As String = GetFieldDisplayName(viewFieldCollection(j), list)
                     Dim checkedName As String = ""
@@ -99,7 +99,7 @@ Partial Public Class DataTableOperations
                     Try
                         Dim checkedName As String = ""
                         For Each field As SPField In fieldCollectionType
-                            flag = True
+                            fieldSourceFound = True
                             ' Hidden content type fields never become columns.
                             If field.Hidden = False Then
                                 Try
@@ -158,10 +158,10 @@ Partial Public Class DataTableOperations
 
         End If
 
-        ' flag stays False only when no view or content type field was iterated. With no names
+        ' fieldSourceFound stays False only when no view or content type field was iterated. With no names
         ' collected, the fixed columns are dropped too and an empty string is returned. A matched
         ' but empty view still returns the six fixed columns.
-        If flag = False Then
+        If fieldSourceFound = False Then
             If duplicateNameTable.Count = 0 Then
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("DataTableOperations", "ListMetadataCollections()", "List:  " + list.Title + "does not have the view name: " + view)
                 fieldCollectionStructure = ""
