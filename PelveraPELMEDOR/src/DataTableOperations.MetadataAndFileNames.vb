@@ -485,7 +485,7 @@ Err:
 
         Dim reportName As String = ""
         Dim parentWeb As SPWeb = Nothing
-        Dim excludedWeb As SPWeb = Nothing
+        Dim grandparentWeb As SPWeb = Nothing
         Try
 
             ' SPSite(url).OpenWeb() opens the web that holds the URL, so a list URL yields the
@@ -541,16 +541,16 @@ Err:
                             If Not parentWeb Is Nothing Then
                                 reportName = parentWeb.Title.ToString()
                                 'If parent site zero then assign as "NoParentSite"
-                                excludedWeb = parentWeb.ParentWeb
+                                grandparentWeb = parentWeb.ParentWeb
                                 If Not parentWebApp Is Nothing Then
-                                    If Not excludedWeb Is Nothing Then
-                                        reportName = reportName + "@#@" + excludedWeb.Title.ToString() + "@#@" + parentWebApp.Name.ToString()
+                                    If Not grandparentWeb Is Nothing Then
+                                        reportName = reportName + "@#@" + grandparentWeb.Title.ToString() + "@#@" + parentWebApp.Name.ToString()
                                     Else
                                         reportName = reportName + "@#@NoParentSite@#@" + parentWebApp.Name.ToString()
                                     End If
                                 Else
-                                    If Not excludedWeb Is Nothing Then
-                                        reportName = reportName + "@#@" + excludedWeb.Title.ToString() + "@#@NoWebApplicationName"
+                                    If Not grandparentWeb Is Nothing Then
+                                        reportName = reportName + "@#@" + grandparentWeb.Title.ToString() + "@#@NoWebApplicationName"
                                     Else
                                         reportName = reportName + "@#@NoParentSite@#@NoWebApplicationName"
                                     End If
@@ -571,9 +571,9 @@ Err:
                                         If LCase(parentWeb.Url + "/" + listObj.RootFolder.Url) = LCase(reportURL) Then
                                             reportName = parentWeb.Title.ToString()
                                             'If parentweb's parent web is zero assign 'NoParentSite'
-                                            excludedWeb = parentWeb.ParentWeb
-                                            If Not excludedWeb Is Nothing Then
-                                                reportName = reportName + "@#@" + excludedWeb.Title.ToString()
+                                            grandparentWeb = parentWeb.ParentWeb
+                                            If Not grandparentWeb Is Nothing Then
+                                                reportName = reportName + "@#@" + grandparentWeb.Title.ToString()
                                             Else
                                                 reportName = reportName + "@#@" + "NoParentSite"
                                             End If
@@ -586,9 +586,9 @@ Err:
                             Case Else
                                 reportName = parentWeb.Title.ToString()
                                 'If parentweb's parent web is zero assign 'NoParentSite'
-                                excludedWeb = parentWeb.ParentWeb
-                                If Not excludedWeb Is Nothing Then
-                                    reportName = reportName + "@#@" + excludedWeb.Title.ToString() + "@#@" + "NoListName"
+                                grandparentWeb = parentWeb.ParentWeb
+                                If Not grandparentWeb Is Nothing Then
+                                    reportName = reportName + "@#@" + grandparentWeb.Title.ToString() + "@#@" + "NoListName"
                                 Else
                                     reportName = reportName + "@#@" + "NoParentSite" + "@#@" + "NoListName"
                                 End If
