@@ -130,9 +130,7 @@ Partial Public Class DataTableOperations
         ' an upper-case name. For example "Security Reports|10|SECURITY REPORTS". GetReports,
         ' GetReportsFor2007 and GetReportCategoryDescription match both the display name and the
         ' upper-case form.
-        Dim strReportCategories As String = ""
-        strReportCategories = "Audit and Compliance Reports|11|AUDIT AND COMPLIANCE REPORTS;Security Reports|10|SECURITY REPORTS;Policy Reports|15|POLICY REPORTS;Usage Reports|12|USAGE REPORTS;Configuration Reports|9|CONFIGURATION REPORTS;Inventory Reports|16|INVENTORY REPORTS"
-        Return strReportCategories
+        Return "Audit and Compliance Reports|11|AUDIT AND COMPLIANCE REPORTS;Security Reports|10|SECURITY REPORTS;Policy Reports|15|POLICY REPORTS;Usage Reports|12|USAGE REPORTS;Configuration Reports|9|CONFIGURATION REPORTS;Inventory Reports|16|INVENTORY REPORTS"
     End Function
     ''' <summary>
     ''' Maps a scope name to its key. "Site/Area" and "Site" both give SITE, and any other input
