@@ -13,7 +13,7 @@ Partial Public Class DataTableOperations
     'Gets the title of the central admin site
     Public Shared Function GetCentralAdminName(ByVal url As String) As String
         On Error Resume Next
-        Dim val As String = Nothing
+        Dim centralAdminTitle As String = Nothing
         If url <> "" Then
             Err.Clear()
             Dim centralSite As SPSite = New SPSite(url)
@@ -25,11 +25,11 @@ Partial Public Class DataTableOperations
                 Return ""
             End If
             Err.Clear()
-            val = centralWeb.Title
+            centralAdminTitle = centralWeb.Title
 
             If Err.Number <> 0 Then
                 Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "GetCentralAdminName()", CType(Err.Number, String) & vbTab & Err.Description & vbTab & url)
-                val = ""
+                centralAdminTitle = ""
             End If
             If Not centralWeb Is Nothing Then
                 centralWeb.Close()
@@ -38,7 +38,7 @@ Partial Public Class DataTableOperations
             End If
             If Not centralSite Is Nothing Then centralSite.Dispose()
         End If
-        Return val
+        Return centralAdminTitle
     End Function
 
     'Uploads the file to the SharePoint library.
