@@ -44,7 +44,7 @@ Partial Public Class DataTableOperations
     'Uploads the file to the SharePoint library.
     'publishOption specifies whether to overwrite the existing files or not.
     Public Shared Function UploadFiletoLibrary(ByVal srcFile As String, ByVal siteURL As String, ByVal format As String, ByRef publishOption As String, ByRef fileName As String) As Boolean
-        Dim f As FileStream = Nothing
+        Dim sourceStream As FileStream = Nothing
         Dim success As Boolean = False
         Dim oSPWeb As SPWeb = Nothing
         Dim oSPSite As SPSite = Nothing
@@ -53,7 +53,7 @@ Partial Public Class DataTableOperations
         Dim checkin As Boolean = False
         fileName = fileName & "." & format
         Try
-            f = File.OpenRead(srcFile)
+            sourceStream = File.OpenRead(srcFile)
             success = True
         Catch ex As Exception
             success = False
@@ -77,21 +77,21 @@ Partial Public Class DataTableOperations
                         If sharedDocumentsLibrary.Url.Length > 0 Then
                             docspath = sharedDocumentsLibrary.Url & "/" & fileName
                             If oSPWeb.GetFile(docspath).Exists = False Then
-                                oSPWeb.Files.Add(docspath, f, True)
+                                oSPWeb.Files.Add(docspath, sourceStream, True)
                                 checkin = True
                             Else
                                 Select Case publishOption
                                     Case "Overwrite"
                                         If oSPWeb.GetFile(docspath).Exists Then
                                             oSPWeb.GetFolder(sharedDocumentsLibrary.Url).Files.Delete(fileName)
-                                            oSPWeb.Files.Add(docspath, f, True)
+                                            oSPWeb.Files.Add(docspath, sourceStream, True)
                                             checkin = True
                                         End If
 
                                     Case "Create a new version"
                                         If oSPWeb.GetFile(docspath).Exists Then
                                             If oSPWeb.GetFile(docspath).CheckOutType = Microsoft.SharePoint.SPFile.SPCheckOutType.None Then
-                                                oSPWeb.Files.Add(docspath, f, True)
+                                                oSPWeb.Files.Add(docspath, sourceStream, True)
                                                 checkin = True
                                             Else
                                                 Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("DataTableOperations", "File '" & fileName & "' already exists in '" & siteURL & "' and is checked out. Please check-in the file and re-publish the report.")
@@ -100,7 +100,7 @@ Partial Public Class DataTableOperations
 
                                     Case "Do not overwrite"
                                         If oSPWeb.GetFile(docspath).Exists = False Then
-                                            oSPWeb.Files.Add(docspath, f, True)
+                                            oSPWeb.Files.Add(docspath, sourceStream, True)
                                             checkin = True
                                         Else
                                             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("DataTableOperations", "File '" & fileName & "' already exists in '" & siteURL & "'", _
@@ -133,8 +133,8 @@ Partial Public Class DataTableOperations
         If sharedDocumentsLibrary IsNot Nothing Then
             sharedDocumentsLibrary = Nothing
         End If
-        If f IsNot Nothing Then
-            f.Close()
+        If sourceStream IsNot Nothing Then
+            sourceStream.Close()
         End If
         Return checkin
     End Function
