@@ -179,7 +179,7 @@ Public Class PELMEDORErrorLog
     ''' logs the informtion about the error
     ''' </summary>
     Public Shared Sub Log_Error(ByVal logInformation As String)
-        Dim bNewLogFile As Boolean
+        Dim logFileHasContent As Boolean
         Dim intFileNo As Short
         Dim logDirectory As String
 
@@ -192,13 +192,13 @@ Public Class PELMEDORErrorLog
         If Not CheckAndCreateDir(logDirectory) Then
             Exit Sub
         End If
-        bNewLogFile = File.Exists(logFilePath)
-        If bNewLogFile = True Then
+        logFileHasContent = File.Exists(logFilePath)
+        If logFileHasContent = True Then
             If FileLen(logFilePath) = 0 Then
-                bNewLogFile = False
+                logFileHasContent = False
             End If
         End If
-        If Not bNewLogFile Then
+        If Not logFileHasContent Then
             intFileNo = CType(FreeFile(), Short)
 
             FileOpen(intFileNo, logFilePath, OpenMode.Output, OpenAccess.Default, OpenShare.Default, -1)
