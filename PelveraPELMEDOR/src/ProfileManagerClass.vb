@@ -45,7 +45,7 @@ Public Class ProfileManagerClass
                 scredt = New StoredCredential(profileName, StoredCredentialType.Generic)
                 scredt.Load()
 
-                Dim BSTR As IntPtr = Marshal.SecureStringToBSTR(CType(scredt.Password, SecureString))
+                Dim BSTR As IntPtr = Marshal.SecureStringToBSTR(scredt.Password)
 
                 Try
                     password = Marshal.PtrToStringBSTR(BSTR)
@@ -138,7 +138,7 @@ Public Class ProfileManagerClass
                     secure.AppendChar(c)
                 Next
 
-                scredt = New StoredCredential(userName, StoredCredentialType.Generic, userName, CType(secure, SecureString), StoredCredentialPersistence.LocalMachine, CredentialDescription)
+                scredt = New StoredCredential(userName, StoredCredentialType.Generic, userName, secure, StoredCredentialPersistence.LocalMachine, CredentialDescription)
                 scredt.Save()
 
                 retVal = True
@@ -182,7 +182,7 @@ Public Class ProfileManagerClass
                     secure.AppendChar(c)
                 Next
 
-                storedCred.Password = CType(secure, SecureString)
+                storedCred.Password = secure
 
                 storedCred.Save()
 
