@@ -38,14 +38,14 @@ Public Class ProfileManagerClass
         Dim retVal As ICredentials = CredentialCache.DefaultCredentials
         Dim domain As String = ""
         Dim password As String
-        Dim scredt As StoredCredential = Nothing
+        Dim storedCred As StoredCredential = Nothing
 
         If IsProfileExists(profileName) = True Then
             Try
-                scredt = New StoredCredential(profileName, StoredCredentialType.Generic)
-                scredt.Load()
+                storedCred = New StoredCredential(profileName, StoredCredentialType.Generic)
+                storedCred.Load()
 
-                Dim BSTR As IntPtr = Marshal.SecureStringToBSTR(scredt.Password)
+                Dim BSTR As IntPtr = Marshal.SecureStringToBSTR(storedCred.Password)
 
                 Try
                     password = Marshal.PtrToStringBSTR(BSTR)
@@ -54,7 +54,7 @@ Public Class ProfileManagerClass
                     Marshal.FreeBSTR(BSTR)
                 End Try
 
-                Dim domainuser As String = scredt.UserName
+                Dim domainuser As String = storedCred.UserName
                 Dim Username As String = Nothing
                 If (domainuser.Contains("\")) = True Then
                     domain = domainuser.Substring(0, domainuser.IndexOf("\"))
@@ -67,9 +67,9 @@ Public Class ProfileManagerClass
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ProfileManagerBase", "GetNetworkCredential", profileName, ex.Message)
             Finally
-                If scredt IsNot Nothing Then
-                    scredt.Dispose()
-                    scredt = Nothing
+                If storedCred IsNot Nothing Then
+                    storedCred.Dispose()
+                    storedCred = Nothing
                 End If
             End Try
         End If
@@ -82,17 +82,17 @@ Public Class ProfileManagerClass
         Dim retVal As Boolean = False
 
         If StoredCredential.Exists(profileName, StoredCredentialType.Generic) = True Then
-            Dim scredt As StoredCredential = Nothing
+            Dim storedCred As StoredCredential = Nothing
             Try
-                scredt = New StoredCredential(profileName, StoredCredentialType.Generic)
-                scredt.Load()
-                retVal = String.Equals(scredt.Description, CredentialDescription, StringComparison.InvariantCultureIgnoreCase)
+                storedCred = New StoredCredential(profileName, StoredCredentialType.Generic)
+                storedCred.Load()
+                retVal = String.Equals(storedCred.Description, CredentialDescription, StringComparison.InvariantCultureIgnoreCase)
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ProfileManagerBase", "IsProfileExists", profileName, ex.Message)
             Finally
-                If scredt IsNot Nothing Then
-                    scredt.Dispose()
-                    scredt = Nothing
+                If storedCred IsNot Nothing Then
+                    storedCred.Dispose()
+                    storedCred = Nothing
                 End If
             End Try
         End If
@@ -127,7 +127,7 @@ Public Class ProfileManagerClass
     '---------------------------------------------------------
     Public Shared Function AddProfile(ByVal userName As String, ByVal password As String) As Boolean
         Dim retVal As Boolean = False
-        Dim scredt As StoredCredential = Nothing
+        Dim storedCred As StoredCredential = Nothing
         Dim secure As SecureString = Nothing
 
         Try
@@ -138,8 +138,8 @@ Public Class ProfileManagerClass
                     secure.AppendChar(c)
                 Next
 
-                scredt = New StoredCredential(userName, StoredCredentialType.Generic, userName, secure, StoredCredentialPersistence.LocalMachine, CredentialDescription)
-                scredt.Save()
+                storedCred = New StoredCredential(userName, StoredCredentialType.Generic, userName, secure, StoredCredentialPersistence.LocalMachine, CredentialDescription)
+                storedCred.Save()
 
                 retVal = True
             End If
@@ -147,9 +147,9 @@ Public Class ProfileManagerClass
             retVal = False
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ProfileManagerBase", "AddProfile", userName, ex.Message)
         Finally
-            If scredt IsNot Nothing Then
-                scredt.Dispose()
-                scredt = Nothing
+            If storedCred IsNot Nothing Then
+                storedCred.Dispose()
+                storedCred = Nothing
             End If
             If secure IsNot Nothing Then
                 secure.Dispose()
