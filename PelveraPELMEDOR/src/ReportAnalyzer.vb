@@ -61,14 +61,14 @@ Public Class ReportAnalyzer
 
                     Else
                         ' This branch runs only when the table has no rows. LDI04 is added only
-                        ' when GetLastRunTimeOfChangeLogJob sets hasSSATAdminJobCompleted to True.
+                        ' when GetLastRunTimeOfChangeLogJob sets isChangeLogJobNeverRun to True.
                         ' Starting the flag at False means no hint is added when the call leaves
                         ' it unset.
                         Dim localLastChangeLogTime As DateTime = DateTime.MinValue
-                        Dim hasSSATAdminJobCompleted As Boolean = False
-                        Data.GetLastRunTimeOfChangeLogJob(url, localLastChangeLogTime, hasSSATAdminJobCompleted, False, DateTime.MinValue)
+                        Dim isChangeLogJobNeverRun As Boolean = False
+                        Data.GetLastRunTimeOfChangeLogJob(url, localLastChangeLogTime, isChangeLogJobNeverRun, False, DateTime.MinValue)
 
-                        If hasSSATAdminJobCompleted = True Then
+                        If isChangeLogJobNeverRun = True Then
                             If Not listOfIntelligence.Contains("LDI04") Then
                                 listOfIntelligence.Add("LDI04")
                             End If
