@@ -88,11 +88,11 @@ Public Class MruMaintainer
     ''' This overwrites MRU.xml with the given list. The folder must already exist; if the write
     ''' fails, the error is only logged and nothing is thrown.
     ''' </summary>
-    Private Shared Sub Save(ByVal ToDoodList As MostRecentlyUsedSharePointUrlList)
+    Private Shared Sub Save(ByVal urlList As MostRecentlyUsedSharePointUrlList)
         Try
             Using objStreamWriter As TextWriter = New StreamWriter(Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\" & "MRU.xml")
                 Dim x As New XmlSerializer(GetType(MostRecentlyUsedSharePointUrlList))
-                x.Serialize(objStreamWriter, ToDoodList)
+                x.Serialize(objStreamWriter, urlList)
                 objStreamWriter.Close()
             End Using
         Catch ex As Exception
