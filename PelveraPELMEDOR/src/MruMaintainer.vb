@@ -70,8 +70,8 @@ Public Class MruMaintainer
             Dim folderPath As String = Common.RetrieveDataFromConfiguration()
             If File.Exists(folderPath & "\SharePoint Farm Reporter Settings\MRU.xml") Then
                 Using objStreamReader As TextReader = New StreamReader(folderPath & "\SharePoint Farm Reporter Settings\MRU.xml")
-                    Dim x As New XmlSerializer(GetType(MostRecentlyUsedSharePointUrlList))
-                    Dim obj As Object = x.Deserialize(objStreamReader)
+                    Dim serializer As New XmlSerializer(GetType(MostRecentlyUsedSharePointUrlList))
+                    Dim obj As Object = serializer.Deserialize(objStreamReader)
                     objStreamReader.Close()
                     _MruUrls = CType(obj, MostRecentlyUsedSharePointUrlList)
                 End Using
@@ -91,8 +91,8 @@ Public Class MruMaintainer
     Private Shared Sub Save(ByVal urlList As MostRecentlyUsedSharePointUrlList)
         Try
             Using objStreamWriter As TextWriter = New StreamWriter(Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\" & "MRU.xml")
-                Dim x As New XmlSerializer(GetType(MostRecentlyUsedSharePointUrlList))
-                x.Serialize(objStreamWriter, urlList)
+                Dim serializer As New XmlSerializer(GetType(MostRecentlyUsedSharePointUrlList))
+                serializer.Serialize(objStreamWriter, urlList)
                 objStreamWriter.Close()
             End Using
         Catch ex As Exception
