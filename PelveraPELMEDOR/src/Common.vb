@@ -1308,7 +1308,7 @@ Public Module Common
         Dim ntAccount As System.Security.Principal.IdentityReference
         Dim sidObject As System.Security.Principal.SecurityIdentifier
         Dim ntAccountType As Type
-        Dim tempString As String()
+        Dim categoryParts As String()
 
         ' "DOMAIN\Group" is reduced to "Group" because the filter below matches the name attribute
         ' only.
@@ -1412,10 +1412,10 @@ Public Module Common
                                             ' its first three characters and is cut at the first
                                             ' comma, leaving "Person".
                                             accountType1 = accountType1.Substring(accountType1.IndexOf("CN=") + 3, accountType1.Length - 3)
-                                            tempString = Nothing
-                                            tempString = accountType1.Split(","c)
-                                            For index As Integer = 0 To tempString.Length - 1
-                                                accountType1 = tempString(index)
+                                            categoryParts = Nothing
+                                            categoryParts = accountType1.Split(","c)
+                                            For index As Integer = 0 To categoryParts.Length - 1
+                                                accountType1 = categoryParts(index)
                                                 Exit For
                                             Next
 
