@@ -622,10 +622,10 @@ Public Module Common
         Dim proc As Object
         Dim procInfo As Object
         Try
-            Dim su As New System.Security.SecureString
+            Dim securePassword As New System.Security.SecureString
             If (Not (strPassword Is Nothing)) Then
                 For Each c As Char In strPassword
-                    su.AppendChar(c)
+                    securePassword.AppendChar(c)
                 Next
             End If
             Dim cmdString As String = System.IO.Path.Combine(My.Application.Info.DirectoryPath, "SharePointFarmReporterProfileManager.exe")
@@ -638,7 +638,7 @@ Public Module Common
             procInfo.Arguments = args
             procInfo.Domain = strDomainName
             procInfo.UserName = strUserName
-            procInfo.Password = su
+            procInfo.Password = securePassword
             procInfo.LoadUserProfile = True
             ' With a user name and password set, UseShellExecute must be False; Process.Start
             ' rejects the combination otherwise.
@@ -649,7 +649,7 @@ Public Module Common
             proc.EnableRaisingEvents = True
             proc.Start()
             ' The SecureString is disposed only after Start has used it.
-            su.Dispose()
+            securePassword.Dispose()
             ' Polls every 10 ms, so the calling thread is blocked for the child's whole run.
             Do
                 proc.WaitForExit(10)
