@@ -1049,8 +1049,8 @@ Public Module Common
                     ' The parts are rejoined with a space after each one, so the rebuilt text
                     ' always ends in a space. Runs of spaces in the input become empty parts and
                     ' are kept.
-                    For Each z As String In dtime
-                        dateTimeStr = dateTimeStr & z & " "
+                    For Each part As String In dtime
+                        dateTimeStr = dateTimeStr & part & " "
                     Next
                     If Not DateTime.TryParse(dateTimeStr, parsedDateTime) Then
                         If Not DateTime.TryParseExact(dateTimeStr, New String() {"G", "g", "f", "F"}, System.Globalization.DateTimeFormatInfo.CurrentInfo, System.Globalization.DateTimeStyles.AdjustToUniversal, parsedDateTime) Then
@@ -1117,8 +1117,8 @@ Public Module Common
                 End If
             End If
             dateTime = String.Empty
-            For Each z As String In dtime
-                dateTime = dateTime & z & " "
+            For Each part As String In dtime
+                dateTime = dateTime & part & " "
             Next
             Return dateTime
         Catch ex As Exception
