@@ -1966,8 +1966,8 @@ Public Module Common
             Array.Resize(emailAddresses, 1)
             emailAddresses(0) = recipientsAddress
         End If
-        For Each emailAddress0 As String In emailAddresses
-            emailAddress = emailAddress0
+        For Each recipientAddress As String In emailAddresses
+            emailAddress = recipientAddress
             If emailAddress.Contains("@") Then
                 Dim addressParts As String() = emailAddress.Split("@"c)
                 Dim i As Integer = 0
