@@ -2090,24 +2090,24 @@ Public Module Common
                         ' exactly, in which case the typed text is kept without asking. No match
                         ' keeps the typed text but still shows the dialog.
                         If dt.Rows.Count > 0 And dt.Rows.Count < 2 Then
-                            For Each rows As DataRow In dt.Rows
-                                changeToName = rows(0).ToString
+                            For Each row As DataRow In dt.Rows
+                                changeToName = row(0).ToString
                                 If Not String.IsNullOrEmpty(changeToName) Then
-                                    mailingName = CType(rows("Name"), String)
+                                    mailingName = CType(row("Name"), String)
                                 End If
 
                             Next
 
                         ElseIf dt.Rows.Count >= 2 Then
                             mailingName = dt.Rows(0)("Name") & " [" & dt.Rows(0)(0) & "]"
-                            For Each rows As DataRow In dt.Rows
-                                changeToName = rows(0).ToString
-                                If rows("Name").ToString = username Then
+                            For Each row As DataRow In dt.Rows
+                                changeToName = row(0).ToString
+                                If row("Name").ToString = username Then
                                     isExactMatchFound = False
                                     Exit For
                                 End If
                                 If Not String.IsNullOrEmpty(changeToName) Then
-                                    namesList = namesList & rows("Name") & " [" & rows(0) & "];"
+                                    namesList = namesList & row("Name") & " [" & row(0) & "];"
                                 End If
                             Next
                             If namesList.EndsWith(";") Then
