@@ -1302,7 +1302,7 @@ Public Module Common
         Dim memberSid As String
         Dim displayName As String
         Dim account As String
-        Dim accountType1 As String
+        Dim memberAccountType As String
         Dim userSid As Byte()
         Dim accountSid As System.Security.Principal.SecurityIdentifier
         Dim ntAccount As System.Security.Principal.IdentityReference
@@ -1374,7 +1374,7 @@ Public Module Common
                         memberSid = ""
                         displayName = ""
                         account = ""
-                        accountType1 = ""
+                        memberAccountType = ""
                         If objSearchResult.Count >= 1 Then
                             For Each searchres As System.DirectoryServices.SearchResult In objSearchResult
                                 If searchres.Properties("member").Count >= 1 Then
@@ -1406,16 +1406,16 @@ Public Module Common
                                             lastName = CStr(dirEnt.Properties("sn").Value)
                                             department = CStr(dirEnt.Properties("department").Value)
                                             office = CStr(dirEnt.Properties("physicalDeliveryOfficeName").Value)
-                                            accountType1 = CStr(dirEnt.Properties("objectCategory").Value)
+                                            memberAccountType = CStr(dirEnt.Properties("objectCategory").Value)
                                             ' objectCategory is a DN.
                                             ' "CN=Person,CN=Schema,CN=Configuration,DC=x" loses
                                             ' its first three characters and is cut at the first
                                             ' comma, leaving "Person".
-                                            accountType1 = accountType1.Substring(accountType1.IndexOf("CN=") + 3, accountType1.Length - 3)
+                                            memberAccountType = memberAccountType.Substring(memberAccountType.IndexOf("CN=") + 3, memberAccountType.Length - 3)
                                             categoryParts = Nothing
-                                            categoryParts = accountType1.Split(","c)
+                                            categoryParts = memberAccountType.Split(","c)
                                             For index As Integer = 0 To categoryParts.Length - 1
-                                                accountType1 = categoryParts(index)
+                                                memberAccountType = categoryParts(index)
                                                 Exit For
                                             Next
 
@@ -1480,7 +1480,7 @@ Public Module Common
                                                         ' "DomainGroup" is set only when the category's
                                                         ' first RDN is Group. Anything else, computers
                                                         ' included, is recorded as "Person".
-                                                        member_row("Account Type") = IIf(accountType1 = "Group", "DomainGroup", "Person")
+                                                        member_row("Account Type") = IIf(memberAccountType = "Group", "DomainGroup", "Person")
                                                     Catch ex As Exception
                                                     End Try
                                                     dTable.Rows.Add(member_row)
@@ -1508,8 +1508,8 @@ Public Module Common
                                     department = CStr(userEntry.Properties("department").Value)
                                     office = CStr(userEntry.Properties("physicalDeliveryOfficeName").Value)
                                     Try
-                                        accountType1 = CStr(userEntry.Properties("objectCategory").Value)
-                                        accountType1 = accountType1.Substring(accountType1.IndexOf("CN=") + 3, accountType1.Length - 3)
+                                        memberAccountType = CStr(userEntry.Properties("objectCategory").Value)
+                                        memberAccountType = memberAccountType.Substring(memberAccountType.IndexOf("CN=") + 3, memberAccountType.Length - 3)
                                     Catch ex As Exception
                                     End Try
                                     If department = "" Or office = "" Or firstName = "" Or lastName = "" Then
@@ -1541,7 +1541,7 @@ Public Module Common
                                             member_row("Office") = office
 
                                             Try
-                                                member_row("Account Type") = IIf(accountType1 = "Group", "DomainGroup", "Person")
+                                                member_row("Account Type") = IIf(memberAccountType = "Group", "DomainGroup", "Person")
                                             Catch ex As Exception
                                             End Try
                                             dTable.Rows.Add(member_row)
