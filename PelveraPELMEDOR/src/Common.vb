@@ -1502,7 +1502,7 @@ Public Module Common
                                     ' and not expanded. This is how individual users reached
                                     ' through the recursive call get their details.
                                     Dim userEntry As System.DirectoryServices.DirectoryEntry = searchres.GetDirectoryEntry
-                                    Dim userName1 As String = ""
+                                    Dim memberDisplayName As String = ""
                                     firstName = CStr(userEntry.Properties("givenName").Value)
                                     lastName = CStr(userEntry.Properties("sn").Value)
                                     department = CStr(userEntry.Properties("department").Value)
@@ -1515,7 +1515,7 @@ Public Module Common
                                     If department = "" Or office = "" Or firstName = "" Or lastName = "" Then
                                         ' Blank fields are looked up by groupName, which at this
                                         ' depth holds the member name passed down from the caller.
-                                        GetADUserPropertiesUsingLDAP(GCName, userName, password, groupName, "", userName1, "", "", "", True, department, office, firstName, lastName, False, "")
+                                        GetADUserPropertiesUsingLDAP(GCName, userName, password, groupName, "", memberDisplayName, "", "", "", True, department, office, firstName, lastName, False, "")
                                         firstName = firstName
                                         lastName = lastName
                                         department = department
@@ -1533,7 +1533,7 @@ Public Module Common
                                         If Not dTable.Rows.Contains(loginName) Then
                                             Dim member_row As DataRow
                                             member_row = dTable.NewRow()
-                                            member_row("Display Name") = userName1
+                                            member_row("Display Name") = memberDisplayName
                                             member_row("First Name") = firstName
                                             member_row("Last Name") = lastName
                                             member_row("Login Name") = loginName
