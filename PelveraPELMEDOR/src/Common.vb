@@ -2765,20 +2765,20 @@ Public Module Common
     Public Function IsValidTaskname1(ByVal task_Name As String) As Boolean
         Dim specialCharArray As String() = {"/", "\", ":", "*", "?", """", ",", ">", "|", "[", "]", "'"}
         Dim index As Integer = 0
-        Dim isvalidchar As Boolean = False
+        Dim isInvalidCharFound As Boolean = False
         Try
 
             For index = 0 To UBound(specialCharArray)
                 If task_Name.Contains(specialCharArray(index)) Then
-                    isvalidchar = True
+                    isInvalidCharFound = True
                     Exit For
                 Else
-                    isvalidchar = False
+                    isInvalidCharFound = False
                 End If
 
 
             Next
-            Return isvalidchar
+            Return isInvalidCharFound
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog(s_SOURCENAME, "IsValidTaskname()", Err.Number.ToString, ex.Message & "-" & task_Name)
         End Try
