@@ -1711,7 +1711,6 @@ Public Module Common
         Dim smtp As System.Net.Mail.SmtpClient
         Dim mail As System.Net.Mail.MailMessage
         Dim sendStatus As Boolean = False
-        Dim smtpServerNameStr As String = ""
         Dim recepients As String = ""
         Dim separator As Char = ";"c
         Dim smtpRecipientsString As String = ""
@@ -1719,11 +1718,10 @@ Public Module Common
         Try
 
             MailStatusMessage = ""
-            smtpServerNameStr = smtpServerName
             ErrorLog.ActiveErrorLogWriter.WriteToLog(s_SOURCENAME, "SendEmail()", "recipients=" & recipients)
             ' Without an SMTP server nothing is sent, and MailStatusMessage is left empty. The
             ' reason appears only in the log.
-            If Not String.IsNullOrEmpty(smtpServerNameStr) Then
+            If Not String.IsNullOrEmpty(smtpServerName) Then
                 mail = New System.Net.Mail.MailMessage
                 mail.From = New System.Net.Mail.MailAddress(sender)
                 For Each recepient As String In recipients.Split(separator)
@@ -1747,7 +1745,7 @@ Public Module Common
                 End If
                 mail.Attachments.Add(attachment)
                 Try
-                    smtp = New SmtpClient(smtpServerNameStr)
+                    smtp = New SmtpClient(smtpServerName)
                     smtp.Send(mail)
                     sendStatus = True
                     ' Attachments are cleared after a successful send. The Finally then disposes
