@@ -2260,7 +2260,6 @@ Public Module Common
     ''' </summary>
     Public Function RetrieveDataFromConfiguration() As String
         Dim applicationFolderLocation As String = String.Empty
-        Dim exceptionMessage As String = String.Empty
         dataRetrievalError = String.Empty
         Try
             If File.Exists(ConfigurationFilePath) Then
@@ -2280,9 +2279,8 @@ Public Module Common
 
             End If
         Catch ex As System.Exception
-            exceptionMessage = ex.Message
             ' The programs test dataRetrievalError after this call and stop when it holds text.
-            dataRetrievalError = exceptionMessage
+            dataRetrievalError = ex.Message
             applicationFolderLocation = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "SharePoint Farm Reporter")
         End Try
         Return applicationFolderLocation
