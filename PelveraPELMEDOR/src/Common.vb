@@ -2545,8 +2545,7 @@ Public Module Common
                     Dim myTI As System.Globalization.TextInfo = culture.TextInfo
                     ' ToTitleCase follows the thread culture: "all documents" becomes "All
                     ' Documents", while words written entirely in capitals are left as they are.
-                    Dim myName As String = myTI.ToTitleCase(viewName)
-                    mailer.AddReportHeader("Name", myName)
+                    mailer.AddReportHeader("Name", myTI.ToTitleCase(viewName))
                 End If
             End If
             If customReportName = "Effective Permissions of sites" Or customReportName = "Effective Permissions of lists" Or customReportName = "Effective Permissions of list items" Then
@@ -2618,8 +2617,7 @@ Public Module Common
                     metadataSetting = metadataSettings
                     Dim culture As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
                     Dim myTI As System.Globalization.TextInfo = culture.TextInfo
-                    Dim myName As String = myTI.ToTitleCase(name)
-                    viewname = myName
+                    viewname = myTI.ToTitleCase(name)
                 End If
             End If
 
