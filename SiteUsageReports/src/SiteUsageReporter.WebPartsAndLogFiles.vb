@@ -75,7 +75,6 @@ ErrRoutine:
                 ' released first.
                 If Not _reportTable Is Nothing Then _reportTable.Dispose() : _reportTable = Nothing
                 If Not _reportAdapter Is Nothing Then _reportAdapter.Dispose() : _reportAdapter = Nothing
-                'Fix: 6145
                 If Not _dbConnection Is Nothing Then
                     If _dbConnection.State = ConnectionState.Open Then
                         ' The pages and parts staging tables are emptied on every call, including
@@ -222,7 +221,6 @@ ErrRoutine:
     '****************************************************
     ' Collecting relevant details from IIS log files
     Private Sub GetSiteLogonUsersFromIisLogs()
-        'Fix: 6155
         On Error GoTo ErrRoutine
         Dim filePath As String = ""
         Dim fPaths() As String
@@ -324,7 +322,6 @@ ErrRoutine:
                                     _pendingItems.Add(filePath)
                                 End If
                             Else
-                                'Fix: 6155
                                 Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetSiteLogonUsersInformationUsingIISLogFiles()", "The path specified " & filePath & " does not exist.")
                                 _isBusy = True
                                 If _taskResults.Contains(filePath) = False Then
@@ -396,7 +393,6 @@ ErrRoutine:
     ''' at this call, so a value above Integer.MaxValue raises an overflow.
     ''' </summary>
     Private Sub CollectLogDetails3(ByVal thatWebApplication As Microsoft.SharePoint.Administration.SPWebApplication, ByVal logPath As String, ByVal webSiteID As Object, ByVal webSiteInstanceID As Integer)
-        'Fix: 6155
         On Error GoTo ErrRoutine
         _logParser = New IISLog.LogScriptingClass
         _scriptingDictionary = CreateObject("Scripting.Dictionary")
@@ -417,7 +413,6 @@ ErrRoutine:
     ''' logPath can be a single file or a folder. For a folder, only files matching *.Log are read.
     ''' </summary>
     Private Sub CollectLogFiles(ByVal thatWebApplication As Microsoft.SharePoint.Administration.SPWebApplication, ByVal logPath As String, ByVal webSiteID As Object, ByVal webSiteInstanceID As Integer)
-        'Fix: 6155
         On Error GoTo ErrRoutine
         Dim filenames() As String
         If System.IO.File.Exists(logPath) = True Then
