@@ -194,7 +194,6 @@ Partial Public Class SiteUsageReporter
                 Dim newRow As DataRow
                 Dim directory As String
                 Dim leafName As String
-                ' UT 53068
                 ' Web Part and web part size information
 
                 Dim webPartUtilization_TotalSizeRows() As DataRow
@@ -255,7 +254,6 @@ Partial Public Class SiteUsageReporter
                                     Try
                                         bRetrieveMsg = False
                                         If Not objSPLimitedWebPartManager Is Nothing Then
-                                            'UT 53068
                                             If objSPLimitedWebPartCollection.Count <> 0 Then
 
                                                 For Each webpart As Object In objSPLimitedWebPartCollection
