@@ -253,7 +253,6 @@ L0:
 
         ospa = pobjContext.Site.WebApplication
         strGUIDs = BuildSiteGuidFilter(pobjContext, pblnIncludeSubsites)
-        ' !~! CR_8Nov2010 !~! Performance improvement
         strSQL = "Select sum(Size/1048576.0) from AllDocs where (" & strGUIDs & ") and Size is not null and DeleteTransactionId=0x "
         ' Both queries divide by 1048576.0 so SQL Server uses decimal arithmetic and returns
         ' megabytes; an integer divisor would truncate each row's size. The version query sums
@@ -268,7 +267,6 @@ L0:
                 cn = New SqlConnection(strConnstring)
                 cn.Open()
                 If cn IsNot Nothing And cn.State = Data.ConnectionState.Open Then
-                    ' !~! CR_8Nov2010 !~! Performance improvement
                     If Not String.IsNullOrEmpty(strGUIDs) Then
                         objcmd = New SqlCommand(strSQL, cn)
                         ' SUM returns NULL when no row matches, so the scalar is checked
