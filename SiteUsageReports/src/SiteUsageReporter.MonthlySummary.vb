@@ -26,13 +26,13 @@ Partial Public Class SiteUsageReporter
 
                     Try
                         Using urlConnection As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
-                            Dim CHECK1 As Integer
+                            Dim urlCount As Integer
                             Using cmd As New SqlCommand("select count([URL]) from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & "", urlConnection)
-                                CHECK1 = CInt(cmd.ExecuteScalar())
+                                urlCount = CInt(cmd.ExecuteScalar())
                             End Using
                             ' When the page-hits source table has no URL values, no webs are
                             ' collected for this scope.
-                            If CHECK1 > 0 Then
+                            If urlCount > 0 Then
                                 Using cmd As New SqlCommand("select distinct URL,id, AbsoluteUrl from [ListOfURL" & Pelvera.PELMEDOR.Common.TaskTableName & "]  order by ID desc", urlConnection)
                                     Using reader1 As SqlDataReader = cmd.ExecuteReader
                                         While reader1.Read
