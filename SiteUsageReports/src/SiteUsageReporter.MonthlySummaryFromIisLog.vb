@@ -75,13 +75,13 @@ Partial Public Class SiteUsageReporter
                                 Else
                                     Dim urrl As String = reader.GetString(0)
                                     Dim hits As Integer = reader.GetInt32(3)
-                                    Dim acs As Date = reader.GetDateTime(2).ToShortDateString
+                                    Dim lastAccessDate As Date = reader.GetDateTime(2).ToShortDateString
                                     ' Keeps whichever of the stored and incoming dates is
                                     ' later.
-                                    If existing("Last Accessed Date").date > acs.Date Then
-                                        acs = existing("Last Accessed Date")
-                                    ElseIf existing("Last Accessed Date").date <= acs.Date Then
-                                        acs = acs
+                                    If existing("Last Accessed Date").date > lastAccessDate.Date Then
+                                        lastAccessDate = existing("Last Accessed Date")
+                                    ElseIf existing("Last Accessed Date").date <= lastAccessDate.Date Then
+                                        lastAccessDate = lastAccessDate
                                     End If
                                     Dim actualmon As String = reader.GetDateTime(2).ToString("MM")
                                     Dim actualyear As String = reader.GetDateTime(2).ToString("yyyy")
@@ -89,7 +89,7 @@ Partial Public Class SiteUsageReporter
                                     If sitetable.Columns.Contains(monthname & actualyear) Then
                                         existing.BeginEdit()
                                         existing("Total Hits") = existing("Total Hits") + hits
-                                        existing("Last Accessed Date") = acs.ToShortDateString()
+                                        existing("Last Accessed Date") = lastAccessDate.ToShortDateString()
                                         If existing(monthname & actualyear) Is DBNull.Value Then
                                             existing(monthname & actualyear) = 0
                                         End If
@@ -100,7 +100,7 @@ Partial Public Class SiteUsageReporter
                                         sitetable.Columns(monthname & actualyear).DefaultValue = 0
                                         listall.Add(monthname & actualyear)
                                         existing.BeginEdit()
-                                        existing("Last Accessed Date") = acs.ToShortDateString()
+                                        existing("Last Accessed Date") = lastAccessDate.ToShortDateString()
                                         existing("Total Hits") = existing("Total Hits") + hits
                                         existing(monthname & actualyear) = 1
                                         existing.EndEdit()
@@ -135,12 +135,12 @@ Partial Public Class SiteUsageReporter
                 Dim existingcolumnslst As List(Of String) = New List(Of String)
                 ' Reads the destination's current column names so that months first seen in
                 ' this run can be added with ALTER TABLE.
-                Dim reqq As String = "SELECT  c.name 'Column Name' " + "FROM sys.columns c " + _
+                Dim columnQuery As String = "SELECT  c.name 'Column Name' " + "FROM sys.columns c " + _
                 "INNER JOIN sys.types t ON c.user_type_id = t.user_type_id " + _
                 "LEFT OUTER JOIN sys.index_columns ic ON ic.object_id = c.object_id AND ic.column_id = c.column_id " + _
                 "LEFT OUTER JOIN sys.indexes i ON ic.object_id = i.object_id AND ic.index_id = i.index_id " + _
                 "WHERE c.object_id = OBJECT_ID('PageHitsMonthlyUsage" & Pelvera.PELMEDOR.Common.TaskTableName & "')"
-                Using sqlcmnd As New SqlCommand(reqq, sqlConnection)
+                Using sqlcmnd As New SqlCommand(columnQuery, sqlConnection)
                     Using sqlreader As SqlDataReader = sqlcmnd.ExecuteReader
                         While sqlreader.Read
                             existingcolumnslst.Add(sqlreader.GetString(0))
