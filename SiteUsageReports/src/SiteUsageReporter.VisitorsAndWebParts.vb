@@ -495,42 +495,42 @@ L0:
 
             If CommonFunctions2.IsValidUrl(currentWeb.Url, Me._includeSubsites, False, Nothing) Then
 
-                Dim lng As Integer = CInt(currentWeb.Language)
-                Dim ci As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(lng)
+                Dim languageId As Integer = CInt(currentWeb.Language)
+                Dim ci As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(languageId)
                 Dim LCID As Integer = ci.LCID
-                Dim os As New SPSite(currentWeb.Url)
+                Dim siteCollection As New SPSite(currentWeb.Url)
                 ' SPSite.GetCatalog returns the site collection's gallery. Every web in the
                 ' same site collection therefore lists the same files, each under its own URL.
-                Dim oss As SPList = os.GetCatalog(SPListTemplateType.WebPartCatalog)
-                Dim itemss As SPListItemCollection = oss.Items()
-                For Each itemsphyperlink As SPListItem In itemss
-                    If Me.NeedToCancelReportDataCollection2() = True Then os.Dispose() : Exit Sub
+                Dim webPartGallery As SPList = siteCollection.GetCatalog(SPListTemplateType.WebPartCatalog)
+                Dim galleryItems As SPListItemCollection = webPartGallery.Items()
+                For Each galleryItem As SPListItem In galleryItems
+                    If Me.NeedToCancelReportDataCollection2() = True Then siteCollection.Dispose() : Exit Sub
                     Dim bMainTitleCheck As Boolean = False
                     ' Only names ending in lowercase ".dwp" or ".webpart" are reported. Other
                     ' gallery files are skipped.
-                    If itemsphyperlink.File.Name.EndsWith(".dwp") Or itemsphyperlink.File.Name.EndsWith(".webpart") Then
+                    If galleryItem.File.Name.EndsWith(".dwp") Or galleryItem.File.Name.EndsWith(".webpart") Then
 
-                        Dim Opdr As DataRow = Me._reportTable.NewRow
-                        Opdr.Item("Web Url") = currentWeb.Url
-                        Opdr.Item("Web Title") = currentWeb.Title
-                        Opdr.Item("Parent Folder") = itemsphyperlink.File.ParentFolder.ToString
-                        Opdr.Item("Web Part Title") = GetLocalizedText(itemsphyperlink.File.Title, LCID)
-                        Opdr.Item("Web Part Name") = itemsphyperlink.File.Name
+                        Dim webPartRow As DataRow = Me._reportTable.NewRow
+                        webPartRow.Item("Web Url") = currentWeb.Url
+                        webPartRow.Item("Web Title") = currentWeb.Title
+                        webPartRow.Item("Parent Folder") = galleryItem.File.ParentFolder.ToString
+                        webPartRow.Item("Web Part Title") = GetLocalizedText(galleryItem.File.Title, LCID)
+                        webPartRow.Item("Web Part Name") = galleryItem.File.Name
                         ' Keeps the text after the first "#", so "5;#Display Name" becomes
                         ' "Display Name". With no "#", InStr returns 0 and the whole value is
                         ' kept.
-                        Opdr.Item("Author") = Mid(itemsphyperlink("Created By").ToString, InStr(itemsphyperlink("Created By").ToString, "#") + 1)
+                        webPartRow.Item("Author") = Mid(galleryItem("Created By").ToString, InStr(galleryItem("Created By").ToString, "#") + 1)
                         ' File times are converted from UTC to the web's own regional time
                         ' zone.
-                        Opdr.Item("Created Date") = currentWeb.RegionalSettings.TimeZone.UTCToLocalTime(itemsphyperlink.File.TimeCreated)
-                        Opdr.Item("Last Modified By") = Mid(itemsphyperlink("Modified By").ToString, InStr(itemsphyperlink("Modified By").ToString, "#") + 1)
-                        Opdr.Item("Last Modified Date") = currentWeb.RegionalSettings.TimeZone.UTCToLocalTime(itemsphyperlink.File.TimeLastModified)
+                        webPartRow.Item("Created Date") = currentWeb.RegionalSettings.TimeZone.UTCToLocalTime(galleryItem.File.TimeCreated)
+                        webPartRow.Item("Last Modified By") = Mid(galleryItem("Modified By").ToString, InStr(galleryItem("Modified By").ToString, "#") + 1)
+                        webPartRow.Item("Last Modified Date") = currentWeb.RegionalSettings.TimeZone.UTCToLocalTime(galleryItem.File.TimeLastModified)
                         ' Bytes to KB rounded to two places. For example, 3584 bytes gives
                         ' 3.5, and 512 gives ".50", which CDbl reads as 0.5.
-                        Opdr.Item("Size (in KB)") = CDbl(Format(Math.Round((itemsphyperlink.File.Length / 1024), 2), "#.00"))
-                        Me._reportTable.Rows.Add(Opdr)
-                        If Not (Opdr Is Nothing) Then
-                            Opdr = Nothing
+                        webPartRow.Item("Size (in KB)") = CDbl(Format(Math.Round((galleryItem.File.Length / 1024), 2), "#.00"))
+                        Me._reportTable.Rows.Add(webPartRow)
+                        If Not (webPartRow Is Nothing) Then
+                            webPartRow = Nothing
                         End If
                         Me._reportAdapter.Update(Me._reportTable)
                         ' Cleared after each save so the in-memory table holds at most one
@@ -542,8 +542,8 @@ L0:
                         End If
                     End If
                 Next
-                os.Dispose()
-                os = Nothing
+                siteCollection.Dispose()
+                siteCollection = Nothing
 
                 If Not (Me._reportName = "Web Parts Utilization") Then
 
