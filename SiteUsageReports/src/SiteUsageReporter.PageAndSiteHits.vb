@@ -23,7 +23,7 @@ Partial Public Class SiteUsageReporter
         Dim selcmd As SqlClient.SqlCommand
 
         Dim adap As SqlClient.SqlDataAdapter
-        Dim bui As SqlClient.SqlCommandBuilder
+        Dim commandBuilder As SqlClient.SqlCommandBuilder
 
         Try
 
@@ -88,7 +88,7 @@ Partial Public Class SiteUsageReporter
 
                                         Try
                                             adap = New SqlClient.SqlDataAdapter(selcmd)
-                                            bui = New SqlClient.SqlCommandBuilder(adap)
+                                            commandBuilder = New SqlClient.SqlCommandBuilder(adap)
                                             adap.Fill(Table)
                                         Finally
                                             If selcmd Is Nothing Then
@@ -414,9 +414,9 @@ Partial Public Class SiteUsageReporter
                 ' the INSERT.
                 destinationAdapter = New SqlDataAdapter("SELECT * FROM  SiteUsageTempTable" & Pelvera.PELMEDOR.Common.TaskTableName & " WHERE 1=2", _dbConnection)
 
-                Dim cmdBuilder1 As SqlCommandBuilder = New SqlCommandBuilder(destinationAdapter)
+                Dim destinationCommandBuilder As SqlCommandBuilder = New SqlCommandBuilder(destinationAdapter)
 
-                destinationAdapter.InsertCommand = cmdBuilder1.GetInsertCommand
+                destinationAdapter.InsertCommand = destinationCommandBuilder.GetInsertCommand
 
                 Dim writeTab As DataTable
                 writeTab = New DataTable
@@ -508,13 +508,13 @@ Partial Public Class SiteUsageReporter
     ''' </summary>
     Private Sub WriteSiteHitsSummaryFromIisLog(ByVal iisWeb As SPWeb)
         Dim Table As DataTable
-        Dim Table1 As DataTable
+        Dim summaryTable As DataTable
         Dim Row As DataRow
 
         Dim cmd As SqlClient.SqlCommand
 
         Dim adap As SqlClient.SqlDataAdapter
-        Dim bui As SqlClient.SqlCommandBuilder
+        Dim commandBuilder As SqlClient.SqlCommandBuilder
 
         Dim selCommand As String
         Try
@@ -522,7 +522,7 @@ Partial Public Class SiteUsageReporter
             If (iisWeb Is Nothing = False) AndAlso CommonFunctions2.IsValidUrl(iisWeb.Url, _includeSubsites, False, Nothing) Then
 
 
-                Table1 = New DataTable
+                summaryTable = New DataTable
 
 
                 Dim webRelUrl As String
@@ -546,9 +546,9 @@ Partial Public Class SiteUsageReporter
 
                         Try
                             adap = New SqlClient.SqlDataAdapter(cmd)
-                            bui = New SqlClient.SqlCommandBuilder(adap)
+                            commandBuilder = New SqlClient.SqlCommandBuilder(adap)
 
-                            adap.Fill(Table1)
+                            adap.Fill(summaryTable)
                         Finally
                             If cmd Is Nothing Then
                             Else
@@ -560,7 +560,7 @@ Partial Public Class SiteUsageReporter
                         Dim deleteCmd As SqlClient.SqlCommand
 
                         ' Both work tables are cleared for the prefix only after the aggregate
-                        ' has been read into Table1. They share one connection, and a failure
+                        ' has been read into summaryTable. They share one connection, and a failure
                         ' in this delete skips the next one and is logged below.
                         deleteCommand = "Delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where (url = @webRel or url like @webUrl escape '\')  "
                         deleteCmd = New SqlClient.SqlCommand(deleteCommand, SqlConnection1)
@@ -594,20 +594,20 @@ Partial Public Class SiteUsageReporter
                     objErrorWriter = Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter
                     objErrorWriter.WriteToLog("SiteReportCategory", "WriteSiteHitsSummaryInfoIntoDBBasedOnIISLog()", "IISBased", ex.Message & vbTab & iisWeb.Url)
                 End Try
-                ' When the query failed, Table1 is still empty, so no record is written for
+                ' When the query failed, summaryTable is still empty, so no record is written for
                 ' this site.
-                If (Table1 Is Nothing) Then
+                If (summaryTable Is Nothing) Then
                     Exit Sub
                 End If
 
-                Dim rowCollection As DataRowCollection = Table1.Rows
+                Dim rowCollection As DataRowCollection = summaryTable.Rows
 
                 Dim destinationAdapter As SqlDataAdapter
                 destinationAdapter = New SqlDataAdapter("SELECT * FROM  SiteUsageTempTable" & Pelvera.PELMEDOR.Common.TaskTableName & " WHERE 1=2", _dbConnection)
 
-                Dim cmdBuilder1 As SqlCommandBuilder = New SqlCommandBuilder(destinationAdapter)
+                Dim destinationCommandBuilder As SqlCommandBuilder = New SqlCommandBuilder(destinationAdapter)
 
-                destinationAdapter.InsertCommand = cmdBuilder1.GetInsertCommand
+                destinationAdapter.InsertCommand = destinationCommandBuilder.GetInsertCommand
 
                 Dim writeTab As DataTable
                 writeTab = New DataTable
@@ -666,8 +666,8 @@ Partial Public Class SiteUsageReporter
                 If (rowCollection IsNot Nothing) Then
                     rowCollection = Nothing
                 End If
-                If (Table1 IsNot Nothing) Then
-                    Table1 = Nothing
+                If (summaryTable IsNot Nothing) Then
+                    summaryTable = Nothing
                 End If
             End If
             ' The web passed in is disposed here on normal completion, so callers must not use
