@@ -246,12 +246,12 @@ L0:
         Dim objcmd As SqlCommand = Nothing
         Dim lngsitesize As Decimal
         Dim cn As SqlConnection = Nothing
-        Dim ospa As SPWebApplication = Nothing
+        Dim webApplication As SPWebApplication = Nothing
         ' The handler logs the error and resumes at the next statement, so a failing database
         ' or query does not stop the loop over the rest.
         On Error GoTo L0
 
-        ospa = pobjContext.Site.WebApplication
+        webApplication = pobjContext.Site.WebApplication
         strGUIDs = BuildSiteGuidFilter(pobjContext, pblnIncludeSubsites)
         strSQL = "Select sum(Size/1048576.0) from AllDocs where (" & strGUIDs & ") and Size is not null and DeleteTransactionId=0x "
         ' Both queries divide by 1048576.0 so SQL Server uses decimal arithmetic and returns
@@ -261,8 +261,8 @@ L0:
         strVersionSQL = "SELECT sum(Size/1048576.0) FROM AllDocVersions WHERE DeleteTransactionId =0x and id IN (SELECT id FROM AllDocs WHERE (" + strGUIDs + ") and DeleteTransactionId =0x and Size is not null)"
         ' Every content database of the web application is queried. The WebID filter is what
         ' picks out the rows that belong to this web.
-        If (ospa.ContentDatabases.Count > 0) Then
-            For Each oContentdatabase As SPContentDatabase In ospa.ContentDatabases
+        If (webApplication.ContentDatabases.Count > 0) Then
+            For Each oContentdatabase As SPContentDatabase In webApplication.ContentDatabases
                 strConnstring = oContentdatabase.DatabaseConnectionString
                 cn = New SqlConnection(strConnstring)
                 cn.Open()
