@@ -228,17 +228,17 @@ ErrRoutine:
         Dim logFile As String
         Dim webSiteID As Object = Nothing
         Dim fileTotal As Integer = 0
-        Dim lfinc As Integer = 0
+        Dim processedFileCount As Integer = 0
         Dim lpercent As Integer = 0
         Dim webSiteInstanceID As Long
         UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & _siteUrl & "'", 0)
         If NeedToCancelReportDataCollection2() = True Then Exit Sub
         Dim webApp As Microsoft.SharePoint.Administration.SPWebApplication = Microsoft.SharePoint.Administration.SPWebApplication.Lookup(New Uri(_siteUrl))
-        Dim captureZone As Microsoft.SharePoint.Administration.SPUrlZone = Pelvera.PELMEDOR.CommonFunctions.FindUrlZone(_siteUrl)
+        Dim urlZone As Microsoft.SharePoint.Administration.SPUrlZone = Pelvera.PELMEDOR.CommonFunctions.FindUrlZone(_siteUrl)
         If Not webApp Is Nothing Then
             ' Despite its name, this holds the web application's response URL for the zone found
             ' from _siteUrl.
-            Dim logsDirectoryPath As String = webApp.GetResponseUri(captureZone).ToString
+            Dim logsDirectoryPath As String = webApp.GetResponseUri(urlZone).ToString
             Dim iisLogfilestable As DataTable = New DataTable("IISLogFilePathTable")
             ' webSiteInstanceID starts at 0 and this call is the only place it can change; every
             ' W3SVC folder name below is built from it.
@@ -247,7 +247,7 @@ ErrRoutine:
                 If lpercent < 1 Then UpdateProgressStatus2("Retrieving IIS log files... ", 1)
                 ' The key is the front-end server name; the value is that server's log folders
                 ' joined with "|".
-                Dim existingArray As New Hashtable
+                Dim logFoldersByServer As New Hashtable
                 Dim servername As String = ""
                 Dim serverlogpath As String = ""
                 For Each iisLogFilepaths As DataRow In iisLogfilestable.Rows
@@ -255,12 +255,12 @@ ErrRoutine:
                     serverlogpath = iisLogFilepaths("IIS log directory")
                     ' Rows for the same server are merged into one entry, so a server listed with
                     ' D:\Logs and E:\Logs ends up as "D:\Logs|E:\Logs" and is visited once below.
-                    If existingArray.ContainsKey(servername) Then
-                        serverlogpath = existingArray(servername).ToString & "|" & serverlogpath
-                        existingArray.Remove(servername)
-                        existingArray.Add(iisLogFilepaths("Front-end Web Server"), serverlogpath)
+                    If logFoldersByServer.ContainsKey(servername) Then
+                        serverlogpath = logFoldersByServer(servername).ToString & "|" & serverlogpath
+                        logFoldersByServer.Remove(servername)
+                        logFoldersByServer.Add(iisLogFilepaths("Front-end Web Server"), serverlogpath)
                     Else
-                        existingArray.Add(iisLogFilepaths("Front-end Web Server"), serverlogpath)
+                        logFoldersByServer.Add(iisLogFilepaths("Front-end Web Server"), serverlogpath)
                     End If
                     servername = ""
                     serverlogpath = ""
@@ -273,15 +273,15 @@ ErrRoutine:
                 ' Files are counted first so the progress percentage has a total. CountIisLogFiles
                 ' builds folder paths the same way as the loop below; if the two drift apart, the
                 ' percentage no longer matches the files actually read.
-                fileTotal = CountIisLogFiles(existingArray, webSiteInstanceID)
-                For Each serverIP As Object In existingArray.Keys
+                fileTotal = CountIisLogFiles(logFoldersByServer, webSiteInstanceID)
+                For Each serverIP As Object In logFoldersByServer.Keys
                     ' The server name is set before that server's files are parsed, and servers
                     ' are processed one after another.
                     Pelvera.PELMEDOR.Common.SharePointWebServerName = ""
                     Pelvera.PELMEDOR.Common.SharePointWebServerName = serverIP.ToString
-                    fPaths = existingArray(serverIP).ToString.Split("|")
+                    fPaths = logFoldersByServer(serverIP).ToString.Split("|")
                     Array.Sort(fPaths)
-                    Dim arrayList As New ArrayList
+                    Dim visitedFolders As New ArrayList
                     For index As Integer = 0 To fPaths.Length - 1
                         filePath = ""
                         Dim key As String = fPaths(index)
@@ -295,9 +295,9 @@ ErrRoutine:
                         End If
                         ' Paths are compared in lower case so one folder listed twice with
                         ' different casing is read only once per server.
-                        If Not arrayList.Contains(LCase(filePath)) Then
+                        If Not visitedFolders.Contains(LCase(filePath)) Then
                             If System.IO.Directory.Exists(filePath) Then
-                                arrayList.Add(LCase(filePath))
+                                visitedFolders.Add(LCase(filePath))
                                 ' Every file in the folder is passed on, not only .log files. Each
                                 ' entry is a file path, so CollectLogFiles treats it as a single
                                 ' file.
@@ -306,14 +306,14 @@ ErrRoutine:
                                     Dim logFileCount As Integer = 0
                                     logFileCount = logFiles.Length ' Get all files
                                     For Each fPath As String In logFiles
-                                        lfinc += 1
+                                        processedFileCount += 1
                                         _currentLogFile = fPath
                                         logFile = fPath
                                         CollectLogDetails3(webApp, logFile, webSiteID, webSiteInstanceID)
                                         ' The division gives a Double that is rounded to even on
                                         ' assignment. For example, 1 of 8 files gives 12.5, which
                                         ' is stored as 12.
-                                        lpercent = (lfinc / fileTotal) * 100
+                                        lpercent = (processedFileCount / fileTotal) * 100
                                         _currentLogFile = ""
                                     Next
                                     logFiles = Nothing
@@ -330,10 +330,10 @@ ErrRoutine:
                             End If
                         End If
                     Next
-                    arrayList = Nothing
+                    visitedFolders = Nothing
                     fPaths = Nothing
                 Next
-                existingArray = Nothing
+                logFoldersByServer = Nothing
             End If
             iisLogfilestable = Nothing
             webApp = Nothing
@@ -347,16 +347,16 @@ ErrRoutine:
     ''' <summary>
     ''' Errors are ignored here, so a folder whose files cannot be listed adds nothing to the total.
     ''' </summary>
-    Private Function CountIisLogFiles(ByVal arrayList As Hashtable, ByVal webSiteId As Long) As Integer
+    Private Function CountIisLogFiles(ByVal logFoldersByServer As Hashtable, ByVal webSiteId As Long) As Integer
         On Error GoTo ErrRoutine
         Dim logFiles() As String
         Dim filePath As String = ""
         Dim totalfCount As Integer = 0
         Dim fPaths() As String
-        For Each serverIP As Object In arrayList.Keys
-            fPaths = arrayList(serverIP).ToString.Split("|")
+        For Each serverIP As Object In logFoldersByServer.Keys
+            fPaths = logFoldersByServer(serverIP).ToString.Split("|")
             Array.Sort(fPaths)
-            Dim arrayList1 As New ArrayList
+            Dim visitedFolders As New ArrayList
             For index As Integer = 0 To fPaths.Length - 1
                 filePath = ""
                 Dim key As String = fPaths(index)
@@ -365,9 +365,9 @@ ErrRoutine:
                 Else
                     filePath = System.IO.Path.Combine(key, "W3SVC" & webSiteId)
                 End If
-                If Not arrayList1.Contains(LCase(filePath)) Then
+                If Not visitedFolders.Contains(LCase(filePath)) Then
                     If System.IO.Directory.Exists(filePath) Then
-                        arrayList1.Add(LCase(filePath))
+                        visitedFolders.Add(LCase(filePath))
                         logFiles = System.IO.Directory.GetFiles(filePath)
                         If Not logFiles Is Nothing Then
                             Dim logFileCount As Integer = 0
@@ -378,7 +378,7 @@ ErrRoutine:
                     End If
                 End If
             Next
-            arrayList1 = Nothing
+            visitedFolders = Nothing
             fPaths = Nothing
         Next
         CountIisLogFiles = totalfCount
