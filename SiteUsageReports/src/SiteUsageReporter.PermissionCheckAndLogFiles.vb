@@ -231,7 +231,7 @@ ErrHandler:
     Private Function NeedToSplitLogFiles2(ByVal sFilePath As String, ByVal oWebApp As SPWebApplication) As Boolean
         Dim arrLogFileContent As String() = New String() {}
         Dim arrHeader As String()
-        Dim arrHunderedEntiresArray As String() = New String() {}
+        Dim arrUniqueHeaders As String() = New String() {}
         Dim bNeedToSplitLogFiles As Boolean = False
         ' An empty or unreadable file returns False; a read error is logged rather than
         ' raised.
@@ -246,8 +246,8 @@ ErrHandler:
                 ' return True; the same header repeated returns False.
                 If arrHeader.Length > 1 Then
                     'Get unique headers 
-                    GetUniqueHeaderArrayElements2(arrHeader, arrHunderedEntiresArray)
-                    If arrHunderedEntiresArray.Length > 1 Then
+                    GetUniqueHeaderArrayElements2(arrHeader, arrUniqueHeaders)
+                    If arrUniqueHeaders.Length > 1 Then
                         bNeedToSplitLogFiles = True
                     Else
                         bNeedToSplitLogFiles = False
@@ -261,7 +261,7 @@ ErrHandler:
         Finally
             arrLogFileContent = Nothing
             arrHeader = Nothing
-            arrHunderedEntiresArray = Nothing
+            arrUniqueHeaders = Nothing
         End Try
         Return bNeedToSplitLogFiles
     End Function 'NeedToSplitLogFiles2
