@@ -201,8 +201,7 @@ ErrHandler:
                     _reportDays = Common.ReportDays
                 End If
                 'Current Date
-                Dim drCurrent As DateTime = DateTime.UtcNow
-                Dim dateCurrent As DateTime = drCurrent.Date 'Current Date
+                Dim dateCurrent As DateTime = DateTime.UtcNow.Date 'Current Date
                 'Log file created date
                 Dim dtFileCreatedDate As DateTime = Directory.GetLastWriteTimeUtc(sFilePath)
                 'Check whether log file is having date between the iteration range
