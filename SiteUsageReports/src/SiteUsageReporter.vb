@@ -7,22 +7,22 @@ Imports Pelvera.Office.Application.UI
 Partial Public Class SiteUsageReporter
     Implements IPermissionReporter
 
-    Friend Sub New(ByVal connectionString As String, ByVal dataSourceName As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal reportDays As Integer, ByVal categoryName As String, ByVal startDate As DateTime, ByVal endDate As DateTime, Optional ByVal includeSubsites As Boolean = False, Optional ByVal useWindowsAuth As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal userSelection As String = "")
+    Friend Sub New(ByVal databaseName As String, ByVal dataSourceName As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal reportDays As Integer, ByVal dateRangeOption As String, ByVal startDate As DateTime, ByVal endDate As DateTime, Optional ByVal includeSubsites As Boolean = False, Optional ByVal isRunNow As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal userSelection As String = "")
         MyBase.New()
 
         _userSelection = userSelection
-        _connectionString = connectionString
+        _databaseName = databaseName
         _dataSourceName = dataSourceName
         _reportScope = reportScope
         _siteUrl = siteUrl
         _reportDays = reportDays
         ' The date-range option (Last N Days, Custom, ...) is read under these names by the pieces
         ' of this class.
-        _dateSelection = categoryName : _dateRangeOption = categoryName : _reportDateOption = categoryName
+        _dateSelection = dateRangeOption : _dateRangeOption = dateRangeOption : _reportDateOption = dateRangeOption
         CustomStartDate = startDate
         CustomEndDate = endDate
         _includeSubsites = includeSubsites
-        _useWindowsAuth = useWindowsAuth
+        _isRunNow = isRunNow
         _marqueeText = marqueeText
 
     End Sub
@@ -41,8 +41,8 @@ Partial Public Class SiteUsageReporter
     Private _hasNoHits As Boolean = False
     Private SettingsTable As New DataTable
     Private _knownColumns As List(Of String) = New List(Of String)
-    Private _connectionString As String
-    Private _useWindowsAuth As Boolean = False
+    Private _databaseName As String
+    Private _isRunNow As Boolean = False
     Private _marqueeText As String = ""
     Private _dbConnection As SqlConnection = Nothing
     Private _reportTable As New DataTable
@@ -196,7 +196,7 @@ Partial Public Class SiteUsageReporter
         Common.GUserPermissionError = False
         Common.IsCancelNeeded = False
         UpdateProgressStatus2("Preparing to collect information. Please wait.", 0)
-        _dbConnection = Pelvera.PELMEDOR.Data.OpenConnection(_connectionString, _useWindowsAuth, _marqueeText, "")
+        _dbConnection = Pelvera.PELMEDOR.Data.OpenConnection(_databaseName, _isRunNow, _marqueeText, "")
         ' For reports based on IIS logs, missing ODBC or custom logging is only logged, and
         ' collection still continues.
         If CommonFunctions.isIISLogBasedReport(_reportName) Then
