@@ -83,8 +83,8 @@ Partial Public Class SiteUsageReporter
 
                 If roleIDs Is Nothing Then
 
-                    Dim perManip As New UserAuditTracker(_web, _principalId)
-                    roleList = perManip.GetRolesAddedSince(_occurredAt)
+                    Dim auditTracker As New UserAuditTracker(_web, _principalId)
+                    roleList = auditTracker.GetRolesAddedSince(_occurredAt)
                     ' Joined with a bare comma, the same separator GetStringList splits on.
                     roleIDs = String.Join(",", roleList.ToArray())
                 End If
@@ -289,41 +289,41 @@ Partial Public Class SiteUsageReporter
         End Property
 
         Private Function GetCalendarName(ByVal calType As Short) As String
-            Dim calStr As String = ""
+            Dim calendarText As String = ""
             Try
                 Select Case calType
                     Case 0
-                        calStr = "None"
+                        calendarText = "None"
                     Case 1
-                        calStr = "Gregorian"
+                        calendarText = "Gregorian"
                     ' These codes give an empty string, the same as any code not listed.
                     Case 2, 4, 13, 14, 15
                     Case 3
-                        calStr = "Japanese Emperor Era"
+                        calendarText = "Japanese Emperor Era"
                     Case 5
-                        calStr = "Korean Tangun Era"
+                        calendarText = "Korean Tangun Era"
                     Case 6
-                        calStr = "Hijri"
+                        calendarText = "Hijri"
                     Case 7
-                        calStr = "Buddhist"
+                        calendarText = "Buddhist"
                     Case 8
-                        calStr = "Hebrew Lunar"
+                        calendarText = "Hebrew Lunar"
                     Case 9
-                        calStr = "Gregorian Middle East French Calendar"
+                        calendarText = "Gregorian Middle East French Calendar"
                     Case 10
-                        calStr = "Gregorian Arabic Calendar"
+                        calendarText = "Gregorian Arabic Calendar"
                     Case 11
-                        calStr = "Gregorian Transliterated English Calendar"
+                        calendarText = "Gregorian Transliterated English Calendar"
                     Case 12
-                        calStr = "Gregorian Transliterated French Calendar"
+                        calendarText = "Gregorian Transliterated French Calendar"
                     Case 16
-                        calStr = "Saka Era"
+                        calendarText = "Saka Era"
                 End Select
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("GetCalenderType", ex.Message)
             End Try
 
-            Return calStr
+            Return calendarText
         End Function
 
         ''' <summary>
@@ -496,22 +496,22 @@ Partial Public Class SiteUsageReporter
         ''' LCID wins, and no match or an error leaves the English (United States) default.
         ''' </summary>
         Private Function GetLocaleName(ByVal locale As UInteger) As String
-            Dim lcStr As String = "English (United States)"
+            Dim localeText As String = "English (United States)"
             Try
                 If locale = 1033 Then
-                    lcStr = "English (United States)"
+                    localeText = "English (United States)"
                 Else
 
                     For Each siteLocale As SPLocale In _regionalSettings.Locales
                         If locale = siteLocale.LCID Then
-                            lcStr = siteLocale.DisplayName
+                            localeText = siteLocale.DisplayName
                         End If
                     Next
                 End If
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("GetLocale()", ex.Message)
             End Try
-            Return lcStr
+            Return localeText
         End Function
     End Class
 
