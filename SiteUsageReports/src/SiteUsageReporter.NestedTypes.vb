@@ -469,15 +469,12 @@ Partial Public Class SiteUsageReporter
         ''' 570 also gives "9 AM" because minutes are dropped, and 1020 gives 17 - 12 = "5 PM".
         ''' </summary>
         Private Function FormatHour(ByVal timeInMins As Short) As String
-            Dim workAt As String
             Dim timeInHrs As String = "12 AM"
             Try
                 If timeInMins \ 60 = 0 Then
                     timeInHrs = "12 AM"
-                    workAt = timeInHrs
                 ElseIf timeInMins \ 60 = 12 Then
                     timeInHrs = "12 PM"
-                    workAt = timeInHrs
                 ElseIf timeInMins > 720 Then
                     timeInHrs = timeInMins \ 60
                     timeInHrs = (CDbl(timeInHrs) - 12) & " PM"
