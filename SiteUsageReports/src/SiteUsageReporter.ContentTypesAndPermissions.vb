@@ -477,22 +477,22 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                 Dim LDAPLoginOption As String = ""
                 Dim LDAPUser As String = ""
                 Dim LDAPPassword As String = ""
-                Dim SSPID As String = ""
-                Dim serverName As String = ""
-                Dim incomingEmail As String = ""
-                Dim outgoingEmail As String = ""
-                Dim webApplication As String = ""
-                Dim ServerSetting6 As String = ""
-                Dim ServerSetting7 As String = ""
-                Dim AuthenticationMode As Integer = 2
-                Dim lastSSPConnectedTime As DateTime = Nothing
-                Dim IsCentralAdminSessionAvailable As Boolean = False
-                Dim CentralAdminURL As String = ""
-                Dim CentralAdminUserName As String = ""
-                Dim CentralAdminPassword As String = ""
-                Dim CentralAdminLoginCheck As String = ""
-                Dim CentralAdminDomain As String = ""
-                Common.GetServerSettingsfromXML(SSPID, serverName, incomingEmail, outgoingEmail, webApplication, ServerSetting6, ServerSetting7, LDAPPath, LDAPLoginOption, LDAPUser, LDAPPassword, AuthenticationMode, lastSSPConnectedTime, IsCentralAdminSessionAvailable, CentralAdminURL, CentralAdminUserName, CentralAdminPassword, CentralAdminLoginCheck, CentralAdminDomain)
+                Dim settingsFilePath As String = ""
+                Dim sqlServerName As String = ""
+                Dim sqlAuthenticationMode As String = ""
+                Dim sqlUserName As String = ""
+                Dim sqlPassword As String = ""
+                Dim exportPath As String = ""
+                Dim exportFormat As String = ""
+                Dim daysSinceLastTruncation As Integer = 2
+                Dim lastTruncationDate As DateTime = Nothing
+                Dim isTruncationDisabled As Boolean = False
+                Dim smtpServerName As String = ""
+                Dim emailSenderAddress As String = ""
+                Dim publishPath As String = ""
+                Dim publishFormat As String = ""
+                Dim publishOption As String = ""
+                Common.GetServerSettingsfromXML(settingsFilePath, sqlServerName, sqlAuthenticationMode, sqlUserName, sqlPassword, exportPath, exportFormat, LDAPPath, LDAPLoginOption, LDAPUser, LDAPPassword, daysSinceLastTruncation, lastTruncationDate, isTruncationDisabled, smtpServerName, emailSenderAddress, publishPath, publishFormat, publishOption)
 
                 ' With this option the directory lookup is given an empty user name and
                 ' password.
