@@ -229,7 +229,7 @@ Partial Public Class SiteUsageReporter
 
             Next
             'Loop roleAssignment for each member
-            Dim taking As Boolean = False
+            Dim isProgressShown As Boolean = False
 
             For Each strPermissionlevel As String In roleType
                 If NeedToCancelReportDataCollection2() Then Exit Sub
@@ -286,11 +286,11 @@ Partial Public Class SiteUsageReporter
                         _reportTable.Rows.Clear()
 
 
-                        If Not taking Then
+                        If Not isProgressShown Then
 
                             'Report Message
                             UpdateProgressStatus2("Retrieving 'Site Inventory' information of '" & o.Title & "'", 0)
-                            taking = True
+                            isProgressShown = True
                         End If
                         If NeedToCancelReportDataCollection2() Then Exit Sub
                     Catch e As Exception
