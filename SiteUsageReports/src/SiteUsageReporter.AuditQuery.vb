@@ -108,7 +108,7 @@ Partial Public Class SiteUsageReporter
         objSPAuditQuery = Nothing
         objSPAuditEntryCollSettingsChanged = Nothing
 
-        Dim objSPAuditQuery2 As SPAuditQuery = Nothing
+        Dim objSPSettingsChangeQuery As SPAuditQuery = Nothing
 
         UpdateProgressStatus2("Working on '" & _siteUrl & "'", 0)
 
@@ -220,7 +220,7 @@ Partial Public Class SiteUsageReporter
                     ' Two queries are built. The first selects the report's event types. The
                     ' second is used only for AuditMaskChange entries in the settings table.
                     objSPAuditQuery = New SPAuditQuery(oWebObj.Site)
-                    objSPAuditQuery2 = New SPAuditQuery(oWebObj.Site)
+                    objSPSettingsChangeQuery = New SPAuditQuery(oWebObj.Site)
 
                     If Err.Number <> 0 Then
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetAuditInformationFromWeb() - Get Audit Query ", Err.Number & vbTab & Err.Description & vbTab & oWebObj.Url)
@@ -278,8 +278,8 @@ Partial Public Class SiteUsageReporter
                                     If Not objSPAuditSettingsChanged Is Nothing Then
                                         ' Only the first query gets a date range, so settings
                                         ' changes are not limited to the chosen dates.
-                                        objSPAuditQuery2.AddEventRestriction(SPAuditEventType.AuditMaskChange)
-                                        objSPAuditEntryCollSettingsChanged = objSPAuditSettingsChanged.GetEntries(objSPAuditQuery2)
+                                        objSPSettingsChangeQuery.AddEventRestriction(SPAuditEventType.AuditMaskChange)
+                                        objSPAuditEntryCollSettingsChanged = objSPAuditSettingsChanged.GetEntries(objSPSettingsChangeQuery)
                                         SettingsTable = BuildAuditSettingsTable(oWebObj, objSPAuditEntryCollSettingsChanged, SettingsTable)
                                         ReportTable = SettingsTable
                                     End If
@@ -434,14 +434,14 @@ Partial Public Class SiteUsageReporter
             If tempList.Count Then
                 SettingIds.Add(tempList.ElementAt(tempList.Count - 1))
 
-                Dim usedUp As Integer
+                Dim remainingMask As Integer
 
-                usedUp = NewAuditMask - tempList.ElementAt(tempList.Count - 1)
+                remainingMask = NewAuditMask - tempList.ElementAt(tempList.Count - 1)
 
-                If IsKnownAuditMask(usedUp) Then
-                    SettingIds.Add(usedUp)
+                If IsKnownAuditMask(remainingMask) Then
+                    SettingIds.Add(remainingMask)
                 Else
-                    CollectEventMaskKeys(usedUp, SettingsById, SettingIds)
+                    CollectEventMaskKeys(remainingMask, SettingsById, SettingIds)
                 End If
             End If
 
