@@ -33,7 +33,7 @@ Partial Public Class SiteUsageReporter
         Dim endTime As String
         Dim FileName As String
         IsParseAllowed = False
-        Dim Opening As Boolean = False
+        Dim isOpeningLogFile As Boolean = False
         FileName = Mid(_CurrentLogfilePath, InStrRev(_CurrentLogfilePath, "\") + 1)
 
         'Check whether the request web application logfile is within  specified days or date range
@@ -68,9 +68,9 @@ Partial Public Class SiteUsageReporter
         If IsParseAllowed Then
 
             'Open the log file and write usage information to report table
-            Opening = True
+            isOpeningLogFile = True
             _logParser.OpenLogFile(_CurrentLogfilePath, IISLog.IOMode.ForReading, "W3SVC", WebappInstance, "W3C Extended Log File Format")
-            Opening = False
+            isOpeningLogFile = False
             ' The first record is read before the loop and the next one at the end of each pass,
             ' so AtEndOfLog is tested after every read.
             _logParser.ReadLogRecord()
@@ -145,7 +145,7 @@ Partial Public Class SiteUsageReporter
 S_End:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "ProcessFile()", Err.Number & vbTab & Err.Description & vbTab)
         ' A file that cannot be opened is skipped rather than read.
-        If Opening Then IsParseAllowed = False
+        If isOpeningLogFile Then IsParseAllowed = False
         Resume Next
     End Sub
 
@@ -325,17 +325,17 @@ S_End:
 #Region "Site Activity Report"
 
     Private Sub GetAllLists2()
-        Dim _WebApplSiteCollection As SPWeb = Nothing
-        Dim _Sitecollectiontable1 As New Hashtable
+        Dim siteWeb As SPWeb = Nothing
+        Dim listUrlsByWeb As New Hashtable
         Try
-            _WebApplSiteCollection = (New SPSite(_siteUrl)).OpenWeb
-            EnumerateLists3(_WebApplSiteCollection, _Sitecollectiontable1)
+            siteWeb = (New SPSite(_siteUrl)).OpenWeb
+            EnumerateLists3(siteWeb, listUrlsByWeb)
         Catch ex As System.Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetAllLists()", ex.Message)
         Finally
-            If _WebApplSiteCollection IsNot Nothing Then
-                _WebApplSiteCollection.Site.Dispose()
-                _WebApplSiteCollection.Dispose()
+            If siteWeb IsNot Nothing Then
+                siteWeb.Site.Dispose()
+                siteWeb.Dispose()
             End If
         End Try
     End Sub
