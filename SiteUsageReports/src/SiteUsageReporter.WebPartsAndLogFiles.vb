@@ -68,7 +68,7 @@ ErrRoutine:
             If CommonFunctions2.IsValidUrl(thatWeb.Url, _includeSubsites, False, Nothing) = True Then
                 webPartCatalog = thatWeb.GetCatalog(Microsoft.SharePoint.SPListTemplateType.WebPartCatalog)
                 Dim consolidatedTable As New DataTable
-                Dim tempTable2 As New DataTable
+                Dim webPartsTable As New DataTable
                 Dim tempTable As New DataTable
                 ' The shared report table and adapter are rebuilt below, first for the pages table
                 ' and then for the parts table, so any left over from an earlier report are
@@ -108,24 +108,24 @@ ErrRoutine:
                         If Not _reportAdapter Is Nothing Then _reportAdapter.Dispose() : _reportAdapter = Nothing
                     End If
                     Dim utilizationAdapter As New SqlClient.SqlDataAdapter("SELECT * FROM WebPartsUtilizationTable" & Pelvera.PELMEDOR.Common.TaskTableName, _dbConnection)
-                    Dim sqlCBuilder3 As New SqlClient.SqlCommandBuilder(utilizationAdapter)
-                    utilizationAdapter.InsertCommand = sqlCBuilder3.GetInsertCommand
+                    Dim utilizationCommandBuilder As New SqlClient.SqlCommandBuilder(utilizationAdapter)
+                    utilizationAdapter.InsertCommand = utilizationCommandBuilder.GetInsertCommand
                     utilizationAdapter.Fill(consolidatedTable)
                     If Not consolidatedTable Is Nothing Then
 
-                        tempTable2 = Pelvera.PELMEDOR.Data.OpenQuery("SELECT * FROM WebPartsTable" & Pelvera.PELMEDOR.Common.TaskTableName, _dbConnection, "", False)
+                        webPartsTable = Pelvera.PELMEDOR.Data.OpenQuery("SELECT * FROM WebPartsTable" & Pelvera.PELMEDOR.Common.TaskTableName, _dbConnection, "", False)
                         Dim webExist As Boolean = False
-                        If Not tempTable2 Is Nothing Then
-                            If tempTable2.Rows.Count > 0 Then
-                                Dim tempRows1 As DataRowCollection
-                                Dim tempRow1 As DataRow
+                        If Not webPartsTable Is Nothing Then
+                            If webPartsTable.Rows.Count > 0 Then
+                                Dim webPartRows As DataRowCollection
+                                Dim webPartRow As DataRow
                                 Dim tempRows As DataRowCollection
                                 Dim tempRow As DataRow
-                                tempRows1 = tempTable2.Rows
-                                For Each tempRow1 In tempRows1
+                                webPartRows = webPartsTable.Rows
+                                For Each webPartRow In webPartRows
                                     ' Pages are matched on the web part title only, so two parts
                                     ' with the same title share the same page list.
-                                    tempTable = GetWebPagesForWebPart(tempRow1("Web Part Title"))
+                                    tempTable = GetWebPagesForWebPart(webPartRow("Web Part Title"))
                                     ' A web part found on no page still gets one row, with the
                                     ' page columns left empty, so unused parts appear in the
                                     ' report.
@@ -136,11 +136,11 @@ ErrRoutine:
                                             ' local tables below.
                                             If NeedToCancelReportDataCollection2() = True Then Exit Sub
                                             Dim dataRow As DataRow = consolidatedTable.NewRow
-                                            dataRow.Item("Web URL") = tempRow1("Web URL")
-                                            dataRow.Item("Web Title") = tempRow1("Web Title")
-                                            dataRow.Item("Web Part Title") = tempRow1("Web Part Title")
-                                            dataRow.Item("Web Part Name") = tempRow1("Web Part Name")
-                                            dataRow.Item("Size (in KB)") = tempRow1("Size (in KB)")
+                                            dataRow.Item("Web URL") = webPartRow("Web URL")
+                                            dataRow.Item("Web Title") = webPartRow("Web Title")
+                                            dataRow.Item("Web Part Title") = webPartRow("Web Part Title")
+                                            dataRow.Item("Web Part Name") = webPartRow("Web Part Name")
+                                            dataRow.Item("Size (in KB)") = webPartRow("Size (in KB)")
                                             dataRow.Item("Web Page Title") = tempRow("Web Page Title")
                                             dataRow.Item("Web Page Url") = tempRow("Web Page Url")
                                             consolidatedTable.Rows.Add(dataRow)
@@ -157,14 +157,14 @@ ErrRoutine:
                                             webExist = True
                                         End If
                                     Else
-                                        Dim dataRow1 As DataRow = consolidatedTable.NewRow
-                                        dataRow1.Item("Web URL") = tempRow1("Web URL")
-                                        dataRow1.Item("Web Title") = tempRow1("Web Title")
-                                        dataRow1.Item("Web Part Title") = tempRow1("Web Part Title")
-                                        dataRow1.Item("Web Part Name") = tempRow1("Web Part Name")
-                                        dataRow1.Item("Size (in KB)") = tempRow1("Size (in KB)")
-                                        consolidatedTable.Rows.Add(dataRow1)
-                                        dataRow1 = Nothing
+                                        Dim unusedPartRow As DataRow = consolidatedTable.NewRow
+                                        unusedPartRow.Item("Web URL") = webPartRow("Web URL")
+                                        unusedPartRow.Item("Web Title") = webPartRow("Web Title")
+                                        unusedPartRow.Item("Web Part Title") = webPartRow("Web Part Title")
+                                        unusedPartRow.Item("Web Part Name") = webPartRow("Web Part Name")
+                                        unusedPartRow.Item("Size (in KB)") = webPartRow("Size (in KB)")
+                                        consolidatedTable.Rows.Add(unusedPartRow)
+                                        unusedPartRow = Nothing
                                         utilizationAdapter.Update(consolidatedTable)
                                         If webExist = False Then
                                             UpdateProgressStatus2("Retrieving details for '" & thatWeb.Title & "'", 0)
@@ -176,12 +176,12 @@ ErrRoutine:
                                         tempTable = Nothing
                                     End If
                                 Next
-                                tempRows1 = Nothing
+                                webPartRows = Nothing
                             End If
                         End If
                     End If
                     If Not consolidatedTable Is Nothing Then consolidatedTable.Dispose() : consolidatedTable = Nothing
-                    If Not tempTable2 Is Nothing Then tempTable2.Dispose() : tempTable2 = Nothing
+                    If Not webPartsTable Is Nothing Then webPartsTable.Dispose() : webPartsTable = Nothing
                     If Not tempTable Is Nothing Then tempTable.Dispose() : tempTable = Nothing
                     If _reportScope = 2 Or _reportScope = 1 Then
                         Dim subWebs As Microsoft.SharePoint.SPWebCollection = thatWeb.GetSubwebsForCurrentUser
