@@ -30,17 +30,17 @@ Partial Public Class SiteUsageReporter
             pageHitsTable.Columns.Add("Web Title", Type.GetType("System.String"))
 
             Dim pk(2) As DataColumn
-            Dim pgHitsclmn1 As New DataColumn()
-            pgHitsclmn1.DataType = Type.GetType("System.String")
-            pgHitsclmn1.ColumnName = "Page URL"
-            pageHitsTable.Columns.Add(pgHitsclmn1)
-            pk(0) = pgHitsclmn1
+            Dim pageUrlColumn As New DataColumn()
+            pageUrlColumn.DataType = Type.GetType("System.String")
+            pageUrlColumn.ColumnName = "Page URL"
+            pageHitsTable.Columns.Add(pageUrlColumn)
+            pk(0) = pageUrlColumn
 
-            Dim pgHitsclmn2 As New DataColumn()
-            pgHitsclmn2.DataType = Type.GetType("System.String")
-            pgHitsclmn2.ColumnName = "UserName"
-            pageHitsTable.Columns.Add(pgHitsclmn2)
-            pk(1) = pgHitsclmn2
+            Dim userNameColumn As New DataColumn()
+            userNameColumn.DataType = Type.GetType("System.String")
+            userNameColumn.ColumnName = "UserName"
+            pageHitsTable.Columns.Add(userNameColumn)
+            pk(1) = userNameColumn
 
             ColumnsNameList.Add("Web URL")
             ColumnsNameList.Add("Web Title")
