@@ -263,22 +263,22 @@ Partial Public Class SiteUsageReporter
                 ' A site with no usage rows still gets one row with its structural figures and
                 ' zero users and hits, so it still appears in the report.
                 If (objTable Is Nothing OrElse objTable.Rows.Count = 0) Then
-                    Dim row1 As DataRow = Nothing
-                    row1 = Nothing
-                    row1 = _reportTable.NewRow
-                    row1("web URL") = objWeb.Url
-                    row1("web Title") = objWeb.Title
+                    Dim noUsageRow As DataRow = Nothing
+                    noUsageRow = Nothing
+                    noUsageRow = _reportTable.NewRow
+                    noUsageRow("web URL") = objWeb.Url
+                    noUsageRow("web Title") = objWeb.Title
 
                     CountSubWebs(objWeb, iSubwebCount)
                     If iSubwebCount > 0 Then
                         iSubwebCount = iSubwebCount - 1
                     End If
-                    row1("Number of sub-webs") = iSubwebCount
+                    noUsageRow("Number of sub-webs") = iSubwebCount
                     If Not SubwebCounts.ContainsKey(objWeb.Url) Then
                         SubwebCounts.Add(objWeb.Url, iSubwebCount)
                     End If
 
-                    row1("Number of lists") = objWeb.Lists.Count
+                    noUsageRow("Number of lists") = objWeb.Lists.Count
                     If Not ListCounts.ContainsKey(objWeb.Url) Then
                         ListCounts.Add(objWeb.Url, CLng(objWeb.Lists.Count))
                     End If
@@ -289,7 +289,7 @@ Partial Public Class SiteUsageReporter
                     For Each list In objWeb.Lists
                         numberOFListItems = numberOFListItems + list.ItemCount
                     Next
-                    row1("Number of list items") = numberOFListItems
+                    noUsageRow("Number of list items") = numberOFListItems
                     If Not ListItemCounts.ContainsKey(objWeb.Url) Then
                         ListItemCounts.Add(objWeb.Url, CLng(numberOFListItems))
                     End If
@@ -312,28 +312,28 @@ Partial Public Class SiteUsageReporter
 
                     usage = objSite.Usage
                     objSite.Dispose()
-                    row1("Storage (MB)") = dStroageUsed
+                    noUsageRow("Storage (MB)") = dStroageUsed
                     Storagedecimal = 0.0000
 
 
-                    row1("Total Page Views") = totalHits
+                    noUsageRow("Total Page Views") = totalHits
 
                     If Not StorageSizes.ContainsKey(objWeb.Url) Then
                         StorageSizes.Add(objWeb.Url, dStroageUsed)
                     End If
 
-                    row1("Created Date") = objWeb.Created.Date
-                    row1("Modified Date") = objWeb.LastItemModifiedDate.Date
+                    noUsageRow("Created Date") = objWeb.Created.Date
+                    noUsageRow("Modified Date") = objWeb.LastItemModifiedDate.Date
                     Dim columnCount As Integer
-                    row1("Number of visited users") = 0
-                    row1("Total Hits") = 0
-                    row1("User") = ""
-                    row1("User Hits") = 0
+                    noUsageRow("Number of visited users") = 0
+                    noUsageRow("Total Hits") = 0
+                    noUsageRow("User") = ""
+                    noUsageRow("User Hits") = 0
                     Dim userString As String = ""
 
 
-                    _reportTable.Rows.Add(row1)
-                    row1 = Nothing
+                    _reportTable.Rows.Add(noUsageRow)
+                    noUsageRow = Nothing
                     _reportAdapter.Update(_reportTable)
                     _reportTable.Rows.Clear()
 
