@@ -81,7 +81,7 @@ Partial Public Class SiteUsageReporter
                     Return
                 End Try
 
-                Dim IteerationNeeded As Boolean = False
+                Dim isProgressShown As Boolean = False
 
                 If (Not objTable Is Nothing AndAlso objTable.Rows.Count > 0) Then
                     Dim columnCount As Integer
@@ -252,9 +252,9 @@ Partial Public Class SiteUsageReporter
                         _reportAdapter.Update(_reportTable)
                         _reportTable.Rows.Clear()
                         ' The progress message is posted once per site, not once per user row.
-                        If Not IteerationNeeded Then
+                        If Not isProgressShown Then
                             Call UpdateProgressStatus2("Retrieving " & _reportName & " information from '" & IIf(Not objWeb.Title = "", objWeb.Title, objWeb.Url) & "'", 0)
-                            IteerationNeeded = True
+                            isProgressShown = True
                         End If
 
 
@@ -337,9 +337,9 @@ Partial Public Class SiteUsageReporter
                     _reportAdapter.Update(_reportTable)
                     _reportTable.Rows.Clear()
 
-                    If Not IteerationNeeded Then
+                    If Not isProgressShown Then
                         Call UpdateProgressStatus2("Retrieving " & _reportName & " information from '" & IIf(Not objWeb.Title = "", objWeb.Title, objWeb.Url) & "'", 0)
-                        IteerationNeeded = True
+                        isProgressShown = True
                     End If
                 End If
 
