@@ -131,7 +131,7 @@ Partial Public Class SiteUsageReporter
                             _processedCount2 = _processedCount2 + 1
                             ' Progress is processed over total as a whole percent. For
                             ' example, 3 of 12 subwebs gives 25.
-                            _progressPercent = CInt(CType(_processedCount2, Double) / CType(_totalCount, Double) * 100)
+                            _progressPercent = CInt(_processedCount2 / _totalCount * 100)
                         Else
                             _processedCount2 = _processedCount2 + 0
                             _progressPercent = 0
