@@ -25,9 +25,9 @@ Partial Public Class SiteUsageReporter
         Dim AuditCol As SPAuditEntryCollection = Nothing
         Err.Clear()
 
-        ' When subsites are included and the day count is zero, the days option is marked as not
+        ' In a scheduled task with a day count of zero, the days option is marked as not
         ' selected.
-        If _includeSubsites And _reportDays = 0 Then
+        If _isScheduledTask And _reportDays = 0 Then
             ReportDaysOptionSelected = False
         End If
 
@@ -70,8 +70,8 @@ Partial Public Class SiteUsageReporter
             ReportEndDate = ReportEndDate.AddSeconds(-1)
 
         ElseIf _reportDateOption = "Last N Days" Then
-            ' The day count is refreshed from the options only when subsites are not included.
-            If Not _includeSubsites Then
+            ' The day count is refreshed from the options only outside a scheduled task.
+            If Not _isScheduledTask Then
                 'If Value in Options dialog for report days is changed, then take new value.
                 If IsReportDaysDateRangeChanged Then
                     _reportDays = ReportDays

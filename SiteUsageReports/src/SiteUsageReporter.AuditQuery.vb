@@ -114,7 +114,7 @@ Partial Public Class SiteUsageReporter
 
         Err.Clear()
 
-        If _includeSubsites And _reportDays = 0 Then
+        If _isScheduledTask And _reportDays = 0 Then
             Common.ReportDaysOptionSelected = False
         End If
 
@@ -165,7 +165,7 @@ Partial Public Class SiteUsageReporter
             Case "Last N Days"
 
                 ' A changed day count is taken only for single-site runs.
-                If (Not _includeSubsites) Then
+                If (Not _isScheduledTask) Then
                     If Common.IsReportDaysDateRangeChanged Then
                         _reportDays = Common.ReportDays
 
@@ -196,7 +196,7 @@ Partial Public Class SiteUsageReporter
 
         If Not oWebObj Is Nothing Then
 
-            If CommonFunctions2.IsValidUrl(oWebObj.Url, _includeSubsites, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(oWebObj.Url, _isScheduledTask, False, Nothing) Then
 
                 Err.Clear()
                 objSPAudit = oWebObj.Audit

@@ -564,9 +564,9 @@ ErrorHandler:
             ' ReportEndDate. The separate "Custom" option below uses CustomStartDate and
             ' CustomEndDate instead.
             If _dateRangeOption <> "Custom Date" Then
-                ' When subsites are not included and the range was changed, the shared day
+                ' Outside a scheduled task, when the range was changed, the shared day
                 ' count replaces this instance's.
-                If Not _includeSubsites AndAlso Pelvera.PELMEDOR.Common.IsReportDaysDateRangeChanged Then
+                If Not _isScheduledTask AndAlso Pelvera.PELMEDOR.Common.IsReportDaysDateRangeChanged Then
                     _reportDays = Pelvera.PELMEDOR.Common.ReportDays
                 End If
 

@@ -17,7 +17,7 @@ Partial Public Class SiteUsageReporter
         If Not ChkWeb Is Nothing Then
             ' A web rejected here is skipped together with all of its sub-sites, because the
             ' recursion is inside this check.
-            If CommonFunctions2.IsValidUrl(ChkWeb.Url, _includeSubsites, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(ChkWeb.Url, _isScheduledTask, False, Nothing) Then
                 Dim WebContentTypeColl As SPContentTypeCollection = ChkWeb.ContentTypes
                 Dim WebContentTypeURL As String = ""
                 Dim WebContentTypeTitle As String = ""
@@ -108,7 +108,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
     Private Sub WriteSiteColumnsInfoIntoDB2(ByVal ChkWeb As SPWeb)
         Try
             If Not ChkWeb Is Nothing Then
-                If CommonFunctions2.IsValidUrl(ChkWeb.Url, _includeSubsites, False, Nothing) Then
+                If CommonFunctions2.IsValidUrl(ChkWeb.Url, _isScheduledTask, False, Nothing) Then
                     Dim WebFieldscoll As SPFieldCollection = ChkWeb.Fields
 
                     ' Get the Site Columns details
@@ -198,7 +198,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
     Private Sub WriteSitePermissionLevelsInfoIntoDB2(ByVal ChkWeb As SPWeb)
         On Error GoTo exp
         If Not ChkWeb Is Nothing Then
-            If CommonFunctions2.IsValidUrl(ChkWeb.Url, _includeSubsites, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(ChkWeb.Url, _isScheduledTask, False, Nothing) Then
                 Dim RoleDefinitionsColl As SPRoleDefinitionCollection = ChkWeb.RoleDefinitions
                 Dim IsProgressBarUpdated As Boolean = False
                 For Each RoleDefinitions As SPRoleDefinition In RoleDefinitionsColl
@@ -255,7 +255,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
         Try
             If Not ChkWeb Is Nothing Then
                 ' Get the Site Permissions details
-                If CommonFunctions2.IsValidUrl(ChkWeb.Url, _includeSubsites, False, Nothing) Then
+                If CommonFunctions2.IsValidUrl(ChkWeb.Url, _isScheduledTask, False, Nothing) Then
                     ' Only webs with their own role assignments list groups and users. An
                     ' inheriting web gets one row that points to its first ancestor with
                     ' unique permissions.

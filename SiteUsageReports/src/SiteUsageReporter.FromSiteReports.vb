@@ -10,10 +10,10 @@ Partial Public Class SiteUsageReporter
     ' SiteReports' names for members of this class, read by the writers compiled from SiteReports.
     Private Property _includeHidden As Boolean
         Get
-            Return _includeSubsites
+            Return _isScheduledTask
         End Get
         Set(ByVal value As Boolean)
-            _includeSubsites = value
+            _isScheduledTask = value
         End Set
     End Property
 

@@ -459,7 +459,7 @@ L0:
         On Error GoTo L0
 
         If Not o Is Nothing Then
-            If CommonFunctions2.IsValidUrl(o.Url, _includeSubsites, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(o.Url, _isScheduledTask, False, Nothing) Then
                 Dim fld As SPFieldCollection = o.Fields
                 Dim document As Integer = 0
                 For Each spF As SPField In fld

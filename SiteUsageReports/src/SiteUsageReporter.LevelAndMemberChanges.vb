@@ -291,7 +291,7 @@ Partial Public Class SiteUsageReporter
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetpermissionlevelInfo() - Set Start Date " & _reportDays, Err.Number & vbTab & Err.Description & vbTab & _siteUrl)
         End If
         If Not objWeb Is Nothing Then
-            If CommonFunctions2.IsValidUrl(objWeb.Url, _includeSubsites, False, Nothing) = True Then
+            If CommonFunctions2.IsValidUrl(objWeb.Url, _isScheduledTask, False, Nothing) = True Then
 
                 Err.Clear()
                 objAudit = objWeb.Audit

@@ -40,8 +40,8 @@ Partial Public Class SiteUsageReporter
 
         If Common.ReportDaysOptionSelected Then
             'Check whether use days range is modified or not
-            If _includeSubsites = False Then
-                ' A changed days setting replaces _reportDays only when subsites are not included.
+            If _isScheduledTask = False Then
+                ' A changed days setting replaces _reportDays only outside a scheduled task.
                 If Common.IsReportDaysDateRangeChanged Then
                     _reportDays = Common.ReportDays
                 End If
@@ -236,7 +236,7 @@ S_End:
         If SPWeb IsNot Nothing Then
 
             'Check with account type to check for access while administering
-            If CommonFunctions2.IsValidUrl(SPWeb.Url, _includeSubsites, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(SPWeb.Url, _isScheduledTask, False, Nothing) Then
 
                 'Initialize whether the file needs to be written to the file
                 writeFileName = False
@@ -387,7 +387,7 @@ S_End:
 
         If SPWeb IsNot Nothing Then
 
-            If CommonFunctions2.IsValidUrl(SPWeb.Url, _includeSubsites, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(SPWeb.Url, _isScheduledTask, False, Nothing) Then
 
                 GetSiteActivities2(SPWeb, ActivityKind.ParentWeb)
                 'Iterate the sub sites to get their document and item activity details.

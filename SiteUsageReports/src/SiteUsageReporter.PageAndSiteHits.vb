@@ -37,7 +37,7 @@ Partial Public Class SiteUsageReporter
 
 
             Using conn As SqlClient.SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
-                If (iisWeb Is Nothing = False) AndAlso CommonFunctions2.IsValidUrl(iisWeb.Url, _includeSubsites, False, Nothing) Then
+                If (iisWeb Is Nothing = False) AndAlso CommonFunctions2.IsValidUrl(iisWeb.Url, _isScheduledTask, False, Nothing) Then
 
                     Table = New DataTable("SiteUsage")
                     Dim flushed As Boolean = False
@@ -277,7 +277,7 @@ Partial Public Class SiteUsageReporter
         Try
 
 
-            If (web Is Nothing = False) AndAlso CommonFunctions2.IsValidUrl(web.Url, _includeSubsites, False, Nothing) Then
+            If (web Is Nothing = False) AndAlso CommonFunctions2.IsValidUrl(web.Url, _isScheduledTask, False, Nothing) Then
 
                 Dim Table As DataTable
                 Dim Column As DataColumn
@@ -393,7 +393,7 @@ Partial Public Class SiteUsageReporter
         Try
 
 
-            If (web Is Nothing = False) AndAlso CommonFunctions2.IsValidUrl(web.Url, _includeSubsites, False, Nothing) Then
+            If (web Is Nothing = False) AndAlso CommonFunctions2.IsValidUrl(web.Url, _isScheduledTask, False, Nothing) Then
 
                 Dim Column As DataColumn
                 Dim Row As DataRow
@@ -519,7 +519,7 @@ Partial Public Class SiteUsageReporter
         Dim selCommand As String
         Try
 
-            If (iisWeb Is Nothing = False) AndAlso CommonFunctions2.IsValidUrl(iisWeb.Url, _includeSubsites, False, Nothing) Then
+            If (iisWeb Is Nothing = False) AndAlso CommonFunctions2.IsValidUrl(iisWeb.Url, _isScheduledTask, False, Nothing) Then
 
 
                 summaryTable = New DataTable

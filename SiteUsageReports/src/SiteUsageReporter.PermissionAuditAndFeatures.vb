@@ -457,7 +457,7 @@ Partial Public Class SiteUsageReporter
         Dim subWeb As SPWeb
         If Not objWeb Is Nothing Then
             ' The URL test gates only this web's row; its subsites are still walked.
-            If CommonFunctions2.IsValidUrl(objWeb.Url, _includeSubsites, False, Nothing) = True Then
+            If CommonFunctions2.IsValidUrl(objWeb.Url, _isScheduledTask, False, Nothing) = True Then
 
                 defaultRegionalSettings = New RegionalSettingsFormatter(objWeb)
                 ' Reset on every call, so each web posts its progress message once.

@@ -111,8 +111,8 @@ Partial Public Class SiteUsageReporter
                 sqlDAUserPermError.Dispose()
                 sqlDAUserPermError = Nothing
             End If
-            ' The extra log entry with the URL is written only when subsites are included.
-            If _includeSubsites Then
+            ' The extra log entry with the URL is written only in a scheduled task.
+            If _isScheduledTask Then
                 Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "CheckSitePermission()", "Ensure '" & System.Environment.UserDomainName & "\" & System.Environment.UserName & "' has the following rights at web application level:" + Microsoft.VisualBasic.vbNewLine + sPermissions + "(URL-" & oSPWeb.Url & ")")
             End If
         End If
@@ -197,7 +197,7 @@ ErrHandler:
         Try
             If Common.ReportDaysOptionSelected Then
                 'If ReportDays option selected then calculate dates
-                If _includeSubsites = False AndAlso Common.IsReportDaysDateRangeChanged Then
+                If _isScheduledTask = False AndAlso Common.IsReportDaysDateRangeChanged Then
                     _reportDays = Common.ReportDays
                 End If
                 'Current Date

@@ -31,7 +31,7 @@ Partial Public Class SiteUsageReporter
         If Not currentSPWeb Is Nothing Then
             ' A web rejected by IsValidUrl writes nothing, and its subwebs are skipped too,
             ' because the recursion sits inside this If.
-            If CommonFunctions2.IsValidUrl(currentSPWeb.Url, _includeSubsites, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(currentSPWeb.Url, _isScheduledTask, False, Nothing) Then
                 Dim sPermissionLevel As String = ""
                 sAcctName = ""
                 sAcctItemType = ""
@@ -300,7 +300,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Dim sPermissionLevel As String
         If Not currentSPWeb Is Nothing Then
-            If CommonFunctions2.IsValidUrl(currentSPWeb.Url, _includeSubsites, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(currentSPWeb.Url, _isScheduledTask, False, Nothing) Then
                 ' Permission names are collected across all matching role assignments into one
                 ' comma-separated string per group.
                 Dim sPermissionLevelCollection As String = ""
@@ -413,7 +413,7 @@ ErrorHandler:
         ' raises to its caller.
         On Error GoTo ErrorHandler
         If Not SPWeb Is Nothing Then
-            If CommonFunctions2.IsValidUrl(SPWeb.Url, _includeSubsites, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(SPWeb.Url, _isScheduledTask, False, Nothing) Then
                 Dim alertFilter As String = ""
                 Dim listName As String = ""
                 Dim listItemName As String = ""

@@ -406,7 +406,7 @@ L0:
         Dim objSubweb As SPWeb = Nothing
 
         If Not pobjContext Is Nothing Then
-            If CommonFunctions2.IsValidUrl(pobjContext.Url, _includeSubsites, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(pobjContext.Url, _isScheduledTask, False, Nothing) Then
                 drWebInfo = Nothing
                 drWebInfo = _reportTable.NewRow
                 drWebInfo("Web URL") = pobjContext.Url
@@ -492,7 +492,7 @@ L0:
         Dim objSubweb As SPWeb = Nothing
 
         If Not pobjContext Is Nothing Then
-            If CommonFunctions2.IsValidUrl(pobjContext.Url, _includeSubsites, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(pobjContext.Url, _isScheduledTask, False, Nothing) Then
                 _reportTable.NewRow()
                 dr = _reportTable.NewRow
                 dr("Web URL") = pobjContext.Url

@@ -300,7 +300,7 @@ Partial Public Class SiteUsageReporter
     Dim strDocURL As String = ""
     If Not spWebParam Is Nothing Then
       ' Only sites that pass the URL check, with the subsite setting applied, are read.
-      If CommonFunctions2.IsValidUrl(spWebParam.Url, _includeSubsites, False, Nothing) Then
+      If CommonFunctions2.IsValidUrl(spWebParam.Url, _isScheduledTask, False, Nothing) Then
         Err.Clear()
         spAudit = spWebParam.Audit
         If Err.Number <> 0 Then

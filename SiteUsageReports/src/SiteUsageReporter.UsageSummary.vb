@@ -35,7 +35,7 @@ Partial Public Class SiteUsageReporter
                 Return
             End If
             ' Webs rejected by IsValidUrl write no row, but they are still disposed below.
-            If (CommonFunctions2.IsValidUrl(objWeb.Url, _includeSubsites, False, Nothing)) Then
+            If (CommonFunctions2.IsValidUrl(objWeb.Url, _isScheduledTask, False, Nothing)) Then
 
                 Dim dataRow As DataRow
                 Dim datatableStore As DataRowCollection = Nothing
@@ -384,7 +384,7 @@ Partial Public Class SiteUsageReporter
             End If
 
 
-            If (CommonFunctions2.IsValidUrl(objWeb.Url, _includeSubsites, False, Nothing)) Then
+            If (CommonFunctions2.IsValidUrl(objWeb.Url, _isScheduledTask, False, Nothing)) Then
                 Dim dataRow As DataRow
 
                 Dim datatableStore As DataRowCollection = Nothing

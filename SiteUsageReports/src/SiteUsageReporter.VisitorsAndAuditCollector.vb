@@ -28,7 +28,7 @@ Partial Public Class SiteUsageReporter
         Dim subWebs As SPWebCollection
         Try
             rowIndex = 0
-            If web IsNot Nothing AndAlso CommonFunctions2.IsValidUrl(web.Url, _includeSubsites, False, Nothing) Then
+            If web IsNot Nothing AndAlso CommonFunctions2.IsValidUrl(web.Url, _isScheduledTask, False, Nothing) Then
                 usageRows = Nothing
                 usageTable = New DataTable()
 
@@ -144,7 +144,7 @@ Partial Public Class SiteUsageReporter
         Dim commandBuilder As SqlCommandBuilder
         Dim detailsWritten As Boolean = False
         Try
-            If web IsNot Nothing AndAlso CommonFunctions2.IsValidUrl(web.Url, _includeSubsites, False, Nothing) Then
+            If web IsNot Nothing AndAlso CommonFunctions2.IsValidUrl(web.Url, _isScheduledTask, False, Nothing) Then
                 workTable = New DataTable()
                 Try
                     Using connection As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")

@@ -23,7 +23,7 @@ Partial Public Class SiteUsageReporter
         If Not (currentWeb Is Nothing) Then
 
 
-            If CommonFunctions2.IsValidUrl(currentWeb.Url, Me._includeSubsites, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(currentWeb.Url, Me._isScheduledTask, False, Nothing) Then
                 ' The match is case-sensitive and covers only these two spellings. Because
                 ' this exit comes before the recursion, no subweb below such a URL is visited
                 ' either.
@@ -493,7 +493,7 @@ L0:
 
         If Not (currentWeb Is Nothing) Then
 
-            If CommonFunctions2.IsValidUrl(currentWeb.Url, Me._includeSubsites, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(currentWeb.Url, Me._isScheduledTask, False, Nothing) Then
 
                 Dim languageId As Integer = CInt(currentWeb.Language)
                 Dim ci As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(languageId)

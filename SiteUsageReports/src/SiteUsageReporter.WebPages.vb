@@ -179,7 +179,7 @@ Partial Public Class SiteUsageReporter
         Try
             ' Both Url checks always run, because And does not short-circuit. Only the Nothing
             ' test short-circuits.
-            If (Not site Is Nothing) AndAlso (CommonFunctions2.IsValidWeb2(site.Url) And CommonFunctions2.IsValidUrl(site.Url, _includeSubsites, False, Nothing)) Then
+            If (Not site Is Nothing) AndAlso (CommonFunctions2.IsValidWeb2(site.Url) And CommonFunctions2.IsValidUrl(site.Url, _isScheduledTask, False, Nothing)) Then
                 Dim objList As SPList = Nothing
                 Dim spCatalogTables As New DataSet
                 Dim spCatalogContentDBTables As New DataSet

@@ -5,7 +5,7 @@ Partial Public Class SiteUsageReporter
         On Error GoTo ErrRoutine
         If Not thatWeb Is Nothing Then
             Dim webExist As Boolean = False
-            If CommonFunctions2.IsValidUrl(thatWeb.Url, _includeSubsites, False, Nothing) = True Then
+            If CommonFunctions2.IsValidUrl(thatWeb.Url, _isScheduledTask, False, Nothing) = True Then
                 Dim recycleItems As Microsoft.SharePoint.SPRecycleBinItemCollection
                 recycleItems = thatWeb.RecycleBin()
                 Dim itemSize As Double = 0
@@ -65,7 +65,7 @@ ErrRoutine:
         On Error GoTo ErrRoutine
         Dim webPartCatalog As Microsoft.SharePoint.SPList
         If Not thatWeb Is Nothing Then
-            If CommonFunctions2.IsValidUrl(thatWeb.Url, _includeSubsites, False, Nothing) = True Then
+            If CommonFunctions2.IsValidUrl(thatWeb.Url, _isScheduledTask, False, Nothing) = True Then
                 webPartCatalog = thatWeb.GetCatalog(Microsoft.SharePoint.SPListTemplateType.WebPartCatalog)
                 Dim consolidatedTable As New DataTable
                 Dim webPartsTable As New DataTable

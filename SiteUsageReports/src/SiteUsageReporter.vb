@@ -7,7 +7,7 @@ Imports Pelvera.Office.Application.UI
 Partial Public Class SiteUsageReporter
     Implements IPermissionReporter
 
-    Friend Sub New(ByVal databaseName As String, ByVal dataSourceName As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal reportDays As Integer, ByVal dateRangeOption As String, ByVal startDate As DateTime, ByVal endDate As DateTime, Optional ByVal includeSubsites As Boolean = False, Optional ByVal isRunNow As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal userSelection As String = "")
+    Friend Sub New(ByVal databaseName As String, ByVal dataSourceName As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal reportDays As Integer, ByVal dateRangeOption As String, ByVal startDate As DateTime, ByVal endDate As DateTime, Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal userSelection As String = "")
         MyBase.New()
 
         _userSelection = userSelection
@@ -21,7 +21,7 @@ Partial Public Class SiteUsageReporter
         _dateSelection = dateRangeOption : _dateRangeOption = dateRangeOption : _reportDateOption = dateRangeOption
         CustomStartDate = startDate
         CustomEndDate = endDate
-        _includeSubsites = includeSubsites
+        _isScheduledTask = isScheduledTask
         _isRunNow = isRunNow
         _marqueeText = marqueeText
 
@@ -51,7 +51,7 @@ Partial Public Class SiteUsageReporter
     Private _categoryName As String
     Private CustomStartDate As DateTime
     Private CustomEndDate As DateTime
-    Private _includeSubsites As Boolean
+    Private _isScheduledTask As Boolean
     Private SubwebCounts As New Dictionary(Of String, Long)
     Private TotalHitCounts As New Dictionary(Of String, Long)
     Private StorageSizes As New Dictionary(Of String, Double)
