@@ -27,10 +27,10 @@ Partial Public Class SiteUsageReporter
         On Error Resume Next
         Dim objAuditEntry As SPAuditEntry
         Dim xmlDocument As New Xml.XmlDocument
-        Dim ddeUser As String = ""
-        Dim ccuUser As String
+        Dim principalName As String = ""
+        Dim performedBy As String
         Dim xmlElement As Xml.XmlElement
-        Dim oldOnNew As String
+        Dim principalId As String
         Dim colObjInfo As SPUserCollection
 
 
@@ -68,19 +68,19 @@ Partial Public Class SiteUsageReporter
                     drRow("URL") = objAuditEntry.DocLocation
 
                     ''Get group or user name of the principal
-                    ddeUser = ""
+                    principalName = ""
                     If Not xmlDocument Is Nothing Then
                         ' The first "principalid" element under the wrapper is resolved to a group
                         ' or user name on this web.
                         xmlElement = Nothing
                         xmlElement = xmlDocument.ChildNodes(0)("principalid")
                         If Not xmlElement Is Nothing Then
-                            oldOnNew = xmlElement.InnerText
-                            ddeUser = CommonFunctions2.GetGroupOrUserName(objWeb, oldOnNew)
-                            xmlElement.InnerText = oldOnNew
+                            principalId = xmlElement.InnerText
+                            principalName = CommonFunctions2.GetGroupOrUserName(objWeb, principalId)
+                            xmlElement.InnerText = principalId
                         End If
                     End If
-                    drRow("Groups/Users") = ddeUser
+                    drRow("Groups/Users") = principalName
 
                     Err.Clear()
                     ' Audit times are UTC; they are stored in the web's own regional time zone.
@@ -89,9 +89,9 @@ Partial Public Class SiteUsageReporter
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSitePermissionChangedAuditInfoIntoDB() - Get Time", Err.Number & vbTab & Err.Description & vbTab & objWeb.Url)
                     End If
 
-                    oldOnNew = CStr(objAuditEntry.UserId)
-                    ccuUser = CommonFunctions2.GetUserById(colObjInfo, oldOnNew)
-                    drRow("Performed By") = ccuUser
+                    principalId = CStr(objAuditEntry.UserId)
+                    performedBy = CommonFunctions2.GetUserById(colObjInfo, principalId)
+                    drRow("Performed By") = performedBy
                     Err.Clear()
                     _reportTable.Rows.Add(drRow)
                     ' Clearing the variable does not remove the row from the table.
@@ -114,7 +114,7 @@ Partial Public Class SiteUsageReporter
         On Error Resume Next
         Dim objAuditEntry As SPAuditEntry
         Dim xmlDocument As New Xml.XmlDocument
-        Dim ccuUser As String
+        Dim performedBy As String
         Dim colObjInfo As SPUserCollection
 
 
@@ -158,9 +158,9 @@ Partial Public Class SiteUsageReporter
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSitePermissionInheritanceChangedAuditInfoIntoDB() - Get Time", Err.Number & vbTab & Err.Description & vbTab & objWeb.Url)
                     End If
 
-                    Dim oldOnNew As String = CStr(objAuditEntry.UserId)
-                    ccuUser = CommonFunctions2.GetUserById(colObjInfo, oldOnNew)
-                    drRow("Performed By") = ccuUser
+                    Dim principalId As String = CStr(objAuditEntry.UserId)
+                    performedBy = CommonFunctions2.GetUserById(colObjInfo, principalId)
+                    drRow("Performed By") = performedBy
 
                     Err.Clear()
                     _reportTable.Rows.Add(drRow)
@@ -181,7 +181,7 @@ Partial Public Class SiteUsageReporter
         Dim objAuditEntry As SPAuditEntry
         Dim drRow As DataRow
         Dim xmlDocument As New Xml.XmlDocument
-        Dim ccuUser As String
+        Dim performedBy As String
         Dim objRoleDefinition As SPRoleDefinition
         Dim roleDefName As String
         Dim colObjInfo As SPUserCollection
@@ -227,9 +227,9 @@ Partial Public Class SiteUsageReporter
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSitePermissionLevelAuditInfoIntoDB() - Get Time", Err.Number & vbTab & Err.Description & vbTab & objWeb.Url)
                     End If
 
-                    Dim oldOnNew As String = CStr(objAuditEntry.UserId)
-                    ccuUser = CommonFunctions2.GetUserById(colObjInfo, oldOnNew)
-                    drRow("Performed By") = ccuUser
+                    Dim principalId As String = CStr(objAuditEntry.UserId)
+                    performedBy = CommonFunctions2.GetUserById(colObjInfo, principalId)
+                    drRow("Performed By") = performedBy
 
                     If _reportName = "Audit Permission Level Modified" Then
                         ' Only the "Audit Permission Level Modified" report fills Base
