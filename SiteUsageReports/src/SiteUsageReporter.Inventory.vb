@@ -99,7 +99,7 @@ Partial Public Class SiteUsageReporter
 
                     ' Reset for each group, so the progress message is sent once per group that
                     ' has rows.
-                    Dim flag As Boolean = False
+                    Dim isProgressShown As Boolean = False
 
                     ' A group with no users still gets one row with a blank member, so that the
                     ' group appears in the report.
@@ -133,10 +133,10 @@ Partial Public Class SiteUsageReporter
                             _reportAdapter.Update(_reportTable)
                             _reportTable.Rows.Clear()
 
-                            If Not flag Then
+                            If Not isProgressShown Then
                                 'Report Message
                                 UpdateProgressStatus2("Retrieving details for '" & o.Title & "'", 0)
-                                flag = True
+                                isProgressShown = True
                             End If
                         Next
 
@@ -166,11 +166,11 @@ Partial Public Class SiteUsageReporter
                         _reportAdapter.Update(_reportTable)
                         _reportTable.Rows.Clear()
 
-                        If Not flag Then
+                        If Not isProgressShown Then
                             'Report Message
                             UpdateProgressStatus2("Retrieving details for '" & o.Title & "'", 0)
                             If NeedToCancelReportDataCollection2() Then Exit Sub
-                            flag = True
+                            isProgressShown = True
                         End If
                     End If
 
