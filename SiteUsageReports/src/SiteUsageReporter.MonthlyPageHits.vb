@@ -230,7 +230,7 @@ Partial Public Class SiteUsageReporter
             ' for it are merged into that row.
             MyworksTempTable.PrimaryKey = KeyColumn
             Dim siteurl As String = CurrentWeb.Url
-            Dim sitTitle As String = CurrentWeb.Title
+            Dim webTitle As String = CurrentWeb.Title
             Using TopReportDBConnection As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.AppDatabaseName, False, "", "")
 
 
@@ -249,36 +249,36 @@ Partial Public Class SiteUsageReporter
                         While SDR.Read
                             Dim foundRecord As DataRow = MyworksTempTable.Rows.Find(New Object() {SDR.GetString(0)})
                             If foundRecord Is Nothing Then
-                                Dim Timeget As Date = SDR.GetDateTime(2)
-                                Dim afterConversionTime As Date = CDate(Timeget.ToShortDateString())
-                                Timeget = SDR.GetDateTime(2)
+                                Dim accessTime As Date = SDR.GetDateTime(2)
+                                Dim afterConversionTime As Date = CDate(accessTime.ToShortDateString())
+                                accessTime = SDR.GetDateTime(2)
                                 ' The month column name is SelectMonthName of the two-digit
                                 ' month followed by the four-digit year.
-                                Dim gettingMonth As String = Timeget.ToString("MM")
-                                Timeget = SDR.GetDateTime(2)
-                                Dim gettingYear As String = Timeget.ToString("yyyy")
-                                Dim gettingProperMonthName As String = SelectMonthName(gettingMonth)
-                                If Not (MyworksTempTable.Columns.Contains(gettingProperMonthName & gettingYear)) Then
+                                Dim monthNumber As String = accessTime.ToString("MM")
+                                accessTime = SDR.GetDateTime(2)
+                                Dim yearText As String = accessTime.ToString("yyyy")
+                                Dim monthName As String = SelectMonthName(monthNumber)
+                                If Not (MyworksTempTable.Columns.Contains(monthName & yearText)) Then
 
 
-                                    MyworksTempTable.Columns.Add(gettingProperMonthName & gettingYear, System.Type.GetType("System.Int32"))
-                                    MyworksTempTable.Columns(gettingProperMonthName & gettingYear).DefaultValue = 0
+                                    MyworksTempTable.Columns.Add(monthName & yearText, System.Type.GetType("System.Int32"))
+                                    MyworksTempTable.Columns(monthName & yearText).DefaultValue = 0
 
-                                    TableColumnsList.Add(gettingProperMonthName & gettingYear)
+                                    TableColumnsList.Add(monthName & yearText)
                                 End If
 
                                 ' Values are assigned by column position, so this argument
                                 ' order must follow the column order built above: Web Url, Web
                                 ' Title, Page URL, Last Accessed Date, Total Hits. The count of 1
                                 ' goes into this record's month column.
-                                Dim newPageRow As DataRow = MyworksTempTable.Rows.Add(siteurl, sitTitle, SDR.GetString(0), afterConversionTime.ToShortDateString, SDR.GetInt32(3))
-                                newPageRow(gettingProperMonthName & gettingYear) = 1
+                                Dim newPageRow As DataRow = MyworksTempTable.Rows.Add(siteurl, webTitle, SDR.GetString(0), afterConversionTime.ToShortDateString, SDR.GetInt32(3))
+                                newPageRow(monthName & yearText) = 1
 
                             Else
                                 Dim PageUrl As String = SDR.GetString(0)
                                 Dim TotalHits As Integer = SDR.GetInt32(3)
-                                Dim Timeget As Date = SDR.GetDateTime(2)
-                                Dim afterConversionTime As Date = CDate(Timeget.ToShortDateString())
+                                Dim accessTime As Date = SDR.GetDateTime(2)
+                                Dim afterConversionTime As Date = CDate(accessTime.ToShortDateString())
                                 ' Keeps the later of the stored date and the new one. Example:
                                 ' with 3 May stored, a record from 1 May 14:20 keeps 3 May,
                                 ' and a record from 5 May 09:00 gives 5 May. The short-date
@@ -290,12 +290,12 @@ Partial Public Class SiteUsageReporter
 
                                     afterConversionTime = afterConversionTime
                                 End If
-                                Timeget = SDR.GetDateTime(2)
-                                Dim gettingMonth As String = Timeget.ToString("MM")
-                                Timeget = SDR.GetDateTime(2)
-                                Dim gettingYear As String = Timeget.ToString("yyyy")
-                                Dim gettingProperMonthName As String = SelectMonthName(gettingMonth)
-                                If (MyworksTempTable.Columns.Contains(gettingProperMonthName & gettingYear)) Then
+                                accessTime = SDR.GetDateTime(2)
+                                Dim monthNumber As String = accessTime.ToString("MM")
+                                accessTime = SDR.GetDateTime(2)
+                                Dim yearText As String = accessTime.ToString("yyyy")
+                                Dim monthName As String = SelectMonthName(monthNumber)
+                                If (MyworksTempTable.Columns.Contains(monthName & yearText)) Then
 
                                     foundRecord.BeginEdit()
                                     ' Total Hits adds up the hit field of each raw record,
@@ -308,23 +308,23 @@ Partial Public Class SiteUsageReporter
                                     ' A row added before this month column existed holds
                                     ' DBNull here, because DefaultValue applies only to rows
                                     ' added later.
-                                    If (foundRecord.Item(gettingProperMonthName & gettingYear) Is DBNull.Value) Then
-                                        foundRecord.Item(gettingProperMonthName & gettingYear) = 0
+                                    If (foundRecord.Item(monthName & yearText) Is DBNull.Value) Then
+                                        foundRecord.Item(monthName & yearText) = 0
                                     End If
-                                    foundRecord.Item(gettingProperMonthName & gettingYear) += 1
+                                    foundRecord.Item(monthName & yearText) += 1
                                     foundRecord.EndEdit()
 
 
                                 Else
 
-                                    MyworksTempTable.Columns.Add(gettingProperMonthName & gettingYear, System.Type.GetType("System.String"))
-                                    MyworksTempTable.Columns(gettingProperMonthName & gettingYear).DefaultValue = 0
-                                    TableColumnsList.Add(gettingProperMonthName & gettingYear)
+                                    MyworksTempTable.Columns.Add(monthName & yearText, System.Type.GetType("System.String"))
+                                    MyworksTempTable.Columns(monthName & yearText).DefaultValue = 0
+                                    TableColumnsList.Add(monthName & yearText)
                                     foundRecord.BeginEdit()
 
                                     foundRecord.Item("Last Accessed Date") = afterConversionTime.ToShortDateString
                                     foundRecord.Item("Total Hits") += TotalHits
-                                    foundRecord.Item(gettingProperMonthName & gettingYear) = 1
+                                    foundRecord.Item(monthName & yearText) = 1
                                     foundRecord.EndEdit()
                                 End If
                             End If
