@@ -421,8 +421,8 @@ Partial Public Class SiteUsageReporter
         Dim adapter As SqlClient.SqlDataAdapter
         Dim strDBConnection As String
 
-        Dim spFilePresentionlayer As String = ""
-        Dim spSQLConnection As String = ""
+        Dim webIdFilter As String = ""
+        Dim contentDbQuery As String = ""
 
         Dim spDataSet As New DataSet
 
@@ -439,15 +439,15 @@ Partial Public Class SiteUsageReporter
             spWebApp = site.Site.WebApplication
 
             If wpFlag = True Then
-                spSQLConnection = "Select tp_size,tp_id from Webparts "
+                contentDbQuery = "Select tp_size,tp_id from Webparts "
             Else
                 ' An empty filter (site is Nothing) means no AllDocs query is run, so the result
                 ' is an empty DataSet.
-                spFilePresentionlayer = BuildWebIdFilter(site)
+                webIdFilter = BuildWebIdFilter(site)
                 ' The WHERE text is built only from the web's Guid, so it matches only pages
                 ' stored for this web, not its subwebs. Subwebs are reached by the recursion in
                 ' WriteWebPagesInfo.
-                spSQLConnection = "Select distinct DirName,LeafName,TimeCreated,TimeLastModified,Size,SetupPathUser from AllDocs where Extension='aspx' and (" & spFilePresentionlayer & ")"
+                contentDbQuery = "Select distinct DirName,LeafName,TimeCreated,TimeLastModified,Size,SetupPathUser from AllDocs where Extension='aspx' and (" & webIdFilter & ")"
             End If
 
             If spWebApp.ContentDatabases.Count > 0 Then
@@ -461,11 +461,11 @@ Partial Public Class SiteUsageReporter
                         If wpFlag = True Then
                             bValue = True
                         Else
-                            bValue = Not String.IsNullOrEmpty(spFilePresentionlayer)
+                            bValue = Not String.IsNullOrEmpty(webIdFilter)
                         End If
 
                         If bValue = True Then
-                            adapter = New SqlClient.SqlDataAdapter(spSQLConnection, cn)
+                            adapter = New SqlClient.SqlDataAdapter(contentDbQuery, cn)
                             spDataTable = New DataTable()
                             adapter.Fill(spDataTable)
                             If Not spDataTable Is Nothing And spDataTable.Rows.Count > 0 Then
@@ -492,8 +492,8 @@ Partial Public Class SiteUsageReporter
                 Next
 
             End If
-            spSQLConnection = ""
-            spFilePresentionlayer = ""
+            contentDbQuery = ""
+            webIdFilter = ""
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "PopulateContentDBRecords()", Err.Number & vbTab & Err.Description)
         End Try
