@@ -23,11 +23,11 @@ Partial Public Class SiteUsageReporter
                     If _reportScope = 1 Then
                         Try
                             Using cn1 As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.AppDatabaseName, False, "", "")
-                                Dim ListOfPelmedorUrlCount As Integer
+                                Dim urlCount As Integer
                                 Using cmd0 As New SqlClient.SqlCommand("select count([URL]) from UsagePageHitsTable" & Common.TaskTableName & "", cn1)
-                                    ListOfPelmedorUrlCount = CInt(cmd0.ExecuteScalar())
+                                    urlCount = CInt(cmd0.ExecuteScalar())
                                 End Using
-                                If ListOfPelmedorUrlCount > 0 Then
+                                If urlCount > 0 Then
                                     Using getlistofsiteurls As New SqlClient.SqlCommand("select distinct URL,id, AbsoluteUrl from [ListOfURL" & Common.TaskTableName & "]  order by ID desc", cn1)
                                         Using rdrListOfUrls As SqlDataReader = getlistofsiteurls.ExecuteReader()
                                             While rdrListOfUrls.Read()
@@ -219,13 +219,13 @@ Partial Public Class SiteUsageReporter
                             ' because a connection cannot run commands while its own reader is
                             ' open.
                             Using cn1 As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.AppDatabaseName, False, "", "")
-                                Dim AtleastOneUrlinWebUsageHitsTable As Integer
+                                Dim urlCount As Integer
                                 ' When the page-hit table is empty, scope 1 skips aggregation
                                 ' entirely. The column sync above has already run by then.
                                 Using cmd0 As New SqlClient.SqlCommand("select count([Web URL]) from PageHitsMonthlyUsage" & Common.TaskTableName & "", cn1)
-                                    AtleastOneUrlinWebUsageHitsTable = CInt(cmd0.ExecuteScalar())
+                                    urlCount = CInt(cmd0.ExecuteScalar())
                                 End Using
-                                If AtleastOneUrlinWebUsageHitsTable > 0 Then
+                                If urlCount > 0 Then
                                     Using getlistofsiteurls As New SqlClient.SqlCommand("select distinct AbsoluteUrl,id from [ListOfURL" & Common.TaskTableName & "]  order by ID desc", cn1)
                                         Using rdrListOfUrls As SqlDataReader = getlistofsiteurls.ExecuteReader()
                                             While rdrListOfUrls.Read()
@@ -284,21 +284,21 @@ Partial Public Class SiteUsageReporter
                             For Each WebAppUrl As String In Common.ListOfUrlToCalculateData
                                 Try
 
-                                    Dim AbsoluteWebAppPatah As String = String.Empty
+                                    Dim webAppPath As String = String.Empty
 
                                     Dim webApplicationUrl As New Uri(WebAppUrl)
 
-                                    AbsoluteWebAppPatah = webApplicationUrl.AbsolutePath
+                                    webAppPath = webApplicationUrl.AbsolutePath
 
                                     Using cmd As New SqlClient.SqlCommand("insert into SiteVisitorsMonthlyUsage" & Common.TaskTableName & "   select [Web URL],[Web Title],[UserName], MAX([Last Accessed Date]) as [Last Accessed Date],SUM([Total Hits]) as [Total Hits]," & SumCol & " FROM [PageHitsMonthlyUsage" & Common.TaskTableName & "]   where ([Page URL] = @PageUrl or [Page URL] like @PageUrlBelow escape '\') group by [Web URL],[Web Title],[username]  ", cn)
-                                        cmd.Parameters.AddWithValue("@PageUrl", AbsoluteWebAppPatah.TrimEnd("/"c))
-                                        cmd.Parameters.AddWithValue("@PageUrlBelow", UrlsBelow(AbsoluteWebAppPatah))
+                                        cmd.Parameters.AddWithValue("@PageUrl", webAppPath.TrimEnd("/"c))
+                                        cmd.Parameters.AddWithValue("@PageUrlBelow", UrlsBelow(webAppPath))
                                         cmd.ExecuteNonQuery()
                                     End Using
 
                                     Using cmd1 As New SqlClient.SqlCommand("Delete from PageHitsMonthlyUsage" & Common.TaskTableName & " where ([page url] = @PageUrl or [page url] like @PageUrlBelow escape '\') ", cn)
-                                        cmd1.Parameters.AddWithValue("@PageUrl", AbsoluteWebAppPatah.TrimEnd("/"c))
-                                        cmd1.Parameters.AddWithValue("@PageUrlBelow", UrlsBelow(AbsoluteWebAppPatah))
+                                        cmd1.Parameters.AddWithValue("@PageUrl", webAppPath.TrimEnd("/"c))
+                                        cmd1.Parameters.AddWithValue("@PageUrlBelow", UrlsBelow(webAppPath))
                                         cmd1.ExecuteNonQuery()
                                     End Using
 
