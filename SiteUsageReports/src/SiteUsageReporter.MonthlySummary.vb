@@ -210,12 +210,12 @@ Partial Public Class SiteUsageReporter
                                 Using reader1 As SqlDataReader = cmd.ExecuteReader
                                     While reader1.Read
                                         Dim writtenURL As String
-                                        Dim ids As String
-                                        ids = String.Empty
+                                        Dim absoluteUrl As String
+                                        absoluteUrl = String.Empty
                                         writtenURL = String.Empty
                                         Try
-                                            ids = reader1.GetString(0)
-                                            Dim myurl As Uri = New Uri(ids)
+                                            absoluteUrl = reader1.GetString(0)
+                                            Dim myurl As Uri = New Uri(absoluteUrl)
                                             writtenURL = myurl.AbsolutePath
 
                                             ' INSERT without a column list fills the summary
