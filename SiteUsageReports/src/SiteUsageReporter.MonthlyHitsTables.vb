@@ -310,12 +310,12 @@ Partial Public Class SiteUsageReporter
                                 Using spContentSite As New SPSite(WebUrl)
                                 Dim spContentWeb As SPWeb = spContentSite.OpenWeb()
                                 Using spContentWeb
-                                    Dim WebTitile As String = ""
-                                    WebTitile = spContentWeb.Title
+                                    Dim webTitle As String = ""
+                                    webTitle = spContentWeb.Title
                                     ' An empty title leaves the stored value unchanged.
-                                    If Not String.IsNullOrEmpty(WebTitile) Then
+                                    If Not String.IsNullOrEmpty(webTitle) Then
                                         Using updateCmd As New SqlCommand("Update SiteMonthlyHitsTable set [Web Title]=@title where [Web URL]=@url", _dbConnection)
-                                            updateCmd.Parameters.AddWithValue("@title", WebTitile)
+                                            updateCmd.Parameters.AddWithValue("@title", webTitle)
                                             updateCmd.Parameters.AddWithValue("@url", WebUrl)
                                             updateCmd.ExecuteNonQuery()
                                         End Using
