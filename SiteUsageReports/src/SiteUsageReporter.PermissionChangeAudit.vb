@@ -130,9 +130,9 @@ Partial Public Class SiteUsageReporter
                                 ' Groups/Users is never empty for this event.
                                 Audit_UserName = CommonFunctions2.GetGroupOrUserName(curWeb, Audit_PermissionUserID)
                                 If Audit_UserName = "" Then
-                                    Dim sel() As DataRow = DT_Permission.Select("GrouporUserID='" & Audit_PermissionUserID & "'")
-                                    If Not sel Is Nothing And sel.Length > 0 Then
-                                        Dim SearchRows As DataRow = sel(0)
+                                    Dim matchingRows() As DataRow = DT_Permission.Select("GrouporUserID='" & Audit_PermissionUserID & "'")
+                                    If Not matchingRows Is Nothing And matchingRows.Length > 0 Then
+                                        Dim SearchRows As DataRow = matchingRows(0)
                                         Audit_UserName = SearchRows("GroporUserName")
                                     Else
                                         Audit_UserName = Audit_PermissionUserID
