@@ -10,7 +10,7 @@ Partial Public Class SiteUsageReporter
     ''' group, or one row with an empty member for a group that has no users.
     ''' </summary>
     Private Sub WriteSiteCollectionInventory(ByVal o As SPWeb)
-        Dim k As Integer
+        Dim contentTypeCount As Integer
         Dim subWebCount As Long
         Dim totalSize As Double
         Dim content As String = ""
@@ -23,7 +23,7 @@ Partial Public Class SiteUsageReporter
                 For Each contentType As SPContentType In o.AvailableContentTypes
                     ' This comparison is case-sensitive, unlike the hidden-group check in
                     ' WriteSiteSummaryInfo.
-                    If contentType.Group <> "_Hidden" Then k = k + 1
+                    If contentType.Group <> "_Hidden" Then contentTypeCount = contentTypeCount + 1
                 Next
                 If NeedToCancelReportDataCollection2() Then Exit Sub
 
@@ -125,7 +125,7 @@ Partial Public Class SiteUsageReporter
                             newCustomRowSum("Group Name") = spg.Name
                             newCustomRowSum("Group Members") = u
                             newCustomRowSum("Number of lists") = o.Lists.Count
-                            newCustomRowSum("Number of Content types") = k
+                            newCustomRowSum("Number of Content types") = contentTypeCount
                             newCustomRowSum("UI version") = o.UIVersion
                             _reportTable.Rows.Add(newCustomRowSum)
                             ' Each row is sent to the database on its own. Clearing the table
@@ -160,7 +160,7 @@ Partial Public Class SiteUsageReporter
                         newCustomRowSums("Group Name") = spg.Name
                         newCustomRowSums("Group Members") = ""
                         newCustomRowSums("Number of lists") = o.Lists.Count
-                        newCustomRowSums("Number of Content types") = k
+                        newCustomRowSums("Number of Content types") = contentTypeCount
                         newCustomRowSums("UI version") = o.UIVersion
                         _reportTable.Rows.Add(newCustomRowSums)
                         _reportAdapter.Update(_reportTable)
@@ -409,23 +409,23 @@ Partial Public Class SiteUsageReporter
         ' 1033 is the locale ID for English (United States), so only templates for that language
         ' are listed.
         Dim siteTemplatesList As SPWebTemplateCollection = o.GetAvailableWebTemplates(1033)
-        Dim k As SPWebTemplate
+        Dim webTemplate As SPWebTemplate
 
         added = False
 
-        For Each k In siteTemplatesList
+        For Each webTemplate In siteTemplatesList
             Dim customRow As DataRow = _reportTable.NewRow()
 
             ' Hidden templates are left out of the report.
-            If Not k.IsHidden Then
+            If Not webTemplate.IsHidden Then
                 customRow("Web URL") = o.Url
                 customRow("Web Title") = o.Title
-                customRow("Description") = k.Description
+                customRow("Description") = webTemplate.Description
                 ' Templates with no display category are reported under "Custom".
-                customRow("Category") = IIf(k.DisplayCategory <> "", k.DisplayCategory, "Custom")
-                customRow("Template Title") = k.Title
-                customRow("ID") = k.ID
-                customRow("Template Name") = k.Name
+                customRow("Category") = IIf(webTemplate.DisplayCategory <> "", webTemplate.DisplayCategory, "Custom")
+                customRow("Template Title") = webTemplate.Title
+                customRow("ID") = webTemplate.ID
+                customRow("Template Name") = webTemplate.Name
                 _reportTable.Rows.Add(customRow)
                 If Not customRow Is Nothing Then
                     customRow = Nothing
