@@ -210,25 +210,25 @@ Partial Public Class SiteUsageReporter
                 detailsAnnounced = True
             End If
             Dim TableColumnsList As New List(Of String)
-            Dim MyworksTempTable As New DataTable("Worktable")
-            MyworksTempTable.Columns.Add("Web Url", System.Type.GetType("System.String"))
-            MyworksTempTable.Columns.Add("Web Title", System.Type.GetType("System.String"))
+            Dim workTable As New DataTable("Worktable")
+            workTable.Columns.Add("Web Url", System.Type.GetType("System.String"))
+            workTable.Columns.Add("Web Title", System.Type.GetType("System.String"))
             Dim KeyColumn(1) As DataColumn
             Dim ColumnName As New DataColumn
             ColumnName.DataType = System.Type.GetType("System.String")
             ColumnName.ColumnName = "Page URL"
-            MyworksTempTable.Columns.Add(ColumnName)
+            workTable.Columns.Add(ColumnName)
             KeyColumn(0) = ColumnName
             TableColumnsList.Add("Web URL")
             TableColumnsList.Add("Web Title")
             TableColumnsList.Add("Page URL")
-            MyworksTempTable.Columns.Add("Last Accessed Date", System.Type.GetType("System.DateTime"))
-            MyworksTempTable.Columns.Add("Total Hits", System.Type.GetType("System.Int32"))
+            workTable.Columns.Add("Last Accessed Date", System.Type.GetType("System.DateTime"))
+            workTable.Columns.Add("Total Hits", System.Type.GetType("System.Int32"))
             TableColumnsList.Add("Last Accessed Date")
             TableColumnsList.Add("Total Hits")
             ' Page URL is the key, so each page gets one row per web and repeated raw records
             ' for it are merged into that row.
-            MyworksTempTable.PrimaryKey = KeyColumn
+            workTable.PrimaryKey = KeyColumn
             Dim siteurl As String = CurrentWeb.Url
             Dim webTitle As String = CurrentWeb.Title
             Using TopReportDBConnection As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.AppDatabaseName, False, "", "")
@@ -247,7 +247,7 @@ Partial Public Class SiteUsageReporter
                     Using SDR As SqlClient.SqlDataReader = SelectQuery.ExecuteReader()
 
                         While SDR.Read
-                            Dim foundRecord As DataRow = MyworksTempTable.Rows.Find(New Object() {SDR.GetString(0)})
+                            Dim foundRecord As DataRow = workTable.Rows.Find(New Object() {SDR.GetString(0)})
                             If foundRecord Is Nothing Then
                                 Dim accessTime As Date = SDR.GetDateTime(2)
                                 Dim afterConversionTime As Date = CDate(accessTime.ToShortDateString())
@@ -258,11 +258,11 @@ Partial Public Class SiteUsageReporter
                                 accessTime = SDR.GetDateTime(2)
                                 Dim yearText As String = accessTime.ToString("yyyy")
                                 Dim monthName As String = SelectMonthName(monthNumber)
-                                If Not (MyworksTempTable.Columns.Contains(monthName & yearText)) Then
+                                If Not (workTable.Columns.Contains(monthName & yearText)) Then
 
 
-                                    MyworksTempTable.Columns.Add(monthName & yearText, System.Type.GetType("System.Int32"))
-                                    MyworksTempTable.Columns(monthName & yearText).DefaultValue = 0
+                                    workTable.Columns.Add(monthName & yearText, System.Type.GetType("System.Int32"))
+                                    workTable.Columns(monthName & yearText).DefaultValue = 0
 
                                     TableColumnsList.Add(monthName & yearText)
                                 End If
@@ -271,7 +271,7 @@ Partial Public Class SiteUsageReporter
                                 ' order must follow the column order built above: Web Url, Web
                                 ' Title, Page URL, Last Accessed Date, Total Hits. The count of 1
                                 ' goes into this record's month column.
-                                Dim newPageRow As DataRow = MyworksTempTable.Rows.Add(siteurl, webTitle, SDR.GetString(0), afterConversionTime.ToShortDateString, SDR.GetInt32(3))
+                                Dim newPageRow As DataRow = workTable.Rows.Add(siteurl, webTitle, SDR.GetString(0), afterConversionTime.ToShortDateString, SDR.GetInt32(3))
                                 newPageRow(monthName & yearText) = 1
 
                             Else
@@ -295,7 +295,7 @@ Partial Public Class SiteUsageReporter
                                 accessTime = SDR.GetDateTime(2)
                                 Dim yearText As String = accessTime.ToString("yyyy")
                                 Dim monthName As String = SelectMonthName(monthNumber)
-                                If (MyworksTempTable.Columns.Contains(monthName & yearText)) Then
+                                If (workTable.Columns.Contains(monthName & yearText)) Then
 
                                     foundRecord.BeginEdit()
                                     ' Total Hits adds up the hit field of each raw record,
@@ -317,8 +317,8 @@ Partial Public Class SiteUsageReporter
 
                                 Else
 
-                                    MyworksTempTable.Columns.Add(monthName & yearText, System.Type.GetType("System.String"))
-                                    MyworksTempTable.Columns(monthName & yearText).DefaultValue = 0
+                                    workTable.Columns.Add(monthName & yearText, System.Type.GetType("System.String"))
+                                    workTable.Columns(monthName & yearText).DefaultValue = 0
                                     TableColumnsList.Add(monthName & yearText)
                                     foundRecord.BeginEdit()
 
@@ -403,14 +403,14 @@ Partial Public Class SiteUsageReporter
                     Next
 
                     ' Sends all rows for this web in a single batch.
-                    bulkcopy.BatchSize = MyworksTempTable.Rows.Count
+                    bulkcopy.BatchSize = workTable.Rows.Count
                     bulkcopy.DestinationTableName = "PageHitsMonthlyUsage" & Common.TaskTableName & ""
 
-                    bulkcopy.WriteToServer(MyworksTempTable)
+                    bulkcopy.WriteToServer(workTable)
                     bulkcopy.Close()
                 End Using
 
-                MyworksTempTable.Rows.Clear()
+                workTable.Rows.Clear()
 
                 ' This runs only after WriteToServer returns. Any earlier exception jumps to
                 ' the catch and leaves the raw rows for the next run.
