@@ -297,7 +297,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                                                     PermissionLevels = ""
                                                     PermissionLevels = ChkWebGroupRoledef.Name
 
-                                                    Me.AddSitePermissionsToDatatable2(ChkWeb, TempGroupMember.LoginName, AccountType, PermissionLevels, ChkWebGroup, IsSubWebPermissionsExceedlimit, False, "")
+                                                    Me.AddSitePermissionsToDatatable(ChkWeb, TempGroupMember.LoginName, AccountType, PermissionLevels, ChkWebGroup, IsSubWebPermissionsExceedlimit, False, "")
                                                 Next
                                             End If
                                         Next
@@ -316,7 +316,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                                                 PermissionLevels = ""
                                                 PermissionLevels = ChkWebGroupRoledef.Name
 
-                                                Me.AddSitePermissionsToDatatable2(ChkWeb, "", AccountType, PermissionLevels, ChkWebGroup, IsSubWebPermissionsExceedlimit, False, "")
+                                                Me.AddSitePermissionsToDatatable(ChkWeb, "", AccountType, PermissionLevels, ChkWebGroup, IsSubWebPermissionsExceedlimit, False, "")
                                             Next
                                         End If
                                     Next
@@ -363,7 +363,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                                                 PermissionLevels = ""
                                                 PermissionLevels = ChkWebGroupRoledef.Name
 
-                                                Me.AddSitePermissionsToDatatable2(ChkWeb, TempChkWebuser.Name, AccountType, PermissionLevels, Nothing, IsSubWebPermissionsExceedlimit, True, "")
+                                                Me.AddSitePermissionsToDatatable(ChkWeb, TempChkWebuser.Name, AccountType, PermissionLevels, Nothing, IsSubWebPermissionsExceedlimit, True, "")
                                             Next
                                         End If
                                     Next
@@ -384,7 +384,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                                                     PermissionLevels = ""
                                                     PermissionLevels = ChkWebGroupRoledef.Name
 
-                                                    Me.AddSitePermissionsToDatatable2(ChkWeb, TempChkWebuser.Name, AccountType, PermissionLevels, Nothing, IsSubWebPermissionsExceedlimit, True, tempSPgroup.ToString())
+                                                    Me.AddSitePermissionsToDatatable(ChkWeb, TempChkWebuser.Name, AccountType, PermissionLevels, Nothing, IsSubWebPermissionsExceedlimit, True, tempSPgroup.ToString())
 
                                                 Next
                                             End If
@@ -540,7 +540,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
     ''' <summary>
     ''' Write the permission details into the datatable
     ''' </summary>
-    Private Sub AddSitePermissionsToDatatable2(ByVal _web As SPWeb, ByVal _loginName As String, ByVal _accountType As String, ByVal _permissionLevel As String,
+    Private Sub AddSitePermissionsToDatatable(ByVal _web As SPWeb, ByVal _loginName As String, ByVal _accountType As String, ByVal _permissionLevel As String,
                                               ByVal _spGroup As SPGroup, ByRef isSubWebPermissionsExceedlimit As Boolean, Optional ByVal UserFound As Boolean = False, Optional ByVal GroupName As String = "")
         Try
             Dim dtr As DataRow
