@@ -309,7 +309,7 @@ ErrRoutine:
                                         processedFileCount += 1
                                         _currentLogFile = fPath
                                         logFile = fPath
-                                        CollectLogDetails3(webApp, logFile, webSiteID, webSiteInstanceID)
+                                        CollectLogDetails(webApp, logFile, webSiteID, webSiteInstanceID)
                                         ' The division gives a Double that is rounded to even on
                                         ' assignment. For example, 1 of 8 files gives 12.5, which
                                         ' is stored as 12.
@@ -392,7 +392,7 @@ ErrRoutine:
     ''' nothing held in them carries over between files. The Long instance ID is narrowed to Integer
     ''' at this call, so a value above Integer.MaxValue raises an overflow.
     ''' </summary>
-    Private Sub CollectLogDetails3(ByVal thatWebApplication As Microsoft.SharePoint.Administration.SPWebApplication, ByVal logPath As String, ByVal webSiteID As Object, ByVal webSiteInstanceID As Integer)
+    Private Sub CollectLogDetails(ByVal thatWebApplication As Microsoft.SharePoint.Administration.SPWebApplication, ByVal logPath As String, ByVal webSiteID As Object, ByVal webSiteInstanceID As Integer)
         On Error GoTo ErrRoutine
         _logParser = New IISLog.LogScriptingClass
         _scriptingDictionary = CreateObject("Scripting.Dictionary")
