@@ -329,7 +329,7 @@ S_End:
         Dim listUrlsByWeb As New Hashtable
         Try
             siteWeb = (New SPSite(_siteUrl)).OpenWeb
-            EnumerateLists3(siteWeb, listUrlsByWeb)
+            EnumerateLists(siteWeb, listUrlsByWeb)
         Catch ex As System.Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetAllLists()", ex.Message)
         Finally
@@ -345,7 +345,7 @@ S_End:
     ''' For example, lists "/a/L1" then "/a/L2" give "/a/L2|/a/L1". A web with no lists is not
     ''' added, but its subwebs are still walked.
     ''' </summary>
-    Private Sub EnumerateLists3(ByVal web As SPWeb, ByRef listdocument_listitem_collection As Hashtable)
+    Private Sub EnumerateLists(ByVal web As SPWeb, ByRef listdocument_listitem_collection As Hashtable)
         Dim listitemurl As String = ""
         Try
             If web.Lists.Count > 0 Then
@@ -364,7 +364,7 @@ S_End:
             End If
             If web.Webs.Count > 0 Then
                 For Each subWeb As SPWeb In web.Webs
-                    EnumerateLists3(subWeb, listdocument_listitem_collection)
+                    EnumerateLists(subWeb, listdocument_listitem_collection)
                     subWeb.Dispose()
                 Next
             End If
