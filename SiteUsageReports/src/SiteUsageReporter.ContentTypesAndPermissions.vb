@@ -342,11 +342,11 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                                 If NeedToCancelReportDataCollection2() Then
                                     Exit Sub
                                 End If
-                                ' Filled by GetAccountType3 for domain groups whose members
+                                ' Filled by GetAccountType for domain groups whose members
                                 ' could be resolved.
                                 Dim Spgroups As New List(Of String)
-                                AccountType = GetAccountType3(TempChkWebuser, Spgroups)
-                                ' If GetAccountType3 added no names, the user or domain group
+                                AccountType = GetAccountType(TempChkWebuser, Spgroups)
+                                ' If GetAccountType added no names, the user or domain group
                                 ' gets one row per permission level. Otherwise those rows
                                 ' repeat for each returned name, which goes into the "Members"
                                 ' column.
@@ -467,7 +467,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
     ''' <summary>
     ''' Get account type 
     ''' </summary>
-    Private Function GetAccountType3(ByVal osUser As SPUser, ByRef spGroups As List(Of String)) As String
+    Private Function GetAccountType(ByVal osUser As SPUser, ByRef spGroups As List(Of String)) As String
         Dim AccountType As String = ""
         Try
             If osUser.IsDomainGroup Then

@@ -71,9 +71,9 @@ Partial Public Class SiteUsageReporter
                     For Each curSPUser As SPUser In curSPUsers
                         If NeedToCancelReportDataCollection2() Then Return
                         Dim sLoginNames As New List(Of String)
-                        ' GetAccountType3 returns the account type and may fill sLoginNames.
+                        ' GetAccountType returns the account type and may fill sLoginNames.
                         ' An empty list selects the web-level permission path below.
-                        sAcctItemType = GetAccountType3(curSPUser, sLoginNames)
+                        sAcctItemType = GetAccountType(curSPUser, sLoginNames)
                         sAcctName = curSPUser.LoginName
                         'Assume that if no members exist in the group, the following actions should be performed
                         'Permission levels should be specified for the user at the web level
