@@ -324,7 +324,7 @@ S_End:
 
 #Region "Site Activity Report"
 
-    Private Sub GetAllLists2()
+    Private Sub GetAllLists()
         Dim siteWeb As SPWeb = Nothing
         Dim listUrlsByWeb As New Hashtable
         Try
