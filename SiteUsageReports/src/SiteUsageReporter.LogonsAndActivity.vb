@@ -440,7 +440,7 @@ S_End:
         Next
 
         'First and Last Activity Details
-        GetFirstAndLastActivity3(SPWeb, _SPBuiltInUserCollection, _SiteCollectionUserCollection)
+        GetFirstAndLastActivity(SPWeb, _SPBuiltInUserCollection, _SiteCollectionUserCollection)
 
         _SPBuiltInUserCollection = Nothing
         _SiteCollectionUserCollection = Nothing
@@ -456,7 +456,7 @@ S_End:
     ''' This produces one row per web with its first and last logged change. The row is saved even
     ''' when there are no changes, with only URL and title filled.
     ''' </summary>
-    Private Sub GetFirstAndLastActivity3(ByVal SPWeb As SPWeb, ByVal _SPBuiltInUserCollection As Hashtable, ByVal _SiteCollectionUserCollection As Hashtable)
+    Private Sub GetFirstAndLastActivity(ByVal SPWeb As SPWeb, ByVal _SPBuiltInUserCollection As Hashtable, ByVal _SiteCollectionUserCollection As Hashtable)
 
         Dim _SPChangeQuery As SPChangeQuery = Nothing
         Dim SPChangesCollection As SPChangeCollection = Nothing
