@@ -543,7 +543,7 @@ ErrorHandler:
     ''' On quick launch (Checks whether the list with the selected list template is appearing in the quick launch)
     ''' Is customn template (checks whether the list template is custom template)
     ''' </remarks>
-    Private Sub GetListTemplatesInformation2()
+    Private Sub GetListTemplatesInformation()
         On Error GoTo ErrorHandler
         UpdateProgressStatus2("Retrieving details for '" & _siteUrl & "'", 0)
         Dim ObjSiteColl As SPSite
