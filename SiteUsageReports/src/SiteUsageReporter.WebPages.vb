@@ -528,7 +528,7 @@ ExceptionGen:
     ''' Scope 1 walks every web of every site collection in the web application that _siteUrl
     ''' belongs to. Any other scope reports only the web at _siteUrl.
     ''' </summary>
-    Private Sub GetRecycleBinSummaryInformation2()
+    Private Sub GetRecycleBinSummaryInformation()
 
 
         ' With Resume Next below, a failing statement is logged and execution continues with the
