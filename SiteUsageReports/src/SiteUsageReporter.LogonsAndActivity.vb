@@ -389,7 +389,7 @@ S_End:
 
             If CommonFunctions2.IsValidUrl(SPWeb.Url, _isScheduledTask, False, Nothing) Then
 
-                GetSiteActivities2(SPWeb, ActivityKind.ParentWeb)
+                GetSiteActivities(SPWeb, ActivityKind.ParentWeb)
                 'Iterate the sub sites to get their document and item activity details.
                 If _reportScope = 2 Or _reportScope = 1 Then
                     SPSubWebCollection = SPWeb.GetSubwebsForCurrentUser
@@ -413,7 +413,7 @@ S_End:
 
 
     'Method to Write the information related to Site activity details into DB
-    Private Sub GetSiteActivities2(ByVal SPWeb As SPWeb, ByVal listActivityStatus As ActivityKind)
+    Private Sub GetSiteActivities(ByVal SPWeb As SPWeb, ByVal listActivityStatus As ActivityKind)
 
         On Error GoTo S_End
         Dim firstTransaction As String
