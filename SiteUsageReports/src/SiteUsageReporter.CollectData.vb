@@ -391,7 +391,7 @@ ErrorHandler:
                     WriteRecycleBinSummaryToDb(spWeb)
 
                 Case "Site Features"
-                    GetSiteFeaturesFromWeb2(spWeb)
+                    GetSiteFeaturesFromWeb(spWeb)
 
                 Case "Site Activity"
                     WriteSiteActivities(spWeb)

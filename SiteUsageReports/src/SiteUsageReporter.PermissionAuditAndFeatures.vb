@@ -379,7 +379,7 @@ Partial Public Class SiteUsageReporter
     '''     </para>
     ''' </param>
     ''' <remarks></remarks>
-    Private Sub GetSiteFeaturesFromWeb2(ByVal objWeb As Microsoft.SharePoint.SPWeb)
+    Private Sub GetSiteFeaturesFromWeb(ByVal objWeb As Microsoft.SharePoint.SPWeb)
         If objWeb Is Nothing = False Then
             UpdateProgressStatus2("Working on '" & _siteUrl & "'", 0)
             Dim objSPFeatures As Microsoft.SharePoint.SPFeatureCollection
@@ -421,7 +421,7 @@ Partial Public Class SiteUsageReporter
                                 Try
                                     CheckSitePermission2(xyz)
                                     If NeedToCancelReportDataCollection2() Then Exit Sub
-                                    GetSiteFeaturesFromWeb2(xyz)
+                                    GetSiteFeaturesFromWeb(xyz)
                                 Finally
                                     xyz.Dispose()
                                 End Try
