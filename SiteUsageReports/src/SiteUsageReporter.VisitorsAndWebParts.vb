@@ -103,7 +103,7 @@ L0:
         Resume Next
     End Sub
 
-    Private Sub GetSiteVisitorsInformation2()
+    Private Sub GetSiteVisitorsInformation()
         On Error GoTo L0
 
         Dim currentWeb As SPWeb = Nothing
