@@ -245,7 +245,7 @@ ErrHandler:
                 ' return True; the same header repeated returns False.
                 If arrHeader.Length > 1 Then
                     'Get unique headers 
-                    GetUniqueHeaderArrayElements2(arrHeader, arrUniqueHeaders)
+                    GetUniqueHeaderArrayElements(arrHeader, arrUniqueHeaders)
                     If arrUniqueHeaders.Length > 1 Then
                         bNeedToSplitLogFiles = True
                     Else
@@ -417,7 +417,7 @@ ErrHandler:
     ''' </summary>
     ''' <param name="arrList">Array containing repeated array elements</param>
     ''' <param name="arrListUnique">Array with unique array elements from the input list</param>
-    Private Sub GetUniqueHeaderArrayElements2(ByVal arrList As String(), ByRef arrListUnique As String())
+    Private Sub GetUniqueHeaderArrayElements(ByVal arrList As String(), ByRef arrListUnique As String())
         ' The result array is grown one slot per distinct value and slot 0 is overwritten, so
         ' the caller should pass an empty array. An empty input leaves it unchanged.
         Dim kount As Integer = 0
