@@ -578,7 +578,7 @@ L0:
     End Sub
 
 
-    Private Sub GetWebPagesInformation2()
+    Private Sub GetWebPagesInformation()
         On Error GoTo L0
 
         Dim currentWeb As SPWeb = Nothing
