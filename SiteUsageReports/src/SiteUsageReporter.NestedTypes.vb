@@ -342,7 +342,7 @@ Partial Public Class SiteUsageReporter
                 ElseIf (workDays = 62) Then
                     workDayString = "Monday to Friday"
                 Else
-                    workDayString = GetWeeklyWorkDays2(workDays)
+                    workDayString = GetWeeklyWorkDays(workDays)
                 End If
 
             Catch ex As Exception
@@ -357,7 +357,7 @@ Partial Public Class SiteUsageReporter
         ''' is Sunday (64). For example, 5 gives "101", padded to "1010000", output "Thu, Sat". Bits
         ''' above 64 are ignored, and 0 or a negative value gives an empty string.
         ''' </summary>
-        Private Function GetWeeklyWorkDays2(ByVal wd As Short)
+        Private Function GetWeeklyWorkDays(ByVal wd As Short)
             Dim weekly As String = ""
 
             Try
