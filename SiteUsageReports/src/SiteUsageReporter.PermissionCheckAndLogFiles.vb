@@ -192,7 +192,7 @@ ErrHandler:
     ''' </summary>
     ''' <param name="sFilePath">log file path</param>
     ''' <returns>Boolean (true or false)</returns>
-    Private Function NeedToProcessLogFile2(ByVal sFilePath As String) As Boolean
+    Private Function NeedToProcessLogFile(ByVal sFilePath As String) As Boolean
         Dim bNeedToProcessLogFile As Boolean = False
         Try
             If Common.ReportDaysOptionSelected Then
@@ -221,7 +221,7 @@ ErrHandler:
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "NeedToProcessLogFile()", Err.Number & vbTab & Err.Description)
         End Try
         Return bNeedToProcessLogFile
-    End Function 'NeedToProcessLogFile2
+    End Function 'NeedToProcessLogFile
     ''' <summary>
     ''' Checks whether the log file need to be separated into multiple log files
     ''' </summary>
