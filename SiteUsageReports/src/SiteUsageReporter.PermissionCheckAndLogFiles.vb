@@ -227,7 +227,7 @@ ErrHandler:
     ''' </summary>
     ''' <param name="sFilePath">log file path</param>
     ''' <returns>boolean (True or False)</returns>
-    Private Function NeedToSplitLogFiles2(ByVal sFilePath As String, ByVal oWebApp As SPWebApplication) As Boolean
+    Private Function NeedToSplitLogFiles(ByVal sFilePath As String, ByVal oWebApp As SPWebApplication) As Boolean
         Dim arrLogFileContent As String() = New String() {}
         Dim arrHeader As String()
         Dim arrUniqueHeaders As String() = New String() {}
@@ -263,7 +263,7 @@ ErrHandler:
             arrUniqueHeaders = Nothing
         End Try
         Return bNeedToSplitLogFiles
-    End Function 'NeedToSplitLogFiles2
+    End Function 'NeedToSplitLogFiles
     ''' <summary>
     ''' Process the logfile entries and separate multifieldheaders to different temporary log files
     ''' </summary>
