@@ -268,7 +268,7 @@ ErrHandler:
     ''' Process the logfile entries and separate multifieldheaders to different temporary log files
     ''' </summary>
     ''' <param name="sFilePath">current log file path</param>
-    Private Sub ProcessLogFileEntries2(ByVal sFilePath As String, ByVal oWebApp As SPWebApplication)
+    Private Sub ProcessLogFileEntries(ByVal sFilePath As String, ByVal oWebApp As SPWebApplication)
         Dim sFileName As String = ""
         Dim bHeaderFound As Boolean = False
         Try
