@@ -11,7 +11,7 @@ Partial Public Class SiteUsageReporter
     ''' current user can see. Every failing statement is logged and execution carries on with
     ''' the next one.
     ''' </summary>
-    Private Sub ProcessMonthlyPageHitsInfo2(ByVal currentWeb As SPWeb, ByVal isRootWeb As Boolean)
+    Private Sub ProcessMonthlyPageHitsInfo(ByVal currentWeb As SPWeb, ByVal isRootWeb As Boolean)
         On Error GoTo L0
 
         Dim hitsType As Integer
@@ -85,7 +85,7 @@ Partial Public Class SiteUsageReporter
 
                         If Not (currentWeb.Url.EndsWith("/Sites") Or currentWeb.Url.EndsWith("/sites")) Then
                             ' Subwebs are never treated as root webs.
-                            Me.ProcessMonthlyPageHitsInfo2(subWeb, False)
+                            Me.ProcessMonthlyPageHitsInfo(subWeb, False)
                         End If
                         subWeb.Dispose()
                     Next
