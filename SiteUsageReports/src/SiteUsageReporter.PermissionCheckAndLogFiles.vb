@@ -274,7 +274,7 @@ ErrHandler:
         Try
             ' Only the file name part after the last backslash is kept.
             sFileName = Mid$(sFilePath, InStrRev(sFilePath, "\") + 1)
-            ReadFileAndSeparateEntriesWRtoHeaders2(sFilePath, oWebApp)
+            ReadFileAndSeparateEntriesWRtoHeaders(sFilePath, oWebApp)
         Catch ex As Exception
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "ProcessLogFileEntries()", Err.Number & vbTab & Err.Description)
         End Try
@@ -284,7 +284,7 @@ ErrHandler:
     ''' </summary>
     ''' <param name="sPath">current log file path</param>
     ''' <remarks>It generates multiple temporary log files by copying entries from header to before header</remarks>
-    Private Sub ReadFileAndSeparateEntriesWRtoHeaders2(ByVal sPath As String, ByVal oWebApp As SPWebApplication)
+    Private Sub ReadFileAndSeparateEntriesWRtoHeaders(ByVal sPath As String, ByVal oWebApp As SPWebApplication)
         Dim sTempLogFilesPath As String
         Dim iFileCount As Integer = 0
         Dim sTempFileName As String
@@ -571,7 +571,7 @@ ErrHandler:
         arrLogFiles = Nothing
         arrLogFileContent = Nothing
         ' The temporary folder is deleted recursively after every file is read, even in
-        ' single-file mode, so the split files made by ReadFileAndSeparateEntriesWRtoHeaders2
+        ' single-file mode, so the split files made by ReadFileAndSeparateEntriesWRtoHeaders
         ' must be loaded here before any later split runs.
         If Directory.Exists(sTempLogFilesPath) Then
             Directory.Delete(sTempLogFilesPath, True)
