@@ -378,7 +378,7 @@ L0:
     ''' Copies summary rows from the task's temporary usage table into the report table and
     ''' saves them through the adapter.
     ''' </summary>
-    Private Sub TransferDataToSiteHitsSummaryTable2()
+    Private Sub TransferDataToSiteHitsSummaryTable()
         On Error GoTo L0
 
         Dim usageTable As DataTable

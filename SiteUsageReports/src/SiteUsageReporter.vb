@@ -296,7 +296,7 @@ Partial Public Class SiteUsageReporter
                                     ' Site Hits Summary needs a further transfer step after the
                                     ' general collection.
                                     If _reportName = "Site Hits Summary" Then
-                                        TransferDataToSiteHitsSummaryTable2()
+                                        TransferDataToSiteHitsSummaryTable()
                                     End If
                             End Select
                         End If
