@@ -50,7 +50,7 @@ Partial Public Class SiteUsageReporter
                                                 End If
                                                 writtenURL = reader1.GetString(2)
                                                 Using siteCollection As New SPSite(writtenURL), WEB As SPWeb = siteCollection.OpenWeb()
-                                                    WriteMonthlySiteHitsSummaryInfoIntoDBUsingIISLog2(WEB)
+                                                    WriteMonthlySiteHitsSummaryInfoIntoDBUsingIISLog(WEB)
                                                 End Using
 
                                             Catch ex As Exception
@@ -77,7 +77,7 @@ Partial Public Class SiteUsageReporter
                                     Exit For
                                 End If
                                 Using siteCollection As New SPSite(strurl), WEB As SPWeb = siteCollection.OpenWeb()
-                                    WriteMonthlySiteHitsSummaryInfoIntoDBUsingIISLog2(WEB)
+                                    WriteMonthlySiteHitsSummaryInfoIntoDBUsingIISLog(WEB)
                                 End Using
 
                             Catch s As Exception
@@ -89,7 +89,7 @@ Partial Public Class SiteUsageReporter
                     End Try
                 End If
                 If _reportScope = 3 Then
-                    WriteMonthlySiteHitsSummaryInfoIntoDBUsingIISLog2(spSubweb)
+                    WriteMonthlySiteHitsSummaryInfoIntoDBUsingIISLog(spSubweb)
                 End If
 
                 UsagePageHitsValueList = New List(Of String)

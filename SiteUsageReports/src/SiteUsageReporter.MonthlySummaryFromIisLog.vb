@@ -10,7 +10,7 @@ Partial Public Class SiteUsageReporter
     ''' columns to the monthly table, bulk-copies the rows and then deletes the raw rows. The
     ''' web passed in is always disposed on exit, so the caller must not use it afterwards.
     ''' </summary>
-    Private Sub WriteMonthlySiteHitsSummaryInfoIntoDBUsingIISLog2(ByVal s As SPWeb)
+    Private Sub WriteMonthlySiteHitsSummaryInfoIntoDBUsingIISLog(ByVal s As SPWeb)
         Try
             Dim slogged As Boolean = False
             If slogged = False Then
