@@ -354,7 +354,7 @@ ErrorHandler:
                     WriteSiteContentTypesInfoIntoDB2(spWeb)
 
                 Case "Site Columns"
-                    WriteSiteColumnsInfoIntoDB2(spWeb)
+                    WriteSiteColumnsInfoIntoDB(spWeb)
                 Case "Site Group Settings"
                     WriteSiteGroupsAndUsers(spWeb)
 

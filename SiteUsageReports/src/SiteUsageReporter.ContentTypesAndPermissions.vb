@@ -105,7 +105,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
     ''' <summary>
     ''' Get the Site Columns details for a web and store in the database
     ''' </summary>
-    Private Sub WriteSiteColumnsInfoIntoDB2(ByVal ChkWeb As SPWeb)
+    Private Sub WriteSiteColumnsInfoIntoDB(ByVal ChkWeb As SPWeb)
         Try
             If Not ChkWeb Is Nothing Then
                 If CommonFunctions2.IsValidUrl(ChkWeb.Url, _isScheduledTask, False, Nothing) Then
@@ -172,7 +172,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                                     ItemCompletionPercentge = 0
                                 End If
 
-                                Me.WriteSiteColumnsInfoIntoDB2(CurrChild)
+                                Me.WriteSiteColumnsInfoIntoDB(CurrChild)
                             Catch childEx As Exception
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteColumnsInfoIntoDB()", childEx.Message)
                             Finally
