@@ -351,7 +351,7 @@ ErrorHandler:
                     WriteSiteHitsSummaryInfoIntoDB2(spWeb)
 
                 Case "Site Content Types"
-                    WriteSiteContentTypesInfoIntoDB2(spWeb)
+                    WriteSiteContentTypesInfoIntoDB(spWeb)
 
                 Case "Site Columns"
                     WriteSiteColumnsInfoIntoDB(spWeb)

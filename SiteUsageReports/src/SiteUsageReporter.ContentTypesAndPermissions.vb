@@ -9,7 +9,7 @@ Partial Public Class SiteUsageReporter
 
     Dim ItemCompletionPercentge As Int32
 
-    Private Sub WriteSiteContentTypesInfoIntoDB2(ByVal ChkWeb As SPWeb)
+    Private Sub WriteSiteContentTypesInfoIntoDB(ByVal ChkWeb As SPWeb)
         ' With Resume Next, a failing statement is logged and execution continues with the
         ' following statement. One bad content type or field therefore does not end the walk
         ' of this web or its sub-sites.
@@ -85,7 +85,7 @@ Partial Public Class SiteUsageReporter
                             Exit Sub
                         End If
                         Me.CheckSitePermission2(CurrChild)
-                        Me.WriteSiteContentTypesInfoIntoDB2(CurrChild)
+                        Me.WriteSiteContentTypesInfoIntoDB(CurrChild)
                         ' Each child is disposed after its whole subtree is done, so one SPWeb
                         ' stays open per level of depth. The web passed in is not disposed
                         ' here; the caller owns it.
