@@ -188,7 +188,7 @@ Partial Public Class SiteUsageReporter
             Case "Audit Deleted Sites" ' Audit SiteDeleted
                 WriteSiteDeletedSitesAuditInfoIntoDB2(objWeb, objAuditEntries)
             Case "Audit Deleted Lists"
-                WriteSiteDeletedListsAuditInfoIntoDB2(objWeb, objAuditEntries) ' Audit List Deleted
+                WriteSiteDeletedListsAuditInfoIntoDB(objWeb, objAuditEntries) ' Audit List Deleted
             Case "Audit Search"
                 WriteSiteSearchAuditInfoIntoDB2(objWeb, objAuditEntries) ' Audit Search    
             ' Both names go to the same writer.

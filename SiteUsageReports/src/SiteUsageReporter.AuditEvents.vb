@@ -134,7 +134,7 @@ Partial Public Class SiteUsageReporter
     ''' </summary>
     ''' <param name="objWeb">The OBJ web.</param>
     ''' <param name="spAudits">The SP audits.</param>
-    Public Sub WriteSiteDeletedListsAuditInfoIntoDB2(ByVal objWeb As SPWeb, ByVal spAudits As SPAuditEntryCollection)
+    Public Sub WriteSiteDeletedListsAuditInfoIntoDB(ByVal objWeb As SPWeb, ByVal spAudits As SPAuditEntryCollection)
         On Error Resume Next
         Dim strPerformedBy As String
         Err.Clear()
