@@ -186,7 +186,7 @@ Partial Public Class SiteUsageReporter
         Select Case _reportName
             Case "Audit Page Visits" : WriteSiteVisitedAuditInfoIntoDB2(objWeb, objAuditEntries) 'Audit PageVisitors
             Case "Audit Deleted Sites" ' Audit SiteDeleted
-                WriteSiteDeletedSitesAuditInfoIntoDB2(objWeb, objAuditEntries)
+                WriteSiteDeletedSitesAuditInfoIntoDB(objWeb, objAuditEntries)
             Case "Audit Deleted Lists"
                 WriteSiteDeletedListsAuditInfoIntoDB(objWeb, objAuditEntries) ' Audit List Deleted
             Case "Audit Search"

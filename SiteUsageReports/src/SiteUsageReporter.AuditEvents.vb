@@ -76,7 +76,7 @@ Partial Public Class SiteUsageReporter
     ''' </summary>
     ''' <param name="objWeb">The OBJ web.</param>
     ''' <param name="spAudits">The SP audits.</param>
-    Public Sub WriteSiteDeletedSitesAuditInfoIntoDB2(ByVal objWeb As SPWeb, ByVal spAudits As SPAuditEntryCollection)
+    Public Sub WriteSiteDeletedSitesAuditInfoIntoDB(ByVal objWeb As SPWeb, ByVal spAudits As SPAuditEntryCollection)
         ' Any failing statement is skipped and execution continues. Err is cleared before each
         ' checked step, so the logged error belongs to that step only.
         On Error Resume Next
