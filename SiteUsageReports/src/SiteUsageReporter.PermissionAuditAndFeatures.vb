@@ -270,7 +270,7 @@ Partial Public Class SiteUsageReporter
     ''' <param name="strWebUrl"> webUrl </param>
     ''' <param name="strWebTitle"> webTitle </param>
     ''' <remarks>strWebUrl and strWebTitle are written with each feature row</remarks>
-    Private Sub WriteSiteFeatureInfoIntoDB2(ByVal objSPFeatures As Microsoft.SharePoint.SPFeatureCollection, ByRef strWebUrl As String, ByRef strWebTitle As String)
+    Private Sub WriteSiteFeatureInfoIntoDB(ByVal objSPFeatures As Microsoft.SharePoint.SPFeatureCollection, ByRef strWebUrl As String, ByRef strWebTitle As String)
         Dim iLocaleId As Integer
         ' Titles and descriptions are read in the SharePoint locale; when that locale cannot be
         ' read, no feature rows are written for this web and only a log entry is made.
@@ -398,7 +398,7 @@ Partial Public Class SiteUsageReporter
             Try
 
                 objSPFeatures = objWeb.Features
-                WriteSiteFeatureInfoIntoDB2(objSPFeatures, strWebUrl, strWebTitle)
+                WriteSiteFeatureInfoIntoDB(objSPFeatures, strWebUrl, strWebTitle)
 
                 objSPFeatures = Nothing
             Catch ex As Exception
