@@ -348,7 +348,7 @@ ErrorHandler:
                     WriteSiteVisitorsInfoIntoDB2(spWeb)
 
                 Case "Site Hits Summary"
-                    WriteSiteHitsSummaryInfoIntoDB2(spWeb)
+                    WriteSiteHitsSummaryInfoIntoDB(spWeb)
 
                 Case "Site Content Types"
                     WriteSiteContentTypesInfoIntoDB(spWeb)

@@ -484,9 +484,9 @@ Partial Public Class SiteUsageReporter
                         End If
                         CheckSitePermission2(iisWeb)
                         UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(iisWeb.Title <> "", iisWeb.Title, iisWeb.Url) & "'", 0)
-                        ' Each subsite goes through WriteSiteHitsSummaryInfoIntoDB2 and is
+                        ' Each subsite goes through WriteSiteHitsSummaryInfoIntoDB and is
                         ' disposed right after.
-                        WriteSiteHitsSummaryInfoIntoDB2(iisWeb)
+                        WriteSiteHitsSummaryInfoIntoDB(iisWeb)
                         iisWeb.Dispose()
                     Next
                     subWebs = Nothing

@@ -293,7 +293,7 @@ L0:
         End Try
     End Sub
 
-    Private Sub WriteSiteHitsSummaryInfoIntoDB2(ByVal currentWeb As SPWeb)
+    Private Sub WriteSiteHitsSummaryInfoIntoDB(ByVal currentWeb As SPWeb)
         Try
             If Pelvera.PELMEDOR.Common.IISLogBasedUsageReport Then
 
