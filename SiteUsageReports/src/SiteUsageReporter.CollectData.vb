@@ -367,7 +367,7 @@ ErrorHandler:
                     WriteSiteInvitedUsers(spWeb, isSuspended)
 
                 Case "Site Permission Levels"
-                    WriteSitePermissionLevelsInfoIntoDB2(spWeb)
+                    WriteSitePermissionLevelsInfoIntoDB(spWeb)
 
                 Case "Content Alerts"
                     WriteSiteAlerts(spWeb)

@@ -195,7 +195,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
     ''' <summary>
     ''' Get the Site Permission Levels for a web and store in the database
     ''' </summary>
-    Private Sub WriteSitePermissionLevelsInfoIntoDB2(ByVal ChkWeb As SPWeb)
+    Private Sub WriteSitePermissionLevelsInfoIntoDB(ByVal ChkWeb As SPWeb)
         On Error GoTo exp
         If Not ChkWeb Is Nothing Then
             If CommonFunctions2.IsValidUrl(ChkWeb.Url, _isScheduledTask, False, Nothing) Then
@@ -236,7 +236,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                             Exit Sub
                         End If
                         Me.CheckSitePermission2(CurrChild)
-                        Me.WriteSitePermissionLevelsInfoIntoDB2(CurrChild)
+                        Me.WriteSitePermissionLevelsInfoIntoDB(CurrChild)
                         CurrChild.Dispose()
                     Next
                     CurrChilds = Nothing
