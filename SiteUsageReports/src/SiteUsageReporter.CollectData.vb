@@ -361,7 +361,7 @@ ErrorHandler:
                 Case "Site Permissions"
                     ' isSuspended is passed on ByRef, so a change made by the writer reaches
                     ' the caller.
-                    WriteSitePermissionsInfoIntoDB2(spWeb, isSuspended)
+                    WriteSitePermissionsInfoIntoDB(spWeb, isSuspended)
 
                 Case "Invited Users - Feature Status"
                     WriteSiteInvitedUsers(spWeb, isSuspended)

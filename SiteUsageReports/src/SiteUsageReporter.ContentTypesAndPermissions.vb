@@ -251,7 +251,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
     ''' <summary>
     ''' Get the Site Permissions details for the web and its sub web based on the depth level and store in the database
     ''' </summary>
-    Private Sub WriteSitePermissionsInfoIntoDB2(ByVal ChkWeb As SPWeb, Optional ByRef IsSubWebPermissionsExceedlimit As Boolean = False)
+    Private Sub WriteSitePermissionsInfoIntoDB(ByVal ChkWeb As SPWeb, Optional ByRef IsSubWebPermissionsExceedlimit As Boolean = False)
         Try
             If Not ChkWeb Is Nothing Then
                 ' Get the Site Permissions details
@@ -451,7 +451,7 @@ exp:        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "Writ
                                 CurrChild.Dispose()
                                 Exit Sub
                             End If
-                            Me.WriteSitePermissionsInfoIntoDB2(CurrChild, False)
+                            Me.WriteSitePermissionsInfoIntoDB(CurrChild, False)
                             CurrChild.Dispose()
                         Next
 
