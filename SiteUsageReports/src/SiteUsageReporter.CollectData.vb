@@ -397,7 +397,7 @@ ErrorHandler:
                     WriteSiteActivities(spWeb)
 
                 Case "Regional Settings"
-                    WriteSiteRegionalSettingsInfoIntoDB2(spWeb)
+                    WriteSiteRegionalSettingsInfoIntoDB(spWeb)
 
                 Case "Site Usage Summary"
                     WriteSiteUsageInfo(spWeb)

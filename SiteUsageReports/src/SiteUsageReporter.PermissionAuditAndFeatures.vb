@@ -445,7 +445,7 @@ Partial Public Class SiteUsageReporter
     ''' The web object from which site regional setting collection needs to be retrieved</para>
     ''' </param>
     ''' <remarks></remarks>
-    Private Sub WriteSiteRegionalSettingsInfoIntoDB2(ByVal objWeb As Microsoft.SharePoint.SPWeb)
+    Private Sub WriteSiteRegionalSettingsInfoIntoDB(ByVal objWeb As Microsoft.SharePoint.SPWeb)
         ' Any error is logged in ErrorCheck and Resume Next continues at the following statement,
         ' so one failing property stops neither the row nor the subsite walk.
         On Error GoTo ErrorCheck
@@ -502,7 +502,7 @@ Partial Public Class SiteUsageReporter
                         Exit Sub
                     End If
                     CheckSitePermission2(subWeb)
-                    WriteSiteRegionalSettingsInfoIntoDB2(subWeb)
+                    WriteSiteRegionalSettingsInfoIntoDB(subWeb)
                     subWeb.Dispose()
                 Next
                 subWebs = Nothing
