@@ -190,7 +190,7 @@ Partial Public Class SiteUsageReporter
             Case "Audit Deleted Lists"
                 WriteSiteDeletedListsAuditInfoIntoDB(objWeb, objAuditEntries) ' Audit List Deleted
             Case "Audit Search"
-                WriteSiteSearchAuditInfoIntoDB2(objWeb, objAuditEntries) ' Audit Search    
+                WriteSiteSearchAuditInfoIntoDB(objWeb, objAuditEntries) ' Audit Search    
             ' Both names go to the same writer.
             Case "Audit Group Created", "Audit Group Deleted"
                 WriteSiteGroupCreatedAndDeletedAuditInfoIntoDB(objWeb, objAuditEntries) 'Audit Group

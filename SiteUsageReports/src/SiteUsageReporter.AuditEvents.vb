@@ -185,7 +185,7 @@ Partial Public Class SiteUsageReporter
     ''' </summary>
     ''' <param name="objWeb">The OBJ web.</param>
     ''' <param name="spAudits">The SP audits.</param>
-    Public Sub WriteSiteSearchAuditInfoIntoDB2(ByVal objWeb As SPWeb, ByVal spAudits As SPAuditEntryCollection)
+    Public Sub WriteSiteSearchAuditInfoIntoDB(ByVal objWeb As SPWeb, ByVal spAudits As SPAuditEntryCollection)
         ' From here on, a failed split part or replace leaves the query or scope with the value it
         ' had before.
         On Error Resume Next
