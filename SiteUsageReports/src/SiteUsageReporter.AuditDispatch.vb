@@ -184,7 +184,7 @@ Partial Public Class SiteUsageReporter
 
         ' _reportName must match one of these strings exactly; any other name writes nothing.
         Select Case _reportName
-            Case "Audit Page Visits" : WriteSiteVisitedAuditInfoIntoDB2(objWeb, objAuditEntries) 'Audit PageVisitors
+            Case "Audit Page Visits" : WriteSiteVisitedAuditInfoIntoDB(objWeb, objAuditEntries) 'Audit PageVisitors
             Case "Audit Deleted Sites" ' Audit SiteDeleted
                 WriteSiteDeletedSitesAuditInfoIntoDB(objWeb, objAuditEntries)
             Case "Audit Deleted Lists"

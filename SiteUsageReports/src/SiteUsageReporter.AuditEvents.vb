@@ -9,7 +9,7 @@ Partial Public Class SiteUsageReporter
     ''' </summary>
     ''' <param name="objWeb">The OBJ web.</param>
     ''' <param name="spAudits">The SP audits.</param>
-    Public Sub WriteSiteVisitedAuditInfoIntoDB2(ByVal objWeb As SPWeb, ByVal spAudits As SPAuditEntryCollection)
+    Public Sub WriteSiteVisitedAuditInfoIntoDB(ByVal objWeb As SPWeb, ByVal spAudits As SPAuditEntryCollection)
 
         Dim strPerformedBy As String
         Dim objWebUsers As SPUserCollection = Nothing
