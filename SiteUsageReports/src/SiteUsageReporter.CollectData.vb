@@ -345,7 +345,7 @@ ErrorHandler:
                     WriteMonthlySummary(spWeb)
 
                 Case "Site Visitors"
-                    WriteSiteVisitorsInfoIntoDB2(spWeb)
+                    WriteSiteVisitorsInfoIntoDB(spWeb)
 
                 Case "Site Hits Summary"
                     WriteSiteHitsSummaryInfoIntoDB(spWeb)

@@ -121,7 +121,7 @@ Partial Public Class SiteUsageReporter
                             _progressPercent = 0
                         End If
                         UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(subWeb.Title <> "", subWeb.Title, subWeb.Url) & "'", _progressPercent)
-                        WriteSiteVisitorsInfoIntoDB2(subWeb)
+                        WriteSiteVisitorsInfoIntoDB(subWeb)
                     Next
                 End If
             End If

@@ -139,7 +139,7 @@ L0:
                         Call UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" _
                                    & IIf(Not (currentWeb.Title = ""), currentWeb.Title, currentWeb.Url) & "'", 0)
 
-                        Me.WriteSiteVisitorsInfoIntoDB2(currentWeb)
+                        Me.WriteSiteVisitorsInfoIntoDB(currentWeb)
 
                         currentWeb.Dispose()
 
@@ -176,7 +176,7 @@ L0:
             Me.UpdateProgressStatus2("Retrieving " + Me._reportName + " information for '" _
                        + IIf(Not (currentWeb.Title = ""), currentWeb.Title, currentWeb.Url) + "'", 0)
 
-            Me.WriteSiteVisitorsInfoIntoDB2(currentWeb)
+            Me.WriteSiteVisitorsInfoIntoDB(currentWeb)
 
         End If
 
@@ -202,7 +202,7 @@ L0:
         Resume Next
     End Sub
 
-    Private Sub WriteSiteVisitorsInfoIntoDB2(ByVal currentWeb As SPWeb)
+    Private Sub WriteSiteVisitorsInfoIntoDB(ByVal currentWeb As SPWeb)
         Try
 
             Call UpdateProgressStatus2("Working on '" + Me._siteUrl + "'", 0)
