@@ -379,7 +379,7 @@ ErrorHandler:
                     WriteSiteTemplatesInfo(spWeb)
 
                 Case "Web Parts"
-                    WriteSiteWebPartsInfoIntoDB2(spWeb)
+                    WriteSiteWebPartsInfoIntoDB(spWeb)
 
                 Case "Web Pages"
                     WriteWebPagesInfo(spWeb)

@@ -488,7 +488,7 @@ L0:
     ''' table after each row. Unless the report is "Web Parts Utilization", it then recurses
     ''' into subwebs for scopes 1 and 2.
     ''' </summary>
-    Private Sub WriteSiteWebPartsInfoIntoDB2(ByVal currentWeb As SPWeb)
+    Private Sub WriteSiteWebPartsInfoIntoDB(ByVal currentWeb As SPWeb)
         On Error GoTo L0
 
         If Not (currentWeb Is Nothing) Then
@@ -553,7 +553,7 @@ L0:
                         For Each subWeb As SPWeb In subWebs
                             If Me.NeedToCancelReportDataCollection2() = True Then subWeb.Dispose() : Exit Sub
                             Me.CheckSitePermission2(subWeb)
-                            Me.WriteSiteWebPartsInfoIntoDB2(subWeb)
+                            Me.WriteSiteWebPartsInfoIntoDB(subWeb)
                             ' Each subweb is disposed only after its own recursion has
                             ' returned.
                             subWeb.Dispose()

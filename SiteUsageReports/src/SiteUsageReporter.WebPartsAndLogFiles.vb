@@ -101,7 +101,7 @@ ErrRoutine:
                         _reportAdapter.InsertCommand = sqlCBuilder.GetInsertCommand
                         _reportTable = New DataTable
                         _reportAdapter.Fill(_reportTable)
-                        If Not _reportTable Is Nothing Then WriteSiteWebPartsInfoIntoDB2(thatWeb)
+                        If Not _reportTable Is Nothing Then WriteSiteWebPartsInfoIntoDB(thatWeb)
                         If Not _reportTable Is Nothing Then _reportTable = Nothing
                         sqlCBuilder.Dispose()
                         sqlCBuilder = Nothing
