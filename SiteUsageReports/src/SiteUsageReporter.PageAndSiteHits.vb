@@ -614,7 +614,7 @@ Partial Public Class SiteUsageReporter
 
                 destinationAdapter.Fill(writeTab)
                 ' Progress for this site is reported once, after its first record is saved.
-                Dim diffName As Boolean = False
+                Dim isProgressShown As Boolean = False
                 If Not writeTab Is Nothing Then
 
                     For Each Row In rowCollection
@@ -650,9 +650,9 @@ Partial Public Class SiteUsageReporter
                             record = Nothing
                         End If
                         destinationAdapter.Update(writeTab)
-                        If diffName = False Then
+                        If isProgressShown = False Then
                             UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" & IIf(iisWeb.Title <> "", iisWeb.Title, iisWeb.Url) & "'", 0)
-                            diffName = True
+                            isProgressShown = True
                         End If
                     Next
                     writeTab.Dispose()
