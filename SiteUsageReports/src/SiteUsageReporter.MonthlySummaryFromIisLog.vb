@@ -12,10 +12,10 @@ Partial Public Class SiteUsageReporter
     ''' </summary>
     Private Sub WriteMonthlySiteHitsSummaryInfoIntoDBUsingIISLog(ByVal s As SPWeb)
         Try
-            Dim slogged As Boolean = False
-            If slogged = False Then
+            Dim isProgressShown As Boolean = False
+            If isProgressShown = False Then
                 UpdateProgressStatus2("Retrieving details for '" & s.Title & "'", 0)
-                slogged = True
+                isProgressShown = True
             End If
             Dim listall As New List(Of String)
             Dim sitetable As New DataTable("Worktable")
@@ -44,13 +44,13 @@ Partial Public Class SiteUsageReporter
             Using sqlConnection As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
 
 
-                Dim ufurl As String = s.ServerRelativeUrl
+                Dim webRelativeUrl As String = s.ServerRelativeUrl
                 ' The match on the server-relative URL also picks up pages of the web's
                 ' sub-sites. Reader columns are read by position: 0
                 ' is the page URL, 2 the access time and 3 the hit count.
                 Using sqlcmnd1 As New SqlCommand("Select * from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url = @web or url like @url escape '\'  ", sqlConnection)
-                    sqlcmnd1.Parameters.AddWithValue("@web", ufurl)
-                    sqlcmnd1.Parameters.AddWithValue("@url", UrlsBelow(ufurl))
+                    sqlcmnd1.Parameters.AddWithValue("@web", webRelativeUrl)
+                    sqlcmnd1.Parameters.AddWithValue("@url", UrlsBelow(webRelativeUrl))
                     Using reader As SqlDataReader = sqlcmnd1.ExecuteReader()
                         If reader.HasRows Then
                             While reader.Read()
@@ -111,7 +111,7 @@ Partial Public Class SiteUsageReporter
                             ' With no raw rows, one placeholder row is written for the web
                             ' itself, with a null date and zero hits. This means the bulk copy
                             ' always has at least one row.
-                            sitetable.Rows.Add(New Object() {WebTitle, SiteTitle, ufurl, System.DBNull.Value, 0})
+                            sitetable.Rows.Add(New Object() {WebTitle, SiteTitle, webRelativeUrl, System.DBNull.Value, 0})
                         End If
                     End Using
                 End Using
@@ -181,8 +181,8 @@ Partial Public Class SiteUsageReporter
                 ' earlier throws, they stay for the next run. The same LIKE pattern targets
                 ' the rows that were read.
                 Using Slctcmd As New SqlCommand("Delete from UsagePageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where url = @web or url like @url escape '\'  ", sqlConnection)
-                    Slctcmd.Parameters.AddWithValue("@web", ufurl)
-                    Slctcmd.Parameters.AddWithValue("@url", UrlsBelow(ufurl))
+                    Slctcmd.Parameters.AddWithValue("@web", webRelativeUrl)
+                    Slctcmd.Parameters.AddWithValue("@url", UrlsBelow(webRelativeUrl))
                     Slctcmd.ExecuteNonQuery()
                 End Using
 
