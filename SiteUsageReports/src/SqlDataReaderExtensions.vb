@@ -6,12 +6,12 @@ Module SqlDataReaderExtensions
     ''' an empty list, never an exception.
     ''' </summary>
     Public Function GetStringList(ByVal rdr As System.Data.SqlClient.SqlDataReader, ByVal ordinal As Integer) As List(Of String)
-        Dim rolesStr As String
+        Dim columnText As String
         Try
-            rolesStr = rdr.GetString(ordinal)
+            columnText = rdr.GetString(ordinal)
 
-            If Not String.IsNullOrEmpty(rolesStr) Then
-                Return New List(Of String)(rolesStr.Split(","c))
+            If Not String.IsNullOrEmpty(columnText) Then
+                Return New List(Of String)(columnText.Split(","c))
             End If
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SqlDataReaderExtensions", "GetStringList", ordinal, ex.Message)
