@@ -36,36 +36,36 @@ Partial Public Class SiteUsageReporter
 
             For Each objitem As String In myitemcolleff
                 Try
-                    Dim ldapLoginName As String = ""
-                    Dim DSServ As String = "" 'Do not remove/modify.It is used in the method call
-                    Dim DSUser As String = "" 'Do not remove/modify.It is used in the method call
-                    Dim DSPassword As String = "" 'Do not remove/modify.It is used in the method call
-                    Dim ServerKey As String = ""
-                    Dim ACLDisplayName As String = "" 'Do not remove/modify.It is used in the method call
-                    Dim ACLuserName As String = "" 'Do not remove/modify.It is used in the method call
-                    Dim ACLPassword As String = "" 'Do not remove/modify.It is used in the method call
-                    Dim ACLDomain As String = ""
-                    Dim ACLServer As String = ""
-                    Dim ACLPort As String = ""
-                    Dim ServerType As Integer = 2
-                    Dim ModifiedDate As DateTime = Nothing
-                    Dim ServerTemplate As Boolean = False
-                    Dim Name As String = ""
-                    Dim Server As String = ""
-                    Dim Port As String = ""
-                    Dim Url As String = ""
-                    Dim Pat As String = ""
-                    Common.GetServerSettingsfromXML(ServerKey, ACLDisplayName, ACLuserName, ACLPassword, ACLDomain, ACLServer, ACLPort, ldapLoginName, DSServ, DSUser, DSPassword, ServerType, ModifiedDate, ServerTemplate, Name, Server, Port, Url, Pat)
+                    Dim directoryServerName As String = ""
+                    Dim directoryServerConnectOption As String = "" 'Do not remove/modify.It is used in the method call
+                    Dim directoryServerUserName As String = "" 'Do not remove/modify.It is used in the method call
+                    Dim directoryServerPassword As String = "" 'Do not remove/modify.It is used in the method call
+                    Dim settingsFilePath As String = ""
+                    Dim sqlServerName As String = "" 'Do not remove/modify.It is used in the method call
+                    Dim sqlAuthenticationMode As String = "" 'Do not remove/modify.It is used in the method call
+                    Dim sqlUserName As String = "" 'Do not remove/modify.It is used in the method call
+                    Dim sqlPassword As String = ""
+                    Dim exportPath As String = ""
+                    Dim exportFormat As String = ""
+                    Dim daysSinceDatabaseLastTruncation As Integer = 2
+                    Dim lastTruncationDate As DateTime = Nothing
+                    Dim isTruncationDisabled As Boolean = False
+                    Dim smtpServerName As String = ""
+                    Dim emailSenderAddress As String = ""
+                    Dim publishPath As String = ""
+                    Dim publishFormat As String = ""
+                    Dim publishOption As String = ""
+                    Common.GetServerSettingsfromXML(settingsFilePath, sqlServerName, sqlAuthenticationMode, sqlUserName, sqlPassword, exportPath, exportFormat, directoryServerName, directoryServerConnectOption, directoryServerUserName, directoryServerPassword, daysSinceDatabaseLastTruncation, lastTruncationDate, isTruncationDisabled, smtpServerName, emailSenderAddress, publishPath, publishFormat, publishOption)
                     ' When this setting is chosen, empty credentials are passed to the
                     ' directory calls below.
-                    If DSServ = "Use currently logged on user" Then
-                        DSUser = ""
-                        DSPassword = ""
+                    If directoryServerConnectOption = "Use currently logged on user" Then
+                        directoryServerUserName = ""
+                        directoryServerPassword = ""
                     End If
                     ' Return ends the whole method, not just this group.
                     If IsCancelProcessing() Then Return
 
-                    If ldapLoginName <> "" Then
+                    If directoryServerName <> "" Then
                         Dim DomainInfo As New XmlDocument
                         ' Unlike the check above, this one also calls CancelProcess before
                         ' leaving.
@@ -87,8 +87,8 @@ Partial Public Class SiteUsageReporter
                         Try
                             ' Members are expanded only when the naming context checks out;
                             ' otherwise only the group itself is reported.
-                            If Common.IsDirectoryServiceNamingContextValid(ldapLoginName, DSUser, DSPassword, "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser") Then
-                                Common.GetADGroupMembersTraversal(ldapLoginName, DSUser, DSPassword, objitem, "", CollectionMembers, False, Nothing, False)
+                            If Common.IsDirectoryServiceNamingContextValid(directoryServerName, directoryServerUserName, directoryServerPassword, "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser") Then
+                                Common.GetADGroupMembersTraversal(directoryServerName, directoryServerUserName, directoryServerPassword, objitem, "", CollectionMembers, False, Nothing, False)
                             End If
                         Catch ex As Exception
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "call GetADMember", ex.Message)
