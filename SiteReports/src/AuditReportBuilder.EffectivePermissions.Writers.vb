@@ -124,7 +124,7 @@ Partial Public Class AuditReportGenerator
         Dim splistItemColl As SPListItemCollection
         Dim objDomainGroups As Object
         Dim objItem As SPListItem
-        Dim strSamAccountName As String
+        Dim strADServerConnectOption As String
         Dim strADServerName As String
         Dim strADServerPassword As String
         Dim strADServerUserName As String
@@ -132,20 +132,20 @@ Partial Public Class AuditReportGenerator
         Dim ADMemberCollection As List(Of String)
         Dim xmlDoc As System.Xml.XmlDocument
         Dim strUserName As String
-        Dim strSetting1 As String
-        Dim strSetting2 As String
-        Dim strSetting3 As String
-        Dim strSetting4 As String
-        Dim strSetting5 As String
-        Dim strSetting6 As String
-        Dim intSettingValue As Integer
-        Dim dtSettingDate As Date
-        Dim bSettingFlag As Boolean
-        Dim strSetting7 As String
-        Dim strSetting8 As String
-        Dim strSetting9 As String
-        Dim strSetting10 As String
-        Dim strSetting11 As String
+        Dim sqlServerName As String
+        Dim sqlAuthenticationMode As String
+        Dim sqlUserName As String
+        Dim sqlPassword As String
+        Dim exportPath As String
+        Dim exportFormat As String
+        Dim daysSinceDatabaseLastTruncation As Integer
+        Dim lastTruncationDate As Date
+        Dim isTruncationDisabled As Boolean
+        Dim smtpServerName As String
+        Dim emailSenderAddress As String
+        Dim publishPath As String
+        Dim publishFormat As String
+        Dim publishOption As String
         Dim dtMembers As DataTable
         Try
             If Not userInfoList Is Nothing Then
@@ -187,30 +187,30 @@ Partial Public Class AuditReportGenerator
                     ' All settings are reset for every group, so each read starts from the
                     ' same defaults (integer 2, minimum date, False, empty strings).
                     strADServerName = ""
-                    strSamAccountName = ""
+                    strADServerConnectOption = ""
                     strADServerUserName = ""
                     strADServerPassword = ""
-                    Dim strSettingsKey As String = ""
-                    strSetting1 = ""
-                    strSetting2 = ""
-                    strSetting3 = ""
-                    strSetting4 = ""
-                    strSetting5 = ""
-                    strSetting6 = ""
-                    intSettingValue = 2
-                    dtSettingDate = DateTime.MinValue
-                    bSettingFlag = False
-                    strSetting7 = ""
-                    strSetting8 = ""
-                    strSetting9 = ""
-                    strSetting10 = ""
-                    strSetting11 = ""
+                    Dim settingsFilePath As String = ""
+                    sqlServerName = ""
+                    sqlAuthenticationMode = ""
+                    sqlUserName = ""
+                    sqlPassword = ""
+                    exportPath = ""
+                    exportFormat = ""
+                    daysSinceDatabaseLastTruncation = 2
+                    lastTruncationDate = DateTime.MinValue
+                    isTruncationDisabled = False
+                    smtpServerName = ""
+                    emailSenderAddress = ""
+                    publishPath = ""
+                    publishFormat = ""
+                    publishOption = ""
 
-                    Pelvera.PELMEDOR.Common.GetServerSettingsfromXML(strSettingsKey, strSetting1, strSetting2, strSetting3, strSetting4, strSetting5, strSetting6, strADServerName, strSamAccountName, strADServerUserName, strADServerPassword, intSettingValue, dtSettingDate, bSettingFlag, strSetting7, strSetting8, strSetting9, strSetting10, strSetting11)
+                    Pelvera.PELMEDOR.Common.GetServerSettingsfromXML(settingsFilePath, sqlServerName, sqlAuthenticationMode, sqlUserName, sqlPassword, exportPath, exportFormat, strADServerName, strADServerConnectOption, strADServerUserName, strADServerPassword, daysSinceDatabaseLastTruncation, lastTruncationDate, isTruncationDisabled, smtpServerName, emailSenderAddress, publishPath, publishFormat, publishOption)
 
                     ' With this sentinel, the directory is queried as the running account, so
                     ' the stored credentials are cleared.
-                    If (strSamAccountName = "Use currently logged on user") Then
+                    If (strADServerConnectOption = "Use currently logged on user") Then
                         strADServerUserName = ""
                         strADServerPassword = ""
                     End If
