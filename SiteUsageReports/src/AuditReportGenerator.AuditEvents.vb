@@ -369,36 +369,36 @@ Partial Public Class AuditReportGenerator
   ''' </summary>
   Private Sub LoadUserDetails(ByVal user As SPUser, ByRef fullname As String, ByRef displayname As String, ByRef designation As String, ByRef companyname As String, ByRef isProfileDataAvail As Boolean, Optional ByRef sid As String = "")
     Try
-      Dim accountName As String = ""
-      Dim userProfile As String = ""
+      Dim directoryServerConnectOption As String = ""
+      Dim directoryServerName As String = ""
       Dim stSearchResult As String = ""
       Dim adSearchScope As String = ""
-      Dim adEmpNumber As String = ""
-      Dim adPassword As String = ""
+      Dim directoryServerUserName As String = ""
+      Dim directoryServerPassword As String = ""
       Dim adEncPassword As String = ""
       Dim exclOUs As String = ""
       Dim incNestedGrps As String = ""
       Dim inclLocal As String = ""
       Dim exclADACCs As String = ""
-      Dim isWindowsAuth As Integer = 2
-      Dim certExpiryDate As System.DateTime = Date.MinValue
-      Dim enabledCertificate As Boolean = False
-      Dim publicKeyFile As String = ""
-      Dim certPassword As String = ""
-      Dim encCertPassword As String = ""
-      Dim certIssuer As String = ""
-      Dim certThumbPrint As String = ""
+      Dim daysSinceDatabaseLastTruncation As Integer = 2
+      Dim lastTruncationDate As System.DateTime = Date.MinValue
+      Dim isTruncationDisabled As Boolean = False
+      Dim smtpServerName As String = ""
+      Dim emailSenderAddress As String = ""
+      Dim publishPath As String = ""
+      Dim publishFormat As String = ""
+      Dim publishOption As String = ""
       Dim userSid As String
-      Common.GetServerSettingsfromXML("", "", "", "", "", "", "", userProfile, AccountName, AdEmpNumber, AdPassword, isWindowsAuth, certExpiryDate, enabledCertificate, publicKeyFile, certPassword, encCertPassword, certIssuer, certThumbPrint)
+      Common.GetServerSettingsfromXML("", "", "", "", "", "", "", directoryServerName, directoryServerConnectOption, directoryServerUserName, directoryServerPassword, daysSinceDatabaseLastTruncation, lastTruncationDate, isTruncationDisabled, smtpServerName, emailSenderAddress, publishPath, publishFormat, publishOption)
 
       ' With this account setting, the stored user number and password are cleared so they are
       ' not passed to the directory lookup.
-      If AccountName = "Use currently logged on user" Then
-        AdEmpNumber = ""
-        AdPassword = ""
+      If directoryServerConnectOption = "Use currently logged on user" Then
+        directoryServerUserName = ""
+        directoryServerPassword = ""
       End If
 
-      If Not userProfile = "" Then
+      If Not directoryServerName = "" Then
         Dim xmlUserData As XmlDocument = New XmlDocument
         xmlUserData.LoadXml(user.Xml)
         If xmlUserData Is Nothing Then
@@ -409,7 +409,7 @@ Partial Public Class AuditReportGenerator
           userSid = xmlUserData.FirstChild.Attributes("Sid").Value.ToString
           If userSid = "" Then
           Else
-            Common.GetADUserProperties(userProfile, AdEmpNumber, AdPassword, user.Name, userSid, fullname, displayname, designation, companyname, isProfileDataAvail)
+            Common.GetADUserProperties(directoryServerName, directoryServerUserName, directoryServerPassword, user.Name, userSid, fullname, displayname, designation, companyname, isProfileDataAvail)
           End If
         End If
         xmlUserData = Nothing
