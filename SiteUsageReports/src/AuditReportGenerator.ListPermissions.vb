@@ -239,27 +239,27 @@ ErrorHandler:
             If oUser.IsDomainGroup = True Then
                 GetAccountType2 = "AD group"
 
-                Dim ADDomain As String = ""
-                Dim ConMethd As String = ""
-                Dim ColFilSN As String = ""
-                Dim ColFilPsd As String = ""
-                Dim AD_Auth As String = ""
-                Dim AD_ID As String = ""
-                Dim AD_PWD As String = ""
-                Dim SP_Auth As String = ""
-                Dim SP_ID As String = ""
-                Dim SP_PWD As String = ""
-                GetServerSettingsfromXML("", AD_Auth, AD_ID, AD_PWD, SP_Auth, SP_ID, SP_PWD, ADDomain, ConMethd, ColFilSN, ColFilPsd, 2, DateTime.MinValue, False, "", "", "", "", "")
+                Dim directoryServerName As String = ""
+                Dim directoryServerConnectOption As String = ""
+                Dim directoryServerUserName As String = ""
+                Dim directoryServerPassword As String = ""
+                Dim sqlServerName As String = ""
+                Dim sqlAuthenticationMode As String = ""
+                Dim sqlUserName As String = ""
+                Dim sqlPassword As String = ""
+                Dim exportPath As String = ""
+                Dim exportFormat As String = ""
+                GetServerSettingsfromXML("", sqlServerName, sqlAuthenticationMode, sqlUserName, sqlPassword, exportPath, exportFormat, directoryServerName, directoryServerConnectOption, directoryServerUserName, directoryServerPassword, 2, DateTime.MinValue, False, "", "", "", "", "")
                 ' With this connection method the stored credentials are blanked, so none are
                 ' passed to the member lookup.
-                If ConMethd = "Use currently logged on user" Then
-                    ColFilSN = ""
-                    ColFilPsd = ""
+                If directoryServerConnectOption = "Use currently logged on user" Then
+                    directoryServerUserName = ""
+                    directoryServerPassword = ""
                 End If
 
                 ' No domain configured means the result is still "AD group", but GrpMembers is
                 ' left as it was.
-                If ADDomain = "" Then Exit Function
+                If directoryServerName = "" Then Exit Function
                 Dim xmlDoc As XmlDocument
                 xmlDoc = New XmlDocument
                 xmlDoc.LoadXml(oUser.Xml)
@@ -276,7 +276,7 @@ ErrorHandler:
                 If String.IsNullOrEmpty(SiD) = True Then
                     SiD = oUser.LoginName.Split("|"c)(1)
                 End If
-                GetADGroupMembers(ADDomain, ColFilSN, ColFilPsd, oUser.Name, SiD, GrpMembers)
+                GetADGroupMembers(directoryServerName, directoryServerUserName, directoryServerPassword, oUser.Name, SiD, GrpMembers)
                 xmlDoc = Nothing
                 Exit Function
             Else
