@@ -11,8 +11,8 @@ Partial Public Class SiteUsageReporter
         Try
             Dim myitemcolleff As Object = Nothing
             Dim ItemColl As SPListItemCollection = webList.Items
-            Dim listCollection As SPFieldCollection = webList.Fields
-            Dim lookupField As Guid = listCollection.GetFieldByInternalName("Name").Id
+            Dim listFields As SPFieldCollection = webList.Fields
+            Dim lookupField As Guid = listFields.GetFieldByInternalName("Name").Id
             Dim listLibItem As SPListItem
             If ItemColl IsNot Nothing Then
                 For Each listLibItem In ItemColl
@@ -218,16 +218,16 @@ Partial Public Class SiteUsageReporter
                             Catch ex As Exception
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteEffectivePermissionsInfoIntoDB()-No such user found in Collection method-", ex.Message & vbTab & Err.Description & vbTab & web.Url)
                             End Try
-                            Dim listCollection As SPFieldCollection = UserList.Fields
-                            Dim fieldId As Guid = listCollection.GetFieldByInternalName("Name").Id
-                            Dim yourdato As SPListItemCollection = UserList.Items
-                            lookupField = listCollection.GetFieldByInternalName("Title").Id
+                            Dim listFields As SPFieldCollection = UserList.Fields
+                            Dim fieldId As Guid = listFields.GetFieldByInternalName("Name").Id
+                            Dim userListItems As SPListItemCollection = UserList.Items
+                            lookupField = listFields.GetFieldByInternalName("Title").Id
                             ' The first UserList item whose Title is contained in userName
                             ' supplies userChk from its Name field. With no match, userChk
                             ' stays "" and the row names the assignment member as the source.
-                            Dim yourdat = (From yourItem As SPListItem In yourdato Where userName.Contains(System.Text.RegularExpressions.Regex.Replace(yourItem(lookupField).ToString(), "[^\x00-\x7F]+", " ").Trim()) = True Select yourItem)
+                            Dim matchingUserItems = (From userListItem As SPListItem In userListItems Where userName.Contains(System.Text.RegularExpressions.Regex.Replace(userListItem(lookupField).ToString(), "[^\x00-\x7F]+", " ").Trim()) = True Select userListItem)
                             Dim userChk As String = ""
-                            For Each _checkusr As SPListItem In yourdat
+                            For Each _checkusr As SPListItem In matchingUserItems
                                 userChk = (_checkusr(fieldId)).ToString
                                 Exit For
                             Next
