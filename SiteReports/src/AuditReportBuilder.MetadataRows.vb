@@ -65,9 +65,9 @@ Partial Public Class AuditReportGenerator
                 ' _Listvaluestomanagecol, so the third selected column lands in index 8. The table
                 ' layout must match that order.
                 Dim collen As Int32 = 6
-                ' metacon is recreated for every item, so the progress message below is logged
+                ' statusShown is recreated for every item, so the progress message below is logged
                 ' once per item.
-                Dim metacon As Boolean = False
+                Dim statusShown As Boolean = False
                 For Each Viewcontent In _Listvaluestomanagecol
                     'Improved the performance of the program bind the value directly to datatable and update directly.
                     If IsCancellationRequested() Then
@@ -176,17 +176,17 @@ Partial Public Class AuditReportGenerator
                 ' keeps at most one row in memory.
                 _reportAdapter.Update(_reportTable)
                 _reportTable.Rows.Clear()
-                If metacon = False Then
+                If statusShown = False Then
                     UpdateStatus("Retrieving " & _reportLabel & " information for '" & _MetadaList.Title & "' in '" & _Metalistrowval.Name & "'", 0)
-                    metacon = True
+                    statusShown = True
                 End If
                 _reportAdapter.SelectCommand = New SqlCommand("SELECT * FROM " & _tableName, _connection)
                 _reportAdapter.SelectCommand.Connection = _connection
                 ' Version details are collected only when the item has at least one version.
-                Dim verver As SPListItemVersionCollection = _Metalistrowval.Versions
-                If verver IsNot Nothing Then
-                    If verver.Count > 0 Then
-                        GetVersionHistoryDetails2(verver, _Metalistrowval, _Listvaluestomanagecol, _MetadaList)
+                Dim itemVersions As SPListItemVersionCollection = _Metalistrowval.Versions
+                If itemVersions IsNot Nothing Then
+                    If itemVersions.Count > 0 Then
+                        GetVersionHistoryDetails2(itemVersions, _Metalistrowval, _Listvaluestomanagecol, _MetadaList)
                     End If
                 End If
             Next
@@ -477,12 +477,12 @@ Errhandler:
                 End If
                 _reportAdapter.Update(_reportTable)
                 'Reporting Module Related Code : Get the Versioning information
-                Dim ssee As SPListItemVersionCollection = Listfolderitem.Versions
+                Dim folderItemVersions As SPListItemVersionCollection = Listfolderitem.Versions
                 'i added the condition due to performance issue
                 If Listfolderitem.GetFormattedValue("ContentType") = _contentTypeName Then
-                    If ssee IsNot Nothing Then
-                        If ssee.Count > 0 Then
-                            GetVersionHistoryDetails2(ssee, Listfolderitem, _Listvaluestomanagecol, _ErrorlistName)
+                    If folderItemVersions IsNot Nothing Then
+                        If folderItemVersions.Count > 0 Then
+                            GetVersionHistoryDetails2(folderItemVersions, Listfolderitem, _Listvaluestomanagecol, _ErrorlistName)
                         End If
                     End If
                 End If
