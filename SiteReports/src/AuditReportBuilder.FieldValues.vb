@@ -11,7 +11,7 @@ Partial Public Class AuditReportGenerator
     ''' subfolders, and then records each item's version history.
     ''' </summary>
     Private Sub ExportFolderItems(ByVal collFolders As SPFolderCollection, ByVal q1 As SPQuery, ByVal thisList As SPList, ByVal lstViewFields As List(Of String))
-        Dim sitem1 As Integer
+        Dim readStage As Integer
         For Each folder As SPFolder In collFolders
             ' q1 is shared with the recursive calls, so its Folder is set again at the top of
             ' every iteration, not once before the loop.
@@ -52,35 +52,35 @@ Partial Public Class AuditReportGenerator
                             Dim fieldtype1 As SPFieldType = oListItem.Fields(fname).Type
                             Dim field As SPField = oListItem.Fields(fname)
 
-                            cellvalue = "" : sitem1 = 0
+                            cellvalue = "" : readStage = 0
                             If fieldname = "RelatedItems" Then
                                 If fieldtype1 = SPFieldType.Invalid Then
-                                    Dim items11 = oListItem.Item(fieldname)
+                                    Dim relatedItemsValue = oListItem.Item(fieldname)
                                     ' Strips the surrounding brackets, then counts closing braces.
                                     ' For example, "[{..},{..}]" splits on "}" into 3 pieces,
                                     ' giving "2 related items". Counts of 0 or 1 use the singular
                                     ' "related item".
-                                    If (items11.Contains("[")) AndAlso (items11.Contains("]")) Then
-                                        items11 = items11.TrimStart("[, ").TrimEnd("], ")
+                                    If (relatedItemsValue.Contains("[")) AndAlso (relatedItemsValue.Contains("]")) Then
+                                        relatedItemsValue = relatedItemsValue.TrimStart("[, ").TrimEnd("], ")
                                     End If
-                                    Dim nums As String() = Nothing : Dim tot As Integer = 0
-                                    cellvalue = items11.ToString()
+                                    Dim relatedItemParts As String() = Nothing : Dim relatedItemCount As Integer = 0
+                                    cellvalue = relatedItemsValue.ToString()
                                     If Not String.IsNullOrEmpty(cellvalue) Then
                                         If cellvalue.Contains("}") Then
-                                            nums = cellvalue.Split("}")
-                                            If nums.Count <= 0 Then tot = 0 Else tot = nums.Count - 1
+                                            relatedItemParts = cellvalue.Split("}")
+                                            If relatedItemParts.Count <= 0 Then relatedItemCount = 0 Else relatedItemCount = relatedItemParts.Count - 1
                                         End If
                                     Else
-                                        tot = 0
+                                        relatedItemCount = 0
                                     End If
-                                    cellvalue = IIf(tot <= 1, tot.ToString() + " related item", tot.ToString() + " related items")
+                                    cellvalue = IIf(relatedItemCount <= 1, relatedItemCount.ToString() + " related item", relatedItemCount.ToString() + " related items")
                                 Else
                                     cellvalue = oListItem.Item(fieldname).ToString()
                                 End If
                             Else
                                 cellvalue = oListItem.Item(fieldname).ToString()
                             End If
-                            sitem1 = 1
+                            readStage = 1
 
                             ' Type-based formatting runs before the column-name formatting, and
                             ' empty values skip both.
@@ -90,21 +90,21 @@ Partial Public Class AuditReportGenerator
                                 If fieldtype1 = SPFieldType.DateTime Then
                                     Dim stdate As DateTime : stdate = DateTime.Parse(cellvalue)
                                     cellvalue = stdate.ToString
-                                    Dim doc11 As Xml.XmlDocument = New Xml.XmlDocument
-                                    doc11.LoadXml(oListItem.Fields(fname).SchemaXml)
-                                    Dim doc12 As Xml.XmlDocument = New Xml.XmlDocument
-                                    doc12.LoadXml(doc11.InnerXml)
-                                    sitem1 = 2
+                                    Dim fieldSchema As Xml.XmlDocument = New Xml.XmlDocument
+                                    fieldSchema.LoadXml(oListItem.Fields(fname).SchemaXml)
+                                    Dim fieldSchemaCopy As Xml.XmlDocument = New Xml.XmlDocument
+                                    fieldSchemaCopy.LoadXml(fieldSchema.InnerXml)
+                                    readStage = 2
                                     Try
                                         ' A "DateOnly" format keeps only the text before the first
                                         ' space, so "5/3/2021 2:00:00 PM" becomes "5/3/2021". A
                                         ' missing Format attribute throws here and is caught
                                         ' below, leaving the full date and time.
-                                        If doc12.Item("Field").Attributes("Format").InnerText <> "" Then
-                                            Dim sformat1 As String = ""
+                                        If fieldSchemaCopy.Item("Field").Attributes("Format").InnerText <> "" Then
+                                            Dim dateFormat As String = ""
                                             Try
-                                                sformat1 = doc12.Item("Field").Attributes("Format").InnerText
-                                                Select Case sformat1
+                                                dateFormat = fieldSchemaCopy.Item("Field").Attributes("Format").InnerText
+                                                Select Case dateFormat
                                                     Case "DateOnly"
                                                         If cellvalue.Contains(" ") Then
                                                             cellvalue = cellvalue.Substring(0, (cellvalue.IndexOf(" ")))
@@ -112,7 +112,7 @@ Partial Public Class AuditReportGenerator
                                                     Case Else
                                                         cellvalue = cellvalue
                                                 End Select
-                                                sformat1 = ""
+                                                dateFormat = ""
                                             Catch ex As Exception
                                                 cellvalue = cellvalue
                                             End Try
@@ -120,7 +120,7 @@ Partial Public Class AuditReportGenerator
                                     Catch ex As Exception
                                         cellvalue = cellvalue
                                     End Try
-                                    sitem1 = 3
+                                    readStage = 3
                                 End If
                             End If
 
@@ -141,14 +141,14 @@ Partial Public Class AuditReportGenerator
                                 cellvalue = ""
                             End If
 
-                            ' sitem1 records how far the read got: 0 before the value was read, 1
+                            ' readStage records how far the read got: 0 before the value was read, 1
                             ' after it, 2 while the date format was being read, 3 when done.
                             ' Failures at stage 0 or 2 are not logged; all others are.
-                            If sitem1 = 0 Then
+                            If readStage = 0 Then
                                 If Err.Number = 91 Then
                                     cellvalue = cellvalue
                                 End If
-                            ElseIf sitem1 = 2 Then
+                            ElseIf readStage = 2 Then
                                 If Err.Number = 91 Then
                                     cellvalue = cellvalue
                                 End If
@@ -198,7 +198,7 @@ Partial Public Class AuditReportGenerator
 ''' unchanged.
 ''' </summary>
 Private Function FormatFieldValue(ByVal fieldname As String, ByVal cellvalue As String, ByVal fieldtype1 As SPFieldType, ByVal field As SPField, Optional ByVal oListItem As SPListItem = Nothing) As String
-        Dim needletabs As List(Of Integer)
+        Dim separatorPositions As List(Of Integer)
         Dim tabstart As Integer
         Select Case fieldtype1
             Case SPFieldType.WorkflowStatus
@@ -220,13 +220,13 @@ Private Function FormatFieldValue(ByVal fieldname As String, ByVal cellvalue As 
             Case SPFieldType.Lookup
                 Try
                     Dim str As String : Dim newstr As String
-                    needletabs = New List(Of Integer)
+                    separatorPositions = New List(Of Integer)
                     For tabstart = 0 To cellvalue.Length - 1
                         If cellvalue.ElementAt(tabstart).ToString = "#" Then
-                            needletabs.Add(tabstart)
+                            separatorPositions.Add(tabstart)
                         End If
                     Next
-                    If needletabs.Count > 1 Then
+                    If separatorPositions.Count > 1 Then
                         Dim cellvalue1 As String
                         cellvalue1 = "" : str = "" : newstr = ""
                         str = cellvalue : Dim i As Integer = 0
@@ -234,8 +234,8 @@ Private Function FormatFieldValue(ByVal fieldname As String, ByVal cellvalue As 
                         ' values) and skipping the ids. For example, "1;#Alpha;#2;#Beta" keeps
                         ' "Alpha", and the text after the last '#' then adds "Beta", giving
                         ' "Alpha; Beta".
-                        For i = 0 To needletabs.Count
-                            If i = needletabs.Count - 1 Then Exit For
+                        For i = 0 To separatorPositions.Count
+                            If i = separatorPositions.Count - 1 Then Exit For
                             str = str.Substring(str.IndexOf("#") + 1)
                             newstr = str
                             str = str.Substring(0, str.IndexOf(";"))
@@ -266,20 +266,20 @@ Private Function FormatFieldValue(ByVal fieldname As String, ByVal cellvalue As 
                 End Try
             Case SPFieldType.Invalid
                 Try
-                    needletabs = New List(Of Integer)
+                    separatorPositions = New List(Of Integer)
                     For tabstart = 0 To cellvalue.Length - 1
                         If cellvalue.ElementAt(tabstart).ToString = "|" Then
-                            needletabs.Add(tabstart)
+                            separatorPositions.Add(tabstart)
                         End If
                     Next
-                    If needletabs.Count > 1 Then
+                    If separatorPositions.Count > 1 Then
                         Dim cellvalue1 As String : Dim cellvalue2 As String
                         cellvalue1 = "" : cellvalue2 = "" : Dim str As String = ""
                         str = cellvalue : Dim newstr As String = ""
                         ' The first value is taken before the first '|', each later one between a
                         ' ';' and the next '|'. For example, "A|1;B|2" gives "A; B".
-                        For i = 0 To needletabs.Count
-                            If i = needletabs.Count - 1 Then Exit For
+                        For i = 0 To separatorPositions.Count
+                            If i = separatorPositions.Count - 1 Then Exit For
                             If i = 0 Then cellvalue1 += str.Substring(0, str.IndexOf("|")) + "; "
                             str = str.Substring(str.IndexOf(";") + 1)
                             cellvalue2 = str
@@ -307,10 +307,10 @@ Private Function FormatFieldValue(ByVal fieldname As String, ByVal cellvalue As 
                     cellvalue = ""
                     ' A "True" value is replaced by the attachment names, for example "Yes -
                     ' a.txt; b.png", or just "Yes" when none are found.
-                    Dim names11 As SPAttachmentCollection = oListItem.Attachments()
+                    Dim attachmentNames As SPAttachmentCollection = oListItem.Attachments()
 
-                    For iattach = 0 To names11.Count - 1
-                        cellvalue += names11.Item(iattach) + "; "
+                    For iattach = 0 To attachmentNames.Count - 1
+                        cellvalue += attachmentNames.Item(iattach) + "; "
                     Next
                     If cellvalue.EndsWith("; ") Then cellvalue = cellvalue.TrimEnd(" "c).TrimEnd(";"c)
                     If cellvalue = "" Then cellvalue = "Yes" Else cellvalue = "Yes - " + cellvalue
