@@ -230,20 +230,20 @@ L0:
                             fieldDate = _web.RegionalSettings.TimeZone.UTCToLocalTime(fieldDate)
                             val = fieldDate.ToString
 
-                            Dim xdc As System.Xml.XmlDocument
-                            xdc = New System.Xml.XmlDocument()
-                            xdc.LoadXml(itm.Fields(displayName).SchemaXml)
-                            Dim xdc1 As System.Xml.XmlDocument
-                            xdc1 = New System.Xml.XmlDocument()
-                            xdc1.LoadXml(xdc.InnerXml)
+                            Dim fieldSchema As System.Xml.XmlDocument
+                            fieldSchema = New System.Xml.XmlDocument()
+                            fieldSchema.LoadXml(itm.Fields(displayName).SchemaXml)
+                            Dim fieldSchemaCopy As System.Xml.XmlDocument
+                            fieldSchemaCopy = New System.Xml.XmlDocument()
+                            fieldSchemaCopy.LoadXml(fieldSchema.InnerXml)
                             ' A field schema without a Format attribute raises error 91 on the
                             ' next line. Because position is 2, it is ignored and val keeps the
                             ' full date and time.
                             position = 2
-                            If xdc1.Item("Field").Attributes("Format").InnerText <> "" Then
+                            If fieldSchemaCopy.Item("Field").Attributes("Format").InnerText <> "" Then
                                 DateFormat = True
-                                Dim DtFrmt As String = xdc1.Item("Field").Attributes("Format").InnerText
-                                Select Case DtFrmt
+                                Dim formatName As String = fieldSchemaCopy.Item("Field").Attributes("Format").InnerText
+                                Select Case formatName
                                     Case "DateOnly"
                                         If val.Contains(" ") Then
                                             ' Keeps only the text before the first space, dropping
@@ -254,7 +254,7 @@ L0:
                                     Case Else
                                         val = val
                                 End Select
-                                DtFrmt = ""
+                                formatName = ""
                             End If
                             position = 3
                         End If
@@ -321,14 +321,14 @@ L1:
             list1 = list1.Substring(0, list1.LastIndexOf("}")).Replace("|", "")
 
             spListItem = components(0).Substring(components(0).IndexOf(":") + 1)
-            Dim nm As String
+            Dim itemName As String
             Dim actualList As Microsoft.SharePoint.SPList
             ' Only direct subsites of web are searched.
             For Each w1 As Microsoft.SharePoint.SPWeb In web.Webs
                 Try
                     If Object.Equals(w1.ID, New Guid(componentInner)) Then
                         actualList = w1.Lists(list1)
-                        nm = actualList.Items(CInt(spListItem)).Name
+                        itemName = actualList.Items(CInt(spListItem)).Name
                     End If
                 Finally
                     w1.Dispose()
