@@ -8,10 +8,10 @@ Partial Public Class AuditReportGenerator
     ''' export.
     ''' </summary>
     Private Sub WriteContentTypeMetadata(ByVal spWeb As SPWeb, ByVal spList As SPList, ByVal oFieldList As List(Of String))
-        ' Errors do not stop the loop. intCellResult selects which errors go unlogged, and
+        ' Errors do not stop the loop. readStage selects which errors go unlogged, and
         ' execution resumes at the statement after the failing one.
         On Error GoTo ErrHandler
-        Dim intCell, intCellResult As Integer
+        Dim intCell, readStage As Integer
         Dim oSPQuery As SPQuery = New SPQuery()
         Dim spSubFolders As SPFolderCollection = spList.RootFolder.SubFolders
         Dim baseType = spList.BaseType
@@ -19,7 +19,7 @@ Partial Public Class AuditReportGenerator
         oSPQuery.ViewAttributes = "Scope=""Recursive"""
         oSPQuery.Query = "<View><Query><OrderBy><FieldRef Name=""FileLeafRef""/></OrderBy></Query></View>"
         oSPQuery.ViewXml = "<View><Query><OrderBy><FieldRef Name=""FileLeafRef""/></OrderBy></Query></View>"
-        Dim checkinComments As String = ""
+        Dim cellValue As String = ""
         Dim spListItems As SPListItemCollection = spList.GetItems(oSPQuery)
         If Not spListItems Is Nothing Then
             Dim spListItem As Microsoft.SharePoint.SPListItem = Nothing
@@ -33,7 +33,7 @@ Partial Public Class AuditReportGenerator
                 ' Items of any other content type get no row.
                 If String.Equals(spLstItem.GetFormattedValue("ContentType"), _contentTypeName, StringComparison.InvariantCultureIgnoreCase) Then
                     'Folder or item
-                    checkinComments = ""
+                    cellValue = ""
                     oDataRow("Web URL") = _web.Url
                     oDataRow("Web Title") = _web.Title
                     oDataRow("List URL") = _list.RootFolder.ServerRelativeUrl
@@ -45,64 +45,64 @@ Partial Public Class AuditReportGenerator
                         Dim spFieldType As SPFieldType = spLstItem.Fields(strFieldId).Type
                         Dim spField As SPField = spLstItem.Fields(strFieldId)
                         ' Date time should consider from data and time zone aspects of farm and user (sep-18-2013)
-                        intCellResult = 0
-                        checkinComments = ""
+                        readStage = 0
+                        cellValue = ""
                         ' The count of related items equals the number of "}" characters.
                         ' Splitting "{a},{b}" on "}" gives three pieces, so the result is "2
                         ' related items". A count of 0 or 1 uses the singular form, for example "0
                         ' related item".
                         If strFieldName = "RelatedItems" AndAlso spFieldType = SPFieldType.Invalid Then
-                            Dim hashKeyTitle As Object = spLstItem(strFieldName)
-                            If hashKeyTitle.Contains("[") AndAlso hashKeyTitle.Contains("]") Then
-                                hashKeyTitle = hashKeyTitle.TrimStart("[, ")
-                                hashKeyTitle = hashKeyTitle.TrimEnd("], ")
+                            Dim relatedItemsValue As Object = spLstItem(strFieldName)
+                            If relatedItemsValue.Contains("[") AndAlso relatedItemsValue.Contains("]") Then
+                                relatedItemsValue = relatedItemsValue.TrimStart("[, ")
+                                relatedItemsValue = relatedItemsValue.TrimEnd("], ")
                             End If
-                            Dim resutl As Integer = 0
-                            Dim temArr As String() = Nothing
-                            checkinComments = hashKeyTitle.ToString()
-                            If Not String.IsNullOrEmpty(checkinComments) Then
-                                If checkinComments.Contains("}") Then
-                                    temArr = checkinComments.Split(New Char() {"}"c})
-                                    If temArr.Count <= 0 Then
-                                        resutl = 0
+                            Dim relatedItemCount As Integer = 0
+                            Dim relatedItemParts As String() = Nothing
+                            cellValue = relatedItemsValue.ToString()
+                            If Not String.IsNullOrEmpty(cellValue) Then
+                                If cellValue.Contains("}") Then
+                                    relatedItemParts = cellValue.Split(New Char() {"}"c})
+                                    If relatedItemParts.Count <= 0 Then
+                                        relatedItemCount = 0
                                     Else
-                                        resutl = temArr.Count - 1
+                                        relatedItemCount = relatedItemParts.Count - 1
                                     End If
                                 End If
                             Else
-                                resutl = 0
+                                relatedItemCount = 0
                             End If
-                            checkinComments = IIf(resutl <= 1, resutl.ToString & " related item", resutl.ToString & " related items")
+                            cellValue = IIf(relatedItemCount <= 1, relatedItemCount.ToString & " related item", relatedItemCount.ToString & " related items")
                         Else
-                            checkinComments = spLstItem(strFieldName).ToString()
+                            cellValue = spLstItem(strFieldName).ToString()
                         End If
-                        intCellResult = 1
-                        If checkinComments <> "" Then
-                            checkinComments = FormatFieldValue(strFieldName, checkinComments, spFieldType, spField, spLstItem)
+                        readStage = 1
+                        If cellValue <> "" Then
+                            cellValue = FormatFieldValue(strFieldName, cellValue, spFieldType, spField, spLstItem)
                             'add on 21-02-2015 for manage value from name
-                            checkinComments = FormatColumnValue(strFieldName, checkinComments, spLstItem)
+                            cellValue = FormatColumnValue(strFieldName, cellValue, spLstItem)
                             If spFieldType = SPFieldType.DateTime Then
                                 ' Text that does not parse as a date is written as formatted,
                                 ' without the DateOnly trimming.
-                                If IsDate(checkinComments) Then
-                                    Dim objDateTime As DateTime = DateTime.Parse(checkinComments)
-                                    checkinComments = objDateTime.ToString()
+                                If IsDate(cellValue) Then
+                                    Dim objDateTime As DateTime = DateTime.Parse(cellValue)
+                                    cellValue = objDateTime.ToString()
                                     Dim xmlDoc1 As XmlDocument = New XmlDocument()
                                     xmlDoc1.LoadXml(spLstItem.Fields(strFieldId).SchemaXml)
                                     Dim xmlDoc As XmlDocument = New XmlDocument()
                                     xmlDoc.LoadXml(xmlDoc1.InnerXml)
-                                    intCellResult = 2
+                                    readStage = 2
                                     If xmlDoc("Field").Attributes("Format").InnerText <> "" Then
                                         Dim strxmlfield As String
                                         strxmlfield = xmlDoc("Field").Attributes("Format").InnerText
                                         'date like 3/1/2014 4:16:00 PM
                                         Select Case strxmlfield
                                             Case "DateOnly"
-                                                If (checkinComments.Contains(" ")) Then
-                                                    checkinComments = checkinComments.Substring(0, checkinComments.IndexOf(" "))
+                                                If (cellValue.Contains(" ")) Then
+                                                    cellValue = cellValue.Substring(0, cellValue.IndexOf(" "))
                                                 End If
                                             Case Else
-                                                checkinComments = checkinComments
+                                                cellValue = cellValue
                                         End Select
                                         strxmlfield = ""
                                     End If
@@ -112,13 +112,13 @@ Partial Public Class AuditReportGenerator
                         End If
                         ' For folders, empty child-count fields are filled from the folder object
                         ' itself.
-                        If checkinComments = "" And strFieldName = "ItemChildCount" And _contentTypeName = "Folder" Then
-                            checkinComments = spLstItem.Folder.ItemCount
-                        ElseIf checkinComments = "" And strFieldName = "FolderChildCount" And _contentTypeName = "Folder" Then
-                            checkinComments = spLstItem.Folder.SubFolders.Count
+                        If cellValue = "" And strFieldName = "ItemChildCount" And _contentTypeName = "Folder" Then
+                            cellValue = spLstItem.Folder.ItemCount
+                        ElseIf cellValue = "" And strFieldName = "FolderChildCount" And _contentTypeName = "Folder" Then
+                            cellValue = spLstItem.Folder.SubFolders.Count
                         End If
-                        oDataRow(iCount) = checkinComments
-                        checkinComments = ""
+                        oDataRow(iCount) = cellValue
+                        cellValue = ""
                         iCount = iCount + 1
                     Next
                     _reportTable.Rows.Add(oDataRow)
@@ -152,17 +152,17 @@ Partial Public Class AuditReportGenerator
 ErrHandler:
         ' Error 91 at stages 0 and 2 and error 13 (type mismatch) at stage 1 are not logged. In
         ' each case the field keeps whatever value it had reached.
-        If intCellResult = 0 Then
+        If readStage = 0 Then
             If Err.Number = 91 Then
-                checkinComments = checkinComments
+                cellValue = cellValue
             End If
-        ElseIf intCellResult = 1 Then
+        ElseIf readStage = 1 Then
             If Err.Number = 13 Then
-                checkinComments = checkinComments
+                cellValue = cellValue
             End If
-        ElseIf intCellResult = 2 Then
+        ElseIf readStage = 2 Then
             If Err.Number = 91 Then
-                checkinComments = checkinComments
+                cellValue = cellValue
             End If
         Else
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListContentTypeMetadataInformationIntoDB()", Err.Number & vbTab & Err.Description & vbTab & _web.Url)
