@@ -54,17 +54,17 @@ Partial Public Class AuditReportGenerator
                 ' Targets are separated by semicolons. Split keeps empty entries, so "a;;b"
                 ' yields three targets and the empty one is passed on as a name.
                 If _permissionTargets.Contains(";") Then
-                    Dim Arr() As String
-                    Arr = Split(_permissionTargets, ";")
-                    For intI As Integer = 0 To UBound(Arr)
+                    Dim targets() As String
+                    targets = Split(_permissionTargets, ";")
+                    For intI As Integer = 0 To UBound(targets)
                         ' The label must equal one of the two exact strings. Any other label
                         ' writes nothing for these targets.
                         If _reportLabel = "Effective Permissions of lists" Then
                             'Write permissions on the list
-                            WriteListPermissions(webClass, listClass, Arr(intI), "")
+                            WriteListPermissions(webClass, listClass, targets(intI), "")
                         ElseIf _reportLabel = "Effective Permissions of list items" Then
                             'Write permissions on the items
-                            WriteItemEffectivePermissionsInfoIntoDB2(webClass, listClass, Arr(intI), "")
+                            WriteItemEffectivePermissionsInfoIntoDB2(webClass, listClass, targets(intI), "")
                         End If
                     Next
                 Else
