@@ -34,7 +34,7 @@ ErrorHandler:
     Private Sub WriteResourceThrottlingInfo(ByRef GspWebApp As SPWebApplication)
         On Error GoTo ErrorHandler
         If Not GspWebApp Is Nothing Then
-            Dim GSkip As Boolean = False
+            Dim statusShown As Boolean = False
             Dim GDataTableRow As DataRow
 
             GDataTableRow = _reportTable.NewRow()
@@ -68,11 +68,11 @@ ErrorHandler:
             _reportAdapter.Update(_reportTable)
             _reportTable.Rows.Clear()
 
-            ' GSkip is local and starts False, so this status update runs once for every row
+            ' statusShown is local and starts False, so this status update runs once for every row
             ' written here.
-            If GSkip = False Then
+            If statusShown = False Then
                 UpdateStatus("Retrieving " & _reportName & " information for '" & GspWebApp.Name & "'", 0)
-                GSkip = True
+                statusShown = True
             End If
         End If
         Exit Sub
@@ -112,7 +112,7 @@ ErrorHandler:
     ''' </summary>
     Private Sub WriteDesignerSettingsInfo(ByRef GspWebApp As SPWebApplication)
         On Error GoTo ErrorHandler
-        Dim GSkip As Boolean = False
+        Dim statusShown As Boolean = False
         If Not GspWebApp Is Nothing Then
             Dim GDataTableRow As DataRow
             GDataTableRow = _reportTable.NewRow()
@@ -131,9 +131,9 @@ ErrorHandler:
             _reportAdapter.Update(_reportTable)
             _reportTable.Rows.Clear()
 
-            If GSkip = False Then
+            If statusShown = False Then
                 UpdateStatus("Retrieving " & _reportName & " information for '" & GspWebApp.Name & "'", 0)
-                GSkip = True
+                statusShown = True
             End If
         End If
         Exit Sub
@@ -232,7 +232,7 @@ ErrorHandler:
     ''' </summary>
     Private Sub WriteSiteCollectionSpdSettings(ByRef GSPWebApp As SPWebApplication, ByRef gspsite As SPSite, ByVal GEnd As Boolean)
         On Error GoTo ErrorHandler
-        Dim GSkip As Boolean = False
+        Dim statusShown As Boolean = False
         ' Both the web application and the site collection are required. With either one
         ' missing, no row is written.
         If Not GSPWebApp Is Nothing And Not gspsite Is Nothing Then
@@ -256,9 +256,9 @@ ErrorHandler:
                 GDataTableRow = Nothing
                 _reportAdapter.Update(_reportTable)
                 _reportTable.Rows.Clear()
-                If GSkip = False Then
+                If statusShown = False Then
                     UpdateStatus("Retrieving " & _reportName & " information for '" & GSPWebApp.Name & "'", 0)
-                    GSkip = True
+                    statusShown = True
                 End If
             End If
         End If
