@@ -23,19 +23,19 @@ Partial Public Class SiteUsageReporter
         listTitle = web.Title
         strWebAppTitle = ""
         Dim workflowType As String = ""
-        Dim itemsC As SPWorkflowCollection
-        Dim taskC As SPWorkflowTaskCollection
+        Dim webWorkflows As SPWorkflowCollection
+        Dim workflowTasks As SPWorkflowTaskCollection
         If web.Workflows.Count > 0 Then
-            itemsC = web.Workflows
+            webWorkflows = web.Workflows
             Dim count As Integer = 0
-            For Each workflow As SPWorkflow In itemsC
+            For Each workflow As SPWorkflow In webWorkflows
                 If _reportScope <> 3 Then
                     count = count + 1
                 End If
-                taskC = workflow.Tasks
+                workflowTasks = workflow.Tasks
                 Dim introduced As Boolean = False
-                If taskC.Count > 0 Then
-                    For Each taskItems As SPWorkflowTask In taskC
+                If workflowTasks.Count > 0 Then
+                    For Each taskItems As SPWorkflowTask In workflowTasks
                         Dim wfNewRow As DataRow
                         wfNewRow = _reportTable.NewRow()
                         wfNewRow("Web URL") = webURL
@@ -88,7 +88,7 @@ Partial Public Class SiteUsageReporter
                         _reportTable.Rows.Clear()
                     Next
 
-                    taskC = Nothing
+                    workflowTasks = Nothing
                     ' introduced is reset for every workflow, so the progress message is
                     ' posted once per workflow, after its rows are saved.
                     If introduced = False Then
@@ -132,23 +132,23 @@ ErrorHandler:
     ''' </summary>
     Public Function IsWorkflowInState(ByRef wfStatus As SPWorkflowState, ByRef workflow As SPWorkflow) As Boolean
         On Error GoTo ErrorHandler
-        Dim outPutV As Boolean = False
+        Dim isInState As Boolean = False
 
         ' Completed is tested through IsCompleted; any other chosen state must equal
         ' InternalState exactly.
         If (wfStatus = SPWorkflowState.Completed) Then
             If (workflow.IsCompleted) Then
-                outPutV = True
+                isInState = True
             Else
-                outPutV = False
+                isInState = False
             End If
         Else
             If (wfStatus = workflow.InternalState) Then
-                outPutV = True
+                isInState = True
             End If
         End If
 
-        Return outPutV
+        Return isInState
 ' After an error the function ends without a Return and so yields False.
 ErrorHandler:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetWorkflowStatus()", Err.Number & vbTab & Err.Description & vbTab)
