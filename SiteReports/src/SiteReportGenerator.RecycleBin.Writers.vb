@@ -14,7 +14,7 @@ Partial Public Class SiteUsageReporter
         If Not (web Is Nothing) Then
             If CommonFunctions2.IsValidUrl(web.Url, _includeHidden, False, Nothing) Then
                 'lets make a recycle bin object for this web
-                Dim rb As SPRecycleBinItemCollection = web.Site.RecycleBin
+                Dim recycleBinItems As SPRecycleBinItemCollection = web.Site.RecycleBin
                 Dim totalsize As Double = 0
                 Dim separator As New List(Of String)
 
@@ -23,7 +23,7 @@ Partial Public Class SiteUsageReporter
 
                 'write for a specific web only
                 'we need to count what the total number of deleted items is, just like in UI => recyclebin
-                For Each rbitem As SPRecycleBinItem In rb
+                For Each rbitem As SPRecycleBinItem In recycleBinItems
                     If web.Url = rbitem.Web.Url Then
                         ' Second-stage items are left out of both the count and the rows, so each
                         ' row's count matches the number of rows written for this web.
@@ -36,7 +36,7 @@ Partial Public Class SiteUsageReporter
                 Dim isrecordentered As Boolean = False
                 ' Rows are built for every first-stage item, but only rows whose web URL matches
                 ' this web are added to the table.
-                For Each iteminrecyclebin As SPRecycleBinItem In rb
+                For Each iteminrecyclebin As SPRecycleBinItem In recycleBinItems
                     If iteminrecyclebin.ItemState <> SPRecycleBinItemState.SecondStageRecycleBin Then
                         Dim rowItem1 As DataRow = _reportTable.NewRow
                         rowItem1("Web URL") = iteminrecyclebin.Web.Url
