@@ -298,7 +298,7 @@ ErrorHandler:
 
         On Error GoTo ErrorHandler
         Dim IsValid As Boolean = False
-        Dim Opening As Boolean = False
+        Dim openingLogFile As Boolean = False
         If Common.ReportDaysOptionSelected = True Then
             'Check If Report Days is selected on Report Criteria
 
@@ -333,9 +333,9 @@ ErrorHandler:
             ' "D:\Logs\W3SVC1\a.log".
             Me.LogFileName = Microsoft.VisualBasic.Mid(Path, InStrRev(Path, "\") + 1)
             With LogReader
-                Opening = True
+                openingLogFile = True
                 .OpenLogFile(Path, IISLog.IOMode.ForReading, "W3SVC", CurrentPort, "W3C Extended Log File Format")
-                Opening = False
+                openingLogFile = False
                 ' The first record is read before the loop so AtEndOfLog reflects it; each pass
                 ' handles the current record and then advances.
                 .ReadLogRecord()
@@ -361,7 +361,7 @@ ErrorHandler:
 ErrorHandler:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "ProcessFile()", Err.Number & vbTab & Err.Description)
         ' A file that cannot be opened is skipped rather than read.
-        If Opening Then IsValid = False
+        If openingLogFile Then IsValid = False
         Resume Next
 
     End Sub
@@ -408,20 +408,20 @@ ErrorHandler:
             _reportAdapter.Update(_reportTable)
             _reportTable.Rows.Clear()
 
-            Dim UIcost As IFormatProvider
+            Dim wholeNumberFormat As IFormatProvider
             ' A copy of the current culture's number format with zero decimals, so "n" gives
             ' grouped whole numbers, for example 12345 as "12,345" under en-US. Passing False
             ' ignores user overrides of the culture.
-            UIcost = New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name, False).NumberFormat()
-            CType(UIcost, System.Globalization.NumberFormatInfo).NumberDecimalDigits = 0
+            wholeNumberFormat = New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name, False).NumberFormat()
+            CType(wholeNumberFormat, System.Globalization.NumberFormatInfo).NumberDecimalDigits = 0
 
             ' Without marquee text progress goes through ReportProgress. Otherwise it goes through
             ' the status source passed in, which GetPageVisits supplies only when marquee text is
             ' set.
             If String.IsNullOrEmpty(Me._marqueeText) Then
-                ReportProgress("Retrieving " & Me.ReportName & " information for '" & CurrentWebApplication.Name & "'" + vbCrLf + IntLogEntryNumber.ToString("n", UIcost) & " log entries processed in " & strfilename & " (" & IntStage.ToString("n", UIcost) & " of " & StageCount.ToString("n", UIcost) & ") so far.", 0)
+                ReportProgress("Retrieving " & Me.ReportName & " information for '" & CurrentWebApplication.Name & "'" + vbCrLf + IntLogEntryNumber.ToString("n", wholeNumberFormat) & " log entries processed in " & strfilename & " (" & IntStage.ToString("n", wholeNumberFormat) & " of " & StageCount.ToString("n", wholeNumberFormat) & ") so far.", 0)
             Else
-                ProcessStatus.OnTaskRunnerStatusUpdate("Retrieving " & Me.ReportName & " information for '" & CurrentWebApplication.Name & "'" + vbCrLf + IntLogEntryNumber.ToString("n", UIcost) & " log entries processed in " & strfilename & " (" & IntStage.ToString("n", UIcost) & " of " & StageCount.ToString("n", UIcost) & ") so far.", 0)
+                ProcessStatus.OnTaskRunnerStatusUpdate("Retrieving " & Me.ReportName & " information for '" & CurrentWebApplication.Name & "'" + vbCrLf + IntLogEntryNumber.ToString("n", wholeNumberFormat) & " log entries processed in " & strfilename & " (" & IntStage.ToString("n", wholeNumberFormat) & " of " & StageCount.ToString("n", wholeNumberFormat) & ") so far.", 0)
             End If
         End If
         Exit Sub
