@@ -246,7 +246,7 @@ Partial Public Class WebApplicationReportCategory2
       ' Titles and descriptions are read in the SharePoint locale. If that locale cannot be
       ' found, nothing is written for this site and only a log entry is made.
       If CommonFunctions2.GetSharePointLocaleId(_LCID) Then
-         Dim cltr As New CultureInfo(_LCID)
+         Dim sharePointCulture As New CultureInfo(_LCID)
 
          Dim ActionDependency As SPFeatureDependency
          Dim ActionDependencies As SPFeatureDependencyCollection
@@ -276,9 +276,9 @@ Partial Public Class WebApplicationReportCategory2
                                     fdr.Item("Site URL") = siteUrl
                                  End If
 
-                                 fdr.Item("Feature Name") = feature.Definition.GetTitle(cltr)
+                                 fdr.Item("Feature Name") = feature.Definition.GetTitle(sharePointCulture)
                                  fdr.Item("Feature Folder Name") = feature.Definition.DisplayName
-                                 fdr.Item("Description") = feature.Definition.GetDescription(cltr)
+                                 fdr.Item("Description") = feature.Definition.GetDescription(sharePointCulture)
                                  Try
                                     ' The dependency's folder name is looked up among the
                                     ' farm's feature definitions by its id. If the lookup
@@ -322,9 +322,9 @@ Partial Public Class WebApplicationReportCategory2
                               fdr.Item("Site URL") = siteUrl
                            End If
 
-                           fdr.Item("Feature Name") = feature.Definition.GetTitle(cltr)
+                           fdr.Item("Feature Name") = feature.Definition.GetTitle(sharePointCulture)
                            fdr.Item("Feature Folder Name") = feature.Definition.DisplayName
-                           fdr.Item("Description") = feature.Definition.GetDescription(cltr)
+                           fdr.Item("Description") = feature.Definition.GetDescription(sharePointCulture)
                            fdr.Item("Hidden") = feature.Definition.Hidden.ToString
                            fdr.Item("Scope") = feature.FeatureDefinitionScope.ToString()
                            fdr.Item("Version") = feature.Version.Major & "." & feature.Version.Minor
