@@ -379,10 +379,10 @@ Err:
             ' This gives one row per workflow template available to the site collection's root
             ' web. A site with no templates writes no rows and sends no progress message.
             Dim templateWeb As SPWeb = siteCollection.OpenWeb
-            Dim wtc As Shpt.Workflow.SPWorkflowTemplateCollection = templateWeb.WorkflowTemplates
+            Dim workflowTemplates As Shpt.Workflow.SPWorkflowTemplateCollection = templateWeb.WorkflowTemplates
 
             Dim isHeading As Boolean = False
-            For Each wtp As Microsoft.SharePoint.Workflow.SPWorkflowTemplate In wtc
+            For Each wtp As Microsoft.SharePoint.Workflow.SPWorkflowTemplate In workflowTemplates
                 Dim parentRow As DataRow
                 parentRow = _reportTable.NewRow()
                 If webApplication.IsAdministrationWebApplication Then
@@ -416,7 +416,7 @@ Err:
                 wtp = Nothing
             Next
 
-            wtc = Nothing
+            workflowTemplates = Nothing
             templateWeb.Dispose()
         End If
         Exit Sub
