@@ -230,18 +230,18 @@ ErrHand:
         If subWebs IsNot Nothing Then
             If subWebs.Count > 0 Then
 
-                Dim mysub As SPWeb
-                For Each mysub In subWebs
-                    If mysub IsNot Nothing Then
+                Dim subWeb As SPWeb
+                For Each subWeb In subWebs
+                    If subWeb IsNot Nothing Then
                         ' Trimming after each append keeps the string ending in "OR", which
                         ' BuildWebIdFilter checks with EndsWith to cut the last one. Order is
                         ' depth-first, with each web followed by all its descendants.
-                        siteGUIDs = siteGUIDs & " ec.WebID='" + mysub.ID.ToString + "' OR "
+                        siteGUIDs = siteGUIDs & " ec.WebID='" + subWeb.ID.ToString + "' OR "
                         siteGUIDs = Trim(siteGUIDs)
-                        If mysub.Webs.Count > 0 Then
-                            siteGUIDs = GetSubSitesGUID(mysub, siteGUIDs)
+                        If subWeb.Webs.Count > 0 Then
+                            siteGUIDs = GetSubSitesGUID(subWeb, siteGUIDs)
                         End If
-                        mysub.Dispose()
+                        subWeb.Dispose()
                     End If
                 Next
             End If
@@ -463,9 +463,9 @@ ErrHand:
             Dim changequery As SPChangeQuery = Nothing
             Dim changes As SPChangeCollection
             ' Changes are read only when this returns True and also supplies a query.
-            Dim Canexit As Boolean = TryGetStartAndEndTokens(site, reportgeneratetype, starttoken, endToken, changequery, Nothing)
+            Dim hasTokens As Boolean = TryGetStartAndEndTokens(site, reportgeneratetype, starttoken, endToken, changequery, Nothing)
             changes = Nothing
-            If Canexit Then
+            If hasTokens Then
                 If changequery IsNot Nothing Then
                     ' Scope 3 reads the change log of the selected list only. Other scopes read
                     ' the change log of the given web.
