@@ -63,30 +63,30 @@ Partial Public Class AuditReportGenerator
                     ' Groups IIS log directories by front-end server, joined with "|". For
                     ' example, two rows for one server with C:\logs and D:\logs become
                     ' "C:\logs|D:\logs", so each server is visited once with all its folders.
-                    Dim hshtbl As New Hashtable()
+                    Dim logFoldersByServer As New Hashtable()
                     Dim IISLogFilePath As String = ""
                     Dim serverName As String = ""
                     For Each drTableRow As DataRow In dtTable.Rows
                         serverName = drTableRow.Item("Front-end Web Server")
                         IISLogFilePath = drTableRow.Item("IIS log directory")
-                        If hshtbl.ContainsKey(serverName) Then
-                            IISLogFilePath = hshtbl(serverName).ToString & "|" & IISLogFilePath
-                            hshtbl.Remove(serverName)
-                            hshtbl.Add(drTableRow.Item("Front-end Web Server"), IISLogFilePath)
+                        If logFoldersByServer.ContainsKey(serverName) Then
+                            IISLogFilePath = logFoldersByServer(serverName).ToString & "|" & IISLogFilePath
+                            logFoldersByServer.Remove(serverName)
+                            logFoldersByServer.Add(drTableRow.Item("Front-end Web Server"), IISLogFilePath)
                         Else
-                            hshtbl.Add(drTableRow.Item("Front-end Web Server"), IISLogFilePath)
+                            logFoldersByServer.Add(drTableRow.Item("Front-end Web Server"), IISLogFilePath)
                         End If
                         serverName = ""
                         IISLogFilePath = ""
                     Next
-                    For Each getHostName As Object In hshtbl.Keys
+                    For Each getHostName As Object In logFoldersByServer.Keys
                         ' Set per server because ProcessLine2 stamps this shared value into the
                         ' "Front-end Web Server" column of each row.
                         Common.SharePointWebServerName = ""
                         Common.SharePointWebServerName = getHostName.ToString
 
                         Dim logFolders() As String
-                        logFolders = hshtbl(getHostName).ToString.Split("|"c)
+                        logFolders = logFoldersByServer(getHostName).ToString.Split("|"c)
 
                         Array.Sort(logFolders)
                         For folderIndex As Integer = 0 To logFolders.Length - 1
@@ -162,7 +162,7 @@ Partial Public Class AuditReportGenerator
                         logFolders = Nothing
 
                     Next
-                    hshtbl = Nothing
+                    logFoldersByServer = Nothing
                 End If
                 dtTable = Nothing
             Next
@@ -361,12 +361,12 @@ errhand:
                 Dim ShortFileNameLocation As String = ""
 
                 Try
-                    Dim Test() As String
+                    Dim pathParts() As String
                     Dim Seperator() As Char
                     Seperator = "\"
-                    Test = strFilename.Split(Seperator)
+                    pathParts = strFilename.Split(Seperator)
                     ' Last path segment, used only in the progress text.
-                    ShortFileNameLocation = Test.GetValue(Test.Length - 1)
+                    ShortFileNameLocation = pathParts.GetValue(pathParts.Length - 1)
                 Catch ex As Exception
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "ProcessFile()", ex.Message)
                 End Try
