@@ -153,7 +153,7 @@ Partial Public Class AuditReportGenerator
                         End If
                     Next
                 Else
-                    Dim lt As String = ""
+                    Dim listTemplateType As String = ""
                     Dim listTemplate As SPListTemplate
                     Dim listTemplates As SPListTemplateCollection
                     listTemplates = sWeb.ListTemplates
@@ -179,7 +179,7 @@ Partial Public Class AuditReportGenerator
                             If listTemplate.Name = arrTemp(j) Then
                                 ' The template type is kept as a string and converted back to a
                                 ' number when compared with each list's BaseTemplate.
-                                lt = CType(listTemplate.Type, String)
+                                listTemplateType = CType(listTemplate.Type, String)
                                 For Each sList In listCol
                                     If foundValue Then
                                         Exit Sub
@@ -187,7 +187,7 @@ Partial Public Class AuditReportGenerator
                                     If Me.ShouldCancelCollection() Then
                                         Exit Sub
                                     End If
-                                    If CType(sList.BaseTemplate, Integer) = CType(lt, Double) Then
+                                    If CType(sList.BaseTemplate, Integer) = CType(listTemplateType, Double) Then
                                         Select Case Me._reportLabel
                                             Case "List Inventory"
                                                 SaveListInventory(sWeb, sList)
@@ -295,7 +295,7 @@ Partial Public Class AuditReportGenerator
                                     End If
                                 Next
                                 ' Cleared so no type carries over to the next matching name.
-                                lt = ""
+                                listTemplateType = ""
                             End If
                         Next
                     Next
