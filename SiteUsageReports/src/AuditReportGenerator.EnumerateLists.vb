@@ -105,49 +105,49 @@ Partial Public Class AuditReportGenerator
                                 ' GetAuditEventType cannot map is logged and no report is written
                                 ' for this list.
                                 Case "Audit Visited Items", "Audit Copied Items", "Audit Renamed Items", "Audit Checked-In Items", "Audit Checked-Out Items", "Audit Deleted Items", "Audit Restored Items", "Audit Profile Changed"
-                                    Dim events1 As SPAuditEventType
+                                    Dim auditEventType As SPAuditEventType
                                     ' The error is cleared so the check that follows reflects only
                                     ' the lookup.
                                     Err.Clear()
-                                    events1 = CommonFunctions2.GetAuditEventType(Me._reportLabel)
+                                    auditEventType = CommonFunctions2.GetAuditEventType(Me._reportLabel)
                                     If Not Err.Number = 0 Then
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "EnumerateLists() - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
                                     Else
-                                        GenerateAuditReport(sWeb, sList, events1)
+                                        GenerateAuditReport(sWeb, sList, auditEventType)
                                     End If
                                 Case "Audit Custom Events"
-                                    Dim events2 As SPAuditEventType
+                                    Dim auditEventType As SPAuditEventType
                                     Err.Clear()
-                                    events2 = CommonFunctions2.GetAuditEventType("Audit Custom Events")
+                                    auditEventType = CommonFunctions2.GetAuditEventType("Audit Custom Events")
                                     If Not Err.Number = 0 Then
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
                                     Else
-                                        WriteAuditEntries(sWeb, sList, events2, "Audit Custom Events")
+                                        WriteAuditEntries(sWeb, sList, auditEventType, "Audit Custom Events")
                                     End If
                                 ' This one label writes three reports in a fixed order: created,
                                 ' updated, then deleted items. Each uses its own event type.
                                 Case "Audit Item Actions"
-                                    Dim events3 As SPAuditEventType
+                                    Dim auditEventType As SPAuditEventType
                                     Err.Clear()
-                                    events3 = CommonFunctions2.GetAuditEventType("Audit Created Items")
+                                    auditEventType = CommonFunctions2.GetAuditEventType("Audit Created Items")
                                     If Not Err.Number = 0 Then
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
                                     Else
-                                        FillAuditReport(sWeb, sList, events3, "Audit Created Items")
+                                        FillAuditReport(sWeb, sList, auditEventType, "Audit Created Items")
                                     End If
                                     Err.Clear()
-                                    events3 = CommonFunctions2.GetAuditEventType("Audit Updated Items")
+                                    auditEventType = CommonFunctions2.GetAuditEventType("Audit Updated Items")
                                     If Not Err.Number = 0 Then
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
                                     Else
-                                        FillAuditReport(sWeb, sList, events3, "Audit Updated Items")
+                                        FillAuditReport(sWeb, sList, auditEventType, "Audit Updated Items")
                                     End If
                                     Err.Clear()
-                                    events3 = CommonFunctions2.GetAuditEventType("Audit Deleted Items")
+                                    auditEventType = CommonFunctions2.GetAuditEventType("Audit Deleted Items")
                                     If Not Err.Number = 0 Then
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
                                     Else
-                                        FillAuditReport(sWeb, sList, events3, "Audit Deleted Items")
+                                        FillAuditReport(sWeb, sList, auditEventType, "Audit Deleted Items")
                                     End If
                             End Select
                         End If
@@ -247,49 +247,49 @@ Partial Public Class AuditReportGenerator
                                             Case "List Folders Security"
                                                 WriteListFoldersSecurity(sWeb, sList, sList.RootFolder)
                                             Case "Audit Visited Items", "Audit Updated Items", "Audit Copied Items", "Audit Renamed Items", "Audit Checked-In Items", "Audit Checked-Out Items", "Audit Deleted Items", "Audit Restored Items", "Audit Profile Changed"
-                                                Dim events1 As SPAuditEventType
+                                                Dim auditEventType As SPAuditEventType
                                                 Err.Clear()
-                                                events1 = CommonFunctions2.GetAuditEventType(Me._reportLabel)
+                                                auditEventType = CommonFunctions2.GetAuditEventType(Me._reportLabel)
                                                 If Not Err.Number = 0 Then
                                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "EnumerateLists() - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
                                                 Else
-                                                    GenerateAuditReport(sWeb, sList, events1)
+                                                    GenerateAuditReport(sWeb, sList, auditEventType)
                                                 End If
                                             Case "Audit Custom Events"
-                                                Dim events2 As SPAuditEventType
+                                                Dim auditEventType As SPAuditEventType
                                                 Err.Clear()
-                                                events2 = CommonFunctions2.GetAuditEventType("Audit Custom Events")
+                                                auditEventType = CommonFunctions2.GetAuditEventType("Audit Custom Events")
                                                 If Not Err.Number = 0 Then
                                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
                                                 Else
-                                                    WriteAuditEntries(sWeb, sList, events2, "Audit Custom Events")
+                                                    WriteAuditEntries(sWeb, sList, auditEventType, "Audit Custom Events")
                                                 End If
                                             Case "Checked Out Documents (Library only)"
                                                 ' Unlike the "All" branch, this reports the whole
                                                 ' list rather than passing its root folder.
                                                 CollectCheckedOutDocumentsReport2(sWeb, sList)
                                             Case "Audit Item Actions"
-                                                Dim events3 As SPAuditEventType
+                                                Dim auditEventType As SPAuditEventType
                                                 Err.Clear()
-                                                events3 = CommonFunctions2.GetAuditEventType("Audit Created Items")
+                                                auditEventType = CommonFunctions2.GetAuditEventType("Audit Created Items")
                                                 If Not Err.Number = 0 Then
                                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
                                                 Else
-                                                    FillAuditReport(sWeb, sList, events3, "Audit Created Items")
+                                                    FillAuditReport(sWeb, sList, auditEventType, "Audit Created Items")
                                                 End If
                                                 Err.Clear()
-                                                events3 = CommonFunctions2.GetAuditEventType("Audit Updated Items")
+                                                auditEventType = CommonFunctions2.GetAuditEventType("Audit Updated Items")
                                                 If Not Err.Number = 0 Then
                                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
                                                 Else
-                                                    FillAuditReport(sWeb, sList, events3, "Audit Updated Items")
+                                                    FillAuditReport(sWeb, sList, auditEventType, "Audit Updated Items")
                                                 End If
                                                 Err.Clear()
-                                                events3 = CommonFunctions2.GetAuditEventType("Audit Deleted Items")
+                                                auditEventType = CommonFunctions2.GetAuditEventType("Audit Deleted Items")
                                                 If Not Err.Number = 0 Then
                                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", Reflection.MethodBase.GetCurrentMethod().Name & " - Get Audit Event", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
                                                 Else
-                                                    FillAuditReport(sWeb, sList, events3, "Audit Deleted Items")
+                                                    FillAuditReport(sWeb, sList, auditEventType, "Audit Deleted Items")
                                                 End If
                                         End Select
                                     End If
