@@ -354,29 +354,29 @@ Private Function FormatFieldValue(ByVal fieldname As String, ByVal cellvalue As 
                     cellvalue = cellvalue
                 End If
             Case SPFieldType.User
-                Dim ud As New List(Of Integer)
+                Dim hashPositions As New List(Of Integer)
                 Try
                     For i = 0 To cellvalue.Length - 1
                         If cellvalue.ElementAt(i).ToString = "#" Then
-                            ud.Add(i)
+                            hashPositions.Add(i)
                         End If
                     Next
-                    If ud.Count <> 0 Then
-                        Dim c1 As String : Dim c2 As String : Dim c3 As String
-                        c1 = "" : c2 = "" : c3 = ""
-                        c1 = cellvalue : Dim index As Integer = 0
+                    If hashPositions.Count <> 0 Then
+                        Dim remainder As String : Dim nextRemainder As String : Dim joinedValues As String
+                        remainder = "" : nextRemainder = "" : joinedValues = ""
+                        remainder = cellvalue : Dim index As Integer = 0
                         ' Works like the lookup case. With a single '#' the loop exits at once, so
                         ' "12;#User A" becomes "User A".
-                        For index = 0 To ud.Count
-                            If index = ud.Count - 1 Then Exit For
-                            c1 = c1.Substring(c1.IndexOf("#") + 1)
-                            c2 = c1
-                            c1 = c1.Substring(0, c1.IndexOf(";"))
-                            If (index Mod 2) = 0 Then c3 += c1 + "; " Else c3 = c3
-                            c1 = c2
+                        For index = 0 To hashPositions.Count
+                            If index = hashPositions.Count - 1 Then Exit For
+                            remainder = remainder.Substring(remainder.IndexOf("#") + 1)
+                            nextRemainder = remainder
+                            remainder = remainder.Substring(0, remainder.IndexOf(";"))
+                            If (index Mod 2) = 0 Then joinedValues += remainder + "; " Else joinedValues = joinedValues
+                            remainder = nextRemainder
                         Next
                         cellvalue = cellvalue.Substring(cellvalue.LastIndexOf("#") + 1)
-                        cellvalue = c3 + cellvalue
+                        cellvalue = joinedValues + cellvalue
                     Else
                         If cellvalue.Contains(";#") Then
                             cellvalue = cellvalue.Substring(cellvalue.IndexOf("#") + 1)
@@ -407,28 +407,28 @@ Private Function FormatFieldValue(ByVal fieldname As String, ByVal cellvalue As 
                     cellvalue = cellvalue.Substring((cellvalue.IndexOf("#") + 1))
                 End If
             Case SPFieldType.MultiChoice
-                Dim ud As New List(Of Integer)
+                Dim hashPositions As New List(Of Integer)
                 Try
                     For i = 0 To cellvalue.Length - 1
                         If cellvalue.ElementAt(i).ToString = "#" Then
-                            ud.Add(i)
+                            hashPositions.Add(i)
                         End If
                     Next
-                    If ud.Count > 1 Then
-                        Dim c1 As String : Dim c2 As String : Dim c3 As String
-                        c3 = "" : c1 = "" : c2 = ""
-                        c1 = cellvalue : Dim index As Integer = 0
+                    If hashPositions.Count > 1 Then
+                        Dim remainder As String : Dim nextRemainder As String : Dim joinedValues As String
+                        joinedValues = "" : remainder = "" : nextRemainder = ""
+                        remainder = cellvalue : Dim index As Integer = 0
                         ' Keeps every piece between a '#' and the next ';'. For example,
                         ' ";#Red;#Blue;#" gives "Red, Blue, ", which is cut back to "Red, Blue".
-                        For index = 0 To ud.Count
-                            If index = ud.Count - 1 Then Exit For
-                            c1 = c1.Substring(c1.IndexOf("#") + 1)
-                            c2 = c1
-                            c1 = c1.Substring(0, c1.IndexOf(";"))
-                            c3 = c3 + c1 + ", "
-                            c1 = c2
+                        For index = 0 To hashPositions.Count
+                            If index = hashPositions.Count - 1 Then Exit For
+                            remainder = remainder.Substring(remainder.IndexOf("#") + 1)
+                            nextRemainder = remainder
+                            remainder = remainder.Substring(0, remainder.IndexOf(";"))
+                            joinedValues = joinedValues + remainder + ", "
+                            remainder = nextRemainder
                         Next
-                        cellvalue = c3.Substring(0, c3.LastIndexOf(","))
+                        cellvalue = joinedValues.Substring(0, joinedValues.LastIndexOf(","))
                     Else
                         cellvalue = cellvalue.Substring((cellvalue.IndexOf("#") + 1))
                     End If
