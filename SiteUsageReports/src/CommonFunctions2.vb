@@ -458,7 +458,6 @@ ErrorHandler:
     ''' It returns Nothing when no list matches or the lookup fails.
     ''' </summary>
     Public Shared Function FindListByFolderName(ByVal folderName As String, ByVal web As SPWeb) As SPList
-        Dim foundList As SPList
         Dim lists As SPListCollection
         Try
             lists = web.Lists
@@ -468,16 +467,14 @@ ErrorHandler:
             For Each list As SPList In lists
                 If String.Compare(list.RootFolder.Name, folderName, True) = 0 Then
                     lists = Nothing
-                    foundList = list
-                    Return foundList
+                    Return list
                 End If
             Next
             Return Nothing
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("CommonFunctions", "IsValidLibrary()", Err.Number & vbTab & Err.Description & web.Url)
             lists = Nothing
-            foundList = Nothing
-            Return foundList
+            Return Nothing
         Finally
             lists = Nothing
         End Try
