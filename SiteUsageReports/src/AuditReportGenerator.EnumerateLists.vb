@@ -30,7 +30,7 @@ Partial Public Class AuditReportGenerator
                         End If
                         ' Only this branch leaves out base templates 111, 113 and 114. The
                         ' filtered branch below does not.
-                        If Not sList.BaseTemplate = 111 And Not sList.BaseTemplate = 114 And Not sList.BaseTemplate = 113 Then
+                        If Not sList.BaseTemplate = SPListTemplateType.WebTemplateCatalog And Not sList.BaseTemplate = SPListTemplateType.ListTemplateCatalog And Not sList.BaseTemplate = SPListTemplateType.WebPartCatalog Then
                             Select Case Me._reportLabel
                                 Case "List Inventory"
                                     SaveListInventory(sWeb, sList)
