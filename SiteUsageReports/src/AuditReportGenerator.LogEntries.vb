@@ -39,7 +39,7 @@ Partial Public Class AuditReportGenerator
                 For Each oSPList In oSPLists
                     ' Lists whose base template is 111, 113 or 114 are left out of the "All"
                     ' count.
-                    If Not (oSPList.BaseTemplate = 111) And Not (oSPList.BaseTemplate = 114) And Not (oSPList.BaseTemplate = 113) Then
+                    If Not (oSPList.BaseTemplate = SPListTemplateType.WebTemplateCatalog) And Not (oSPList.BaseTemplate = SPListTemplateType.ListTemplateCatalog) And Not (oSPList.BaseTemplate = SPListTemplateType.WebPartCatalog) Then
                         ' _matchingListCount is a field, not a local. Counts add onto whatever it
                         ' already held, and recursive calls for sub-webs add into the same
                         ' total, so reset it before a fresh count.
