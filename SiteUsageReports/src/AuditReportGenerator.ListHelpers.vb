@@ -142,7 +142,7 @@ NoDataFound:
         ' name would match the test below.
         If L.BaseTemplate = SPListTemplateType.ListTemplateCatalog Or L.BaseTemplate = SPListTemplateType.WebPartCatalog Or L.BaseTemplate = SPListTemplateType.WebTemplateCatalog Then
             Return False
-        ElseIf L.BaseTemplate = 212 Then
+        ElseIf L.BaseTemplate = SPListTemplateType.HomePageLibrary Then
             Return False
         ElseIf L.BaseTemplate = SPListTemplateType.DocumentLibrary Or L.BaseTemplate = SPListTemplateType.XMLForm Or _
             InStr(L.GetType.ToString, "SPDocumentLibrary") Or L.BaseTemplate = SPListTemplateType.PictureLibrary Or _
