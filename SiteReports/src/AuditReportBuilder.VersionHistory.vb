@@ -137,7 +137,7 @@ L0:
                     ElseIf sel = "ContentType" Then
                         ' BaseType 0 is a generic list; any other base type is read through the
                         ' file versions of a document library.
-                        If vList.BaseType <> 0 Then
+                        If vList.BaseType <> SPBaseType.GenericList Then
                             Dim file_version_collection As Microsoft.SharePoint.SPFileVersionCollection
                             file_version_collection = ver.ListItem.File.Versions
                             For Each file_version As Microsoft.SharePoint.SPFileVersion In file_version_collection
@@ -171,7 +171,7 @@ L0:
                                 val = ver.ListItem("ContentType").ToString
                             End If
 
-                        ElseIf vList.BaseType = 0 Then
+                        ElseIf vList.BaseType = SPBaseType.GenericList Then
                             Dim _ctypeID As String = ver("ContentTypeId").ToString()
                             Dim splistContentTypes As Microsoft.SharePoint.SPContentTypeCollection = vList.ContentTypes
                             Dim targetContentType As Microsoft.SharePoint.SPContentType
