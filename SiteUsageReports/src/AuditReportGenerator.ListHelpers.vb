@@ -176,22 +176,22 @@ ErrorHandling:
         Return Nothing
     End Function
     Private Function GetListInternalName2(ByVal objList As SPList) As String
-        Dim sTemp As String = ""
+        Dim internalName As String = ""
         On Error GoTo ErrorHandling
         ' An empty DefaultViewUrl yields "".
         If objList.DefaultViewUrl <> "" Then
-            sTemp = objList.DefaultViewUrl
+            internalName = objList.DefaultViewUrl
             ' Example: "/sites/a/Shared Documents/Forms/AllItems.aspx" drops the page to
             ' ".../Shared Documents/Forms", then drops "Forms", then keeps "Shared Documents".
             ' "/sites/a/Lists/Tasks/AllItems.aspx" gives "Tasks".
-            sTemp = Mid(sTemp, 1, InStrRev(sTemp, "/") - 1)
+            internalName = Mid(internalName, 1, InStrRev(internalName, "/") - 1)
             ' Appending "/" makes only a whole "Forms" segment match.
-            If (sTemp & "/").EndsWith("/Forms/") Then
-                sTemp = Mid(sTemp, 1, InStrRev(sTemp, "/") - 1)
+            If (internalName & "/").EndsWith("/Forms/") Then
+                internalName = Mid(internalName, 1, InStrRev(internalName, "/") - 1)
             End If
-            sTemp = Mid(sTemp, InStrRev(sTemp, "/") + 1)
+            internalName = Mid(internalName, InStrRev(internalName, "/") + 1)
         End If
-        Return sTemp
+        Return internalName
 ErrorHandling:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListInternalName()", Err.Number & vbTab & Err.Description & vbTab & _currentWeb.Url)
         Return ""
