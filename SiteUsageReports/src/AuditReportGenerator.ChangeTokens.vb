@@ -170,13 +170,13 @@ Partial Public Class AuditReportGenerator
 
     ''' <summary>
     ''' Builds the same tokens and query, but without checking when the change log begins and
-    ''' without writing the window back to Common. Here Dte is one day after the job started.
+    ''' without writing the window back to Common. Here windowStartDate is one day after the job started.
     ''' </summary>
     Private Sub GetStartAndEndTokens2(ByVal objWeb As SPWeb, ByVal eScope As ReportScope, ByRef objStartToken As SPChangeToken, ByRef objEndToken As SPChangeToken, ByRef objQuery As SPChangeQuery, Optional ByVal objList As SPList = Nothing)
         ' Any failing statement is logged with the web URL and execution resumes at the next
         ' statement, so the ByRef outputs may be left unset.
         On Error GoTo e
-        Dim Dte As Date
+        Dim windowStartDate As Date
         Dim StartDate As Date
         Dim EndDate As Date
         Dim DaysBetween As Integer
@@ -189,8 +189,8 @@ Partial Public Class AuditReportGenerator
         DaysBetween = 0
         DaysBetween = DateTime.Now.Subtract(ChangeLogJobStartedAt).Days
         ' Example: a job started on the 3rd at 02:30 gives a window start of the 4th at 02:30.
-        Dte = ChangeLogJobStartedAt.AddDays(1) 'added one
-        WindowStart = Dte
+        windowStartDate = ChangeLogJobStartedAt.AddDays(1) 'added one
+        WindowStart = windowStartDate
         If Common.ReportDaysOptionSelected Then
             If _checkWebFlag = False Then
                 If Common.IsReportDaysDateRangeChanged Then
@@ -200,7 +200,7 @@ Partial Public Class AuditReportGenerator
             If blnFirstRun Then
                 StartDate = objWeb.Created
             ElseIf _reportDays > DaysBetween Then
-                StartDate = Dte
+                StartDate = windowStartDate
             Else
                 ' Goes N days back from today at the last run's time of day.
                 StartDate = Date.Now.Date.AddDays(-_reportDays)
@@ -211,15 +211,15 @@ Partial Public Class AuditReportGenerator
             If blnFirstRun Then
                 StartDate = ChangeLogJobStartedAt
             Else
-                If Dte.Date = Common.ReportStartDate Then
-                    If Common.ReportStartDate < Dte Then
-                        StartDate = Dte
+                If windowStartDate.Date = Common.ReportStartDate Then
+                    If Common.ReportStartDate < windowStartDate Then
+                        StartDate = windowStartDate
                     Else
                         StartDate = Common.ReportStartDate.Add(dtLastRunTime.TimeOfDay)
                     End If
                 Else
-                    If Common.ReportStartDate < Dte Then
-                        StartDate = Dte
+                    If Common.ReportStartDate < windowStartDate Then
+                        StartDate = windowStartDate
                     Else
                         StartDate = Common.ReportStartDate
                     End If
@@ -280,7 +280,7 @@ e:
     ''' </summary>
     Private Function TryGetStartAndEndTokens(ByVal objWeb As SPWeb, ByVal eScope As ReportScope, ByRef objStartToken As SPChangeToken, ByRef objEndToken As SPChangeToken, ByRef objQuery As SPChangeQuery, Optional ByVal objList As SPList = Nothing) As Boolean
         Dim blnFirstRun As Boolean
-        Dim Dte As Date
+        Dim windowStartDate As Date
         Dim StartDate As Date
         Dim EndDate As Date
         Dim DaysBetween As Integer
@@ -293,13 +293,13 @@ e:
             Data.GetLastRunTimeOfChangeLogJob(objWeb.Url, dtLastRunTime, blnFirstRun, True, ChangeLogJobStartedAt)
             LastRunTime = dtLastRunTime
             DaysBetween = 0
-            ' Days truncates partial days, so a job started 10 days 20 hours ago gives 10. Dte is
+            ' Days truncates partial days, so a job started 10 days 20 hours ago gives 10. windowStartDate is
             ' then that calendar day at the last run's time of day, e.g. today minus 10 days at
             ' 02:30.
             DaysBetween = Now.Subtract(ChangeLogJobStartedAt).Days
-            Dte = Now.Date.AddDays(-DaysBetween)
-            Dte = Dte.Add(dtLastRunTime.TimeOfDay)
-            WindowStart = Dte
+            windowStartDate = Now.Date.AddDays(-DaysBetween)
+            windowStartDate = windowStartDate.Add(dtLastRunTime.TimeOfDay)
+            WindowStart = windowStartDate
             ' objList is optional, but it must be passed when the report is "List Activity".
             If Common.GReportName = "List Activity" Then
                 ChangeLogReportsAvailableSinceDate = CommonFunctions.GetFirstDateOfChangeLog(objList)
@@ -390,11 +390,11 @@ e:
                         StartDate = ChangeLogReportsAvailableSinceDate
                     End If
                 ElseIf _dateRangeOption = "Last N Days" Then
-                    ' When N is more than the days the job has run, the window starts at Dte.
+                    ' When N is more than the days the job has run, the window starts at windowStartDate.
                     ' Otherwise it starts N days back at the last run's time of day, e.g. N=7 with
                     ' a last run at 02:30 gives today minus 7 days at 02:30.
                     If _reportDays > DaysBetween Then
-                        StartDate = Dte
+                        StartDate = windowStartDate
                     Else
                         StartDate = Now.Date.AddDays(-_reportDays)
                         StartDate = StartDate.Add(dtLastRunTime.TimeOfDay)
@@ -416,16 +416,16 @@ e:
                     StartDate = ChangeLogJobStartedAt
                 Else
                     ' The left side is the date the job started. If the chosen start is that day,
-                    ' the window starts at the last run's time of day, but never before Dte.
+                    ' the window starts at the last run's time of day, but never before windowStartDate.
                     If Now.Date.AddDays(-Now.Date.Subtract(ChangeLogJobStartedAt.Date).Days) = Common.ReportStartDate Then
-                        If Common.ReportStartDate < Dte Then
-                            StartDate = Dte
+                        If Common.ReportStartDate < windowStartDate Then
+                            StartDate = windowStartDate
                         Else
                             StartDate = Common.ReportStartDate.Add(dtLastRunTime.TimeOfDay)
                         End If
                     Else
-                        If Common.ReportStartDate < Dte Then
-                            StartDate = Dte
+                        If Common.ReportStartDate < windowStartDate Then
+                            StartDate = windowStartDate
                         Else
                             StartDate = Common.ReportStartDate
                         End If
