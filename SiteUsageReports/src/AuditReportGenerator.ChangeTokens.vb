@@ -495,7 +495,7 @@ e:
         Dim blnFound As Boolean = False
         Dim objListTemplate As SPListTemplate
         Dim colListTypes As SPListTemplateCollection
-        Dim s As String = ""
+        Dim listTemplateType As String = ""
         Dim arrLst() As String
         Dim i As Integer
         Try
@@ -509,10 +509,10 @@ e:
             For Each objListTemplate In colListTypes
                 For i = 0 To arrLst.Length - 1
                     If objListTemplate.Name = arrLst(i) Then
-                        ' s is a String here, so the comparison below converts it back to a
+                        ' listTemplateType is a String here, so the comparison below converts it back to a
                         ' number.
-                        s = objListTemplate.Type
-                        If CInt(objList.BaseTemplate) = s Then
+                        listTemplateType = objListTemplate.Type
+                        If CInt(objList.BaseTemplate) = listTemplateType Then
                             blnFound = True
                             CheckListTemplate2 = blnFound
                             Exit Function
