@@ -23,7 +23,7 @@ Partial Public Class WebApplicationReportCategory2
         ' Any failing statement is logged, and execution resumes at the next statement. A property
         ' that cannot be read leaves its column empty but the row is still written.
         On Error GoTo ErrMsg
-        Dim bInfo As Boolean = False
+        Dim statusShown As Boolean = False
         If Not objWebApplications Is Nothing Then
             'Ado.net implementation
             Dim drSummary As DataRow
@@ -127,10 +127,10 @@ Partial Public Class WebApplicationReportCategory2
             ' the table holding only the row just written.
             _reportAdapter.Update(_reportTable)
             _reportTable.Rows.Clear()
-            ' bInfo is local and starts False, so this message is sent on every call.
-            If bInfo = False Then
+            ' statusShown is local and starts False, so this message is sent on every call.
+            If statusShown = False Then
                 ReportProgress("Retrieving " & ReportName & " information for '" & objWebApplications.Name & "'", 0)
-                bInfo = True
+                statusShown = True
             End If
             If Not drSummary Is Nothing Then
                 drSummary = Nothing
