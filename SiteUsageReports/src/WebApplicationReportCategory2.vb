@@ -328,7 +328,7 @@ ErrorHandler:
                                         ' The flag is reset for every feature, so the progress
                                         ' message is sent once per feature rather than once
                                         ' per run.
-                                        Dim flag As Boolean = False
+                                        Dim statusShown As Boolean = False
                                         ' A feature with activation dependencies produces one
                                         ' row per dependency. A feature without them produces
                                         ' a single row with no Action Dependency Feature
@@ -389,9 +389,9 @@ ErrorHandler:
                                                             _reportAdapter.Update(_reportTable)
                                                             _reportTable.Rows.Clear()
 
-                                                            If flag = False Then
+                                                            If statusShown = False Then
                                                                 ReportProgress("Retrieving " & ReportName & " information for All WebApplication", 0)
-                                                                flag = True
+                                                                statusShown = True
                                                             End If
                                                         Catch ex As Exception
                                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFarmFeaturesInformationIntoDB", "Table Upadation", ex.Message)
@@ -434,9 +434,9 @@ ErrorHandler:
                                                 End If
                                                 _reportAdapter.Update(_reportTable)
                                                 _reportTable.Rows.Clear()
-                                                If flag = False Then
+                                                If statusShown = False Then
                                                     ReportProgress("Retrieving " & ReportName & " information for All WebApplication", 0)
-                                                    flag = True
+                                                    statusShown = True
                                                 End If
                                             Catch ex As Exception
                                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFarmFeaturesInformationIntoDB", "Table Updation", ex.Message)
