@@ -32,7 +32,7 @@ Partial Public Class AuditReportGenerator
             lSPUserNameAndLoginName = New Hashtable
             lListColl = iWeb.Lists
             Dim lChange As SPChange
-            Dim lChangeItems As SPChangeItem
+            Dim lChangeItem As SPChangeItem
             Dim sSiteurl As String = ""
             Dim sWebTitle As String = ""
 
@@ -83,7 +83,7 @@ Partial Public Class AuditReportGenerator
                     ' for it.
                     _changesVisited = _changesVisited + 1
 
-                    lChangeItems = CType(lChange, SPChangeItem)
+                    lChangeItem = CType(lChange, SPChangeItem)
 
                     Dim spListItem As SPListItem
                     Dim spList As SPList = Nothing
@@ -93,7 +93,7 @@ Partial Public Class AuditReportGenerator
                     If _reportScope = 3 Then
                         spList = _currentList
                     Else
-                        spList = lListColl(lChangeItems.ListId)
+                        spList = lListColl(lChangeItem.ListId)
                     End If
 
 
@@ -119,7 +119,7 @@ Partial Public Class AuditReportGenerator
                     If IsListItem Then
                         Dim newRow As DataRow
                         spListItem = Nothing
-                        iItemId = lChangeItems.Id
+                        iItemId = lChangeItem.Id
                         spListItem = spList.GetItemById(iItemId)
                         If Not spListItem Is Nothing Then
                             newRow = Nothing
@@ -130,11 +130,11 @@ Partial Public Class AuditReportGenerator
                             newRow("Web Title") = sWebTitle
 
                             If iActivityType = ReportScope.None Then
-                                newRow("Created Date") = lChangeItems.Time.ToLocalTime
+                                newRow("Created Date") = lChangeItem.Time.ToLocalTime
                             ElseIf iActivityType = ReportScope.ModifiedItems Then
-                                newRow("Modified Date") = lChangeItems.Time.ToLocalTime
+                                newRow("Modified Date") = lChangeItem.Time.ToLocalTime
                             ElseIf iActivityType = ReportScope.DeletedItems Then
-                                newRow("Deleted Date") = lChangeItems.Time.ToLocalTime
+                                newRow("Deleted Date") = lChangeItem.Time.ToLocalTime
 
                             End If
 
@@ -209,15 +209,15 @@ Partial Public Class AuditReportGenerator
                                 If iActivityType = ReportScope.None Then
                                     newRow.Item("Created By - Display Name") = sChangedBy
                                     newRow.Item("Created By - User Name") = sFinalChangedBy
-                                    newRow.Item("Created Date") = lChangeItems.Time.ToLocalTime
+                                    newRow.Item("Created Date") = lChangeItem.Time.ToLocalTime
                                 ElseIf iActivityType = ReportScope.ModifiedItems Then
                                     newRow.Item("Modified By - Display Name") = sChangedBy
                                     newRow.Item("Modified By - User Name") = sFinalChangedBy
-                                    newRow.Item("Modified Date") = lChangeItems.Time.ToLocalTime
+                                    newRow.Item("Modified Date") = lChangeItem.Time.ToLocalTime
                                 ElseIf iActivityType = ReportScope.DeletedItems Then
                                     newRow.Item("Deleted By - Display Name") = sFinalChangedBy
                                     newRow.Item("Deleted By - User Name") = sFinalChangedBy
-                                    newRow.Item("Deleted Date") = lChangeItems.Time.ToLocalTime
+                                    newRow.Item("Deleted Date") = lChangeItem.Time.ToLocalTime
                                 End If
                             End If
 
@@ -397,7 +397,7 @@ L0:
                     Return
                 End If
 
-                For Each lChangeItem As SPChange In colOfChangeObjects
+                For Each lChange As SPChange In colOfChangeObjects
 
                     If ShouldCancelCollection() Then
                         Return
@@ -408,8 +408,8 @@ L0:
                         GoTo ExitForDelvedChangeItem
                     End If
 
-                    Dim lChangeItem2 As SPChangeItem
-                    lChangeItem2 = CType(lChangeItem, SPChangeItem)
+                    Dim lChangeItem As SPChangeItem
+                    lChangeItem = CType(lChange, SPChangeItem)
 
                     'Get the list of the deleted item
                     spList = Nothing
@@ -421,7 +421,7 @@ L0:
                             spList = _currentList
 
                         Else
-                            spList = colOfLists(lChangeItem2.ListId)
+                            spList = colOfLists(lChangeItem.ListId)
                         End If
 
                     Catch ex As Exception
@@ -456,7 +456,7 @@ L0:
 
                             sFirstName = ""
                             If Not dt Is Nothing Then
-                                dr = dt.Select("Id='" & lChangeItem2.UniqueId.ToString & "'")
+                                dr = dt.Select("Id='" & lChangeItem.UniqueId.ToString & "'")
                                 If Not dr Is Nothing And dr.Length > 0 Then
                                     lDRRow = dr(0)
 
@@ -539,7 +539,7 @@ L0:
 
                             ' Written even when no recycle-bin row matched. Such a row carries
                             ' only the web, the web title and this date.
-                            newRow("Deleted Date") = lChangeItem2.Time.ToLocalTime
+                            newRow("Deleted Date") = lChangeItem.Time.ToLocalTime
 
                             _reportTable.Rows.Add(newRow)
                             _reportAdapter.Update(_reportTable)
