@@ -335,31 +335,31 @@ Partial Public Class AuditReportGenerator
                                                             ' error.
                                                             dtAuditReportRecordset("Item Type") = "Site"
                                                             dtAuditReportRecordset("Item Name") = "siteCollection"
-                                                            Dim gSite1 As Guid
-                                                            Dim spSite1 As SPSite
-                                                            Dim SPASPWeb1 As SPWeb
-                                                            gSite1 = objAuditEntry.SiteId
+                                                            Dim entrySiteId As Guid
+                                                            Dim entrySite As SPSite
+                                                            Dim entryWeb As SPWeb
+                                                            entrySiteId = objAuditEntry.SiteId
                                                             ' The site is opened from the entry's SiteId, and
                                                             ' its web's title becomes the item name.
-                                                            spSite1 = New SPSite(gSite1)
-                                                            SPASPWeb1 = spSite1.OpenWeb
-                                                            dtAuditReportRecordset("Item Name") = SPASPWeb1.Title
-                                                            SPASPWeb1.Dispose()
-                                                            spSite1.Dispose()
+                                                            entrySite = New SPSite(entrySiteId)
+                                                            entryWeb = entrySite.OpenWeb
+                                                            dtAuditReportRecordset("Item Name") = entryWeb.Title
+                                                            entryWeb.Dispose()
+                                                            entrySite.Dispose()
                                                         Case SPAuditItemType.Web
                                                             ' Resolved the same way as Site entries, from
                                                             ' SiteId, so the name shown is that web's title.
                                                             dtAuditReportRecordset("Item Type") = "Web"
                                                             dtAuditReportRecordset("Item Name") = "WebSite"
-                                                            Dim gSite1 As Guid
-                                                            Dim spSite1 As SPSite
-                                                            Dim SPASPWeb1 As SPWeb
-                                                            gSite1 = objAuditEntry.SiteId
-                                                            spSite1 = New SPSite(gSite1)
-                                                            SPASPWeb1 = spSite1.OpenWeb
-                                                            dtAuditReportRecordset("Item Name") = SPASPWeb1.Title
-                                                            SPASPWeb1.Dispose()
-                                                            spSite1.Dispose()
+                                                            Dim entrySiteId As Guid
+                                                            Dim entrySite As SPSite
+                                                            Dim entryWeb As SPWeb
+                                                            entrySiteId = objAuditEntry.SiteId
+                                                            entrySite = New SPSite(entrySiteId)
+                                                            entryWeb = entrySite.OpenWeb
+                                                            dtAuditReportRecordset("Item Name") = entryWeb.Title
+                                                            entryWeb.Dispose()
+                                                            entrySite.Dispose()
                                                     End Select
                                                 ElseIf strReportName = "Audit Created Items" Then
                                                     If objAuditEntry.ItemType = SPAuditItemType.List Then
@@ -385,26 +385,26 @@ Partial Public Class AuditReportGenerator
                                                         If Not (auditList Is Nothing) And auditList.Length > 0 Then
                                                             Dim dr As DataRow = auditList(0)
                                                             Dim strItemName As String
-                                                            Dim strItemName1 As String
-                                                            Dim GUIDl1 As Guid
+                                                            Dim storedItemName As String
+                                                            Dim storedItemGuid As Guid
                                                             Dim blnValueFound As Boolean = False
                                                             strItemName = dr("ItemName")
-                                                            strItemName1 = dr("ItemName")
+                                                            storedItemName = dr("ItemName")
                                                             iName = dr("ItemName")
-                                                            GUIDl1 = CType(dr("GUID"), Guid)
+                                                            storedItemGuid = CType(dr("GUID"), Guid)
                                                             Err.Clear()
                                                             ' A stored name containing "_.000" is read as an
                                                             ' item ID followed by "_". For example, "12_.000"
                                                             ' gives ID 12, and the live item's current name
                                                             ' replaces the stored one.
                                                             If strItemName.Contains("_.000") Then
-                                                                Dim s1 As Integer = Integer.Parse(strItemName.Substring(0, strItemName.IndexOf("_")))
-                                                                Dim newlyPostedItem As SPListItem = loopList.GetItemById(s1)
+                                                                Dim itemId As Integer = Integer.Parse(strItemName.Substring(0, strItemName.IndexOf("_")))
+                                                                Dim newlyPostedItem As SPListItem = loopList.GetItemById(itemId)
                                                                 ' If parsing the ID or fetching the item fails, the
                                                                 ' error is logged and the name from the lookup row is kept.
                                                                 If Err.Number <> 0 Then
                                                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "Audit Created Items - " & strItemName & " - " & iGUID.ToString, CStr(Err.Number) & vbTab & Err.Description & vbTab & oBasicSPWeb.Url)
-                                                                    strItemName = strItemName1
+                                                                    strItemName = storedItemName
                                                                 ElseIf Err.Number = 0 Then
                                                                     If Not (newlyPostedItem Is Nothing) Then
                                                                         strItemName = newlyPostedItem.Name
@@ -416,7 +416,7 @@ Partial Public Class AuditReportGenerator
                                                             ' the stored name. If that is also empty, the list
                                                             ' title is used.
                                                             If strItemName = "" Or strItemName = " " Then
-                                                                strItemName = strItemName1
+                                                                strItemName = storedItemName
                                                             End If
                                                             dtAuditReportRecordset("Item Name") = strItemName
                                                             iName = dtAuditReportRecordset("Item Name")
