@@ -113,14 +113,14 @@ Partial Public Class AuditReportGenerator
                                 visitedFolders.Add(getHostName.ToString & "|" & LCase(strFilename))
 
                                 Dim arrFiles() As String
-                                Dim file_name1 As String
+                                Dim logFile As String
                                 arrFiles = Directory.GetFiles(strFilename)
                                 If Not arrFiles Is Nothing Then
-                                    For Each file_name1 In arrFiles
+                                    For Each logFile In arrFiles
                                         If ShouldCancelCollection() Then
                                             Exit For
                                         End If
-                                        logFilePath = file_name1
+                                        logFilePath = logFile
 
                                         Dim CreationTime As DateTime = File.GetCreationTime(logFilePath)
                                         Dim lastWriteTime As DateTime = File.GetLastWriteTime(logFilePath)
@@ -140,7 +140,7 @@ Partial Public Class AuditReportGenerator
                                             CollectLogDetails2(webApp, logFilePath, FileAttributeFilter, CInt(PortNumber), matchingFileCount)
 
                                         End If
-                                    Next file_name1
+                                    Next logFile
                                     arrFiles = Nothing
 
                                 Else
