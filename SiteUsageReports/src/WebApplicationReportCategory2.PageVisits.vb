@@ -258,7 +258,7 @@ ErrorHandler:
 
     Private Sub ProcessLogFiles(ByVal CurrentWebApplication As Microsoft.SharePoint.Administration.SPWebApplication, ByVal PathName As String, ByVal Data As Object, ByVal Port As Integer, ByVal CurrentAlternateUrl As SPAlternateUrl, ByVal marqueeProcessStatus As ProcessStatusUpdater, ByVal DaysCount As Integer, ByVal count As Integer, Optional ByVal ProcessStatus As TaskRunnerStatusUpdateEventSource = Nothing)
         On Error GoTo ErrorHandler
-        Dim file1 As String
+        Dim logFile As String
         ' PathName may be a single log file or a folder. A single file is routed by report name,
         ' while every *.Log directly in a folder always goes through ProcessLogFile, stopping
         ' early once ContinueProcessing is False.
@@ -275,8 +275,8 @@ ErrorHandler:
 
             Dim filearray() As String
             filearray = System.IO.Directory.GetFiles(PathName, "*.Log")
-            For Each file1 In filearray
-                ProcessLogFile(CurrentWebApplication, file1, Data, Port, DaysCount, count, ProcessStatus)
+            For Each logFile In filearray
+                ProcessLogFile(CurrentWebApplication, logFile, Data, Port, DaysCount, count, ProcessStatus)
                 If ContinueProcessing = False Then
                     Exit Sub
                 End If
