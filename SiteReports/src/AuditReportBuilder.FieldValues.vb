@@ -16,12 +16,12 @@ Partial Public Class AuditReportGenerator
             ' q1 is shared with the recursive calls, so its Folder is set again at the top of
             ' every iteration, not once before the loop.
             q1.Folder = folder
-            Dim Itemslist1 As SPListItemCollection
-            Itemslist1 = _list.GetItems(q1)
+            Dim folderItems As SPListItemCollection
+            folderItems = _list.GetItems(q1)
             Dim cellvalue As String = ""
             Dim myType As SPBaseType
             myType = _list.BaseType
-            For Each oListItem As SPListItem In Itemslist1
+            For Each oListItem As SPListItem In folderItems
                 Dim itemrow As DataRow 'For internal field values
                 itemrow = _reportTable.NewRow
                 ' View-field values go into columns by position, starting at index 6, in the order
@@ -437,17 +437,17 @@ Private Function FormatFieldValue(ByVal fieldname As String, ByVal cellvalue As 
                 End Try
             Case SPFieldType.Number
                 Dim num As Integer = 0
-                Dim doc1 As Xml.XmlDocument = New Xml.XmlDocument
+                Dim fieldSchema As Xml.XmlDocument = New Xml.XmlDocument
                 Try
-                    doc1.LoadXml(field.SchemaXml)
-                    Dim doc2 As String = ""
+                    fieldSchema.LoadXml(field.SchemaXml)
+                    Dim percentageAttribute As String = ""
                     If Not cellvalue.Contains("%") Then
                         num = 1
                         ' Percentage numbers are scaled by 100, so "0.25" becomes "25 %". Values
                         ' already holding '%' are left alone.
-                        If doc1.InnerXml.Contains("Percentage") Then doc2 = doc1.DocumentElement.GetAttribute("Percentage")
+                        If fieldSchema.InnerXml.Contains("Percentage") Then percentageAttribute = fieldSchema.DocumentElement.GetAttribute("Percentage")
                         num = 2
-                        If doc2 = "TRUE" Then
+                        If percentageAttribute = "TRUE" Then
                             cellvalue = (CDbl(cellvalue) * 100)
                             cellvalue = cellvalue.ToString()
                             cellvalue += " %"
