@@ -309,16 +309,16 @@ L1:
             ' three parts throws and ends the method.
             Dim components() As String = relatedItems.Split(sep, StringSplitOptions.RemoveEmptyEntries)
             Dim componentInner As String
-            Dim list1 As String
+            Dim listName As String
             Dim spListItem As String
 
             ' Skips the colon and the character after it, then removes backslashes.
             componentInner = components(1).Substring((components(1).IndexOf(":")) + 2)
 
             componentInner = componentInner.Replace("\", "")
-            list1 = components(2).Substring((components(2).IndexOf(":")) + 1)
+            listName = components(2).Substring((components(2).IndexOf(":")) + 1)
             ' Keeps the text up to the last "}" and removes "|".
-            list1 = list1.Substring(0, list1.LastIndexOf("}")).Replace("|", "")
+            listName = listName.Substring(0, listName.LastIndexOf("}")).Replace("|", "")
 
             spListItem = components(0).Substring(components(0).IndexOf(":") + 1)
             Dim itemName As String
@@ -327,7 +327,7 @@ L1:
             For Each w1 As Microsoft.SharePoint.SPWeb In web.Webs
                 Try
                     If Object.Equals(w1.ID, New Guid(componentInner)) Then
-                        actualList = w1.Lists(list1)
+                        actualList = w1.Lists(listName)
                         itemName = actualList.Items(CInt(spListItem)).Name
                     End If
                 Finally
