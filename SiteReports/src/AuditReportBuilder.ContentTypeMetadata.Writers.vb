@@ -87,10 +87,10 @@ Partial Public Class AuditReportGenerator
                                 If IsDate(cellValue) Then
                                     Dim objDateTime As DateTime = DateTime.Parse(cellValue)
                                     cellValue = objDateTime.ToString()
-                                    Dim xmlDoc1 As XmlDocument = New XmlDocument()
-                                    xmlDoc1.LoadXml(spLstItem.Fields(strFieldId).SchemaXml)
+                                    Dim fieldSchema As XmlDocument = New XmlDocument()
+                                    fieldSchema.LoadXml(spLstItem.Fields(strFieldId).SchemaXml)
                                     Dim xmlDoc As XmlDocument = New XmlDocument()
-                                    xmlDoc.LoadXml(xmlDoc1.InnerXml)
+                                    xmlDoc.LoadXml(fieldSchema.InnerXml)
                                     readStage = 2
                                     If xmlDoc("Field").Attributes("Format").InnerText <> "" Then
                                         Dim strxmlfield As String
