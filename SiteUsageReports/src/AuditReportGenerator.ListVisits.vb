@@ -346,10 +346,10 @@ ErrorHandler:
 
         'This function is used to get the list unique id based on the uriQuery
 
-        Dim itemid1 As String
+        Dim itemIdText As String
         Dim sPItem As SPListItem
         Dim contextId As Integer = 0
-        itemid1 = ""
+        itemIdText = ""
         Dim sPSite As SPSite = Nothing
         Dim sPWeb As SPWeb = Nothing
         sPItem = Nothing
@@ -361,11 +361,11 @@ ErrorHandler:
                 If uriQuery.StartsWith("ID") Then
                     ' This skips the three characters after "ID", so "ID=12&Source=x" gives
                     ' 12.
-                    itemid1 = uriQuery.Substring(3)
-                    If itemid1.Contains("&") Then
-                        contextId = CInt(itemid1.Substring(0, (itemid1.IndexOf("&"))))
+                    itemIdText = uriQuery.Substring(3)
+                    If itemIdText.Contains("&") Then
+                        contextId = CInt(itemIdText.Substring(0, (itemIdText.IndexOf("&"))))
                     Else
-                        contextId = CInt(itemid1)
+                        contextId = CInt(itemIdText)
                     End If
                 ElseIf uriQuery.Contains("p_ID") Or uriQuery.Contains("ID=") Or Not uriQuery.Contains("FolderCTID=") Then
 
