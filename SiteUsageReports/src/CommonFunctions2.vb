@@ -939,60 +939,60 @@ ErrorHandler:
         Dim result As String = ""
         ' All (-1) is read as every flag named below.
         If mask = SPAuditMaskType.All Then mask = 16383
-        If mask >= 8192 Then
-            mask = mask - 8192
+        If mask >= SPAuditMaskType.Search Then
+            mask = mask - SPAuditMaskType.Search
             result = result + SPAuditMaskType.Search.ToString + ", "
         End If
-        If mask >= 4096 Then
-            mask = mask - 4096
+        If mask >= SPAuditMaskType.Move Then
+            mask = mask - SPAuditMaskType.Move
             result = result + SPAuditMaskType.Move.ToString + ", "
         End If
-        If mask >= 2048 Then
-            mask = mask - 2048
+        If mask >= SPAuditMaskType.Copy Then
+            mask = mask - SPAuditMaskType.Copy
             result = result + SPAuditMaskType.Copy.ToString + ", "
         End If
-        If mask >= 1024 Then
-            mask = mask - 1024
+        If mask >= SPAuditMaskType.Workflow Then
+            mask = mask - SPAuditMaskType.Workflow
             result = result + SPAuditMaskType.Workflow.ToString + ", "
         End If
-        If mask >= 512 Then
-            mask = mask - 512
+        If mask >= SPAuditMaskType.Undelete Then
+            mask = mask - SPAuditMaskType.Undelete
             result = result + SPAuditMaskType.Undelete.ToString + ", "
         End If
-        If mask >= 256 Then
-            mask = mask - 256
+        If mask >= SPAuditMaskType.SecurityChange Then
+            mask = mask - SPAuditMaskType.SecurityChange
             result = result + SPAuditMaskType.SecurityChange.ToString + ", "
         End If
-        If mask >= 128 Then
-            mask = mask - 128
+        If mask >= SPAuditMaskType.SchemaChange Then
+            mask = mask - SPAuditMaskType.SchemaChange
             result = result + SPAuditMaskType.SchemaChange.ToString + ", "
         End If
-        If mask >= 64 Then
-            mask = mask - 64
+        If mask >= SPAuditMaskType.ChildDelete Then
+            mask = mask - SPAuditMaskType.ChildDelete
             result = result + SPAuditMaskType.ChildDelete.ToString + ", "
         End If
-        If mask >= 32 Then
-            mask = mask - 32
+        If mask >= SPAuditMaskType.ProfileChange Then
+            mask = mask - SPAuditMaskType.ProfileChange
             result = result + SPAuditMaskType.ProfileChange.ToString + ", "
         End If
-        If mask >= 16 Then
-            mask = mask - 16
+        If mask >= SPAuditMaskType.Update Then
+            mask = mask - SPAuditMaskType.Update
             result = result + SPAuditMaskType.Update.ToString + ", "
         End If
-        If mask >= 8 Then
-            mask = mask - 8
+        If mask >= SPAuditMaskType.Delete Then
+            mask = mask - SPAuditMaskType.Delete
             result = result + SPAuditMaskType.Delete.ToString + ", "
         End If
-        If mask >= 4 Then
-            mask = mask - 4
+        If mask >= SPAuditMaskType.View Then
+            mask = mask - SPAuditMaskType.View
             result = result + SPAuditMaskType.View.ToString + ", "
         End If
-        If mask >= 2 Then
-            mask = mask - 2
+        If mask >= SPAuditMaskType.CheckIn Then
+            mask = mask - SPAuditMaskType.CheckIn
             result = result + SPAuditMaskType.CheckIn.ToString + ", "
         End If
-        If mask >= 1 Then
-            mask = mask - 1
+        If mask >= SPAuditMaskType.CheckOut Then
+            mask = mask - SPAuditMaskType.CheckOut
             result = result + SPAuditMaskType.CheckOut.ToString + ", "
         End If
         If result.EndsWith(", ") Then
