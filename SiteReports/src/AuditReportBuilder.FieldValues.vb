@@ -449,7 +449,6 @@ Private Function FormatFieldValue(ByVal fieldname As String, ByVal cellvalue As 
                         num = 2
                         If percentageAttribute = "TRUE" Then
                             cellvalue = (CDbl(cellvalue) * 100)
-                            cellvalue = cellvalue.ToString()
                             cellvalue += " %"
                         End If
                         num = 3
