@@ -14,7 +14,7 @@ Partial Public Class WebApplicationReportCategory2
             If Not WebApp Is Nothing Then
                 Dim AltUrls As SPAlternateUrlCollection = WebApp.AlternateUrls
                 If Not AltUrls Is Nothing Then
-                    Dim OK As Boolean = False
+                    Dim statusShown As Boolean = False
                     For Each AlternateUrl As SPAlternateUrl In AltUrls
                         If Not AlternateUrl Is Nothing Then
                             Dim AARow As DataRow = _reportTable.NewRow()
@@ -61,9 +61,9 @@ Partial Public Class WebApplicationReportCategory2
                                 _reportTable.Rows.Clear()
                                 ' The progress message is posted once per web application,
                                 ' after its first row has been saved.
-                                If OK = False Then
+                                If statusShown = False Then
                                     ReportProgress("Retrieving " + ReportName + " information for '" + WebApp.Name + "'", 0)
-                                    OK = True
+                                    statusShown = True
                                 End If
                             Catch ex As Exception
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteAlternateAccessMappingsIntoDB", "Table Updation", ex.Message)
@@ -116,7 +116,7 @@ Partial Public Class WebApplicationReportCategory2
                             ' Rows in this pass take the collection's display name, because
                             ' these URLs have no web application to name them by.
                             Dim WebAppName As String = AltUrlColl.DisplayName
-                            Dim OK As Boolean = False
+                            Dim statusShown As Boolean = False
                             For Each AlternateUrl As SPAlternateUrl In AltUrlColl
                                 If Not AlternateUrl Is Nothing Then
                                     ' Only URLs that do not resolve to a web application are
@@ -155,9 +155,9 @@ Partial Public Class WebApplicationReportCategory2
 
                                             ' The progress message is posted once per alternate
                                             ' URL collection, after its first saved row.
-                                            If OK = False Then
+                                            If statusShown = False Then
                                                 ReportProgress("Retrieving " + ReportName + " information for " + "All web applications", 0)
-                                                OK = True
+                                                statusShown = True
                                             End If
                                         Catch ex As Exception
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteAlternateAccessMappingsExternalResourceInformationIntoDB", "Table Updation", ex.Message)
@@ -193,10 +193,10 @@ Partial Public Class WebApplicationReportCategory2
         ' application. Any other value covers only the web application at the target URL.
         If _scopeMode = 1 Then
             ReportProgress("Connecting to SharePoint...", 0)
-            Dim WebAppc As SPWebApplicationCollection = SPWebService.ContentService.WebApplications
-            If Not WebAppc Is Nothing Then
+            Dim webApplications As SPWebApplicationCollection = SPWebService.ContentService.WebApplications
+            If Not webApplications Is Nothing Then
                 Dim PercentageComplete As Integer
-                For Each WebApp In WebAppc
+                For Each WebApp In webApplications
                     If Not WebApp Is Nothing Then
                         ' Rows for web applications already processed stay in the database
                         ' when the scan is cancelled.
@@ -234,7 +234,7 @@ Partial Public Class WebApplicationReportCategory2
                 End If
                 WebApp = Nothing
 
-                WebAppc = Nothing
+                webApplications = Nothing
             End If
         Else
             WebApp = Nothing
@@ -278,7 +278,7 @@ ErrorHandler:
             ' labels below must stay in step with this list.
             Dim VarZones() As Integer = {0, 1, 2, 3, 4}
             Dim SPIisObj As SPIisSettings = Nothing
-            Dim OK As Boolean = False
+            Dim statusShown As Boolean = False
             If Not WebApp Is Nothing AndAlso Not VarZones Is Nothing Then
                 For Each Zone As Integer In VarZones
                     Try
@@ -404,9 +404,9 @@ ErrorHandler:
                             ' failed save loses only that zone's row.
                             _reportAdapter.Update(_reportTable)
                             _reportTable.Rows.Clear()
-                            If OK = False Then
+                            If statusShown = False Then
                                 ReportProgress("Retrieving " + ReportName + " information for '" + WebApp.Name + "'", 0)
-                                OK = True
+                                statusShown = True
                             End If
                         Catch ex As Exception
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteAuthenticationProviderSettingsInformationIntoDB()", "Table Upadtion", ex.Message)
@@ -430,13 +430,13 @@ ErrorHandler:
 
         ReportProgress("Connecting to SharePoint...", 0)
         Dim WebApp As SPWebApplication
-        Dim WebAppc As SPWebApplicationCollection = SPWebService.ContentService.WebApplications
+        Dim webApplications As SPWebApplicationCollection = SPWebService.ContentService.WebApplications
         ' The total is read from the collection before the loop, so the processed count can be
         ' measured against it.
-        _totalCount = WebAppc.Count
+        _totalCount = webApplications.Count
         _processedCount = 0
-        If Not WebAppc Is Nothing Then
-            For Each WebApp In WebAppc
+        If Not webApplications Is Nothing Then
+            For Each WebApp In webApplications
                 ' Cancelling returns at once. Summaries already written are kept.
                 If ShouldCancel() Then
                     Return
@@ -453,7 +453,7 @@ ErrorHandler:
                     End If
                 End If
             Next
-            WebAppc = Nothing
+            webApplications = Nothing
             WebApp = Nothing
 
             ' The administration web application is summarised after the content applications,
