@@ -24,7 +24,7 @@ Partial Public Class AuditReportGenerator
                 Exit Sub
             End If
             ' New Uri throws on a malformed _siteUrl, and that ends up in the outer catch.
-            Dim webAppN As SPWebApplication = SPWebApplication.Lookup(New Uri(_siteUrl))
+            Dim webApplication As SPWebApplication = SPWebApplication.Lookup(New Uri(_siteUrl))
 
 
             Dim operationSite As SPSite = Nothing
@@ -38,7 +38,7 @@ Partial Public Class AuditReportGenerator
                     Common.GReportURL = _siteUrl
 
                     'Calculating all web URL List
-                    Common.populateWebUrlsResult = Common.populateWebUrlsInvoker.BeginInvoke(webAppN, Nothing, Nothing)
+                    Common.populateWebUrlsResult = Common.populateWebUrlsInvoker.BeginInvoke(webApplication, Nothing, Nothing)
 
                     ' This web is handed to WebProcessor, which runs asynchronously; its site is
                     ' disposed after the EndInvoke calls further down.
@@ -51,7 +51,7 @@ Partial Public Class AuditReportGenerator
                     ' This runs on the current thread while the URL population and
                     ' WebProcessor invocations run at the same time. Both are waited on by the
                     ' EndInvoke calls further down.
-                    formulateURLs.GetPageUsageInformation(webAppN, StatusUpdater, StatusUpdateSource)
+                    formulateURLs.GetPageUsageInformation(webApplication, StatusUpdater, StatusUpdateSource)
                 Else
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListHitsInformation()", "This report Report Name: " & Common.GReportName & " requires IIS log file directories to be configured to collect data. IIS log file directories are not configured yet.")
 
@@ -195,18 +195,18 @@ Partial Public Class AuditReportGenerator
                     Common.GReportName = "List Hits - Monthly Usage"
                     Common.GReportURL = _siteUrl
 
-                    Dim webAppM As SPWebApplication = SPWebApplication.Lookup(New Uri(_siteUrl))
+                    Dim webApplication As SPWebApplication = SPWebApplication.Lookup(New Uri(_siteUrl))
 
                     'Calculating all web URL List
 
-                    Common.populateWebUrlsResult = Common.populateWebUrlsInvoker.BeginInvoke(webAppM, Nothing, Nothing)
+                    Common.populateWebUrlsResult = Common.populateWebUrlsInvoker.BeginInvoke(webApplication, Nothing, Nothing)
                     operationSite = New SPSite(_siteUrl)
                     operationWeb = operationSite.OpenWeb()
                     'call list hit method inside SPsite
                     PendingResult = WebProcessor.BeginInvoke(operationWeb, Nothing, Nothing)
 
                     Dim formulateURLs As New WebApplicationReportCategory2()
-                    formulateURLs.GetPageUsageInformation(webAppM, StatusUpdater, StatusUpdateSource)
+                    formulateURLs.GetPageUsageInformation(webApplication, StatusUpdater, StatusUpdateSource)
                 Else
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListHitsInformation()", "This report Report Name: " & Common.GReportName & " requires IIS log file directories to be configured to collect data. IIS log file directories are not configured yet.")
 
