@@ -23,7 +23,7 @@ Partial Public Class AuditReportGenerator
         Dim spListItems As SPListItemCollection = spList.GetItems(oSPQuery)
         If Not spListItems Is Nothing Then
             Dim spListItem As Microsoft.SharePoint.SPListItem = Nothing
-            Dim backgroundThreadCreatedInfo = False
+            Dim statusShown = False
             For Each spLstItem As SPListItem In spListItems
                 If (ThreadKill_CurrentThread()) Then
                     Exit For
@@ -129,9 +129,9 @@ Partial Public Class AuditReportGenerator
                     ' precedes its version rows in the table.
                     _reportAdapter.Update(_reportTable)
                     ' The progress message is shown once per list, not once per item.
-                    If backgroundThreadCreatedInfo = False Then
+                    If statusShown = False Then
                         WriteToInfoBox_CurrentThread("Retrieving Content Type information for '" & spList.Title & "' in '" & spLstItem.Name & "'", 0)
-                        backgroundThreadCreatedInfo = True
+                        statusShown = True
                     End If
                     _reportAdapter.SelectCommand = New SqlCommand("SELECT * FROM " & _tableName, _connection)
                     _reportAdapter.SelectCommand.Connection = _connection
