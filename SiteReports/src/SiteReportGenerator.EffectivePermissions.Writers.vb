@@ -9,7 +9,7 @@ Partial Public Class SiteUsageReporter
     ''' </summary>
     Private Sub ProcessSiteUsers(ByVal webList As SPList, ByVal web As SPWeb)
         Try
-            Dim myitemcolleff As Object = Nothing
+            Dim domainGroupLogins As Object = Nothing
             Dim ItemColl As SPListItemCollection = webList.Items
             Dim listFields As SPFieldCollection = webList.Fields
             Dim lookupField As Guid = listFields.GetFieldByInternalName("Name").Id
@@ -27,14 +27,14 @@ Partial Public Class SiteUsageReporter
             End If
             Try
                 ' The query is deferred: web.SiteUsers is read when the loop below enumerates
-                ' it, outside this Try. If building the query fails, myitemcolleff stays
+                ' it, outside this Try. If building the query fails, domainGroupLogins stays
                 ' Nothing and the loop below throws into the outer handler.
-                myitemcolleff = (From Usr As SPUser In web.SiteUsers Where Usr.IsDomainGroup = True Select Usr.LoginName)
+                domainGroupLogins = (From Usr As SPUser In web.SiteUsers Where Usr.IsDomainGroup = True Select Usr.LoginName)
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "CallWriteSiteEffectivePermissionsInfoIntoDBForSpecifieduser()", "User Query", ex.Message)
             End Try
 
-            For Each objitem As String In myitemcolleff
+            For Each objitem As String In domainGroupLogins
                 Try
                     Dim directoryServerName As String = ""
                     Dim directoryServerConnectOption As String = "" 'Do not remove/modify.It is used in the method call
@@ -126,14 +126,14 @@ Partial Public Class SiteUsageReporter
         Dim _permInfo As SPPermissionInfo = Nothing
         Dim AccountType As String = ""
         Dim _permCount As Integer
-        Dim sitegroupenum As IEnumerable = Nothing
+        Dim matchingGroups As IEnumerable = Nothing
         Try
             Try
                 ' Substring match, not equality: a group named "Owners" also matches the user
                 ' "Team Owners". Runs of non-ASCII characters in the group name become one
                 ' space before the test. A name made only of such characters reduces to an
                 ' empty string and matches no user.
-                sitegroupenum = From sitegrp As SPGroup In web.Groups Let grpName As String = System.Text.RegularExpressions.Regex.Replace(sitegrp.Name, "[^\x00-\x7F]+", " ").Trim() Where grpName <> "" AndAlso userName.Contains(grpName) = True Select sitegrp
+                matchingGroups = From sitegrp As SPGroup In web.Groups Let grpName As String = System.Text.RegularExpressions.Regex.Replace(sitegrp.Name, "[^\x00-\x7F]+", " ").Trim() Where grpName <> "" AndAlso userName.Contains(grpName) = True Select sitegrp
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteEffectivePermissionsInfoIntoDB()", "get chkGroup", ex.Message, web.Url)
             End Try
@@ -141,8 +141,8 @@ Partial Public Class SiteUsageReporter
             ' skipped, so a matched group with no binding on this web still falls through to
             ' it.
             flgSPGroup = True
-            If Not sitegroupenum Is Nothing Then
-                For Each sitegroup As SPGroup In sitegroupenum
+            If Not matchingGroups Is Nothing Then
+                For Each sitegroup As SPGroup In matchingGroups
                     Try
                         Dim siteGrpPerm As SPRoleAssignmentCollection = web.RoleAssignments
                         If siteGrpPerm IsNot Nothing Then
@@ -207,8 +207,8 @@ Partial Public Class SiteUsageReporter
                                 ' AccountType ends up as the type of the last matching site
                                 ' user. With no match it keeps the value from the previous
                                 ' assignment, or "" on the first.
-                                Dim UserchkColl = (From user1 As SPUser In web.SiteUsers Where userName.Contains(System.Text.RegularExpressions.Regex.Replace(user1.LoginName, "[^\x00-\x7F]+", " ").Trim()) = True Select user1)
-                                For Each otheruser As SPUser In UserchkColl
+                                Dim matchingSiteUsers = (From user1 As SPUser In web.SiteUsers Where userName.Contains(System.Text.RegularExpressions.Regex.Replace(user1.LoginName, "[^\x00-\x7F]+", " ").Trim()) = True Select user1)
+                                For Each otheruser As SPUser In matchingSiteUsers
                                     If (otheruser.IsDomainGroup = True) Then
                                         AccountType = "DomainGroup"
                                     Else
