@@ -47,11 +47,11 @@ Partial Public Class AuditReportGenerator
                     'call list hit method inside SPsite
                     PendingResult = WebProcessor.BeginInvoke(operationWeb, Nothing, Nothing)
 
-                    Dim formulateURLs As New WebApplicationReportCategory2()
+                    Dim pageUsageReport As New WebApplicationReportCategory2()
                     ' This runs on the current thread while the URL population and
                     ' WebProcessor invocations run at the same time. Both are waited on by the
                     ' EndInvoke calls further down.
-                    formulateURLs.GetPageUsageInformation(webApplication, StatusUpdater, StatusUpdateSource)
+                    pageUsageReport.GetPageUsageInformation(webApplication, StatusUpdater, StatusUpdateSource)
                 Else
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListHitsInformation()", "This report Report Name: " & Common.GReportName & " requires IIS log file directories to be configured to collect data. IIS log file directories are not configured yet.")
 
@@ -205,8 +205,8 @@ Partial Public Class AuditReportGenerator
                     'call list hit method inside SPsite
                     PendingResult = WebProcessor.BeginInvoke(operationWeb, Nothing, Nothing)
 
-                    Dim formulateURLs As New WebApplicationReportCategory2()
-                    formulateURLs.GetPageUsageInformation(webApplication, StatusUpdater, StatusUpdateSource)
+                    Dim pageUsageReport As New WebApplicationReportCategory2()
+                    pageUsageReport.GetPageUsageInformation(webApplication, StatusUpdater, StatusUpdateSource)
                 Else
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListHitsInformation()", "This report Report Name: " & Common.GReportName & " requires IIS log file directories to be configured to collect data. IIS log file directories are not configured yet.")
 
