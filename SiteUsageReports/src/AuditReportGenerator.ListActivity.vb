@@ -86,15 +86,15 @@ ErrHand:
             transaction = GetTransactionType(eventtype)
             returnRow("First Activity - Transaction") = transaction
             If count > 1 Then
-                Dim eventType1 As String = ""
+                Dim lastEventType As String = ""
 
                 returnRow("Last Activity - Item Name") = dataRows(count - 1)("ItemName")
                 returnRow("Last Activity - Item Url") = dataRows(count - 1)("ItemFullUrl")
                 returnRow("Last Activity Date") = CDate(dataRows(count - 1)("eventtime")).ToLocalTime
                 returnRow("Last Activity - User Name") = dataRows(count - 1)("modifiedby")
-                eventType1 = CStr(dataRows(count - 1)("eventtype"))
+                lastEventType = CStr(dataRows(count - 1)("eventtype"))
                 transaction = ""
-                transaction = GetTransactionType(eventType1)
+                transaction = GetTransactionType(lastEventType)
                 If Not String.IsNullOrEmpty(transaction) Then
                     returnRow("Last Activity - Transaction") = transaction
                 End If
