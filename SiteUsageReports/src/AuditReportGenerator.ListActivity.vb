@@ -1,7 +1,6 @@
 Imports System.Data.SqlClient
 Imports Microsoft.SharePoint
 Imports Pelvera.PELMEDOR
-Imports nd = Pelvera.Office.Application
 
 Partial Public Class AuditReportGenerator
     Implements IPermissionReporter
@@ -54,7 +53,7 @@ Partial Public Class AuditReportGenerator
 ErrHand:
         ' The log tags read "SiteReportCategory" and "GetMaxAndMinEventTimeOfList" rather than
         ' this class and method, so search logs by those tags.
-        nd.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetMaxAndMinEventTimeOfList", Err.Number & vbTab & Err.Description)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetMaxAndMinEventTimeOfList", Err.Number & vbTab & Err.Description)
         Resume Next
     End Sub
 
@@ -111,7 +110,7 @@ ErrHand:
         End If
         Exit Sub
 ErrHand:
-        nd.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "AddListActivityDetailsToDataRow", Err.Number & vbTab & Err.Description)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "AddListActivityDetailsToDataRow", Err.Number & vbTab & Err.Description)
         Resume Next
     End Sub
 
@@ -145,7 +144,7 @@ ErrHand:
         End If
         Exit Sub
 ErrHand:
-        nd.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetListCount", Err.Number & vbTab & Err.Description)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetListCount", Err.Number & vbTab & Err.Description)
         Resume Next
     End Sub
 
@@ -192,7 +191,7 @@ ErrHand:
         End If
         Exit Sub
 ErrHand:
-        nd.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetWebUrlAndTitleFromGUID()", Err.Number & vbTab & Err.Description)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetWebUrlAndTitleFromGUID()", Err.Number & vbTab & Err.Description)
         Resume Next
     End Sub
 
@@ -218,7 +217,7 @@ ErrHand:
         End If
         Return strGUIDs
 ErrHand:
-        nd.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteGUIDs()", Err.Number & vbTab & Err.Description)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSiteGUIDs()", Err.Number & vbTab & Err.Description)
         Resume Next
     End Function
 
@@ -250,7 +249,7 @@ ErrHand:
         siteGUIDs = Trim(siteGUIDs)
         Return siteGUIDs
 ErrHand:
-        nd.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSubSitesGUID()", Err.Number & vbTab & Err.Description)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "GetSubSitesGUID()", Err.Number & vbTab & Err.Description)
         Resume Next
 
     End Function
@@ -376,7 +375,7 @@ ErrHand:
         End If
         Exit Sub
 ErrHand:
-        nd.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "EnumerateListIDs()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "EnumerateListIDs()", Err.Number & vbTab & Err.Description & vbTab & web.Url)
         Resume Next
 
     End Sub
@@ -452,7 +451,7 @@ ErrHand:
         Exit Sub
 
 ErrHand:
-        nd.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteChangeLogItemsInformationIntoDB()", Err.Number & vbTab & Err.Description & vbTab & startSite.Url)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteChangeLogItemsInformationIntoDB()", Err.Number & vbTab & Err.Description & vbTab & startSite.Url)
         Resume Next
     End Sub
 
@@ -497,7 +496,7 @@ ErrHand:
             site = Nothing
             changes = Nothing
         Catch ex As Exception
-            nd.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetSPChanges()", Err.Number & vbTab & Err.Description & vbTab & site.Url)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetSPChanges()", Err.Number & vbTab & Err.Description & vbTab & site.Url)
         End Try
 
     End Sub
