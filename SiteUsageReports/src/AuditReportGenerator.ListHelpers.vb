@@ -14,7 +14,6 @@ Imports System.Reflection
 Imports System.Windows.Forms
 Imports System.Web
 Imports Pelvera.PELMEDOR
-Imports XNET = Pelvera.PELMEDOR
 
 Partial Public Class AuditReportGenerator
 Implements IPermissionReporter
