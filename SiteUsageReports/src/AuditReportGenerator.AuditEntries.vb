@@ -9,9 +9,6 @@ Imports Pelvera.Office.Application.Logging
 Partial Public Class AuditReportGenerator
     Implements IPermissionReporter
 
-#Region "Private Variables"
-    Private _rangeType As String
-#End Region
 
 
 #Region "Methods"
@@ -43,7 +40,7 @@ Partial Public Class AuditReportGenerator
             End If
             ' This range runs from the current time back N whole days, not from midnight. For
             ' example, 7 days at 10:00 starts at 10:00 seven days earlier.
-            If _rangeType = "Last N Days" Then
+            If _dateRangeOption = "Last N Days" Then
                 ' The shared day count replaces _reportDays only when no marquee text is set
                 ' and the shared range has been marked changed.
                 If String.IsNullOrEmpty(_marqueeText) Then
@@ -57,14 +54,14 @@ Partial Public Class AuditReportGenerator
                 ' The other range types write the bounds into the shared Common dates first
                 ' and then read them back. A range type matching none of the branches leaves
                 ' the Common dates as they were, so the previous range is reused.
-                If _rangeType = "Today" Then
+                If _dateRangeOption = "Today" Then
                     Common.ReportStartDate = DateTime.Now.Date
                     ' Midnight today to 23:59:59 today.
                     Common.ReportEndDate = Common.ReportStartDate.AddDays(+1).AddSeconds(-1)
-                ElseIf _rangeType = "Yesterday" Then
+                ElseIf _dateRangeOption = "Yesterday" Then
                     Common.ReportStartDate = DateTime.Now.Date.AddDays(-1)
                     Common.ReportEndDate = Common.ReportStartDate.AddDays(+1).AddSeconds(-1)
-                ElseIf _rangeType = "This Week" Then
+                ElseIf _dateRangeOption = "This Week" Then
                     Common.ReportStartDate = Now.Date
                     ' Steps back to the first day of the week for the current thread culture.
                     ' For a culture whose week starts on Sunday, a Wednesday steps back 3 days
@@ -74,7 +71,7 @@ Partial Public Class AuditReportGenerator
                     End While
                     ' The week so far ends at the current time, not at the end of the week.
                     Common.ReportEndDate = DateTime.Now
-                ElseIf _rangeType = "Last Week" Then
+                ElseIf _dateRangeOption = "Last Week" Then
                     Common.ReportStartDate = Now.Date
                     While (Common.ReportStartDate.DayOfWeek <> Thread.CurrentThread.CurrentCulture.DateTimeFormat.FirstDayOfWeek)
                         Common.ReportStartDate = Common.ReportStartDate.AddDays(-1)
@@ -85,7 +82,7 @@ Partial Public Class AuditReportGenerator
                     Common.ReportStartDate = Common.ReportStartDate.AddDays(-7)
                     Common.ReportEndDate = Common.ReportStartDate.AddDays(+7)
                     Common.ReportEndDate = Common.ReportEndDate.AddSeconds(-1)
-                ElseIf _rangeType = "Custom" Then
+                ElseIf _dateRangeOption = "Custom" Then
                     Common.ReportStartDate = _customStartDate
                     Common.ReportEndDate = _customEndDate
                 End If

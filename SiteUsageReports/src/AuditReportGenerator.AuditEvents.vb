@@ -40,7 +40,7 @@ Partial Public Class AuditReportGenerator
         End If
 
         Err.Clear()
-        If (_rangeType = "Last N Days") Then
+        If (_dateRangeOption = "Last N Days") Then
           If String.IsNullOrEmpty(_marqueeText) Then
             ' The stored day count is refreshed from Common only when no marquee text is set and
             ' the shared range has changed.
@@ -52,15 +52,15 @@ Partial Public Class AuditReportGenerator
           _auditStartRange = Now.AddDays(-_reportDays)
           _auditEndRange = Now
         Else
-          If (_rangeType = "Today") Then
+          If (_dateRangeOption = "Today") Then
             Common.ReportStartDate = DateTime.Now.Date
             ' The end is one second before the next midnight. A start of 00:00:00 gives an end
             ' of 23:59:59 on the same day.
             Common.ReportEndDate = Common.ReportStartDate.AddDays(1).AddSeconds(-1)
-          ElseIf (_rangeType = "Yesterday") Then
+          ElseIf (_dateRangeOption = "Yesterday") Then
             Common.ReportStartDate = DateTime.Now.Date.AddDays(-1)
             Common.ReportEndDate = Common.ReportStartDate.AddDays(1).AddSeconds(-1)
-          ElseIf (_rangeType = "This Week") Then
+          ElseIf (_dateRangeOption = "This Week") Then
             Common.ReportStartDate = DateTime.Now.Date
             Dim firstDayOfWeekObj As Object = System.Threading.Thread.CurrentThread.CurrentCulture.DateTimeFormat.FirstDayOfWeek
             ' Steps back to the current culture's first day of week. On a Wednesday with Sunday
@@ -71,7 +71,7 @@ Partial Public Class AuditReportGenerator
             ' This week ends at the current moment, not at the end of the week.
             Common.ReportEndDate = DateTime.Now
 
-          ElseIf (_rangeType = "Last Week") Then
+          ElseIf (_dateRangeOption = "Last Week") Then
             Common.ReportStartDate = DateTime.Now.Date
             Dim firstDayOfWeekObj As Object = System.Threading.Thread.CurrentThread.CurrentCulture.DateTimeFormat.FirstDayOfWeek
             While (Common.ReportStartDate.DayOfWeek <> firstDayOfWeekObj)
@@ -83,7 +83,7 @@ Partial Public Class AuditReportGenerator
             Common.ReportStartDate = Common.ReportStartDate.AddDays(-7)
             Common.ReportEndDate = Common.ReportStartDate.AddDays(7)
             Common.ReportEndDate = Common.ReportEndDate.AddSeconds(-1)
-          ElseIf (_rangeType = "Custom") Then
+          ElseIf (_dateRangeOption = "Custom") Then
             Common.ReportStartDate = _customStartDate
             Common.ReportEndDate = _customEndDate
           End If

@@ -8,7 +8,6 @@ Imports Pelvera.Office.Application.Logging
 Partial Public Class AuditReportGenerator
     Implements IPermissionReporter
 
-    Private StartDateTimeType As String
 
     Public Sub FillAuditReport(ByVal oBasicSPWeb As SPWeb, ByVal loopList As SPList, ByVal AuditEventType As SPAuditEventType, ByVal strReportName As String)
 
@@ -54,7 +53,7 @@ Partial Public Class AuditReportGenerator
                 ' refreshed from Common only when there is no marquee text and Common reports
                 ' a change. This branch does not write Common.ReportStartDate or
                 ' Common.ReportEndDate.
-                If StartDateTimeType = "Last N Days" Then
+                If _dateRangeOption = "Last N Days" Then
                     If String.IsNullOrEmpty(_marqueeText) Then
                         If Common.IsReportDaysDateRangeChanged = True Then
                             _reportDays = Common.ReportDays
@@ -64,13 +63,13 @@ Partial Public Class AuditReportGenerator
                     ReportEndDate = Now
                 Else
                     ' Today covers 00:00:00 to 23:59:59 of the current date.
-                    If StartDateTimeType = "Today" Then
+                    If _dateRangeOption = "Today" Then
                         Common.ReportStartDate = DateTime.Now.Date
                         Common.ReportEndDate = Common.ReportStartDate.AddDays(1).AddSeconds(-1)
-                    ElseIf StartDateTimeType = "Yesterday" Then
+                    ElseIf _dateRangeOption = "Yesterday" Then
                         Common.ReportStartDate = DateTime.Now.Date.AddDays(-1)
                         Common.ReportEndDate = Common.ReportStartDate.AddDays(1).AddSeconds(-1)
-                    ElseIf StartDateTimeType = "This Week" Then
+                    ElseIf _dateRangeOption = "This Week" Then
                         Common.ReportStartDate = Now.Date
                         ' This steps back to the current culture's first day of the week, at
                         ' most six days. With Sunday as the first day, a Wednesday steps back
@@ -79,7 +78,7 @@ Partial Public Class AuditReportGenerator
                             Common.ReportStartDate = Common.ReportStartDate.AddDays(-1)
                         Loop
                         Common.ReportEndDate = DateTime.Now
-                    ElseIf StartDateTimeType = "Last Week" Then
+                    ElseIf _dateRangeOption = "Last Week" Then
                         Common.ReportStartDate = Now.Date
                         Do While Common.ReportStartDate.DayOfWeek <> Thread.CurrentThread.CurrentCulture.DateTimeFormat.FirstDayOfWeek
                             Common.ReportStartDate = Common.ReportStartDate.AddDays(-1)
@@ -90,7 +89,7 @@ Partial Public Class AuditReportGenerator
                         Common.ReportStartDate = Common.ReportStartDate.AddDays(-7)
                         Common.ReportEndDate = Common.ReportStartDate.AddDays(7)
                         Common.ReportEndDate = Common.ReportEndDate.AddSeconds(-1)
-                    ElseIf StartDateTimeType = "Custom" Then
+                    ElseIf _dateRangeOption = "Custom" Then
                         Common.ReportStartDate = _customStartDate
                         Common.ReportEndDate = _customEndDate
                     End If

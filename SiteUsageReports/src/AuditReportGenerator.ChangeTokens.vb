@@ -8,7 +8,6 @@ Imports Microsoft.SharePoint
 Partial Public Class AuditReportGenerator
     Implements IPermissionReporter
 
-    Dim _dateRangeOption As String
 
     ''' <summary>
     ''' Records one row per list with its first and last change in the report window, and saves it

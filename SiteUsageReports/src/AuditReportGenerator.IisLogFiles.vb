@@ -13,7 +13,6 @@ Imports Pelvera.Office.Application.Logging
 Partial Public Class AuditReportGenerator
     Implements IPermissionReporter
 
-    Private _logDatePeriod As String
 
     'Finds the last delete information of the list and its items from the IIS logs
     Private Sub GetListLastDeletedItems()
@@ -271,7 +270,7 @@ errhand:
             ShortFilename = Mid$(strFilename, InStrRev(strFilename, "\") + 1)
 
             'Only process the log file if it has log entries since the start date
-            If _logDatePeriod = "Last N Days" Then
+            If _dateRangeOption = "Last N Days" Then
 
                 'Have the report days been changed from the UI form?
                 If _checkWebFlag = False Then
@@ -301,17 +300,17 @@ errhand:
             Else
                 ' These branches set the shared Common.ReportStartDate and ReportEndDate that the
                 ' record filter below also uses.
-                If _logDatePeriod = "Today" Then
+                If _dateRangeOption = "Today" Then
                     Common.ReportStartDate = Date.Now.Date
                     ' End is one second before the next midnight, so "Today" covers 00:00:00 to
                     ' 23:59:59.
                     Common.ReportEndDate = Common.ReportStartDate.AddDays(1).AddSeconds(-1)
 
-                ElseIf _logDatePeriod = "Yesterday" Then
+                ElseIf _dateRangeOption = "Yesterday" Then
                     Common.ReportStartDate = Date.Now.Date.AddDays(-1)
                     Common.ReportEndDate = Common.ReportStartDate.AddDays(1).AddSeconds(-1)
 
-                ElseIf _logDatePeriod = "This Week" Then
+                ElseIf _dateRangeOption = "This Week" Then
 
                     'Go back to the first day of the week.
                     Common.ReportStartDate = DateAndTime.Now.Date
@@ -323,7 +322,7 @@ errhand:
                     Loop
                     Common.ReportEndDate = Date.Now
 
-                ElseIf _logDatePeriod = "Last Week" Then
+                ElseIf _dateRangeOption = "Last Week" Then
                     Common.ReportStartDate = DateAndTime.Now.Date
 
                     'Go back to the first day of the week.
@@ -337,7 +336,7 @@ errhand:
                     Common.ReportEndDate = Common.ReportStartDate.AddDays(7)
                     Common.ReportEndDate = Common.ReportEndDate.AddSeconds(-1)
 
-                ElseIf _logDatePeriod = "Custom" Then
+                ElseIf _dateRangeOption = "Custom" Then
                     Common.ReportStartDate = _customStartDate
                     Common.ReportEndDate = _customEndDate
                 End If

@@ -12,8 +12,6 @@ Imports Pelvera.Office.Application.Logging
 Partial Public Class AuditReportGenerator
     Implements IPermissionReporter
 
-    'Date range 
-    Private rpt_Date_Range As String
 
     ''' <summary>
     ''' Reads the IIS log files and records the list visits or deleted items found in them.
@@ -395,7 +393,7 @@ ErrorHandler:
                         If _checkWebFlag And _reportDays = 0 Then
                             PELMEDOR.Common.ReportDaysOptionSelected = False
                         End If
-                        If rpt_Date_Range = "Last N Days" Then
+                        If _dateRangeOption = "Last N Days" Then
 
                             ' The shared day count replaces the field only when this is not a web
                             ' check and the shared range has changed.
@@ -412,19 +410,19 @@ ErrorHandler:
 
                             needProcessUsageItem = (Not ((currentUtcDate < PELMEDOR.Common.ReportStartDate) OrElse (currentUtcDate > PELMEDOR.Common.ReportEndDate)))
                         Else
-                            If rpt_Date_Range = "Today" Then
+                            If _dateRangeOption = "Today" Then
 
                                 ' Today and Yesterday use local time and run from 00:00:00 to
                                 ' 23:59:59.
                                 PELMEDOR.Common.ReportStartDate = Date.Now.Date
                                 PELMEDOR.Common.ReportEndDate = PELMEDOR.Common.ReportStartDate.AddDays(1.0).AddSeconds(-1.0)
 
-                            ElseIf rpt_Date_Range = "Yesterday" Then
+                            ElseIf _dateRangeOption = "Yesterday" Then
 
                                 PELMEDOR.Common.ReportStartDate = Date.Now.Date.AddDays(-1.0)
                                 PELMEDOR.Common.ReportEndDate = PELMEDOR.Common.ReportStartDate.AddDays(1.0).AddSeconds(-1.0)
 
-                            ElseIf rpt_Date_Range = "This Week" Then
+                            ElseIf _dateRangeOption = "This Week" Then
 
                                 PELMEDOR.Common.ReportStartDate = Now.Date
                                 ' This walks back at most six days to the culture's first day of
@@ -437,7 +435,7 @@ ErrorHandler:
 
                                 PELMEDOR.Common.ReportEndDate = Date.Now
 
-                            ElseIf rpt_Date_Range = "Last Week" Then
+                            ElseIf _dateRangeOption = "Last Week" Then
 
                                 PELMEDOR.Common.ReportStartDate = Now.Date
                                 Dim firstdayOfWeek = Thread.CurrentThread.CurrentCulture.DateTimeFormat.FirstDayOfWeek
@@ -450,7 +448,7 @@ ErrorHandler:
                                 PELMEDOR.Common.ReportEndDate = PELMEDOR.Common.ReportStartDate.AddDays(7)
                                 PELMEDOR.Common.ReportEndDate = PELMEDOR.Common.ReportEndDate.AddSeconds(-1.0)
 
-                            ElseIf rpt_Date_Range = "Custom" Then
+                            ElseIf _dateRangeOption = "Custom" Then
                                 PELMEDOR.Common.ReportStartDate = _customStartDate
                                 PELMEDOR.Common.ReportEndDate = _customEndDate
                             End If

@@ -15,7 +15,7 @@ Partial Public Class AuditReportGenerator
     ''' </summary>
     Private _reportScope As Integer
     Private _reportDays As Integer
-    Private _reportingDatabase As String
+    Private _dateRangeOption As String
     Private _customStartDate As DateTime
     Private _customEndDate As DateTime
     Private _totalBytes As Long
@@ -74,17 +74,13 @@ Partial Public Class AuditReportGenerator
     ''' <summary>
     ''' Constructor
     ''' </summary>
-    Friend Sub New(ByVal connectionString As String, ByVal tablePrefix As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal listTemplateFilter As String, ByVal reportDays As Integer, ByVal reportingDatabase As String, ByVal customStartDate As DateTime, ByVal customEndDate As DateTime, Optional ByVal checkWebFlag As Boolean = False, Optional ByVal isDetailed As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal extraOption As String = "", Optional ByVal extraFilter As String = "", Optional ByVal permissionTargets As String = "")
+    Friend Sub New(ByVal connectionString As String, ByVal tablePrefix As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal listTemplateFilter As String, ByVal reportDays As Integer, ByVal dateRangeOption As String, ByVal customStartDate As DateTime, ByVal customEndDate As DateTime, Optional ByVal checkWebFlag As Boolean = False, Optional ByVal isDetailed As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal extraOption As String = "", Optional ByVal extraFilter As String = "", Optional ByVal permissionTargets As String = "")
         Me._connectionString = connectionString
         Me._tablePrefix = tablePrefix
         Me._reportScope = reportScope
         Me._siteUrl = siteUrl
         Me._reportDays = reportDays
-        Me._reportingDatabase = reportingDatabase
-        ' The date-range option (Last N Days, Custom, ...) is read under these names by the pieces
-        ' of this class.
-        _dateRangeOption = reportingDatabase : _logDatePeriod = reportingDatabase : _rangeType = reportingDatabase
-        StartDateTimeType = reportingDatabase : rpt_Date_Range = reportingDatabase
+        Me._dateRangeOption = dateRangeOption
         Me._customStartDate = customStartDate
         Me._customEndDate = customEndDate
         Me._listTemplateFilter = listTemplateFilter
