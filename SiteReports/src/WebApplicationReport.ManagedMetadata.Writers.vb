@@ -67,7 +67,7 @@ ErrorHandler:
     Private Sub WriteManagedMetadataToDb(ByVal parentWebApp As SPWebApplication, ByVal site As SPSite)
         On Error GoTo ErrorHandler
         Dim rowCount As Integer
-        Dim s2DB As DataRow
+        Dim termRow As DataRow
         Dim tempArr As ArrayList
 
         ' Term stores are read through a session bound to this site collection, and the site's
@@ -78,7 +78,7 @@ ErrorHandler:
 
         UpdateStatus("Retrieving details for '" & parentWebApp.Name & "'", 0)
 
-        s2DB = _reportTable.NewRow
+        termRow = _reportTable.NewRow
         tempArr = New System.Collections.ArrayList
         rowCount = 4
 
@@ -101,8 +101,8 @@ ErrorHandler:
                     ' set, term, then child terms. Columns past the array's length stay null. An
                     ' array longer than the table's column count makes Rows.Add throw.
                     _reportTable.Rows.Add(tempArr.ToArray)
-                    If s2DB IsNot Nothing Then
-                        s2DB = Nothing
+                    If termRow IsNot Nothing Then
+                        termRow = Nothing
                     End If
                     ' The rows are not cleared here, so the table keeps every taxonomy row. Update
                     ' only inserts rows still in the Added state.
@@ -124,28 +124,28 @@ ErrorHandler:
                         tempArr.Add(termStoreGroup.Name)
 
                         _reportTable.Rows.Add(tempArr.ToArray)
-                        If s2DB IsNot Nothing Then
-                            s2DB = Nothing
+                        If termRow IsNot Nothing Then
+                            termRow = Nothing
                         End If
                         _reportAdapter.Update(_reportTable)
                         tempArr.Clear()
                     End If
 
-                    For Each tstm As TermSet In termSetColl
-                        Dim termColl As TermCollection = tstm.Terms
+                    For Each currentTermSet As TermSet In termSetColl
+                        Dim termColl As TermCollection = currentTermSet.Terms
 
                         ' The row ends at the term set when it has no terms.
                         If termColl.Count = 0 Then
                             tempArr.Add(parentWebApp.Name)
                             tempArr.Add(store.Name)
                             tempArr.Add(termStoreGroup.Name)
-                            tempArr.Add(tstm.Name)
+                            tempArr.Add(currentTermSet.Name)
 
                             _reportTable.Rows.Add(tempArr.ToArray)
                             tempArr.Clear()
 
-                            If s2DB IsNot Nothing Then
-                                s2DB = Nothing
+                            If termRow IsNot Nothing Then
+                                termRow = Nothing
                             End If
 
                             _reportAdapter.Update(_reportTable)
@@ -155,15 +155,15 @@ ErrorHandler:
                             tempArr.Add(parentWebApp.Name)
                             tempArr.Add(store.Name)
                             tempArr.Add(termStoreGroup.Name)
-                            tempArr.Add(tstm.Name)
+                            tempArr.Add(currentTermSet.Name)
                             tempArr.Add(t.Name)
 
-                            Dim c3 As TermCollection
-                            c3 = t.Terms
+                            Dim childTerms As TermCollection
+                            childTerms = t.Terms
 
                             ' The term's own row is written before its descendants, and the
                             ' descendants' rows repeat its full path as a prefix.
-                            If c3.Count > 0 Then ''Have Children
+                            If childTerms.Count > 0 Then ''Have Children
                                 If tempArr.Count > 0 Then
                                     _reportTable.Rows.Add(tempArr.ToArray)
 
@@ -171,24 +171,24 @@ ErrorHandler:
                                     ' entries adds 5, its child 6, a grandchild 7.
                                     _rowCounts.Add(tempArr.Count)
 
-                                    If s2DB IsNot Nothing Then
-                                        s2DB = Nothing
+                                    If termRow IsNot Nothing Then
+                                        termRow = Nothing
                                     End If
                                     _reportAdapter.Update(_reportTable)
                                 End If
 
-                                WriteTermNameCollection(c3, s2DB, tempArr)
+                                WriteTermNameCollection(childTerms, termRow, tempArr)
                                 tempArr.Clear()
                             End If
 
                             ' For a term with children, tempArr was already cleared, so the Count
                             ' check stops a second row for the same term.
-                            If c3.Count = 0 Then
+                            If childTerms.Count = 0 Then
                                 If tempArr.Count > 0 Then
                                     _reportTable.Rows.Add(tempArr.ToArray)
                                     _rowCounts.Add(tempArr.Count)
-                                    If s2DB IsNot Nothing Then
-                                        s2DB = Nothing
+                                    If termRow IsNot Nothing Then
+                                        termRow = Nothing
                                     End If
                                     _reportAdapter.Update(_reportTable)
                                     tempArr.Clear()
@@ -205,8 +205,8 @@ ErrorHandler:
             tempArr.Add(parentWebApp.Name)
             _reportTable.Rows.Add(tempArr.ToArray)
 
-            If s2DB IsNot Nothing Then
-                s2DB = Nothing
+            If termRow IsNot Nothing Then
+                termRow = Nothing
             End If
             _reportAdapter.Update(_reportTable)
             tempArr.Clear()
