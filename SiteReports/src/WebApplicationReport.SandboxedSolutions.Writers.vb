@@ -7,7 +7,7 @@ Partial Public Class WebApplicationReportCategory2
         Dim sSPSite As SPSite
         Dim sSPSiteCollection As SPSiteCollection
         Dim sWebApplication As SPWebApplication
-        Dim bValue As Boolean
+        Dim hasPermission As Boolean
         ' On any failure the error is logged and Resume Next carries on with the following
         ' statement, so one unreadable web application or site does not stop the scan.
         On Error GoTo ErrHandler
@@ -41,14 +41,14 @@ Partial Public Class WebApplicationReportCategory2
                             For Each sSPSite In sSPSiteCollection
                                 If sSPSite IsNot Nothing Then
                                     sWebSite = sSPSite.OpenWeb()
-                                    ' bValue is reset to True for every site before
+                                    ' hasPermission is reset to True for every site before
                                     ' CheckWebPermissions.
                                     ' WriteSandboxedSolutionsInformationIntoDB writes nothing
                                     ' for a site when it comes back False.
-                                    bValue = True
+                                    hasPermission = True
 
-                                    CheckWebPermissions(sWebSite, sWebApplication, bValue)
-                                    WriteSandboxedSolutionsInformationIntoDB(sWebApplication, sSPSite, bValue)
+                                    CheckWebPermissions(sWebSite, sWebApplication, hasPermission)
+                                    WriteSandboxedSolutionsInformationIntoDB(sWebApplication, sSPSite, hasPermission)
                                     sSPSite.Dispose()
                                 End If
 
@@ -74,10 +74,10 @@ Partial Public Class WebApplicationReportCategory2
                         For Each sSPSite In sSPSiteCollection
                             If sSPSite IsNot Nothing Then
                                 sWebSite = sSPSite.OpenWeb()
-                                bValue = True
+                                hasPermission = True
 
-                                CheckWebPermissions(sWebSite, sWebApplication, bValue)
-                                WriteSandboxedSolutionsInformationIntoDB(sWebApplication, sSPSite, bValue)
+                                CheckWebPermissions(sWebSite, sWebApplication, hasPermission)
+                                WriteSandboxedSolutionsInformationIntoDB(sWebApplication, sSPSite, hasPermission)
                                 ' The marquee is switched off only when _marqueeText holds
                                 ' text.
                                 If String.IsNullOrEmpty(_marqueeText) = False Then StatusUpdateSource.OnTaskRunnerMarquee(False)
@@ -107,10 +107,10 @@ Partial Public Class WebApplicationReportCategory2
                                 Exit Sub
                             End If
                             sWebSite = sSPSite.OpenWeb()
-                            bValue = True
+                            hasPermission = True
 
-                            CheckWebPermissions(sWebSite, sWebApplication, bValue)
-                            WriteSandboxedSolutionsInformationIntoDB(sWebApplication, sSPSite, bValue)
+                            CheckWebPermissions(sWebSite, sWebApplication, hasPermission)
+                            WriteSandboxedSolutionsInformationIntoDB(sWebApplication, sSPSite, hasPermission)
 
 
                         End If
@@ -139,9 +139,9 @@ ErrHandler:
     ''' <summary>
     ''' Writes one row per sandboxed solution of a site collection and posts the progress
     ''' message once, after the site's first row is stored. A site with no solutions, or with
-    ''' bValue False, adds no rows and no message.
+    ''' hasPermission False, adds no rows and no message.
     ''' </summary>
-    Private Sub WriteSandboxedSolutionsInformationIntoDB(ByRef sWebApplication As SPWebApplication, ByRef sSPSite As SPSite, ByVal bValue As Boolean)
+    Private Sub WriteSandboxedSolutionsInformationIntoDB(ByRef sWebApplication As SPWebApplication, ByRef sSPSite As SPSite, ByVal hasPermission As Boolean)
         Dim bFoundFirstSiteLevelInSubWebSection As Boolean = False
         Dim sSandBoxedSolution As SPUserSolution
         Dim sSandBoxedSolutionsCollection As SPUserSolutionCollection
@@ -149,7 +149,7 @@ ErrHandler:
         Dim sURlZone As SPUrlZone
         Try
             If sWebApplication IsNot Nothing And sSPSite IsNot Nothing Then
-                If bValue Then
+                If hasPermission Then
                     sSandBoxedSolutionsCollection = sSPSite.Solutions
                     If sSandBoxedSolutionsCollection IsNot Nothing Then
                         For Each sSandBoxedSolution In sSandBoxedSolutionsCollection
