@@ -10,15 +10,15 @@ Partial Public Class AuditReportGenerator
     ''' </summary>
     Private Sub GenerateListItemMetadata()
         On Error Resume Next
-        Dim objSiteReportData As Object
+        Dim rootWebs As Object
         Dim objSiteCollection As SPWebCollection = New SPSite(_siteUrl).AllWebs()
-        objSiteReportData = CType(objSiteCollection, IEnumerable(Of SPWeb)).Where(New Func(Of SPWeb, Boolean)(AddressOf IsRootWeb)).Select(New Func(Of SPWeb, SPWeb)(AddressOf ReturnWeb))
+        rootWebs = CType(objSiteCollection, IEnumerable(Of SPWeb)).Where(New Func(Of SPWeb, Boolean)(AddressOf IsRootWeb)).Select(New Func(Of SPWeb, SPWeb)(AddressOf ReturnWeb))
 
-        If Not objSiteReportData Is Nothing Then
+        If Not rootWebs Is Nothing Then
             Dim objSPSite As SPWeb
             ' _currentWeb is left as the last web the filter returns. When none match, it keeps
             ' its previous value.
-            For Each objSPSite In objSiteReportData
+            For Each objSPSite In rootWebs
                 _currentWeb = objSPSite
             Next
         End If
