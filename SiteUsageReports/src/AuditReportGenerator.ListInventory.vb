@@ -150,7 +150,7 @@ Partial Public Class AuditReportGenerator
                 End Try
 
                 Dim cntInner As Integer = 0
-                Dim cntInnerCheck As Boolean = False
+                Dim statusShown As Boolean = False
                 For Each memberName As String In groupuserList
                     Try
                         If (ShouldCancelCollection()) Then
@@ -190,9 +190,9 @@ Partial Public Class AuditReportGenerator
                         _reportTable.Rows.Clear()
                         ' Reset for each permission level, so progress is reported once per
                         ' level that has at least one member.
-                        If Not cntInnerCheck Then
+                        If Not statusShown Then
                             Me.ReportProgress("Retrieving details from '" & objList.DefaultViewUrl & "'", 0)
-                            cntInnerCheck = True
+                            statusShown = True
                         End If
                     Catch ex As Exception
                         ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListInventoryInfoIntoDB()- Adding to Database", ex.Message, strDefaultViewUrl)
@@ -324,7 +324,7 @@ Partial Public Class AuditReportGenerator
                                 End If
                             Next
 
-                            Dim cntInnerCheck As Boolean = False
+                            Dim statusShown As Boolean = False
                             For Each memberName As String In groupuserList
                                 Try
                                     If (ShouldCancelCollection()) Then
@@ -362,9 +362,9 @@ Partial Public Class AuditReportGenerator
                                     _reportTable.Rows.Add(drListItemInfo)
                                     _reportAdapter.Update(_reportTable)
                                     _reportTable.Rows.Clear()
-                                    If Not cntInnerCheck Then
+                                    If Not statusShown Then
                                         Me.ReportProgress("Retrieving details for '" & objList.DefaultViewUrl & "'", 0)
-                                        cntInnerCheck = True
+                                        statusShown = True
                                     End If
                                 Catch ex As Exception
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "WriteListItemInventoryInfoIntoDB()-Adding to Database", ex.Message + vbTab + strListItemInfo)
