@@ -56,11 +56,11 @@ ErrLine:
         ' The report holds one pending row at a time: each row is added, sent by the adapter, then
         ' cleared.
         drListReportInfo = _reportTable.NewRow
-        Dim bListReportflag As Boolean
+        Dim statusShown As Boolean
 
 
         'initialize
-        bListReportflag = False
+        statusShown = False
 
         ''''MAP THIS ROW WITH TABLE STRCTURE. 
         drListReportInfo.Item("Web URL") = objWeb.Url
@@ -104,9 +104,9 @@ ErrLine:
         _reportAdapter.Update(_reportTable)
         _reportTable.Rows.Clear()
 
-        If Not bListReportflag Then
+        If Not statusShown Then
             ReportProgress("Retrieving " & _reportLabel & " information for '" & objList.Title & "'" & " in '" & objWeb.Title & "'", 0)
-            bListReportflag = True
+            statusShown = True
         End If
         Exit Sub
 ErrLine:
@@ -141,10 +141,10 @@ ErrLine:
         Dim objView As SPView
         Dim drLVRI As DataRow
         colViews = objList.Views
-        Dim bListReportflag As Boolean
+        Dim statusShown As Boolean
 
         'initialize
-        bListReportflag = False
+        statusShown = False
 
         For Each objView In colViews
             ' Views with an empty title get no row. The progress message is still sent on the
@@ -175,9 +175,9 @@ ErrLine:
                 _reportTable.Rows.Clear()
             End If
 
-            If Not bListReportflag Then
+            If Not statusShown Then
                 ReportProgress("Retrieving " & _reportLabel & " information for '" & objList.Title & "'" & " in '" & objWeb.Title & "'", 0)
-                bListReportflag = True
+                statusShown = True
             End If
         Next
         colViews = Nothing
@@ -214,12 +214,12 @@ ErrLine:
         Dim Field As SPField
         Dim Fieldcollection As SPFieldCollection
         Dim drLCRI As DataRow
-        Dim bListReportflag As Boolean
+        Dim statusShown As Boolean
         Fieldcollection = objList.Fields
         For Each Field In Fieldcollection
             ' The flag is reset for every field, so the progress message repeats for each column
             ' that passes IsProperField2.
-            bListReportflag = False 'initialize
+            statusShown = False 'initialize
             ' Only fields that IsProperField2 accepts get a row.
             If CommonFunctions2.IsProperField2(Field) Then
 
@@ -247,9 +247,9 @@ ErrLine:
                 _reportAdapter.Update(_reportTable)
                 _reportTable.Rows.Clear()
 
-                If Not bListReportflag Then
+                If Not statusShown Then
                     ReportProgress("Retrieving " & _reportLabel & " information for '" & objList.Title & "'" & " in '" & objWeb.Title & "'", 0)
-                    bListReportflag = True
+                    statusShown = True
                 End If
             End If
         Next Field
@@ -305,7 +305,7 @@ ErrLine:
             oFolder = objWeb.GetFolder("lists/" + GetListInternalName2(objList))
         End If
 
-        Dim bReportFlag, bIsTotFileSize As Boolean
+        Dim statusShown, bIsTotFileSize As Boolean
         bIsTotFileSize = IsLibrary2(objList)
         ' The second assignment decides: sizes are always totalled, whatever IsLibrary2 returned.
         bIsTotFileSize = True
@@ -316,7 +316,7 @@ ErrLine:
             ' The marquee is turned off once the recursive scan is done, before rows are written.
             TaskRunnerEvents.OnTaskRunnerMarquee(False)
         End If
-        bReportFlag = False
+        statusShown = False
 
         'Looping file type collection
         Dim drFTRI As DataRow
@@ -343,9 +343,9 @@ ErrLine:
             'dump the row
             _reportAdapter.Update(_reportTable)
             _reportTable.Rows.Clear()
-            If Not bReportFlag Then
+            If Not statusShown Then
                 ReportProgress("Retrieving " & _reportLabel & " information for '" & objList.Title & "'" & " in '" & objWeb.Title & "'", 0)
-                bReportFlag = True
+                statusShown = True
             End If
         Next
         Exit Sub
