@@ -111,7 +111,7 @@ errHandling:
         Dim oItem As SPListItem
         Dim oItems As SPListItemCollection = oList.Items
         Dim webApplicationURL As String
-        Dim flagHeader As Boolean
+        Dim statusShown As Boolean
         Dim listItemURL As String
         Dim spRoleAssignment As SPRoleAssignment
         Dim spRoleAssignments As SPRoleAssignmentCollection
@@ -132,7 +132,7 @@ errHandling:
             Else
                 webApplicationURL = New Uri(oWeb.Site.RootWeb.Url).GetLeftPart(UriPartial.Authority)
             End If
-            flagHeader = False
+            statusShown = False
             ' One row is written per role assignment. An item with no assignments writes no rows
             ' and shows no progress message, but it is still counted below.
             For Each spRoleAssignment In spRoleAssignments
@@ -177,9 +177,9 @@ errHandling:
                 _reportAdapter.Update(_reportTable)
                 _reportTable.Rows.Clear()
                 ' Progress is shown once per item, after its first row has been saved.
-                If flagHeader = False Then
+                If statusShown = False Then
                     ReportProgress("Retrieving " & _reportLabel & " information for '" & listItemURL & "' in '" & oWeb.Title & "'", 0)
-                    flagHeader = True
+                    statusShown = True
                 End If
             Next
             spRoleAssignments = Nothing
@@ -216,7 +216,7 @@ errHandling:
         Dim oFolderToTraverse As SPFolder
         Dim listFolderUrl As String
         Dim webApplicationUrl As String
-        Dim flagHeader As Boolean
+        Dim statusShown As Boolean
         Dim DSRow As DataRow
         ' A folder named "Forms", in any letter case, writes no rows of its own. Its subfolders
         ' are still visited by the loop below, which sits outside this If.
@@ -233,7 +233,7 @@ errHandling:
             Else
                 webApplicationUrl = New Uri(oFolder.ParentWeb.Site.RootWeb.Url).GetLeftPart(UriPartial.Authority)
             End If
-            flagHeader = False
+            statusShown = False
             If Not oSPRoleAssignments Is Nothing Then
                 For Each objSPRoleAssignment In oSPRoleAssignments
                     DSRow = _reportTable.NewRow()
@@ -266,9 +266,9 @@ errHandling:
                     _reportAdapter.Update(_reportTable)
                     _reportTable.Rows.Clear()
                     ' Progress is shown once per folder, after its first row has been saved.
-                    If flagHeader = False Then
+                    If statusShown = False Then
                         ReportProgress("Retrieving " & _reportLabel & " information for '" & oFolder.Name & "' in '" & oList.Title & "'", 0)
-                        flagHeader = True
+                        statusShown = True
                     End If
                 Next
                 oSPRoleAssignments = Nothing
