@@ -293,7 +293,7 @@ ErrorHandler:
 
                 Dim listReportTableRow As DataRow
                 listReportTableRow = _reportTable.NewRow
-                Dim isHasData As Boolean = False
+                Dim statusShown As Boolean = False
 
                 ' A library with no rows still gets a row, with zero hits and null dates.
                 If hasWeblistInfo Then
@@ -327,10 +327,10 @@ ErrorHandler:
                 ' Update has already saved this row, so clearing keeps the table to one row per
                 ' list without sending it again.
                 _reportTable.Rows.Clear()
-                ' isHasData is local and starts False, so this message is sent on every call.
-                If Not isHasData Then
+                ' statusShown is local and starts False, so this message is sent on every call.
+                If Not statusShown Then
                     Me.ReportProgress("Retrieving details for '" & detailForWeb.Title & "'", 0)
-                    isHasData = True
+                    statusShown = True
                 End If
             End If
             If Not documentTable Is Nothing Then documentTable = Nothing
