@@ -406,7 +406,7 @@ Partial Public Class AuditReportGenerator
         On Error GoTo ErrHand
         Dim targetFolder As SPFolder
         Dim sizeInKB As Long
-        Dim write As Boolean
+        Dim statusShown As Boolean
         Dim listName As String
         Dim selectedList As String = _siteUrl
 
@@ -437,7 +437,7 @@ Partial Public Class AuditReportGenerator
         ' must start at 0 because the routine only adds.
         AccumulateFolderSize(targetFolder, sizeInKB, sizeInMB)
 
-        write = False
+        statusShown = False
         dr = _reportTable.NewRow()
 
         dr("Web URL") = mTargetWeb.Url
@@ -470,9 +470,9 @@ Partial Public Class AuditReportGenerator
         _reportAdapter.Update(_reportTable)
         If dr IsNot Nothing Then dr = Nothing
         _reportTable.Rows.Clear()
-        If Not write Then
+        If Not statusShown Then
             ReportProgress("Retrieving " & _reportLabel & " information for '" & objList.Title & "' in '" & mTargetWeb.Title & "'", 0)
-            write = True
+            statusShown = True
         End If
 
         Exit Sub
