@@ -17,7 +17,7 @@ Partial Public Class AuditReportGenerator
         Dim rowGroupUsers As DataRow
         Dim oDesGroupsColleusers As SPUserCollection
         Dim oDesGroupsuserInfo As SPUser
-        Dim bResult As Boolean
+        Dim statusShown As Boolean
 
         '-- web url
         Dim webURL As String = ""
@@ -55,7 +55,7 @@ Partial Public Class AuditReportGenerator
 
                 ' Progress is reported at most once per permission level of an assignment, not
                 ' once per member.
-                bResult = False
+                statusShown = False
                 '-- Updating sharePoint group data into DB
                 If Not objSPGroup Is Nothing Then
                     oDesGroupsColleusers = objSPGroup.Users
@@ -88,9 +88,9 @@ Partial Public Class AuditReportGenerator
                                     _reportAdapter.Update(_reportTable)
                                     _reportTable.Rows.Clear()
                                 End If
-                                If bResult = False Then
+                                If statusShown = False Then
                                     ReportProgress("Retrieving " & _reportLabel & " information for '" & oList.Title & "' in '" & oWeb.Title & "'", 0)
-                                    bResult = True
+                                    statusShown = True
                                 End If
                             End If
                             '-- set limit reached flag if we have reached the limit
@@ -165,9 +165,9 @@ Partial Public Class AuditReportGenerator
                             _reportTable.Rows.Clear()
                         End If
                     End If
-                    If bResult = False Then
+                    If statusShown = False Then
                         ReportProgress("Retrieving " & _reportLabel & " information for '" & oList.Title & "' in '" & oWeb.Title & "'", 0)
-                        bResult = True
+                        statusShown = True
                     End If
                     If _reportTable.Rows.Count >= 1000 Then
                         limitReached = True
@@ -323,7 +323,7 @@ ErrorHandler:
     ''' </summary>
     Private Sub WriteWorkflowSettings(ByVal oWeb As SPWeb, ByVal oList As SPList)
         On Error GoTo ErrorHandler
-        Dim bResult As Boolean
+        Dim statusShown As Boolean
         ' This variable is never filled, and no column of the workflow row takes it.
         Dim users As String = ""
 
@@ -331,7 +331,7 @@ ErrorHandler:
 
         Dim objSPWorkflowAssociationCollection As Microsoft.SharePoint.Workflow.SPWorkflowAssociationCollection = oList.WorkflowAssociations
 
-        bResult = False
+        statusShown = False
         Dim rowGroupUsers As DataRow
         For Each objSPWorkflowAssociation In objSPWorkflowAssociationCollection
             '-- append the workflow settings information to the data table
@@ -365,9 +365,9 @@ ErrorHandler:
 
             _reportAdapter.Update(_reportTable)
             _reportTable.Rows.Clear()
-            If bResult = False Then
+            If statusShown = False Then
                 ReportProgress("Retrieving " & _reportLabel & " information for '" & oList.Title & "' in '" & oWeb.Title & "'", 0)
-                bResult = True
+                statusShown = True
             End If
 
         Next
@@ -426,7 +426,7 @@ ErrorHandler:
 
         Dim objSPlistitem As SPListItem
         Dim attachmentNames As ArrayList
-        Dim bResult As Boolean
+        Dim statusShown As Boolean
         Dim rowGroupUsers As DataRow
         Dim attachmentFile As SPFile
         For Each objSPlistitem In itemCollection
@@ -448,7 +448,7 @@ ErrorHandler:
                 attachmentNames.Add("Nil")
             End If
 
-            bResult = False
+            statusShown = False
             For Each attachment As String In attachmentNames
                 rowGroupUsers = _reportTable.NewRow()
                 rowGroupUsers.Item("Web URL") = webUrl
@@ -503,9 +503,9 @@ ErrorHandler:
 
                 _reportAdapter.Update(_reportTable)
                 _reportTable.Rows.Clear()
-                If bResult = False Then
+                If statusShown = False Then
                     ReportProgress("Retrieving " & _reportLabel & " information for '" & IIf(objSPlistitem.Title <> "", objSPlistitem.Title, objSPlistitem.Name) & "' in '" & _currentWeb.Title & "'", 0)
-                    bResult = True
+                    statusShown = True
                 End If
             Next
             attachmentNames.Clear()
@@ -533,10 +533,10 @@ ErrorHandler:
         Dim itemCollection As SPListItemCollection = oList.Items
         Dim objSPlistitem As SPListItem
         Dim rowGroupUsers As DataRow
-        Dim bResult As Boolean
+        Dim statusShown As Boolean
 
 
-        bResult = False
+        statusShown = False
         For Each objSPlistitem In itemCollection
             If ShouldCancelCollection() Then
                 Return
@@ -583,9 +583,9 @@ ErrorHandler:
             ' current row.
             _reportAdapter.Update(_reportTable)
             _reportTable.Rows.Clear()
-            If bResult = False Then
+            If statusShown = False Then
                 ReportProgress("Retrieving " & _reportLabel & " information for '" & IIf(objSPlistitem.Title <> "", objSPlistitem.Title, objSPlistitem.Name) & "' in '" & _currentWeb.Title & "'", 0)
-                bResult = True
+                statusShown = True
             End If
 
         Next
