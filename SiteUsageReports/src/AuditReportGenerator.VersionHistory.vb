@@ -167,7 +167,7 @@ ErrorHandler:
                 TaskRunnerEvents.OnTaskRunnerMarquee(False)
 
             End If
-            Dim bDocumentUrlAdded As Boolean = False
+            Dim statusShown As Boolean = False
             ' Only files whose check-out status is anything other than None produce a row.
             If Not spFile.CheckOutStatus = SPFile.SPCheckOutStatus.None Then
                 Dim drRow As DataRow = _reportTable.NewRow
@@ -193,9 +193,9 @@ ErrorHandler:
                 _reportAdapter.Update(_reportTable)
                 ' The flag is local to each call, so at most one progress message is emitted
                 ' per folder, for its first checked-out file.
-                If bDocumentUrlAdded = False Then
+                If statusShown = False Then
                     ReportProgress("Retrieving " + _reportLabel + " information for '" + spFile.Url + "' in '" + web.Title + "'", 0)
-                    bDocumentUrlAdded = True
+                    statusShown = True
                 End If
 
             End If
@@ -259,7 +259,7 @@ ErrorHandler:
         Dim colListItemVersion As SPListItemVersion = Nothing
         On Error GoTo ErrorHandler
 
-        Dim bDocumentUrlAdded As Boolean = False
+        Dim statusShown As Boolean = False
         If CommonFunctions2.IsLibrary3(spList) Then
             If item IsNot Nothing Then
                 If item.Exists Then
@@ -320,9 +320,9 @@ ErrorHandler:
                                                         _reportTable.Rows.Add(drRow)
                                                         drRow = Nothing
                                                         _reportAdapter.Update(_reportTable)
-                                                        If bDocumentUrlAdded = False Then
+                                                        If statusShown = False Then
                                                             ReportProgress("Retrieving  " + _reportLabel + " information for '" + obj.ServerRelativeUrl & "' in '" + web.Title & "'", 0)
-                                                            bDocumentUrlAdded = True
+                                                            statusShown = True
                                                         End If
                                                     End If
                                                 End If
@@ -375,9 +375,9 @@ ErrorHandler:
                                                                 _reportTable.Rows.Add(drRow)
                                                                 drRow = Nothing
                                                                 _reportAdapter.Update(_reportTable)
-                                                                If bDocumentUrlAdded = False Then
+                                                                If statusShown = False Then
                                                                     ReportProgress("Retrieving  " & _reportLabel & " information for '" & obj.ServerRelativeUrl & "' in '" & web.Title & "'", 0)
-                                                                    bDocumentUrlAdded = True
+                                                                    statusShown = True
                                                                 End If
                                                             End If
                                                         End If
@@ -408,9 +408,9 @@ ErrorHandler:
                                     _reportTable.Rows.Add(drRow)
                                     drRow = Nothing
                                     _reportAdapter.Update(_reportTable)
-                                    If bDocumentUrlAdded = False Then
+                                    If statusShown = False Then
                                         ReportProgress("Retrieving  " & _reportLabel & " information for '" & obj.ServerRelativeUrl & "' in '" & web.Title & "'", 0)
-                                        bDocumentUrlAdded = True
+                                        statusShown = True
                                     End If
                                     Dim colVersionManager As SPFileVersionCollection = obj.Versions
                                     For Each objFileVersion As SPFileVersion In colVersionManager
@@ -429,9 +429,9 @@ ErrorHandler:
                                             _reportTable.Rows.Add(drRow)
                                             drRow = Nothing
                                             _reportAdapter.Update(_reportTable)
-                                            If bDocumentUrlAdded = False Then
+                                            If statusShown = False Then
                                                 ReportProgress("Retrieving  " & _reportLabel & " information for '" & obj.ServerRelativeUrl & "' in '" & web.Title & "'", 0)
-                                                bDocumentUrlAdded = True
+                                                statusShown = True
                                             End If
                                         End If
                                     Next
@@ -522,9 +522,9 @@ ErrorHandler:
                                                     _reportTable.Rows.Add(drRow)
                                                     drRow = Nothing
                                                     _reportAdapter.Update(_reportTable)
-                                                    If bDocumentUrlAdded = False Then
+                                                    If statusShown = False Then
                                                         ReportProgress("Retrieving  " & _reportLabel & " information for '" & listItem.Url & "' in '" & web.Title & "'", 0)
-                                                        bDocumentUrlAdded = True
+                                                        statusShown = True
                                                     End If
                                                 End If
                                             End If
