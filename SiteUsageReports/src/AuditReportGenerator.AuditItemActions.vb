@@ -154,7 +154,7 @@ Partial Public Class AuditReportGenerator
                                         If strReportName <> "Audit Created Items" Then
                                             dtUpdatedItemsRecords = BuildAuditRows(oBasicSPWeb, loopList)
                                         End If
-                                        Dim blnExtractedAuditIteminfo As Boolean = False
+                                        Dim statusShown As Boolean = False
                                         For Each objAuditEntry In AuditReportInfo
                                             entryPath = "/" & objAuditEntry.DocLocation
                                             ' Only entries under this list's root folder are
@@ -484,9 +484,9 @@ Partial Public Class AuditReportGenerator
 
                                                 ' Progress is reported once per call, for the first
                                                 ' entry under the list.
-                                                If blnExtractedAuditIteminfo = False Then
+                                                If statusShown = False Then
                                                     ReportProgress("Retrieving audit details for '" & objAuditEntry.DocLocation & "' in '" & loopList.Title & "'", 0)
-                                                    blnExtractedAuditIteminfo = True
+                                                    statusShown = True
 
                                                 End If
 
