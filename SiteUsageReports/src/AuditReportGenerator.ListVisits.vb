@@ -29,7 +29,7 @@ Partial Public Class AuditReportGenerator
         End If
 
         Dim actualStatus As String
-        Dim isCurrentListInfoPresent As Boolean
+        Dim statusShown As Boolean
         Dim isItemFound As Boolean
         Dim itemVisitURL As String
         ' The row is created from _reportTable so it has that table's columns. Columns that
@@ -40,7 +40,7 @@ Partial Public Class AuditReportGenerator
         Dim uriStem As String = ""
         uriQuery = ""
         itemVisitURL = ""
-        isCurrentListInfoPresent = False
+        statusShown = False
         '  Get the uriStem and uriQuery from the list entry of the log
         If Not _logReader.URIStem Is Nothing Then uriStem = _logReader.URIStem.ToString()
         If Not _logReader.URIQuery Is Nothing Then uriQuery = _logReader.URIQuery.ToString()
@@ -189,9 +189,9 @@ Partial Public Class AuditReportGenerator
         _reportAdapter.Update(_reportTable)
         _reportTable.Rows.Clear()
         'Reports the progress for the current list
-        If isCurrentListInfoPresent = False Then
+        If statusShown = False Then
             ReportProgress("Retrieving " & _reportLabel & " information for '" & _siteUrl & "'", 0)
-            isCurrentListInfoPresent = True
+            statusShown = True
         End If
 
 
