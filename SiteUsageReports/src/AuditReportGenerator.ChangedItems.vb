@@ -114,7 +114,7 @@ Partial Public Class AuditReportGenerator
                         End If
                     End If
 
-                    Dim bForFirstWeb As Boolean = False
+                    Dim statusShown As Boolean = False
 
                     If IsListItem Then
                         Dim newRow As DataRow
@@ -242,7 +242,7 @@ Partial Public Class AuditReportGenerator
                             spListItem = Nothing
 
                             'Retrieving part
-                            If bForFirstWeb = False Then
+                            If statusShown = False Then
                                 If _reportScope = 3 Then
                                     ReportProgress("Retrieving " & _reportLabel & " information for '" & _currentList.Title & "'", 0)
 
@@ -250,7 +250,7 @@ Partial Public Class AuditReportGenerator
                                     ReportProgress("Retrieving " & _reportLabel & " information for '" & iWeb.Title & "'", 0)
 
                                 End If
-                                bForFirstWeb = True
+                                statusShown = True
                             End If
                         End If
                     End If
@@ -429,7 +429,7 @@ L0:
 
                     End Try
 
-                    Dim bForFirstWeb As Boolean = False
+                    Dim statusShown As Boolean = False
 
                     If Not spList Is Nothing Then
 
@@ -545,9 +545,9 @@ L0:
                             _reportAdapter.Update(_reportTable)
                             _reportTable.Rows.Clear()
 
-                            If bForFirstWeb = False Then
+                            If statusShown = False Then
                                 ReportProgress("Retrieving " & _reportLabel & " information for '" & iWeb.Title & "'", 0)
-                                bForFirstWeb = True
+                                statusShown = True
                             End If
 
                             If Not newRow Is Nothing Then
