@@ -57,40 +57,40 @@ Public Class CriteriaPage
             End Try
             If Not (ReportManager.CurrentReport.CriteriaTable.Rows.Count <= 0) Then
                 Try
-                    Dim ides As Integer = 0
-                    While ides <= (ReportManager.CurrentReport.CriteriaTable.Rows.Count - 1)
+                    Dim rowIndex As Integer = 0
+                    While rowIndex <= (ReportManager.CurrentReport.CriteriaTable.Rows.Count - 1)
                         CriteriaGrid.Rows.Add()
                         ' Cells are copied by position, so the CriteriaTable column order must
                         ' match the order in InitializeColumns, and the table needs at least 12
                         ' columns. An exception here stops the remaining rows and is only logged.
-                        CriteriaGrid.Item(0, ides).Value = ReportManager.CurrentReport.CriteriaTable.Rows(ides).Item(0).ToString
-                        CriteriaGrid.Item(1, ides).Value = ReportManager.CurrentReport.CriteriaTable.Rows(ides).Item(1).ToString
-                        CriteriaGrid.Item(2, ides).Value = ReportManager.CurrentReport.CriteriaTable.Rows(ides).Item(2).ToString
-                        CriteriaGrid.Item(3, ides).Value = ReportManager.CurrentReport.CriteriaTable.Rows(ides).Item(3).ToString
-                        CriteriaGrid.Item(4, ides).Value = ReportManager.CurrentReport.CriteriaTable.Rows(ides).Item(4).ToString
-                        CriteriaGrid.Item(5, ides).Value = ReportManager.CurrentReport.CriteriaTable.Rows(ides).Item(5).ToString
-                        CriteriaGrid.Item(6, ides).Value = ReportManager.CurrentReport.CriteriaTable.Rows(ides).Item(6).ToString
-                        CriteriaGrid.Item(7, ides).Value = ReportManager.CurrentReport.CriteriaTable.Rows(ides).Item(7).ToString
-                        CriteriaGrid.Item(8, ides).Value = ReportManager.CurrentReport.CriteriaTable.Rows(ides).Item(8).ToString
-                        CriteriaGrid.Item(9, ides).Value = ReportManager.CurrentReport.CriteriaTable.Rows(ides).Item(9).ToString
-                        CriteriaGrid.Item(10, ides).Value = ReportManager.CurrentReport.CriteriaTable.Rows(ides).Item(10).ToString
-                        CriteriaGrid.Item(11, ides).Value = ReportManager.CurrentReport.CriteriaTable.Rows(ides).Item(11).ToString
+                        CriteriaGrid.Item(0, rowIndex).Value = ReportManager.CurrentReport.CriteriaTable.Rows(rowIndex).Item(0).ToString
+                        CriteriaGrid.Item(1, rowIndex).Value = ReportManager.CurrentReport.CriteriaTable.Rows(rowIndex).Item(1).ToString
+                        CriteriaGrid.Item(2, rowIndex).Value = ReportManager.CurrentReport.CriteriaTable.Rows(rowIndex).Item(2).ToString
+                        CriteriaGrid.Item(3, rowIndex).Value = ReportManager.CurrentReport.CriteriaTable.Rows(rowIndex).Item(3).ToString
+                        CriteriaGrid.Item(4, rowIndex).Value = ReportManager.CurrentReport.CriteriaTable.Rows(rowIndex).Item(4).ToString
+                        CriteriaGrid.Item(5, rowIndex).Value = ReportManager.CurrentReport.CriteriaTable.Rows(rowIndex).Item(5).ToString
+                        CriteriaGrid.Item(6, rowIndex).Value = ReportManager.CurrentReport.CriteriaTable.Rows(rowIndex).Item(6).ToString
+                        CriteriaGrid.Item(7, rowIndex).Value = ReportManager.CurrentReport.CriteriaTable.Rows(rowIndex).Item(7).ToString
+                        CriteriaGrid.Item(8, rowIndex).Value = ReportManager.CurrentReport.CriteriaTable.Rows(rowIndex).Item(8).ToString
+                        CriteriaGrid.Item(9, rowIndex).Value = ReportManager.CurrentReport.CriteriaTable.Rows(rowIndex).Item(9).ToString
+                        CriteriaGrid.Item(10, rowIndex).Value = ReportManager.CurrentReport.CriteriaTable.Rows(rowIndex).Item(10).ToString
+                        CriteriaGrid.Item(11, rowIndex).Value = ReportManager.CurrentReport.CriteriaTable.Rows(rowIndex).Item(11).ToString
                         ' A blank filter is filled from DatabaseManager.Criteria only when the
                         ' page was not opened from a task and the report came from a file.
-                        If mLoadedFromTask = False And Trim(CStr(CriteriaGrid.Item("FilterColumn", ides).Value)) = "" AndAlso DatabaseManager.ReportLoadedFromFile = True Then
-                            CriteriaGrid.Item("FilterColumn", ides).Value = DatabaseManager.Criteria
+                        If mLoadedFromTask = False And Trim(CStr(CriteriaGrid.Item("FilterColumn", rowIndex).Value)) = "" AndAlso DatabaseManager.ReportLoadedFromFile = True Then
+                            CriteriaGrid.Item("FilterColumn", rowIndex).Value = DatabaseManager.Criteria
                             Dim fieldList As String = DatabaseManager.SelectedFields.Replace(Microsoft.VisualBasic.vbNewLine, "|")
                             Dim fields() As String = fieldList.Split("|")
                         End If
                         ' Rows at the end of the table count as pending and get the file criteria
                         ' even if they already have a filter. For example, with 5 rows and
                         ' PendingCount 2, rows 3 and 4 are overwritten.
-                        If ides >= ReportManager.CurrentReport.CriteriaTable.Rows.Count - ReportManager.PendingCount AndAlso DatabaseManager.ReportLoadedFromFile = True Then
-                            CriteriaGrid.Item("FilterColumn", ides).Value = DatabaseManager.Criteria
+                        If rowIndex >= ReportManager.CurrentReport.CriteriaTable.Rows.Count - ReportManager.PendingCount AndAlso DatabaseManager.ReportLoadedFromFile = True Then
+                            CriteriaGrid.Item("FilterColumn", rowIndex).Value = DatabaseManager.Criteria
                             Dim fieldList As String = DatabaseManager.SelectedFields.Replace(Microsoft.VisualBasic.vbNewLine, "|")
                             Dim fields() As String = fieldList.Split("|")
                         End If
-                        ides = ides + 1
+                        rowIndex = rowIndex + 1
                     End While
                     CriteriaGrid.Columns("FilterColumn").DefaultCellStyle.WrapMode = DataGridViewTriState.True
                     If mLoadedFromTask = True Then
@@ -269,137 +269,137 @@ Public Class CriteriaPage
     ''' the header "Scope" is 5 characters, clamped to 10, giving 60 px.
     ''' </summary>
     Private Sub ResizeColumns()
-        Dim i As Integer = 0
-        Dim kh As Integer = 0
-        Dim j As Integer = 0
-        Dim k As Integer = 0
-        Dim l As Integer = 0
-        Dim m As Integer = 0
-        Dim n, o, p, u, te, countr As Integer
+        Dim collectDataForLength As Integer = 0
+        Dim filterLength As Integer = 0
+        Dim urlLength As Integer = 0
+        Dim scopeLength As Integer = 0
+        Dim daysLength As Integer = 0
+        Dim groupByLength As Integer = 0
+        Dim endDateLength, startDateLength, metadataLength, nameLength, listTemplateLength, accountsLength As Integer
         ' Any exception skips all the width settings below. User resizing is still turned on after
         ' the Try.
         Try
-            k = CriteriaGrid.Columns("ScopeColumn").HeaderText.Length
-            te = CriteriaGrid.Columns("ListTemplate").HeaderText.Length
-            j = CriteriaGrid.Columns("URLColumn").HeaderText.Length
-            m = CriteriaGrid.Columns("GroupBy").HeaderText.Length
-            l = CriteriaGrid.Columns("Days").HeaderText.Length
-            kh = CriteriaGrid.Columns("FilterColumn").HeaderText.Length
-            i = CriteriaGrid.Columns("CollectDataFor").HeaderText.Length
-            o = CriteriaGrid.Columns("StartDate").HeaderText.Length
-            n = CriteriaGrid.Columns("EndDate").HeaderText.Length
-            u = CriteriaGrid.Columns("Name").HeaderText.Length
-            p = CriteriaGrid.Columns("Metadata Settings").HeaderText.Length
-            countr = CriteriaGrid.Columns("Accounts").HeaderText.Length
-            Dim f1 As Integer = 0
-            While f1 <= (CriteriaGrid.Rows.Count - 1)
+            scopeLength = CriteriaGrid.Columns("ScopeColumn").HeaderText.Length
+            listTemplateLength = CriteriaGrid.Columns("ListTemplate").HeaderText.Length
+            urlLength = CriteriaGrid.Columns("URLColumn").HeaderText.Length
+            groupByLength = CriteriaGrid.Columns("GroupBy").HeaderText.Length
+            daysLength = CriteriaGrid.Columns("Days").HeaderText.Length
+            filterLength = CriteriaGrid.Columns("FilterColumn").HeaderText.Length
+            collectDataForLength = CriteriaGrid.Columns("CollectDataFor").HeaderText.Length
+            startDateLength = CriteriaGrid.Columns("StartDate").HeaderText.Length
+            endDateLength = CriteriaGrid.Columns("EndDate").HeaderText.Length
+            nameLength = CriteriaGrid.Columns("Name").HeaderText.Length
+            metadataLength = CriteriaGrid.Columns("Metadata Settings").HeaderText.Length
+            accountsLength = CriteriaGrid.Columns("Accounts").HeaderText.Length
+            Dim rowIndex As Integer = 0
+            While rowIndex <= (CriteriaGrid.Rows.Count - 1)
                 ' Cell values are read late-bound as strings, so each cell that is measured must
                 ' hold a value.
-                If k < CriteriaGrid.Item("ScopeColumn", f1).Value.length Then
-                    k = CriteriaGrid.Item("ScopeColumn", f1).Value.length
+                If scopeLength < CriteriaGrid.Item("ScopeColumn", rowIndex).Value.length Then
+                    scopeLength = CriteriaGrid.Item("ScopeColumn", rowIndex).Value.length
                 End If
                 If CriteriaGrid.Columns("ListTemplate").Visible = True Then
-                    If te < CriteriaGrid.Item("ListTemplate", f1).Value.length Then
-                        te = CriteriaGrid.Item("ListTemplate", f1).Value.length
+                    If listTemplateLength < CriteriaGrid.Item("ListTemplate", rowIndex).Value.length Then
+                        listTemplateLength = CriteriaGrid.Item("ListTemplate", rowIndex).Value.length
                     End If
                 End If
                 If CriteriaGrid.Columns("Name").Visible = True Then
-                    If u < CriteriaGrid.Item("Name", f1).Value.length Then
-                        u = CriteriaGrid.Item("Name", f1).Value.length
+                    If nameLength < CriteriaGrid.Item("Name", rowIndex).Value.length Then
+                        nameLength = CriteriaGrid.Item("Name", rowIndex).Value.length
                     End If
                 End If
                 If CriteriaGrid.Columns("Metadata Settings").Visible = True Then
-                    If p < CriteriaGrid.Item("Metadata Settings", f1).Value.length Then
-                        p = CriteriaGrid.Item("Metadata Settings", f1).Value.length
+                    If metadataLength < CriteriaGrid.Item("Metadata Settings", rowIndex).Value.length Then
+                        metadataLength = CriteriaGrid.Item("Metadata Settings", rowIndex).Value.length
                     End If
                 End If
                 If CriteriaGrid.Columns("Accounts").Visible = True Then
-                    If countr < CriteriaGrid.Item("Accounts", f1).Value.length Then
-                        countr = CriteriaGrid.Item("Accounts", f1).Value.length
+                    If accountsLength < CriteriaGrid.Item("Accounts", rowIndex).Value.length Then
+                        accountsLength = CriteriaGrid.Item("Accounts", rowIndex).Value.length
                     End If
                 End If
-                If j < CriteriaGrid.Item("URLColumn", f1).Value.length Then
-                    j = CriteriaGrid.Item("URLColumn", f1).Value.length
+                If urlLength < CriteriaGrid.Item("URLColumn", rowIndex).Value.length Then
+                    urlLength = CriteriaGrid.Item("URLColumn", rowIndex).Value.length
                 End If
                 If CriteriaGrid.Columns("GroupBy").Visible = True Then
-                    If m < CriteriaGrid.Item("GroupBy", f1).Value.length Then
-                        m = CriteriaGrid.Item("GroupBy", f1).Value.length
+                    If groupByLength < CriteriaGrid.Item("GroupBy", rowIndex).Value.length Then
+                        groupByLength = CriteriaGrid.Item("GroupBy", rowIndex).Value.length
                     End If
                 End If
                 If CriteriaGrid.Columns("CollectDataFor").Visible = True Then
-                    If i < CriteriaGrid.Item("CollectDataFor", f1).Value.length Then
-                        i = Len(CStr(CriteriaGrid.Item("CollectDataFor", f1).Value))
+                    If collectDataForLength < CriteriaGrid.Item("CollectDataFor", rowIndex).Value.length Then
+                        collectDataForLength = Len(CStr(CriteriaGrid.Item("CollectDataFor", rowIndex).Value))
                     End If
                 End If
                 If CriteriaGrid.Columns("StartDate").Visible = True Then
                     ' Start and end dates use ToString because after the dialog these cells can
                     ' hold Date values instead of strings.
-                    If o < CriteriaGrid.Item("StartDate", f1).Value.ToString.Length Then
-                        o = Len(CStr(CriteriaGrid.Item("StartDate", f1).Value))
+                    If startDateLength < CriteriaGrid.Item("StartDate", rowIndex).Value.ToString.Length Then
+                        startDateLength = Len(CStr(CriteriaGrid.Item("StartDate", rowIndex).Value))
                     End If
                 End If
                 If CriteriaGrid.Columns("EndDate").Visible = True Then
-                    If n < CriteriaGrid.Item("EndDate", f1).Value.ToString.Length Then
-                        n = Len(CStr(CriteriaGrid.Item("EndDate", f1).Value))
+                    If endDateLength < CriteriaGrid.Item("EndDate", rowIndex).Value.ToString.Length Then
+                        endDateLength = Len(CStr(CriteriaGrid.Item("EndDate", rowIndex).Value))
                     End If
                 End If
                 If CriteriaGrid.Columns("Days").Visible = True Then
-                    If l < CriteriaGrid.Item("Days", f1).Value.length Then
-                        l = Len(CStr(CriteriaGrid.Item("Days", f1).Value))
+                    If daysLength < CriteriaGrid.Item("Days", rowIndex).Value.length Then
+                        daysLength = Len(CStr(CriteriaGrid.Item("Days", rowIndex).Value))
                     End If
                 End If
-                If kh < CriteriaGrid.Item("FilterColumn", f1).Value.length Then
-                    kh = CriteriaGrid.Item("FilterColumn", f1).Value.length
+                If filterLength < CriteriaGrid.Item("FilterColumn", rowIndex).Value.length Then
+                    filterLength = CriteriaGrid.Item("FilterColumn", rowIndex).Value.length
                 End If
 
-                f1 += 1
+                rowIndex += 1
             End While
-            k = IIf(k < 10, 10, k)
-            j = IIf(j < 10, 10, j)
-            CriteriaGrid.Columns("ScopeColumn").Width = 6 * k
-            If te > 0 Then
-                te = IIf(te < 10, 10, te)
-                CriteriaGrid.Columns("ListTemplate").Width = 6 * te
+            scopeLength = IIf(scopeLength < 10, 10, scopeLength)
+            urlLength = IIf(urlLength < 10, 10, urlLength)
+            CriteriaGrid.Columns("ScopeColumn").Width = 6 * scopeLength
+            If listTemplateLength > 0 Then
+                listTemplateLength = IIf(listTemplateLength < 10, 10, listTemplateLength)
+                CriteriaGrid.Columns("ListTemplate").Width = 6 * listTemplateLength
             End If
-            If u > 0 Then
-                u = IIf(u < 10, 10, u)
-                CriteriaGrid.Columns("Name").Width = 6 * u
+            If nameLength > 0 Then
+                nameLength = IIf(nameLength < 10, 10, nameLength)
+                CriteriaGrid.Columns("Name").Width = 6 * nameLength
             End If
-            If p > 0 Then
-                p = IIf(p < 10, 10, p)
-                CriteriaGrid.Columns("Metadata Settings").Width = 6 * p
+            If metadataLength > 0 Then
+                metadataLength = IIf(metadataLength < 10, 10, metadataLength)
+                CriteriaGrid.Columns("Metadata Settings").Width = 6 * metadataLength
             End If
-            If countr > 0 Then
-                countr = IIf(countr < 10, 10, countr)
-                CriteriaGrid.Columns("Accounts").Width = 6 * countr
+            If accountsLength > 0 Then
+                accountsLength = IIf(accountsLength < 10, 10, accountsLength)
+                CriteriaGrid.Columns("Accounts").Width = 6 * accountsLength
             End If
-            CriteriaGrid.Columns("URLColumn").Width = 6 * j
+            CriteriaGrid.Columns("URLColumn").Width = 6 * urlLength
             If CriteriaGrid.Columns("GroupBy").Visible = True Then
-                m = IIf(m < 10, 10, m)
-                CriteriaGrid.Columns("GroupBy").Width = 6 * m
+                groupByLength = IIf(groupByLength < 10, 10, groupByLength)
+                CriteriaGrid.Columns("GroupBy").Width = 6 * groupByLength
             End If
             ' Common.changelocation ends up True only when the CollectDataFor column is visible.
             Common.changelocation = True
             If CriteriaGrid.Columns("CollectDataFor").Visible = True Then
-                i = IIf(i < 10, 10, i)
-                CriteriaGrid.Columns("CollectDataFor").Width = 6 * i
+                collectDataForLength = IIf(collectDataForLength < 10, 10, collectDataForLength)
+                CriteriaGrid.Columns("CollectDataFor").Width = 6 * collectDataForLength
             Else
                 Common.changelocation = False
             End If
             If CriteriaGrid.Columns("StartDate").Visible = True Then
-                o = IIf(o < 10, 10, o)
-                CriteriaGrid.Columns("StartDate").Width = 6 * o
+                startDateLength = IIf(startDateLength < 10, 10, startDateLength)
+                CriteriaGrid.Columns("StartDate").Width = 6 * startDateLength
             End If
             If CriteriaGrid.Columns("EndDate").Visible = True Then
-                n = IIf(n < 10, 10, n)
-                CriteriaGrid.Columns("EndDate").Width = 6 * n
+                endDateLength = IIf(endDateLength < 10, 10, endDateLength)
+                CriteriaGrid.Columns("EndDate").Width = 6 * endDateLength
             End If
             If CriteriaGrid.Columns("Days").Visible = True Then
-                l = IIf(l < 10, 10, l)
-                CriteriaGrid.Columns("Days").Width = 6 * l
+                daysLength = IIf(daysLength < 10, 10, daysLength)
+                CriteriaGrid.Columns("Days").Width = 6 * daysLength
             End If
-            kh = IIf(kh < 10, 10, kh)
-            CriteriaGrid.Columns("FilterColumn").Width = 6 * kh
+            filterLength = IIf(filterLength < 10, 10, filterLength)
+            CriteriaGrid.Columns("FilterColumn").Width = 6 * filterLength
         Catch ex As Exception
         End Try
 
