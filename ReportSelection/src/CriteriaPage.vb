@@ -94,13 +94,13 @@ Public Class CriteriaPage
                     End While
                     CriteriaGrid.Columns("FilterColumn").DefaultCellStyle.WrapMode = DataGridViewTriState.True
                     If mLoadedFromTask = True Then
-                        ' Task filters are captured only on the first entry, while TaskNames is
+                        ' Task filters are captured only on the first entry, while TaskFilters is
                         ' still empty, one entry per grid row in row order.
                         ' ResetToTaskButton_Click writes them back by that same index.
-                        If DatabaseManager.TaskNames.Count = 0 Then
+                        If DatabaseManager.TaskFilters.Count = 0 Then
                             Dim i As Integer
                             For i = 0 To CriteriaGrid.Rows.Count - 1
-                                DatabaseManager.TaskNames.Add(Trim(CStr(CriteriaGrid.Item("FilterColumn", i).Value)))
+                                DatabaseManager.TaskFilters.Add(Trim(CStr(CriteriaGrid.Item("FilterColumn", i).Value)))
                             Next
                         End If
                     End If
@@ -427,10 +427,10 @@ Public Class CriteriaPage
     Private Sub ResetToTaskButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ResetToTaskButton.Click
         Try
             ' Saved task filters are written back to grid rows by index, starting at row 0.
-            If DatabaseManager.TaskNames.Count > 0 Then
+            If DatabaseManager.TaskFilters.Count > 0 Then
                 Dim i As Integer
-                For i = 0 To DatabaseManager.TaskNames.Count - 1
-                    CriteriaGrid.Item("FilterColumn", i).Value = DatabaseManager.TaskNames(i).ToString()
+                For i = 0 To DatabaseManager.TaskFilters.Count - 1
+                    CriteriaGrid.Item("FilterColumn", i).Value = DatabaseManager.TaskFilters(i).ToString()
                 Next
             End If
             CriteriaGrid.AutoResizeColumns()

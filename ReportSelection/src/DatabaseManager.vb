@@ -40,7 +40,7 @@ Public Module DatabaseManager
     ''' </summary>
     Public ProductName As String = Product._shortName
     Public IsSaving As Boolean = False
-    Public TaskNames As New List(Of String)
+    Public TaskFilters As New List(Of String)
 #End Region
 
     ''' <summary>
