@@ -20,8 +20,8 @@ Public Class ReportSelectionPage3
     Public Overrides Sub OnPageInitialize()
         On Error GoTo errGate
         MyBase.OnPageInitialize()
-        Dim olWebReports As New ReportTreeBinder
-        olWebReports.bb(ReportTree, ReportIcons, False)
+        Dim treeBinder As New ReportTreeBinder
+        treeBinder.FillReportTree(ReportTree, ReportIcons, False)
 
         If Common.GSelectedReportNode Is Nothing Then
             If Not LoadLastGeneratedReportName.lastSelectedReportName Is Nothing Then

@@ -5,7 +5,7 @@
 ''' category; the root uses 0 and every report 1.
 ''' </summary>
 Public Class ReportTreeBinder
-    Public Sub bb(ByVal tree As TreeView, ByVal images As ImageList, ByVal is2007 As Boolean)
+    Public Sub FillReportTree(ByVal tree As TreeView, ByVal images As ImageList, ByVal is2007 As Boolean)
         tree.BeginUpdate()
         tree.Nodes.Clear()
         If images IsNot Nothing Then tree.ImageList = images
