@@ -561,7 +561,7 @@ Public Class CriteriaForm2
         Dim i As Integer
         Dim strCriteria() As String
         If Not pstrCriteria = "" Then
-            strCriteria = Split(pstrCriteria, Chr(13) & Chr(10))
+            strCriteria = Split(pstrCriteria, vbCrLf)
             If Not strCriteria Is Nothing Then
                 For i = 0 To UBound(strCriteria)
                     CriteriaList.Items.Add(strCriteria(i).ToString)

@@ -47,7 +47,7 @@ Public Class ReportSelectionPage3
         Exit Sub
 
 errGate:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportSelectionPage", "Initialize()", CStr(Err.Number) & Chr(9) & Err.Description)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportSelectionPage", "Initialize()", CStr(Err.Number) & vbTab & Err.Description)
         Resume Next
     End Sub
     ''' <summary>
@@ -139,7 +139,7 @@ errGate:
         Exit Sub
 
 errGate:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportSelectionPage", "Tv_Reports_AfterSelect()", CStr(Err.Number) & Chr(9) & Err.Description)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportSelectionPage", "Tv_Reports_AfterSelect()", CStr(Err.Number) & vbTab & Err.Description)
         Resume Next
     End Sub
 
@@ -186,7 +186,7 @@ errGate:
         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
         Exit Sub
 errGate:
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportSelectionPage", "FillTreeWithFields()", CStr(Err.Number) & Chr(9) & Err.Description)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportSelectionPage", "FillTreeWithFields()", CStr(Err.Number) & vbTab & Err.Description)
         Resume Next
     End Sub
 #Region " properties"
@@ -235,7 +235,7 @@ errGate:
             End If
 
         Catch ex As Exception
-            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportSelectionPage", "RestoreSelectedNode()", CStr(Err.Number) & Chr(9) & Err.Description)
+            ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportSelectionPage", "RestoreSelectedNode()", CStr(Err.Number) & vbTab & Err.Description)
 
         End Try
     End Sub

@@ -1563,11 +1563,11 @@ Err_IsValidSiteData:
     ''' <param name="SiteName">The URL of the list or site.</param>
     Public Function IsValidListData2(ByVal SiteName As String) As Boolean
         On Error GoTo Err_IsValidListData
-        Dim SharePointErrorMessage As String = "Please ensure the following:" & Chr(13) & Chr(10) & Chr(13) & Chr(10) & _
-                                                     "- Valid library URL" & Chr(13) & Chr(10) & _
-                                                     "- Basic rights (View Pages, Browse Directories) are enabled for the corresponding web application" & Chr(13) & Chr(10) & _
-                                                     "- Currently logged on user account has basic rights (View Pages, Browse Directories) in the respective site" & Chr(13) & Chr(10) & _
-                                                     "- Currently logged on user account must be an Application Pool user account or must be a member of" & Chr(13) & Chr(10) & _
+        Dim SharePointErrorMessage As String = "Please ensure the following:" & vbCrLf & vbCrLf & _
+                                                     "- Valid library URL" & vbCrLf & _
+                                                     "- Basic rights (View Pages, Browse Directories) are enabled for the corresponding web application" & vbCrLf & _
+                                                     "- Currently logged on user account has basic rights (View Pages, Browse Directories) in the respective site" & vbCrLf & _
+                                                     "- Currently logged on user account must be an Application Pool user account or must be a member of" & vbCrLf & _
                                                      "  Administrators group in SharePoint Server and Database Server"
         Dim FileNotExists As String
         Dim FinalResult As Boolean
