@@ -54,7 +54,7 @@ Public Class CriteriaForm2
     ''' last so ResetTmpFields does not undo the buttons it enables.
     ''' </summary>
     Private Sub CriteriaForm2_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
-        Dim tempo As Boolean
+        Dim hasNDaysOption As Boolean
         Dim strSortedList As String
         Try
             ' Defaults to the last 30 days ending today, replaced below when the grid row holds
@@ -62,7 +62,7 @@ Public Class CriteriaForm2
             StartDatePicker.Value = DateAdd(DateInterval.Day, -30, System.DateTime.Today)
             EndDatePicker.Value = System.DateTime.Today
 
-            tempo = False
+            hasNDaysOption = False
             DaysLabel.Visible = False
 
             ReportNameLabel.Text = m_strReportName
@@ -164,21 +164,21 @@ Public Class CriteriaForm2
                 End If
             End If
             If Not DatabaseManager.ReportLoadedFromFile Then
-                tempo = CommonFunctions.DoesReportHaveNDaysOption(m_strReportName)
+                hasNDaysOption = CommonFunctions.DoesReportHaveNDaysOption(m_strReportName)
             Else
-                tempo = CommonFunctions.DoesReportHaveNDaysOption(ReportManager.CurrentReport.ReportName)
+                hasNDaysOption = CommonFunctions.DoesReportHaveNDaysOption(ReportManager.CurrentReport.ReportName)
             End If
 
-            Dim tempo1 As Boolean
+            Dim isCustomRange As Boolean
             If ReportGrid.CurrentRow.Cells("CollectDataFor").Value = "Custom" Then
-                tempo1 = True
+                isCustomRange = True
             Else
-                tempo1 = False
+                isCustomRange = False
             End If
             ' Grid row values are copied in their own Try, so a missing cell is logged and the
             ' saved filter still loads.
             Try
-                If tempo = True Then
+                If hasNDaysOption = True Then
                     DateRangeGroupPanel.Visible = True
                     UsesNDays = True
                     DaysTextBox.Text = ReportGrid.CurrentRow.Cells("Days").Value.ToString
@@ -226,14 +226,14 @@ Public Class CriteriaForm2
         If DateRangeGroupPanel.Visible = True Then
             If DateRangeCombo.Text = "Last N Months" Then
                 ' For months and weeks the limit is a count of months or weeks, so n_CngLogMaxDays
-                ' and temp are in the unit shown next to the text box.
+                ' and maximumCount are in the unit shown next to the text box.
                 n_CngLogMaxDays = CommonFunctions.GetReportMaximumMonths(m_strReportName, m_strReportURL)
             ElseIf DateRangeCombo.Text = "Last N Weeks" Then
                 n_CngLogMaxDays = CommonFunctions.GetReportMaximumWeeks(m_strReportName, m_strReportURL)
             Else
                 GetReportMaximumDays()
             End If
-            Dim temp As Integer = n_CngLogMaxDays
+            Dim maximumCount As Integer = n_CngLogMaxDays
             Dim i As Integer
             ' A non-numeric entry only matters for the three N options; other ranges ignore the
             ' text box.
@@ -256,9 +256,9 @@ Public Class CriteriaForm2
                     Exit Sub
                 End If
                 ' With a limit of 12 months, 13 is rejected and the box is reset to 12.
-                If Val(DaysTextBox.Text) > temp Then
-                    MessageBox.Show("Please enter a value less than or equal to " & temp & ".", Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
-                    DaysTextBox.Text = CStr(temp)
+                If Val(DaysTextBox.Text) > maximumCount Then
+                    MessageBox.Show("Please enter a value less than or equal to " & maximumCount & ".", Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    DaysTextBox.Text = CStr(maximumCount)
                     DaysTextBox.Focus()
                     Exit Sub
                 End If
