@@ -897,7 +897,7 @@ Public Class CriteriaForm2
     End Sub
 
     Private Sub FilterValue_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
-        If e.KeyValue = 13 Then
+        If e.KeyValue = Keys.Enter Then
             AddCriteria(AndButton)
         End If
     End Sub
