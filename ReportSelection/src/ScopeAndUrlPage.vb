@@ -1136,8 +1136,8 @@ Partial Public Class ScopeAndUrlPage
     End Function
 
     Private Sub UrlComboBox_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles UrlComboBox.KeyDown
-        ' Key value 13 is Enter. Enter only moves focus to Add and does not click it.
-        If e.KeyValue = 13 Then
+        ' Enter only moves focus to Add and does not click it.
+        If e.KeyValue = Keys.Enter Then
             AddButton.Focus()
         End If
     End Sub
