@@ -232,8 +232,8 @@ Public Class ReportManager
         End If
 
         Try
-            PageContainer.actionPanel.SetSkipped(bln)
-            PageContainer.actionPanel.Refresh()
+            PageContainer.scopePage.SetSkipped(bln)
+            PageContainer.scopePage.Refresh()
             ' The flag is set only after the panel call succeeds. If that call throws,
             ' ScopeUrlPageEnabled keeps its previous value.
             ScopeUrlPageEnabled = bln
