@@ -105,14 +105,14 @@ Public Class ReportManager
             If Not report Is Nothing AndAlso Not grid Is Nothing Then
                 report.ReportTable.Rows.Clear()
                 For i As Integer = 0 To grid.RowCount - 1
-                    Dim dt As DataRow = report.ReportTable.NewRow
-                    dt(0) = grid(0, i).Value
-                    dt(1) = grid(1, i).Value
-                    dt(2) = grid(2, i).Value
-                    dt(3) = grid(3, i).Value
+                    Dim tableRow As DataRow = report.ReportTable.NewRow
+                    tableRow(0) = grid(0, i).Value
+                    tableRow(1) = grid(1, i).Value
+                    tableRow(2) = grid(2, i).Value
+                    tableRow(3) = grid(3, i).Value
                     ' An empty criteria is stored as a single space, so column 6 never holds
                     ' an empty string from here.
-                    dt(6) = IIf(grid(6, i).Value = "", " ", grid(6, i).Value)
+                    tableRow(6) = IIf(grid(6, i).Value = "", " ", grid(6, i).Value)
 
                     ' Blank Name and Metadata Settings cells are filled with "Not Applicable"
                     ' in the grid itself, so this method changes the grid as well as the
@@ -123,8 +123,8 @@ Public Class ReportManager
                     If grid(8, i).Value = "" Then
                         grid(8, i).Value = "Not Applicable"
                     End If
-                    dt(7) = grid(7, i).Value
-                    dt(8) = grid(8, i).Value
+                    tableRow(7) = grid(7, i).Value
+                    tableRow(8) = grid(8, i).Value
                     ' A specific account selection on CurrentReport overrides the Accounts
                     ' cell of every row, and it comes from CurrentReport, not from the report
                     ' argument. The value "All users/groups in the site collection" and an
@@ -132,61 +132,61 @@ Public Class ReportManager
                     If Not CurrentReport.AllUsersSelected = "All users/groups in the site collection" And CurrentReport.AllUsersSelected <> "" Then
                         grid(9, i).Value = CurrentReport.AllUsersSelected
                     End If
-                    dt(9) = grid(9, i).Value
+                    tableRow(9) = grid(9, i).Value
 
                     If grid(9, i).Value = "" Then
                         grid(9, i).Value = "Not Applicable"
                     End If
 
-                    dt(9) = grid(9, i).Value
+                    tableRow(9) = grid(9, i).Value
                     ' Only reports with the N-days option keep the Days value. All others
                     ' store 0.
                     If CommonFunctions.DoesReportHaveNDaysOption(report.ReportName) = True Then
-                        dt(5) = grid(5, i).Value
-                        dt(4) = grid(4, i).Value
+                        tableRow(5) = grid(5, i).Value
+                        tableRow(4) = grid(4, i).Value
                         ' "01-01-0001 00:00:00" is the text of DateTime.MinValue in this
                         ' day-month-year format. It is treated as "no date" and stored as an
                         ' empty string.
                         If grid(10, i).Value = "01-01-0001 00:00:00" Then
-                            dt(10) = ""
+                            tableRow(10) = ""
                         Else
-                            dt(10) = grid(10, i).Value
+                            tableRow(10) = grid(10, i).Value
 
                         End If
                         If grid(11, i).Value = "01-01-0001 00:00:00" Then
-                            dt(11) = ""
+                            tableRow(11) = ""
                         Else
-                            dt(11) = grid(11, i).Value
+                            tableRow(11) = grid(11, i).Value
                         End If
                         ' The dates are kept only when the shared Common.CollectDataFor is
                         ' "Custom Date", not the row's own CollectDataFor cell. Any other
                         ' choice blanks both dates even if the grid holds them.
                         If Not Common.CollectDataFor = "Custom Date" Then
-                            dt(10) = ""
-                            dt(11) = ""
+                            tableRow(10) = ""
+                            tableRow(11) = ""
                         End If
                     Else
-                        dt(4) = grid(4, i).Value
-                        dt(5) = 0
+                        tableRow(4) = grid(4, i).Value
+                        tableRow(5) = 0
                         If grid(10, i).Value = "01-01-0001 00:00:00" Then
-                            dt(10) = ""
+                            tableRow(10) = ""
                         Else
-                            dt(10) = grid(10, i).Value
+                            tableRow(10) = grid(10, i).Value
                         End If
                         If grid(11, i).Value = "01-01-0001 00:00:00" Then
-                            dt(11) = ""
+                            tableRow(11) = ""
                         Else
-                            dt(11) = grid(11, i).Value
+                            tableRow(11) = grid(11, i).Value
                         End If
                         If Not Common.CollectDataFor = "Custom Date" Then
-                            dt(10) = ""
-                            dt(11) = ""
+                            tableRow(10) = ""
+                            tableRow(11) = ""
                         End If
 
                     End If
 
 
-                    report.ReportTable.Rows.Add(dt)
+                    report.ReportTable.Rows.Add(tableRow)
                 Next
             End If
         Catch ex As Exception
@@ -424,17 +424,17 @@ Public Class ReportManager
     ''' default.
     ''' </summary>
     Public Shared Function BuildReportSettings(ByRef grid As DataGridView, ByRef rowIndex As Integer, Optional ByRef includeRows As Boolean = True) As ReportSettings
-        Dim dt As New ReportSettings
+        Dim report As New ReportSettings
         Try
             grid.Rows(grid.RowCount - 1).Cells("DeliveryOption").Value = "Export,Publish" 'Need to set as the db xml should not be null
-            dt.exportPath = grid.Rows(rowIndex).Cells("ExportPath").Value
-            dt.exportFileFormat = grid.Rows(rowIndex).Cells("ExportFormat").Value
-            dt.isDeliverExport = grid.Rows(rowIndex).Cells("Deliver report on no record").Value
-            dt.publishPath = grid.Rows(rowIndex).Cells("PublishPath").Value
-            dt.publishFileFormat = grid.Rows(rowIndex).Cells("PublishFormat").Value
-            dt.overWriteFilePath = grid.Rows(rowIndex).Cells("PublishOption").Value
-            dt.FileSettings = grid.Rows(rowIndex).Cells("FileSettings").Value
-            dt.FileNameMask = grid.Rows(rowIndex).Cells("FileNameMask").Value
+            report.exportPath = grid.Rows(rowIndex).Cells("ExportPath").Value
+            report.exportFileFormat = grid.Rows(rowIndex).Cells("ExportFormat").Value
+            report.isDeliverExport = grid.Rows(rowIndex).Cells("Deliver report on no record").Value
+            report.publishPath = grid.Rows(rowIndex).Cells("PublishPath").Value
+            report.publishFileFormat = grid.Rows(rowIndex).Cells("PublishFormat").Value
+            report.overWriteFilePath = grid.Rows(rowIndex).Cells("PublishOption").Value
+            report.FileSettings = grid.Rows(rowIndex).Cells("FileSettings").Value
+            report.FileNameMask = grid.Rows(rowIndex).Cells("FileNameMask").Value
             If Not grid.Rows(rowIndex).Cells("HeaderNameMasks").Value.ToString = "" Then
                 ' vbNewLine is passed where Split expects characters, so only its first
                 ' character, the carriage return, splits the text. Each later piece then
@@ -445,26 +445,26 @@ Public Class ReportManager
                 For i As Integer = 0 To headerMaskArray.Length - 1
                     headerMaskArray(i) = headerMaskArray(i).Trim
                 Next
-                dt.HeaderNameMasks = headerMaskArray
+                report.HeaderNameMasks = headerMaskArray
             Else
                 ' An empty mask cell gives an empty array rather than keeping earlier masks.
-                ' Array.Resize also yields a zero-length array when dt.HeaderNameMasks is Nothing.
-                Array.Resize(dt.HeaderNameMasks, 0)
+                ' Array.Resize also yields a zero-length array when report.HeaderNameMasks is Nothing.
+                Array.Resize(report.HeaderNameMasks, 0)
             End If
-            dt.eMailTextBodyContent = grid.Rows(rowIndex).Cells("SMTPServerName").Value
-            dt.eMailSender = grid.Rows(rowIndex).Cells("EmailSenderAddress").Value
-            dt.eMailRecipients = grid.Rows(rowIndex).Cells("EmailOutboundAddress").Value
-            dt.EmailSubjectContent = grid.Rows(rowIndex).Cells("EmailSubject").Value
-            dt.eMailFileFormat = grid.Rows(rowIndex).Cells("EmailAttachmentFormat").Value
-            dt.EmailMessageContent = grid.Rows(rowIndex).Cells("EmailBodyText").Value
-            dt.MetadataSettings = grid.Rows(rowIndex).Cells("Name").Value
-            dt.MetadataSettings = grid.Rows(rowIndex).Cells("Metadata Settings").Value
-            dt.AllUsersSelected = grid.Rows(rowIndex).Cells("Accounts").Value
+            report.eMailTextBodyContent = grid.Rows(rowIndex).Cells("SMTPServerName").Value
+            report.eMailSender = grid.Rows(rowIndex).Cells("EmailSenderAddress").Value
+            report.eMailRecipients = grid.Rows(rowIndex).Cells("EmailOutboundAddress").Value
+            report.EmailSubjectContent = grid.Rows(rowIndex).Cells("EmailSubject").Value
+            report.eMailFileFormat = grid.Rows(rowIndex).Cells("EmailAttachmentFormat").Value
+            report.EmailMessageContent = grid.Rows(rowIndex).Cells("EmailBodyText").Value
+            report.MetadataSettings = grid.Rows(rowIndex).Cells("Name").Value
+            report.MetadataSettings = grid.Rows(rowIndex).Cells("Metadata Settings").Value
+            report.AllUsersSelected = grid.Rows(rowIndex).Cells("Accounts").Value
             ' Any value other than "1", including Nothing, gives False.
             If grid.Rows(rowIndex).Cells("ZipStatus").Value = "1" Then
-                dt.ZipStatus = True
+                report.ZipStatus = True
             Else
-                dt.ZipStatus = False
+                report.ZipStatus = False
             End If
 
         Catch ex As Exception
@@ -472,32 +472,32 @@ Public Class ReportManager
         End Try
         If includeRows Then
             Try
-                Dim reportname1 As String
+                Dim gridReportName As String
                 Dim reportname As String = ""
-                ' When the report came from a file, the ReportName cell holds dt.CustomReportName, as
-                ' LoadReportDetailsIntoTaskGrid2 writes it. dt.ReportName and the scope level are
+                ' When the report came from a file, the ReportName cell holds report.CustomReportName, as
+                ' LoadReportDetailsIntoTaskGrid2 writes it. report.ReportName and the scope level are
                 ' then taken from whatever reportname holds after LoadCustomReportSettings
                 ' returns.
                 If DatabaseManager.ReportLoadedFromFile = False Then
-                    dt.ReportName = grid.Rows(rowIndex).Cells("ReportName").Value
-                    dt.ScopeLevel = GetReportScopeLevel(dt.ReportName)
-                    reportname1 = dt.ReportName
+                    report.ReportName = grid.Rows(rowIndex).Cells("ReportName").Value
+                    report.ScopeLevel = GetReportScopeLevel(report.ReportName)
+                    gridReportName = report.ReportName
 
                 Else
-                    dt.CustomReportName = grid.Rows(rowIndex).Cells("ReportName").Value
+                    report.CustomReportName = grid.Rows(rowIndex).Cells("ReportName").Value
                     DatabaseManager.LoadCustomReportSettings(grid.Rows(rowIndex).Cells("ReportName").Value, reportname, DatabaseManager.SelectedFields, DatabaseManager.Criteria)
-                    dt.ReportName = reportname
-                    dt.ScopeLevel = GetReportScopeLevel(reportname)
-                    reportname1 = dt.CustomReportName
+                    report.ReportName = reportname
+                    report.ScopeLevel = GetReportScopeLevel(reportname)
+                    gridReportName = report.CustomReportName
                 End If
-                SetReportTableProperties2(dt.ReportTable)
+                SetReportTableProperties2(report.ReportTable)
                 ' This scans every grid row, not just rowIndex. Every row whose column 0
-                ' equals the report name is gathered into dt.ReportTable, so the ReportName column
+                ' equals the report name is gathered into report.ReportTable, so the ReportName column
                 ' must stay first in the grid.
                 For rowNumber As Integer = 0 To grid.RowCount - 1
-                    If grid.Rows(rowNumber).Cells(0).Value = reportname1 Then
+                    If grid.Rows(rowNumber).Cells(0).Value = gridReportName Then
                         Dim newRow As DataRow
-                        newRow = dt.ReportTable.NewRow()
+                        newRow = report.ReportTable.NewRow()
                         newRow(0) = grid.Rows(rowNumber).Cells("Scope").Value
                         newRow(1) = grid.Rows(rowNumber).Cells("URL").Value
                         newRow(2) = grid.Rows(rowNumber).Cells("ListTemplate").Value
@@ -510,7 +510,7 @@ Public Class ReportManager
                         newRow(9) = grid.Rows(rowNumber).Cells("Accounts").Value
                         newRow(10) = grid.Rows(rowNumber).Cells("StartDate").Value
                         newRow(11) = grid.Rows(rowNumber).Cells("EndDate").Value
-                        dt.ReportTable.Rows.Add(newRow)
+                        report.ReportTable.Rows.Add(newRow)
                     End If
                 Next
 
@@ -518,7 +518,7 @@ Public Class ReportManager
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportManager", "SetReportSettingsDetails()- Set reports details into datatable", ex.Message)
             End Try
         End If
-        Return dt
+        Return report
     End Function
     ''' <summary>
     ''' Copies one group of CurrentReport's settings onto every report named in reportNames.
