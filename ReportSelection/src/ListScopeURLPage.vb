@@ -5,14 +5,14 @@ Imports Pelvera.Office.Application.UI
 Imports WizardTypes
 
 Public Class ListScopeUrlPage
-    Dim spl As SPList = Nothing
+    Dim metadataList As SPList = Nothing
     Dim usersLoaded As Boolean = False
     Private WithEvents processStatusUpdater As ProcessStatusUpdater = New ProcessStatusUpdater(True)
     Dim _IsPageContainValidData As Boolean = False
     Dim isMetadataRequested As Boolean = False
     Dim RMVAR As System.Windows.Forms.ListViewItem = New ListViewItem
     Private _SchedulerStatusUpdateEventSource As TaskRunnerStatusUpdateEventSource = New TaskRunnerStatusUpdateEventSource()
-    Dim wizcollectpgobj As TreeNodeData
+    Dim nodeData As TreeNodeData
     Dim isUrlChanged As Boolean
     Dim MaxReportDays As Integer
     Dim MaxReportLimit As Integer
@@ -21,19 +21,19 @@ Public Class ListScopeUrlPage
         MyBase.New()
         AddHandler BeforeDisplay, AddressOf textBlocksUpdationHandler
 
-        ' wizcollectpgobj is assigned before InitializeComponent because the designer's Checked =
+        ' nodeData is assigned before InitializeComponent because the designer's Checked =
         ' True assignments raise CheckedChanged handlers that read and write it.
-        wizcollectpgobj = ScopeURL
+        nodeData = ScopeURL
         ' Target is saved here and written back after InitializeComponent. Checking
         ' AllUsersRadioButton there runs AllUsersRadioButton_CheckedChanged, which overwrites
         ' Target with "All users/groups in the site collection".
-        Dim tem As String = ScopeURL.Target
+        Dim savedTarget As String = ScopeURL.Target
         InitializeComponent()
-        wizcollectpgobj.Target = tem
-        If wizcollectpgobj.Label = "Effective Permissions of lists" Or wizcollectpgobj.Label = "Effective Permissions of list items" Then
-            If wizcollectpgobj.Target = "All users/groups in the site collection" Or wizcollectpgobj.Target = "" Then
+        nodeData.Target = savedTarget
+        If nodeData.Label = "Effective Permissions of lists" Or nodeData.Label = "Effective Permissions of list items" Then
+            If nodeData.Target = "All users/groups in the site collection" Or nodeData.Target = "" Then
             Else
-                ' Split tem rather than Target. Checking this button unchecks AllUsersRadioButton,
+                ' Split savedTarget rather than Target. Checking this button unchecks AllUsersRadioButton,
                 ' and that handler rewrites Target again. Entries use the ';' format that
                 ' SavePageSettings writes, so "a;b" gives two list items.
                 SelectedUsersRadioButton.Checked = True
@@ -41,7 +41,7 @@ Public Class ListScopeUrlPage
                 LoadUsersButton.Enabled = True
                 RemoveUserButton.Enabled = True
                 UsersListBox.Enabled = True
-                Dim UsersString As String = tem
+                Dim UsersString As String = savedTarget
                 Dim values() As String
                 Dim i As Integer
                 values = UsersString.Split(";"c)
@@ -52,18 +52,18 @@ Public Class ListScopeUrlPage
                 Next
                 usersLoaded = True
             End If
-        ElseIf wizcollectpgobj.Label = "List Visits" Or wizcollectpgobj.Label = "List Activity" Or wizcollectpgobj.Label = "List Columns" Or wizcollectpgobj.Label = "List Hits" Or wizcollectpgobj.Label = "List Hits - Monthly Usage" Or wizcollectpgobj.Label = "List Item Summary" Or wizcollectpgobj.Label = "List Summary" Or wizcollectpgobj.Label = "List Views" Or wizcollectpgobj.Label = "List General Settings" Then
-            ListTypeComboBox.Text = wizcollectpgobj.Description
-        ElseIf wizcollectpgobj.Label = "List Workflow Settings" Or wizcollectpgobj.Label = "List Workflow Status" Or wizcollectpgobj.Label = "List Inventory" Or wizcollectpgobj.Label = "List Item Inventory" Or wizcollectpgobj.Label = "List Permissions" Or wizcollectpgobj.Label = "List Item Security" Or wizcollectpgobj.Label = "List Permissions" Then
-            ListTypeComboBox.Text = wizcollectpgobj.Description
-        ElseIf wizcollectpgobj.Label = "Audit Checked-In Items" Or wizcollectpgobj.Label = "Audit Checked-Out Items" Or wizcollectpgobj.Label = "Audit Copied Items" Or wizcollectpgobj.Label = "Audit Custom Events" Or wizcollectpgobj.Label = "Audit Item Actions" Or wizcollectpgobj.Label = "Audit Profile Changed" Or wizcollectpgobj.Label = "Audit Renamed Items" Or wizcollectpgobj.Label = "Version History" Then
-            ListTypeComboBox.Text = wizcollectpgobj.Description
-        ElseIf wizcollectpgobj.Label = "Audit Restored Items" Or wizcollectpgobj.Label = "Audit Visited Items" Or wizcollectpgobj.Label = "Checked Out Documents (Library only)" Or wizcollectpgobj.Label = "Last Deleted Items" Or wizcollectpgobj.Label = "Last Modified Items" Or wizcollectpgobj.Label = "Newly Added Items" Or wizcollectpgobj.Label = "File Types" Or wizcollectpgobj.Label = "List Folders Security" Then
-            ListTypeComboBox.Text = wizcollectpgobj.Description
+        ElseIf nodeData.Label = "List Visits" Or nodeData.Label = "List Activity" Or nodeData.Label = "List Columns" Or nodeData.Label = "List Hits" Or nodeData.Label = "List Hits - Monthly Usage" Or nodeData.Label = "List Item Summary" Or nodeData.Label = "List Summary" Or nodeData.Label = "List Views" Or nodeData.Label = "List General Settings" Then
+            ListTypeComboBox.Text = nodeData.Description
+        ElseIf nodeData.Label = "List Workflow Settings" Or nodeData.Label = "List Workflow Status" Or nodeData.Label = "List Inventory" Or nodeData.Label = "List Item Inventory" Or nodeData.Label = "List Permissions" Or nodeData.Label = "List Item Security" Or nodeData.Label = "List Permissions" Then
+            ListTypeComboBox.Text = nodeData.Description
+        ElseIf nodeData.Label = "Audit Checked-In Items" Or nodeData.Label = "Audit Checked-Out Items" Or nodeData.Label = "Audit Copied Items" Or nodeData.Label = "Audit Custom Events" Or nodeData.Label = "Audit Item Actions" Or nodeData.Label = "Audit Profile Changed" Or nodeData.Label = "Audit Renamed Items" Or nodeData.Label = "Version History" Then
+            ListTypeComboBox.Text = nodeData.Description
+        ElseIf nodeData.Label = "Audit Restored Items" Or nodeData.Label = "Audit Visited Items" Or nodeData.Label = "Checked Out Documents (Library only)" Or nodeData.Label = "Last Deleted Items" Or nodeData.Label = "Last Modified Items" Or nodeData.Label = "Newly Added Items" Or nodeData.Label = "File Types" Or nodeData.Label = "List Folders Security" Then
+            ListTypeComboBox.Text = nodeData.Description
         End If
-        If wizcollectpgobj.Label = "List Item Metadata" Then
-            MetadataFormatComboBox.Text = wizcollectpgobj.Source
-            MetadataNameComboBox.Text = wizcollectpgobj.Category
+        If nodeData.Label = "List Item Metadata" Then
+            MetadataFormatComboBox.Text = nodeData.Source
+            MetadataNameComboBox.Text = nodeData.Category
         End If
         If String.Equals(Common.GReportName, ScopeURL.Label) Then
             If Common.CollectDataFor = "" Then
@@ -129,7 +129,7 @@ Public Class ListScopeUrlPage
     ''' return value is never set before them.
     ''' </summary>
     Public Function ValidatePageInputs() As Boolean
-        Dim Puser As String
+        Dim connectionHelp As String
         Dim LibExists As Boolean
         Try
             Me.processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrorProvider.Clear()))
@@ -138,7 +138,7 @@ Public Class ListScopeUrlPage
             ' Decodes the box text in place, so an encoded space such as %20 is shown as a space
             ' before the checks below.
             ListUrlComboBox.Text = System.Web.HttpUtility.UrlDecode(ListUrlComboBox.Text)
-            Puser = "Please ensure the following:" & vbNewLine & vbNewLine & "- Valid library URL" & vbNewLine & "- Basic rights (View Pages, Browse Directories) are enabled for the corresponding web application" & vbNewLine & "- Currently logged on user account has basic rights (View Pages, Browse Directories) in the respective site" & vbNewLine & "- Currently logged on user account must be an Application Pool user account or must be a member of" & vbNewLine & "  Administrators group in SharePoint Server and Database Server"
+            connectionHelp = "Please ensure the following:" & vbNewLine & vbNewLine & "- Valid library URL" & vbNewLine & "- Basic rights (View Pages, Browse Directories) are enabled for the corresponding web application" & vbNewLine & "- Currently logged on user account has basic rights (View Pages, Browse Directories) in the respective site" & vbNewLine & "- Currently logged on user account must be an Application Pool user account or must be a member of" & vbNewLine & "  Administrators group in SharePoint Server and Database Server"
             If ListTypeComboBox.Enabled = True And ListTypeComboBox.Text = "" Then
                 Me.processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrorProvider.SetError(ListTypeComboBox, "Please choose a List type.")))
                 Return False
@@ -317,18 +317,18 @@ Public Class ListScopeUrlPage
             ' isUrlChanged is set by a scope change and cleared by a URL picked in the browse
             ' dialog. Only a changed URL is checked again here.
             If isUrlChanged = True Then
-                Select Case wizcollectpgobj.Level
+                Select Case nodeData.Level
                     Case 3
                         Dim LibraryURL As String
                         LibraryURL = IIf(Trim(ListUrlComboBox.Text).EndsWith("/"), Mid(Trim(ListUrlComboBox.Text), 1, Trim(ListUrlComboBox.Text).Length - 1), Trim(ListUrlComboBox.Text))
-                        Select Case wizcollectpgobj.Label
+                        Select Case nodeData.Label
                             Case "Checked Out Documents (Library only)", "Checked Out Documents"
                                 If UriTextFormatter.ValidationRules.DoesLibraryExist(LibraryURL) Then
                                     LibExists = True
                                 Else
                                     ' Only the library reports show a message on failure. The
                                     ' other list checks fail silently.
-                                    MessageBox.Show(processStatusUpdater.UpdaterUI, "Unable to connect to '" & Trim(LibraryURL) & "'. " & Puser, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                                    MessageBox.Show(processStatusUpdater.UpdaterUI, "Unable to connect to '" & Trim(LibraryURL) & "'. " & connectionHelp, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListScopeURLPage", "DoesPageContainValidData()", "Unable to connect to '" & Trim(LibraryURL) & "'. Invalid library URL.")
                                     LibExists = False
                                 End If
@@ -368,13 +368,13 @@ Public Class ListScopeUrlPage
             End If
 
             If LibExists = True Then
-                Select Case wizcollectpgobj.Label
+                Select Case nodeData.Label
                     Case "Audit Visited Items", "Audit Updated Items", "Audit Copied Items", "Audit Renamed Items",
                     "Audit Checked-In Items", "Audit Checked-Out Items", "Audit Deleted Items", "Audit Restored Items", "Audit Profile Changed",
                     "Audit Group Member Changes", "Audit Created Items", "Audit Item Actions"
                         ' Audit reports need audit settings on the URL, and this is checked even
                         ' when the URL did not change.
-                        If UriTextFormatter.ValidationRules.DoesListHasSharePointAuditSettings(ListUrlComboBox.Text, wizcollectpgobj.Label) Then
+                        If UriTextFormatter.ValidationRules.DoesListHasSharePointAuditSettings(ListUrlComboBox.Text, nodeData.Label) Then
                             LibExists = True
                         Else
                             MessageBox.Show(processStatusUpdater.UpdaterUI, "Audit settings is not configured for the given URL.", Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -404,8 +404,8 @@ Public Class ListScopeUrlPage
                     Case "Effective Permissions of lists", "Effective Permissions of list items"
                         ' The list check runs only for Level 3 and the site check only for other
                         ' levels. Each gives 1 or 0, and either being 1 passes.
-                        Dim ifEffectivepermisionList As Integer = If(wizcollectpgobj.Level = 3 AndAlso UriTextFormatter.ValidationRules.DoesSharePointListExist(ListUrlComboBox.Text, False, True) = True, 1, 0)
-                        Dim ifEffectivepermisionWeb As Integer = If(wizcollectpgobj.Level = 3 OrElse UriTextFormatter.ValidationRules.ValidateSPurl(ListUrlComboBox.Text, False, False, Nothing) = False, 0, 1)
+                        Dim ifEffectivepermisionList As Integer = If(nodeData.Level = 3 AndAlso UriTextFormatter.ValidationRules.DoesSharePointListExist(ListUrlComboBox.Text, False, True) = True, 1, 0)
+                        Dim ifEffectivepermisionWeb As Integer = If(nodeData.Level = 3 OrElse UriTextFormatter.ValidationRules.ValidateSPurl(ListUrlComboBox.Text, False, False, Nothing) = False, 0, 1)
                         If (ifEffectivepermisionList Or ifEffectivepermisionWeb) <> 0 Then
                             LibExists = True
                             If SelectedUsersRadioButton.Checked = True Then
@@ -442,27 +442,27 @@ Public Class ListScopeUrlPage
     ''' </summary>
     Public Overrides Sub SavePageSettings()
         MyBase.SavePageSettings()
-        wizcollectpgobj.Key = System.Web.HttpUtility.UrlDecode(ListUrlComboBox.Text)
-        wizcollectpgobj.Description = ListTypeComboBox.Text
+        nodeData.Key = System.Web.HttpUtility.UrlDecode(ListUrlComboBox.Text)
+        nodeData.Description = ListTypeComboBox.Text
         If MetadataFormatComboBox.SelectedIndex = 0 Then
             If MetadataNameComboBox.Text = "" Then
-                wizcollectpgobj.Category = "Default"
-                wizcollectpgobj.Source = "View"
+                nodeData.Category = "Default"
+                nodeData.Source = "View"
             Else
-                wizcollectpgobj.Category = MetadataNameComboBox.Text
-                wizcollectpgobj.Source = "View"
+                nodeData.Category = MetadataNameComboBox.Text
+                nodeData.Source = "View"
             End If
         ElseIf MetadataFormatComboBox.SelectedIndex = 1 Then
-            wizcollectpgobj.Category = MetadataNameComboBox.Text
-            wizcollectpgobj.Source = "ContentType"
+            nodeData.Category = MetadataNameComboBox.Text
+            nodeData.Source = "ContentType"
         End If
         ' Users are saved only when the panel is visible, meaning only for the
         ' effective-permissions reports.
         If UserSelectionPanel.Visible = True Then
             Dim uservalues As String = ""
             If AllUsersRadioButton.Checked = True Then
-                If wizcollectpgobj.Target = "" Then
-                    wizcollectpgobj.Target = "All users/groups in the site collection"
+                If nodeData.Target = "" Then
+                    nodeData.Target = "All users/groups in the site collection"
                 End If
             End If
             If SelectedUsersRadioButton.Checked = True Then
@@ -477,7 +477,7 @@ Public Class ListScopeUrlPage
                     Else
                         uservalues = uservalues.TrimStart(";"c)
                     End If
-                    wizcollectpgobj.Target = uservalues
+                    nodeData.Target = uservalues
                 End If
             End If
 
@@ -494,19 +494,19 @@ Public Class ListScopeUrlPage
     ''' </summary>
     Private Sub OptConnectedListOnly_CheckedChanged(sender As Object, e As EventArgs) Handles AllListsSubSitesRadioButton.CheckedChanged, AllListsConnectedSiteRadioButton.CheckedChanged, ConnectedListOnlyRadioButton.CheckedChanged
         If AllListsSubSitesRadioButton.Checked = True Then
-            wizcollectpgobj.Level = 1
+            nodeData.Level = 1
             ListUrlExampleLabel.Text = "e.g. http://Server Name/Site Name"
             ListTypePanel.Enabled = True
             MetadataPanel.Enabled = False
 
         ElseIf AllListsConnectedSiteRadioButton.Checked = True Then
-            wizcollectpgobj.Level = 2
+            nodeData.Level = 2
             ListUrlExampleLabel.Text = "e.g. http://Server Name/Site Name"
             ListTypePanel.Enabled = True
             MetadataPanel.Enabled = False
 
         ElseIf ConnectedListOnlyRadioButton.Checked = True Then
-            wizcollectpgobj.Level = 3
+            nodeData.Level = 3
             ListUrlExampleLabel.Text = "e.g. http://Server Name/Site Name/List Name"
             ListTypePanel.Enabled = False
             If Common.GReportName = "List Item Metadata" Then
@@ -585,7 +585,7 @@ err:
     ''' existence.
     ''' </summary>
     Private Sub cmdBrowseList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BrowseListButton.Click
-        Dim popupBrowseListURL As ConnectForm = BrowserDialogSessionManager.GetInstance(wizcollectpgobj)
+        Dim popupBrowseListURL As ConnectForm = BrowserDialogSessionManager.GetInstance(nodeData)
         popupBrowseListURL.CallingPage = Me
         popupBrowseListURL.ShowDialog()
         If popupBrowseListURL.DialogResult = DialogResult.OK Then
@@ -629,7 +629,7 @@ err:
             DateRangeComboBox.Items.Add("Last N Days")
             DateRangeComboBox.Items.Add("Custom Date")
         End If
-        If String.Equals(Common.GReportName, wizcollectpgobj.Label) Then
+        If String.Equals(Common.GReportName, nodeData.Label) Then
             If Common.CollectDataFor = "" Then
                 DateRangeComboBox.Text = "Last N Days"
             ElseIf Common.CollectDataFor = "Last N Days" Then
@@ -656,7 +656,7 @@ err:
         End If
 
         Dim IsdatedaterangenecResports As Boolean
-        ListReportNameLabel.Text = wizcollectpgobj.Label
+        ListReportNameLabel.Text = nodeData.Label
         Dim locReportName As String = ListReportNameLabel.Text
         Dim Generic_reports() As String = {"Checked Out Documents (Library only)", "List Hits", "List Hits - Monthly Usage", "List Visits", "Page Visits", "Last Deleted Items", "Newly Added Items", "Last Modified Items", "List Activity", "Site Activity"}
         IsdatedaterangenecResports = False
@@ -672,7 +672,7 @@ err:
         End If
 
         If DatabaseManager.ScheduleEnabled = False Then
-            If wizcollectpgobj.Description = "All" Or wizcollectpgobj.Description = "" Or wizcollectpgobj.Description Is Nothing Then
+            If nodeData.Description = "All" Or nodeData.Description = "" Or nodeData.Description Is Nothing Then
                 ListTypeComboBox.SelectedIndex = 0
             End If
             ' SavePageSettings stores "ContentType" without a space, which is not an item text, so
@@ -687,7 +687,7 @@ err:
             If MetadataNameComboBox.Text = "" Then
                 MetadataNameComboBox.Text = "Default"
             End If
-            Select Case wizcollectpgobj.Label
+            Select Case nodeData.Label
                 Case "List Visits"
                     AllListsSubSitesRadioButton.Enabled = True
 
@@ -733,7 +733,7 @@ err:
             ' Level is reset to 3 here. A saved scope checked below changes it again through
             ' OptConnectedListOnly_CheckedChanged, which maps 1 to sub-sites, 2 to the connected
             ' site and 3 to the connected list.
-            wizcollectpgobj.Level = 3
+            nodeData.Level = 3
             If UCase(Common.GReportCategory) = "LIST" Then
                 If Common.GReportURL <> "All" Then
                     ListUrlComboBox.Text = Common.GReportURL
@@ -776,7 +776,7 @@ err:
         Try
             ' The ODBC prerequisite note shows only for IIS-log reports when the logging check
             ' returns False. If the check throws, the note stays hidden.
-            If CommonFunctions.isIISLogBasedReport(wizcollectpgobj.Label) Then
+            If CommonFunctions.isIISLogBasedReport(nodeData.Label) Then
                 If CommonFunctions.checkODBCAndCustomLoggingEnabledOrNot() = False Then
                     OdbcPanel.Visible = True
                 Else
@@ -856,7 +856,7 @@ err:
 
     ''' <summary>
     ''' Finds the list whose root folder name matches the last URL segment, ignoring case. For
-    ''' example, ".../Shared Documents" matches "Shared Documents". If nothing matches, spl keeps
+    ''' example, ".../Shared Documents" matches "Shared Documents". If nothing matches, metadataList keeps
     ''' its previous list.
     ''' </summary>
     Private Sub GetMetadataViewOrContentType()
@@ -876,31 +876,31 @@ err:
                     metadataSite = New SPSite(webUrl)
                     web = metadataSite.OpenWeb()
 
-                    Dim front As String
-                    front = String.Empty
-                    front = Mid(webUrl, InStrRev(webUrl, "/") + 1)
+                    Dim folderName As String
+                    folderName = String.Empty
+                    folderName = Mid(webUrl, InStrRev(webUrl, "/") + 1)
 
 
-                    Dim spla As SPListCollection
-                    spla = web.Lists
-                    spla.IncludeRootFolder = True
+                    Dim lists As SPListCollection
+                    lists = web.Lists
+                    lists.IncludeRootFolder = True
 
-                    Dim sp0 As SPList
+                    Dim list As SPList
 
-                    For Each sp0 In spla
-                        If String.Compare(sp0.RootFolder.Name, front, True) = 0 Then
-                            spla = Nothing
-                            spl = sp0
+                    For Each list In lists
+                        If String.Compare(list.RootFolder.Name, folderName, True) = 0 Then
+                            lists = Nothing
+                            metadataList = list
                         End If
                     Next
 
                     If UriTextFormatter.ValidationRules.DoesSharePointListExist(webUrl, False, True) Then
-                        front = webUrl.Substring(webUrl.LastIndexOf("/") + 1)
+                        folderName = webUrl.Substring(webUrl.LastIndexOf("/") + 1)
                         Select Case MetadataFormatComboBox.SelectedIndex
                             Case 0
                                 Dim aView As SPView
                                 Dim aViews As SPViewCollection
-                                aViews = spl.Views
+                                aViews = metadataList.Views
                                 For Each aView In aViews
                                     If Not aView.Title = "" Then
                                         MetadataNameComboBox.Items.Add(aView.Title)
@@ -914,7 +914,7 @@ err:
                             Case 1
                                 Dim aContentType As SPContentType
                                 Dim aContentTypes As SPContentTypeCollection
-                                aContentTypes = spl.ContentTypes
+                                aContentTypes = metadataList.ContentTypes
                                 For Each aContentType In aContentTypes
                                     MetadataNameComboBox.Items.Add(aContentType.Name)
                                 Next
@@ -950,38 +950,38 @@ err:
         webUrl = System.Web.HttpUtility.UrlDecode(ListUrlComboBox.Text)
         web = New SPSite(webUrl).OpenWeb()
 
-        Dim front As String
-        front = String.Empty
-        front = Mid(webUrl, InStrRev(webUrl, "/") + 1)
+        Dim folderName As String
+        folderName = String.Empty
+        folderName = Mid(webUrl, InStrRev(webUrl, "/") + 1)
 
-        Dim spla As SPListCollection
-        spla = web.Lists
-        spla.IncludeRootFolder = True
+        Dim lists As SPListCollection
+        lists = web.Lists
+        lists.IncludeRootFolder = True
 
-        Dim sp0 As SPList
+        Dim list As SPList
         Dim aView As SPView
         Dim aContentType As SPContentType
 
-        For Each sp0 In spla
-            If String.Compare(sp0.RootFolder.Name, front, True) = 0 Then
-                spla = Nothing
+        For Each list In lists
+            If String.Compare(list.RootFolder.Name, folderName, True) = 0 Then
+                lists = Nothing
                 If Not web Is Nothing Then
                     web.Close()
                     web.Dispose()
                     web = Nothing
                 End If
-                spl = sp0
+                metadataList = list
             End If
         Next
 
         Dim isFound As Boolean
         isFound = False
-        For Each aView In spl.Views
+        For Each aView In metadataList.Views
             If aView.Title = MetadataNameComboBox.Text Then
                 isFound = True
             End If
         Next
-        For Each aContentType In spl.ContentTypes
+        For Each aContentType In metadataList.ContentTypes
             If aContentType.Name = MetadataNameComboBox.Text Then
                 isFound = True
             End If
@@ -996,7 +996,7 @@ err:
     Private Function DoesPageContainValidDataMetadataPanel() As Boolean
         On Error GoTo error1
         Dim returnvalue As Boolean = True
-        Dim Puser As String = "Please ensure the following:" & vbNewLine & vbNewLine & "- Valid library URL" & vbNewLine & "- Basic rights (View Pages, Browse Directories) are enabled for the corresponding web application" & vbNewLine & "- Currently logged on user account has basic rights (View Pages, Browse Directories) in the respective site" & vbNewLine & "- Currently logged on user account must be an Application Pool user account or must be a member of" & vbNewLine & "  Administrators group in SharePoint Server and Database Server"
+        Dim connectionHelp As String = "Please ensure the following:" & vbNewLine & vbNewLine & "- Valid library URL" & vbNewLine & "- Basic rights (View Pages, Browse Directories) are enabled for the corresponding web application" & vbNewLine & "- Currently logged on user account has basic rights (View Pages, Browse Directories) in the respective site" & vbNewLine & "- Currently logged on user account must be an Application Pool user account or must be a member of" & vbNewLine & "  Administrators group in SharePoint Server and Database Server"
         If ListTypeComboBox.Enabled = True And ListTypeComboBox.Text = "" Then
             Dim message As String = "Please choose a List type."
             Dim Title As Integer = MsgBoxStyle.Exclamation
@@ -1017,13 +1017,13 @@ error1:
 
     Private web As SPWeb
     ''' <summary>
-    ''' Returns the title of the last default view in spl, or "" if there is none. spl must already
+    ''' Returns the title of the last default view in metadataList, or "" if there is none. metadataList must already
     ''' be set.
     ''' </summary>
     Private Function GetDafaultView() As String
         Dim retVal As String = ""
         Dim Thisview As SPView
-        For Each Thisview In spl.Views
+        For Each Thisview In metadataList.Views
             If Thisview.DefaultView = True Then
                 retVal = Thisview.Title
             End If
@@ -1045,7 +1045,7 @@ error1:
             For Each user As Object In UsersListBox.Items
                 UsersString &= user.ToString()
             Next
-            wizcollectpgobj.Target = UsersString
+            nodeData.Target = UsersString
             RemoveUserButton.Enabled = True
 
         End If
@@ -1062,7 +1062,7 @@ error1:
 
         RemoveUserButton.Enabled = False
         SelectionBackgroundPicture.Visible = True
-        wizcollectpgobj.Target = "All users/groups in the site collection"
+        nodeData.Target = "All users/groups in the site collection"
 
     End Sub
 
@@ -1073,8 +1073,8 @@ error1:
         If ListUrlComboBox.Text <> "" Then
             ' Same scope test as in ValidatePageInputs. A Level 3 page needs an existing list, and
             ' other levels need a valid site.
-            Dim Isscopelist As Integer = If(wizcollectpgobj.Level = 3 AndAlso UriTextFormatter.ValidationRules.DoesSharePointListExist(ListUrlComboBox.Text, False, True) = True, 1, 0)
-            Dim IsscopeWeb As Integer = If(wizcollectpgobj.Level = 3 OrElse UriTextFormatter.ValidationRules.ValidateSPurl(ListUrlComboBox.Text, False, True, Nothing) = False, 0, 1)
+            Dim Isscopelist As Integer = If(nodeData.Level = 3 AndAlso UriTextFormatter.ValidationRules.DoesSharePointListExist(ListUrlComboBox.Text, False, True) = True, 1, 0)
+            Dim IsscopeWeb As Integer = If(nodeData.Level = 3 OrElse UriTextFormatter.ValidationRules.ValidateSPurl(ListUrlComboBox.Text, False, True, Nothing) = False, 0, 1)
             If (Isscopelist Or IsscopeWeb) <> 0 Then
                 Dim dcolumn As DataColumn
 
@@ -1123,7 +1123,7 @@ error1:
 
                 ' The form is given the URL, the scope level and the empty column layout. Its
                 ' first grid column is hidden.
-                Dim frm As New UserCollectionForm(ListUrlComboBox.Text, wizcollectpgobj.Level, dt)
+                Dim frm As New UserCollectionForm(ListUrlComboBox.Text, nodeData.Level, dt)
                 frm.UsersDataGridView.Columns(0).Visible = False
                 If frm.ShowDialog = System.Windows.Forms.DialogResult.OK Then
                     Dim val As Integer
@@ -1220,7 +1220,7 @@ error1:
     ''' afterwards. Otherwise the page is validated.
     ''' </summary>
     Private Sub processStatusUpdater_ProcessStart(ByVal sender As Object, ByVal e As ProcessStartEventArgs) Handles processStatusUpdater.ProcessStart
-        If wizcollectpgobj.Label = "List Item Metadata" AndAlso isMetadataRequested Then
+        If nodeData.Label = "List Item Metadata" AndAlso isMetadataRequested Then
             processStatusUpdater.CanCancel = False
             GetMetadataViewOrContentType()
             isMetadataRequested = False
@@ -1275,15 +1275,15 @@ error1:
         Try
             Dim scope As String = CStr(IIf(ConnectedListOnlyRadioButton.Checked, "List", "Site"))
 
-            Dim MaxF As IEnumerable(Of String)
-            MaxF = From info In MruMaintainer.MruUrls.AllUrls
+            Dim recentUrls As IEnumerable(Of String)
+            recentUrls = From info In MruMaintainer.MruUrls.AllUrls
                    Where info.Scope = scope
                    Order By info.Accessed Descending
                    Take 20
                    Select info.Url
 
             ListUrlComboBox.Items.Clear()
-            ListUrlComboBox.Items.AddRange(MaxF.ToArray())
+            ListUrlComboBox.Items.AddRange(recentUrls.ToArray())
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListScopeUrlPage", "LoadMostRecentlyUsedUrlsIntoCombobox", ex.Message)
         End Try
