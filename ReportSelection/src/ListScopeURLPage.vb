@@ -999,14 +999,12 @@ err:
         Dim connectionHelp As String = "Please ensure the following:" & vbNewLine & vbNewLine & "- Valid library URL" & vbNewLine & "- Basic rights (View Pages, Browse Directories) are enabled for the corresponding web application" & vbNewLine & "- Currently logged on user account has basic rights (View Pages, Browse Directories) in the respective site" & vbNewLine & "- Currently logged on user account must be an Application Pool user account or must be a member of" & vbNewLine & "  Administrators group in SharePoint Server and Database Server"
         If ListTypeComboBox.Enabled = True And ListTypeComboBox.Text = "" Then
             Dim message As String = "Please choose a List type."
-            Dim Title As Integer = MsgBoxStyle.Exclamation
-            MsgBox(message, Title, Common.Product._shortName)
+            MsgBox(message, MsgBoxStyle.Exclamation, Common.Product._shortName)
             returnvalue = False
         End If
         If Trim(ListUrlComboBox.Text) = "" Then
             Dim message As String = "Please select or enter a valid URL."
-            Dim Title As Integer = MsgBoxStyle.Exclamation
-            MsgBox(message, Title, Common.Product._shortName)
+            MsgBox(message, MsgBoxStyle.Exclamation, Common.Product._shortName)
             returnvalue = False
         End If
         Return returnvalue
