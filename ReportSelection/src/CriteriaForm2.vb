@@ -1130,7 +1130,7 @@ Public Class CriteriaForm2
                         Dim permissionString As String = ""
                         permissionString = Common.CheckUserPermissionInSharePoint()
                         If permissionString = "" Then
-                            Using SiteCollection As SPSite = New SPSite(CType(SPAdministrationWebApplication.Local, SPWebApplication).GetResponseUri(SPUrlZone.Default).ToString)
+                            Using SiteCollection As SPSite = New SPSite(SPAdministrationWebApplication.Local.GetResponseUri(SPUrlZone.Default).ToString)
                                 Using SiteObject As SPWeb = SiteCollection.OpenWeb()
                                     dtCreatedDate = SiteObject.Created
                                 End Using

@@ -25,18 +25,18 @@ Partial Public Class PageContainer2
 
             If IsOther = False Then
                 SelectionPage = New ReportSelectionPage()
-                Me.AddPage(CType(SelectionPage, ReportPageBase))
+                Me.AddPage(SelectionPage)
             End If
 
             FieldsPage = New HeaderPanel(IsOther)
-            Me.AddPage(CType(FieldsPage, ReportPageBase))
+            Me.AddPage(FieldsPage)
 
             DefineCriteriaPage = New FooterPanel(IsOther)
-            Me.AddPage(CType(DefineCriteriaPage, ReportPageBase))
+            Me.AddPage(DefineCriteriaPage)
 
 
             SummaryPage = New NavigationPanel(IsOther)
-            Me.AddPage(CType(SummaryPage, ReportPageBase))
+            Me.AddPage(SummaryPage)
 
         Catch Ex As Exception
             ' Only the message is logged; the exception is then rethrown so the caller sees
