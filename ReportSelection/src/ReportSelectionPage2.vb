@@ -57,8 +57,8 @@ Public Class ReportSelectionPage2
         'Declaration of variables
         Dim R_Tnode_Report, R_Tnode_Parent, R_Tnode_Child As TreeNode
         Dim R_Report_Names As String
-        Dim D As String()
-        Dim A As Integer
+        Dim reportNames As String()
+        Dim reportIndex As Integer
 
         Try
 
@@ -99,15 +99,15 @@ Public Class ReportSelectionPage2
             ' not trimmed.
             If R_Report_Names <> "" Then
                 'Split all reports with delimiter character ";"
-                D = Split(R_Report_Names, ";")
+                reportNames = Split(R_Report_Names, ";")
 
                 'Each and every report will creates as child node and it was added to the parent report node
-                If D IsNot Nothing Then
+                If reportNames IsNot Nothing Then
                     ' Array.Sort on strings uses the current culture's ordering, so "b;A;c" lists
                     ' as A, b, c.
-                    Array.Sort(D)
-                    For A = 0 To UBound(D)
-                        R_Tnode_Child = New TreeNode(D(A))
+                    Array.Sort(reportNames)
+                    For reportIndex = 0 To UBound(reportNames)
+                        R_Tnode_Child = New TreeNode(reportNames(reportIndex))
                         ' The standard leaf Tag is the short category word. AfterSelect recognises
                         ' a report only by these exact values (Audit, Security, Policy, Usage,
                         ' Configuration, Inventory). SkipScopeAndUrlPage also receives it as its
@@ -116,7 +116,7 @@ Public Class ReportSelectionPage2
                         R_Tnode_Child.ImageIndex = 1
                         R_Tnode_Child.SelectedImageIndex = 1
                         R_Tnode_Parent.Nodes.Add(R_Tnode_Child)
-                    Next A
+                    Next reportIndex
                 End If
 
             End If
@@ -127,7 +127,7 @@ Public Class ReportSelectionPage2
 
             R_Tnode_Parent = Nothing
             R_Report_Names = ""
-            D = Nothing
+            reportNames = Nothing
             '-- Audit and Compliance Reports node ends --
 
             '-- Security node starts --
@@ -142,19 +142,19 @@ Public Class ReportSelectionPage2
 
             If R_Report_Names <> "" Then
                 'Split all reports with delimiter character ";"
-                D = Split(R_Report_Names, ";")
+                reportNames = Split(R_Report_Names, ";")
 
                 'Each and every report will creates as child node and it was added to the parent report node
-                If D IsNot Nothing Then
-                    Array.Sort(D)
-                    For A = 0 To UBound(D)
-                        R_Tnode_Child = New TreeNode(D(A))
+                If reportNames IsNot Nothing Then
+                    Array.Sort(reportNames)
+                    For reportIndex = 0 To UBound(reportNames)
+                        R_Tnode_Child = New TreeNode(reportNames(reportIndex))
                         R_Tnode_Child.Tag = "Security"
                         R_Tnode_Child.ImageIndex = 1
                         R_Tnode_Child.SelectedImageIndex = 1
                         R_Tnode_Parent.Nodes.Add(R_Tnode_Child)
 
-                    Next A
+                    Next reportIndex
                 End If
 
             End If
@@ -165,7 +165,7 @@ Public Class ReportSelectionPage2
 
             R_Tnode_Parent = Nothing
             R_Report_Names = ""
-            D = Nothing
+            reportNames = Nothing
             '-- Security node ends --
 
             '-- Policy node starts --
@@ -180,18 +180,18 @@ Public Class ReportSelectionPage2
 
             If R_Report_Names <> "" Then
                 'Split all reports with delimiter character ";"
-                D = Split(R_Report_Names, ";")
+                reportNames = Split(R_Report_Names, ";")
 
                 'Each and every report will creates as child node and it was added to the parent report node
-                If D IsNot Nothing Then
-                    Array.Sort(D)
-                    For A = 0 To UBound(D)
-                        R_Tnode_Child = New TreeNode(D(A))
+                If reportNames IsNot Nothing Then
+                    Array.Sort(reportNames)
+                    For reportIndex = 0 To UBound(reportNames)
+                        R_Tnode_Child = New TreeNode(reportNames(reportIndex))
                         R_Tnode_Child.Tag = "Policy"
                         R_Tnode_Child.ImageIndex = 1
                         R_Tnode_Child.SelectedImageIndex = 1
                         R_Tnode_Parent.Nodes.Add(R_Tnode_Child)
-                    Next A
+                    Next reportIndex
                 End If
 
             End If
@@ -202,7 +202,7 @@ Public Class ReportSelectionPage2
 
             R_Tnode_Parent = Nothing
             R_Report_Names = ""
-            D = Nothing
+            reportNames = Nothing
             '-- Policy node ends here --
 
             '-- Usage node starts --
@@ -217,18 +217,18 @@ Public Class ReportSelectionPage2
 
             If R_Report_Names <> "" Then
                 'Split all reports with delimiter character ";"
-                D = Split(R_Report_Names, ";")
+                reportNames = Split(R_Report_Names, ";")
 
                 'Each and every report will creates as child node and it was added to the parent report node
-                If D IsNot Nothing Then
-                    Array.Sort(D)
-                    For A = 0 To UBound(D)
-                        R_Tnode_Child = New TreeNode(D(A))
+                If reportNames IsNot Nothing Then
+                    Array.Sort(reportNames)
+                    For reportIndex = 0 To UBound(reportNames)
+                        R_Tnode_Child = New TreeNode(reportNames(reportIndex))
                         R_Tnode_Child.Tag = "Usage"
                         R_Tnode_Child.ImageIndex = 1
                         R_Tnode_Child.SelectedImageIndex = 1
                         R_Tnode_Parent.Nodes.Add(R_Tnode_Child)
-                    Next A
+                    Next reportIndex
                 End If
 
             End If
@@ -239,7 +239,7 @@ Public Class ReportSelectionPage2
 
             R_Tnode_Parent = Nothing
             R_Report_Names = ""
-            D = Nothing
+            reportNames = Nothing
             '-- Usage node ends here --
 
             '-- Configuration node starts --
@@ -254,18 +254,18 @@ Public Class ReportSelectionPage2
 
             If R_Report_Names <> "" Then
                 'Split all reports with delimiter character ";"
-                D = Split(R_Report_Names, ";")
+                reportNames = Split(R_Report_Names, ";")
 
                 'Each and every report will creates as child node and it was added to the parent report node
-                If D IsNot Nothing Then
-                    Array.Sort(D)
-                    For A = 0 To UBound(D)
-                        R_Tnode_Child = New TreeNode(D(A))
+                If reportNames IsNot Nothing Then
+                    Array.Sort(reportNames)
+                    For reportIndex = 0 To UBound(reportNames)
+                        R_Tnode_Child = New TreeNode(reportNames(reportIndex))
                         R_Tnode_Child.Tag = "Configuration"
                         R_Tnode_Child.ImageIndex = 1
                         R_Tnode_Child.SelectedImageIndex = 1
                         R_Tnode_Parent.Nodes.Add(R_Tnode_Child)
-                    Next A
+                    Next reportIndex
                 End If
 
             End If
@@ -276,7 +276,7 @@ Public Class ReportSelectionPage2
 
             R_Tnode_Parent = Nothing
             R_Report_Names = ""
-            D = Nothing
+            reportNames = Nothing
             '-- Configuration node ends here --
 
             '-- Inventory node starts --
@@ -291,18 +291,18 @@ Public Class ReportSelectionPage2
 
             If R_Report_Names <> "" Then
                 'Split all reports with delimiter character ";"
-                D = Split(R_Report_Names, ";")
+                reportNames = Split(R_Report_Names, ";")
 
                 'Each and every report will creates as child node and it was added to the parent report node
-                If D IsNot Nothing Then
-                    Array.Sort(D)
-                    For A = 0 To UBound(D)
-                        R_Tnode_Child = New TreeNode(D(A))
+                If reportNames IsNot Nothing Then
+                    Array.Sort(reportNames)
+                    For reportIndex = 0 To UBound(reportNames)
+                        R_Tnode_Child = New TreeNode(reportNames(reportIndex))
                         R_Tnode_Child.Tag = "Inventory"
                         R_Tnode_Child.ImageIndex = 1
                         R_Tnode_Child.SelectedImageIndex = 1
                         R_Tnode_Parent.Nodes.Add(R_Tnode_Child)
-                    Next A
+                    Next reportIndex
                 End If
 
             End If
