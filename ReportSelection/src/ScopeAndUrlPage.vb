@@ -40,13 +40,13 @@ Partial Public Class ScopeAndUrlPage
 
     Private Sub AddButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AddButton.Click
         ShowProcessingDetails.CanCancel = True
-        Dim mystring As String
+        Dim errorMessage As String
 
         Dim URL As String
         URL = UrlComboBox.Text
-        mystring = String.Empty
+        errorMessage = String.Empty
         If String.IsNullOrEmpty(URL) Then
-            mystring = "Please select or enter a valid URL."
+            errorMessage = "Please select or enter a valid URL."
         Else
 
             Try
@@ -55,15 +55,15 @@ Partial Public Class ScopeAndUrlPage
                 ' shown.
                 Dim httpURI As New Uri(URL)
             Catch ex As System.UriFormatException
-                mystring = ex.Message
+                errorMessage = ex.Message
             End Try
         End If
-        If String.IsNullOrEmpty(mystring) Then
+        If String.IsNullOrEmpty(errorMessage) Then
             ' Full validation and adding the row happen in AddDetails, which runs from the
             ' ProcessStart handler at the end of this file.
             ShowProcessingDetails.StartProcess(Me.FindForm(), "Validating", Nothing)
         Else
-            MessageBox.Show(Me, mystring, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            MessageBox.Show(Me, errorMessage, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End If
     End Sub
 
@@ -1569,7 +1569,7 @@ Err_IsValidSiteData:
                                                      "- Currently logged on user account has basic rights (View Pages, Browse Directories) in the respective site" & vbCrLf & _
                                                      "- Currently logged on user account must be an Application Pool user account or must be a member of" & vbCrLf & _
                                                      "  Administrators group in SharePoint Server and Database Server"
-        Dim FileNotExists As String
+        Dim trimmedUrl As String
         Dim FinalResult As Boolean
 
         If Trim(SiteName) = "" Then
@@ -1578,11 +1578,11 @@ Err_IsValidSiteData:
         End If
 
         If ConnectedListOnlyOption.Checked Then
-            FileNotExists = IIf(Trim(SiteName).EndsWith("/") = True, Mid(Trim(SiteName), 1, Trim(SiteName).Length - 1), Trim(SiteName))
+            trimmedUrl = IIf(Trim(SiteName).EndsWith("/") = True, Mid(Trim(SiteName), 1, Trim(SiteName).Length - 1), Trim(SiteName))
 
             Select Case ReportManager.CurrentReport.ReportName
                 Case "Checked Out Documents (Library only)", "Checked Out Documents"
-                    If UriTextFormatter.ValidationRules.CheckValidSharePointSite(FileNotExists) = True Then
+                    If UriTextFormatter.ValidationRules.CheckValidSharePointSite(trimmedUrl) = True Then
 
                         If ReportManager.CurrentReport.ReportName = "Last Deleted Items (Library only)" Then
                             FinalResult = True
@@ -1593,12 +1593,12 @@ Err_IsValidSiteData:
                         End If
 
                     Else
-                        MessageBox.Show(Me, "Unable to connect to " & "'" & Trim(FileNotExists) & "'" & ". " & SharePointErrorMessage, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ScopeandURLPage", "IsValidListData()", "Unable to connect to " & "'" & Trim(FileNotExists) & "'" & ". " & "Invalid library URL.")
+                        MessageBox.Show(Me, "Unable to connect to " & "'" & Trim(trimmedUrl) & "'" & ". " & SharePointErrorMessage, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                        ErrorLog.ActiveErrorLogWriter.WriteToLog("ScopeandURLPage", "IsValidListData()", "Unable to connect to " & "'" & Trim(trimmedUrl) & "'" & ". " & "Invalid library URL.")
                         FinalResult = False
                     End If
                 Case "List Visits", "Version History"
-                    If UriTextFormatter.ValidationRules.IsValidListUrl(FileNotExists, False, True) Then
+                    If UriTextFormatter.ValidationRules.IsValidListUrl(trimmedUrl, False, True) Then
                         FinalResult = True
 
                     Else
@@ -1607,7 +1607,7 @@ Err_IsValidSiteData:
                     End If
                 Case Else
 
-                    If UriTextFormatter.ValidationRules.IsValidListUrl(FileNotExists, False, True) Then
+                    If UriTextFormatter.ValidationRules.IsValidListUrl(trimmedUrl, False, True) Then
 
                         FinalResult = True
 
