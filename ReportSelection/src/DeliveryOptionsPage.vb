@@ -117,8 +117,7 @@ Partial Public Class DeliveryOptionsPage
     End Sub
 
     Public Overrides Function ValidateInput2() As Boolean
-        Dim ret As Boolean = ValidateInput()
-        Return ret
+        Return ValidateInput()
 
     End Function
 
@@ -465,11 +464,7 @@ Partial Public Class DeliveryOptionsPage
                             ExportCheckBox.Checked = False
 
                         Else
-                            Dim exportpath0 As String = ""
-
-                            exportpath0 = Pelvera.PELMEDOR.Common.CommonAppDataPath & "\Export"
-
-                            ExportPathTextBox.Text = exportpath0
+                            ExportPathTextBox.Text = Pelvera.PELMEDOR.Common.CommonAppDataPath & "\Export"
                             ExportFormatComboBox.SelectedIndex = 0
                             ExportCheckBox.Checked = False
 
@@ -514,11 +509,7 @@ Partial Public Class DeliveryOptionsPage
 
                         Else
 
-                            Dim dd As String = ""
-
-                            dd = Pelvera.PELMEDOR.Common.CommonAppDataPath & "\Export"
-
-                            ExportPathTextBox.Text = dd
+                            ExportPathTextBox.Text = Pelvera.PELMEDOR.Common.CommonAppDataPath & "\Export"
                             ExportFormatComboBox.SelectedIndex = 0
                             ExportCheckBox.Checked = True
                         End If
@@ -531,11 +522,7 @@ Partial Public Class DeliveryOptionsPage
                         If ExportCheckBox.Checked = False Then
 
 
-                            Dim dd As String = ""
-
-                            dd = Pelvera.PELMEDOR.Common.CommonAppDataPath & "\Export"
-
-                            ExportPathTextBox.Text = dd
+                            ExportPathTextBox.Text = Pelvera.PELMEDOR.Common.CommonAppDataPath & "\Export"
                             ExportFormatComboBox.SelectedIndex = 0
                             ExportCheckBox.Checked = True
 
