@@ -1140,12 +1140,12 @@ Partial Public Class DeliveryOptionsPage
 
         ReportManager.CurrentReport.eMailRecipients = Trim(ToAddressTextBox.Text)
 
-        Dim ce As New RecipientPickerDialog()
+        Dim recipientDialog As New RecipientPickerDialog()
 
-        ce.ShowDialog()
+        recipientDialog.ShowDialog()
 
 
-        If ce.DialogResult = Windows.Forms.DialogResult.OK Then
+        If recipientDialog.DialogResult = Windows.Forms.DialogResult.OK Then
 
             ToAddressTextBox.Text = ""
 
@@ -1178,8 +1178,8 @@ Partial Public Class DeliveryOptionsPage
         End If
 
 
-        ce.Dispose()
-        ce = Nothing
+        recipientDialog.Dispose()
+        recipientDialog = Nothing
 
     End Sub
 
@@ -1304,7 +1304,7 @@ Partial Public Class DeliveryOptionsPage
             Dim da As OleDb.OleDbDataAdapter
             Dim ds As DataSet
             Dim theTable As DataTable
-            Dim wc As Char = ";"c
+            Dim separator As Char = ";"c
             Dim obj As Object
             Dim SelectedUser As String = ""
             Dim adaccountemailid As String = ""
@@ -1332,7 +1332,7 @@ Partial Public Class DeliveryOptionsPage
             If Not String.IsNullOrEmpty(eMailIDString) Then
 
 
-                For Each strUserName As String In eMailIDString.Split(wc)
+                For Each strUserName As String In eMailIDString.Split(separator)
 
                     SelectedUser = ""
                     adaccountemailid = ""
@@ -1548,26 +1548,26 @@ Partial Public Class DeliveryOptionsPage
         Dim blnSuccess As Boolean = False
         Dim i As Integer
         Dim emailValidationObj As Pelvera.DirectoryServices.ActiveDirectory
-        Dim totString As String
+        Dim addressText As String
         ' This is a zero-length array, so with empty text the joining loop runs zero times and the
         ' argument ends as "".
         Dim strAddresses(-1) As String
 
-        totString = ""
+        addressText = ""
 
         Try
 
-            totString = Trim(rtb.Text)
+            addressText = Trim(rtb.Text)
 
             ' Only one trailing ';' is dropped. An empty entry left by ";;" becomes blank and
             ' makes the result False.
-            If totString.EndsWith(";") Then
-                totString = totString.Remove(totString.Length - 1)
+            If addressText.EndsWith(";") Then
+                addressText = addressText.Remove(addressText.Length - 1)
             End If
 
-            If Not String.IsNullOrEmpty(totString) Then
+            If Not String.IsNullOrEmpty(addressText) Then
 
-                strAddresses = totString.Split(";"c)
+                strAddresses = addressText.Split(";"c)
                 For i = 0 To strAddresses.GetUpperBound(0)
                     ' The ByRef argument doubles as per-entry scratch, so its incoming value is
                     ' never used.
