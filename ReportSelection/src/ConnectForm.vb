@@ -39,7 +39,7 @@ Public SelectedTarget As String
 ''' Scope is 1 for web applications, 2 for sites and 3 for lists. It stays 0 when the option value
 ''' or level matches nothing in SetTitleAndScopeLevel, and then no node gets a dummy child.
 ''' </summary>
-Private numScope_Renamed As Integer
+Private _scopeLevel As Integer
 
 Dim mbCancellingProcess As Boolean = False
 Private TotalItems As Double = 0
@@ -62,7 +62,7 @@ End Property
 
 Public ReadOnly Property ScopeLevel() As Integer
     Get
-        Return numScope_Renamed
+        Return _scopeLevel
     End Get
 End Property
 
@@ -72,7 +72,7 @@ End Property
 ''' </summary>
 Public Sub LoadWebApplications(ByVal objSourceNode As Windows.Forms.TreeNode)
 
-Dim Count As Integer
+Dim stepCount As Integer
 
 Try
 
@@ -100,9 +100,9 @@ Try
         If Not webAppCol Is Nothing Then
 
             ' The count includes central administration so the percentage reaches 100 only after
-            ' it. For example, 3 web applications give Count 4, and the first one reports CInt(1 /
+            ' it. For example, 3 web applications give stepCount 4, and the first one reports CInt(1 /
             ' 4 * 100) = 25.
-            Count = webAppCol.Count + 1
+            stepCount = webAppCol.Count + 1
             ' adding 1 for the central administration web app
 
             ' repeat for each web application
@@ -123,7 +123,7 @@ Try
                         ' The "Searching..." child only gives the node an expand glyph so
                         ' AfterExpand fires. The loader clears it before adding real children. At
                         ' scope 1 no child is added, so web applications cannot be expanded.
-                        If numScope_Renamed > 1 Then
+                        If _scopeLevel > 1 Then
                             ' adding a dummy node
                             objTargetNode.Nodes.Add("", "Searching...", 27, 27).ForeColor = Color.Blue
                         End If
@@ -136,7 +136,7 @@ Try
                         objTargetNode.Tag = spWebApp.GetResponseUri(SPUrlZone.Default).ToString() + "|" + "Site" + "|" + "VirtualServer"
 
                         TargetTree.BeginInvoke(InsertCallback, objSourceNode, objTargetNode, "")
-                        processStatusUpdater.OnProcessStatusUpdate(spWebApp.Name.ToString, CInt(TotalItems / Count * 100))
+                        processStatusUpdater.OnProcessStatusUpdate(spWebApp.Name.ToString, CInt(TotalItems / stepCount * 100))
 
                     End If
 
@@ -153,11 +153,11 @@ Try
 
             webapp = Nothing
 
-            ' Count stays 0 when the web application collection is Nothing, so progress is
+            ' stepCount stays 0 when the web application collection is Nothing, so progress is
             ' reported without a percentage rather than dividing by zero.
-            If Count > 0 Then
+            If stepCount > 0 Then
                 TotalItems = TotalItems + 1
-                processStatusUpdater.OnProcessStatusUpdate("Central Administration", CInt(TotalItems / Count * 100))
+                processStatusUpdater.OnProcessStatusUpdate("Central Administration", CInt(TotalItems / stepCount * 100))
             Else
                 processStatusUpdater.OnProcessStatusUpdate("Central Administration")
             End If
@@ -172,7 +172,7 @@ Try
                 Dim itemNode As New Windows.Forms.TreeNode(UriTextFormatter.ValidationRules.ModifyTreeNodeText(webapp.GetResponseUri(SPUrlZone.Default).ToString()))
 
 
-                If numScope_Renamed > 1 Then
+                If _scopeLevel > 1 Then
                     ' adding a dummy node
                     itemNode.Nodes.Add("", "Searching...", 27, 27).ForeColor = Color.Blue
 
@@ -324,7 +324,7 @@ Try
 
 
                                 Case Else
-                                    If numScope_Renamed >= 2 Then
+                                    If _scopeLevel >= 2 Then
 
                                         ' adding a dummy node
                                         itemnode.Nodes.Add("", "Searching...", 27, 27).ForeColor = System.Drawing.Color.Blue
@@ -428,7 +428,7 @@ Try
                             itemnode.SelectedImageIndex = 4
                             itemnode.Tag = chWeb.Url + "|" + "SubSite" + "|" + "Site"
                             itemnode.ToolTipText = "URL: " & chWeb.Url & ControlChars.NewLine & "Title: " & chWeb.Title & ControlChars.NewLine & "Name: " & Mid(chWeb.Url, (chWeb.Url.LastIndexOf("/") + 2))
-                            If numScope_Renamed >= 2 Then
+                            If _scopeLevel >= 2 Then
 
                                 ' adding a dummy node
                                 itemnode.Nodes.Add("", "Searching...", 27, 27).ForeColor = System.Drawing.Color.Blue
@@ -464,7 +464,7 @@ Try
 
             ' Lists of the expanded web are appended after its subsites only at scope 3. Exit Sub
             ' still runs the Using disposals and the Finally block.
-            If numScope_Renamed > 2 Then
+            If _scopeLevel > 2 Then
                 LoadLists(spWeb, objSourceNode)
             Else
                 Exit Sub
@@ -647,27 +647,27 @@ Try
 
 
         Case "WEBAPPLICATION", "Web Application"
-            numScope_Renamed = 1
+            _scopeLevel = 1
             Me.Text = "Select a SharePoint Web Application"
 
         Case "SITE", "Site"
             If _options.Level = 1 Then
 
-                numScope_Renamed = 1
+                _scopeLevel = 1
                 Me.Text = "Select a SharePoint Web Application"
             ElseIf _options.Level = 2 Or _options.Level = 3 Then
 
-                numScope_Renamed = 2
+                _scopeLevel = 2
                 Me.Text = "Select a SharePoint Site"
             End If
 
 
         Case "LIST", "List"
             If _options.Level = 1 Or _options.Level = 2 Then
-                numScope_Renamed = 2
+                _scopeLevel = 2
                 Me.Text = "Select a SharePoint Site"
             ElseIf _options.Level = 3 Then
-                numScope_Renamed = 3
+                _scopeLevel = 3
                 Me.Text = "Select a SharePoint List"
             End If
 
