@@ -756,20 +756,20 @@ ErrHandler: If Err.Number <> 91 Then
             Dim rowsToDelete As List(Of DataGridViewRow)
             Dim selectedrows As DataGridViewSelectedRowCollection = Me.UserGrid.SelectedRows
             rowsToDelete = New List(Of DataGridViewRow)
-            Dim ug As DataGridViewCheckBoxCell
+            Dim userCheckbox As DataGridViewCheckBoxCell
             Dim objDataGridViewRow As DataGridViewRow
-            Dim objDataGridViewRow1 As DataGridViewRow
+            Dim rowToDelete As DataGridViewRow
             Dim column As DataGridViewColumn
             ' Checked rows are gathered first and removed afterwards, because removing rows while
             ' enumerating UserGrid.Rows would change the collection during the loop.
             For Each objDataGridViewRow In UserGrid.Rows
-                ug = objDataGridViewRow.Cells(0)
-                If CBool(ug.Value) Then
+                userCheckbox = objDataGridViewRow.Cells(0)
+                If CBool(userCheckbox.Value) Then
                     rowsToDelete.Add(objDataGridViewRow)
                 End If
             Next
-            For Each objDataGridViewRow1 In rowsToDelete
-                UserGrid.Rows.Remove(objDataGridViewRow1)
+            For Each rowToDelete In rowsToDelete
+                UserGrid.Rows.Remove(rowToDelete)
             Next
             If (rowsToDelete.Count = 0) Then
                 MsgBox("Please select atleast one user/group.", MsgBoxStyle.Exclamation, Product._shortName)
