@@ -228,10 +228,9 @@ Err_GetGroupAndUserCollection:
                     AdUsername = ""
                     AdPassword = ""
                 End If
-                Dim FullDomainName1 As String = LdapServer
                 ' With no LDAP server configured, directory groups are neither listed nor
                 ' expanded.
-                If Not FullDomainName1 = "" Then
+                If Not LdapServer = "" Then
                     'Check the specifed LDAP server path is valid
                     Dim oXMLDoc As New XmlDocument()
                     Dim SearchBase As String = ""
@@ -245,8 +244,8 @@ Err_GetGroupAndUserCollection:
                         UsersTable.Rows.Add(dRAccountsTemp)
                         dRAccountsTemp = Nothing
                     End If
-                    If Pelvera.PELMEDOR.Common.IsDirectoryServiceNamingContextValid(FullDomainName1, AdUsername, AdPassword, "LoadUsersInformationIntoGrid") Then
-                        Pelvera.PELMEDOR.Common.GetADGroupMembersTraversal(FullDomainName1, AdUsername, AdPassword, oGroup.Name, "", ArrUpdatedADUsersGroups, True, UsersTable, False)
+                    If Pelvera.PELMEDOR.Common.IsDirectoryServiceNamingContextValid(LdapServer, AdUsername, AdPassword, "LoadUsersInformationIntoGrid") Then
+                        Pelvera.PELMEDOR.Common.GetADGroupMembersTraversal(LdapServer, AdUsername, AdPassword, oGroup.Name, "", ArrUpdatedADUsersGroups, True, UsersTable, False)
                     End If
                 End If
             End If
