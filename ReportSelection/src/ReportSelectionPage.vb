@@ -87,15 +87,15 @@ Public Class ReportSelectionPage
     ''' <remarks></remarks>
     Private Sub LoadReports()
         Try
-            Dim srepno As Integer
-            Dim t As TreeNode
-            Dim j As String()
-            Dim reparray As String
+            Dim reportIndex As Integer
+            Dim categoryNode As TreeNode
+            Dim reportNames As String()
+            Dim reportList As String
             ReportTree.BeginUpdate()
             ' The root's Tag is multi-line text separated by blank lines. AfterSelect shows it as
             ' is in the description box.
-            Dim n As TreeNode = ReportTree.Nodes.Add(System.Environment.MachineName.ToString + " - Standard Reports")
-            With n
+            Dim rootNode As TreeNode = ReportTree.Nodes.Add(System.Environment.MachineName.ToString + " - Standard Reports")
+            With rootNode
                 .ImageIndex = 0
                 .SelectedImageIndex = 0
                 .Tag = "Server Name: " & System.Environment.MachineName.ToString & vbCrLf & vbCrLf & "Current user: " & System.Environment.UserDomainName & "\" & System.Environment.UserName & vbCrLf & vbCrLf & "OS Version: " & System.Environment.OSVersion.ToString
@@ -104,8 +104,8 @@ Public Class ReportSelectionPage
             ' Categories are added in a fixed order: Audit, Security, Policy, Usage,
             ' Configuration, Inventory. Each ImageIndex points into PageIcons; for example, 11 is
             ' "Audit.png".
-            t = New TreeNode("Audit and Compliance Reports")
-            With t
+            categoryNode = New TreeNode("Audit and Compliance Reports")
+            With categoryNode
                 .Tag = "Audit and Compliance Reports"
                 .NodeFont = New System.Drawing.Font(ReportTree.Font, System.Drawing.FontStyle.Regular)
                 .ImageIndex = 11
@@ -113,13 +113,13 @@ Public Class ReportSelectionPage
                 ' GetReports returns names joined by ";". An empty string leaves the category with
                 ' no children. Names are sorted before adding, so "Sites;Alerts" appears as
                 ' Alerts, then Sites.
-                reparray = Pelvera.PELMEDOR.DataTableOperations.GetReports("Audit and Compliance Reports")
-                If reparray <> "" Then
-                    j = Split(reparray, ";")
-                    If Not j Is Nothing Then
-                        Array.Sort(j)
-                        For srepno = 0 To UBound(j)
-                            Dim child As New TreeNode(j(srepno))
+                reportList = Pelvera.PELMEDOR.DataTableOperations.GetReports("Audit and Compliance Reports")
+                If reportList <> "" Then
+                    reportNames = Split(reportList, ";")
+                    If Not reportNames Is Nothing Then
+                        Array.Sort(reportNames)
+                        For reportIndex = 0 To UBound(reportNames)
+                            Dim child As New TreeNode(reportNames(reportIndex))
                             ' This Tag marks the node as a selectable report in AfterSelect; it
                             ' must match the word tested there.
                             child.Tag = "Audit"
@@ -130,24 +130,24 @@ Public Class ReportSelectionPage
                     End If
                 End If
             End With
-            n.Nodes.Add(t)
-            t = Nothing
-            reparray = ""
-            j = Nothing
+            rootNode.Nodes.Add(categoryNode)
+            categoryNode = Nothing
+            reportList = ""
+            reportNames = Nothing
 
-            t = New TreeNode("Security Reports")
-            With t
+            categoryNode = New TreeNode("Security Reports")
+            With categoryNode
                 .Tag = "Security Reports"
                 .NodeFont = New System.Drawing.Font(ReportTree.Font, System.Drawing.FontStyle.Regular)
                 .ImageIndex = 10
                 .SelectedImageIndex = 10
-                reparray = Pelvera.PELMEDOR.DataTableOperations.GetReports("Security Reports")
-                If reparray <> "" Then
-                    j = Split(reparray, ";")
-                    If Not j Is Nothing Then
-                        Array.Sort(j)
-                        For srepno = 0 To UBound(j)
-                            Dim child As New TreeNode(j(srepno))
+                reportList = Pelvera.PELMEDOR.DataTableOperations.GetReports("Security Reports")
+                If reportList <> "" Then
+                    reportNames = Split(reportList, ";")
+                    If Not reportNames Is Nothing Then
+                        Array.Sort(reportNames)
+                        For reportIndex = 0 To UBound(reportNames)
+                            Dim child As New TreeNode(reportNames(reportIndex))
                             child.Tag = "Security"
                             child.ImageIndex = 1
                             child.SelectedImageIndex = 1
@@ -156,24 +156,24 @@ Public Class ReportSelectionPage
                     End If
                 End If
             End With
-            n.Nodes.Add(t)
-            t = Nothing
-            reparray = ""
-            j = Nothing
+            rootNode.Nodes.Add(categoryNode)
+            categoryNode = Nothing
+            reportList = ""
+            reportNames = Nothing
 
-            t = New TreeNode("Policy Reports")
-            With t
+            categoryNode = New TreeNode("Policy Reports")
+            With categoryNode
                 .Tag = "Policy Reports"
                 .NodeFont = New System.Drawing.Font(ReportTree.Font, System.Drawing.FontStyle.Regular)
                 .ImageIndex = 15
                 .SelectedImageIndex = 15
-                reparray = Pelvera.PELMEDOR.DataTableOperations.GetReports("Policy Reports")
-                If reparray <> "" Then
-                    j = Split(reparray, ";")
-                    If Not j Is Nothing Then
-                        Array.Sort(j)
-                        For srepno = 0 To UBound(j)
-                            Dim child As New TreeNode(j(srepno))
+                reportList = Pelvera.PELMEDOR.DataTableOperations.GetReports("Policy Reports")
+                If reportList <> "" Then
+                    reportNames = Split(reportList, ";")
+                    If Not reportNames Is Nothing Then
+                        Array.Sort(reportNames)
+                        For reportIndex = 0 To UBound(reportNames)
+                            Dim child As New TreeNode(reportNames(reportIndex))
                             child.Tag = "Policy"
                             child.ImageIndex = 1
                             child.SelectedImageIndex = 1
@@ -182,24 +182,24 @@ Public Class ReportSelectionPage
                     End If
                 End If
             End With
-            n.Nodes.Add(t)
-            t = Nothing
-            reparray = ""
-            j = Nothing
+            rootNode.Nodes.Add(categoryNode)
+            categoryNode = Nothing
+            reportList = ""
+            reportNames = Nothing
 
-            t = New TreeNode("Usage Reports")
-            With t
+            categoryNode = New TreeNode("Usage Reports")
+            With categoryNode
                 .Tag = "Usage Reports"
                 .NodeFont = New System.Drawing.Font(ReportTree.Font, System.Drawing.FontStyle.Regular)
                 .ImageIndex = 12
                 .SelectedImageIndex = 12
-                reparray = Pelvera.PELMEDOR.DataTableOperations.GetReports("Usage Reports")
-                If reparray <> "" Then
-                    j = Split(reparray, ";")
-                    If Not j Is Nothing Then
-                        Array.Sort(j)
-                        For srepno = 0 To UBound(j)
-                            Dim child As New TreeNode(j(srepno))
+                reportList = Pelvera.PELMEDOR.DataTableOperations.GetReports("Usage Reports")
+                If reportList <> "" Then
+                    reportNames = Split(reportList, ";")
+                    If Not reportNames Is Nothing Then
+                        Array.Sort(reportNames)
+                        For reportIndex = 0 To UBound(reportNames)
+                            Dim child As New TreeNode(reportNames(reportIndex))
                             child.Tag = "Usage"
                             child.ImageIndex = 1
                             child.SelectedImageIndex = 1
@@ -208,24 +208,24 @@ Public Class ReportSelectionPage
                     End If
                 End If
             End With
-            n.Nodes.Add(t)
-            t = Nothing
-            reparray = ""
-            j = Nothing
+            rootNode.Nodes.Add(categoryNode)
+            categoryNode = Nothing
+            reportList = ""
+            reportNames = Nothing
 
-            t = New TreeNode("Configuration Reports")
-            With t
+            categoryNode = New TreeNode("Configuration Reports")
+            With categoryNode
                 .Tag = "Configuration Reports"
                 .NodeFont = New System.Drawing.Font(ReportTree.Font, System.Drawing.FontStyle.Regular)
                 .ImageIndex = 9
                 .SelectedImageIndex = 9
-                reparray = Pelvera.PELMEDOR.DataTableOperations.GetReports("Configuration Reports")
-                If reparray <> "" Then
-                    j = Split(reparray, ";")
-                    If Not j Is Nothing Then
-                        Array.Sort(j)
-                        For srepno = 0 To UBound(j)
-                            Dim child As New TreeNode(j(srepno))
+                reportList = Pelvera.PELMEDOR.DataTableOperations.GetReports("Configuration Reports")
+                If reportList <> "" Then
+                    reportNames = Split(reportList, ";")
+                    If Not reportNames Is Nothing Then
+                        Array.Sort(reportNames)
+                        For reportIndex = 0 To UBound(reportNames)
+                            Dim child As New TreeNode(reportNames(reportIndex))
                             child.Tag = "Configuration"
                             child.ImageIndex = 1
                             child.SelectedImageIndex = 1
@@ -234,24 +234,24 @@ Public Class ReportSelectionPage
                     End If
                 End If
             End With
-            n.Nodes.Add(t)
-            t = Nothing
-            reparray = ""
-            j = Nothing
+            rootNode.Nodes.Add(categoryNode)
+            categoryNode = Nothing
+            reportList = ""
+            reportNames = Nothing
 
-            t = New TreeNode("Inventory Reports")
-            With t
+            categoryNode = New TreeNode("Inventory Reports")
+            With categoryNode
                 .Tag = "Inventory Reports"
                 .NodeFont = New System.Drawing.Font(ReportTree.Font, System.Drawing.FontStyle.Regular)
                 .ImageIndex = 16
                 .SelectedImageIndex = 16
-                reparray = Pelvera.PELMEDOR.DataTableOperations.GetReports("Inventory Reports")
-                If reparray <> "" Then
-                    j = Split(reparray, ";")
-                    If Not j Is Nothing Then
-                        Array.Sort(j)
-                        For srepno = 0 To UBound(j)
-                            Dim child As New TreeNode(j(srepno))
+                reportList = Pelvera.PELMEDOR.DataTableOperations.GetReports("Inventory Reports")
+                If reportList <> "" Then
+                    reportNames = Split(reportList, ";")
+                    If Not reportNames Is Nothing Then
+                        Array.Sort(reportNames)
+                        For reportIndex = 0 To UBound(reportNames)
+                            Dim child As New TreeNode(reportNames(reportIndex))
                             child.Tag = "Inventory"
                             child.ImageIndex = 1
                             child.SelectedImageIndex = 1
@@ -260,9 +260,9 @@ Public Class ReportSelectionPage
                     End If
                 End If
             End With
-            n.Nodes.Add(t)
+            rootNode.Nodes.Add(categoryNode)
             ' Only the root is expanded, so the categories show but their reports stay collapsed.
-            n.Expand()
+            rootNode.Expand()
             ReportTree.Select()
             ReportTree.EndUpdate()
         Catch ex As Exception
