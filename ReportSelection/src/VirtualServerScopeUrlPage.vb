@@ -11,7 +11,6 @@ Partial Public Class VirtualServerScopeUrlPage
 
     Private ReportMaxdays As Integer
     Private ReportMaxdaysval As Integer
-    'Bug-1357
     Private IsVirtualServerchanged As Boolean
 #End Region
 
@@ -152,7 +151,6 @@ ErrHandler:
         If CurrentReportDetail.Label = "Managed Metadata Collection" Then
             AllWebAppsOption.Enabled = False
         End If
-        'Bug-1357
         If DatabaseManager.ScheduleEnabled = False Then
             If UCase(Common.GReportCategory) = "WEBAPPLICATION" Then
                 If Common.GReportURL <> "All" Then
@@ -178,7 +176,6 @@ ErrHandler:
                 End If
             End If
         End If
-        'END:Bug-1357
         If daterangediv = False Then
             DateRangePanel.Visible = False
             ' When the date range is hidden, the scope panel moves up to take its place.
@@ -189,7 +186,7 @@ ErrHandler:
         End If
 
         Try
-            'Bug 1630 - Verify ODBC logging is enabled on one of the web front end servers
+            'Verify ODBC logging is enabled on one of the web front end servers
             If CommonFunctions.isIISLogBasedReport(CurrentReportDetail.Label) Then
                 ' The prerequisite note shows only when the check returns False; if the check
                 ' throws, the note stays hidden.
@@ -223,7 +220,6 @@ ErrHandler:
 
     End Sub
     Private Sub cmbVirtualServer_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles VirtualServerCombo.TextChanged
-        'Bug-1357
         IsVirtualServerchanged = True
         DatabaseManager.ScheduleEnabled = True
     End Sub
@@ -313,7 +309,6 @@ ErrHandler:
 
             Next
 
-            'Bug-1357
             If pbpg.IsCancelRequested Then
                 pbpg.CancelProcess()
                 Return False
@@ -332,7 +327,6 @@ ErrHandler:
 
                 Return False
             End If
-            ' END:Bug-1357
             If cmdtext.Contains("Audit") Or daterangediv Then
                 Dim numcheck As Integer
                 ' A value that will not parse matters only for Last N Days; the field is cleared.
@@ -451,7 +445,6 @@ ErrHandler:
                 ' stored for them.
                 DateRangePanel.Visible = False
             End If
-            'bug-1566
             If pbpg.IsCancelRequested Then
                 pbpg.CancelProcess()
                 Return False
