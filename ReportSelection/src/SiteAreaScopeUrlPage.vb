@@ -163,24 +163,24 @@ Public Class SiteAreaScopeUrlPage
                 Return Nothing
             End If
 
-            Dim customdate As String = ReportNameLabel.Text
-            Dim FilterPropertyRequirement() As String = {"Checked Out Documents (Library only)", "Site Visitors - Monthly Usage", "Site Hits Summary - Monthly Usage", "Page Hits - Monthly Usage", "Page Hits", "Site Hits Summary", "Site Usage Summary", "Site Visitors", "List Hits", "List Visits", "List Workflow Settings", "List Workflow Status", "Page Visits", "Last Deleted Items", "Newly Added Items", "Last Modified Items", "List Activity", "Site Activity"}
+            Dim reportName As String = ReportNameLabel.Text
+            Dim dateRangeReports() As String = {"Checked Out Documents (Library only)", "Site Visitors - Monthly Usage", "Site Hits Summary - Monthly Usage", "Page Hits - Monthly Usage", "Page Hits", "Site Hits Summary", "Site Usage Summary", "Site Visitors", "List Hits", "List Visits", "List Workflow Settings", "List Workflow Status", "Page Visits", "Last Deleted Items", "Newly Added Items", "Last Modified Items", "List Activity", "Site Activity"}
             Dim NewNumdays As Integer
-            Dim customlistreports As Boolean = False
-            For Each reportnames As String In FilterPropertyRequirement
-                If reportnames = customdate Then
-                    customlistreports = True
+            Dim hasDateRange As Boolean = False
+            For Each listedReport As String In dateRangeReports
+                If listedReport = reportName Then
+                    hasDateRange = True
                 End If
             Next
 
             ' These four usage reports get date filtering only when they are built from IIS logs.
-            If (customdate = "Site Usage Summary" Or customdate = "Page Hits" Or customdate = "Site Visitors" Or customdate = "Site Hits Summary") And IISLogBasedUsageReport = False Then
-                customlistreports = False
+            If (reportName = "Site Usage Summary" Or reportName = "Page Hits" Or reportName = "Site Visitors" Or reportName = "Site Hits Summary") And IISLogBasedUsageReport = False Then
+                hasDateRange = False
             End If
 
             ' Only audit reports and the listed reports have a reporting period; for all others
             ' the date panel is hidden and no dates are checked.
-            If (customdate.Contains("Audit") Or customlistreports) Then
+            If (reportName.Contains("Audit") Or hasDateRange) Then
                 ' Integer.TryParse rejects empty text, so an empty box also fails here. Negative
                 ' numbers parse and are caught at the check below.
                 If (Not Integer.TryParse(DaysTextBox.Text, NewNumdays) And (DateRangeSelector.Text = "Last N Days" Or DateRangeSelector.Text = "Last N Weeks" Or DateRangeSelector.Text = "Last N Months")) Then
@@ -639,21 +639,21 @@ L0:
         End If
 
         ReportNameLabel.Text = nodeData.Label
-        Dim customdate As String = ReportNameLabel.Text
-        Dim FilterPropertyRequirement() As String = {"Checked Out Documents (Library only)", "Site Visitors - Monthly Usage", "Site Hits Summary - Monthly Usage", "Page Hits - Monthly Usage", "Page Hits", "Site Usage Summary", "Site Hits Summary", "Site Visitors", "List Hits", "List Visits", "List Workflow Settings", "List Workflow Status", "Page Visits", "Last Deleted Items", "Newly Added Items", "Last Modified Items", "List Activity", "Site Activity"}
-        Dim customlistreports As Boolean = False
-        For Each reportnames As String In FilterPropertyRequirement
-            If reportnames = customdate Then
-                customlistreports = True
+        Dim reportName As String = ReportNameLabel.Text
+        Dim dateRangeReports() As String = {"Checked Out Documents (Library only)", "Site Visitors - Monthly Usage", "Site Hits Summary - Monthly Usage", "Page Hits - Monthly Usage", "Page Hits", "Site Usage Summary", "Site Hits Summary", "Site Visitors", "List Hits", "List Visits", "List Workflow Settings", "List Workflow Status", "Page Visits", "Last Deleted Items", "Newly Added Items", "Last Modified Items", "List Activity", "Site Activity"}
+        Dim hasDateRange As Boolean = False
+        For Each listedReport As String In dateRangeReports
+            If listedReport = reportName Then
+                hasDateRange = True
             End If
         Next
 
-        If (customdate = "Site Hits Summary" Or customdate = "Site Usage Summary" Or customdate = "Page Hits" Or customdate = "Site Visitors") And IISLogBasedUsageReport = False Then
-            customlistreports = False
+        If (reportName = "Site Hits Summary" Or reportName = "Site Usage Summary" Or reportName = "Page Hits" Or reportName = "Site Visitors") And IISLogBasedUsageReport = False Then
+            hasDateRange = False
         End If
 
-        If ((customdate.Contains("Audit"))) Then
-            customlistreports = True
+        If ((reportName.Contains("Audit"))) Then
+            hasDateRange = True
         End If
         ' While ScheduleEnabled is True, showing the page again leaves the scope options and URL
         ' as the user set them. Scope changes and URL edits on this page set it to True.
@@ -748,7 +748,7 @@ L0:
         End If
         ' A hidden date panel lets OverallPanel move up to y=40; when shown, the panel ends near
         ' y=75, so OverallPanel goes to y=79.
-        If customlistreports = False Then
+        If hasDateRange = False Then
 
             DateRangePanel.Visible = False
             OverallPanel.Location = New System.Drawing.Point(3, 40)

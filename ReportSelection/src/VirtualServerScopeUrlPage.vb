@@ -130,22 +130,22 @@ ErrHandler:
         End If
         'Change the report name
         ReportNameLabel.Text = CurrentReportDetail.Label
-        Dim cmdtext As String
-        cmdtext = ReportNameLabel.Text
+        Dim reportName As String
+        reportName = ReportNameLabel.Text
 
 
-        Dim cmdtextarray() As String = {"Checked Out Documents (Library only)", "List Hits", "List Visits", "List Workflow Settings", "List Workflow Status", "Page Visits", "Last Deleted Items", "Newly Added Items", "Last Modified Items", "List Activity", "Site Activity"}
-        Dim daterangediv As Boolean = False
+        Dim dateRangeReports() As String = {"Checked Out Documents (Library only)", "List Hits", "List Visits", "List Workflow Settings", "List Workflow Status", "Page Visits", "Last Deleted Items", "Newly Added Items", "Last Modified Items", "List Activity", "Site Activity"}
+        Dim hasDateRange As Boolean = False
         Dim name As String
-        For Each name In cmdtextarray
-            If (name = cmdtext) Then
-                daterangediv = True
+        For Each name In dateRangeReports
+            If (name = reportName) Then
+                hasDateRange = True
             End If
 
         Next
         ' Any report name containing "Audit" also gets the date range.
-        If (cmdtext.Contains("Audit")) Then
-            daterangediv = True
+        If (reportName.Contains("Audit")) Then
+            hasDateRange = True
         End If
         ' Managed Metadata Collection can only run against the connected web application.
         If CurrentReportDetail.Label = "Managed Metadata Collection" Then
@@ -176,7 +176,7 @@ ErrHandler:
                 End If
             End If
         End If
-        If daterangediv = False Then
+        If hasDateRange = False Then
             DateRangePanel.Visible = False
             ' When the date range is hidden, the scope panel moves up to take its place.
             OverallPanel.Location = New Point(3, 33)
@@ -297,14 +297,14 @@ ErrHandler:
             ' This is stored before the remaining checks, so a later failure still leaves the new
             ' value in Common.
             Common.CollectDataFor = DateRangeCombo.Text
-            Dim cmdtext As String
-            cmdtext = ReportNameLabel.Text
-            Dim cmdtextarray() As String = {"Checked Out Documents (Library only)", "List Hits", "List Visits", "List Workflow Settings", "List Workflow Status", "Page Visits", "Last Deleted Items", "Newly Added Items", "Last Modified Items", "List Activity", "Site Activity"}
-            Dim daterangediv As Boolean = False
+            Dim reportName As String
+            reportName = ReportNameLabel.Text
+            Dim dateRangeReports() As String = {"Checked Out Documents (Library only)", "List Hits", "List Visits", "List Workflow Settings", "List Workflow Status", "Page Visits", "Last Deleted Items", "Newly Added Items", "Last Modified Items", "List Activity", "Site Activity"}
+            Dim hasDateRange As Boolean = False
             Dim name As String
-            For Each name In cmdtextarray
-                If (name = cmdtext) Then
-                    daterangediv = True
+            For Each name In dateRangeReports
+                If (name = reportName) Then
+                    hasDateRange = True
                 End If
 
             Next
@@ -327,7 +327,7 @@ ErrHandler:
 
                 Return False
             End If
-            If cmdtext.Contains("Audit") Or daterangediv Then
+            If reportName.Contains("Audit") Or hasDateRange Then
                 Dim numcheck As Integer
                 ' A value that will not parse matters only for Last N Days; the field is cleared.
                 If Int32.TryParse(DaysTextBox.Text, numcheck) = False And DateRangeCombo.Text = "Last N Days" Then
