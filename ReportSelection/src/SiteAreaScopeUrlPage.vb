@@ -832,13 +832,13 @@ L0:
                 userdatatable.Columns.Add(colName)
                 userdatatable.PrimaryKey = primaryCols
 
-                Dim fvform As New UserCollectionForm(SiteUrlBox.Text, nodeData.Level, userdatatable)
-                fvform.UsersDataGridView.Columns(0).Visible = False
+                Dim userForm As New UserCollectionForm(SiteUrlBox.Text, nodeData.Level, userdatatable)
+                userForm.UsersDataGridView.Columns(0).Visible = False
 
-                If (fvform.ShowDialog() = DialogResult.OK) Then
+                If (userForm.ShowDialog() = DialogResult.OK) Then
                     ' Empty entries and logins already in the list are skipped, so "a;b;" adds a
                     ' and b once each.
-                    Dim items() As String = Split(fvform.SelectedLogins, ";")
+                    Dim items() As String = Split(userForm.SelectedLogins, ";")
                     For i As Integer = 0 To UBound(items)
                         If UsersList.Items.Contains(items(i)) = False AndAlso items(i) <> "" Then
                             UsersList.Items.Add(items(i))
@@ -846,7 +846,7 @@ L0:
                     Next
 
                 End If
-                fvform.Dispose()
+                userForm.Dispose()
 
                 UsersList.Visible = True
                 UsersList.Enabled = True
