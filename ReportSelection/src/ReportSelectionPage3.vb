@@ -204,28 +204,28 @@ errGate:
     ''' </summary>
     Public Sub RestoreSelectedNode2(ByVal nodetoSelect As TreeNode)
         Try
-            Dim listnode As TreeNode
+            Dim reportNode As TreeNode
             If m_reportWiz.Label = Nothing Then
                 Dim selectedNode As New TreeNode
                 selectedNode = nodetoSelect
                 ReportTree.Nodes(0).Nodes(selectedNode.Parent.Index).Expand()
                 ' If several reports share the same text, the last match stays selected.
-                For Each listnode In ReportTree.Nodes(0).Nodes(selectedNode.Parent.Index).Nodes
-                    If listnode.Text = selectedNode.Text Then
+                For Each reportNode In ReportTree.Nodes(0).Nodes(selectedNode.Parent.Index).Nodes
+                    If reportNode.Text = selectedNode.Text Then
                         ReportTree.Select()
-                        ReportTree.Nodes(0).Nodes(selectedNode.Parent.Index).TreeView.SelectedNode = listnode
+                        ReportTree.Nodes(0).Nodes(selectedNode.Parent.Index).TreeView.SelectedNode = reportNode
                     End If
                 Next
                 Exit Sub
             End If
             ' An out-of-range index throws here and ends in the Catch below.
-            Dim siteCollectionNode As TreeNode = ReportTree.Nodes(0).Nodes(m_reportWiz.ParentNodeIndex)
-            If (Not siteCollectionNode Is Nothing) Then
-                siteCollectionNode.Expand()
-                For Each listnode In siteCollectionNode.Nodes
-                    If listnode.Text = m_reportWiz.Label Then
+            Dim categoryNode As TreeNode = ReportTree.Nodes(0).Nodes(m_reportWiz.ParentNodeIndex)
+            If (Not categoryNode Is Nothing) Then
+                categoryNode.Expand()
+                For Each reportNode In categoryNode.Nodes
+                    If reportNode.Text = m_reportWiz.Label Then
                         ReportTree.Select()
-                        ReportTree.SelectedNode = listnode
+                        ReportTree.SelectedNode = reportNode
                     End If
                 Next
                 Exit Sub
