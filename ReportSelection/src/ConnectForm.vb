@@ -32,7 +32,7 @@ End Sub
 
 'Checks whether the representing selected objects for load sub nodes are source tree or target tree.
 Dim mbLoadingSourceTree As Boolean
-Dim strArry() As String
+Dim tagParts() As String
 Public SelectedTarget As String
 
 ''' <summary>
@@ -773,9 +773,9 @@ End Sub
 
 Private Sub OkButton_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles OkButton.Click
 
-strArry = Split(TargetTree.SelectedNode.Tag, "|")
-SelectedTarget = strArry(0)
-strArry = Nothing
+tagParts = Split(TargetTree.SelectedNode.Tag, "|")
+SelectedTarget = tagParts(0)
+tagParts = Nothing
 
 DialogResult = Windows.Forms.DialogResult.OK
 
@@ -848,13 +848,13 @@ Try
         Exit Sub
     Else
         If eventArgs.Node.Tag <> "" Then
-            Dim strArry() As String = Nothing
+            Dim tagParts() As String = Nothing
 
-            strArry = Split(Convert.ToString(eventArgs.Node.Tag), "|")
+            tagParts = Split(Convert.ToString(eventArgs.Node.Tag), "|")
 
             ' Field 2 selects the level that may be picked. Web application nodes are
             ' "VirtualServer", site collections and subsites are "Site", and lists are "List".
-            If Not strArry(2) Is Nothing Then
+            If Not tagParts(2) Is Nothing Then
 
                 Dim validate As String = _options.Value
 
@@ -865,27 +865,27 @@ Try
 
 
                     Case "WEBAPPLICATION", "Web Application"
-                        If strArry(2) = "VirtualServer" Then
+                        If tagParts(2) = "VirtualServer" Then
                             OkButton.Enabled = True
                         End If
 
                     Case "SITE", "Site"
-                        If strArry(2) = "VirtualServer" And _options.Level = 1 Then
+                        If tagParts(2) = "VirtualServer" And _options.Level = 1 Then
                             OkButton.Enabled = True
-                        ElseIf strArry(2) = "Site" And _options.Level = 2 Then
+                        ElseIf tagParts(2) = "Site" And _options.Level = 2 Then
                             OkButton.Enabled = True
-                        ElseIf strArry(2) = "Site" And _options.Level = 3 Then
+                        ElseIf tagParts(2) = "Site" And _options.Level = 3 Then
                             OkButton.Enabled = True
                         Else
                             OkButton.Enabled = False
                         End If
 
                     Case "LIST", "List"
-                        If strArry(2) = "Site" And _options.Level = 1 Then
+                        If tagParts(2) = "Site" And _options.Level = 1 Then
                             OkButton.Enabled = True
-                        ElseIf strArry(2) = "Site" And _options.Level = 2 Then
+                        ElseIf tagParts(2) = "Site" And _options.Level = 2 Then
                             OkButton.Enabled = True
-                        ElseIf strArry(2) = "List" And _options.Level = 3 Then
+                        ElseIf tagParts(2) = "List" And _options.Level = 3 Then
                             OkButton.Enabled = True
                         Else
                             OkButton.Enabled = False
@@ -898,7 +898,7 @@ Try
                 End Select
             End If
 
-            strArry = Nothing
+            tagParts = Nothing
         End If
 
 
@@ -965,18 +965,18 @@ Try
             Cursor = Cursors.Default
         Case Else
 
-            strArry = Nothing
+            tagParts = Nothing
             Cursor = Cursors.WaitCursor
             If e.ProcessStartInfo IsNot Nothing Then
                 ' The tag is read before ProcessStartInfo is used as the node, so its first two
                 ' fields give the URL and the loader scope.
-                strArry = Split(CType(e.ProcessStartInfo.Tag, String), "|")
+                tagParts = Split(CType(e.ProcessStartInfo.Tag, String), "|")
 
-                Dim strURL As String = strArry(0)
-                Dim strScope As String = strArry(1)
+                Dim strURL As String = tagParts(0)
+                Dim strScope As String = tagParts(1)
 
 
-                strArry = Nothing
+                tagParts = Nothing
 
                 Dim objSourceNode As Windows.Forms.TreeNode = CType(e.ProcessStartInfo, Windows.Forms.TreeNode)
 
