@@ -4,7 +4,7 @@ Imports Pelvera.Office.Application.Logging
 Imports Pelvera.Office.Application.UI
 Partial Public Class VirtualServerScopeUrlPage
 #Region " VARIABLE DECLARATION SECTION "
-    Private WithEvents pbpg As ProcessStatusUpdater = New ProcessStatusUpdater(True)
+    Private WithEvents processStatusUpdater As ProcessStatusUpdater = New ProcessStatusUpdater(True)
 
     Dim CurrentReportDetail As TreeNodeData
     Dim bcontinue As Boolean = False
@@ -248,8 +248,8 @@ ErrHandler:
         End If
     End Sub
 
-    Private Sub pbpg_ProcessStart(ByVal sender As Object, ByVal e As ProcessStartEventArgs) Handles pbpg.ProcessStart
-        pbpg.CanCancel = False
+    Private Sub processStatusUpdater_ProcessStart(ByVal sender As Object, ByVal e As ProcessStartEventArgs) Handles processStatusUpdater.ProcessStart
+        processStatusUpdater.CanCancel = False
         ' IsPageValid returns whatever this handler last stored; bcontinue starts False, so the
         ' page is invalid if validation never ran.
         bcontinue = ValidatePageData()
@@ -262,8 +262,8 @@ ErrHandler:
     End Sub
     Public Overrides Function IsPageValid() As Boolean
         Try
-            pbpg.CanCancel = True
-            pbpg.StartProcess(Me.FindForm(), "Validating", Nothing)
+            processStatusUpdater.CanCancel = True
+            processStatusUpdater.StartProcess(Me.FindForm(), "Validating", Nothing)
             ' Only a valid connected-web-application URL is added to the MRU, under the same
             ' "WebApp" scope that LoadRecentUrls filters on.
             If (bcontinue And ConnectedWebAppOption.Checked) Then
@@ -281,15 +281,15 @@ ErrHandler:
         Try
             ' ErrorProvider changes are queued through UpdaterUI.BeginInvoke, so an error icon may
             ' appear after this method has already returned False.
-            pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.Clear()))
+            processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.Clear()))
             Status("Validating the details", 0)
-            pbpg.CanCancel = True
+            processStatusUpdater.CanCancel = True
             ' This writes the decoded URL back into the combo; if the text changes, TextChanged
             ' sets IsVirtualServerchanged and ScheduleEnabled to True.
             VirtualServerCombo.Text = HttpUtility.UrlDecode(VirtualServerCombo.Text)
             If Not AllWebAppsOption.Checked Then
                 If UriTextFormatter.ValidationRules.ValidateUrl(Trim(HttpUtility.UrlDecode(VirtualServerCombo.Text)), False, False, Nothing) = False Then
-                    pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(BrowseButton, "Please select or enter a valid URL.")))
+                    processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(BrowseButton, "Please select or enter a valid URL.")))
                     Return False
                 End If
             End If
@@ -309,8 +309,8 @@ ErrHandler:
 
             Next
 
-            If pbpg.IsCancelRequested Then
-                pbpg.CancelProcess()
+            If processStatusUpdater.IsCancelRequested Then
+                processStatusUpdater.CancelProcess()
                 Return False
             End If
             ' An empty URL passes only for Page Visits at level 1 (all web applications); in every
@@ -323,7 +323,7 @@ ErrHandler:
                 ReportMaxdays = CommonFunctions.GetReportMaximumDays(ReportNameLabel.Text, VirtualServerCombo.Text)
 
             Else
-                pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(BrowseButton, "Please select or enter a valid URL.")))
+                processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(BrowseButton, "Please select or enter a valid URL.")))
 
                 Return False
             End If
@@ -331,7 +331,7 @@ ErrHandler:
                 Dim numcheck As Integer
                 ' A value that will not parse matters only for Last N Days; the field is cleared.
                 If Int32.TryParse(DaysTextBox.Text, numcheck) = False And DateRangeCombo.Text = "Last N Days" Then
-                    pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Enter a valid number in 'days' field")))
+                    processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Enter a valid number in 'days' field")))
                     DaysTextBox.Text = ""
                     Return False
                 End If
@@ -341,16 +341,16 @@ ErrHandler:
                         ' Zero is rejected and cleared. Negative values are caught below and reset
                         ' to 30.
                         If Convert.ToInt32(DaysTextBox.Text) = 0 Then
-                            pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Please enter a value greater than 0 ")))
+                            processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Please enter a value greater than 0 ")))
                             DaysTextBox.Text = ""
                             Return False
                         End If
                     Else
-                        pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Enter a valid number in 'days' field")))
+                        processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Enter a valid number in 'days' field")))
                         Return False
                     End If
                     If Convert.ToInt32(DaysTextBox.Text) < 0 Then
-                        pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Please enter a value greater than 0 ")))
+                        processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Please enter a value greater than 0 ")))
                         DaysTextBox.Text = "30"
                         DaysTextBox.Focus()
                         Return False
@@ -363,11 +363,11 @@ ErrHandler:
                         ' exceed the maximum; every other report is rejected and the field is
                         ' reset to the maximum.
                         If (Not (Common.GReportName = "List Activity" Or Common.GReportName = "List Transaction" Or Common.GReportName = "Newly Added Items" Or Common.GReportName = "Last Modified Items" Or Common.GReportName = "Last Deleted Items" Or Common.GReportName = "Site Activity")) Then ' Restricted the change for a list of reports
-                            pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Please enter a value less than or equal to " & CStr(ReportMaxdaysval) & ".")))
+                            processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Please enter a value less than or equal to " & CStr(ReportMaxdaysval) & ".")))
                             DaysTextBox.Text = ReportMaxdaysval.ToString()
                             Return False
                         ElseIf (Common.GReportName = "Newly Added Items" Or Common.GReportName = "Last Modified Items" Or Common.GReportName = "Last Deleted Items" Or Common.GReportName = "List Activity" Or Common.GReportName = "Site Activity") Then ' Added to throw alert for add new report  
-                            pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Please enter a value less than or equal to " & CStr(ReportMaxdaysval) & ".")))
+                            processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(DaysLabel, "Please enter a value less than or equal to " & CStr(ReportMaxdaysval) & ".")))
                             DaysTextBox.Text = ReportMaxdaysval.ToString()
                             Return False
                         Else
@@ -386,23 +386,23 @@ ErrHandler:
                     ' EndDatePicker.
                     If startDate < DateAdd(DateInterval.Day, -ReportMaxdays, Date.Today) Then
                         If (Common.GReportName = "Newly Added Items" Or Common.GReportName = "Last Modified Items" Or Common.GReportName = "Last Deleted Items" Or Common.GReportName = "List Activity" Or Common.GReportName = "Site Activity") Then
-                            pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(EndDatePicker, "Start date should be greater than " & CStr(DateAdd(DateInterval.Day, -ReportMaxdays, Date.Today)))))
+                            processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(EndDatePicker, "Start date should be greater than " & CStr(DateAdd(DateInterval.Day, -ReportMaxdays, Date.Today)))))
                             Return False
                         Else
-                            pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(EndDatePicker, "Start date should be greater than " & CStr(DateAdd(DateInterval.Day, -ReportMaxdays, Date.Today)))))
+                            processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(EndDatePicker, "Start date should be greater than " & CStr(DateAdd(DateInterval.Day, -ReportMaxdays, Date.Today)))))
                             Return False
                         End If
                     ElseIf startDate > Date.Today Then
-                        pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(EndDatePicker, "Start date should not exceed today's date.")))
+                        processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(EndDatePicker, "Start date should not exceed today's date.")))
                         Return False
                     ElseIf endDate < DateAdd(DateInterval.Day, -ReportMaxdays, Date.Today) Then
-                        pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(EndDatePicker, "End Date should be greater than " & CStr(DateAdd(DateInterval.Day, -ReportMaxdays, Date.Today)))))
+                        processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(EndDatePicker, "End Date should be greater than " & CStr(DateAdd(DateInterval.Day, -ReportMaxdays, Date.Today)))))
                         Return False
                     ElseIf endDate > Date.Today Then
-                        pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(EndDatePicker, "End date should not exceed today's date.")))
+                        processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(EndDatePicker, "End date should not exceed today's date.")))
                         Return False
                     ElseIf endDate < startDate Then
-                        pbpg.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(EndDatePicker, "End date should be greater than or equal to start date.")))
+                        processStatusUpdater.UpdaterUI.BeginInvoke(New VoidHandler(Sub() ValidationErrors.SetError(EndDatePicker, "End date should be greater than or equal to start date.")))
                         Return False
                     End If
                     Common.CollectDataFor = "Custom Date"
@@ -445,8 +445,8 @@ ErrHandler:
                 ' stored for them.
                 DateRangePanel.Visible = False
             End If
-            If pbpg.IsCancelRequested Then
-                pbpg.CancelProcess()
+            If processStatusUpdater.IsCancelRequested Then
+                processStatusUpdater.CancelProcess()
                 Return False
             End If
             ' The URL is rechecked only if it was typed or the scope changed after the last
@@ -463,8 +463,8 @@ ErrHandler:
                 bCheckInput = True
             End If
             'Page visits changes 
-            If pbpg.IsCancelRequested Then
-                pbpg.CancelProcess()
+            If processStatusUpdater.IsCancelRequested Then
+                processStatusUpdater.CancelProcess()
                 Return False
             End If
             If bCheckInput Then
@@ -518,12 +518,12 @@ ErrHandler:
         Try
             ' Zero or a negative percentage shows a marquee instead of a percentage.
             If PercentageCompleted > 0 Then
-                pbpg.MarqueeStyle = False
-                pbpg.OnProcessStatusUpdate(message, PercentageCompleted)
+                processStatusUpdater.MarqueeStyle = False
+                processStatusUpdater.OnProcessStatusUpdate(message, PercentageCompleted)
             Else
-                pbpg.MarqueeStyle = True
+                processStatusUpdater.MarqueeStyle = True
                 'if percentage is zero or less than zero, by default it has to show as marquee
-                pbpg.OnProcessStatusUpdate(message)
+                processStatusUpdater.OnProcessStatusUpdate(message)
             End If
 
         Catch ex As Exception
@@ -531,9 +531,9 @@ ErrHandler:
         End Try
     End Sub
 
-    Private Sub ProcessIndicatorDialog_ProcessCancel(ByVal sender As Object, ByVal e As ProcessCancelEventArgs) Handles pbpg.ProcessCancel
+    Private Sub ProcessIndicatorDialog_ProcessCancel(ByVal sender As Object, ByVal e As ProcessCancelEventArgs) Handles processStatusUpdater.ProcessCancel
         Status("Canceling...", 0)
-        pbpg.CanCancel = False
+        processStatusUpdater.CanCancel = False
         e.Cancel = False
     End Sub
 #Region "VirtualServerScopeUrlPage MruUrls Integration"
