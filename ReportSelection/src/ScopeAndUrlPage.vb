@@ -21,7 +21,7 @@ Partial Public Class ScopeAndUrlPage
     End Sub
 
     Dim ScopetoApply As Integer
-    Private WithEvents ShowProcessingDetails As ProcessStatusUpdater = New ProcessStatusUpdater(True)
+    Private WithEvents processStatusUpdater As ProcessStatusUpdater = New ProcessStatusUpdater(True)
 
     ''' <summary>
     ''' _ScopeLevel holds the text written into the Scope column of each new row. Its values are
@@ -39,7 +39,7 @@ Partial Public Class ScopeAndUrlPage
     Dim _selectedUrl As String = ""
 
     Private Sub AddButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AddButton.Click
-        ShowProcessingDetails.CanCancel = True
+        processStatusUpdater.CanCancel = True
         Dim errorMessage As String
 
         Dim URL As String
@@ -61,7 +61,7 @@ Partial Public Class ScopeAndUrlPage
         If String.IsNullOrEmpty(errorMessage) Then
             ' Full validation and adding the row happen in AddDetails, which runs from the
             ' ProcessStart handler at the end of this file.
-            ShowProcessingDetails.StartProcess(Me.FindForm(), "Validating", Nothing)
+            processStatusUpdater.StartProcess(Me.FindForm(), "Validating", Nothing)
         Else
             MessageBox.Show(Me, errorMessage, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End If
@@ -74,7 +74,7 @@ Partial Public Class ScopeAndUrlPage
         Try
             Me.BeginInvoke(New VoidHandler(Sub() Cursor.Current = Cursors.WaitCursor))
             UpdateProgressStatus("Validating the details")
-            ShowProcessingDetails.CanCancel = True
+            processStatusUpdater.CanCancel = True
             UrlComboBox.Text = HttpUtility.UrlDecode(UrlComboBox.Text)
             _selectedUrl = UrlComboBox.Text
             If IsValidInput() Then
@@ -95,8 +95,8 @@ Partial Public Class ScopeAndUrlPage
                 ' still appears in the combo history.
                 MruMaintainer.AddToMruList(_selectedUrl, resultType)
 
-                If ShowProcessingDetails.IsCancelRequested Then
-                    ShowProcessingDetails.CancelProcess()
+                If processStatusUpdater.IsCancelRequested Then
+                    processStatusUpdater.CancelProcess()
                 Else
                     ' Invoke waits until the delegate has run on the thread that owns the grid.
                     ' That makes the grid changes finish before AddDetails returns, whichever
@@ -110,8 +110,8 @@ Partial Public Class ScopeAndUrlPage
                                                   ' This second cancel check comes after the row is
                                                   ' already added, so a cancel here leaves the new row
                                                   ' in the grid and only skips the column sizing.
-                                                  If ShowProcessingDetails.IsCancelRequested Then
-                                                      ShowProcessingDetails.CancelProcess()
+                                                  If processStatusUpdater.IsCancelRequested Then
+                                                      processStatusUpdater.CancelProcess()
                                                       Return
                                                   End If
                                                   Dim i As Integer
@@ -1924,25 +1924,25 @@ Err_UserSettingsButton_Click:
         Try
             ' A positive percentage shows determinate progress. Zero or less shows a marquee.
             If percentage > 0 Then
-                ShowProcessingDetails.MarqueeStyle = False
-                ShowProcessingDetails.OnProcessStatusUpdate(message, percentage)
+                processStatusUpdater.MarqueeStyle = False
+                processStatusUpdater.OnProcessStatusUpdate(message, percentage)
             Else
-                ShowProcessingDetails.MarqueeStyle = True
-                ShowProcessingDetails.OnProcessStatusUpdate(message)
+                processStatusUpdater.MarqueeStyle = True
+                processStatusUpdater.OnProcessStatusUpdate(message)
             End If
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("PRScopeandURLPage", "UpdateProgressStatus()", ex.Message)
         End Try
     End Sub
 
-    Private Sub ShowProcessingDetails_ProcessCancel(ByVal sender As Object, ByVal e As ProcessCancelEventArgs) Handles ShowProcessingDetails.ProcessCancel
+    Private Sub processStatusUpdater_ProcessCancel(ByVal sender As Object, ByVal e As ProcessCancelEventArgs) Handles processStatusUpdater.ProcessCancel
         UpdateProgressStatus("Canceling...")
         ' CanCancel is turned off once a cancel is under way.
-        ShowProcessingDetails.CanCancel = False
+        processStatusUpdater.CanCancel = False
         e.Cancel = False
     End Sub
 
-    Private Sub ShowProcessingDetails_ProcessStart(ByVal sender As Object, ByVal e As ProcessStartEventArgs) Handles ShowProcessingDetails.ProcessStart
+    Private Sub processStatusUpdater_ProcessStart(ByVal sender As Object, ByVal e As ProcessStartEventArgs) Handles processStatusUpdater.ProcessStart
         ' This is where the work started by StartProcess in AddButton_Click happens.
         AddDetails()
     End Sub
