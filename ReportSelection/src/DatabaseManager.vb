@@ -777,7 +777,7 @@ Public Module DatabaseManager
                             ' Masks are stored one per line. Splitting on CR leaves the LF at the
                             ' start of the next piece and Trim removes it, so "A" & vbCrLf & "B"
                             ' becomes {"A", "B"}.
-                            Dim SplitValue() As String = sHeaderNameMasks.Split(Chr(13))
+                            Dim SplitValue() As String = sHeaderNameMasks.Split(ControlChars.Cr)
                             'for trimming extra newline and space
                             Dim i As Integer
                             For i = 0 To SplitValue.Length - 1
