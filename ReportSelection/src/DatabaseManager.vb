@@ -639,17 +639,17 @@ Public Module DatabaseManager
             If LoadReportNames(cdReportList) Then
 
                 For r = 0 To cdReportList.Items.Count - 1
-                    Dim strDgReportCriteria As String = Trim(cdReportList.Items(r).ToString())
+                    Dim reportName As String = Trim(cdReportList.Items(r).ToString())
                     sScope = Nothing : sCriteria = Nothing : sURL = Nothing : sName = Nothing : sListTemplate = Nothing : sAccounts = Nothing
                     sDays = Nothing : sExportPath = Nothing : iExportFormat = Nothing : sGroupBy = Nothing : sCollectData = Nothing : sMetadataSetting = Nothing
                     strSmtpServerName = "" : strEmailAttachmentFormat = "" : strEmailSenderAddress = "" : strEmailOutboundAddress = "" : strEmailSubject = "" : strEmailBodyText = "" : bHasZipStatus = False
                     ' A report with no scope level is treated as a custom report, and its saved
                     ' definition is read from CustomReportSettings.xml.
-                    If Trim(ReportManager.GetReportScopeLevel(strDgReportCriteria)) = "" Then
+                    If Trim(ReportManager.GetReportScopeLevel(reportName)) = "" Then
                         ' The ByRef arguments here are the module fields SelectedFields and
                         ' Criteria, so loading a custom report overwrites the module-wide values.
                         ' sCustomReportName receives the underlying report name.
-                        LoadCustomReportSettings(strDgReportCriteria, sCustomReportName, SelectedFields, Criteria)
+                        LoadCustomReportSettings(reportName, sCustomReportName, SelectedFields, Criteria)
                         ReportLoadedFromFile = True
                     Else
                         ReportLoadedFromFile = False
@@ -670,7 +670,7 @@ Public Module DatabaseManager
                             dtReportSetting = dsReportValues.Tables("ReportSettings")
                             ' Report options are matched on both task and report name, since one
                             ' report can appear in several tasks.
-                            Dim drcustomreport As DataRow() = dtReportSetting.Select("[Task Name] = '" & Replace(TaskName, "'", "''") & "' AND [Report Name] = '" & Replace(strDgReportCriteria, "'", "''") & "'")
+                            Dim drcustomreport As DataRow() = dtReportSetting.Select("[Task Name] = '" & Replace(TaskName, "'", "''") & "' AND [Report Name] = '" & Replace(reportName, "'", "''") & "'")
                             Dim dr As DataRow
                             For Each dr In drcustomreport
                                 Dim oDRow As DataRow
@@ -724,7 +724,7 @@ Public Module DatabaseManager
                         dsExportValues.ReadXml(CommonAppDataPath & "\SharePoint Farm Reporter Settings\" & "ReportExportSettings.xml")
                         dtExportSetting = dsExportValues.Tables("ReportExportSettings")
 
-                        Dim drTaskExportCol() As DataRow = dtExportSetting.Select("[Task Name] = '" & Replace(TaskName, "'", "''") & "' AND [Report Name] = '" & Replace(strDgReportCriteria, "'", "''") & "'")
+                        Dim drTaskExportCol() As DataRow = dtExportSetting.Select("[Task Name] = '" & Replace(TaskName, "'", "''") & "' AND [Report Name] = '" & Replace(reportName, "'", "''") & "'")
                         ' The names in cdReportList were read from this same file for this same
                         ' task, so at least one row matches. When several match, only the first
                         ' row's delivery settings are loaded.
@@ -753,7 +753,7 @@ Public Module DatabaseManager
                         ' custom report stores its own name in sCriteria and the underlying report
                         ' name from CustomReportSettings in sReportName. A built-in report stores
                         ' its name in sReportName only.
-                        If Not ReportLoadedFromFile Then oDgRow.sReportName = strDgReportCriteria Else oDgRow.sCriteria = strDgReportCriteria : oDgRow.sReportName = sCustomReportName
+                        If Not ReportLoadedFromFile Then oDgRow.sReportName = reportName Else oDgRow.sCriteria = reportName : oDgRow.sReportName = sCustomReportName
 
                         oDgRow.sExportPath = sExportPath
                         oDgRow.sExportFormat = iExportFormat
