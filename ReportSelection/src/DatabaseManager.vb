@@ -594,7 +594,7 @@ Public Module DatabaseManager
         Dim bNotConnected As Boolean
         Dim cdReportList As ComboBox
         Dim r As Integer
-        Dim oDgRow As New ReportSettings
+        Dim report As New ReportSettings
 
         Dim sScope As String = Nothing
         Dim sCriteria As String = Nothing
@@ -655,8 +655,8 @@ Public Module DatabaseManager
                         ReportLoadedFromFile = False
                     End If
 
-                    oDgRow = New ReportSettings
-                    ReportManager.SetReportTableProperties2(oDgRow.dgTstructure)
+                    report = New ReportSettings
+                    ReportManager.SetReportTableProperties2(report.dgTstructure)
 
                     ' A failure while reading ReportSettings.xml is logged, and the report still
                     ' gets its delivery settings below.
@@ -674,7 +674,7 @@ Public Module DatabaseManager
                             Dim dr As DataRow
                             For Each dr In drcustomreport
                                 Dim oDRow As DataRow
-                                oDRow = oDgRow.dgTstructure.NewRow
+                                oDRow = report.dgTstructure.NewRow
 
                                 ''Add report values to the datasource of oDgTstructure.DataGrid
                                 If Not (IsDBNull(dr("Scope"))) Then sScope = dr("Scope").ToString
@@ -708,7 +708,7 @@ Public Module DatabaseManager
                                 oDRow.Item(10) = sStart
                                 oDRow.Item(11) = sEnd
 
-                                oDgRow.dgTstructure.Rows.Add(oDRow)
+                                report.dgTstructure.Rows.Add(oDRow)
                                 dsReportValues = Nothing
                                 dtReportSetting = Nothing
                                 Continue For
@@ -753,16 +753,16 @@ Public Module DatabaseManager
                         ' custom report stores its own name in sCriteria and the underlying report
                         ' name from CustomReportSettings in sReportName. A built-in report stores
                         ' its name in sReportName only.
-                        If Not ReportLoadedFromFile Then oDgRow.sReportName = reportName Else oDgRow.sCriteria = reportName : oDgRow.sReportName = sCustomReportName
+                        If Not ReportLoadedFromFile Then report.sReportName = reportName Else report.sCriteria = reportName : report.sReportName = sCustomReportName
 
-                        oDgRow.sExportPath = sExportPath
-                        oDgRow.sExportFormat = iExportFormat
-                        oDgRow.sDeliverReport = strDeliveryOption
-                        oDgRow.sPublishPath = sPublishPath
-                        oDgRow.sPublishFormat = sPublishFormat
-                        oDgRow.sPublishOption = sPublishOption
-                        oDgRow.sFileSetting = sFileOption
-                        oDgRow.sFileNameMask = sFileNameMask
+                        report.sExportPath = sExportPath
+                        report.sExportFormat = iExportFormat
+                        report.sDeliverReport = strDeliveryOption
+                        report.sPublishPath = sPublishPath
+                        report.sPublishFormat = sPublishFormat
+                        report.sPublishOption = sPublishOption
+                        report.sFileSetting = sFileOption
+                        report.sFileNameMask = sFileNameMask
 
                         If Not (IsDBNull(drNew("SMTP Server Name"))) Then strSmtpServerName = drNew("SMTP Server Name").ToString
                         If Not (IsDBNull(drNew("Email Sender Address"))) Then strEmailSenderAddress = drNew("Email Sender Address").ToString
@@ -783,27 +783,27 @@ Public Module DatabaseManager
                             For i = 0 To SplitValue.Length - 1
                                 SplitValue(i) = SplitValue(i).Trim
                             Next
-                            oDgRow.sHeaderNameMasks = SplitValue
+                            report.sHeaderNameMasks = SplitValue
                         Else
                             ' An empty value gives a zero-length array rather than Nothing.
-                            Array.Resize(oDgRow.sHeaderNameMasks, 0) 'make it empty 
+                            Array.Resize(report.sHeaderNameMasks, 0) 'make it empty 
                         End If
 
-                        oDgRow.sSmtpServerName = strSmtpServerName
-                        oDgRow.sEmailSenderAddress = strEmailSenderAddress
-                        oDgRow.sEmailOutboundAddress = strEmailOutboundAddress
-                        oDgRow.sEmailSubject = strEmailSubject
-                        oDgRow.sEmailAttachmentFormat = strEmailAttachmentFormat
-                        oDgRow.sEmailBodyText = strEmailBodyText
-                        oDgRow.ZipStatus = bHasZipStatus
+                        report.sSmtpServerName = strSmtpServerName
+                        report.sEmailSenderAddress = strEmailSenderAddress
+                        report.sEmailOutboundAddress = strEmailOutboundAddress
+                        report.sEmailSubject = strEmailSubject
+                        report.sEmailAttachmentFormat = strEmailAttachmentFormat
+                        report.sEmailBodyText = strEmailBodyText
+                        report.ZipStatus = bHasZipStatus
                         bNotConnected = False
 
                     End If
 
-                    ReportManager.LoadReportDetailsIntoTaskGrid2(oDgRow, ReportManager.ReportGrid)
+                    ReportManager.LoadReportDetailsIntoTaskGrid2(report, ReportManager.ReportGrid)
 
-                    If Not oDgRow Is Nothing Then
-                        oDgRow = Nothing
+                    If Not report Is Nothing Then
+                        report = Nothing
                     End If
                 Next
             End If
