@@ -684,7 +684,7 @@ End Sub
 ''' Returns False when the user lacks BrowseDirectories or ViewPages on the web, or when opening it
 ''' fails. Either way a message box is shown first.
 ''' </summary>
-Public Function CheckPermission2(ByVal strSiteURL As String, ByVal strTag As String) As Boolean
+Public Function CheckPermission(ByVal strSiteURL As String, ByVal strTag As String) As Boolean
 On Error GoTo ErrHandler
 
 Dim Message As String
@@ -723,7 +723,7 @@ If Not spWeb Is Nothing Then
     End If
 
     ' When OpenWeb returns Nothing, this is skipped and the function returns its default of False.
-    CheckPermission2 = bSecurity
+    CheckPermission = bSecurity
 
 End If
 If Not spSite Is Nothing Then
@@ -740,7 +740,7 @@ If Not spSite Is Nothing Then spSite.Dispose()
 Message = Err.Description & vbCrLf & vbCrLf & "Please ensure currently logged on user has permission to access the database."
 MsgBox(Message, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, Product._shortName)
 ErrorLog.ActiveErrorLogWriter.WriteToLog("frmConnect", "CheckPermission()", Err.Description)
-CheckPermission2 = False
+CheckPermission = False
 End Function
 
 ''' <summary>
@@ -992,7 +992,7 @@ Try
 
                     ' Children are loaded only when the user can browse and view pages at that
                     ' URL. Otherwise the dummy child is removed so the node shows as empty.
-                    If CheckPermission2(strURL, strScope) Then
+                    If CheckPermission(strURL, strScope) Then
 
                         Select Case strScope
 

@@ -919,7 +919,7 @@ Public Module DatabaseManager
         CopyTaskProperties2(strSourceTaskName, strDestinationTaskName)
         CopyTaskReportSettings(strSourceTaskName, strDestinationTaskName)
         CopyTaskExportSettings2(strSourceTaskName, strDestinationTaskName)
-        CopyTaskSettings = GetTaskScheduleDetails2(strSourceTaskName, strDestinationTaskName, objTaskSchedule)
+        CopyTaskSettings = GetTaskScheduleDetails(strSourceTaskName, strDestinationTaskName, objTaskSchedule)
 
     End Function
 
@@ -1084,7 +1084,7 @@ Public Module DatabaseManager
     ''' Returns True once the source job is found, even if a later call fails under On Error Resume
     ''' Next.
     ''' </summary>
-    Public Function GetTaskScheduleDetails2(ByRef strSourceTaskName As String, ByRef strDestinationTaskName As String, ByRef objTaskSchedule As TaskScheduleInfo) As Boolean
+    Public Function GetTaskScheduleDetails(ByRef strSourceTaskName As String, ByRef strDestinationTaskName As String, ByRef objTaskSchedule As TaskScheduleInfo) As Boolean
         On Error Resume Next
         Dim objScheduleTask As Object = Nothing
         Dim objTaskManager As Object = Nothing
@@ -1095,7 +1095,7 @@ Public Module DatabaseManager
         Dim lngMonths As Object = Nothing
         Dim lngMonthWeeks As Object = Nothing
         Dim lngWeekDays As Object = Nothing
-        GetTaskScheduleDetails2 = False
+        GetTaskScheduleDetails = False
 
         ' Without a target object nothing is read and no job is created.
         If objTaskSchedule Is Nothing Then
@@ -1119,7 +1119,7 @@ Public Module DatabaseManager
                 ErrorLog.ActiveErrorLogWriter.WriteToLog(CLS_NAME, "GetTaskScheduleDetails() - " & strSourceTaskName, Err.Description)
                 MessageBox.Show("Unable to find the scheduled task '" & strSourceTaskName & "'. It may be renamed or deleted by the user.", "Collecting Task properties")
             ElseIf (Not objScheduleTask Is Nothing) Then
-                GetTaskScheduleDetails2 = True
+                GetTaskScheduleDetails = True
 
                 objSchedule = objScheduleTask.Schedule(1)
                 objTaskSchedule.ScheduleType = objSchedule.ScheduleType
@@ -1240,7 +1240,7 @@ Public Module DatabaseManager
                 objSchedule = objScheduleTask.EditSchedule(1)
 
                 ' Type 3 passes Year and YearMonth as the month-week and weekday values, matching
-                ' how GetTaskScheduleDetails2 filled them. Type 7 sets the idle time on the job,
+                ' how GetTaskScheduleDetails filled them. Type 7 sets the idle time on the job,
                 ' not on the schedule.
                 Select Case objSaveTaskSchedule.ScheduleType
 
@@ -1291,7 +1291,7 @@ Public Module DatabaseManager
                             strTempDate = objSaveTaskSchedule.EndDate
                             objSchedule.EndDate = strTempDate
                         Else
-                            ' An empty end date means the job has no end. GetTaskScheduleDetails2
+                            ' An empty end date means the job has no end. GetTaskScheduleDetails
                             ' reads it back as EndStatus = (EndDate <> "").
                             objSchedule.EndDate = ""
                         End If
@@ -1302,7 +1302,7 @@ Public Module DatabaseManager
                             objValue3 = objSaveTaskSchedule.RepeatUntil
                             objSchedule.SetRepeatTask(objValue1, objValue2, objValue3)
                         Else
-                            ' Zero repeat values switch repeating off. GetTaskScheduleDetails2
+                            ' Zero repeat values switch repeating off. GetTaskScheduleDetails
                             ' treats a job as repeating only when both repeat values are non-zero.
                             objSchedule.SetRepeatTask(0, 0, 0)
                         End If

@@ -35,7 +35,7 @@ Public Class ReportSelectionPage3
             End If
         End If
         If Not Common.GSelectedReportNode Is Nothing Then
-            RestoreSelectedNode2(Common.GSelectedReportNode)
+            RestoreSelectedNode(Common.GSelectedReportNode)
         Else
             ' With nothing to restore, the first report under the first category is selected. That
             ' raises AfterSelect, which records it as the chosen report.
@@ -129,7 +129,7 @@ errGate:
             m_reportWiz.Value = reportkeyName
             m_reportWiz.Label = e.Node.Text
             Common.GSelectedReportNode = e.Node
-            ' This is the category's index under the root. RestoreSelectedNode2 uses it to find
+            ' This is the category's index under the root. RestoreSelectedNode uses it to find
             ' the category again.
             m_reportWiz.ParentNodeIndex = e.Node.Parent.Index
             ApplyReportCategory()
@@ -202,7 +202,7 @@ errGate:
     ''' Nodes are matched by category index and text, not by reference. A node from another tree can
     ''' therefore still be restored.
     ''' </summary>
-    Public Sub RestoreSelectedNode2(ByVal nodetoSelect As TreeNode)
+    Public Sub RestoreSelectedNode(ByVal nodetoSelect As TreeNode)
         Try
             Dim reportNode As TreeNode
             If m_reportWiz.Label = Nothing Then

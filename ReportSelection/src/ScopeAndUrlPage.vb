@@ -1445,7 +1445,7 @@ Err_ShowSiteBrowseDialog:
                         Return False
                     End If
                 ElseIf ReportManager.CurrentReport.OutputOption = "List" Then
-                    If IsValidListData2(filteredUrl) = False Then
+                    If IsValidListData(filteredUrl) = False Then
                         Return False
                     End If
                 End If
@@ -1561,7 +1561,7 @@ Err_IsValidSiteData:
     '''     Checks whether the given list or site URL is valid for the selected report.
     ''' </summary>
     ''' <param name="SiteName">The URL of the list or site.</param>
-    Public Function IsValidListData2(ByVal SiteName As String) As Boolean
+    Public Function IsValidListData(ByVal SiteName As String) As Boolean
         On Error GoTo Err_IsValidListData
         Dim SharePointErrorMessage As String = "Please ensure the following:" & vbCrLf & vbCrLf & _
                                                      "- Valid library URL" & vbCrLf & _
