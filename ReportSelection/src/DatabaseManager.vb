@@ -656,7 +656,7 @@ Public Module DatabaseManager
                     End If
 
                     report = New ReportSettings
-                    ReportManager.SetReportTableProperties2(report.dgTstructure)
+                    ReportManager.SetReportTableProperties(report.dgTstructure)
 
                     ' A failure while reading ReportSettings.xml is logged, and the report still
                     ' gets its delivery settings below.
@@ -800,7 +800,7 @@ Public Module DatabaseManager
 
                     End If
 
-                    ReportManager.LoadReportDetailsIntoTaskGrid2(report, ReportManager.ReportGrid)
+                    ReportManager.LoadReportDetailsIntoTaskGrid(report, ReportManager.ReportGrid)
 
                     If Not report Is Nothing Then
                         report = Nothing

@@ -15,7 +15,7 @@ Public Class ReportManager
     ''' </summary>
     Public Shared ReportGrid As New DataGridView
     ''' <summary>
-    ''' These are filled by LoadReportDetailsIntoTaskGrid2, with each entry preceded by "|".
+    ''' These are filled by LoadReportDetailsIntoTaskGrid, with each entry preceded by "|".
     ''' </summary>
     Public Shared WebApplicationNames As String
     Public Shared SiteNames As String
@@ -45,7 +45,7 @@ Public Class ReportManager
     ''' to 9, StartDate 10 and EndDate 11. A Nothing table is ignored, and errors are logged,
     ''' not raised.
     ''' </summary>
-    Public Shared Sub SetReportTableProperties2(ByVal table As DataTable)
+    Public Shared Sub SetReportTableProperties(ByVal table As DataTable)
         Try
             If Not table Is Nothing Then
                 If table.Columns.Count = 0 Then
@@ -97,7 +97,7 @@ Public Class ReportManager
     ''' <summary>
     ''' Rebuilds report.ReportTable from the grid. The table is cleared first, so afterwards it holds
     ''' exactly one row per grid row. Grid columns are read by index and must follow the
-    ''' SetReportTableProperties2 order. If the report or the grid is Nothing, nothing happens,
+    ''' SetReportTableProperties order. If the report or the grid is Nothing, nothing happens,
     ''' so a call without a grid has no effect.
     ''' </summary>
     Public Shared Sub UpdateValuesToReportTable(ByRef report As ReportSettings, Optional ByRef grid As DataGridView = Nothing)
@@ -248,7 +248,7 @@ Public Class ReportManager
     ''' report name becomes "List Item Metadata", and that default is written back into the
     ''' report.
     ''' </summary>
-    Public Shared Sub LoadReportDetailsIntoTaskGrid2(ByRef report As ReportSettings, ByRef grid As DataGridView)
+    Public Shared Sub LoadReportDetailsIntoTaskGrid(ByRef report As ReportSettings, ByRef grid As DataGridView)
         Dim URL As String
         If Not report Is Nothing AndAlso Not grid Is Nothing Then
             If report.ReportName = "" Then
@@ -475,7 +475,7 @@ Public Class ReportManager
                 Dim gridReportName As String
                 Dim reportname As String = ""
                 ' When the report came from a file, the ReportName cell holds report.CustomReportName, as
-                ' LoadReportDetailsIntoTaskGrid2 writes it. report.ReportName and the scope level are
+                ' LoadReportDetailsIntoTaskGrid writes it. report.ReportName and the scope level are
                 ' then taken from whatever reportname holds after LoadCustomReportSettings
                 ' returns.
                 If DatabaseManager.ReportLoadedFromFile = False Then
@@ -490,7 +490,7 @@ Public Class ReportManager
                     report.ScopeLevel = GetReportScopeLevel(reportname)
                     gridReportName = report.CustomReportName
                 End If
-                SetReportTableProperties2(report.ReportTable)
+                SetReportTableProperties(report.ReportTable)
                 ' This scans every grid row, not just rowIndex. Every row whose column 0
                 ' equals the report name is gathered into report.ReportTable, so the ReportName column
                 ' must stay first in the grid.
@@ -681,7 +681,7 @@ Public Class ReportManager
                                         ReportGrid.Item("EmailBodyText", row.Index).Value = CurrentReport.EmailMessageContent
                                         ' ZipStatus receives CurrentReport.ZipStatus as it is, not
                                         ' the "1" or "0" text written by
-                                        ' LoadReportDetailsIntoTaskGrid2.
+                                        ' LoadReportDetailsIntoTaskGrid.
                                         ReportGrid.Item("ZipStatus", row.Index).Value = CurrentReport.ZipStatus
                                         ReportGrid.Item("Deliver report on no record", row.Index).Value = CurrentReport.isDeliverExport
                                     End If

@@ -749,7 +749,7 @@ Public Class ReportSelectionPage2
                 End If
 
                 'Sets the properties of the report table
-                ReportManager.SetReportTableProperties2(ReportManager.CurrentReport.FormulaTable)
+                ReportManager.SetReportTableProperties(ReportManager.CurrentReport.FormulaTable)
 
                 If Not DatabaseManager.ReportLoadedFromFile Then
                     ' A standard report passes its name and category word. A custom report passes

@@ -35,7 +35,7 @@ Partial Public Class ReportSettings
     Public Property EmailMessageContent As String = ""
     Public Property eMailFileFormat As String = ""
     Public Property ZipStatus As Boolean = False
-    ''' <summary>One row per scope and URL of the report, in the column order of ReportManager.SetReportTableProperties2.</summary>
+    ''' <summary>One row per scope and URL of the report, in the column order of ReportManager.SetReportTableProperties.</summary>
     Public Property ReportTable As DataTable = New DataTable
     ''' <summary>The users and groups loaded for the report, in the column order of ReportManager.SetLoadedUsersTableProperties2.</summary>
     Public Property UsersTable As DataTable = New DataTable

@@ -30,7 +30,7 @@ Public Class ReportStatusPage
         For i As Integer = ReportManager.ReportGrid.RowCount - 1 To 0 Step -1
             If CStr(ReportManager.ReportGrid.Rows(i).Cells(0).Value) = name Then ReportManager.ReportGrid.Rows.RemoveAt(i)
         Next
-        ReportManager.LoadReportDetailsIntoTaskGrid2(report, ReportManager.ReportGrid)
+        ReportManager.LoadReportDetailsIntoTaskGrid(report, ReportManager.ReportGrid)
         ' A task saved under a name that already stands (the one being modified) replaces its rows.
         ReportManager.TaskWriteSucceeded = _isEdit OrElse Split(DatabaseManager.GetTaskNames(), "|").Contains(ReportManager.LastStatusMessage)
         Saved = ReportManager.WriteTaskDetailsToDatabase(1)
