@@ -89,7 +89,7 @@ Public Class TaskManagerTests
         ReportManager.LastStatusMessage = taskName
         ReportManager.TaskWriteSucceeded = False
         Assert.True(ReportManager.WriteTaskDetailsToDatabase(1))
-        DatabaseManager.SetTaskScheduleDetails2(taskName, taskName, New TaskScheduleInfo With {.Days = 1, .StartDate = "01/05/2026", .StartTime = "06:30"})
+        DatabaseManager.SetTaskScheduleDetails(taskName, taskName, New TaskScheduleInfo With {.Days = 1, .StartDate = "01/05/2026", .StartTime = "06:30"})
         Dim job As String = Path.Combine(Root, "jobs", taskName & ".job")
         Dim savedJob As String = File.ReadAllText(job)
 

@@ -1125,7 +1125,7 @@ Public Module DatabaseManager
                 objTaskSchedule.ScheduleType = objSchedule.ScheduleType
 
                 ' Each schedule type keeps its values in different TaskScheduleInfo fields.
-                ' SetTaskScheduleDetails2 reads the same fields back, so the cases here and there
+                ' SetTaskScheduleDetails reads the same fields back, so the cases here and there
                 ' must change together.
                 Select Case objSchedule.ScheduleType
                     Case 0
@@ -1177,7 +1177,7 @@ Public Module DatabaseManager
                 End Select
 
                 ' The destination job is created only after the source schedule was read.
-                SetTaskScheduleDetails2(strSourceTaskName, strDestinationTaskName, objTaskSchedule)
+                SetTaskScheduleDetails(strSourceTaskName, strDestinationTaskName, objTaskSchedule)
 
             End If
         End If
@@ -1192,7 +1192,7 @@ Public Module DatabaseManager
     ''' Registers a scheduled job called strTaskName from the values in objSaveTaskSchedule. The job
     ''' starts the task runner with the task name as its only argument.
     ''' </summary>
-    Public Function SetTaskScheduleDetails2(ByRef strDisplayTaskName As String, ByRef strTaskName As String, ByRef objSaveTaskSchedule As TaskScheduleInfo) As Boolean
+    Public Function SetTaskScheduleDetails(ByRef strDisplayTaskName As String, ByRef strTaskName As String, ByRef objSaveTaskSchedule As TaskScheduleInfo) As Boolean
 
         ' With On Error Resume Next a failing scheduler call only skips that statement. Err is
         ' checked only after CreateObject, AddTask and SaveTask, so a rejected schedule value does

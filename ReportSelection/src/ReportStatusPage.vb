@@ -38,7 +38,7 @@ Public Class ReportStatusPage
             Dim nameAndSchedule As PageValidator = Nothing
             If Parent IsNot Nothing Then nameAndSchedule = Parent.Controls.OfType(Of PageValidator)().FirstOrDefault()
             If nameAndSchedule IsNot Nothing AndAlso nameAndSchedule.Schedule IsNot Nothing Then
-                DatabaseManager.SetTaskScheduleDetails2(ReportManager.LastStatusMessage, ReportManager.LastStatusMessage, nameAndSchedule.Schedule)
+                DatabaseManager.SetTaskScheduleDetails(ReportManager.LastStatusMessage, ReportManager.LastStatusMessage, nameAndSchedule.Schedule)
             End If
             StatusLabel.Text = "The task '" & ReportManager.LastStatusMessage & "' is saved."
         Else
