@@ -983,23 +983,23 @@ err_Handler:
     Private Sub DisplayStartAndEndMonthsForSTSReports()
         Try
 
-            Dim str1 As String = ""
-            Dim str2 As String = ""
+            Dim startMonthName As String = ""
+            Dim endMonthName As String = ""
 
-            Dim intmonth1 As Integer
-            Dim intMonth2 As Integer
+            Dim startMonthNumber As Integer
+            Dim endMonthNumber As Integer
 
-            Dim SelectedYear As Integer = CInt(ReportContext.Current2.StartMonth.Substring(4))
-            Dim SelectedYear1 As Integer = CInt(ReportContext.Current2.EndMonth.Substring(4))
-            If SelectedYear > SelectedYear1 Then
+            Dim startYear As Integer = CInt(ReportContext.Current2.StartMonth.Substring(4))
+            Dim endYear As Integer = CInt(ReportContext.Current2.EndMonth.Substring(4))
+            If startYear > endYear Then
                 LastLabel.Text = " Between " & ReportContext.Current2.StartMonth & " and " & ReportContext.Current2.EndMonth
 
-            ElseIf SelectedYear = SelectedYear1 Then
-                str1 = ReportContext.Current2.StartMonth.Substring(0, 3)
-                str2 = ReportContext.Current2.EndMonth.Substring(0, 3)
-                intmonth1 = GetMonthNumber(str1)
-                intMonth2 = GetMonthNumber(str2)
-                If (intmonth1 > intMonth2) Then
+            ElseIf startYear = endYear Then
+                startMonthName = ReportContext.Current2.StartMonth.Substring(0, 3)
+                endMonthName = ReportContext.Current2.EndMonth.Substring(0, 3)
+                startMonthNumber = GetMonthNumber(startMonthName)
+                endMonthNumber = GetMonthNumber(endMonthName)
+                If (startMonthNumber > endMonthNumber) Then
                     LastLabel.Text = " Between " & ReportContext.Current2.StartMonth & " and " & ReportContext.Current2.EndMonth
                 Else
                     LastLabel.Text = " Between " & ReportContext.Current2.EndMonth & " and " & ReportContext.Current2.StartMonth
