@@ -89,26 +89,26 @@ Public Class MonthSelectionDialog
     ''' </summary>
     Private Sub DisplayStartAndEndMonthsForSTSReports()
         Try
-            Dim iYear As Integer
+            Dim startYear As Integer
             Dim strEndMonth As String
             Dim strStartMonth As String
             Dim iStartMonth As Integer
             Dim iEndMonth As Integer
             strStartMonth = ""
             strEndMonth = ""
-            iYear = CInt(ReportContext.Current2.StartMonth.Substring(4))
+            startYear = CInt(ReportContext.Current2.StartMonth.Substring(4))
             ' iStartMonth first holds the end month's year, and is reused below for the start
             ' month's number.
             iStartMonth = CInt(ReportContext.Current2.EndMonth.Substring(4))
 
-            If iYear > iStartMonth Then
+            If startYear > iStartMonth Then
                 EndMonthComboBox.Text = ReportContext.Current2.StartMonth
                 StartMonthComboBox.Text = ReportContext.Current2.EndMonth
-            ElseIf iYear = iStartMonth Then
+            ElseIf startYear = iStartMonth Then
                 strStartMonth = ReportContext.Current2.StartMonth.Substring(0, 3)
                 strEndMonth = ReportContext.Current2.EndMonth.Substring(0, 3)
-                iStartMonth = CInt(GetMonthName(strStartMonth))
-                iEndMonth = CInt(GetMonthName(strEndMonth))
+                iStartMonth = CInt(GetMonthNumber(strStartMonth))
+                iEndMonth = CInt(GetMonthNumber(strEndMonth))
                 If iStartMonth > iEndMonth Then
                     EndMonthComboBox.Text = ReportContext.Current2.StartMonth
                     StartMonthComboBox.Text = ReportContext.Current2.EndMonth
@@ -131,7 +131,7 @@ Public Class MonthSelectionDialog
     ''' <summary>
     ''' Maps a case-sensitive English three-letter month name to 1-12; any other text returns 0.
     ''' </summary>
-    Private Function GetMonthName(ByVal strMonth As String) As Integer
+    Private Function GetMonthNumber(ByVal strMonth As String) As Integer
         Dim i As Integer
         Try
             Select Case strMonth
