@@ -107,8 +107,8 @@ Public Class MonthSelectionDialog
             ElseIf startYear = iStartMonth Then
                 strStartMonth = ReportContext.Current2.StartMonth.Substring(0, 3)
                 strEndMonth = ReportContext.Current2.EndMonth.Substring(0, 3)
-                iStartMonth = CInt(GetMonthNumber(strStartMonth))
-                iEndMonth = CInt(GetMonthNumber(strEndMonth))
+                iStartMonth = GetMonthNumber(strStartMonth)
+                iEndMonth = GetMonthNumber(strEndMonth)
                 If iStartMonth > iEndMonth Then
                     EndMonthComboBox.Text = ReportContext.Current2.StartMonth
                     StartMonthComboBox.Text = ReportContext.Current2.EndMonth
