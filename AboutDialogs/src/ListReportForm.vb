@@ -359,8 +359,8 @@ CommonErrHandler:
         TopPanel.Height = 60
         ' Clearing the stored months makes GetSTSReportFields take them from the month list again
         ' on the next build.
-        ReportContext.Current2.StartMonth = ""
-        ReportContext.Current2.EndMonth = ""
+        ReportContext.UsageMonths.StartMonth = ""
+        ReportContext.UsageMonths.EndMonth = ""
         Common.GIsAllFieldsSelectedInCustomView = False
         ListGrid.DataSource = Nothing
 
@@ -465,7 +465,7 @@ CommonErrHandler:
                 ' A missing or empty month list ends the refresh with a message listing the rights
                 ' the current Windows account needs at site and list level.
                 If _monthRangeSelected = False Then
-                    If ReportContext.Current2.MonthList IsNot Nothing AndAlso ReportContext.Current2.MonthList.Count > 0 Then
+                    If ReportContext.UsageMonths.MonthList IsNot Nothing AndAlso ReportContext.UsageMonths.MonthList.Count > 0 Then
                         BuildSelectedMonthsQuery()
                     Else
                         MsgBox("Ensure '" + System.Environment.UserDomainName + "\" + System.Environment.UserName + "' has the following rights at Site level and List level: " + vbCrLf + "- Manage Lists" + vbCrLf + "- View Items" + vbCrLf + "- Browse Directories" + vbCrLf + "- View Pages" + vbCrLf + "- View Usage Data", MsgBoxStyle.Exclamation, Common.Product._shortName)
@@ -598,9 +598,9 @@ CommonErrHandler:
             ' fewer when MonthList holds fewer months.
             If String.IsNullOrEmpty(reportfields) Then
                 If Common.GIsAllFieldsSelectedInCustomView Then
-                    reportfields = GetSTSReportFields(0, ReportContext.Current2.MonthList.Count - 1, countfield, isSingle)
+                    reportfields = GetSTSReportFields(0, ReportContext.UsageMonths.MonthList.Count - 1, countfield, isSingle)
                 Else
-                    reportfields = GetSTSReportFields(0, If(ReportContext.Current2.MonthList Is Nothing, 11, Math.Min(11, ReportContext.Current2.MonthList.Count - 1)), countfield, isSingle)
+                    reportfields = GetSTSReportFields(0, If(ReportContext.UsageMonths.MonthList Is Nothing, 11, Math.Min(11, ReportContext.UsageMonths.MonthList.Count - 1)), countfield, isSingle)
                 End If
 
             End If
@@ -1204,16 +1204,16 @@ CommonErrHandler:
                 ' An empty choice falls back to the first or twelfth entry of MonthList, which
                 ' requires at least twelve months.
                 If String.IsNullOrEmpty(_startMonth) Then
-                    _startMonth = CStr(ReportContext.Current2.MonthList(0))
+                    _startMonth = CStr(ReportContext.UsageMonths.MonthList(0))
                 End If
                 If String.IsNullOrEmpty(_endMonth) Then
-                    _endMonth = CStr(ReportContext.Current2.MonthList(11))
+                    _endMonth = CStr(ReportContext.UsageMonths.MonthList(11))
                 End If
 
                 DaysPanel.Width = 320
                 LastLabel.Text = " Between " + _endMonth + " and " + _startMonth
-                ReportContext.Current2.StartMonth = _startMonth
-                ReportContext.Current2.EndMonth = _endMonth
+                ReportContext.UsageMonths.StartMonth = _startMonth
+                ReportContext.UsageMonths.EndMonth = _endMonth
                 BuildSelectedMonthsQuery()
                 ' The flag is set only after _stsQuery is built. GoButton_Click then uses
                 ' _stsQuery instead of calling BuildQuery.
@@ -1235,8 +1235,8 @@ CommonErrHandler:
         regfields = ""
         Try
 
-            If ReportContext.Current2.MonthList IsNot Nothing Then
-                If ReportContext.Current2.MonthList.Count > 0 Then
+            If ReportContext.UsageMonths.MonthList IsNot Nothing Then
+                If ReportContext.UsageMonths.MonthList.Count > 0 Then
                     regfields = GetGroupByCode(Startindex, endindex, countfield)
                 End If
                 DaysPanel.Width = 320
@@ -1247,18 +1247,18 @@ CommonErrHandler:
                     ' When the range reaches the last month, the stored start and end months are
                     ' overwritten. For a shorter range, a start and end already set are kept and
                     ' only displayed again.
-                    If endindex = ReportContext.Current2.MonthList.Count - 1 Then
+                    If endindex = ReportContext.UsageMonths.MonthList.Count - 1 Then
 
-                        ReportContext.Current2.StartMonth = CStr(ReportContext.Current2.MonthList(Startindex))
-                        ReportContext.Current2.EndMonth = CStr(ReportContext.Current2.MonthList(endindex))
+                        ReportContext.UsageMonths.StartMonth = CStr(ReportContext.UsageMonths.MonthList(Startindex))
+                        ReportContext.UsageMonths.EndMonth = CStr(ReportContext.UsageMonths.MonthList(endindex))
 
                         DisplayStartAndEndMonthsForSTSReports()
                     Else
 
-                        If String.IsNullOrEmpty(ReportContext.Current2.StartMonth) Or String.IsNullOrEmpty(ReportContext.Current2.EndMonth) Then
+                        If String.IsNullOrEmpty(ReportContext.UsageMonths.StartMonth) Or String.IsNullOrEmpty(ReportContext.UsageMonths.EndMonth) Then
 
-                            ReportContext.Current2.StartMonth = CStr(ReportContext.Current2.MonthList(Startindex))
-                            ReportContext.Current2.EndMonth = CStr(ReportContext.Current2.MonthList(endindex))
+                            ReportContext.UsageMonths.StartMonth = CStr(ReportContext.UsageMonths.MonthList(Startindex))
+                            ReportContext.UsageMonths.EndMonth = CStr(ReportContext.UsageMonths.MonthList(endindex))
                             DisplayStartAndEndMonthsForSTSReports()
                         Else
                             DisplayStartAndEndMonthsForSTSReports()
@@ -1290,8 +1290,8 @@ CommonErrHandler:
             _stsQuery = ""
             ' If either month is not in MonthList, IndexOf returns -1 and the indexer in the loop
             ' throws. The catch then leaves _stsQuery empty.
-            x = ReportContext.Current2.MonthList.IndexOf(ReportContext.Current2.StartMonth)
-            y = ReportContext.Current2.MonthList.IndexOf(ReportContext.Current2.EndMonth)
+            x = ReportContext.UsageMonths.MonthList.IndexOf(ReportContext.UsageMonths.StartMonth)
+            y = ReportContext.UsageMonths.MonthList.IndexOf(ReportContext.UsageMonths.EndMonth)
             ' The swap puts the larger index in x, so the loop always runs upward from the lower
             ' index whatever order the two months were picked in.
             If y > x Then
@@ -1306,9 +1306,9 @@ CommonErrHandler:
                 Dim temp1 As String
                 For a As Integer = y To x
                     temp1 = ""
-                    temp1 = "[" & ReportContext.Current2.MonthList(a) & "]"
+                    temp1 = "[" & ReportContext.UsageMonths.MonthList(a) & "]"
                     groupbyseleted = groupbyseleted & temp1 & "+"
-                    groupbyfields = groupbyfields & "[" & ReportContext.Current2.MonthList(a) & "],"
+                    groupbyfields = groupbyfields & "[" & ReportContext.UsageMonths.MonthList(a) & "],"
                 Next
 
             End If
@@ -1348,11 +1348,11 @@ CommonErrHandler:
 
         Try
 
-            If ReportContext.Current2.MonthList IsNot Nothing AndAlso ReportContext.Current2.MonthList.Count > 0 Then
+            If ReportContext.UsageMonths.MonthList IsNot Nothing AndAlso ReportContext.UsageMonths.MonthList.Count > 0 Then
                 For n As Integer = Startindex To endindex
                     Dim tempreg As String
                     tempreg = ""
-                    tempreg = "[" & ReportContext.Current2.MonthList(n) & "]"
+                    tempreg = "[" & ReportContext.UsageMonths.MonthList(n) & "]"
                     countfield = countfield & tempreg & "+"
                     groupbyfields = groupbyfields & tempreg & ","
                 Next
@@ -1382,25 +1382,25 @@ CommonErrHandler:
             ' month abbreviation known to GetMonthNumber, and the year starts at index 4. A string
             ' shorter than five characters, or one with a non-numeric year, makes Substring or
             ' CInt throw; the error is logged and LastLabel keeps its old text.
-            Dim startyear As Integer = CInt(ReportContext.Current2.StartMonth.Substring(4))
-            Dim endyear As Integer = CInt(ReportContext.Current2.EndMonth.Substring(4))
+            Dim startyear As Integer = CInt(ReportContext.UsageMonths.StartMonth.Substring(4))
+            Dim endyear As Integer = CInt(ReportContext.UsageMonths.EndMonth.Substring(4))
             ' Every branch prints the later month first. The start month leads when it is later by
             ' year or by month number; otherwise the end month leads. Equal months print the same
             ' value twice.
             If startyear > endyear Then
-                LastLabel.Text = " Between " + ReportContext.Current2.StartMonth + " and " + ReportContext.Current2.EndMonth
+                LastLabel.Text = " Between " + ReportContext.UsageMonths.StartMonth + " and " + ReportContext.UsageMonths.EndMonth
             ElseIf startyear = endyear Then
-                startmonthname = ReportContext.Current2.StartMonth.Substring(0, 3)
-                endmonthname = ReportContext.Current2.EndMonth.Substring(0, 3)
+                startmonthname = ReportContext.UsageMonths.StartMonth.Substring(0, 3)
+                endmonthname = ReportContext.UsageMonths.EndMonth.Substring(0, 3)
                 startmonthnumber = GetMonthNumber(startmonthname)
                 endmonthnumber = GetMonthNumber(endmonthname)
                 If startmonthnumber > endmonthnumber Then
-                    LastLabel.Text = " Between " + ReportContext.Current2.StartMonth + " and " + ReportContext.Current2.EndMonth
+                    LastLabel.Text = " Between " + ReportContext.UsageMonths.StartMonth + " and " + ReportContext.UsageMonths.EndMonth
                 Else
-                    LastLabel.Text = " Between " + ReportContext.Current2.EndMonth + " and " + ReportContext.Current2.StartMonth
+                    LastLabel.Text = " Between " + ReportContext.UsageMonths.EndMonth + " and " + ReportContext.UsageMonths.StartMonth
                 End If
             Else
-                LastLabel.Text = " Between " + ReportContext.Current2.EndMonth + " and " + ReportContext.Current2.StartMonth
+                LastLabel.Text = " Between " + ReportContext.UsageMonths.EndMonth + " and " + ReportContext.UsageMonths.StartMonth
             End If
 
         Catch ex As Exception

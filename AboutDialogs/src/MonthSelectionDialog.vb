@@ -1,7 +1,7 @@
 Imports Pelvera.Office.Application.Logging
 
 ''' <summary>
-''' Lets the user pick a start and end month from ReportContext.Current2.AvailableMonths. It closes
+''' Lets the user pick a start and end month from ReportContext.UsageMonths.AvailableMonths. It closes
 ''' with OK only when the start month's index in that list is at least the end month's index.
 ''' </summary>
 Public Class MonthSelectionDialog
@@ -28,15 +28,15 @@ Public Class MonthSelectionDialog
 
             ' The start list gets AvailableMonths in reverse order and the end list in stored
             ' order. The "Total Hits" entry is left out of both.
-            For I As Integer = 0 To ReportContext.Current2.AvailableMonths.Count - 1
+            For I As Integer = 0 To ReportContext.UsageMonths.AvailableMonths.Count - 1
                 tempDate = ""
-                tempDate = ReportContext.Current2.AvailableMonths.Item(ReportContext.Current2.AvailableMonths.Count - (I + 1))
+                tempDate = ReportContext.UsageMonths.AvailableMonths.Item(ReportContext.UsageMonths.AvailableMonths.Count - (I + 1))
                 If tempDate <> "Total Hits" Then
                     Me.StartMonthComboBox.Items.Add(tempDate)
                 End If
 
                 tempDate = ""
-                tempDate = ReportContext.Current2.AvailableMonths.Item(I)
+                tempDate = ReportContext.UsageMonths.AvailableMonths.Item(I)
                 If tempDate <> "Total Hits" Then
                     Me.EndMonthComboBox.Items.Add(tempDate)
                 End If
@@ -44,14 +44,14 @@ Public Class MonthSelectionDialog
 
             ' A stored StartMonth and EndMonth take priority over the default range, but only when
             ' both are non-empty.
-            If ReportContext.Current2.StartMonth <> "" AndAlso ReportContext.Current2.EndMonth <> "" Then
+            If ReportContext.UsageMonths.StartMonth <> "" AndAlso ReportContext.UsageMonths.EndMonth <> "" Then
                 DisplayStartAndEndMonthsForSTSReports()
             Else
 
-                If ReportContext.Current2.AvailableMonths.Count > 0 Then
+                If ReportContext.UsageMonths.AvailableMonths.Count > 0 Then
                     ' The default start index counts 12 back from the list size. For example, 20
                     ' available months give index 8, and 12 or fewer give 0.
-                    StartMonthComboBox.SelectedIndex = Math.Max(0, ReportContext.Current2.AvailableMonths.Count - 12)
+                    StartMonthComboBox.SelectedIndex = Math.Max(0, ReportContext.UsageMonths.AvailableMonths.Count - 12)
                 End If
                 EndMonthComboBox.SelectedIndex = 0
             End If
@@ -70,8 +70,8 @@ Public Class MonthSelectionDialog
 
         ' Positions are looked up in AvailableMonths rather than in the combos, because the two
         ' combos are filled in opposite orders.
-        iStartmonthIndex = ReportContext.Current2.AvailableMonths.IndexOf(StartMonthComboBox.SelectedItem)
-        iEndmonthIndex = ReportContext.Current2.AvailableMonths.IndexOf(EndMonthComboBox.SelectedItem)
+        iStartmonthIndex = ReportContext.UsageMonths.AvailableMonths.IndexOf(StartMonthComboBox.SelectedItem)
+        iEndmonthIndex = ReportContext.UsageMonths.AvailableMonths.IndexOf(EndMonthComboBox.SelectedItem)
 
         ' Equal indexes, meaning the same month, pass. When the check fails, DialogResult stays
         ' unset, so the dialog remains open for another choice.
@@ -96,29 +96,29 @@ Public Class MonthSelectionDialog
             Dim iEndMonth As Integer
             strStartMonth = ""
             strEndMonth = ""
-            startYear = CInt(ReportContext.Current2.StartMonth.Substring(4))
+            startYear = CInt(ReportContext.UsageMonths.StartMonth.Substring(4))
             ' iStartMonth first holds the end month's year, and is reused below for the start
             ' month's number.
-            iStartMonth = CInt(ReportContext.Current2.EndMonth.Substring(4))
+            iStartMonth = CInt(ReportContext.UsageMonths.EndMonth.Substring(4))
 
             If startYear > iStartMonth Then
-                EndMonthComboBox.Text = ReportContext.Current2.StartMonth
-                StartMonthComboBox.Text = ReportContext.Current2.EndMonth
+                EndMonthComboBox.Text = ReportContext.UsageMonths.StartMonth
+                StartMonthComboBox.Text = ReportContext.UsageMonths.EndMonth
             ElseIf startYear = iStartMonth Then
-                strStartMonth = ReportContext.Current2.StartMonth.Substring(0, 3)
-                strEndMonth = ReportContext.Current2.EndMonth.Substring(0, 3)
+                strStartMonth = ReportContext.UsageMonths.StartMonth.Substring(0, 3)
+                strEndMonth = ReportContext.UsageMonths.EndMonth.Substring(0, 3)
                 iStartMonth = GetMonthNumber(strStartMonth)
                 iEndMonth = GetMonthNumber(strEndMonth)
                 If iStartMonth > iEndMonth Then
-                    EndMonthComboBox.Text = ReportContext.Current2.StartMonth
-                    StartMonthComboBox.Text = ReportContext.Current2.EndMonth
+                    EndMonthComboBox.Text = ReportContext.UsageMonths.StartMonth
+                    StartMonthComboBox.Text = ReportContext.UsageMonths.EndMonth
                 Else
-                    EndMonthComboBox.Text = ReportContext.Current2.EndMonth
-                    StartMonthComboBox.Text = ReportContext.Current2.StartMonth
+                    EndMonthComboBox.Text = ReportContext.UsageMonths.EndMonth
+                    StartMonthComboBox.Text = ReportContext.UsageMonths.StartMonth
                 End If
             Else
-                EndMonthComboBox.Text = ReportContext.Current2.EndMonth
-                StartMonthComboBox.Text = ReportContext.Current2.StartMonth
+                EndMonthComboBox.Text = ReportContext.UsageMonths.EndMonth
+                StartMonthComboBox.Text = ReportContext.UsageMonths.StartMonth
             End If
         Catch ex As Exception
             ' A month string that does not parse lands here, is only logged, and leaves the combos

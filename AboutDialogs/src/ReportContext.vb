@@ -5,7 +5,7 @@ Namespace ReportContext
     ''' (CommonFunctions2.MonthColumnNames, read here as MonthList and AvailableMonths) and the
     ''' range the user picked.
     ''' </summary>
-    Public Module Current2
+    Public Module UsageMonths
         Public StartMonth As String = ""
         Public EndMonth As String = ""
 

@@ -310,8 +310,8 @@ err_Handler:
             SiteGrid.DataSource = Nothing
             ' Clearing the months makes GetDefaultMonthRangeForSTSReports fall back to the default
             ' span instead of a previous selection.
-            ReportContext.Current2.StartMonth = ""
-            ReportContext.Current2.EndMonth = ""
+            ReportContext.UsageMonths.StartMonth = ""
+            ReportContext.UsageMonths.EndMonth = ""
             With Pelvera.PELMEDOR.Common.Application
 
                 objGenInfo = ReportFactory.CreateReportCategory(._reportDatabasePath, _
@@ -434,9 +434,9 @@ err_Handler:
             strFields = GridDisplayFunctions2.GetReportFields2(True)
             If String.IsNullOrEmpty(strFields) Then
                 If (Pelvera.PELMEDOR.Common.GIsAllFieldsSelectedInCustomView) Then
-                    strFields = GetDefaultMonthRangeForSTSReports(First:=0, Last:=ReportContext.Current2.MonthList.Count - 1, strCalculateTotalHitsFlds:=strTotalHits, isModifyClick:=isModifyClick)
+                    strFields = GetDefaultMonthRangeForSTSReports(First:=0, Last:=ReportContext.UsageMonths.MonthList.Count - 1, strCalculateTotalHitsFlds:=strTotalHits, isModifyClick:=isModifyClick)
                 Else
-                    strFields = GetDefaultMonthRangeForSTSReports(First:=0, Last:=If(ReportContext.Current2.MonthList Is Nothing, 11, Math.Min(11, ReportContext.Current2.MonthList.Count - 1)), strCalculateTotalHitsFlds:=strTotalHits, isModifyClick:=isModifyClick)
+                    strFields = GetDefaultMonthRangeForSTSReports(First:=0, Last:=If(ReportContext.UsageMonths.MonthList Is Nothing, 11, Math.Min(11, ReportContext.UsageMonths.MonthList.Count - 1)), strCalculateTotalHitsFlds:=strTotalHits, isModifyClick:=isModifyClick)
                 End If
             End If
             ' A "|" separated list means user-chosen columns that still need bracketing. The
@@ -692,7 +692,7 @@ err_Handler:
 
             Try
                 If _isMonthRangeSelected = False Then
-                    If ReportContext.Current2.MonthList Is Nothing OrElse ReportContext.Current2.MonthList.Count <= 0 Then
+                    If ReportContext.UsageMonths.MonthList Is Nothing OrElse ReportContext.UsageMonths.MonthList.Count <= 0 Then
 
                         MsgBox("Ensure '" & Environment.UserDomainName & "\" & Environment.UserName & "' " & "has the following rights at web application level: " & vbNewLine & "- Browse Directories" & vbNewLine & "- View Pages" & vbNewLine & "- Manage Web Site" & vbNewLine & "- View Usage Data", vbExclamation + vbOKOnly, Pelvera.PELMEDOR.Common.Product._shortName)
                         Exit Sub
@@ -784,17 +784,17 @@ err_Handler:
                 _endMonth = objUseRange.EndMonthComboBox.Text
 
                 If String.IsNullOrEmpty(_startMonth) Then
-                    _startMonth = ReportContext.Current2.MonthList(0)
+                    _startMonth = ReportContext.UsageMonths.MonthList(0)
                 End If
                 If String.IsNullOrEmpty(_endMonth) Then
-                    _endMonth = ReportContext.Current2.MonthList(11)
+                    _endMonth = ReportContext.UsageMonths.MonthList(11)
                 End If
                 ' The wider panel fits the " Between … and … " text.
                 DateRangePanel.Width = 324
                 LastLabel.Text = " Between " & _endMonth & " and " & _startMonth
 
-                ReportContext.Current2.StartMonth = _startMonth
-                ReportContext.Current2.EndMonth = _endMonth
+                ReportContext.UsageMonths.StartMonth = _startMonth
+                ReportContext.UsageMonths.EndMonth = _endMonth
                 MakeMonthRangeQuery()
                 _isMonthRangeSelected = True
 
@@ -818,8 +818,8 @@ err_Handler:
         Dim strTotalHitsFields As String = ""
         Dim TotalFields As String = ""
         Try
-            If Not ReportContext.Current2.MonthList Is Nothing Then
-                If ReportContext.Current2.MonthList.Count > 0 Then
+            If Not ReportContext.UsageMonths.MonthList Is Nothing Then
+                If ReportContext.UsageMonths.MonthList.Count > 0 Then
                     TotalFields = GetSelectedMonths(First, Last, strCalculateTotalHitsFlds)
                 End If
 
@@ -830,16 +830,16 @@ err_Handler:
                 Try
                     ' When the range covers the whole list, start and end are always reset to its
                     ' ends. Otherwise a start and end already chosen are kept and only displayed.
-                    If Last = ReportContext.Current2.MonthList.Count - 1 Then
-                        ReportContext.Current2.StartMonth = ReportContext.Current2.MonthList(First)
-                        ReportContext.Current2.EndMonth = ReportContext.Current2.MonthList(Last)
+                    If Last = ReportContext.UsageMonths.MonthList.Count - 1 Then
+                        ReportContext.UsageMonths.StartMonth = ReportContext.UsageMonths.MonthList(First)
+                        ReportContext.UsageMonths.EndMonth = ReportContext.UsageMonths.MonthList(Last)
                         DisplayStartAndEndMonthsForSTSReports()
 
 
                     Else
-                        If (String.IsNullOrEmpty(ReportContext.Current2.StartMonth) Or String.IsNullOrEmpty(ReportContext.Current2.EndMonth)) Then
-                            ReportContext.Current2.StartMonth = ReportContext.Current2.MonthList(First)
-                            ReportContext.Current2.EndMonth = ReportContext.Current2.MonthList(Last)
+                        If (String.IsNullOrEmpty(ReportContext.UsageMonths.StartMonth) Or String.IsNullOrEmpty(ReportContext.UsageMonths.EndMonth)) Then
+                            ReportContext.UsageMonths.StartMonth = ReportContext.UsageMonths.MonthList(First)
+                            ReportContext.UsageMonths.EndMonth = ReportContext.UsageMonths.MonthList(Last)
                             DisplayStartAndEndMonthsForSTSReports()
                         Else
                             DisplayStartAndEndMonthsForSTSReports()
@@ -890,9 +890,9 @@ err_Handler:
         Try
             strSelectedItems = ""
             _monthRangeQuery = ""
-            startMonth = ReportContext.Current2.MonthList.IndexOf(ReportContext.Current2.StartMonth)
+            startMonth = ReportContext.UsageMonths.MonthList.IndexOf(ReportContext.UsageMonths.StartMonth)
 
-            endMonth = ReportContext.Current2.MonthList.IndexOf(ReportContext.Current2.EndMonth)
+            endMonth = ReportContext.UsageMonths.MonthList.IndexOf(ReportContext.UsageMonths.EndMonth)
             ' After the swap, endMonth holds the lower index and startMonth the higher one.
             ' Example: indexes 5 and 2 produce a loop over 2 to 5, which is four months in either
             ' selection order. A month missing from MonthList gives index -1, Item throws, and the
@@ -905,9 +905,9 @@ err_Handler:
             If startMonth = endMonth Or startMonth > endMonth Then
                 For intIndex = endMonth To startMonth
                     strFields = ""
-                    strFields = "[" & ReportContext.Current2.MonthList.Item(intIndex) & "]"
+                    strFields = "[" & ReportContext.UsageMonths.MonthList.Item(intIndex) & "]"
                     TotalFields = TotalFields & strFields & "+"
-                    strSelectedItems = strSelectedItems & "[" & ReportContext.Current2.MonthList.Item(intIndex) & "],"
+                    strSelectedItems = strSelectedItems & "[" & ReportContext.UsageMonths.MonthList.Item(intIndex) & "],"
                 Next
             End If
 
@@ -950,10 +950,10 @@ err_Handler:
     Private Function GetSelectedMonths(ByVal First As Integer, ByVal Last As Integer, ByRef strCalculateTotalHitsFlds As String) As String
         Dim strMonthFields As String = ""
         Try
-            If Not ReportContext.Current2.MonthList Is Nothing AndAlso ReportContext.Current2.MonthList.Count > 0 Then
+            If Not ReportContext.UsageMonths.MonthList Is Nothing AndAlso ReportContext.UsageMonths.MonthList.Count > 0 Then
                 For intIndex As Integer = First To Last
                     Dim strFields As String = ""
-                    strFields = "[" & ReportContext.Current2.MonthList.Item(intIndex) & "]"
+                    strFields = "[" & ReportContext.UsageMonths.MonthList.Item(intIndex) & "]"
                     strCalculateTotalHitsFlds = strCalculateTotalHitsFlds & strFields & "+"
                     strMonthFields = strMonthFields & strFields & ","
                 Next
@@ -989,23 +989,23 @@ err_Handler:
             Dim startMonthNumber As Integer
             Dim endMonthNumber As Integer
 
-            Dim startYear As Integer = CInt(ReportContext.Current2.StartMonth.Substring(4))
-            Dim endYear As Integer = CInt(ReportContext.Current2.EndMonth.Substring(4))
+            Dim startYear As Integer = CInt(ReportContext.UsageMonths.StartMonth.Substring(4))
+            Dim endYear As Integer = CInt(ReportContext.UsageMonths.EndMonth.Substring(4))
             If startYear > endYear Then
-                LastLabel.Text = " Between " & ReportContext.Current2.StartMonth & " and " & ReportContext.Current2.EndMonth
+                LastLabel.Text = " Between " & ReportContext.UsageMonths.StartMonth & " and " & ReportContext.UsageMonths.EndMonth
 
             ElseIf startYear = endYear Then
-                startMonthName = ReportContext.Current2.StartMonth.Substring(0, 3)
-                endMonthName = ReportContext.Current2.EndMonth.Substring(0, 3)
+                startMonthName = ReportContext.UsageMonths.StartMonth.Substring(0, 3)
+                endMonthName = ReportContext.UsageMonths.EndMonth.Substring(0, 3)
                 startMonthNumber = GetMonthNumber(startMonthName)
                 endMonthNumber = GetMonthNumber(endMonthName)
                 If (startMonthNumber > endMonthNumber) Then
-                    LastLabel.Text = " Between " & ReportContext.Current2.StartMonth & " and " & ReportContext.Current2.EndMonth
+                    LastLabel.Text = " Between " & ReportContext.UsageMonths.StartMonth & " and " & ReportContext.UsageMonths.EndMonth
                 Else
-                    LastLabel.Text = " Between " & ReportContext.Current2.EndMonth & " and " & ReportContext.Current2.StartMonth
+                    LastLabel.Text = " Between " & ReportContext.UsageMonths.EndMonth & " and " & ReportContext.UsageMonths.StartMonth
                 End If
             Else
-                LastLabel.Text = " Between " & ReportContext.Current2.EndMonth & " and " & ReportContext.Current2.StartMonth
+                LastLabel.Text = " Between " & ReportContext.UsageMonths.EndMonth & " and " & ReportContext.UsageMonths.StartMonth
             End If
 
         Catch ex As Exception
