@@ -358,7 +358,7 @@ Partial Public Class AuditSettingsView
                 Try
                     processStatusUpdater.OnProcessStatusUpdate("Reading URLs from XML file...")
                     settingsDataSet.ReadXml(Pelvera.PELMEDOR.Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\AuditSettingsUrlList.xml")
-                    urlTable = CType(settingsDataSet.Tables("AuditSettingsUrlList"), System.Data.DataTable)
+                    urlTable = settingsDataSet.Tables("AuditSettingsUrlList")
                     If (urlTable IsNot Nothing) And urlTable.Rows.Count > 0 Then
                         urlRow = urlTable.Rows(0)
                         urlText = urlRow.Item("Url")
