@@ -34,7 +34,7 @@ Public Class SettingsDialog
             End If
 
             Dim view1 As IView
-            view1 = CType(e.View, IView)
+            view1 = e.View
             ' The Profile Manager page never enables Apply.
             If view1.ViewName = "Profile Manager" Then
                 ApplyButton.Enabled = False
