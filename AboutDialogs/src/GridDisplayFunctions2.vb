@@ -859,7 +859,7 @@ ErrHandler:
                         Else
                             ' A single date with "=" covers that whole day, from 00:00:00 to
                             ' 23:59:59. DateTime.Parse reads the keyword in the current culture.
-                            filterStringRecord = " WHERE [" & FieldDisplayName & "] >= '" & CStr(DateTime.Parse(FilterKeyStr).ToString("s")) & "' AND [" & FieldDisplayName & "] <= '" & CStr(DateTime.Parse(FilterKeyStr).AddDays(1).AddSeconds(-1).ToString("s")) & "'"
+                            filterStringRecord = " WHERE [" & FieldDisplayName & "] >= '" & DateTime.Parse(FilterKeyStr).ToString("s") & "' AND [" & FieldDisplayName & "] <= '" & DateTime.Parse(FilterKeyStr).AddDays(1).AddSeconds(-1).ToString("s") & "'"
                             GoTo BuildQuery
                         End If
                         ' Every keyword range is stretched to the end of its last day. For
@@ -871,21 +871,21 @@ ErrHandler:
                         If DataTypeStr = "System.Object" Then
                             ' For System.Object fields the bounds use the culture's short date
                             ' format and carry no time.
-                            filterStringRecord = " WHERE [" & FieldDisplayName & "] >= '" & CStr(StartDate.ToShortDateString()) & "' And [" & FieldDisplayName & "] <= '" & CStr(EndDate.ToShortDateString()) & "'"
+                            filterStringRecord = " WHERE [" & FieldDisplayName & "] >= '" & StartDate.ToShortDateString() & "' And [" & FieldDisplayName & "] <= '" & EndDate.ToShortDateString() & "'"
                         Else
-                            filterStringRecord = " WHERE [" & FieldDisplayName & "] >= '" & CStr(StartDate.ToString("s")) & "' And [" & FieldDisplayName & "] <= '" & CStr(EndDate.ToString("s")) & "'"
+                            filterStringRecord = " WHERE [" & FieldDisplayName & "] >= '" & StartDate.ToString("s") & "' And [" & FieldDisplayName & "] <= '" & EndDate.ToString("s") & "'"
                         End If
                     ElseIf isDateTime Then
                         ' When isDateTime is set, the keyword is compared as an exact timestamp
                         ' instead of a whole day.
-                        filterStringRecord = " WHERE [" & FieldDisplayName & "]" & Condition & "'" & CStr(DateTime.Parse(FilterKeyStr).ToString("s")) & "'"
+                        filterStringRecord = " WHERE [" & FieldDisplayName & "]" & Condition & "'" & DateTime.Parse(FilterKeyStr).ToString("s") & "'"
                     Else
                         If Condition = "<>" Then
                             ' "<>" excludes the whole named day by matching values before its
                             ' start or after 23:59:59.
-                            filterStringRecord = " WHERE [" & FieldDisplayName & "] < '" & CStr(DateTime.Parse(FilterKeyStr).ToString("s")) & "' or [" & FieldDisplayName & "] > '" & CStr(DateTime.Parse(FilterKeyStr).AddDays(1).AddSeconds(-1).ToString("s")) & "'"
+                            filterStringRecord = " WHERE [" & FieldDisplayName & "] < '" & DateTime.Parse(FilterKeyStr).ToString("s") & "' or [" & FieldDisplayName & "] > '" & DateTime.Parse(FilterKeyStr).AddDays(1).AddSeconds(-1).ToString("s") & "'"
                         Else
-                            filterStringRecord = " WHERE [" & FieldDisplayName & "]" & Condition & "'" & CStr(DateTime.Parse(FilterKeyStr).ToString("s")) & "'"
+                            filterStringRecord = " WHERE [" & FieldDisplayName & "]" & Condition & "'" & DateTime.Parse(FilterKeyStr).ToString("s") & "'"
                         End If
                     End If
                 End If
