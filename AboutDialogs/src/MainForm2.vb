@@ -444,7 +444,7 @@ Partial Public Class MainForm2
                             ' user answered Yes when closing.
                             If Not IsTruncationDisabled Then
 
-                                Dim ConnectionsResolved As Boolean = False
+                                Dim truncationDue As Boolean = False
 
                                 ' New Date(1111, 1, 1) marks a database that has never been
                                 ' truncated, so it is truncated on this close. Otherwise only
@@ -454,18 +454,18 @@ Partial Public Class MainForm2
                                 ' skips.
                                 If LastRunTime <> New Date(1111, 1, 1) Then
                                     If Today.Date.Subtract(LastRunTime.Date).Days >= truncationIntervalDays Then
-                                        ConnectionsResolved = True
+                                        truncationDue = True
                                     End If
                                 Else
-                                    ConnectionsResolved = True
+                                    truncationDue = True
                                 End If
 
                                 'if the user declined truncation while closing
                                 If Not _autoTruncationEnabled Then
-                                    ConnectionsResolved = False
+                                    truncationDue = False
                                 End If
 
-                                If ConnectionsResolved Then
+                                If truncationDue Then
 
                                     _processStatusUpdater.OnProcessStatusUpdate("Please wait while the application truncates its database files...")
 
