@@ -189,11 +189,11 @@ Partial Public Class MainForm2
     ''' wizard for launch. Runs from the Starting Events process.
     ''' </summary>
     Private Sub Formdatafunctions()
-        Dim sqlserverlogin As String
+        Dim savedAuthenticationMode As String
         Dim connectioncheck As Boolean = False
         Dim validconnection As Boolean
         validconnection = False
-        sqlserverlogin = ""
+        savedAuthenticationMode = ""
 
         Try
 
@@ -220,11 +220,11 @@ Partial Public Class MainForm2
                 Dim ckbx As String = ""
 
                 'Collect SQL server login data from XML file
-                Common.GetServerSettingsfromXML(databaseType, servername, sqlserverlogin, username, rowlimit, SchemaName, ExportFilePath, BrowseFilePath, IntervalT1, docname, ExportTemplatePath, IntervalTUnitofTimes1, lastruntime, TaskDisabled1, ExportName, QuickReportDefaultSchema, Clmns, Clmns_width, ckbx)
+                Common.GetServerSettingsfromXML(databaseType, servername, savedAuthenticationMode, username, rowlimit, SchemaName, ExportFilePath, BrowseFilePath, IntervalT1, docname, ExportTemplatePath, IntervalTUnitofTimes1, lastruntime, TaskDisabled1, ExportName, QuickReportDefaultSchema, Clmns, Clmns_width, ckbx)
 
                 ' The third value read from the settings is the authentication mode, so an
                 ' empty value means the SQL Server settings were never entered.
-                If sqlserverlogin = "" Then
+                If savedAuthenticationMode = "" Then
                     ' connectioncheck stays False on this path and on the missing-file path
                     ' below. The database check and the wizard launch are therefore skipped
                     ' for this start, even if settings are saved in the dialog.
@@ -242,8 +242,8 @@ Partial Public Class MainForm2
                 _processStatusUpdater.OnProcessStatusUpdate("Checking application settings...")
 
                 Dim databaseType As String = ""
-                Dim sqlpath As String = ""
-                Dim serv As String = ""
+                Dim serverName As String = ""
+                Dim authenticationMode As String = ""
                 Dim profile As String = ""
                 Dim rowlimit As String = ""
                 Dim SchemaN As String = ""
@@ -261,21 +261,21 @@ Partial Public Class MainForm2
                 Dim Clmnswdth As String = ""
                 Dim ckbx As String = ""
 
-                ' Read again into separate variables: sqlpath receives the server name, serv
-                ' the authentication mode, and profile the stored profile name. A connection
+                ' Read again into separate variables: the server name, the authentication mode
+                ' and the stored profile name. A connection
                 ' counts as valid only with a server name and either Windows Authentication,
                 ' or SQL Authentication with an existing stored profile. Any other mode string
                 ' stays invalid.
-                Common.GetServerSettingsfromXML(databaseType, sqlpath, serv, profile, rowlimit, SchemaN, ExportFilePath, BrowseFilePath, IntervalT1, docname, ExportTemplatePath, IntervalTime1, LastRunTime, TaskDisabled1, ExportName, QuickReportDefaultSchema, Clmns, Clmnswdth, ckbx)
+                Common.GetServerSettingsfromXML(databaseType, serverName, authenticationMode, profile, rowlimit, SchemaN, ExportFilePath, BrowseFilePath, IntervalT1, docname, ExportTemplatePath, IntervalTime1, LastRunTime, TaskDisabled1, ExportName, QuickReportDefaultSchema, Clmns, Clmnswdth, ckbx)
 
                 'If SQL server is not available then validconnection = False
-                If String.IsNullOrEmpty(sqlpath) Then
+                If String.IsNullOrEmpty(serverName) Then
                     validconnection = False
-                ElseIf serv = "SQL Authentication" Then
+                ElseIf authenticationMode = "SQL Authentication" Then
                     If ProfileManagerClass.IsProfileExists(profile) Then
                         validconnection = True
                     End If
-                ElseIf serv = "Windows Authentication" Then
+                ElseIf authenticationMode = "Windows Authentication" Then
                     validconnection = True
                 End If
             Else
