@@ -1523,7 +1523,7 @@ L0:
         On Error GoTo L0
         If CustomizeButton.Enabled Then
             Dim cd As CustomViewForm
-            Dim stringvalueconsider As String
+            Dim reportQuery As String
             If Not System.IO.File.Exists(Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\ServerSettings.xml") Then
                 MessageBox.Show(SettingsMissingMessage, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Else
@@ -1544,18 +1544,18 @@ L0:
                     If ActiveMdiChild IsNot Nothing Then
                         If ActiveMdiChild.Name = "WebApplicationForm" Then
 
-                            stringvalueconsider = _webAppForm.BuildQuery()
-                            _webAppForm.BindGrid(stringvalueconsider)
+                            reportQuery = _webAppForm.BuildQuery()
+                            _webAppForm.BindGrid(reportQuery)
 
                         ElseIf ActiveMdiChild.Name = "SiteForm" Then
 
-                            stringvalueconsider = _siteForm.BuildQuery(False)
-                            _siteForm.BindGrid(stringvalueconsider, True)
+                            reportQuery = _siteForm.BuildQuery(False)
+                            _siteForm.BindGrid(reportQuery, True)
 
                         ElseIf ActiveMdiChild.Name = "ListForm" Then
 
-                            stringvalueconsider = _listForm.BuildQuery(False, False)
-                            _listForm.FillGrid2(stringvalueconsider)
+                            reportQuery = _listForm.BuildQuery(False, False)
+                            _listForm.FillGrid2(reportQuery)
 
                         End If
                     End If
