@@ -1269,7 +1269,7 @@ L0:
 
             Try
                 Dim Params As Dictionary(Of String, String) = Nothing
-                Dim sqlCon As Pelvera.ReportServices.Main = Nothing
+                Dim reportExporter As Pelvera.ReportServices.Main = Nothing
                 Dim Results As Object = Nothing
 
                 Params = New Dictionary(Of String, String)()
@@ -1303,18 +1303,18 @@ L0:
                 If (Common.GReportName = "Page Hits - Monthly Usage" Or Common.GReportName = "Site Hits Summary - Monthly Usage" Or Common.GReportName = "Site Visitors - Monthly Usage" Or Common.GReportName = "List Hits - Monthly Usage") Then
                     GridDisplayFunctions2._currentQuery &= " order by [Web URL]"
                 End If
-                sqlCon = New Pelvera.ReportServices.Main("Pelvera's " & Common.Product._fullName, Common.Product._shortName, Common.Product._version, exportpath, _
+                reportExporter = New Pelvera.ReportServices.Main("Pelvera's " & Common.Product._fullName, Common.Product._shortName, Common.Product._version, exportpath, _
                  Common.CommonAppDataPath & "\log\sharepointfarmreportererrorlog.txt", Common.Product._isEvaluationVersion, Common.GReportName, DateTime.Now.ToString, Results, Params, Common.Product._evalExportRecordCount, exportformat, False)
 
                 ' The export runs the shared current query against the application database,
                 ' using the server and credentials read above.
-                sqlCon.ExportReportsInteractivewithSQL(Results, GridDisplayFunctions2._currentQuery, Common.AppDatabaseName, ServerName, Authmode, SqlUserName, Password, contextualmessagevarun)
+                reportExporter.ExportReportsInteractivewithSQL(Results, GridDisplayFunctions2._currentQuery, Common.AppDatabaseName, ServerName, Authmode, SqlUserName, Password, contextualmessagevarun)
 
                 'The procedure sends generated report info to notify
-                sqlCon.EndCustomExportprocess(Results)
+                reportExporter.EndCustomExportprocess(Results)
 
                 Results = Nothing
-                sqlCon = Nothing
+                reportExporter = Nothing
 
             Catch ex As Exception
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("MainForm", "ExportButton_Click()- Report service", ex.Message)
