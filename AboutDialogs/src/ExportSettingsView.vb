@@ -109,7 +109,7 @@ Public Class ExportSettingsView
             If ExportPathBox.CanFocus = True Then
                 ExportPathBox.Focus()
             End If
-            Dim serverName As String = ""
+            Dim settingsFile As String = ""
             Dim setting1 As String = ""
             Dim setting2 As String = ""
             Dim setting3 As String = ""
@@ -128,7 +128,7 @@ Public Class ExportSettingsView
             Dim setting13 As String = ""
             ' Arguments are matched by position and passed by reference, so only exportPath and
             ' exportFormat (sixth and seventh) are used here and the order must match the reader.
-            Common.GetServerSettingsfromXML(serverName, setting1, setting2, setting3, setting4, exportPath, exportFormat, setting5, setting6, setting7, setting8, settingNumber, settingDate, settingFlag, setting9, setting10, setting11, setting12, setting13)
+            Common.GetServerSettingsfromXML(settingsFile, setting1, setting2, setting3, setting4, exportPath, exportFormat, setting5, setting6, setting7, setting8, settingNumber, settingDate, settingFlag, setting9, setting10, setting11, setting12, setting13)
             ExportPathBox.Text = exportPath
             ExportFileTypeBox.Text = exportFormat
             ' Only an empty path brings in the defaults, and a stored path with an empty format is
