@@ -46,26 +46,26 @@ Public Class EmailSettingsForm
             savedSmtpServer = ""
             savedFromAddress = ""
             Dim settingsFile As String = ""
-            Dim setting1 As String = ""
-            Dim setting2 As String = ""
-            Dim setting3 As String = ""
-            Dim setting4 As String = ""
-            Dim setting5 As String = ""
-            Dim setting6 As String = ""
-            Dim setting7 As String = ""
-            Dim setting8 As String = ""
-            Dim numericSetting As Integer = 2
-            Dim dateSetting As DateTime = Nothing
-            Dim flagSetting As Boolean = False
-            Dim setting9 As String = ""
-            Dim setting10 As String = ""
-            Dim setting11 As String = ""
-            Dim setting12 As String = ""
-            Dim setting13 As String = ""
+            Dim sqlServerName As String = ""
+            Dim sqlAuthenticationMode As String = ""
+            Dim sqlUserName As String = ""
+            Dim sqlPassword As String = ""
+            Dim directoryServerName As String = ""
+            Dim directoryServerConnectOption As String = ""
+            Dim directoryServerUserName As String = ""
+            Dim directoryServerPassword As String = ""
+            Dim daysSinceLastTruncation As Integer = 2
+            Dim lastTruncationDate As DateTime = Nothing
+            Dim isTruncationDisabled As Boolean = False
+            Dim exportPath As String = ""
+            Dim exportFormat As String = ""
+            Dim publishPath As String = ""
+            Dim publishFormat As String = ""
+            Dim publishOption As String = ""
 
             ' Only the SMTP server and sender arguments are read after this call. The others fill
             ' the signature.
-            Pelvera.PELMEDOR.Common.GetServerSettingsfromXML(settingsFile, setting1, setting2, setting3, setting4, setting9, setting10, setting5, setting6, setting7, setting8, numericSetting, dateSetting, flagSetting, savedSmtpServer, savedFromAddress, setting11, setting12, setting13)
+            Pelvera.PELMEDOR.Common.GetServerSettingsfromXML(settingsFile, sqlServerName, sqlAuthenticationMode, sqlUserName, sqlPassword, exportPath, exportFormat, directoryServerName, directoryServerConnectOption, directoryServerUserName, directoryServerPassword, daysSinceLastTruncation, lastTruncationDate, isTruncationDisabled, savedSmtpServer, savedFromAddress, publishPath, publishFormat, publishOption)
             If Not String.IsNullOrEmpty(savedSmtpServer) Then
                 Me.SmtpServerTextBox.Text = savedSmtpServer
             End If
