@@ -249,7 +249,7 @@ Partial Public Class AuditSettingsView
     End Sub
 
     'Applying audit settings to the selected sites
-    Public Sub ConfigureAuditSettings2()
+    Public Sub ConfigureAuditSettings()
         Try
             processStatusUpdater.MarqueeStyle = True
 
@@ -577,7 +577,7 @@ Partial Public Class AuditSettingsView
     Private Sub processStatusUpdater_ProcessStart(ByVal sender As Object, ByVal e As Pelvera.Office.Application.UI.ProcessStartEventArgs) Handles processStatusUpdater.ProcessStart
         processStatusUpdater.CanCancel = True
         If e.ProcessName = "Update Audit Events" Then
-            ConfigureAuditSettings2()
+            ConfigureAuditSettings()
         ElseIf e.ProcessName = "Get Audit Events" Then
             GetSiteAuditSettings2()
         ElseIf e.ProcessName = "Audited URLs" Then
