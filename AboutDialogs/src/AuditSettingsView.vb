@@ -315,7 +315,7 @@ Partial Public Class AuditSettingsView
 
                 ' The saved URL list is written only when the audit events were stored without
                 ' error.
-                If UpdateAuditEvents2(siteAudit) Then
+                If UpdateAuditEvents(siteAudit) Then
                     ReadWriteUrlList(False)
                 End If
                 ' Log trimming is applied only when configuring a single site. With "Apply to all"
@@ -459,7 +459,7 @@ Partial Public Class AuditSettingsView
             settingsDataSet = Nothing
         End Try
     End Sub
-    Public Function UpdateAuditEvents2(ByVal siteAudit As Microsoft.SharePoint.SPAudit) As Boolean
+    Public Function UpdateAuditEvents(ByVal siteAudit As Microsoft.SharePoint.SPAudit) As Boolean
         Dim succeeded As Boolean = True
 
         On Error Resume Next
