@@ -579,7 +579,7 @@ Partial Public Class AuditSettingsView
         If e.ProcessName = "Update Audit Events" Then
             ConfigureAuditSettings()
         ElseIf e.ProcessName = "Get Audit Events" Then
-            GetSiteAuditSettings2()
+            GetSiteAuditSettings()
         ElseIf e.ProcessName = "Audited URLs" Then
             ReadWriteUrlList(True)
         ElseIf e.ProcessName = "Add URL" Then
@@ -588,7 +588,7 @@ Partial Public Class AuditSettingsView
     End Sub
 
     'Get Site Audit Info
-    Public Sub GetSiteAuditSettings2()
+    Public Sub GetSiteAuditSettings()
         On Error Resume Next
         Dim auditText As String
 
