@@ -38,7 +38,7 @@ Partial Public Class CustomViewForm
 #Region "Event Handlers"
 
     Private Sub CustomViewForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        LoadFields2()
+        LoadFields()
     End Sub
 
     ''' <summary>
@@ -48,7 +48,7 @@ Partial Public Class CustomViewForm
     Private Sub CustomViewForm_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
         ApplySavedFieldChecks()
         MarkGroupByFields()
-        ' The fixed node indexes below follow the order in which LoadFields2 added the fields.
+        ' The fixed node indexes below follow the order in which LoadFields added the fields.
         ' Changes to that order shift which columns are affected.
         If String.Equals(Common.GReportName, "Recycle Bin Summary") Then
             ' An empty shared filter value means this runs for the first time. Only then are these
@@ -504,7 +504,7 @@ Err_Handler:
     ''' Loads the report's fields into the treeview.
     ''' </summary>
     ''' <remarks></remarks>
-    Public Sub LoadFields2()
+    Public Sub LoadFields()
 
         On Error GoTo Err_Handler
 
