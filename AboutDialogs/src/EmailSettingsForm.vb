@@ -572,12 +572,12 @@ Public Class EmailSettingsForm
                             ' Entries already in unresolvedNames skip the lookup and stay red.
                             If unresolvedNames IsNot Nothing AndAlso unresolvedNames.Count > 0 Then
                                 If Not unresolvedNames.Contains(string0) Then
-                                    resolvedName = GetActiveDirectoryUsers2(string0, isResolved, email)
+                                    resolvedName = GetActiveDirectoryUsers(string0, isResolved, email)
                                 Else
                                     resolvedName = string0
                                 End If
                             Else
-                                resolvedName = GetActiveDirectoryUsers2(string0, isResolved, email)
+                                resolvedName = GetActiveDirectoryUsers(string0, isResolved, email)
                             End If
                             If Not String.IsNullOrEmpty(resolvedName) Then
                                 If isResolved Then
@@ -601,7 +601,7 @@ Public Class EmailSettingsForm
                     singleEmail = ""
                     resolvedName = ""
                     ' A single entry is always looked up.
-                    resolvedName = GetActiveDirectoryUsers2(toText, singleResolved, singleEmail)
+                    resolvedName = GetActiveDirectoryUsers(toText, singleResolved, singleEmail)
                     If Not String.IsNullOrEmpty(resolvedName) Then
 
                         If singleResolved Then
@@ -842,7 +842,7 @@ GoOUt:
     ''' the To box. The outcome is reported through isResolved and email, and the caller adds the
     ''' entry.
     ''' </summary>
-    Public Function GetActiveDirectoryUsers2(ByVal nameValue As String, Optional ByRef isResolved As Boolean = False, Optional ByRef email As String = "") As String
+    Public Function GetActiveDirectoryUsers(ByVal nameValue As String, Optional ByRef isResolved As Boolean = False, Optional ByRef email As String = "") As String
         Dim st As String = ""
         Dim da As OleDb.OleDbDataAdapter
         Dim coonStr As String
