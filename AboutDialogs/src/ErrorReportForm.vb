@@ -67,7 +67,7 @@ Public Class ErrorReportForm
                 objdatatable = Nothing
             End If
         Else
-            FillErrorGrid3()
+            FillErrorGrid()
         End If
         ErrorReportsGrid.Refresh()
 PROC_EXIT:
@@ -76,7 +76,7 @@ PROC_ERR:
         ActiveErrorLogWriter.WriteToLog("ErrorReport", "ErrorReport_Load()", CStr(Err.Number) & vbTab & Err.Description)
         Resume Next
     End Sub
-    Public Sub FillErrorGrid3()
+    Public Sub FillErrorGrid()
         On Error GoTo PROC_ERR
 
         Dim sqlCon As System.Data.SqlClient.SqlConnection = Nothing
