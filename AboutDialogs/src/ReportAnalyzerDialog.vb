@@ -8,7 +8,7 @@ Public Class ReportAnalyzerDialog
     'Form Load->Virtual Event->Calling the Fill grid method to fill multiple error messages in grid
     Private Sub ReportAnalyzerDialog_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Me.Text = "Error Report - " & Pelvera.PELMEDOR.Common.GReportName
-        FillErrorGrid2()
+        FillErrorGrid()
 
     End Sub
     ' Cancel button Click-> Event-> Close is method
@@ -23,7 +23,7 @@ Public Class ReportAnalyzerDialog
 #Region "Page Function"
 
     'function retrieves the error message (Event ID, Cause) from UserErrorDescriptionTable table or UserPermErrorTable table in report database
-    Public Sub FillErrorGrid2()
+    Public Sub FillErrorGrid()
         Try
             Dim table As New System.Data.DataTable
             Using connection As System.Data.SqlClient.SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.Application._reportDatabasePath, False, "", "FillErrorGrid")
