@@ -56,7 +56,7 @@ Public Class ReportAnalyzerDialog
             Else
                 EventCountLabel.Text = "" & EventGrid.Rows.Count.ToString & " events found."
             End If
-            FillSubGrid2()
+            FillSubGrid()
             If Not table Is Nothing Then
                 table = Nothing
             End If
@@ -71,7 +71,7 @@ Public Class ReportAnalyzerDialog
     Private Sub EventGrid_CellContentClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles EventGrid.CellContentClick
 
         Try
-            FillSubGrid2()
+            FillSubGrid()
         Catch ex As Exception
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ReportAnalyzerDialog", "dGridView_CellContentClick()", ex.Message)
         End Try
@@ -90,7 +90,7 @@ Public Class ReportAnalyzerDialog
     End Function
 
     'function to fill the sub grid with problematic SharePoint site URL, containing the selected error
-    Public Sub FillSubGrid2()
+    Public Sub FillSubGrid()
         Try
             ' With no row selected, SelectedRows(0) throws and the catch below logs it, leaving
             ' the sub grid unchanged.
@@ -127,7 +127,7 @@ Public Class ReportAnalyzerDialog
     'After change the selection in parent grid it calling the select row comman which is used to fill sharepoint site,
     'site collection or WSS site if any error found for selected event id
     Private Sub EventGrid_SelectionChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EventGrid.SelectionChanged
-        FillSubGrid2()
+        FillSubGrid()
     End Sub
 #End Region
 
