@@ -31,7 +31,7 @@ Module GridDisplayFunctions2
     Public _reportSource As String = ""
     Public _showAllColumns As Boolean = False
     ''' <summary>
-    ''' FillGridUsingLoop2 and BuildFilterClause read these three fields as the active filter's
+    ''' FillGridUsingLoop and BuildFilterClause read these three fields as the active filter's
     ''' field, operator and value.
     ''' </summary>
     Public _filterField As String
@@ -39,7 +39,7 @@ Module GridDisplayFunctions2
     Public _filterValue As String
     Public _displayedRowCount As Integer = 0
 
-    Public Sub FillGridUsingLoop2(ByVal sgrd As DataGridView, ByVal mquery As String, Optional ByVal resetcolumns As Boolean = False, Optional ByVal MergeCellCount As Integer = 0, Optional ByVal CheckedRowsCount As Integer = 0, Optional ByVal AuditLogText As String = "", Optional ByVal ReportFieldsSet As Boolean = False)
+    Public Sub FillGridUsingLoop(ByVal sgrd As DataGridView, ByVal mquery As String, Optional ByVal resetcolumns As Boolean = False, Optional ByVal MergeCellCount As Integer = 0, Optional ByVal CheckedRowsCount As Integer = 0, Optional ByVal AuditLogText As String = "", Optional ByVal ReportFieldsSet As Boolean = False)
         My.Forms.MainForm2.Cursor = Cursors.WaitCursor
         LoadLastGeneratedReportName.lastSelectedReportName = Common.GSelectedReportNode
         Dim rowCountInGrid As Integer = 0
@@ -1453,7 +1453,7 @@ ErrHandler:
                 sgrd.DataSource = dt
             End Using
 
-            ' This removes the placeholder new row that FillGridUsingLoop2 turns on before calling
+            ' This removes the placeholder new row that FillGridUsingLoop turns on before calling
             ' here. The first column is then sized to fit the message.
             sgrd.AllowUserToAddRows = False
             sgrd.AutoResizeColumn(0)

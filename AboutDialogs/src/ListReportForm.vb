@@ -711,7 +711,7 @@ CommonErrHandler:
 
     Public Sub FillGrid2(len As String)
         Try
-            GridDisplayFunctions2.FillGridUsingLoop2(ListGrid, len, False, 0, 0, "", False)
+            GridDisplayFunctions2.FillGridUsingLoop(ListGrid, len, False, 0, 0, "", False)
 
             If ListGrid.RowCount = 1 Then
                 If ListGrid(0, 0).Value = "No records found" Then
@@ -739,7 +739,7 @@ CommonErrHandler:
 
             ' _groupByQuery is built by GroupBySelectedChanged, which runs from the ProcessStart
             ' handler. This fill uses whatever text that field holds when it is reached.
-            GridDisplayFunctions2.FillGridUsingLoop2(Me.ListGrid, _groupByQuery, IIf(Me.Definition.ReportName() = "List Visits", True, False), 0, 0, Me.GroupByCombo.Text, False)
+            GridDisplayFunctions2.FillGridUsingLoop(Me.ListGrid, _groupByQuery, IIf(Me.Definition.ReportName() = "List Visits", True, False), 0, 0, Me.GroupByCombo.Text, False)
 
 
         End If
@@ -1130,7 +1130,7 @@ CommonErrHandler:
                 listgridSortOrder = 2
             End If
 
-            GridDisplayFunctions2.FillGridUsingLoop2(Me.ListGrid, _groupByQuery, True, e.ColumnIndex, listgridSortOrder, "", False)
+            GridDisplayFunctions2.FillGridUsingLoop(Me.ListGrid, _groupByQuery, True, e.ColumnIndex, listgridSortOrder, "", False)
         End If
     End Sub
 

@@ -404,7 +404,7 @@ err_Handler:
     End Sub
 
     Public Sub BindGrid(ByVal strQuery As String, Optional ByVal isRefreshCachedTable As Boolean = False)
-        GridDisplayFunctions2.FillGridUsingLoop2(SiteGrid, strQuery, False, 0, 0, "", isRefreshCachedTable)
+        GridDisplayFunctions2.FillGridUsingLoop(SiteGrid, strQuery, False, 0, 0, "", isRefreshCachedTable)
         If SiteGrid.RowCount = 1 Then
 
             If SiteGrid.Item(0, 0).Value = "No records found" Then

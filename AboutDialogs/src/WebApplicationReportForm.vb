@@ -235,7 +235,7 @@ L0:
         Resume Next
     End Sub
     Public Sub BindGrid(ByVal recordsQuery As String)
-        GridDisplayFunctions2.FillGridUsingLoop2(ServerGrid, recordsQuery, False, 0, 0, "", False)
+        GridDisplayFunctions2.FillGridUsingLoop(ServerGrid, recordsQuery, False, 0, 0, "", False)
     End Sub
 
     Private Function MakeWebApplicationGroupByFields() As String
