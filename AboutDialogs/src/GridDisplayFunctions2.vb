@@ -759,7 +759,7 @@ ErrHandler:
     ''' must be one of the fixed operator words or symbols. The WHERE clause alone is also kept in
     ''' Common.filterString.
     ''' </summary>
-    Public Function MakeFilterQuery2(ByVal mainTableNameStr As String, ByVal columnsToFetchStr As String, ByVal FieldDisplayName As String, ByVal Condition As String, ByVal FilterKeyWord As String, Optional ByVal isDateTime As Boolean = False) As String
+    Public Function MakeFilterQuery(ByVal mainTableNameStr As String, ByVal columnsToFetchStr As String, ByVal FieldDisplayName As String, ByVal Condition As String, ByVal FilterKeyWord As String, Optional ByVal isDateTime As Boolean = False) As String
         Dim DataTypeStr As String
         Dim filterStringRecord As String = Nothing
 
@@ -965,7 +965,7 @@ ErrHandler:
             filterStr = "SELECT " & columnsToFetchStr & " FROM " & mainTableNameStr & " WHERE [" & FieldDisplayName & "] " & Condition
         Else
             ' The type here comes from CommonFunctions.GetDataType, not the lookups that
-            ' MakeFilterQuery2 uses.
+            ' MakeFilterQuery uses.
             DataTypeStr = CommonFunctions.GetDataType(mainTableNameStr, fieldLookupName)
             If Not DataTypeStr Is Nothing Then
                 If DataTypeStr = "System.Object" Then

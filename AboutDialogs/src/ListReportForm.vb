@@ -201,7 +201,7 @@ Partial Public Class ListReportForm
                             dr("Value") = GridDisplayFunctions2._filterValue
                         End If
 
-                        Query = GridDisplayFunctions2.MakeFilterQuery2(_tableName, GridDisplayFunctions2._selectedFilterValue, dr("Field Name").ToString, dr("Operator").ToString, dr("Value").ToString, False)
+                        Query = GridDisplayFunctions2.MakeFilterQuery(_tableName, GridDisplayFunctions2._selectedFilterValue, dr("Field Name").ToString, dr("Operator").ToString, dr("Value").ToString, False)
                         My.Forms.MainForm2.FilterIndicator.Visible = True
                     Else
                         ' With no saved filter for this report, a plain select of the report

@@ -326,11 +326,11 @@ ErrorHandler:
         ' current column selection. hstrValue is always False here.
         If CommonFunctions.IsEnhancedSTSUsageReport() = True Then
             AppHost.AppGlobals.Forms.MainForm2.RowFilter = _
-                            GridDisplayFunctions2.MakeFilterQuery2(DataTableOperations.GetTableName(Common.GReportCategory, Common.GReportName), _
+                            GridDisplayFunctions2.MakeFilterQuery(DataTableOperations.GetTableName(Common.GReportCategory, Common.GReportName), _
                                                                      "*", FieldNameComboBox.Text, OperatorComboBox.Text, strValue, hstrValue)
         Else
             AppHost.AppGlobals.Forms.MainForm2.RowFilter = _
-                            GridDisplayFunctions2.MakeFilterQuery2(DataTableOperations.GetTableName(Common.GReportCategory, Common.GReportName), _
+                            GridDisplayFunctions2.MakeFilterQuery(DataTableOperations.GetTableName(Common.GReportCategory, Common.GReportName), _
                                                                      GridDisplayFunctions2._selectedFilterValue, FieldNameComboBox.Text, OperatorComboBox.Text, strValue, hstrValue)
         End If
 

@@ -161,7 +161,7 @@ Public Class SiteReportForm
 
     ''' <summary>
     ''' Builds the query for the current report. It first computes the date window. If FilterTable
-    ''' holds a saved filter for this category and name, the query comes from MakeFilterQuery2.
+    ''' holds a saved filter for this category and name, the query comes from MakeFilterQuery.
     ''' Otherwise it is a plain SELECT over _tableName. For the three monthly usage reports the
     ''' result is then replaced outright unless a custom view is active. With On Error GoTo plus
     ''' Resume Next, a failing statement is logged and execution continues with the statement after
@@ -236,7 +236,7 @@ Public Class SiteReportForm
                         End If
 
 
-                        Query = GridDisplayFunctions2.MakeFilterQuery2(_tableName, GridDisplayFunctions2._selectedFilterValue, drTable("Field Name").ToString, drTable("Operator").ToString, drTable("Value").ToString, False)
+                        Query = GridDisplayFunctions2.MakeFilterQuery(_tableName, GridDisplayFunctions2._selectedFilterValue, drTable("Field Name").ToString, drTable("Operator").ToString, drTable("Value").ToString, False)
                         drTable = Nothing
                         AppGlobals.Forms.MainForm2.GetFilterString.Visible = True
                     Else

@@ -135,7 +135,7 @@ Public Class WebApplicationReportForm
                             If lCol("Value").ToString = "" Or lCol("Value").ToString = "Today" Then
                                 lCol("Value") = GridDisplayFunctions2._filterValue
                             End If
-                            strQuery = GridDisplayFunctions2.MakeFilterQuery2(sMetadataTable, GridDisplayFunctions2._selectedFilterValue, lCol("Field Name").ToString, lCol("Operator").ToString, lCol("Value").ToString, False)
+                            strQuery = GridDisplayFunctions2.MakeFilterQuery(sMetadataTable, GridDisplayFunctions2._selectedFilterValue, lCol("Field Name").ToString, lCol("Operator").ToString, lCol("Value").ToString, False)
                             My.Forms.MainForm2.btnFilter.Visible = True
                         Else
                             sGrpBy = MakeWebApplicationGroupByFields()
