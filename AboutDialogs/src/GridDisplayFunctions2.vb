@@ -1100,7 +1100,7 @@ ErrHandler:
     ''' Otherwise the default field list is used, or "" when called from the group-by window. If the
     ''' table query yields Nothing, GIsCustomView keeps its previous value.
     ''' </summary>
-    Public Function GetReportFields2(Optional ByVal GroupByWindow As Boolean = False) As String
+    Public Function GetReportFields(Optional ByVal GroupByWindow As Boolean = False) As String
         On Error Resume Next
         Dim objTableDs As DataTable
         Dim conn As New SqlClient.SqlConnection

@@ -591,7 +591,7 @@ CommonErrHandler:
         If Common.GReportName = "List Visits" And Not Common.GIsCustomView Then
             grpbyfields = MakeGroupByFieldsForListVisitsReport(istransgroup)
         ElseIf ispermissionreportsgroup Then
-            reportfields = GridDisplayFunctions2.GetReportFields2(True)
+            reportfields = GridDisplayFunctions2.GetReportFields(True)
 
             ' Without saved report fields, the columns come from the month list. A custom view
             ' with all fields selected uses every month; otherwise indices 0 to 11 are used, or
@@ -625,7 +625,7 @@ CommonErrHandler:
                 End If
             End If
         Else
-            reportfields = GridDisplayFunctions2.GetReportFields2(False)
+            reportfields = GridDisplayFunctions2.GetReportFields(False)
 
             If Not reportfields = "" Then
                 grpbyfieldsarray = Split(reportfields, "|")

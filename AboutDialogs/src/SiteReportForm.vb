@@ -431,7 +431,7 @@ err_Handler:
         Dim strFields As String = ""
         islargeTable = Pelvera.PELMEDOR.CommonFunctions.IsEnhancedSTSUsageReport(Settings.ReportName())
         If islargeTable Then
-            strFields = GridDisplayFunctions2.GetReportFields2(True)
+            strFields = GridDisplayFunctions2.GetReportFields(True)
             If String.IsNullOrEmpty(strFields) Then
                 If (Pelvera.PELMEDOR.Common.GIsAllFieldsSelectedInCustomView) Then
                     strFields = GetDefaultMonthRangeForSTSReports(First:=0, Last:=ReportContext.UsageMonths.MonthList.Count - 1, strCalculateTotalHitsFlds:=strTotalHits, isModifyClick:=isModifyClick)
@@ -457,7 +457,7 @@ err_Handler:
             End If
 
         Else
-            strFields = GridDisplayFunctions2.GetReportFields2(False)
+            strFields = GridDisplayFunctions2.GetReportFields(False)
             If strFields <> "" Then
                 strFlds = Split(strFields, "|")
 

@@ -247,7 +247,7 @@ L0:
         Dim sFilterWebApplication As String = ""
         vstrGroupByFields = Nothing
         Dim sGroupByCriteria As String = ""
-        sConsolidateGroupByCriteria = GridDisplayFunctions2.GetReportFields2(False)
+        sConsolidateGroupByCriteria = GridDisplayFunctions2.GetReportFields(False)
         If Not sConsolidateGroupByCriteria = "" Then
             vstrGroupByFields = Split(sConsolidateGroupByCriteria, "|")
             Select Case ReportSettings.ReportName
