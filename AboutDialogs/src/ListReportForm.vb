@@ -379,7 +379,7 @@ CommonErrHandler:
         _tableName = CStr(DataTableOperations.GetTableName(Definition.ReportCategory(), Definition.ReportName()))
 
         Query = BuildQuery()
-        FillGrid2(Query)
+        FillGrid(Query)
 
         ' For usage reports the label runs from the earliest of the web's created date and all
         ' ListFromDate entries to the latest ListToDate entry. With no ListToDate entries the end
@@ -524,7 +524,7 @@ CommonErrHandler:
                 Query = BuildQuery()
             End If
 
-            FillGrid2(Query)
+            FillGrid(Query)
             ' For change-log reports, the label shows the start and end dates reported by the data
             ' source after loading.
             If IsChangeLogReport Then
@@ -709,7 +709,7 @@ CommonErrHandler:
         Return (grpbyquery)
     End Function
 
-    Public Sub FillGrid2(len As String)
+    Public Sub FillGrid(len As String)
         Try
             GridDisplayFunctions2.FillGridUsingLoop(ListGrid, len, False, 0, 0, "", False)
 

@@ -1054,7 +1054,7 @@ L1:
 
                         ElseIf ActiveMdiChild.Name = "ListForm" Then
 
-                            _listForm.FillGrid2(CurrentFilter)
+                            _listForm.FillGrid(CurrentFilter)
                         End If
                         ' The label shows the count held by GridDisplayFunctions2 after
                         ' binding.
@@ -1081,7 +1081,7 @@ L1:
                         ElseIf ActiveMdiChild.Name = "ListForm" Then
 
                             CurrentFilter = _listForm.BuildQuery(False, True)
-                            _listForm.FillGrid2(CurrentFilter)
+                            _listForm.FillGrid(CurrentFilter)
 
                         End If
                         LblQuickReportsRowCount.Text = "Number of rows: " & CStr(GridDisplayFunctions2._displayedRowCount)
@@ -1555,7 +1555,7 @@ L0:
                         ElseIf ActiveMdiChild.Name = "ListForm" Then
 
                             reportQuery = _listForm.BuildQuery(False, False)
-                            _listForm.FillGrid2(reportQuery)
+                            _listForm.FillGrid(reportQuery)
 
                         End If
                     End If
