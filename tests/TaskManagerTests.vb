@@ -36,7 +36,7 @@ Public Class TaskManagerTests
         Using manager As New MainForm3()
             Assert.Contains(taskName, manager.TreeTasks.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
             ScheduleTaskManager.CreateScheduleTask(taskName)
-            ScheduleTaskManager.RecreateWindowsTask2(taskName, False, True, "")
+            ScheduleTaskManager.RecreateWindowsTask(taskName, False, True, "")
             Dim job As String = Path.Combine(Root, "jobs", taskName & ".job")
             Assert.Contains("SharePointFarmReporterTaskRunner.exe", File.ReadAllText(job))
             Assert.Contains("""" & taskName & """ ""0""", File.ReadAllText(job))

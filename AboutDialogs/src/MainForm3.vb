@@ -140,7 +140,7 @@ Public Class MainForm3
     ''' <summary>Edits the chosen task's schedule (created when it has none) and saves its job in the scheduler.</summary>
     Private Sub ScheduleTask_Click(ByVal sender As Object, ByVal e As EventArgs)
         If Not TaskChosen() OrElse evaluationPeriodExpired(True) Then Exit Sub
-        ScheduleTaskManager.RecreateWindowsTask2(SelectedTask(), True)
+        ScheduleTaskManager.RecreateWindowsTask(SelectedTask(), True)
     End Sub
 
     Private Sub DeleteTask_Click(ByVal sender As Object, ByVal e As EventArgs)

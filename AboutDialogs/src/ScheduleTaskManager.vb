@@ -61,7 +61,7 @@ Public Class ScheduleTaskManager
         End Try
     End Sub
 
-    Public Shared Sub RecreateWindowsTask2(ByVal taskName As String, Optional ByVal createTravereTaskOnError As Boolean = False, Optional ByVal isRunWithHighestLevelUpgrade As Boolean = False, Optional ByVal password As String = "")
+    Public Shared Sub RecreateWindowsTask(ByVal taskName As String, Optional ByVal createTravereTaskOnError As Boolean = False, Optional ByVal isRunWithHighestLevelUpgrade As Boolean = False, Optional ByVal password As String = "")
         Try
             ' The password is kept in a shared field because the upgrade path below reads it. Each
             ' call overwrites it.
