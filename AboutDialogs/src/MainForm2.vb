@@ -1648,7 +1648,7 @@ L0:
         'Open task status form
         Dim taskStatusForm As New TaskStatusForm()
         ' Passes True here; the start-up call in ShowRecentTaskStatus passes False.
-        taskStatusForm.ShowRecentTasksSummary2(True)
+        taskStatusForm.ShowRecentTasksSummary(True)
         taskStatusForm.Dispose()
         taskStatusForm = Nothing
     End Sub
@@ -2103,7 +2103,7 @@ L0:
 
         'Open task status form
         Dim taskStatusForm As New TaskStatusForm()
-        taskStatusForm.ShowRecentTasksSummary2(False)
+        taskStatusForm.ShowRecentTasksSummary(False)
         taskStatusForm.Dispose()
         taskStatusForm = Nothing
 

@@ -207,7 +207,7 @@ Public Class MainForm3
 
     Private Sub TaskStatus_Click(ByVal sender As Object, ByVal e As EventArgs)
         Using taskStatus As New TaskStatusForm()
-            taskStatus.ShowRecentTasksSummary2(True)
+            taskStatus.ShowRecentTasksSummary(True)
         End Using
     End Sub
 

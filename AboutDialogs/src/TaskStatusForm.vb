@@ -483,7 +483,7 @@ Public Class TaskStatusForm
     ''' getEvaluationPeriodLeft returns exactly 1, it shows the dialog regardless of blnShow and
     ''' ticks the check box. Exceptions are logged under "mainForm".
     ''' </summary>
-    Public Sub ShowRecentTasksSummary2(ByVal blnShow As Boolean)
+    Public Sub ShowRecentTasksSummary(ByVal blnShow As Boolean)
         Dim daysLeft As Integer = 0
         Try
             If Common.Product._licenseType <> "1" Then daysLeft = AppRuntimeHelpers.getEvaluationPeriodLeft()
