@@ -439,7 +439,7 @@ Partial Public Class TaskActivityForm
                     _IsOverwriteSameFileName = True
                 End If
 
-                If _IsOverwriteSameFileName AndAlso ExportAsHtml2(exportFullPath) Then
+                If _IsOverwriteSameFileName AndAlso ExportAsHtml(exportFullPath) Then
                     MsgBox("Exported sucessfully in the following path." & vbCrLf & vbCrLf & exportFullPath, MsgBoxStyle.Information, Common.Product._shortName)
                 End If
 
@@ -1015,7 +1015,7 @@ Partial Public Class TaskActivityForm
                 ResultsGrid.Columns.Clear()
 
                 ' Keep this column order. CellClick relies on its indexes: 3 is Report Status, 4
-                ' is Exported Path and 5 is Published Path. ExportAsHtml2 uses 4 and 5 in the same
+                ' is Exported Path and 5 is Published Path. ExportAsHtml uses 4 and 5 in the same
                 ' way, and CellClick also treats the last column as "Deliver report on no record".
                 ' User reordering changes only DisplayIndex, so these indexes stay valid.
                 ResultsGrid.Columns.Add("Report Name", "Report Name")
@@ -1295,7 +1295,7 @@ Partial Public Class TaskActivityForm
 
     End Sub
 
-    Friend Function ExportAsHtml2(ByVal filePath As String) As Boolean
+    Friend Function ExportAsHtml(ByVal filePath As String) As Boolean
 
         Dim i As Long
         Dim cellText As String = ""
