@@ -18,17 +18,17 @@ Partial Public Class MainForm2
     ''' <summary>The total hits update that the Quick Filter dialog builds for monthly reports.</summary>
     Public TotalHitsUpdateSql As String = ""
 
-    ''' <summary>Opens a report chosen in a report form's wizard (ReloadQuickReportsWizard2).</summary>
+    ''' <summary>Opens a report chosen in a report form's wizard (ReloadQuickReportsWizard).</summary>
     Public Sub ShowReportForm(ByVal frm As Form, ByVal selection As TreeNodeData)
-        ReloadQuickReportsWizard2(frm, selection)
+        ReloadQuickReportsWizard(frm, selection)
     End Sub
 
     Public Sub OpenReport(ByVal frm As Form, ByVal selection As TreeNodeData)
-        ReloadQuickReportsWizard2(frm, selection)
+        ReloadQuickReportsWizard(frm, selection)
     End Sub
 
     Public Sub SurroundCellsWithBorders(ByVal frm As Form, ByVal selection As TreeNodeData)
-        ReloadQuickReportsWizard2(frm, selection)
+        ReloadQuickReportsWizard(frm, selection)
     End Sub
 
     ' The row count of the status bar.

@@ -2130,7 +2130,7 @@ L0:
     ''' Opens a report from a selection made in an open report form. Table handling is the same
     ''' as in LoadQuickReportsWizard. When frm or the options are Nothing, no report opens.
     ''' </summary>
-    Public Sub ReloadQuickReportsWizard2(ByVal frm As Form, ByVal QuickReportWizSelOptions As TreeNodeData)
+    Public Sub ReloadQuickReportsWizard(ByVal frm As Form, ByVal QuickReportWizSelOptions As TreeNodeData)
         On Error GoTo L0
         If frm IsNot Nothing AndAlso QuickReportWizSelOptions IsNot Nothing Then
             Dim _sqlConnection As SqlConnection
