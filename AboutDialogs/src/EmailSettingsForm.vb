@@ -272,17 +272,15 @@ Public Class EmailSettingsForm
                                 End If
                                 Dim TempToAddress As String = toAddresses
                                 Dim invalidAddresses As String = ""
-                                Dim string0 As String
                                 toAddresses = ""
                                 ' Only entries that pass the address-format check are kept. The
                                 ' rejected ones are listed for the user, and the mail still goes
                                 ' to the rest.
                                 For Each address As String In TempToAddress.Split(";"c)
-                                    string0 = address
-                                    If Pelvera.PELMEDOR.Common.IsValidEmailAddressFormat(string0, False) Then
-                                        toAddresses = toAddresses & string0 & ";"
+                                    If Pelvera.PELMEDOR.Common.IsValidEmailAddressFormat(address, False) Then
+                                        toAddresses = toAddresses & address & ";"
                                     Else
-                                        invalidAddresses = invalidAddresses & string0 & ";"
+                                        invalidAddresses = invalidAddresses & address & ";"
                                     End If
                                 Next
                                 If Not String.IsNullOrEmpty(toAddresses) Then
@@ -552,7 +550,6 @@ Public Class EmailSettingsForm
     ''' </summary>
     Private Sub ToCheckNamesButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToCheckNamesButton.Click
         Dim toText As String = ""
-        Dim string0 As String
         Dim isResolved As Boolean
         Dim email As String
         Dim singleResolved As Boolean
@@ -564,35 +561,34 @@ Public Class EmailSettingsForm
             Try
                 If toText.Contains(";") Then
                     For Each item As String In toText.Split(";"c)
-                        string0 = item
-                        If Not String.IsNullOrEmpty(string0) Then
+                        If Not String.IsNullOrEmpty(item) Then
                             isResolved = False
                             email = ""
                             resolvedName = ""
                             ' Entries already in unresolvedNames skip the lookup and stay red.
                             If unresolvedNames IsNot Nothing AndAlso unresolvedNames.Count > 0 Then
-                                If Not unresolvedNames.Contains(string0) Then
-                                    resolvedName = GetActiveDirectoryUsers(string0, isResolved, email)
+                                If Not unresolvedNames.Contains(item) Then
+                                    resolvedName = GetActiveDirectoryUsers(item, isResolved, email)
                                 Else
-                                    resolvedName = string0
+                                    resolvedName = item
                                 End If
                             Else
-                                resolvedName = GetActiveDirectoryUsers(string0, isResolved, email)
+                                resolvedName = GetActiveDirectoryUsers(item, isResolved, email)
                             End If
                             If Not String.IsNullOrEmpty(resolvedName) Then
                                 If isResolved Then
                                     AddRecipientItem(resolvedName, True, email)
                                 Else
-                                    If Not unresolvedNames.Contains(string0) Then
-                                        unresolvedNames.Add(string0)
+                                    If Not unresolvedNames.Contains(item) Then
+                                        unresolvedNames.Add(item)
                                     End If
-                                    AddRecipientItem(string0, False, email)
+                                    AddRecipientItem(item, False, email)
                                 End If
                             Else
-                                If Not unresolvedNames.Contains(string0) Then
-                                    unresolvedNames.Add(string0)
+                                If Not unresolvedNames.Contains(item) Then
+                                    unresolvedNames.Add(item)
                                 End If
-                                AddRecipientItem(string0, False, email)
+                                AddRecipientItem(item, False, email)
                             End If
                         End If
                     Next
