@@ -526,11 +526,11 @@ Module GridDisplayFunctions2
                     If AppStrings.AccessLogs.SiteURLsInsideCollectionUserAccessLog.Count > 0 Or AppStrings.AccessLogs.SiteURLsInsideCollectionGroupAccessLog.Count > 0 Then
                         My.Forms.MainForm2.MnuErrorDetails.Visible = True
                         If My.Forms.MainForm2.mnuOnlyError.Checked Then
-                            Dim usrPermErrDlg1 As New ErrorMessageForm
-                            usrPermErrDlg1.ShowDialog()
-                            usrPermErrDlg1.Close()
-                            usrPermErrDlg1.Dispose()
-                            usrPermErrDlg1 = Nothing
+                            Dim accessLogErrorDialog As New ErrorMessageForm
+                            accessLogErrorDialog.ShowDialog()
+                            accessLogErrorDialog.Close()
+                            accessLogErrorDialog.Dispose()
+                            accessLogErrorDialog = Nothing
                         End If
                     End If
                 End If
