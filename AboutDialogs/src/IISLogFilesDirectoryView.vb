@@ -116,7 +116,7 @@ Public Class IisLogFilesDirectoryView
             Dim customConfig As New CustomConfiguration
 
             'Creating a ApplicationData object instance
-            Dim appData1 As New ApplicationData
+            Dim appData As New ApplicationData
 
             ' Fixed values: this page always turns IIS parsing on and includes system activities.
             Dim lparseiisLog As Boolean = True
@@ -124,10 +124,10 @@ Public Class IisLogFilesDirectoryView
             Dim donotinclude As Boolean = False
 
             'Initialize the ApplicationData obect value
-            appData1.DatabaseName = Common.AppDatabaseName
-            appData1.AllowIISParsing = lparseiisLog
-            appData1.DoNotIncludeSystemActivities = donotinclude
-            customConfig.Application = appData1
+            appData.DatabaseName = Common.AppDatabaseName
+            appData.AllowIISParsing = lparseiisLog
+            appData.DoNotIncludeSystemActivities = donotinclude
+            customConfig.Application = appData
 
             'Get the config file name for writing into it
             Dim WriteFileStream As TextWriter = New StreamWriter(dataDirectory & "\SharePoint Farm Reporter Settings\CustomSettings.xml")
