@@ -326,19 +326,19 @@ Public Class IisLogFilesDirectoryView
     ''' </summary>
     Private Sub DeleteGridRow()
         Dim lGridRowCount As Integer
-        Dim lGridCell1, lGridCell2 As String
+        Dim serverName, logDirectory As String
         Dim lDrRows() As DataRow
         Try
             lGridRowCount = Me.IisLogFilesGrid.Rows.Count
-            lGridCell1 = "" : lGridCell2 = ""
+            serverName = "" : logDirectory = ""
             If lGridRowCount > 0 Then
                 ' Needs a selected row; with none, the exception is caught and logged and nothing
                 ' is removed.
                 Dim lGridCurrentCellRow As Integer = Me.IisLogFilesGrid.SelectedRows(0).Index
-                lGridCell1 = Me.IisLogFilesGrid.Item(0, lGridCurrentCellRow).Value.ToString()
-                lGridCell2 = Me.IisLogFilesGrid.Item(1, lGridCurrentCellRow).Value.ToString()
+                serverName = Me.IisLogFilesGrid.Item(0, lGridCurrentCellRow).Value.ToString()
+                logDirectory = Me.IisLogFilesGrid.Item(1, lGridCurrentCellRow).Value.ToString()
                 lDrRows = Nothing
-                lDrRows = Me.mLogPathTable.Select("[Front-end Web Server]='" & lGridCell1.Replace("'", "''") & "' and [IIS log directory]='" & lGridCell2.Replace("'", "''") & "'")
+                lDrRows = Me.mLogPathTable.Select("[Front-end Web Server]='" & serverName.Replace("'", "''") & "' and [IIS log directory]='" & logDirectory.Replace("'", "''") & "'")
                 If Not lDrRows Is Nothing AndAlso lDrRows.Length > 0 Then
                     Me.mLogPathTable.Rows.Remove(lDrRows(0))
                 End If
@@ -406,16 +406,16 @@ Public Class IisLogFilesDirectoryView
     ''' case, is skipped, and it is skipped silently.
     ''' </summary>
     Private Sub cmdAdd_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AddButton.Click
-        Dim lGridCell1, lGridCell2 As String
+        Dim serverName, logDirectory As String
 
-        lGridCell1 = ""
-        lGridCell2 = ""
+        serverName = ""
+        logDirectory = ""
         Try
-            lGridCell1 = Trim(Me.ServerNamesComboBox.Text)
-            lGridCell2 = Trim(Me.IisLogFilesPathTextBox.Text)
-            If Not String.IsNullOrEmpty(lGridCell1) Then
-                If Not String.IsNullOrEmpty(lGridCell2) Then
-                    If IsValidPath(lGridCell1, lGridCell2) = True Then
+            serverName = Trim(Me.ServerNamesComboBox.Text)
+            logDirectory = Trim(Me.IisLogFilesPathTextBox.Text)
+            If Not String.IsNullOrEmpty(serverName) Then
+                If Not String.IsNullOrEmpty(logDirectory) Then
+                    If IsValidPath(serverName, logDirectory) = True Then
                         Dim lGridRowCount As Integer = 0
                         Dim lIsAdd As Boolean = True
                         AddColumnsPathGrid()
@@ -424,8 +424,8 @@ Public Class IisLogFilesDirectoryView
                             For cnt As Integer = 0 To lGridRowCount - 1
                                 ' Columns are read by position, so the server must stay at index 0
                                 ' and the directory at index 1.
-                                If LCase(Me.mLogPathTable.Rows(cnt).Item(0).ToString()) = LCase(lGridCell1) Then
-                                    If LCase(Me.mLogPathTable.Rows(cnt).Item(1).ToString()) = LCase(lGridCell2) Then
+                                If LCase(Me.mLogPathTable.Rows(cnt).Item(0).ToString()) = LCase(serverName) Then
+                                    If LCase(Me.mLogPathTable.Rows(cnt).Item(1).ToString()) = LCase(logDirectory) Then
                                         lIsAdd = False
                                         Exit For
                                     Else
@@ -438,8 +438,8 @@ Public Class IisLogFilesDirectoryView
                         End If
                         If lIsAdd = True Then
                             Dim lNewRow As DataRow = mLogPathTable.NewRow()
-                            lNewRow("Front-end Web Server") = lGridCell1
-                            lNewRow("IIS log directory") = lGridCell2
+                            lNewRow("Front-end Web Server") = serverName
+                            lNewRow("IIS log directory") = logDirectory
                             mLogPathTable.Rows.Add(lNewRow)
                         End If
                         If Me.mLogPathTable.Rows.Count > 0 Then
