@@ -1303,11 +1303,11 @@ CommonErrHandler:
 
 
             If x = y Or x > y Then
-                Dim temp1 As String
+                Dim monthColumn As String
                 For a As Integer = y To x
-                    temp1 = ""
-                    temp1 = "[" & ReportContext.UsageMonths.MonthList(a) & "]"
-                    groupbyseleted = groupbyseleted & temp1 & "+"
+                    monthColumn = ""
+                    monthColumn = "[" & ReportContext.UsageMonths.MonthList(a) & "]"
+                    groupbyseleted = groupbyseleted & monthColumn & "+"
                     groupbyfields = groupbyfields & "[" & ReportContext.UsageMonths.MonthList(a) & "],"
                 Next
 
