@@ -368,7 +368,7 @@ ErrorHandler:
                     End If
 
                     Try
-                        Dim errorMessage1 As String = ""
+                        Dim contextualMessage As String = ""
                         Dim objReportExporter As ScheduleExporter = Nothing
                         Dim objDBSchedulerTempTbl As Object = Nothing
                         Dim dSchedInfo As New DataSet
@@ -443,9 +443,9 @@ ErrorHandler:
                             End If
 
                             ' With no records, a report-specific message is passed to the exporter
-                            ' through errorMessage1.
+                            ' through contextualMessage.
                             If (RecordCount = 0) Then
-                                errorMessage1 = ReportAnalyzer.GetContextualMessageForNoRecords(Common.GReportName)
+                                contextualMessage = ReportAnalyzer.GetContextualMessageForNoRecords(Common.GReportName)
                             End If
                         Catch ex As Exception
                             ' A failed count is only logged. The export still runs with the
@@ -486,7 +486,7 @@ ErrorHandler:
 
 
                         Try
-                            objReportExporter.ScheduleReportExportSQL(objDBSchedulerTempTbl, GridDisplayFunctions2._currentQuery, Common.AppDatabaseName, SQLServerName, AuthMode, Userid, Pwd, errorMessage1)
+                            objReportExporter.ScheduleReportExportSQL(objDBSchedulerTempTbl, GridDisplayFunctions2._currentQuery, Common.AppDatabaseName, SQLServerName, AuthMode, Userid, Pwd, contextualMessage)
                         Catch ex As Exception
                             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("Error in publishing report:", "PublishReport()-Main" + vbTab + "objReportExporter.ScheduleReportExportSQL" + Common.GReportName + vbTab + ex.Message)
                         End Try
