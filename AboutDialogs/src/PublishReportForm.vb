@@ -223,20 +223,20 @@ Partial Public Class PublishReportForm
 
         'upload the file to library
         Me.StatusUpdater.OnProcessStatusUpdate("Publishing...")
-        Dim oFile As SPFolder
-        Dim fsExcelFile As FileStream = Nothing
-        fsExcelFile = File.OpenRead(FileSource)
+        Dim targetFolder As SPFolder
+        Dim uploadStream As FileStream = Nothing
+        uploadStream = File.OpenRead(FileSource)
         ' OpenWeb on an SPSite built from a URL returns the web that the URL points into, so
         ' GetFolder can take the full folder URL.
-        Dim ospsite1 As SPSite = New SPSite(sFolderURL)
-        Dim ospweb1 As SPWeb = ospsite1.OpenWeb()
-        oFile = ospweb1.GetFolder(sFolderURL)
-        If oFile.Exists Then
+        Dim site As SPSite = New SPSite(sFolderURL)
+        Dim web As SPWeb = site.OpenWeb()
+        targetFolder = web.GetFolder(sFolderURL)
+        If targetFolder.Exists Then
             If Me.DontOverwriteOption.Checked = True Then 'do not overwrite existing file
-                If ospweb1.GetFile(oFile.Url & "/" & ExportFileNameTextBox.Text & "." & sFileType).Exists = False Then
+                If web.GetFile(targetFolder.Url & "/" & ExportFileNameTextBox.Text & "." & sFileType).Exists = False Then
                     ' Overwrite is passed as True, but this branch is reached only after
                     ' confirming that no file of that name exists.
-                    ospweb1.Files.Add(oFile.Url & "/" & Mid(FileSource, InStrRev(FileSource, "\") + 1), fsExcelFile, True)
+                    web.Files.Add(targetFolder.Url & "/" & Mid(FileSource, InStrRev(FileSource, "\") + 1), uploadStream, True)
                     Me.StatusUpdater.MarqueeStyle = False
                     Me.StatusUpdater.OnProcessStatusUpdate("Published", 100)
 
@@ -250,11 +250,11 @@ Partial Public Class PublishReportForm
                 End If
             ElseIf Me.OverwriteOption.Checked = True Then 'create only one version
                 'Delete existing file 
-                If ospweb1.GetFile(oFile.Url & "/" & ExportFileNameTextBox.Text & "." & sFileType).Exists Then
+                If web.GetFile(targetFolder.Url & "/" & ExportFileNameTextBox.Text & "." & sFileType).Exists Then
                     ' The existing file is deleted before adding, so the library keeps only the
                     ' newly uploaded file rather than adding a version on top of the old one.
-                    ospweb1.GetFolder(oFile.Url).Files.Delete(ExportFileNameTextBox.Text & "." & sFileType)
-                    ospweb1.Files.Add(oFile.Url & "/" & Mid(FileSource, InStrRev(FileSource, "\") + 1), fsExcelFile, True)
+                    web.GetFolder(targetFolder.Url).Files.Delete(ExportFileNameTextBox.Text & "." & sFileType)
+                    web.Files.Add(targetFolder.Url & "/" & Mid(FileSource, InStrRev(FileSource, "\") + 1), uploadStream, True)
                     Me.StatusUpdater.MarqueeStyle = False
                     Me.StatusUpdater.OnProcessStatusUpdate("Published", 100)
 
@@ -262,7 +262,7 @@ Partial Public Class PublishReportForm
                     Me.DialogResult = System.Windows.Forms.DialogResult.OK
                     Me.Close()
                 Else
-                    ospweb1.Files.Add(oFile.Url & "/" & Mid(FileSource, InStrRev(FileSource, "\") + 1), fsExcelFile, True)
+                    web.Files.Add(targetFolder.Url & "/" & Mid(FileSource, InStrRev(FileSource, "\") + 1), uploadStream, True)
                     Me.StatusUpdater.OnProcessStatusUpdate("Published", 100)
                     Me.StatusUpdater.MarqueeStyle = False
                     MsgBox("Published successfully.", 64, Common.Product._shortName)
@@ -270,11 +270,11 @@ Partial Public Class PublishReportForm
                     Me.Close()
                 End If
             ElseIf Me.CreateNewVersionOption.Checked = True Then 'create new version
-                If ospweb1.GetFile(oFile.Url & "/" & ExportFileNameTextBox.Text & "." & sFileType).Exists Then
+                If web.GetFile(targetFolder.Url & "/" & ExportFileNameTextBox.Text & "." & sFileType).Exists Then
                     ' A new version is uploaded only when the existing file is not checked out.
                     ' Otherwise the user is asked to check it in, and nothing is uploaded.
-                    If ospweb1.GetFile(oFile.Url & "/" & ExportFileNameTextBox.Text & "." & sFileType).CheckOutType = Microsoft.SharePoint.SPFile.SPCheckOutType.None Then
-                        ospweb1.Files.Add(oFile.Url & "/" & Mid(FileSource, InStrRev(FileSource, "\") + 1), fsExcelFile, True)
+                    If web.GetFile(targetFolder.Url & "/" & ExportFileNameTextBox.Text & "." & sFileType).CheckOutType = Microsoft.SharePoint.SPFile.SPCheckOutType.None Then
+                        web.Files.Add(targetFolder.Url & "/" & Mid(FileSource, InStrRev(FileSource, "\") + 1), uploadStream, True)
                         Me.StatusUpdater.OnProcessStatusUpdate("Published", 100)
                         Me.StatusUpdater.MarqueeStyle = False
                         MsgBox("Published successfully.", 64, Common.Product._shortName)
@@ -283,7 +283,7 @@ Partial Public Class PublishReportForm
                         MessageBox.Show("File '" & ExportFileNameTextBox.Text & "." & FileTypeComboBox.Text & "' already exists in '" & PublishToComboBox.Text & "' and is checked out. Please check-in the file and re-publish the report.", Common.Product._shortName, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information)
                     End If
                 Else
-                    ospweb1.Files.Add(oFile.Url & "/" & Mid(FileSource, InStrRev(FileSource, "\") + 1), fsExcelFile, True)
+                    web.Files.Add(targetFolder.Url & "/" & Mid(FileSource, InStrRev(FileSource, "\") + 1), uploadStream, True)
                     Me.StatusUpdater.MarqueeStyle = False
                     Me.StatusUpdater.OnProcessStatusUpdate("Published", 100)
                     MsgBox("Published successfully.", 64, Common.Product._shortName)
@@ -302,16 +302,16 @@ Partial Public Class PublishReportForm
         ' The site, the web and the local stream are released here, also after an error.
 ReleaseAll:
         On Error Resume Next
-        If Not ospweb1 Is Nothing Then
-            ospweb1.Close()
-            ospweb1.Dispose()
-            ospweb1 = Nothing
+        If Not web Is Nothing Then
+            web.Close()
+            web.Dispose()
+            web = Nothing
         End If
-        If Not ospsite1 Is Nothing Then
-            ospsite1.Dispose()
-            ospsite1 = Nothing
+        If Not site Is Nothing Then
+            site.Dispose()
+            site = Nothing
         End If
-        fsExcelFile.Close()
+        uploadStream.Close()
         Exit Sub
 
 ErrorHandler:
