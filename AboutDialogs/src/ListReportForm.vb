@@ -709,9 +709,9 @@ CommonErrHandler:
         Return (grpbyquery)
     End Function
 
-    Public Sub FillGrid(len As String)
+    Public Sub FillGrid(reportQuery As String)
         Try
-            GridDisplayFunctions2.FillGridUsingLoop(ListGrid, len, False, 0, 0, "", False)
+            GridDisplayFunctions2.FillGridUsingLoop(ListGrid, reportQuery, False, 0, 0, "", False)
 
             If ListGrid.RowCount = 1 Then
                 If ListGrid(0, 0).Value = "No records found" Then
