@@ -235,8 +235,8 @@ Public Class IisLogFilesDirectoryView
             Try
                 ' The prerequisite warning shows only when the check returns False. If the check
                 ' throws, the warning stays hidden and the error is logged.
-                Dim checkEnableEnglishCharString As Boolean = Pelvera.PELMEDOR.CommonFunctions.checkODBCAndCustomLoggingEnabledOrNot()
-                If checkEnableEnglishCharString = False Then
+                Dim isOdbcAndCustomLoggingEnabled As Boolean = Pelvera.PELMEDOR.CommonFunctions.checkODBCAndCustomLoggingEnabledOrNot()
+                If isOdbcAndCustomLoggingEnabled = False Then
                     Me.OdbcPanel.Visible = True
                 Else
                     Me.OdbcPanel.Visible = False
