@@ -575,22 +575,22 @@ CommonErrHandler:
         Dim x As Integer
         Dim grpbyfieldsarray() As String
         Dim grpbyfields As String = ""
-        Dim ispermissionreportsgroup As Boolean
-        Dim checktransgroupfunction As Boolean
+        Dim isEnhancedUsageReport As Boolean
+        Dim sumMonthsIntoTotalHits As Boolean
         Dim reportfields As String = ""
 
         grpbyfieldsarray = Nothing
-        ispermissionreportsgroup = False
-        checktransgroupfunction = False
+        isEnhancedUsageReport = False
+        sumMonthsIntoTotalHits = False
 
-        ispermissionreportsgroup = CommonFunctions.IsEnhancedSTSUsageReport("")
+        isEnhancedUsageReport = CommonFunctions.IsEnhancedSTSUsageReport("")
 
         ' List Visits outside a custom view uses a fixed column order starting with the front-end
         ' server and the selected group column. A custom view of List Visits goes through the
         ' general branches.
         If Common.GReportName = "List Visits" And Not Common.GIsCustomView Then
             grpbyfields = MakeGroupByFieldsForListVisitsReport(istransgroup)
-        ElseIf ispermissionreportsgroup Then
+        ElseIf isEnhancedUsageReport Then
             reportfields = GridDisplayFunctions2.GetReportFields(True)
 
             ' Without saved report fields, the columns come from the month list. A custom view
@@ -612,16 +612,16 @@ CommonErrHandler:
                 ' A field list that holds both "Total Hits" and a "-" turns on the summing below.
                 ' In that mode every field containing "-" is added into the Total Hits expression.
                 If reportfields.Contains("Total Hits") AndAlso reportfields.Contains("-") Then
-                    checktransgroupfunction = True
+                    sumMonthsIntoTotalHits = True
                 Else
-                    checktransgroupfunction = False
+                    sumMonthsIntoTotalHits = False
                 End If
             Else
                 grpbyfields = reportfields
                 If reportfields.Contains("Total Hits") AndAlso reportfields.Contains("-") Then
-                    checktransgroupfunction = True
+                    sumMonthsIntoTotalHits = True
                 Else
-                    checktransgroupfunction = False
+                    sumMonthsIntoTotalHits = False
                 End If
             End If
         Else
@@ -650,7 +650,7 @@ CommonErrHandler:
                 ' The selected group column is skipped here. For the reports in the Case above it
                 ' was already placed first, so it appears only once.
                 If Not comboboxvalues = Me.GroupByCombo.Text Then
-                    If checktransgroupfunction Then
+                    If sumMonthsIntoTotalHits Then
                         If comboboxvalues.Contains("-") Then
                             countfield = countfield & "[" & comboboxvalues & "]" & "+"
                         End If
@@ -661,7 +661,7 @@ CommonErrHandler:
 
             Next
             ' Build the total hits expression for the rights report
-            If checktransgroupfunction Then
+            If sumMonthsIntoTotalHits Then
 
                 ' Fields "Total Hits|A-1|A-2" give countfield "[A-1]+[A-2]", then " (Select
                 ' [A-1]+[A-2] as [Total Hits]) ". "[Total Hits]=" and that text replace the plain
