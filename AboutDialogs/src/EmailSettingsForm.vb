@@ -159,13 +159,13 @@ Public Class EmailSettingsForm
     ''' </summary>
     Private Sub cmdSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SendButton.Click
         Dim hasUnresolvedNames As Boolean = False
-        Dim isCheckNamesTemp As String = ""
+        Dim checkedNames As String = ""
         Dim names() As String
         Dim k As Integer
         Dim currname As String
 
         Dim isAddress As Boolean
-        Dim emailold As String
+        Dim resolvedName As String
         Dim value As MsgBoxResult
         Dim noentries As String
         Try
@@ -206,43 +206,43 @@ Public Class EmailSettingsForm
                                             ' Every collected address ends with ';', which is the
                                             ' form later split and passed to SendEmail.
                                             toAddresses = toAddresses & currname & ";"
-                                            ' isCheckNamesTemp keeps the display names, not the
+                                            ' checkedNames keeps the display names, not the
                                             ' addresses, so the To box can be rebuilt with
                                             ' resolved and unresolved colouring.
-                                            isCheckNamesTemp = isCheckNamesTemp & names(k) & ";"
+                                            checkedNames = checkedNames & names(k) & ";"
                                         ElseIf Not unresolvedNames.Contains(names(k)) Then
                                             isAddress = True
                                         Else
                                             hasUnresolvedNames = True
                                             toAddresses = toAddresses & names(k) & ";"
-                                            isCheckNamesTemp = isCheckNamesTemp & names(k) & ";"
+                                            checkedNames = checkedNames & names(k) & ";"
                                         End If
                                     ElseIf Not unresolvedNames.Contains(names(k)) Then
                                         isAddress = True
                                     Else
                                         hasUnresolvedNames = True
                                         toAddresses = toAddresses & names(k) & ";"
-                                        isCheckNamesTemp = isCheckNamesTemp & names(k) & ";"
+                                        checkedNames = checkedNames & names(k) & ";"
                                     End If
                                     If isAddress Then
                                         If Not unresolvedNames.Contains(names(k)) Then
                                             unresolvedNames.Add(names(k))
                                         End If
-                                        emailold = ""
+                                        resolvedName = ""
                                         ' The typed entry is removed from the box before the
                                         ' lookup because ResolveActiveDirectoryUsers writes its
                                         ' result back into the box. Replace removes every
                                         ' occurrence of the text.
                                         Me.ToRichTextBox.Text = Me.ToRichTextBox.Text.Replace(names(k), "")
-                                        emailold = ResolveActiveDirectoryUsers(names(k).Trim)
-                                        If Not String.IsNullOrEmpty(emailold) Then
-                                            If Pelvera.PELMEDOR.Common.EmailRecipients.ContainsKey(emailold.Trim()) Or Pelvera.PELMEDOR.Common.EmailRecipients.ContainsValue(emailold.Trim()) Then
-                                                currname = Pelvera.PELMEDOR.Common.EmailRecipients(emailold.Trim())
+                                        resolvedName = ResolveActiveDirectoryUsers(names(k).Trim)
+                                        If Not String.IsNullOrEmpty(resolvedName) Then
+                                            If Pelvera.PELMEDOR.Common.EmailRecipients.ContainsKey(resolvedName.Trim()) Or Pelvera.PELMEDOR.Common.EmailRecipients.ContainsValue(resolvedName.Trim()) Then
+                                                currname = Pelvera.PELMEDOR.Common.EmailRecipients(resolvedName.Trim())
                                                 toAddresses = toAddresses & currname & ";"
-                                                isCheckNamesTemp = isCheckNamesTemp & emailold.Trim & ";"
+                                                checkedNames = checkedNames & resolvedName.Trim & ";"
                                             Else
-                                                toAddresses = toAddresses & emailold & ";"
-                                                isCheckNamesTemp = isCheckNamesTemp & emailold.Trim & ";"
+                                                toAddresses = toAddresses & resolvedName & ";"
+                                                checkedNames = checkedNames & resolvedName.Trim & ";"
                                                 hasUnresolvedNames = True
                                             End If
                                         End If
@@ -254,10 +254,10 @@ Public Class EmailSettingsForm
                             ' dialog open.
                             If hasUnresolvedNames Then
                                 Me.ToRichTextBox.Text = ""
-                                AddRecipientItems(isCheckNamesTemp)
+                                AddRecipientItems(checkedNames)
                                 value = MessageBox.Show("Some email accounts could not be resolved." & ControlChars.NewLine & "Do you want to proceed anyway?", Pelvera.PELMEDOR.Common.Product._shortName, MessageBoxButtons.YesNo, MessageBoxIcon.Information)
                                 If value = MsgBoxResult.No Then
-                                    Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("EmailSettings", "cmdSend_Click()", "Cancel Email=" & isCheckNamesTemp)
+                                    Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("EmailSettings", "cmdSend_Click()", "Cancel Email=" & checkedNames)
                                     Exit Sub
                                 Else
                                     Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("EmailSettings", "cmdSend_Click()", "Send in anyway=" & toAddresses)
