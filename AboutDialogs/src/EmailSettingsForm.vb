@@ -677,9 +677,9 @@ Public Class EmailSettingsForm
     Public Function ResolveActiveDirectoryUsers(ByVal nameValue As String) As String
         Dim st As String = ""
         Dim da As OleDb.OleDbDataAdapter
-        Dim connadu As OleDb.OleDbConnection = Nothing
-        Dim coonStr As String
-        Dim SEPA As Char = ";"c
+        Dim connection As OleDb.OleDbConnection = Nothing
+        Dim connectionString As String
+        Dim separator As Char = ";"c
         Dim dsADUsers As DataSet
         Dim dtADUsers As DataTable
         Dim objDomain As Object
@@ -688,7 +688,7 @@ Public Class EmailSettingsForm
         Dim strUserName As String = ""
         Dim strUserMail As String = ""
         Dim objectName As String
-        Dim isfoundReasultName As Boolean
+        Dim isFound As Boolean
         Dim dr As DataRow
         Dim drADUsers As DataRow = Nothing
         Dim frmCheckName As Pelvera.PELMEDOR.CheckNamesDialog
@@ -698,19 +698,19 @@ Public Class EmailSettingsForm
             processStatusUpdater.OnProcessStatusUpdate("Checking Names...")
             processStatusUpdater.MarqueeStyle = True
 
-            coonStr = "Provider=ADsDSOObject;Data Source=Active Directory Provider"
-            connadu = New OleDb.OleDbConnection(coonStr)
-            connadu.Open()
+            connectionString = "Provider=ADsDSOObject;Data Source=Active Directory Provider"
+            connection = New OleDb.OleDbConnection(connectionString)
+            connection.Open()
 
             objDomain = GetObject("LDAP://RootDSE")
             domain = objDomain.Get("RootDomainNamingContext")
 
             domain = "LDAP://" & domain
             If Not String.IsNullOrEmpty(nameValue) Then
-                For Each objectName In nameValue.Split(SEPA)
+                For Each objectName In nameValue.Split(separator)
                     strUserName = ""
                     strUserMail = ""
-                    isfoundReasultName = True
+                    isFound = True
                     If Not String.IsNullOrEmpty(objectName) Then
 
                         If objectName.Contains("@") Then
@@ -723,13 +723,13 @@ Public Class EmailSettingsForm
                             query = "Select Name,mail from '" & domain & "' where objectcategory ='user' and objectclass='user' and Name='" & objectName.Replace("'", "''") & "*'"
                         End If
 
-                        da = New OleDb.OleDbDataAdapter(query, connadu)
+                        da = New OleDb.OleDbDataAdapter(query, connection)
                         dsADUsers = New DataSet
                         da.Fill(dsADUsers, "ADUsers")
                         ' DataAdapter.Fill opens a closed connection itself and closes it again
                         ' afterwards. Later entries in the loop can therefore still query after
                         ' this Close.
-                        connadu.Close()
+                        connection.Close()
 
                         dtADUsers = dsADUsers.Tables("ADUsers")
 
@@ -755,7 +755,7 @@ Public Class EmailSettingsForm
                                 For Each drADUsers In dtADUsers.Rows
                                     strUserMail = drADUsers(0).ToString
                                     If drADUsers("Name").ToString = objectName Then
-                                        isfoundReasultName = False
+                                        isFound = False
                                         AddRecipientItem(objectName, True, strUserMail, objectName)
                                         GoTo GoOUt
                                     End If
@@ -774,7 +774,7 @@ GoOUt:
 
                         ' A False value here means an exact match was already written to the To
                         ' box in the loop above.
-                        If (isfoundReasultName) Then
+                        If (isFound) Then
                             ' The chooser dialog is shown for several candidates or for no match
                             ' at all. If it closes with OK and a pick, the pick is added as
                             ' resolved. If it closes with OK and no pick, the entry is dropped and
@@ -788,7 +788,7 @@ GoOUt:
                                 If frmCheckName.DialogResult = DialogResult.OK Then
                                     If frmCheckName.ChangeToOptionSelected Then
                                         strUserName = frmCheckName.SelectedUserName
-                                        st = st & strUserName & SEPA
+                                        st = st & strUserName & separator
                                         AddRecipientItem(strUserName, True)
                                     Else
                                         st = st
@@ -799,16 +799,16 @@ GoOUt:
                                     frmCheckName = Nothing
                                 Else
                                     strUserName = objectName
-                                    st = st & strUserName & SEPA
+                                    st = st & strUserName & separator
                                     AddRecipientItem(strUserName, False)
                                 End If
                             Else
-                                st = st & strUserName & SEPA
+                                st = st & strUserName & separator
                             End If
                         Else
                             returnName = ""
                             strUserName = objectName
-                            st = st & strUserName & SEPA
+                            st = st & strUserName & separator
                         End If
 
                         dsADUsers = Nothing
@@ -817,7 +817,7 @@ GoOUt:
                     End If
                 Next
                 If Not String.IsNullOrEmpty(st) Then
-                    If st.EndsWith(SEPA) Then
+                    If st.EndsWith(separator) Then
                         st = st.Remove(st.Length - 1, 1)
                     End If
                 End If
@@ -826,7 +826,7 @@ GoOUt:
         Catch ex As Exception
             processStatusUpdater.MarqueeStyle = False
             st = ""
-            If connadu IsNot Nothing Then connadu.Close()
+            If connection IsNot Nothing Then connection.Close()
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("EmailSettings", "RetrieveActiveDirectoryUsers()", ex.Message)
         End Try
         Return st
@@ -841,9 +841,9 @@ GoOUt:
     Public Function GetActiveDirectoryUsers(ByVal nameValue As String, Optional ByRef isResolved As Boolean = False, Optional ByRef email As String = "") As String
         Dim st As String = ""
         Dim da As OleDb.OleDbDataAdapter
-        Dim coonStr As String
-        Dim connadu As OleDb.OleDbConnection = Nothing
-        Dim SEPA As Char = ";"c
+        Dim connectionString As String
+        Dim connection As OleDb.OleDbConnection = Nothing
+        Dim separator As Char = ";"c
         Dim dsADUsers As DataSet
         Dim dtADUsers As DataTable
         Dim rootDse As Object
@@ -851,7 +851,7 @@ GoOUt:
         Dim returnName As String = ""
         Dim domain As String
         Dim objectName As String
-        Dim isfoundReasult As Boolean
+        Dim isFound As Boolean
         Dim dr As DataRow
         Dim drADUsers As DataRow
         Dim frmCheckName As Pelvera.PELMEDOR.CheckNamesDialog
@@ -860,9 +860,9 @@ GoOUt:
             processStatusUpdater.OnProcessStatusUpdate("Checking Names...")
             processStatusUpdater.MarqueeStyle = True
 
-            coonStr = "Provider=ADsDSOObject;Data Source=Active Directory Provider"
-            connadu = New OleDb.OleDbConnection(coonStr)
-            connadu.Open()
+            connectionString = "Provider=ADsDSOObject;Data Source=Active Directory Provider"
+            connection = New OleDb.OleDbConnection(connectionString)
+            connection.Open()
 
             rootDse = GetObject("LDAP://RootDSE")
             domain = rootDse.Get("RootDomainNamingContext")
@@ -870,14 +870,14 @@ GoOUt:
 
             If Not String.IsNullOrEmpty(nameValue) Then
 
-                For Each objectName In nameValue.Split(SEPA)
+                For Each objectName In nameValue.Split(separator)
 
                     returnName = ""
                     email = ""
                     ' isResolved is never reset per entry and only changes in the branches below,
                     ' so callers pass it in as False. email is cleared per entry and ends up
                     ' holding the last entry's value.
-                    isfoundReasult = True
+                    isFound = True
 
                     If Not String.IsNullOrEmpty(objectName) Then
 
@@ -887,10 +887,10 @@ GoOUt:
                             query = "Select Name,mail from '" & domain & "' where objectcategory ='user' and objectclass='user' and Name='" & objectName.Replace("'", "''") & "*'"
                         End If
 
-                        da = New OleDb.OleDbDataAdapter(query, connadu)
+                        da = New OleDb.OleDbDataAdapter(query, connection)
                         dsADUsers = New DataSet
                         da.Fill(dsADUsers, "ADUsers")
-                        connadu.Close()
+                        connection.Close()
 
                         dtADUsers = dsADUsers.Tables("ADUsers")
 
@@ -913,7 +913,7 @@ GoOUt:
                                     ' An exact Name match sets isResolved and stops the scan.
                                     ' email then holds that row's mail value.
                                     If drADUsers("Name").ToString = objectName Then
-                                        isfoundReasult = False
+                                        isFound = False
                                         isResolved = True
                                         email = email
                                         GoTo GoOUt
@@ -930,7 +930,7 @@ GoOUt:
                                 returnName = objectName
                             End If
                         End If
-                        If (isfoundReasult) Then
+                        If (isFound) Then
                             If (dtADUsers.Rows.Count >= 2 And candidateNames.Contains(";")) Or dtADUsers.Rows.Count = 0 Then
 
                                 frmCheckName = New Pelvera.PELMEDOR.CheckNamesDialog(candidateNames, objectName)
@@ -942,7 +942,7 @@ GoOUt:
                                 If frmCheckName.DialogResult = DialogResult.OK Then
                                     If frmCheckName.ChangeToOptionSelected Then
                                         returnName = frmCheckName.SelectedUserName
-                                        st = st & returnName & SEPA
+                                        st = st & returnName & separator
                                         isResolved = True
                                     Else
                                         st = st
@@ -953,16 +953,16 @@ GoOUt:
                                     frmCheckName = Nothing
                                 Else
                                     returnName = objectName
-                                    st = st & returnName & SEPA
+                                    st = st & returnName & separator
                                     isResolved = False
                                 End If
                             Else
-                                st = st & returnName & SEPA
+                                st = st & returnName & separator
                             End If
                         Else
                             candidateNames = ""
                             returnName = objectName
-                            st = st & returnName & SEPA
+                            st = st & returnName & separator
                         End If
 
                         dsADUsers = Nothing
@@ -971,7 +971,7 @@ GoOUt:
                     End If
                 Next
                 If Not String.IsNullOrEmpty(st) Then
-                    If st.EndsWith(SEPA) Then
+                    If st.EndsWith(separator) Then
                         st = st.Remove(st.Length - 1, 1)
                     End If
                 End If
@@ -980,7 +980,7 @@ GoOUt:
         Catch ex As Exception
             processStatusUpdater.MarqueeStyle = False
             st = ""
-            If connadu IsNot Nothing Then connadu.Close()
+            If connection IsNot Nothing Then connection.Close()
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("EmailSettings", "GetActiveDirectoryUsers()", ex.Message)
         End Try
         Return st
