@@ -307,10 +307,8 @@ Public Class TaskStatusForm
     ''' </summary>
     Private Function GetStartDateForRecents(ByVal NoOfDays As Double) As DateTime
         Try
-            Dim D As DateTime
             If NoOfDays > 0 Then
-                D = (Now.Date).AddDays(-NoOfDays)
-                Return D
+                Return (Now.Date).AddDays(-NoOfDays)
             End If
         Catch ex As Exception
             MsgBox("Enter a valid data in 'days' text box.", MsgBoxStyle.Exclamation, AppRuntimeHelpers.WindowTitle)
