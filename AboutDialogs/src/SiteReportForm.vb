@@ -427,10 +427,10 @@ err_Handler:
         Dim isTotalHitsMonthlyReports As Boolean = False
         strFlds = Nothing
         Dim strFieldName As String = ""
-        Dim islargeTable As Boolean = False
+        Dim isEnhancedUsageReport As Boolean = False
         Dim strFields As String = ""
-        islargeTable = Pelvera.PELMEDOR.CommonFunctions.IsEnhancedSTSUsageReport(Settings.ReportName())
-        If islargeTable Then
+        isEnhancedUsageReport = Pelvera.PELMEDOR.CommonFunctions.IsEnhancedSTSUsageReport(Settings.ReportName())
+        If isEnhancedUsageReport Then
             strFields = GridDisplayFunctions2.GetReportFields(True)
             If String.IsNullOrEmpty(strFields) Then
                 If (Pelvera.PELMEDOR.Common.GIsAllFieldsSelectedInCustomView) Then
