@@ -1350,11 +1350,11 @@ CommonErrHandler:
 
             If ReportContext.UsageMonths.MonthList IsNot Nothing AndAlso ReportContext.UsageMonths.MonthList.Count > 0 Then
                 For n As Integer = Startindex To endindex
-                    Dim tempreg As String
-                    tempreg = ""
-                    tempreg = "[" & ReportContext.UsageMonths.MonthList(n) & "]"
-                    countfield = countfield & tempreg & "+"
-                    groupbyfields = groupbyfields & tempreg & ","
+                    Dim monthColumn As String
+                    monthColumn = ""
+                    monthColumn = "[" & ReportContext.UsageMonths.MonthList(n) & "]"
+                    countfield = countfield & monthColumn & "+"
+                    groupbyfields = groupbyfields & monthColumn & ","
                 Next
                 If countfield.EndsWith("+") Then
                     countfield = countfield.Remove((countfield.Length - 1))
