@@ -207,8 +207,8 @@ Module GridDisplayFunctions2
                                             ' which closes the bracket opened before FieldName.
                                             ' For example, Contains "ab" gives "[Field] LIKE
                                             ' '%ab%'".
-                                            Dim FilterStrin As String = BuildFilterClause(FilterCondition, FilterString)
-                                            mQueryReturnUser = "Select [User] from SiteUsagetable where [" & Replace(FieldName, "]", "]]") & FilterStrin
+                                            Dim filterClause As String = BuildFilterClause(FilterCondition, FilterString)
+                                            mQueryReturnUser = "Select [User] from SiteUsagetable where [" & Replace(FieldName, "]", "]]") & filterClause
                                         End If
                                     Else
                                         mQueryReturnUser = "Select [User] from SiteUsagetable"
