@@ -158,15 +158,15 @@ Partial Public Class PublishReportForm
 
         ' Rejects any character of InvalidFileNameChars, or a tab, anywhere in the name.
         For charIndex = 1 To Len(InvalidFileNameChars)
-            If InStr(_fileName, Mid(InvalidFileNameChars, charIndex, 1)) <> 0 OrElse InStr(_fileName, Chr(9)) > 0 Then
-                MessageBox.Show("File Name cannot contain the following characters: " & Chr(13) & Chr(10) & "~ # % & { } / \ | < > . * ? : """, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            If InStr(_fileName, Mid(InvalidFileNameChars, charIndex, 1)) <> 0 OrElse InStr(_fileName, vbTab) > 0 Then
+                MessageBox.Show("File Name cannot contain the following characters: " & vbCrLf & "~ # % & { } / \ | < > . * ? : """, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 ExportFileNameTextBox.Focus()
                 Exit Sub
             End If
         Next
 
-        If (InStr(_fileName, Chr(9)) > 0) Then
-            MessageBox.Show("File Name cannot contain the following characters: " & Chr(13) & Chr(10) & "/ \ | < > * ? : """, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        If (InStr(_fileName, vbTab) > 0) Then
+            MessageBox.Show("File Name cannot contain the following characters: " & vbCrLf & "/ \ | < > * ? : """, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             ExportFileNameTextBox.Focus()
             Exit Sub
         End If
@@ -180,15 +180,15 @@ Partial Public Class PublishReportForm
         End If
         If _fileType <> "MDB" Then
             For charIndex = 1 To Len(InvalidNameChars)
-                If InStr(ExportFileNameTextBox.Text, Mid(InvalidNameChars, charIndex, 1)) <> 0 OrElse InStr(ExportFileNameTextBox.Text, Chr(9)) > 0 Then
-                    MessageBox.Show("File Name cannot contain the following characters: " & Chr(13) & Chr(10) & "/ \ | < > * ? : """, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                If InStr(ExportFileNameTextBox.Text, Mid(InvalidNameChars, charIndex, 1)) <> 0 OrElse InStr(ExportFileNameTextBox.Text, vbTab) > 0 Then
+                    MessageBox.Show("File Name cannot contain the following characters: " & vbCrLf & "/ \ | < > * ? : """, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     Exit Sub
                 End If
             Next
         Else
             For charIndex = 1 To Len(InvalidMdbNameChars)
-                If InStr(ExportFileNameTextBox.Text, Mid(InvalidMdbNameChars, charIndex, 1)) <> 0 OrElse InStr(ExportFileNameTextBox.Text, Chr(9)) > 0 Then
-                    MessageBox.Show("File Name cannot contain the following characters: " & Chr(13) & Chr(10) & "/ \ | < > * ? : ; """, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                If InStr(ExportFileNameTextBox.Text, Mid(InvalidMdbNameChars, charIndex, 1)) <> 0 OrElse InStr(ExportFileNameTextBox.Text, vbTab) > 0 Then
+                    MessageBox.Show("File Name cannot contain the following characters: " & vbCrLf & "/ \ | < > * ? : ; """, Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                     Exit Sub
                 End If
             Next
@@ -204,7 +204,7 @@ Partial Public Class PublishReportForm
             Exit Sub
         End If
         If IsValidFolderURL(folderUrl) = False Then
-            MsgBox("Unable to connect to '" & Trim(folderUrl) & "'." & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "Please enter a valid library URL or ensure you have access to the specified library or folder location.", MsgBoxStyle.Exclamation, Common.Product._shortName)
+            MsgBox("Unable to connect to '" & Trim(folderUrl) & "'." & vbCrLf & vbCrLf & "Please enter a valid library URL or ensure you have access to the specified library or folder location.", MsgBoxStyle.Exclamation, Common.Product._shortName)
             Exit Sub
         End If
         ' Validation ends here. The export and upload run in UpdateProcessStatus when
