@@ -322,7 +322,7 @@ Public Class RunAsForm
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ServerSettings", "IsValidSQLSettings()", ex.Message)
             GridDisplayFunctions2.StatusUpdater.MarqueeStyle = False
             ' The error is shown here, so callers display nothing further on False.
-            MessageBox.Show(ex.Message & Chr(13) + Chr(10) + Chr(13) + Chr(10) + "Ensure the password specified for the SQL user is correct / SQL user has sufficient privileges to manage databases in SQL.", Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            MessageBox.Show(ex.Message & vbCrLf + vbCrLf + "Ensure the password specified for the SQL user is correct / SQL user has sufficient privileges to manage databases in SQL.", Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End Try
         Return isValidConn
     End Function
