@@ -184,7 +184,7 @@ Public Class RunAsForm
             ' the server name stays empty and the Designer default of Windows Authentication
             ' remains.
             If IO.File.Exists(Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\SharePoint Farm Reporter-" & AppMessages.AppRuntimeHelpers.ProductFullName & "-RUNNOW.xml") Then
-                Dim taskFullName = Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\SharePoint Farm Reporter-" & AppMessages.AppRuntimeHelpers.ProductFullName & "-RUNNOW.xml"
+                Dim settingsFile = Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\SharePoint Farm Reporter-" & AppMessages.AppRuntimeHelpers.ProductFullName & "-RUNNOW.xml"
                 dbName = ""
                 documentLocation = ""
                 runNowUserName = ""
@@ -197,9 +197,9 @@ Public Class RunAsForm
                 runUserName = ""
                 runPassword = ""
                 runAsUserType = ""
-                Common.GetServerSettingsfromXML(taskFullName, databaseServerName, databaseServerAuthMode, databaseServerUser, dbName, documentLocation, directoryServerName, directoryServerAuthMode, directoryServerUser, runNowUserName, runNowPassword, iRenewal, runNowDataAvailable, status, scheduledUserName, scheduledPassword, runUserName, runPassword, runAsUserType)
+                Common.GetServerSettingsfromXML(settingsFile, databaseServerName, databaseServerAuthMode, databaseServerUser, dbName, documentLocation, directoryServerName, directoryServerAuthMode, directoryServerUser, runNowUserName, runNowPassword, iRenewal, runNowDataAvailable, status, scheduledUserName, scheduledPassword, runUserName, runPassword, runAsUserType)
             ElseIf IO.File.Exists(Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\ServerSettings.xml") Then
-                Dim taskFullName = Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\ServerSettings.xml"
+                Dim settingsFile = Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\ServerSettings.xml"
                 runAsUserType = ""
                 runPassword = ""
                 runUserName = ""
@@ -211,7 +211,7 @@ Public Class RunAsForm
                 runNowPassword = ""
                 runNowUserName = ""
                 documentLocation = ""
-                Common.GetServerSettingsfromXML(taskFullName, databaseServerName, databaseServerAuthMode, databaseServerUser, databaseServerPassword, runAsUserType, directoryServerName, directoryServerAuthMode, directoryServerUser, runPassword, runUserName, iRenewal, runNowDataAvailable, status, scheduledPassword, scheduledUserName, runNowPassword, runNowUserName, documentLocation)
+                Common.GetServerSettingsfromXML(settingsFile, databaseServerName, databaseServerAuthMode, databaseServerUser, databaseServerPassword, runAsUserType, directoryServerName, directoryServerAuthMode, directoryServerUser, runPassword, runUserName, iRenewal, runNowDataAvailable, status, scheduledPassword, scheduledUserName, runNowPassword, runNowUserName, documentLocation)
             End If
 
             SqlServerNameBox.Text = databaseServerName
