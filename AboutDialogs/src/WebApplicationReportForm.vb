@@ -83,9 +83,9 @@ Public Class WebApplicationReportForm
         End If
 
         ' Only the reports listed here offer the Modify button.
-        Dim lMaxVersions As String() = {"Managed Metadata Collection", "Sandboxed Solutions", "Authentication Providers", "Alternate Access Mappings", "SharePoint Designer Settings - Site Collection Level", "Blocked File Types", "Site Collection Features", "Site Collection Administrators", "Site Collection Workflow Templates", "Page Visits", "Site Collection Quotas and Locks", "Site Collection Summary"}
+        Dim modifiableReports As String() = {"Managed Metadata Collection", "Sandboxed Solutions", "Authentication Providers", "Alternate Access Mappings", "SharePoint Designer Settings - Site Collection Level", "Blocked File Types", "Site Collection Features", "Site Collection Administrators", "Site Collection Workflow Templates", "Page Visits", "Site Collection Quotas and Locks", "Site Collection Summary"}
         Dim blnExists As Boolean = False
-        For Each strValue In lMaxVersions
+        For Each strValue In modifiableReports
             If strValue = Common.GReportName Then
                 blnExists = True
             End If
