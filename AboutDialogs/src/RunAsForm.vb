@@ -24,7 +24,7 @@ Public Class RunAsForm
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OkButton.Click
 
         Dim authenticationMode As String = ""
-        Dim taskFullName, directoryServerName, directoryServerAuthMode, directoryServerUser, directoryServerPassword As String
+        Dim settingsFile, directoryServerName, directoryServerAuthMode, directoryServerUser, directoryServerPassword As String
         Dim sqlUser As String = ""
         Dim sqlPassword As String = ""
         Dim username_native As String = ""
@@ -68,8 +68,8 @@ Public Class RunAsForm
 
                     End If
                     Dim dbServerName As String = Trim(SqlServerNameBox.Text)
-                    taskFullName = Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\SharePoint Farm Reporter-" & AppMessages.AppRuntimeHelpers.ProductFullName & "-RUNNOW.xml"
-                    Dim iRenewal As Integer = 1
+                    settingsFile = Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\SharePoint Farm Reporter-" & AppMessages.AppRuntimeHelpers.ProductFullName & "-RUNNOW.xml"
+                    Dim updateMode As Integer = 1
                     directoryServerName = ""
                     directoryServerAuthMode = ""
                     directoryServerUser = ""
@@ -79,18 +79,18 @@ Public Class RunAsForm
                     ' and the dialog stays open.
                     If IsValidSQLSettings(dbServerName, authenticationMode, sqlUser, sqlPassword) Then
                         Common.GetServerSettingsfromXML("", "", "", "", "", "", "", directoryServerName, directoryServerAuthMode, directoryServerUser, directoryServerPassword, 2, DateTime.MinValue, False, "", "", "", "", "")
-                        Common.WriteServerSettingsintoXML(taskFullName, GridDisplayFunctions2.StatusUpdater, iRenewal, dbServerName, authenticationMode, sqlUser, sqlPassword, username_native, user, directoryServerName, directoryServerAuthMode, directoryServerUser, "", 2, DateTime.MinValue, False, "", "", "", "", "")
-                        Dim dbServerUserNme As String = ""
-                        Dim dbserverDomain As String
-                        dbserverDomain = ""
+                        Common.WriteServerSettingsintoXML(settingsFile, GridDisplayFunctions2.StatusUpdater, updateMode, dbServerName, authenticationMode, sqlUser, sqlPassword, username_native, user, directoryServerName, directoryServerAuthMode, directoryServerUser, "", 2, DateTime.MinValue, False, "", "", "", "", "")
+                        Dim sharePointUserName As String = ""
+                        Dim sharePointDomain As String
+                        sharePointDomain = ""
                         If authenticationMode = "SQL Authentication" Then
                             If _sharePointUser.Contains("\") Then
-                                dbserverDomain = (_sharePointUser.Split("\"))(0).ToString
-                                dbServerUserNme = (_sharePointUser.Split("\"))(1).ToString
+                                sharePointDomain = (_sharePointUser.Split("\"))(0).ToString
+                                sharePointUserName = (_sharePointUser.Split("\"))(1).ToString
                                 ' The comparison ignores case. If the account is the current
                                 ' Windows user, the profile is written in this process. Otherwise
                                 ' the credentials go to Common.LaunchNewProcess.
-                                If System.Environment.UserDomainName.ToLower = dbserverDomain.ToLower And System.Environment.UserName.ToLower = dbServerUserNme.ToLower Then
+                                If System.Environment.UserDomainName.ToLower = sharePointDomain.ToLower And System.Environment.UserName.ToLower = sharePointUserName.ToLower Then
                                     ' An existing SQL profile is updated with the new password;
                                     ' otherwise a new one is added.
                                     If (ProfileManagerClass.IsProfileExists(sqlUser)) Then
@@ -101,7 +101,7 @@ Public Class RunAsForm
                                 Else
                                     ' A False result is only logged; the dialog still closes with
                                     ' OK.
-                                    If (Common.LaunchNewProcess(dbserverDomain, dbServerUserNme, _sharePointPassword, sqlUser, sqlPassword) = False) Then
+                                    If (Common.LaunchNewProcess(sharePointDomain, sharePointUserName, _sharePointPassword, sqlUser, sqlPassword) = False) Then
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("PRRunAs", "cmdOK_Click()", "Profile cannot be created.")
                                     End If
                                 End If
@@ -113,14 +113,14 @@ Public Class RunAsForm
                         End If
                         If directoryServerAuthMode = "Specific user account" Then
                             If _sharePointUser.Contains("\") Then
-                                If System.Environment.UserDomainName.ToLower = dbserverDomain.ToLower And System.Environment.UserName.ToLower = dbServerUserNme.ToLower Then
+                                If System.Environment.UserDomainName.ToLower = sharePointDomain.ToLower And System.Environment.UserName.ToLower = sharePointUserName.ToLower Then
                                     ' Unlike the SQL profile, a directory server profile is only
                                     ' added when missing and never updated.
                                     If (ProfileManagerClass.IsProfileExists(directoryServerUser) = False) Then
                                         ProfileManagerClass.AddProfile(directoryServerUser, directoryServerPassword)
                                     End If
                                 Else
-                                    If (Common.LaunchNewProcess(dbserverDomain, dbServerUserNme, _sharePointPassword, directoryServerUser, directoryServerPassword) = False) Then
+                                    If (Common.LaunchNewProcess(sharePointDomain, sharePointUserName, _sharePointPassword, directoryServerUser, directoryServerPassword) = False) Then
                                         ErrorLog.ActiveErrorLogWriter.WriteToLog("PRRunAs", "cmdOK_Click()", "Directory Server Profile cannot be created.")
                                     End If
                                 End If
