@@ -1061,15 +1061,12 @@ Partial Public Class TaskActivityForm
                 ResultsGrid.AllowUserToResizeColumns = True
                 ResultsGrid.Update()
 
-                Dim st As DateTime = Common.FormatDateTime(startTime)
-                startTime = st.ToString("yyyyMMddHHmmss")
+                startTime = Common.FormatDateTime(startTime).ToString("yyyyMMddHHmmss")
 
                 If Trim(endTime) = "" Then
-                    Dim et As DateTime = Common.FormatDateTime(AppHost.AppGlobals.Forms.MainForm3.TaskEndTime.ToString)
-                    endTime = et.ToString("yyyyMMddHHmmss")
+                    endTime = Common.FormatDateTime(AppHost.AppGlobals.Forms.MainForm3.TaskEndTime.ToString).ToString("yyyyMMddHHmmss")
                 Else
-                    Dim endt As DateTime = Common.FormatDateTime(endTime)
-                    endTime = endt.ToString("yyyyMMddHHmmss")
+                    endTime = Common.FormatDateTime(endTime).ToString("yyyyMMddHHmmss")
                 End If
 
                 resultSet.Tables.Add(dtHistory)
