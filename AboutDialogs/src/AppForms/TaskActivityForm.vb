@@ -198,7 +198,7 @@ Partial Public Class TaskActivityForm
     ''' </summary>
     Private Sub DownButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles DownButton.Click
 
-        Dim scheduleStatus As IReportCollector
+        Dim viewerState As IReportCollector
 
         Try
 
@@ -207,8 +207,8 @@ Partial Public Class TaskActivityForm
 
             ' A fresh state object is built for each click, and the times and first/last flags are
             ' read from it, not from currentState.
-            scheduleStatus = New ActivityViewerState(followGridSelection)
-            scheduleStatus.MovePrev()
+            viewerState = New ActivityViewerState(followGridSelection)
+            viewerState.MovePrev()
 
             If followGridSelection Then
                 ' The task name is taken from the source grid's selected row after the move. The
@@ -220,16 +220,16 @@ Partial Public Class TaskActivityForm
             End If
 
             'update history event time details
-            SetTimeInfo(scheduleStatus.StartTime, scheduleStatus.EndTime)
+            SetTimeInfo(viewerState.StartTime, viewerState.EndTime)
 
             'fill start time, end time and other details of selected history event
-            FillTaskExportHistoryDetails(scheduleStatus.StartTime, scheduleStatus.EndTime)
+            FillTaskExportHistoryDetails(viewerState.StartTime, viewerState.EndTime)
 
             'load grid for settings used for the  report generation
             LoadReportSettingsInfoIntoGrid()
 
             'enable the up/down button
-            EnableButtons(scheduleStatus.IsFirstTaskHistoryEvent, scheduleStatus.IsLastTaskHistoryEvent)
+            EnableButtons(viewerState.IsFirstTaskHistoryEvent, viewerState.IsLastTaskHistoryEvent)
 
             Call GridDisplayFunctions2.LockWindowUpdate(0)
 
@@ -247,7 +247,7 @@ Partial Public Class TaskActivityForm
     ''' </summary>
     Private Sub UPButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles UpButton.Click
 
-        Dim scheduleReportInfo As IReportCollector
+        Dim viewerState As IReportCollector
 
         Try
 
@@ -258,8 +258,8 @@ Partial Public Class TaskActivityForm
             ' previous run.
             ResultsGrid.Rows.Clear()
 
-            scheduleReportInfo = New ActivityViewerState(followGridSelection)
-            scheduleReportInfo.MoveNext()
+            viewerState = New ActivityViewerState(followGridSelection)
+            viewerState.MoveNext()
 
             If followGridSelection Then
                 TaskNameBox.Text = CStr(sourceGrid.SelectedRows(0).Cells(0).Value)
@@ -267,16 +267,16 @@ Partial Public Class TaskActivityForm
             End If
 
             'update history event time details
-            SetTimeInfo(scheduleReportInfo.StartTime, scheduleReportInfo.EndTime)
+            SetTimeInfo(viewerState.StartTime, viewerState.EndTime)
 
             'fill start time, end time and other details of selected history event
-            FillTaskExportHistoryDetails(scheduleReportInfo.StartTime, scheduleReportInfo.EndTime)
+            FillTaskExportHistoryDetails(viewerState.StartTime, viewerState.EndTime)
 
             'load grid for settings used for the  report generation
             LoadReportSettingsInfoIntoGrid()
 
             'enable the up/down button
-            EnableButtons(scheduleReportInfo.IsFirstTaskHistoryEvent, scheduleReportInfo.IsLastTaskHistoryEvent)
+            EnableButtons(viewerState.IsFirstTaskHistoryEvent, viewerState.IsLastTaskHistoryEvent)
 
             Call GridDisplayFunctions2.LockWindowUpdate(0)
 
