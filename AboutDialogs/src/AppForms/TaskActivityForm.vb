@@ -313,8 +313,8 @@ Partial Public Class TaskActivityForm
                             Else
                                 ' The last column holds the deliver flag. "No" means the task was
                                 ' set not to deliver a report when there were no records.
-                                Dim isDelivernNoRR As String = Me.ResultsGrid.Item(Me.ResultsGrid.ColumnCount - 1, e.RowIndex).Value.ToString()
-                                If System.String.Equals(isDelivernNoRR, "No") Then
+                                Dim deliverWithoutRecords As String = Me.ResultsGrid.Item(Me.ResultsGrid.ColumnCount - 1, e.RowIndex).Value.ToString()
+                                If System.String.Equals(deliverWithoutRecords, "No") Then
                                     MsgBox("Unable to find the specified file. File is not available due to 'Deliver report even when there are no records to export' option unchecked in the Power Reports task.", MsgBoxStyle.Exclamation, Common.Product._shortName)
                                 Else
                                     MsgBox("Unable to find the specified file. It may be deleted or renamed.", MsgBoxStyle.Exclamation, Common.Product._shortName)
