@@ -1296,7 +1296,7 @@ Partial Public Class TaskActivityForm
 
         Dim i As Long
         Dim cellText As String = ""
-        Dim wdStream As StreamWriter
+        Dim htmlWriter As StreamWriter
         Dim isExported As Boolean
 
         Try
@@ -1304,8 +1304,8 @@ Partial Public Class TaskActivityForm
             isExported = False
             ' CreateText overwrites an existing file without asking. The prompt in cmdExport_Click
             ' is the only check before that.
-            wdStream = System.IO.File.CreateText(filePath)
-            With wdStream
+            htmlWriter = System.IO.File.CreateText(filePath)
+            With htmlWriter
                 .WriteLine("<Html>")
                 .WriteLine(" <Head>")
                 .WriteLine("  <Title>SharePoint Farm Reporter</Title>")
