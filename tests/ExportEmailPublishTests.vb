@@ -191,6 +191,6 @@ Public Class ExportEmailPublishTests
         System.Windows.Forms.Application.DoEvents()
         Assert.Empty(messages)
         Assert.True(dialog.IsDisposed)
-        Assert.Equal("http://localhost/Shared Documents", dialog.fs)
+        Assert.Equal("http://localhost/Shared Documents", dialog.FolderPath)
     End Sub
 End Class

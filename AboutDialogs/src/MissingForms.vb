@@ -67,12 +67,6 @@ Public Class SiteUrlDialog
         End Get
     End Property
 
-    Public ReadOnly Property fs() As String
-        Get
-            Return FolderPath
-        End Get
-    End Property
-
     Protected Overrides Sub OnFormClosing(ByVal e As FormClosingEventArgs)
         ' A library URL may hold spaces ("Shared Documents"), so it is parsed rather than checked as escaped.
         Dim parsed As Uri = Nothing

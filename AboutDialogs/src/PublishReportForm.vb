@@ -542,7 +542,7 @@ ErrorHandler:
         Dim urlDialog As New SiteUrlDialog(5)
         urlDialog.ShowDialog()
         If urlDialog.DialogResult = System.Windows.Forms.DialogResult.OK Then
-            PublishToComboBox.Text = urlDialog.fs
+            PublishToComboBox.Text = urlDialog.FolderPath
         End If
         urlDialog.Close()
         urlDialog.Dispose()

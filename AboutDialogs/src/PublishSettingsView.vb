@@ -126,7 +126,7 @@ Partial Public Class PublishSettingsView
         objPSF = New SiteUrlDialog(5)
         objPSF.ShowDialog()
         If objPSF.DialogResult = DialogResult.OK Then
-            PublishUrlTextBox.Text = objPSF.fs
+            PublishUrlTextBox.Text = objPSF.FolderPath
         End If
         objPSF.Close()
         objPSF.Dispose()
