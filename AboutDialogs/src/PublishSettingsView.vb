@@ -115,7 +115,7 @@ Partial Public Class PublishSettingsView
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Private Sub cmdURLBrowse_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles UrlBrowseButton.Click
-        Dim objPSF As SiteUrlDialog
+        Dim urlDialog As SiteUrlDialog
 
         'Prepare the report settings for a list selection.
         Dim objReportSettings As New TreeNodeData()
@@ -123,14 +123,14 @@ Partial Public Class PublishSettingsView
         objReportSettings.SetReportCategory("LIST")
         objReportSettings.SetReportScope(3)
         Me.Refresh()
-        objPSF = New SiteUrlDialog(5)
-        objPSF.ShowDialog()
-        If objPSF.DialogResult = DialogResult.OK Then
-            PublishUrlTextBox.Text = objPSF.FolderPath
+        urlDialog = New SiteUrlDialog(5)
+        urlDialog.ShowDialog()
+        If urlDialog.DialogResult = DialogResult.OK Then
+            PublishUrlTextBox.Text = urlDialog.FolderPath
         End If
-        objPSF.Close()
-        objPSF.Dispose()
-        objPSF = Nothing
+        urlDialog.Close()
+        urlDialog.Dispose()
+        urlDialog = Nothing
         Me.Refresh()
     End Sub
 
