@@ -773,15 +773,15 @@ err_Handler:
     ''' MonthList(11), requires at least twelve months.
     ''' </summary>
     Private Sub GetSTSReportMonthRange()
-        Dim objUseRange As New MonthSelectionDialog(_startMonth, _endMonth)
+        Dim monthDialog As New MonthSelectionDialog(_startMonth, _endMonth)
 
         Try
             _startMonth = ""
             _endMonth = ""
-            If objUseRange.ShowDialog() = Windows.Forms.DialogResult.OK Then
+            If monthDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
 
-                _startMonth = objUseRange.StartMonthComboBox.Text
-                _endMonth = objUseRange.EndMonthComboBox.Text
+                _startMonth = monthDialog.StartMonthComboBox.Text
+                _endMonth = monthDialog.EndMonthComboBox.Text
 
                 If String.IsNullOrEmpty(_startMonth) Then
                     _startMonth = ReportContext.UsageMonths.MonthList(0)
@@ -802,7 +802,7 @@ err_Handler:
         Catch ex As Exception
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteForm", "GetSTSReportMonthRange()", ex.Message)
         Finally
-            objUseRange.Dispose()
+            monthDialog.Dispose()
         End Try
     End Sub
 
