@@ -404,7 +404,7 @@ Partial Public Class AuditSettingsView
                 ' ConfiguredUrlListBox.
                 processStatusUpdater.OnProcessStatusUpdate("Writing URLs into XML file...")
                 If urls IsNot Nothing Then
-                    Dim binaryIndex As Integer = System.Array.IndexOf(urls, currentUrl)
+                    Dim currentUrlIndex As Integer = System.Array.IndexOf(urls, currentUrl)
                     ' With "Apply to all" checked, every URL in UrlListBox that is not yet saved is
                     ' appended, not only the site just configured.
                     If ApplyToAllCheckBox.Checked Then
@@ -417,7 +417,7 @@ Partial Public Class AuditSettingsView
                         ' If the file held "A,B" and currentUrl is C, this gives "A,B,C". With no
                         ' file, urlText is empty and gives ",C", and the leading comma is removed
                         ' below.
-                        If binaryIndex < 0 Then
+                        If currentUrlIndex < 0 Then
                             urlText = urlText + "," + currentUrl
                         End If
                     End If
