@@ -12,7 +12,7 @@ Public Class DaysOrDateRangeDialog
     Dim SReportName As String = ""
     Dim SReportCollectDataFor As String = ""
     Dim ChangeOldvalue As Boolean = False
-    Dim IReportOldSelectedDays As Integer
+    Dim firstLoadMaxDays As Integer
     Dim IChangeLogRetentionDays As Integer
 
     Public Sub New(ByVal ReportName As String, ByVal reportMaxDays As Integer, ByVal _reportcollectdatafor As String, ByVal iLogRetention As Integer)
@@ -64,7 +64,7 @@ Public Class DaysOrDateRangeDialog
         GetReportMaximumDays()
         ' The limit computed on first load is kept as the cap that the OK handler shows and
         ' restores, even though later calls to GetReportMaximumDays overwrite IReportmaxdays.
-        IReportOldSelectedDays = IReportmaxdays
+        firstLoadMaxDays = IReportmaxdays
         If DateRangeComboBox.Text = "Last N Days" Then
             DaysPanel.Visible = True
         Else
@@ -91,7 +91,7 @@ Public Class DaysOrDateRangeDialog
             EndDatePicker.Value = Common.ReportEndDate
             DateRangeComboBox.Text = "Custom Date"
         End If
-        ' Recomputed after the stored choice is applied. IReportOldSelectedDays keeps the first
+        ' Recomputed after the stored choice is applied. firstLoadMaxDays keeps the first
         ' result.
         GetReportMaximumDays()
         If DaysTextBox.CanFocus Then
@@ -250,22 +250,22 @@ Public Class DaysOrDateRangeDialog
                 ' A value is rejected only when it exceeds both the current maximum and the
                 ' maximum captured at load. For example, with a 200-day limit, entering 250 is
                 ' refused and the box is reset to 200.
-                If (Val(Me.DaysTextBox.Text) > IReportmaxdays And Val(Me.DaysTextBox.Text) > IReportOldSelectedDays) Then
+                If (Val(Me.DaysTextBox.Text) > IReportmaxdays And Val(Me.DaysTextBox.Text) > firstLoadMaxDays) Then
                     ' "List Transaction" is exempt here but absent from the inner list below, so
                     ' it skips both messages and its value is stored whatever its size.
                     If Not (SReportName = "List Activity" Or SReportName = "List Transaction" Or SReportName = "Newly Added Items" Or SReportName = "Last Modified Items" Or SReportName = "Last Deleted Items" Or SReportName = "Site Activity") Then
 
-                        MessageBox.Show("Please enter a value less than or equal to " & IReportOldSelectedDays & ".", Pelvera.PELMEDOR.Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
-                        DaysTextBox.Text = IReportOldSelectedDays.ToString
+                        MessageBox.Show("Please enter a value less than or equal to " & firstLoadMaxDays & ".", Pelvera.PELMEDOR.Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        DaysTextBox.Text = firstLoadMaxDays.ToString
                         Exit Sub
                     Else
                         If (SReportName = "Newly Added Items" Or SReportName = "Last Modified Items" Or SReportName = "Last Deleted Items" Or SReportName = "List Activity" Or SReportName = "Site Activity") Then
 
                             ' Change-log reports get this wording because their limit comes from
                             ' the change log configuration rather than only the site's age.
-                            MessageBox.Show("As per the Change Log configuration, " & SReportName & " report can be generated for " & IReportOldSelectedDays & " days only. Refer Change Log Reports help section for more information.", Pelvera.PELMEDOR.Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                            MessageBox.Show("As per the Change Log configuration, " & SReportName & " report can be generated for " & firstLoadMaxDays & " days only. Refer Change Log Reports help section for more information.", Pelvera.PELMEDOR.Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
 
-                            DaysTextBox.Text = IReportOldSelectedDays.ToString
+                            DaysTextBox.Text = firstLoadMaxDays.ToString
                             Exit Sub
 
                         End If
