@@ -49,9 +49,9 @@ Public Class ScheduleTaskManager
                 schedulerInfo.ScheduleParameter = """" & taskName & """ ""0"""
 
                 If isFromUserInteraction Then
-                    Dim auth As New TaskSettingsDialog(schedulerInfo)
-                    auth.ShowDialog()
-                    auth.Dispose()
+                    Dim settingsDialog As New TaskSettingsDialog(schedulerInfo)
+                    settingsDialog.ShowDialog()
+                    settingsDialog.Dispose()
                 End If
                 Pelvera.Office.Application.Data.XmlSerializationManager(Of Pelvera.Office.Application.Schedule.ScheduleTaskSettings).Serialize(schedulerInfo, scheduleFilePath)
 
@@ -76,7 +76,7 @@ Public Class ScheduleTaskManager
         Dim schedulerInfo As Pelvera.Office.Application.Schedule.ScheduleTaskSettings = Nothing
         Dim scheduleFilePath As String = ""
 
-        Dim authConfigPage As TaskSettingsDialog = Nothing
+        Dim settingsDialog As TaskSettingsDialog = Nothing
 
         Try
             scheduleFilePath = GetScheduleDetailsFilePath(taskName)
@@ -103,9 +103,9 @@ Public Class ScheduleTaskManager
                         schedulerInfo.Password = _schedulePassword
                         schedulerInfo.SaveScheduleSettings()
                     Else
-                        authConfigPage = New TaskSettingsDialog(schedulerInfo)
-                        authConfigPage.ShowDialog()
-                        authConfigPage.Dispose()
+                        settingsDialog = New TaskSettingsDialog(schedulerInfo)
+                        settingsDialog.ShowDialog()
+                        settingsDialog.Dispose()
                     End If
                 End If
             Else
