@@ -61,18 +61,18 @@ Public Class ScheduleTaskManager
         End Try
     End Sub
 
-    Public Shared Sub RecreateWindowsTask(ByVal taskName As String, Optional ByVal createTravereTaskOnError As Boolean = False, Optional ByVal isRunWithHighestLevelUpgrade As Boolean = False, Optional ByVal password As String = "")
+    Public Shared Sub RecreateWindowsTask(ByVal taskName As String, Optional ByVal createTaskIfMissing As Boolean = False, Optional ByVal isRunWithHighestLevelUpgrade As Boolean = False, Optional ByVal password As String = "")
         Try
             ' The password is kept in a shared field because the upgrade path below reads it. Each
             ' call overwrites it.
             _schedulePassword = password
-            DeserializeTaskScheduleSettings(taskName, createTravereTaskOnError, isRunWithHighestLevelUpgrade)
+            DeserializeTaskScheduleSettings(taskName, createTaskIfMissing, isRunWithHighestLevelUpgrade)
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("PRTaskSerializationManager", "RecreateWindowsTask()", ex.Message, "Task Name: " & taskName)
         End Try
     End Sub
 
-    Private Shared Sub DeserializeTaskScheduleSettings(ByVal taskName As String, Optional ByVal createTravereTaskOnError As Boolean = False, Optional ByVal isRunWithHighestLevelUpgrade As Boolean = False)
+    Private Shared Sub DeserializeTaskScheduleSettings(ByVal taskName As String, Optional ByVal createTaskIfMissing As Boolean = False, Optional ByVal isRunWithHighestLevelUpgrade As Boolean = False)
         Dim schedulerInfo As Pelvera.Office.Application.Schedule.ScheduleTaskSettings = Nothing
         Dim scheduleFilePath As String = ""
 
@@ -111,7 +111,7 @@ Public Class ScheduleTaskManager
             Else
                 ' If there is no settings file, new settings are created, but only when the caller
                 ' asks for it. The dialog is shown.
-                If createTravereTaskOnError Then
+                If createTaskIfMissing Then
                     CreateScheduleTask(taskName, True)
                 End If
             End If
