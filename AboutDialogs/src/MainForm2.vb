@@ -1894,7 +1894,7 @@ L0:
         ' window steps still run after a failing one.
         On Error GoTo L0
         Dim _sqlConnection As SqlConnection
-        Dim releasesqlconnection As Boolean = False
+        Dim createReportTable As Boolean = False
 
         'Loading Quick Reports UI
         Using quickReports As New ReportWizardForm
@@ -1923,7 +1923,7 @@ L0:
 
             ' The first report of the session, or a report different from the previous one,
             ' gets its table created. Choosing the same report again reuses the existing
-            ' tables. releasesqlconnection is True exactly when the table has to be created.
+            ' tables. createReportTable is True exactly when the table has to be created.
             If Not String.IsNullOrEmpty(_prevReport) Then
                 If Not (_prevReport = _wizardSelectedReports.GetReportName()) Then
 
@@ -1995,14 +1995,14 @@ L0:
 
                     End If
 
-                    releasesqlconnection = True
+                    createReportTable = True
                 End If
             Else
-                releasesqlconnection = True
+                createReportTable = True
             End If
 
             'Creating the pre-calculated table of the selected report
-            If releasesqlconnection Then
+            If createReportTable Then
                 DataTableOperations.CreateRequestedDatabaseTable(_sqlConnection, _wizardSelectedReports.GetReportName(), _wizardSelectedReports.GetReportCategory(), _previousWORTableName, _wizardSelectedReports.ReportUrl, _wizardSelectedReports.ViewName, _wizardSelectedReports.MetadataFormat)
             End If
 
@@ -2134,7 +2134,7 @@ L0:
         On Error GoTo L0
         If frm IsNot Nothing AndAlso QuickReportWizSelOptions IsNot Nothing Then
             Dim _sqlConnection As SqlConnection
-            Dim releasesqlconnection As Boolean = False
+            Dim createReportTable As Boolean = False
             'Store the newly selected options to class level variable
             _wizardSelectedReports = CType(QuickReportWizSelOptions.Clone, TreeNodeData)
             _sqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.AppDatabaseName, False, "", "ReloadQuickReportsWizard()")
@@ -2208,13 +2208,13 @@ L0:
 
                     End If
 
-                    releasesqlconnection = True
+                    createReportTable = True
                 End If
             Else
-                releasesqlconnection = True
+                createReportTable = True
             End If
 
-            If releasesqlconnection Then
+            If createReportTable Then
                 DataTableOperations.CreateRequestedDatabaseTable(_sqlConnection, _wizardSelectedReports.GetReportName(), _wizardSelectedReports.GetReportCategory(), _previousWORTableName, _wizardSelectedReports.ReportUrl, _wizardSelectedReports.ViewName, _wizardSelectedReports.MetadataFormat)
             End If
 
