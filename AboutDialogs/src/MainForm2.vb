@@ -106,7 +106,7 @@ Partial Public Class MainForm2
     ''' Table name for the newly chosen report. After the table work it is copied to
     ''' _createdWORTableName.
     ''' </summary>
-    Private _previousWORTableName As String = ""
+    Private _selectedWORTableName As String = ""
 
 #End Region
 
@@ -1919,7 +1919,7 @@ L0:
             _sqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.AppDatabaseName, False, "", "LoadQuickReportsWizard()")
 
             'Get the table name from the newly selected option and compare with the previously selected option, if different then drop the previously selected tables first
-            _previousWORTableName = CStr(DataTableOperations.GetTableName(_wizardSelectedReports.GetReportCategory(), _wizardSelectedReports.GetReportName()))
+            _selectedWORTableName = CStr(DataTableOperations.GetTableName(_wizardSelectedReports.GetReportCategory(), _wizardSelectedReports.GetReportName()))
 
             ' The first report of the session, or a report different from the previous one,
             ' gets its table created. Choosing the same report again reuses the existing
@@ -2003,7 +2003,7 @@ L0:
 
             'Creating the pre-calculated table of the selected report
             If createReportTable Then
-                DataTableOperations.CreateRequestedDatabaseTable(_sqlConnection, _wizardSelectedReports.GetReportName(), _wizardSelectedReports.GetReportCategory(), _previousWORTableName, _wizardSelectedReports.ReportUrl, _wizardSelectedReports.ViewName, _wizardSelectedReports.MetadataFormat)
+                DataTableOperations.CreateRequestedDatabaseTable(_sqlConnection, _wizardSelectedReports.GetReportName(), _wizardSelectedReports.GetReportCategory(), _selectedWORTableName, _wizardSelectedReports.ReportUrl, _wizardSelectedReports.ViewName, _wizardSelectedReports.MetadataFormat)
             End If
 
             If _sqlConnection IsNot Nothing Then
@@ -2016,7 +2016,7 @@ L0:
             ' Recorded after the table work, so the next selection is compared against this
             ' report and drops this table.
             _prevReport = _wizardSelectedReports.GetReportName()
-            _createdWORTableName = _previousWORTableName
+            _createdWORTableName = _selectedWORTableName
 
             System.Windows.Forms.Application.DoEvents()
             ' Report levels are matched in both upper and mixed case. The active child is
@@ -2140,7 +2140,7 @@ L0:
             _sqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Common.AppDatabaseName, False, "", "ReloadQuickReportsWizard()")
 
             'Get the table name from the newly selected option and compare with the previously selected option
-            _previousWORTableName = CStr(DataTableOperations.GetTableName(_wizardSelectedReports.GetReportCategory(), _wizardSelectedReports.GetReportName()))
+            _selectedWORTableName = CStr(DataTableOperations.GetTableName(_wizardSelectedReports.GetReportCategory(), _wizardSelectedReports.GetReportName()))
 
             If Not String.IsNullOrEmpty(_prevReport) Then
 
@@ -2215,7 +2215,7 @@ L0:
             End If
 
             If createReportTable Then
-                DataTableOperations.CreateRequestedDatabaseTable(_sqlConnection, _wizardSelectedReports.GetReportName(), _wizardSelectedReports.GetReportCategory(), _previousWORTableName, _wizardSelectedReports.ReportUrl, _wizardSelectedReports.ViewName, _wizardSelectedReports.MetadataFormat)
+                DataTableOperations.CreateRequestedDatabaseTable(_sqlConnection, _wizardSelectedReports.GetReportName(), _wizardSelectedReports.GetReportCategory(), _selectedWORTableName, _wizardSelectedReports.ReportUrl, _wizardSelectedReports.ViewName, _wizardSelectedReports.MetadataFormat)
             End If
 
             If _sqlConnection IsNot Nothing Then
@@ -2226,7 +2226,7 @@ L0:
             End If
 
             _prevReport = _wizardSelectedReports.GetReportName()
-            _createdWORTableName = _previousWORTableName
+            _createdWORTableName = _selectedWORTableName
 
             System.Windows.Forms.Application.DoEvents()
             ' Only frm is closed, and only when it is the active child. Unlike
