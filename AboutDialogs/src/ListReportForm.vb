@@ -1191,16 +1191,16 @@ CommonErrHandler:
 
 
     Private Sub SelectStsMonthRange()
-        Dim selectmonth As New MonthSelectionDialog(_startMonth, _endMonth)
+        Dim monthDialog As New MonthSelectionDialog(_startMonth, _endMonth)
         Try
             ' The dialog is seeded with the previous months before they are cleared, so a
             ' cancelled dialog leaves both months empty.
             _startMonth = ""
             _endMonth = ""
-            If selectmonth.ShowDialog = Windows.Forms.DialogResult.OK Then
+            If monthDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
 
-                _startMonth = selectmonth.StartMonthComboBox.Text
-                _endMonth = selectmonth.EndMonthComboBox.Text
+                _startMonth = monthDialog.StartMonthComboBox.Text
+                _endMonth = monthDialog.EndMonthComboBox.Text
                 ' An empty choice falls back to the first or twelfth entry of MonthList, which
                 ' requires at least twelve months.
                 If String.IsNullOrEmpty(_startMonth) Then
