@@ -1412,10 +1412,10 @@ CommonErrHandler:
     ''' Maps an English three-letter month abbreviation, matched case-sensitively, to 1-12. Any
     ''' other text gives 0.
     ''' </summary>
-    Private Function GetMonthNumber(ByVal pReportName As String) As Integer
+    Private Function GetMonthNumber(ByVal monthName As String) As Integer
         Dim Result As Integer = 0
         Try
-            Select Case pReportName
+            Select Case monthName
 
                 Case "Jan"
 
