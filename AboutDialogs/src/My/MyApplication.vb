@@ -41,7 +41,7 @@ Namespace My
                     .Refresh()
                 End With
                 ' A False result closes the splash and cancels startup.
-                success = Pelvera.PELMEDOR.Common.CreateApplicationFiles(CObj(splash))
+                success = Pelvera.PELMEDOR.Common.CreateApplicationFiles(splash)
                 AboutDialogs.GridDisplayFunctions2.LockWindowUpdate(0L)
                 If success Then
                     splash.Close()
