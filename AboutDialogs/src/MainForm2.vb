@@ -1143,13 +1143,13 @@ L0:
             Dim SqlUserName As String = ""
             Dim Password As String = ""
             Dim Authmode As mGlob.AuthenticationMode
-            Dim Oldtable As New DataTable("ServerParameters")
+            Dim serverParameters As New DataTable("ServerParameters")
 
-            Oldtable.Columns.Add("Server Name")
-            Oldtable.Columns.Add("Authentication Mode")
-            Oldtable.Columns.Add("Username")
-            Oldtable.Columns.Add("Export Path")
-            Oldtable.Columns.Add("Export Format")
+            serverParameters.Columns.Add("Server Name")
+            serverParameters.Columns.Add("Authentication Mode")
+            serverParameters.Columns.Add("Username")
+            serverParameters.Columns.Add("Export Path")
+            serverParameters.Columns.Add("Export Format")
 
             Dim exportpath As String = ""
             Dim exportformat As String = ""
@@ -1210,30 +1210,30 @@ L0:
                 End If
             End Try
 
-            newds.Tables.Add(Oldtable)
+            newds.Tables.Add(serverParameters)
             filename = Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\ServerSettings.xml"
 
             'Load the XML to dataset and table
             If System.IO.File.Exists(filename) Then
                 newds.ReadXml(filename)
-                Oldtable = newds.Tables("ServerParameters")
+                serverParameters = newds.Tables("ServerParameters")
             Else
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("Data", "OpenConnection()", "XML file " & filename & " is not available and Database connection cannot be established.")
             End If
 
             ' Only the first row of ServerParameters is used.
-            If (Not Oldtable Is Nothing) AndAlso Oldtable.Rows.Count > 0 Then
-                ServerName = CStr(Oldtable.Rows(0)("Server Name"))
-                Authentication = CStr(Oldtable.Rows(0)("Authentication Mode"))
-                UserName = CStr(Oldtable.Rows(0)("Username"))
+            If (Not serverParameters Is Nothing) AndAlso serverParameters.Rows.Count > 0 Then
+                ServerName = CStr(serverParameters.Rows(0)("Server Name"))
+                Authentication = CStr(serverParameters.Rows(0)("Authentication Mode"))
+                UserName = CStr(serverParameters.Rows(0)("Username"))
                 Try
-                    exportpath = CStr(Oldtable.Rows(0)("Export Path"))
+                    exportpath = CStr(serverParameters.Rows(0)("Export Path"))
                     ' Any format other than the Excel and CSV entries, including an empty one,
                     ' exports as HTML. A failure while reading the path or format is logged,
                     ' and the export continues with whatever was read.
-                    If Oldtable.Rows(0)("Export Format") = "Microsoft Excel (*.xlsx)" Then
+                    If serverParameters.Rows(0)("Export Format") = "Microsoft Excel (*.xlsx)" Then
                         exportformat = "XLSX"
-                    ElseIf Oldtable.Rows(0)("Export Format") = "CSV (Comma Delimited) (*.csv)" Then
+                    ElseIf serverParameters.Rows(0)("Export Format") = "CSV (Comma Delimited) (*.csv)" Then
                         exportformat = "CSV"
                     Else
                         exportformat = "HTML"
@@ -1387,48 +1387,48 @@ L0:
 
                 'Load the datatable with selected server credentials to report connection
                 Dim Newds As New DataSet
-                Dim Oldprofilename As String = ""
+                Dim sqlProfileName As String = ""
                 Dim Authentication As String = ""
                 Dim filename As String = ""
-                Dim OldServerName As String = ""
+                Dim sqlServerName As String = ""
                 Dim _authenticationUserLogin As String = ""
                 Dim _authenticationPassword As String = ""
                 Dim contextualMessage As String = ""
                 Dim Authmode As mGlob.AuthenticationMode
-                Dim Oldtable As New DataTable("ServerParameters")
+                Dim serverParameters As New DataTable("ServerParameters")
 
-                Oldtable.Columns.Add("Server Name")
-                Oldtable.Columns.Add("Authentication Mode")
-                Oldtable.Columns.Add("Username")
+                serverParameters.Columns.Add("Server Name")
+                serverParameters.Columns.Add("Authentication Mode")
+                serverParameters.Columns.Add("Username")
 
-                Newds.Tables.Add(Oldtable)
+                Newds.Tables.Add(serverParameters)
                 filename = Common.CommonAppDataPath & "\SharePoint Farm Reporter Settings\ServerSettings.xml"
 
                 'Load the XML to dataset and table
                 If System.IO.File.Exists(filename) Then
                     Newds.ReadXml(filename)
-                    Oldtable = Newds.Tables("ServerParameters")
+                    serverParameters = Newds.Tables("ServerParameters")
                 Else
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("Data", "OpenConnection()", "XML file " & filename & " is not available and Database connection cannot be established.")
                 End If
 
-                If (Not Oldtable Is Nothing) AndAlso Oldtable.Rows.Count > 0 Then
-                    OldServerName = CStr(Oldtable.Rows(0)("Server Name"))
-                    Authentication = CStr(Oldtable.Rows(0)("Authentication Mode"))
-                    Oldprofilename = CStr(Oldtable.Rows(0)("Username"))
+                If (Not serverParameters Is Nothing) AndAlso serverParameters.Rows.Count > 0 Then
+                    sqlServerName = CStr(serverParameters.Rows(0)("Server Name"))
+                    Authentication = CStr(serverParameters.Rows(0)("Authentication Mode"))
+                    sqlProfileName = CStr(serverParameters.Rows(0)("Username"))
 
                     If Authentication = "SQL Authentication" Then
                         Authmode = mGlob.AuthenticationMode.SqlServerAuthentication
-                        If ProfileManagerClass.IsProfileExists(Oldprofilename) Then
+                        If ProfileManagerClass.IsProfileExists(sqlProfileName) Then
 
                             Dim Netcredential As System.Net.NetworkCredential
-                            Netcredential = ProfileManagerClass.GetNetworkCredential(Oldprofilename)
+                            Netcredential = ProfileManagerClass.GetNetworkCredential(sqlProfileName)
 
                             _authenticationUserLogin = Netcredential.UserName
                             _authenticationPassword = Netcredential.Password
 
                         Else
-                            ErrorLog.ActiveErrorLogWriter.WriteToLog("Data", "OpenConnection()", "Stored profile for the username '" & Oldprofilename & "' not available.")
+                            ErrorLog.ActiveErrorLogWriter.WriteToLog("Data", "OpenConnection()", "Stored profile for the username '" & sqlProfileName & "' not available.")
                         End If
                     End If
                 End If
@@ -1474,7 +1474,7 @@ L0:
 
                 ' The ORDER BY added above is removed after the mailer returns, using the same
                 ' text; keep both strings identical.
-                _status = Common.SendEmailUsingMailer(False, _directoryForLog, Common.Product._isEvaluationVersion, Common.Product._evalExportRecordCount, Environment.MachineName, Common.GReportCategory, dbOldFormatReportName, Common.GReportName, Common.GReportName, Common.GReportScope, Common.GReportURL, "", "", Common.GReportName, Common.ReportDays, Common.CollectDataFor, Common.ReportStartDate.Date, Common.ReportEndDate.Date, mailFrom, mailTo, "", "", "", "", _exportDirectoryPath, False, _recordCount, GridDisplayFunctions2._currentQuery, Authmode, Common.AppDatabaseName, OldServerName, _authenticationUserLogin, _authenticationPassword, contextualMessage, Common.GReportName, Common.GReportMetadataFormat, Common.GReportViewName, Common.GReportUserName)
+                _status = Common.SendEmailUsingMailer(False, _directoryForLog, Common.Product._isEvaluationVersion, Common.Product._evalExportRecordCount, Environment.MachineName, Common.GReportCategory, dbOldFormatReportName, Common.GReportName, Common.GReportName, Common.GReportScope, Common.GReportURL, "", "", Common.GReportName, Common.ReportDays, Common.CollectDataFor, Common.ReportStartDate.Date, Common.ReportEndDate.Date, mailFrom, mailTo, "", "", "", "", _exportDirectoryPath, False, _recordCount, GridDisplayFunctions2._currentQuery, Authmode, Common.AppDatabaseName, sqlServerName, _authenticationUserLogin, _authenticationPassword, contextualMessage, Common.GReportName, Common.GReportMetadataFormat, Common.GReportViewName, Common.GReportUserName)
                 ' Only Success shows a message. The other statuses show nothing here.
                 Select Case _status
 
