@@ -167,7 +167,7 @@ Public Class EmailSettingsForm
         Dim isAddress As Boolean
         Dim resolvedName As String
         Dim value As MsgBoxResult
-        Dim noentries As String
+        Dim toText As String
         Try
             ' These values are copied into fields because PublishReport reads the fields, not the
             ' controls.
@@ -305,10 +305,10 @@ Public Class EmailSettingsForm
                             Else
                                 ' The address list is empty here, so the box text is shown back in
                                 ' red and the message depends on whether anything was typed.
-                                noentries = Me.ToRichTextBox.Text
+                                toText = Me.ToRichTextBox.Text
                                 Me.ToRichTextBox.Text = ""
-                                AddRecipientItem(noentries, False)
-                                If String.IsNullOrEmpty(noentries) Then
+                                AddRecipientItem(toText, False)
+                                If String.IsNullOrEmpty(toText) Then
                                     MessageBox.Show("Recipients Address should not be empty.", Pelvera.PELMEDOR.Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
                                 Else
                                     MessageBox.Show("Recipients Address has not been resolved.", Pelvera.PELMEDOR.Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Information)
