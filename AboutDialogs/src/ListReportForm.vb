@@ -120,14 +120,14 @@ Partial Public Class ListReportForm
         SetFormCaptionAndTaskBarInfo()
 
         If Common.GReportName = "List Hits" And Common.IISLogBasedUsageReport = True Then
-            Dim wd As Date
-            wd = CommonFunctions.GetWebCreatedDate(Common.GReportURL)
+            Dim webCreatedDate As Date
+            webCreatedDate = CommonFunctions.GetWebCreatedDate(Common.GReportURL)
             Dim lastlistmodifedDate As Date = Date.MinValue
             If Common.ListToDate.Count > 0 Then
                 lastlistmodifedDate = Common.ListToDate.Item(0)
                 ' Find web created date to collect All Iis log files
                 For Each dtItem As Date In Common.ListFromDate
-                    If dtItem < wd Then wd = dtItem
+                    If dtItem < webCreatedDate Then webCreatedDate = dtItem
                 Next
                 ' Find Between which  date changed to collect last iis log files
                 For Each dtItem As Date In Common.ListToDate
@@ -135,11 +135,11 @@ Partial Public Class ListReportForm
                 Next
             End If
 
-            If wd = Date.MinValue Or lastlistmodifedDate = Date.MinValue Then
+            If webCreatedDate = Date.MinValue Or lastlistmodifedDate = Date.MinValue Then
                 AvailableSincePanel.Visible = False
             Else
                 AvailableSinceLabel.Visible = True
-                AvailableSinceLabel.Text = "" & wd.ToString & " - " & lastlistmodifedDate.ToString & ""
+                AvailableSinceLabel.Text = "" & webCreatedDate.ToString & " - " & lastlistmodifedDate.ToString & ""
             End If
 
 
@@ -386,14 +386,14 @@ CommonErrHandler:
         ' stays Date.MinValue and the panel is hidden.
         If (Common.GReportName = "List Hits" And Common.IISLogBasedUsageReport = True) Or Common.GReportName = "List Visits" Or Common.GReportName = "List Hits - Monthly Usage" Then
 
-            Dim wd As Date
-            wd = CommonFunctions.GetWebCreatedDate(Common.GReportURL)
+            Dim webCreatedDate As Date
+            webCreatedDate = CommonFunctions.GetWebCreatedDate(Common.GReportURL)
             Dim lastlistmodifedDate As Date = Date.MinValue
             If Common.ListToDate.Count > 0 Then
                 lastlistmodifedDate = Common.ListToDate.Item(0)
                 ' Find web created date to collect All Iis log files
                 For Each dtItem As Date In Common.ListFromDate
-                    If dtItem < wd Then wd = dtItem
+                    If dtItem < webCreatedDate Then webCreatedDate = dtItem
                 Next
                 ' Find Between which  date changed to collect last iis log files
                 For Each dtItem As Date In Common.ListToDate
@@ -401,12 +401,12 @@ CommonErrHandler:
                 Next
             End If
 
-            If wd = Date.MinValue Or lastlistmodifedDate = Date.MinValue Then
+            If webCreatedDate = Date.MinValue Or lastlistmodifedDate = Date.MinValue Then
                 AvailableSincePanel.Visible = False
             Else
                 AvailableSincePanel.Visible = True
                 AvailableSinceLabel.Visible = True
-                AvailableSinceLabel.Text = "" & wd.ToString & " - " & lastlistmodifedDate.ToString & ""
+                AvailableSinceLabel.Text = "" & webCreatedDate.ToString & " - " & lastlistmodifedDate.ToString & ""
             End If
 
         ElseIf Common.GReportName = "List Hits" Then
@@ -417,12 +417,12 @@ CommonErrHandler:
             ' current time.
             AvailableSinceLabel.Text = "" & Common.ChangeLogReportsDataAvailableSinceDate & " - " & DateTime.Now & ""
         Else
-            Dim wd As Date
+            Dim webCreatedDate As Date
             If Common.GReportName = "Checked Out Documents (Library only)" Then
                 AvailableSincePanel.Visible = True
                 AvailableSinceLabel.Visible = True
-                wd = CommonFunctions.GetWebCreatedDate(Common.GReportURL)
-                AvailableSinceLabel.Text = "" & wd.ToString & " - " & DateTime.Now.ToString & ""
+                webCreatedDate = CommonFunctions.GetWebCreatedDate(Common.GReportURL)
+                AvailableSinceLabel.Text = "" & webCreatedDate.ToString & " - " & DateTime.Now.ToString & ""
 
             ElseIf Common.GReportName.Contains("Audit") Then
                 AvailableSincePanel.Visible = True
@@ -1165,23 +1165,23 @@ CommonErrHandler:
             End If
 
             If (Common.GReportName = "List Hits" Or Common.GReportName = "List Hits - Monthly Usage") And Common.IISLogBasedUsageReport Then
-                Dim wd As Date
-                wd = CommonFunctions.GetWebCreatedDate(Common.GReportURL)
+                Dim webCreatedDate As Date
+                webCreatedDate = CommonFunctions.GetWebCreatedDate(Common.GReportURL)
                 If Common.ListToDate.Count > 0 Then
                     Dim lastlistmodifedDate As Date = Common.ListToDate.Item(0)
                     ' Find web created date to collect All Iis log files
                     For Each dtItem As Date In Common.ListFromDate
-                        If dtItem < wd Then wd = dtItem
+                        If dtItem < webCreatedDate Then webCreatedDate = dtItem
                     Next
                     ' Find Between which  date changed to collect last iis log files
                     For Each dtItem As Date In Common.ListToDate
                         If dtItem > lastlistmodifedDate Then lastlistmodifedDate = dtItem
                     Next
-                    If wd = Date.MinValue Or lastlistmodifedDate = Date.MinValue Then
+                    If webCreatedDate = Date.MinValue Or lastlistmodifedDate = Date.MinValue Then
                         AvailableSincePanel.Visible = False
                     Else
                         AvailableSinceLabel.Visible = True
-                        AvailableSinceLabel.Text = "" & wd.ToString & " - " & lastlistmodifedDate.ToString & ""
+                        AvailableSinceLabel.Text = "" & webCreatedDate.ToString & " - " & lastlistmodifedDate.ToString & ""
                     End If
                 End If
             End If
