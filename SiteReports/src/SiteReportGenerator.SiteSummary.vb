@@ -172,7 +172,7 @@ ErrorHandler:
                 Dim objSPWeb As Microsoft.SharePoint.SPWeb = web
                 Dim objSPFields As Microsoft.SharePoint.SPFieldCollection = objSPWeb.Fields
 
-                'For bug-3751 counting only different from '_hidden'
+                'Counting only different from '_hidden'
                 Dim nSiteColumnCount As Integer = 0
                 For Each field As Microsoft.SharePoint.SPField In objSPFields
                     ' The compare is case-insensitive, so "_Hidden" is excluded too.
