@@ -114,18 +114,3 @@ Namespace Global.AppMessages
     End Module
 
 End Namespace
-
-Namespace Global.AppHost
-
-    ''' <summary>
-    ''' The forms of the main program under the name some of its forms use (My.Forms).
-    ''' </summary>
-    Friend Module AppGlobals
-        Friend ReadOnly Property Forms() As Global.AboutDialogs.My.MyProject.MyForms
-            Get
-                Return Global.AboutDialogs.My.MyProject.Forms
-            End Get
-        End Property
-    End Module
-
-End Namespace

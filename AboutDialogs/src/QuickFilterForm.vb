@@ -153,9 +153,9 @@ ErrorHandler:
                 SqlQueryString = SqlQueryString.Remove(SqlQueryString.Length - 1)
             End If
 
-            AppHost.AppGlobals.Forms.MainForm2.TotalHitsUpdateSql = ""
+            My.Forms.MainForm2.TotalHitsUpdateSql = ""
 
-            AppHost.AppGlobals.Forms.MainForm2.TotalHitsUpdateSql = " Update SiteMonthlyHitsTable set [Total Hits]= (" & SqlQueryString & ") "
+            My.Forms.MainForm2.TotalHitsUpdateSql = " Update SiteMonthlyHitsTable set [Total Hits]= (" & SqlQueryString & ") "
 
             SqlQueryString = " (Select " & SqlQueryString & " as [Total Hits]) "
 
@@ -325,11 +325,11 @@ ErrorHandler:
         ' Monthly usage reports filter over all columns ("*"). Other reports use the grid's
         ' current column selection. hstrValue is always False here.
         If CommonFunctions.IsEnhancedSTSUsageReport() = True Then
-            AppHost.AppGlobals.Forms.MainForm2.RowFilter = _
+            My.Forms.MainForm2.RowFilter = _
                             GridDisplayFunctions2.MakeFilterQuery(DataTableOperations.GetTableName(Common.GReportCategory, Common.GReportName), _
                                                                      "*", FieldNameComboBox.Text, OperatorComboBox.Text, strValue, hstrValue)
         Else
-            AppHost.AppGlobals.Forms.MainForm2.RowFilter = _
+            My.Forms.MainForm2.RowFilter = _
                             GridDisplayFunctions2.MakeFilterQuery(DataTableOperations.GetTableName(Common.GReportCategory, Common.GReportName), _
                                                                      GridDisplayFunctions2._selectedFilterValue, FieldNameComboBox.Text, OperatorComboBox.Text, strValue, hstrValue)
         End If

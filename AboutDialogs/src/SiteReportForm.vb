@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports AppHost
 
 
 Public Class SiteReportForm
@@ -69,26 +68,26 @@ Public Class SiteReportForm
     ''' </summary>
     Private Sub SiteForm_Activated(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Activated
         _sharedSiteGrid = SiteGrid
-        AppGlobals.Forms.MainForm2.SheetAddMenuItem.Enabled = True
-        AppGlobals.Forms.MainForm2.ChangeLogSheetDeleteMenuItem.Enabled = True
-        AppGlobals.Forms.MainForm2.MoreActionsDeleteSheetMenuItem.Enabled = True
-        AppGlobals.Forms.MainForm2.MoreActionsRenameSheetMenuItem.Enabled = True
-        AppGlobals.Forms.MainForm2.SheetRightClickRenameMenuItem.Enabled = True
-        AppGlobals.Forms.MainForm2.ChangeLogSheetSendMailMenuItem.Enabled = True
-        AppGlobals.Forms.MainForm2.FilterCriteriaMenuItem.Enabled = True
-        AppGlobals.Forms.MainForm2.ToolStripLabelNumRows.Text = "Number of rows: " & GridDisplayFunctions2._displayedRowCount
+        My.Forms.MainForm2.SheetAddMenuItem.Enabled = True
+        My.Forms.MainForm2.ChangeLogSheetDeleteMenuItem.Enabled = True
+        My.Forms.MainForm2.MoreActionsDeleteSheetMenuItem.Enabled = True
+        My.Forms.MainForm2.MoreActionsRenameSheetMenuItem.Enabled = True
+        My.Forms.MainForm2.SheetRightClickRenameMenuItem.Enabled = True
+        My.Forms.MainForm2.ChangeLogSheetSendMailMenuItem.Enabled = True
+        My.Forms.MainForm2.FilterCriteriaMenuItem.Enabled = True
+        My.Forms.MainForm2.ToolStripLabelNumRows.Text = "Number of rows: " & GridDisplayFunctions2._displayedRowCount
     End Sub
 
     Private Sub SiteForm_Deactivate(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Deactivate
-        AppGlobals.Forms.MainForm2.SheetAddMenuItem.Enabled = False
-        AppGlobals.Forms.MainForm2.ChangeLogSheetDeleteMenuItem.Enabled = False
-        AppGlobals.Forms.MainForm2.MoreActionsDeleteSheetMenuItem.Enabled = False
-        AppGlobals.Forms.MainForm2.MoreActionsRenameSheetMenuItem.Enabled = False
-        AppGlobals.Forms.MainForm2.SheetRightClickRenameMenuItem.Enabled = False
-        AppGlobals.Forms.MainForm2.ChangeLogSheetSendMailMenuItem.Enabled = False
-        AppGlobals.Forms.MainForm2.FilterCriteriaMenuItem.Enabled = False
+        My.Forms.MainForm2.SheetAddMenuItem.Enabled = False
+        My.Forms.MainForm2.ChangeLogSheetDeleteMenuItem.Enabled = False
+        My.Forms.MainForm2.MoreActionsDeleteSheetMenuItem.Enabled = False
+        My.Forms.MainForm2.MoreActionsRenameSheetMenuItem.Enabled = False
+        My.Forms.MainForm2.SheetRightClickRenameMenuItem.Enabled = False
+        My.Forms.MainForm2.ChangeLogSheetSendMailMenuItem.Enabled = False
+        My.Forms.MainForm2.FilterCriteriaMenuItem.Enabled = False
 
-        AppGlobals.Forms.MainForm2.ToolStripLabelNumRows.Text = ""
+        My.Forms.MainForm2.ToolStripLabelNumRows.Text = ""
 
     End Sub
 
@@ -238,7 +237,7 @@ Public Class SiteReportForm
 
                         Query = GridDisplayFunctions2.MakeFilterQuery(_tableName, GridDisplayFunctions2._selectedFilterValue, drTable("Field Name").ToString, drTable("Operator").ToString, drTable("Value").ToString, False)
                         drTable = Nothing
-                        AppGlobals.Forms.MainForm2.GetFilterString.Visible = True
+                        My.Forms.MainForm2.GetFilterString.Visible = True
                     Else
 
                         strFieldsList = MakeSiteGroupByFields(False)
@@ -261,7 +260,7 @@ Public Class SiteReportForm
                             End If
                         End If
                         GridDisplayFunctions2._selectedFilterValue = strFieldsList
-                        AppGlobals.Forms.MainForm2.GetFilterString.Visible = False
+                        My.Forms.MainForm2.GetFilterString.Visible = False
                     End If
                 End If
             End If
@@ -636,7 +635,7 @@ err_Handler:
                     ResetDisplayOptions()
                     LoadReport()
                 Else
-                    AppGlobals.Forms.MainForm2.SurroundCellsWithBorders(Me, Settings)
+                    My.Forms.MainForm2.SurroundCellsWithBorders(Me, Settings)
                 End If
 
             End If
@@ -1082,7 +1081,7 @@ err_Handler:
     Private Sub ResetDisplayOptions()
         Pelvera.PELMEDOR.Common.GUserPermissionError = False
         Me.WindowState = FormWindowState.Maximized
-        AppGlobals.Forms.MainForm2.ToolStripLabelNumRows.Text = ""
+        My.Forms.MainForm2.ToolStripLabelNumRows.Text = ""
         SharedFilterValue = ""
         IncrementState = ""
         _sharedFilterValue = ""

@@ -174,7 +174,7 @@ Public Class TaskStatusForm
                         For Each dRow In dTempTable.Select("[Start Time] >= #" & CDate(Common.FormatDateTime(strStartTime)).ToString(System.Globalization.CultureInfo.InvariantCulture) & "#")
                             ' An end time equal to EmptyEndTimeValue is shown blank, which also
                             ' leaves Elapsed Time blank.
-                            If Not IsDBNull(dRow("End Time")) AndAlso dRow("End Time") = AppHost.AppGlobals.Forms.MainForm3.EmptyEndTimeValue Then
+                            If Not IsDBNull(dRow("End Time")) AndAlso dRow("End Time") = My.Forms.MainForm3.EmptyEndTimeValue Then
                                 endTaskTime = ""
                             ElseIf Not IsDBNull(dRow("End Time")) Then
                                 endTaskTime = dRow("End Time").ToString()
@@ -233,13 +233,13 @@ Public Class TaskStatusForm
                                 If dRow("Task Status") <> "Running" Then
                                     TaskGrid.Item("StatusColumn", TaskGrid.RowCount - 1).Value = dRow("Task Status")
                                 Else
-                                    If (AppHost.AppGlobals.Forms.MainForm3.evaluationPeriodExpired(False) = True) Then
+                                    If (My.Forms.MainForm3.evaluationPeriodExpired(False) = True) Then
                                         TaskGrid.Item("StatusColumn", TaskGrid.RowCount - 1).Value = dRow("Task Status")
-                                    ElseIf (AppHost.AppGlobals.Forms.MainForm3.evaluationPeriodExpired(False) = True) Then
+                                    ElseIf (My.Forms.MainForm3.evaluationPeriodExpired(False) = True) Then
                                         TaskGrid.Item("StatusColumn", TaskGrid.RowCount - 1).Value = dRow("Task Status")
                                     Else
                                         TaskGrid.Item("StatusColumn", TaskGrid.RowCount - 1).Value = "Terminated abnormally."
-                                        AppHost.AppGlobals.Forms.MainForm3.UpdateTaskEndTaskTime("Terminated abnormally.", Common.FormatDateTime(CStr(TaskGrid.Item(1, TaskGrid.RowCount - 1).Value)), CStr(TaskGrid.Item(2, TaskGrid.RowCount - 1).Value))
+                                        My.Forms.MainForm3.UpdateTaskEndTaskTime("Terminated abnormally.", Common.FormatDateTime(CStr(TaskGrid.Item(1, TaskGrid.RowCount - 1).Value)), CStr(TaskGrid.Item(2, TaskGrid.RowCount - 1).Value))
                                     End If
                                 End If
                             Else
@@ -343,10 +343,10 @@ Public Class TaskStatusForm
     Private Sub PRTaskStatus_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         AppRuntimeHelpers.SetTaskStatusAtLaunch(ShowAtLaunchCheckBox.Checked)
         Try ''TaskNameCollection<-in Global variable
-            If AppHost.AppGlobals.Forms.MainForm2.cmdCancelTask.Enabled = False Then
-                If Not AppHost.AppGlobals.Forms.MainForm3.TreeTasks.Nodes.Count < 1 Then
-                    If AppHost.AppGlobals.Forms.MainForm3.TreeTasks.SelectedNode.Index >= 0 Then
-                        AppRuntimeHelpers.TaskNameCollection = AppHost.AppGlobals.Forms.MainForm3.TreeTasks.SelectedNode.Text
+            If My.Forms.MainForm2.cmdCancelTask.Enabled = False Then
+                If Not My.Forms.MainForm3.TreeTasks.Nodes.Count < 1 Then
+                    If My.Forms.MainForm3.TreeTasks.SelectedNode.Index >= 0 Then
+                        AppRuntimeHelpers.TaskNameCollection = My.Forms.MainForm3.TreeTasks.SelectedNode.Text
                     End If
                 End If
             End If
@@ -429,7 +429,7 @@ Public Class TaskStatusForm
                 If TaskGrid.RowCount > 0 Then
                     If TaskGrid.SelectedRows.Count > 0 Then
                         If RemoveSelectedRecordFromDatabase(TaskGrid.SelectedRows(0)) = True Then
-                            AppHost.AppGlobals.Forms.MainForm3.DeleteHistoryFile(CStr(TaskGrid.SelectedRows(0).Cells("LogFile").Value))
+                            My.Forms.MainForm3.DeleteHistoryFile(CStr(TaskGrid.SelectedRows(0).Cells("LogFile").Value))
                             TaskGrid.Rows.Remove(TaskGrid.SelectedRows(0))
                             If TaskGrid.RowCount = 0 Then
                                 RemoveButton.Enabled = False
@@ -516,7 +516,7 @@ Public Class TaskStatusForm
                         If RemoveSelectedRecordFromDatabase(TaskGrid.Rows(rowIndex)) = True Then
                             ' The log path is read before the row is removed, because Rows(rowIndex)
                             ' points to a different row afterwards.
-                            AppHost.AppGlobals.Forms.MainForm3.DeleteHistoryFile(CStr(TaskGrid.Rows(rowIndex).Cells("LogFile").Value))
+                            My.Forms.MainForm3.DeleteHistoryFile(CStr(TaskGrid.Rows(rowIndex).Cells("LogFile").Value))
                             TaskGrid.Rows.Remove(TaskGrid.Rows(rowIndex))
                         Else
                             rowIndex += 1

@@ -740,7 +740,7 @@ Partial Public Class TaskActivityForm
             If Not dtHistory Is Nothing Then
                 If dtHistory.Rows.Count > 0 Then
                     Dim startTime As String = Common.FormatDateTimeForQuery(StartTimeBox.Text)
-                    Dim endTime As String = Common.FormatDateTimeForQuery(AppHost.AppGlobals.Forms.MainForm3.TaskEndTime.ToString)
+                    Dim endTime As String = Common.FormatDateTimeForQuery(AboutDialogs.My.Forms.MainForm3.TaskEndTime.ToString)
                     ' The task name's quotes are doubled for the Select string literal. The time
                     ' values must match, in the form FormatDateTimeForQuery produces, how Start
                     ' Time and End Time are stored in the history file.
@@ -1064,7 +1064,7 @@ Partial Public Class TaskActivityForm
                 startTime = Common.FormatDateTime(startTime).ToString("yyyyMMddHHmmss")
 
                 If Trim(endTime) = "" Then
-                    endTime = Common.FormatDateTime(AppHost.AppGlobals.Forms.MainForm3.TaskEndTime.ToString).ToString("yyyyMMddHHmmss")
+                    endTime = Common.FormatDateTime(AboutDialogs.My.Forms.MainForm3.TaskEndTime.ToString).ToString("yyyyMMddHHmmss")
                 Else
                     endTime = Common.FormatDateTime(endTime).ToString("yyyyMMddHHmmss")
                 End If
@@ -1197,9 +1197,9 @@ Partial Public Class TaskActivityForm
                             If Not IsDBNull(dtLRow("Report Status")) Then
                                 reportStatus = CType(dtLRow("Report Status"), String)
                             Else
-                                If (AppHost.AppGlobals.Forms.MainForm3.CheckRunCurrent(False)) Then
+                                If (AboutDialogs.My.Forms.MainForm3.CheckRunCurrent(False)) Then
                                     reportStatus = RunningStatus
-                                ElseIf (AppHost.AppGlobals.Forms.MainForm3.CheckRunCurrent(True)) Then
+                                ElseIf (AboutDialogs.My.Forms.MainForm3.CheckRunCurrent(True)) Then
                                     reportStatus = RunningStatus
                                 Else
                                     reportStatus = TerminatedAbnormallyStatus
@@ -1226,9 +1226,9 @@ Partial Public Class TaskActivityForm
                                 Else
                                     ResultsGrid("Report Status", ResultsGrid.RowCount - 1).Value = reportStatus
                                 End If
-                            ElseIf (AppHost.AppGlobals.Forms.MainForm3.CheckRunCurrent(False)) Then
+                            ElseIf (AboutDialogs.My.Forms.MainForm3.CheckRunCurrent(False)) Then
                                 ResultsGrid("Report Status", ResultsGrid.RowCount - 1).Value = RunningStatus
-                            ElseIf (AppHost.AppGlobals.Forms.MainForm3.CheckRunCurrent(True)) Then
+                            ElseIf (AboutDialogs.My.Forms.MainForm3.CheckRunCurrent(True)) Then
                                 ResultsGrid("Report Status", ResultsGrid.RowCount - 1).Value = RunningStatus
                             Else
                                 ResultsGrid("Report Status", ResultsGrid.RowCount - 1).Value = reportStatus
