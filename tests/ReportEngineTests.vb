@@ -470,8 +470,8 @@ Public Class ReportEngineTests
         Try
             Pelvera.PELMEDOR.DataTableOperations.CreateRequestedDatabaseTable(cn, reportName, category, table)
             Dim report As SiteUsageReports.IPermissionReporter = SiteUsageReports.ReportFactory.CreateReportCategory(TestDatabase, category, scope, url, "All", 3650, period, fromDate, toDate, False, False, "ReportEngineTests", "Default", "", user)
-            report.LogMessage(reportName)
-            report.ReportFailure(False, False)
+            report.SetReportName(reportName)
+            report.StartDataCollection(False, False)
             Return Pelvera.PELMEDOR.Data.OpenQuery("SELECT * FROM [" & table & "]", cn, "", False)
         Finally
             cn.Close()

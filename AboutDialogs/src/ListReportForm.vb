@@ -373,8 +373,8 @@ CommonErrHandler:
         ' grid is filled only after both.
         varReportData = ReportFactory.CreateReportCategory(Common.Application._reportDatabasePath, Definition.ReportCategory(), Definition.ReportScope(), Definition.ReportUrl(), Definition.ReportPath(), Common.ReportDays, Common.CollectDataFor, "", "", False, False, "", Definition.ViewName(), Definition.MetadataFormat(), Definition.UserName())
 
-        varReportData.LogMessage(ReportNameTextBox.Text)
-        varReportData.ReportFailure(False, False)
+        varReportData.SetReportName(ReportNameTextBox.Text)
+        varReportData.StartDataCollection(False, False)
 
         _tableName = CStr(DataTableOperations.GetTableName(Definition.ReportCategory(), Definition.ReportName()))
 
@@ -484,8 +484,8 @@ CommonErrHandler:
         Try
             varReportData = ReportFactory.CreateReportCategory(Common.Application._reportDatabasePath, Definition.ReportCategory(), Definition.ReportScope(), Definition.ReportUrl(), Definition.ReportPath(), Common.ReportDays, Common.CollectDataFor, "", "", False, False, "", Definition.ViewName(), Definition.MetadataFormat(), Definition.UserName())
 
-            varReportData.LogMessage(ReportNameTextBox.Text)
-            varReportData.ReportFailure(False, False)
+            varReportData.SetReportName(ReportNameTextBox.Text)
+            varReportData.StartDataCollection(False, False)
 
             _tableName = CStr(DataTableOperations.GetTableName(Definition.ReportCategory(), Definition.ReportName()))
 

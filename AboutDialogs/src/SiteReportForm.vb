@@ -318,8 +318,8 @@ err_Handler:
                             Settings.ReportUrl(), "", Pelvera.PELMEDOR.Common.ReportDays, _
                             Pelvera.PELMEDOR.Common.CollectDataFor, "", "", False, False, "", "", "", Settings.ReportUserName())
             End With
-            objGenInfo.LogMessage(ReportNameBox.Text)
-            objGenInfo.ReportFailure(Nothing, False)
+            objGenInfo.SetReportName(ReportNameBox.Text)
+            objGenInfo.StartDataCollection(Nothing, False)
 
             _tableName = Pelvera.PELMEDOR.DataTableOperations.GetTableName(Settings.ReportCategory(), Settings.ReportName())
             Query = BuildQuery()
@@ -709,8 +709,8 @@ err_Handler:
                                     Pelvera.PELMEDOR.Common.CollectDataFor, "", "", False, False, "", "", "", Settings.ReportUserName())
 
         With objGeneral
-            .LogMessage(ReportNameBox.Text)
-            .ReportFailure(Nothing, False)
+            .SetReportName(ReportNameBox.Text)
+            .StartDataCollection(Nothing, False)
 
             _tableName = Pelvera.PELMEDOR.DataTableOperations.GetTableName(Settings.ReportCategory(), Settings.ReportName())
 

@@ -203,9 +203,9 @@ Public Class WebApplicationReportForm
             ' Runs with an empty report filter and takes the table name from the report name box.
             ' GoButton_Click passes ReportSettings.ReportFilter instead.
             ObjReportData = ReportFactory.CreateReportCategory(Common.Application._reportDatabasePath, ReportSettings.ReportCategory, ReportSettings.Scope, ReportSettings.SiteUrl, "", Common.ReportDays, Common.CollectDataFor, "", "", False, False, "", "Default", "", "")
-            ObjReportData.LogMessage(Me.ReportNameBox.Text)
+            ObjReportData.SetReportName(Me.ReportNameBox.Text)
             With ObjReportData
-                .ReportFailure(False, False)
+                .StartDataCollection(False, False)
                 ' sMetadataTable must be set before BuildQuery, which reads it.
                 sMetadataTable = DataTableOperations.GetTableName(ReportSettings.ReportCategory, Me.ReportNameBox.Text)
                 strQuery = BuildQuery()
@@ -349,9 +349,9 @@ L3:
         Me.ServerGrid.DataSource = Nothing
         Try
             objReportingData = ReportFactory.CreateReportCategory(Common.Application._reportDatabasePath, ReportSettings.ReportCategory, ReportSettings.Scope, ReportSettings.SiteUrl, ReportSettings.ReportFilter, Common.ReportDays, Common.CollectDataFor, "", "", False, False, "", "Default", "", "")
-            objReportingData.LogMessage(Me.ReportNameBox.Text)
+            objReportingData.SetReportName(Me.ReportNameBox.Text)
             With objReportingData
-                .ReportFailure(False, False)
+                .StartDataCollection(False, False)
                 sMetadataTable = DataTableOperations.GetTableName(ReportSettings.ReportCategory, ReportSettings.ReportName)
                 strQuery = BuildQuery()
                 BindGrid(strQuery)

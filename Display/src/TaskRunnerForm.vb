@@ -1302,9 +1302,9 @@ Public Class TaskRunnerForm
                                                 ' then reach the labels and bars.
                                                 eventSource = objWebApp.StatusUpdateSource
                                                 If Not ReportScheduler.IsAdHocExport Then
-                                                    objWebApp.LogMessage(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName)
+                                                    objWebApp.SetReportName(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName)
                                                 Else
-                                                    objWebApp.LogMessage(ReportScheduler.AdHocReportName)
+                                                    objWebApp.SetReportName(ReportScheduler.AdHocReportName)
 
                                                 End If
                                                 Call Windows.Forms.Application.DoEvents()
@@ -1330,7 +1330,7 @@ Public Class TaskRunnerForm
                                                 End If
 
                                                 If boolMetric Then
-                                                    objWebApp.ReportFailure(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
+                                                    objWebApp.StartDataCollection(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
 
                                                     ' The denied and missing directory lists are
                                                     ' replaced with the collector's lists only when
@@ -1397,9 +1397,9 @@ Public Class TaskRunnerForm
 
                                                     eventSource = objSiteCollection.TaskRunnerEvents
                                                     If Not ReportScheduler.IsAdHocExport Then
-                                                        objSiteCollection.LogMessage(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName)
+                                                        objSiteCollection.SetReportName(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName)
                                                     Else
-                                                        objSiteCollection.LogMessage(ReportScheduler.AdHocReportName)
+                                                        objSiteCollection.SetReportName(ReportScheduler.AdHocReportName)
 
                                                     End If
 
@@ -1422,7 +1422,7 @@ Public Class TaskRunnerForm
                                                     End If
 
                                                     If boolMetric Then
-                                                        objSiteCollection.ReportFailure(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
+                                                        objSiteCollection.StartDataCollection(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
 
                                                         If objSiteCollection.GetIsProcessing() Then
                                                             If ReportScheduler.DeniedDirectories.Count > 0 Then
@@ -1493,9 +1493,9 @@ Public Class TaskRunnerForm
                                                 Try
                                                     eventSource = objList.TaskRunnerEvents
                                                     If Not ReportScheduler.IsAdHocExport Then
-                                                        objList.LogMessage(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName)
+                                                        objList.SetReportName(ReportScheduler.ScheduledReports(iReportDetailCount).ReportName)
                                                     Else
-                                                        objList.LogMessage(ReportScheduler.AdHocReportName)
+                                                        objList.SetReportName(ReportScheduler.AdHocReportName)
 
                                                     End If
 
@@ -1518,7 +1518,7 @@ Public Class TaskRunnerForm
                                                     End If
 
                                                     If boolMetric Then
-                                                        objList.ReportFailure(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
+                                                        objList.StartDataCollection(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
 
                                                         If objList.GetIsCompleted() Then
                                                             If ReportScheduler.DeniedDirectories.Count > 0 Then

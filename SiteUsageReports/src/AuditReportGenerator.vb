@@ -131,10 +131,10 @@ ErrorHandler:
 
 
     ''' <summary>
-    ''' Must be called before ReportFailure, since collection chooses its work from _reportLabel and
+    ''' Must be called before StartDataCollection, since collection chooses its work from _reportLabel and
     ''' writes into _tableName.
     ''' </summary>
-    Public Sub LogMessage(ByVal reportName As String) Implements IPermissionReporter.LogMessage
+    Public Sub SetReportName(ByVal reportName As String) Implements IPermissionReporter.SetReportName
         _reportLabel = reportName
         _tableName = DataTableOperations.GetTableName(_tablePrefix, _reportLabel)
     End Sub
@@ -142,16 +142,16 @@ ErrorHandler:
 
     ''' <summary>
     ''' With no marquee text the status window is started and its cancel state is copied back
-    ''' through taskCanceled. Collection is not called directly on that path. With marquee text the
+    ''' through cancelRequested. Collection is not called directly on that path. With marquee text the
     ''' caller's cancel flag is stored and collection runs synchronously on this thread.
     ''' </summary>
-    Public Sub ReportFailure(Optional ByRef taskCanceled As Boolean = False, Optional ByVal doQuickToggle As Boolean = False) Implements IPermissionReporter.ReportFailure
+    Public Sub StartDataCollection(Optional ByRef cancelRequested As Boolean = False, Optional ByVal isPrintOnly As Boolean = False) Implements IPermissionReporter.StartDataCollection
         If String.IsNullOrEmpty(_marqueeText) Then
             StatusUpdater.StartProcess(Nothing, "", Nothing)
-            taskCanceled = StatusUpdater.IsCancelRequested
+            cancelRequested = StatusUpdater.IsCancelRequested
         Else
             TaskRunnerEvents.OnTaskRunnerMarquee(True)
-            Me._cancelRequested = taskCanceled
+            Me._cancelRequested = cancelRequested
             CollectListReportData2()
         End If
     End Sub
@@ -281,7 +281,7 @@ ErrorHandler:
             Select Case _reportLabel
                 Case "List Hits - Monthly Usage"
                     ' The task suffix is appended to the stored name rather than to a copy, so
-                    ' this must run once per LogMessage call. A second pass would append the
+                    ' this must run once per SetReportName call. A second pass would append the
                     ' suffix twice.
                     _tableName = _tableName + Common.TaskTableName
                     DataTableOperations.ClearRequestedTable(_connection, _tableName)

@@ -95,7 +95,7 @@ Partial Public Class SiteUsageReporter
     ''' written back from it. Otherwise progress goes to the task runner, cancelRequested is read as
     ''' input, and collection runs on the calling thread.
     ''' </summary>
-    Public Sub ReportFailure(Optional ByRef cancelRequested As Boolean = False, Optional ByVal showProgress As Boolean = False) Implements IPermissionReporter.ReportFailure
+    Public Sub StartDataCollection(Optional ByRef cancelRequested As Boolean = False, Optional ByVal isPrintOnly As Boolean = False) Implements IPermissionReporter.StartDataCollection
         If String.IsNullOrEmpty(_marqueeText) Then
             ProcessStatus.CanCancel = True
             ProcessStatus.StartProcess(Nothing, "", Nothing)
@@ -111,7 +111,7 @@ Partial Public Class SiteUsageReporter
     ''' This sets the report name that drives table selection and routing in CollectSiteReportData2,
     ''' so it must be called before collection starts.
     ''' </summary>
-    Public Sub LogMessage(ByVal reportName As String) Implements IPermissionReporter.LogMessage
+    Public Sub SetReportName(ByVal reportName As String) Implements IPermissionReporter.SetReportName
         _reportName = reportName
         _tableName = CStr(DataTableOperations.GetTableName(_dataSourceName, _reportName))
     End Sub
@@ -143,7 +143,7 @@ Partial Public Class SiteUsageReporter
     ''' <summary>
     ''' In dialog mode a cancel from the shared updater or the local flag both count, and the
     ''' updater's process is cancelled too. In task-runner mode only the flag captured in
-    ''' ReportFailure counts.
+    ''' StartDataCollection counts.
     ''' </summary>
     Private Function NeedToCancelReportDataCollection2() As Boolean
         Dim bNeedToCancel As Boolean = False
@@ -232,7 +232,7 @@ Partial Public Class SiteUsageReporter
             ' cleared or collected, but cleanup still runs.
             If _dbConnection.State = ConnectionState.Open Then
                 If _reportName = "Page Hits - Monthly Usage" Or _reportName = "Site Visitors - Monthly Usage" Or _reportName = "Site Hits Summary - Monthly Usage" Then
-                    ' _tableName holds the base name resolved by LogMessage, which must run before
+                    ' _tableName holds the base name resolved by SetReportName, which must run before
                     ' collection; the task table suffix is appended here.
                     _tableName = _tableName & Common.TaskTableName
                     DataTableOperations.ClearRequestedTable(_dbConnection, _tableName)

@@ -85,6 +85,6 @@ Public Enum AccessLevel As Integer
 End Enum
 
 Public Interface IPermissionReporter
-    Sub LogMessage(ByVal message As String)
-    Sub ReportFailure(Optional ByRef status As Boolean = False, Optional ByVal silent As Boolean = False)
+    Sub SetReportName(ByVal reportName As String)
+    Sub StartDataCollection(Optional ByRef cancelRequested As Boolean = False, Optional ByVal isPrintOnly As Boolean = False)
 End Interface

@@ -67,7 +67,7 @@ Partial Public Class WebApplicationReportCategory2
     ''' With marquee text the collection runs directly on this thread, and the caller's
     ''' cancelRequested is taken as the cancel state for the whole run.
     ''' </summary>
-    Public Sub ReportFailure(Optional ByRef cancelRequested As Boolean = False, Optional ByVal forceRetry As Boolean = False) Implements IPermissionReporter.ReportFailure
+    Public Sub StartDataCollection(Optional ByRef cancelRequested As Boolean = False, Optional ByVal isPrintOnly As Boolean = False) Implements IPermissionReporter.StartDataCollection
         Try
             If String.IsNullOrEmpty(_marqueeText) Then
                 StatusUpdater.CanCancel = True
@@ -94,10 +94,10 @@ Partial Public Class WebApplicationReportCategory2
         End Try
     End Sub
 
-    Public Sub LogMessage(ByVal value As String) Implements IPermissionReporter.LogMessage
-        ReportName = value
+    Public Sub SetReportName(ByVal reportName As String) Implements IPermissionReporter.SetReportName
+        Me.ReportName = reportName
         ' This sets the report name and base table name that CollectReportData relies on, so
-        ' it must be called before ReportFailure.
+        ' it must be called before StartDataCollection.
         _tableName = CStr(DataTableOperations.GetTableName(_reportSource, ReportName))
     End Sub
 
