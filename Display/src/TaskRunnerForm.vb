@@ -1345,8 +1345,8 @@ Public Class TaskRunnerForm
                                                             ReportScheduler.MissingDirectories.Clear()
                                                         End If
 
-                                                        ReportScheduler.DeniedDirectories = objWebApp.GetPendingItems()
-                                                        ReportScheduler.MissingDirectories = objWebApp.GetCompletedItems()
+                                                        ReportScheduler.DeniedDirectories = objWebApp.GetEmptyLogFolders()
+                                                        ReportScheduler.MissingDirectories = objWebApp.GetMissingLogFolders()
 
                                                     End If
 
@@ -1433,7 +1433,7 @@ Public Class TaskRunnerForm
                                                                 ReportScheduler.MissingDirectories.Clear()
                                                             End If
 
-                                                            ReportScheduler.DeniedDirectories = objSiteCollection.GetPendingItems()
+                                                            ReportScheduler.DeniedDirectories = objSiteCollection.GetEmptyLogFolders()
                                                             ReportScheduler.MissingDirectories = objSiteCollection.GetTaskResults()
 
                                                         End If
@@ -1520,7 +1520,7 @@ Public Class TaskRunnerForm
                                                     If boolMetric Then
                                                         objList.StartDataCollection(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
 
-                                                        If objList.GetIsCompleted() Then
+                                                        If objList.GetHasMissingPaths() Then
                                                             If ReportScheduler.DeniedDirectories.Count > 0 Then
                                                                 ReportScheduler.DeniedDirectories.Clear()
                                                             End If
@@ -1529,8 +1529,8 @@ Public Class TaskRunnerForm
                                                                 ReportScheduler.MissingDirectories.Clear()
                                                             End If
 
-                                                            ReportScheduler.DeniedDirectories = objList.GetPendingItems()
-                                                            ReportScheduler.MissingDirectories = objList.GetCompletedItems()
+                                                            ReportScheduler.DeniedDirectories = objList.GetEmptyLogFolders()
+                                                            ReportScheduler.MissingDirectories = objList.GetMissingLogFolders()
 
                                                         End If
 

@@ -47,8 +47,8 @@ Partial Public Class AuditReportGenerator
             Dim visitedFolders As New ArrayList()
             ' The missing-path list and flag are reset once, before the alternate URLs are
             ' walked, so they describe every zone.
-            If _completedItems.Count > 0 Then
-                _completedItems.Clear()
+            If _missingLogFolders.Count > 0 Then
+                _missingLogFolders.Clear()
             End If
             _hasMissingPaths = False
 
@@ -144,14 +144,14 @@ Partial Public Class AuditReportGenerator
 
                                 Else
                                     _hasMissingPaths = True
-                                    _pendingItems.Add(strFilename)
+                                    _emptyLogFolders.Add(strFilename)
                                 End If
 
                             Else
                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListLastDeletedItemsInformation()", "The path specified " & strFilename & " does not exist.")
                                 _hasMissingPaths = True
-                                If Not _completedItems.Contains(strFilename) Then
-                                    _completedItems.Add(strFilename)
+                                If Not _missingLogFolders.Contains(strFilename) Then
+                                    _missingLogFolders.Add(strFilename)
                                 End If
                             End If
 

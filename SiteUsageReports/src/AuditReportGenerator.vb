@@ -50,8 +50,8 @@ Partial Public Class AuditReportGenerator
     Private _hasResults As Boolean = False
     Private _checkWebFlag As Boolean
     Private _hasMissingPaths As Boolean = False
-    Private _pendingItems As ArrayList = New ArrayList()
-    Private _completedItems As ArrayList = New ArrayList()
+    Private _emptyLogFolders As ArrayList = New ArrayList()
+    Private _missingLogFolders As ArrayList = New ArrayList()
     Public WindowStart As DateTime
     ''' <summary>
     ''' Used only when _marqueeText is empty. Otherwise progress and cancel go through
@@ -159,28 +159,28 @@ ErrorHandler:
     ''' <summary>
     ''' Returns and sets _hasMissingPaths.
     ''' </summary>
-    Public Function GetIsCompleted() As Boolean
+    Public Function GetHasMissingPaths() As Boolean
         Return _hasMissingPaths
     End Function
 
-    Public Sub SetIsCompleted(ByVal value As Boolean)
+    Public Sub SetHasMissingPaths(ByVal value As Boolean)
         _hasMissingPaths = value
     End Sub
 
-    Public Function GetCompletedItems() As ArrayList
-        Return _completedItems
+    Public Function GetMissingLogFolders() As ArrayList
+        Return _missingLogFolders
     End Function
 
-    Public Sub SetCompletedItems(ByVal value As ArrayList)
-        _completedItems = value
+    Public Sub SetMissingLogFolders(ByVal value As ArrayList)
+        _missingLogFolders = value
     End Sub
 
-    Public Function GetPendingItems() As ArrayList
-        Return _pendingItems
+    Public Function GetEmptyLogFolders() As ArrayList
+        Return _emptyLogFolders
     End Function
 
-    Public Sub SetPendingItems(ByVal value As ArrayList)
-        _pendingItems = value
+    Public Sub SetEmptyLogFolders(ByVal value As ArrayList)
+        _emptyLogFolders = value
     End Sub
 
     Public Property TaskRunnerEvents() As Pelvera.PELMEDOR.TaskRunnerStatusUpdateEventSource

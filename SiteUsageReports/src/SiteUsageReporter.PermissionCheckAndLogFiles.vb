@@ -171,12 +171,12 @@ ErrHandler:
         Return ssiteTemplateName
     End Function 'GetWebTemplateName
 
-    Public Function GetPendingItems() As System.Collections.ArrayList
-        Return _pendingItems
+    Public Function GetEmptyLogFolders() As System.Collections.ArrayList
+        Return _emptyLogFolders
     End Function
 
-    Public Sub SetPendingItems(ByVal value As System.Collections.ArrayList)
-        _pendingItems = value
+    Public Sub SetEmptyLogFolders(ByVal value As System.Collections.ArrayList)
+        _emptyLogFolders = value
     End Sub
 
     Public Function GetIsProcessing() As Boolean

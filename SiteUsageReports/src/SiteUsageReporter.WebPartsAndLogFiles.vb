@@ -319,7 +319,7 @@ ErrRoutine:
                                     logFiles = Nothing
                                 Else
                                     _isBusy = True
-                                    _pendingItems.Add(filePath)
+                                    _emptyLogFolders.Add(filePath)
                                 End If
                             Else
                                 Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetSiteLogonUsersInformationUsingIISLogFiles()", "The path specified " & filePath & " does not exist.")

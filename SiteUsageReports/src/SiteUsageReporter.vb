@@ -65,7 +65,7 @@ Partial Public Class SiteUsageReporter
     Private SiteTitle As String = String.Empty
     Private WithEvents ProcessStatus As ProcessStatusUpdater = New ProcessStatusUpdater(True)
     Private _isBusy As Boolean = False
-    Private _pendingItems As New ArrayList
+    Private _emptyLogFolders As New ArrayList
     Private _taskResults As New ArrayList
     Private _logParser As Object
     Private _scriptingDictionary As Object

@@ -191,17 +191,17 @@ Partial Public Class WebApplicationReportCategory2
 
                                                 Else
                                                     ' The folder exists but holds no files. It is
-                                                    ' recorded under _pendingItems.
+                                                    ' recorded under _emptyLogFolders.
                                                     _hasErrors = True
-                                                    _pendingItems.Add(iisLogPath)
+                                                    _emptyLogFolders.Add(iisLogPath)
                                                 End If
                                             Else
                                                 ' A missing folder is logged each time it is met,
-                                                ' but it is added to _completedItems only once.
+                                                ' but it is added to _missingLogFolders only once.
                                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageUsageInformation()", "The path specified " & iisLogPath & " does not exist.")
                                                 _hasErrors = True
-                                                If _completedItems.Contains(iisLogPath) = False Then
-                                                    _completedItems.Add(iisLogPath)
+                                                If _missingLogFolders.Contains(iisLogPath) = False Then
+                                                    _missingLogFolders.Add(iisLogPath)
                                                 End If
                                             End If
 

@@ -30,8 +30,8 @@ Partial Public Class WebApplicationReportCategory2
     Private LogReader As Object
     Private LookupDictionary As Object
     Private _hasErrors As Boolean = False
-    Private _pendingItems As ArrayList = New ArrayList
-    Private _completedItems As ArrayList = New ArrayList
+    Private _emptyLogFolders As ArrayList = New ArrayList
+    Private _missingLogFolders As ArrayList = New ArrayList
     Private WithEvents StatusUpdater As New ProcessStatusUpdater(True)
     Private _customValue As Object
     Private _statusUpdateSource As New Pelvera.PELMEDOR.TaskRunnerStatusUpdateEventSource
@@ -101,20 +101,20 @@ Partial Public Class WebApplicationReportCategory2
         _tableName = CStr(DataTableOperations.GetTableName(_reportSource, ReportName))
     End Sub
 
-    Public Function GetPendingItems() As ArrayList
-        Return _pendingItems
+    Public Function GetEmptyLogFolders() As ArrayList
+        Return _emptyLogFolders
     End Function
 
-    Public Sub SetPendingItems(ByVal items As ArrayList)
-        _pendingItems = items
+    Public Sub SetEmptyLogFolders(ByVal items As ArrayList)
+        _emptyLogFolders = items
     End Sub
 
-    Public Function GetCompletedItems() As ArrayList
-        Return _completedItems
+    Public Function GetMissingLogFolders() As ArrayList
+        Return _missingLogFolders
     End Function
 
-    Public Sub SetCompletedItems(ByVal items As ArrayList)
-        _completedItems = items
+    Public Sub SetMissingLogFolders(ByVal items As ArrayList)
+        _missingLogFolders = items
     End Sub
 
     Public Function GetIsDataCollected() As Boolean
