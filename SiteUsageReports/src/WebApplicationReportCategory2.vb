@@ -36,16 +36,16 @@ Partial Public Class WebApplicationReportCategory2
     Private _customValue As Object
     Private _statusUpdateSource As New Pelvera.PELMEDOR.TaskRunnerStatusUpdateEventSource
 
-    Friend Sub New(ByVal serverAddress As String, ByVal reportSource As String, ByVal scopeMode As Integer, ByVal targetUrl As String, ByVal days As Integer, ByVal reportFilter As String, ByVal startDate As DateTime, ByVal endDate As DateTime, Optional ByVal rangeChanged As Boolean = False, Optional ByVal useWindowsAuth As Boolean = False, Optional ByVal marqueeText As String = "")
-        _serverAddress = serverAddress
-        _reportSource = reportSource
-        _scopeMode = scopeMode
+    Friend Sub New(ByVal databaseName As String, ByVal dataSourceName As String, ByVal reportScope As Integer, ByVal targetUrl As String, ByVal days As Integer, ByVal dateRangeOption As String, ByVal startDate As DateTime, ByVal endDate As DateTime, Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False, Optional ByVal marqueeText As String = "")
+        _serverAddress = databaseName
+        _reportSource = dataSourceName
+        _scopeMode = reportScope
         _targetUrl = targetUrl
-        DateRangeChanged = rangeChanged
-        _useWindowsAuth = useWindowsAuth
+        DateRangeChanged = isScheduledTask
+        _useWindowsAuth = isRunNow
         _marqueeText = marqueeText
         ReportDays = days
-        _reportFilter = reportFilter
+        _reportFilter = dateRangeOption
         _startDate = startDate
         _endDate = endDate
     End Sub
