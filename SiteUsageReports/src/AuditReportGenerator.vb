@@ -74,9 +74,9 @@ Partial Public Class AuditReportGenerator
     ''' <summary>
     ''' Constructor
     ''' </summary>
-    Friend Sub New(ByVal connectionString As String, ByVal tablePrefix As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal listTemplateFilter As String, ByVal reportDays As Integer, ByVal dateRangeOption As String, ByVal customStartDate As DateTime, ByVal customEndDate As DateTime, Optional ByVal checkWebFlag As Boolean = False, Optional ByVal isDetailed As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal extraOption As String = "", Optional ByVal extraFilter As String = "", Optional ByVal permissionTargets As String = "")
-        Me._connectionString = connectionString
-        Me._tablePrefix = tablePrefix
+    Friend Sub New(ByVal databaseName As String, ByVal dataSourceName As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal listTemplateFilter As String, ByVal reportDays As Integer, ByVal dateRangeOption As String, ByVal customStartDate As DateTime, ByVal customEndDate As DateTime, Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal viewName As String = "", Optional ByVal metadataFormat As String = "", Optional ByVal permissionTargets As String = "")
+        Me._connectionString = databaseName
+        Me._tablePrefix = dataSourceName
         Me._reportScope = reportScope
         Me._siteUrl = siteUrl
         Me._reportDays = reportDays
@@ -84,11 +84,11 @@ Partial Public Class AuditReportGenerator
         Me._customStartDate = customStartDate
         Me._customEndDate = customEndDate
         Me._listTemplateFilter = listTemplateFilter
-        Me._checkWebFlag = checkWebFlag
-        Me._isDetailed = isDetailed
+        Me._checkWebFlag = isScheduledTask
+        Me._isDetailed = isRunNow
         Me._marqueeText = marqueeText
-        Me._extraOption = extraOption
-        Me._extraFilter = extraFilter
+        Me._extraOption = viewName
+        Me._extraFilter = metadataFormat
         Me._permissionTargets = permissionTargets
 
         ' Any failure here is logged and Resume Next carries on with the next statement, so
