@@ -40,7 +40,7 @@ Partial Public Class AuditReportGenerator
     End Property
 
     ' The metadata format of the List Item Metadata report, "View" or a content type (the
-    ' factory's listName).
+    ' factory's metadataFormat).
     Private ReadOnly Property ReportName As String
         Get
             Return _extraFilter

@@ -1,7 +1,7 @@
 Public Class ReportFactory
     Public Shared Function CreateReportCategory(ByVal databaseName As String, ByVal reportLevel As String, ByVal reportScope As Integer, ByVal reportUrl As String,
-                                     Optional ByVal reportName As String = "All", Optional ByVal duration As Integer = 15, Optional ByVal durationType As String = "Last N Days", Optional ByVal fromDate As String = "", Optional ByVal toDate As String = "", Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False,
-                                     Optional ByVal taskName As String = "", Optional ByVal viewName As String = "Default", Optional ByVal listName As String = "", Optional ByVal siteName As String = "") As IPermissionReporter
+                                     Optional ByVal reportName As String = "All", Optional ByVal reportDays As Integer = 15, Optional ByVal dateRangeOption As String = "Last N Days", Optional ByVal fromDate As String = "", Optional ByVal toDate As String = "", Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False,
+                                     Optional ByVal taskName As String = "", Optional ByVal viewName As String = "Default", Optional ByVal metadataFormat As String = "", Optional ByVal siteName As String = "") As IPermissionReporter
         Dim startDate As DateTime = DateTime.MinValue
         Dim endDate As DateTime = DateTime.MinValue
         ' An empty date string leaves DateTime.MinValue; a non-empty one is parsed with the
@@ -15,13 +15,13 @@ Public Class ReportFactory
         ' Levels are matched in upper case or as display names; any other value returns Nothing,
         ' so callers must check the result.
         If reportLevel = "WEBAPPLICATION" Or reportLevel = "Web Application" Then
-            Return New WebApplicationReportCategory2(databaseName, reportLevel, reportScope, reportUrl, duration, durationType, startDate, endDate, isScheduledTask, isRunNow, taskName)
+            Return New WebApplicationReportCategory2(databaseName, reportLevel, reportScope, reportUrl, reportDays, dateRangeOption, startDate, endDate, isScheduledTask, isRunNow, taskName)
         ElseIf reportLevel = "SITE" Or reportLevel = "Site" Then
             ' The site reporter receives siteName (the users of the effective-permissions report),
-            ' and only the list reporter receives reportName, viewName and listName.
-            Return New SiteUsageReporter(databaseName, reportLevel, reportScope, reportUrl, duration, durationType, startDate, endDate, isScheduledTask, isRunNow, taskName, siteName)
+            ' and only the list reporter receives reportName, viewName and metadataFormat.
+            Return New SiteUsageReporter(databaseName, reportLevel, reportScope, reportUrl, reportDays, dateRangeOption, startDate, endDate, isScheduledTask, isRunNow, taskName, siteName)
         ElseIf reportLevel = "LIST" Or reportLevel = "List" Then
-            Return New AuditReportGenerator(databaseName, reportLevel, reportScope, reportUrl, reportName, duration, durationType, startDate, endDate, isScheduledTask, isRunNow, taskName, viewName, listName, siteName)
+            Return New AuditReportGenerator(databaseName, reportLevel, reportScope, reportUrl, reportName, reportDays, dateRangeOption, startDate, endDate, isScheduledTask, isRunNow, taskName, viewName, metadataFormat, siteName)
         End If
         Return Nothing
     End Function
