@@ -191,7 +191,7 @@ Partial Public Class AuditReportGenerator
         windowStartDate = ChangeLogJobStartedAt.AddDays(1) 'added one
         WindowStart = windowStartDate
         If Common.ReportDaysOptionSelected Then
-            If _checkWebFlag = False Then
+            If _isScheduledTask = False Then
                 If Common.IsReportDaysDateRangeChanged Then
                     _reportDays = Common.ReportDays
                 End If
@@ -315,7 +315,7 @@ e:
             ' ReportEndDate. "Custom" is handled inside this branch from _customStartDate and
             ' _customEndDate.
             If _dateRangeOption <> "Custom Date" Then
-                If _checkWebFlag = False Then
+                If _isScheduledTask = False Then
                     If Common.IsReportDaysDateRangeChanged Then
                         _reportDays = Common.ReportDays
                     End If

@@ -15,7 +15,7 @@ Partial Public Class AuditReportGenerator
         Dim foundValue As Boolean = False
         Dim sList As SPList
         If Not sWeb Is Nothing Then
-            If CommonFunctions2.IsValidUrl(sWeb.Url, _checkWebFlag, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(sWeb.Url, _isScheduledTask, False, Nothing) Then
                 ' "All" reports every list except the excluded base templates. Any other value is
                 ' one template name, or several separated by "|".
                 If Me._listTemplateFilter = "All" Then

@@ -161,7 +161,7 @@ Partial Public Class AuditReportGenerator
         Dim oSiteHitsReportCalc As CommonFunctions2.SiteHitsCollector
         Dim oSubweb As SPWeb
 
-        If CommonFunctions2.IsValidUrl(oCurrentWeb.Url, _checkWebFlag, False, Nothing) Then
+        If CommonFunctions2.IsValidUrl(oCurrentWeb.Url, _isScheduledTask, False, Nothing) Then
             Dim iFilterOptionKey As Integer = 0
             Dim sWebUrl As String = ""
 
@@ -322,7 +322,7 @@ ErrorHandler:
             End If
 
             If Pelvera.PELMEDOR.Common.ReportDaysOptionSelected Then
-                If _checkWebFlag = False Then
+                If _isScheduledTask = False Then
                     If Pelvera.PELMEDOR.Common.IsReportDaysDateRangeChanged Then
                         _reportDays = Pelvera.PELMEDOR.Common.ReportDays
                     End If

@@ -32,10 +32,10 @@ Partial Public Class AuditReportGenerator
     ' The view or content type of the List Item Metadata report (the factory's viewName).
     Private Property _contentTypeName As String
         Get
-            Return _extraOption
+            Return _viewName
         End Get
         Set(ByVal value As String)
-            _extraOption = value
+            _viewName = value
         End Set
     End Property
 
@@ -43,7 +43,7 @@ Partial Public Class AuditReportGenerator
     ' factory's metadataFormat).
     Private ReadOnly Property ReportName As String
         Get
-            Return _extraFilter
+            Return _metadataFormat
         End Get
     End Property
 
@@ -117,10 +117,10 @@ Partial Public Class AuditReportGenerator
     ' SiteReports' name for the flag handed to IsValidUrl.
     Private Property _daysRangeLocked As Boolean
         Get
-            Return _checkWebFlag
+            Return _isScheduledTask
         End Get
         Set(ByVal value As Boolean)
-            _checkWebFlag = value
+            _isScheduledTask = value
         End Set
     End Property
 

@@ -273,7 +273,7 @@ errhand:
             If _dateRangeOption = "Last N Days" Then
 
                 'Have the report days been changed from the UI form?
-                If _checkWebFlag = False Then
+                If _isScheduledTask = False Then
                     If Common.IsReportDaysDateRangeChanged = True Then
                         _reportDays = Common.ReportDays
                     End If

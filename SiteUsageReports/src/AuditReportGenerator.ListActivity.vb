@@ -275,7 +275,7 @@ ErrHand:
         Dim subWeb As SPWeb
         Dim webAllSubLists As SPListCollection
         If web IsNot Nothing Then
-            If CommonFunctions2.IsValidUrl(web.Url, _checkWebFlag, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(web.Url, _isScheduledTask, False, Nothing) Then
                 If _listTemplateFilter <> "All" Then
                     ListType = ""
                     listTemplates = web.ListTemplates
@@ -416,7 +416,7 @@ ErrHand:
         Dim web As SPWeb
         If Not startSite Is Nothing Then
             If ShouldCancelCollection() Then Exit Sub
-            If CommonFunctions2.IsValidUrl(startSite.Url, _checkWebFlag, False, Nothing) Then
+            If CommonFunctions2.IsValidUrl(startSite.Url, _isScheduledTask, False, Nothing) Then
                 ' Nothing is written unless _reportScope is 1.
                 If _reportScope = 1 Then
                     If reportgeneratetype = ReportScope.None Then

@@ -332,9 +332,9 @@ ErrorHandling:
                 cmdQueryBuilder.Dispose()
                 cmdQueryBuilder = Nothing
             End If
-            ' A log entry is written only when _checkWebFlag is set. It falls back to the web URL
+            ' A log entry is written only when _isScheduledTask is set. It falls back to the web URL
             ' when no list title or filter was recorded.
-            If _checkWebFlag Then
+            If _isScheduledTask Then
                 If sCheck = "" Then sCheck = objWeb.Url
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "CheckListPermission()", "Ensure '" & Environment.UserDomainName & "\" & Environment.UserName & "' has the following rights at Site level and List level:" & vbCrLf & sErrorMsg & "(URL-" & sCheck & ")")
             End If

@@ -477,7 +477,7 @@ ErrLine:
         ' A web that is missing or fails IsValidUrl writes no permission rows.
         If objWeb Is Nothing Then Exit Sub
 
-        If Not CommonFunctions2.IsValidUrl(objWeb.Url, _checkWebFlag, False, Nothing) Then Exit Sub
+        If Not CommonFunctions2.IsValidUrl(objWeb.Url, _isScheduledTask, False, Nothing) Then Exit Sub
         sGroupName = ""
         sPermissionType = ""
 

@@ -549,9 +549,9 @@ ErrorHandler:
         Try
             If Common.ReportDaysOptionSelected Then
 
-                ' _reportDays is refreshed from Common only when _checkWebFlag is off and the
+                ' _reportDays is refreshed from Common only when _isScheduledTask is off and the
                 ' range has changed.
-                If (Not _checkWebFlag) AndAlso (Common.IsReportDaysDateRangeChanged) Then
+                If (Not _isScheduledTask) AndAlso (Common.IsReportDaysDateRangeChanged) Then
                     _reportDays = Common.ReportDays
                 End If
 

@@ -390,14 +390,14 @@ ErrorHandler:
                         End If
 
                         ' A zero day count on a web check clears the shared days-option flag.
-                        If _checkWebFlag And _reportDays = 0 Then
+                        If _isScheduledTask And _reportDays = 0 Then
                             PELMEDOR.Common.ReportDaysOptionSelected = False
                         End If
                         If _dateRangeOption = "Last N Days" Then
 
                             ' The shared day count replaces the field only when this is not a web
                             ' check and the shared range has changed.
-                            If Not _checkWebFlag Then
+                            If Not _isScheduledTask Then
                                 If PELMEDOR.Common.IsReportDaysDateRangeChanged Then
                                     _reportDays = PELMEDOR.Common.ReportDays
 

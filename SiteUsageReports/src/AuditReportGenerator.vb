@@ -25,13 +25,13 @@ Partial Public Class AuditReportGenerator
     Private _tableName As String
     Private _reportLabel As String
     Private _folderPath As String
-    Private _connectionString As String
+    Private _databaseName As String
     Private _marqueeText As String
     Private _rootFolderUrl As String
-    Private _isDetailed As Boolean = False
+    Private _isRunNow As Boolean = False
     Public LastRunTime As DateTime = DateTime.MinValue
-    Private _extraOption As String
-    Private _extraFilter As String
+    Private _viewName As String
+    Private _metadataFormat As String
     ''' <summary>
     ''' Bound to CollectHitsForScope when the instance is created. PendingResult holds the handle of
     ''' an asynchronous call through it.
@@ -48,7 +48,7 @@ Partial Public Class AuditReportGenerator
     Private _pendingMessage As String
     Private _fieldMap As Object
     Private _hasResults As Boolean = False
-    Private _checkWebFlag As Boolean
+    Private _isScheduledTask As Boolean
     Private _hasMissingPaths As Boolean = False
     Private _emptyLogFolders As ArrayList = New ArrayList()
     Private _missingLogFolders As ArrayList = New ArrayList()
@@ -75,7 +75,7 @@ Partial Public Class AuditReportGenerator
     ''' Constructor
     ''' </summary>
     Friend Sub New(ByVal databaseName As String, ByVal dataSourceName As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal listTemplateFilter As String, ByVal reportDays As Integer, ByVal dateRangeOption As String, ByVal customStartDate As DateTime, ByVal customEndDate As DateTime, Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal viewName As String = "", Optional ByVal metadataFormat As String = "", Optional ByVal permissionTargets As String = "")
-        Me._connectionString = databaseName
+        Me._databaseName = databaseName
         Me._tablePrefix = dataSourceName
         Me._reportScope = reportScope
         Me._siteUrl = siteUrl
@@ -84,11 +84,11 @@ Partial Public Class AuditReportGenerator
         Me._customStartDate = customStartDate
         Me._customEndDate = customEndDate
         Me._listTemplateFilter = listTemplateFilter
-        Me._checkWebFlag = isScheduledTask
-        Me._isDetailed = isRunNow
+        Me._isScheduledTask = isScheduledTask
+        Me._isRunNow = isRunNow
         Me._marqueeText = marqueeText
-        Me._extraOption = viewName
-        Me._extraFilter = metadataFormat
+        Me._viewName = viewName
+        Me._metadataFormat = metadataFormat
         Me._permissionTargets = permissionTargets
 
         ' Any failure here is logged and Resume Next carries on with the next statement, so
@@ -242,7 +242,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Common.GUserPermissionError = False
         Common.IsCancelNeeded = False
-        _connection = Pelvera.PELMEDOR.Data.OpenConnection(_connectionString, _isDetailed, _marqueeText, "")
+        _connection = Pelvera.PELMEDOR.Data.OpenConnection(_databaseName, _isRunNow, _marqueeText, "")
         ' A missing ODBC or custom logging role is only logged. Collection still continues.
         If CommonFunctions.isIISLogBasedReport(_reportLabel) Then
             If CommonFunctions.checkODBCAndCustomLoggingEnabledOrNot() = False Then

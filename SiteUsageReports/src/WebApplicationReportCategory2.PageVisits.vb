@@ -302,7 +302,7 @@ ErrorHandler:
         If Common.ReportDaysOptionSelected = True Then
             'Check If Report Days is selected on Report Criteria
 
-            If (Not Me.DateRangeChanged) Then
+            If (Not Me._isScheduledTask) Then
                 If (Common.IsReportDaysDateRangeChanged) Then
                     Me.ReportDays = Common.ReportDays
                 End If

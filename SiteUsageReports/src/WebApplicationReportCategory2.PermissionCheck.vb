@@ -9,7 +9,7 @@ Partial Public Class WebApplicationReportCategory2
 
     Private _targetUrl As String
     Private _databaseConnection As SqlConnection
-    Private DateRangeChanged As Boolean
+    Private _isScheduledTask As Boolean
 
 #Region " Check for Permission "
     ''' <summary>
@@ -62,7 +62,7 @@ Partial Public Class WebApplicationReportCategory2
             ' On failure the web is closed and disposed here, so the caller's SPWeb must not be
             ' used again afterwards.
             If oSpWeb IsNot Nothing Then oSpWeb.Close() : oSpWeb.Dispose() : oSpWeb = Nothing
-            If DateRangeChanged Then
+            If _isScheduledTask Then
                 ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "CheckPermission()", "Ensure '" & Environment.UserDomainName & "\" & Environment.UserName & "' has the following rights at web application level:- Browse Directories,View Pages,View Usage Data" & " (URL-" & sURL & ")")
             End If
         End If

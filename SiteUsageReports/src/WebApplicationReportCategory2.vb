@@ -12,18 +12,18 @@ Partial Public Class WebApplicationReportCategory2
     Private _reportSource As String
     Private _tableName As String
     Private ReportName As String
-    Private _serverAddress As String
+    Private _databaseName As String
     Private _marqueeText As String = ""
     Private LogFileName As String
     Private ReportDays As Integer
-    Private _reportFilter As String
+    Private _dateRangeOption As String
     Private _startDate As DateTime
     Private _endDate As DateTime
     Private _scopeMode As Integer
     Private _processedCount As Integer
     Private _totalCount As Integer
     Private ContinueProcessing As Boolean = True
-    Private _useWindowsAuth As Boolean = False
+    Private _isRunNow As Boolean = False
     Private IsCanceled As Boolean
     Private _reportTable As New DataTable
     Private _reportAdapter As New SqlDataAdapter
@@ -37,15 +37,15 @@ Partial Public Class WebApplicationReportCategory2
     Private _statusUpdateSource As New Pelvera.PELMEDOR.TaskRunnerStatusUpdateEventSource
 
     Friend Sub New(ByVal databaseName As String, ByVal dataSourceName As String, ByVal reportScope As Integer, ByVal targetUrl As String, ByVal days As Integer, ByVal dateRangeOption As String, ByVal startDate As DateTime, ByVal endDate As DateTime, Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False, Optional ByVal marqueeText As String = "")
-        _serverAddress = databaseName
+        _databaseName = databaseName
         _reportSource = dataSourceName
         _scopeMode = reportScope
         _targetUrl = targetUrl
-        DateRangeChanged = isScheduledTask
-        _useWindowsAuth = isRunNow
+        _isScheduledTask = isScheduledTask
+        _isRunNow = isRunNow
         _marqueeText = marqueeText
         ReportDays = days
-        _reportFilter = dateRangeOption
+        _dateRangeOption = dateRangeOption
         _startDate = startDate
         _endDate = endDate
     End Sub
@@ -184,7 +184,7 @@ Partial Public Class WebApplicationReportCategory2
         Pelvera.PELMEDOR.Common.IsCancelNeeded = False
         ReportProgress("Preparing to collect information. Please wait.", 0)
         'initializes the dbconnection
-        _databaseConnection = Pelvera.PELMEDOR.Data.OpenConnection(_serverAddress, _useWindowsAuth, _marqueeText, "CollectWebApplicationReportData()")
+        _databaseConnection = Pelvera.PELMEDOR.Data.OpenConnection(_databaseName, _isRunNow, _marqueeText, "CollectWebApplicationReportData()")
         ' For IIS-log based reports, missing logging roles are only logged, and collection
         ' still continues.
         If CommonFunctions.isIISLogBasedReport(ReportName) Then
