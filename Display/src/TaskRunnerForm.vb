@@ -1336,7 +1336,7 @@ Public Class TaskRunnerForm
                                                     ' replaced with the collector's lists only when
                                                     ' BackEndMetricStatus is True; otherwise the lists
                                                     ' from an earlier report stay.
-                                                    If objWebApp.GetIsDataCollected() Then
+                                                    If objWebApp.GetHasMissingPaths() Then
                                                         If ReportScheduler.DeniedDirectories.Count > 0 Then
                                                             ReportScheduler.DeniedDirectories.Clear()
                                                         End If
@@ -1424,7 +1424,7 @@ Public Class TaskRunnerForm
                                                     If boolMetric Then
                                                         objSiteCollection.StartDataCollection(IsDataCollectionCanceled, ReportScheduler.IsPrintOnly)
 
-                                                        If objSiteCollection.GetIsProcessing() Then
+                                                        If objSiteCollection.GetHasMissingPaths() Then
                                                             If ReportScheduler.DeniedDirectories.Count > 0 Then
                                                                 ReportScheduler.DeniedDirectories.Clear()
                                                             End If
@@ -1434,7 +1434,7 @@ Public Class TaskRunnerForm
                                                             End If
 
                                                             ReportScheduler.DeniedDirectories = objSiteCollection.GetEmptyLogFolders()
-                                                            ReportScheduler.MissingDirectories = objSiteCollection.GetTaskResults()
+                                                            ReportScheduler.MissingDirectories = objSiteCollection.GetMissingLogFolders()
 
                                                         End If
 

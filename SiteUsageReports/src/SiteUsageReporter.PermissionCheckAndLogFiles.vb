@@ -179,12 +179,12 @@ ErrHandler:
         _emptyLogFolders = value
     End Sub
 
-    Public Function GetIsProcessing() As Boolean
-        Return _isBusy
+    Public Function GetHasMissingPaths() As Boolean
+        Return _hasMissingPaths
     End Function
 
-    Public Sub SetIsProcessing(ByVal value As Boolean)
-        _isBusy = value
+    Public Sub SetHasMissingPaths(ByVal value As Boolean)
+        _hasMissingPaths = value
     End Sub
 
     ''' <summary>

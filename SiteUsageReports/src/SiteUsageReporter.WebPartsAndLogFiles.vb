@@ -265,11 +265,11 @@ ErrRoutine:
                     servername = ""
                     serverlogpath = ""
                 Next
-                ' _taskResults collects folders that could not be found; it is cleared so each run
-                ' reports only its own missing folders. _isBusy is reset here and set to True
+                ' _missingLogFolders collects folders that could not be found; it is cleared so each run
+                ' reports only its own missing folders. _hasMissingPaths is reset here and set to True
                 ' below whenever a folder is missing.
-                If _taskResults.Count > 0 Then _taskResults.Clear()
-                _isBusy = False
+                If _missingLogFolders.Count > 0 Then _missingLogFolders.Clear()
+                _hasMissingPaths = False
                 ' Files are counted first so the progress percentage has a total. CountIisLogFiles
                 ' builds folder paths the same way as the loop below; if the two drift apart, the
                 ' percentage no longer matches the files actually read.
@@ -318,14 +318,14 @@ ErrRoutine:
                                     Next
                                     logFiles = Nothing
                                 Else
-                                    _isBusy = True
+                                    _hasMissingPaths = True
                                     _emptyLogFolders.Add(filePath)
                                 End If
                             Else
                                 Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetSiteLogonUsersInformationUsingIISLogFiles()", "The path specified " & filePath & " does not exist.")
-                                _isBusy = True
-                                If _taskResults.Contains(filePath) = False Then
-                                    _taskResults.Add(filePath)
+                                _hasMissingPaths = True
+                                If _missingLogFolders.Contains(filePath) = False Then
+                                    _missingLogFolders.Add(filePath)
                                 End If
                             End If
                         End If

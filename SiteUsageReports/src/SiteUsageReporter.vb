@@ -64,9 +64,9 @@ Partial Public Class SiteUsageReporter
     Public CollectResult As IAsyncResult
     Private SiteTitle As String = String.Empty
     Private WithEvents ProcessStatus As ProcessStatusUpdater = New ProcessStatusUpdater(True)
-    Private _isBusy As Boolean = False
+    Private _hasMissingPaths As Boolean = False
     Private _emptyLogFolders As New ArrayList
-    Private _taskResults As New ArrayList
+    Private _missingLogFolders As New ArrayList
     Private _logParser As Object
     Private _scriptingDictionary As Object
     Private _cancelRequested As Boolean = False
@@ -116,12 +116,12 @@ Partial Public Class SiteUsageReporter
         _tableName = CStr(DataTableOperations.GetTableName(_dataSourceName, _reportName))
     End Sub
 
-    Public Function GetTaskResults() As ArrayList
-        Return _taskResults
+    Public Function GetMissingLogFolders() As ArrayList
+        Return _missingLogFolders
     End Function
 
-    Public Sub SetTaskResults(ByVal results As ArrayList)
-        _taskResults = results
+    Public Sub SetMissingLogFolders(ByVal value As ArrayList)
+        _missingLogFolders = value
     End Sub
 
     Public Function GetTableName() As String

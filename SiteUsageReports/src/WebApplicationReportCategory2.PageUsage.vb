@@ -192,14 +192,14 @@ Partial Public Class WebApplicationReportCategory2
                                                 Else
                                                     ' The folder exists but holds no files. It is
                                                     ' recorded under _emptyLogFolders.
-                                                    _hasErrors = True
+                                                    _hasMissingPaths = True
                                                     _emptyLogFolders.Add(iisLogPath)
                                                 End If
                                             Else
                                                 ' A missing folder is logged each time it is met,
                                                 ' but it is added to _missingLogFolders only once.
                                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageUsageInformation()", "The path specified " & iisLogPath & " does not exist.")
-                                                _hasErrors = True
+                                                _hasMissingPaths = True
                                                 If _missingLogFolders.Contains(iisLogPath) = False Then
                                                     _missingLogFolders.Add(iisLogPath)
                                                 End If
@@ -219,7 +219,7 @@ Partial Public Class WebApplicationReportCategory2
 
                         Catch ex As Exception
 
-                            _hasErrors = True
+                            _hasMissingPaths = True
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationPageUsageInformation()", "Alturl", ex.Message)
 
                         End Try

@@ -29,7 +29,7 @@ Partial Public Class WebApplicationReportCategory2
     Private _reportAdapter As New SqlDataAdapter
     Private LogReader As Object
     Private LookupDictionary As Object
-    Private _hasErrors As Boolean = False
+    Private _hasMissingPaths As Boolean = False
     Private _emptyLogFolders As ArrayList = New ArrayList
     Private _missingLogFolders As ArrayList = New ArrayList
     Private WithEvents StatusUpdater As New ProcessStatusUpdater(True)
@@ -117,12 +117,12 @@ Partial Public Class WebApplicationReportCategory2
         _missingLogFolders = items
     End Sub
 
-    Public Function GetIsDataCollected() As Boolean
-        Return _hasErrors
+    Public Function GetHasMissingPaths() As Boolean
+        Return _hasMissingPaths
     End Function
 
-    Public Sub SetIsDataCollected(ByVal value As Boolean)
-        _hasErrors = value
+    Public Sub SetHasMissingPaths(ByVal value As Boolean)
+        _hasMissingPaths = value
     End Sub
 
     ''' <summary>
