@@ -21,7 +21,7 @@ Partial Public Class AuditReportGenerator
     Private _totalBytes As Long
     Private _siteUrl As String
     Private _listTemplateFilter As String
-    Private _tablePrefix As String
+    Private _reportKey As String
     Private _tableName As String
     Private _reportLabel As String
     Private _folderPath As String
@@ -74,9 +74,9 @@ Partial Public Class AuditReportGenerator
     ''' <summary>
     ''' Constructor
     ''' </summary>
-    Friend Sub New(ByVal databaseName As String, ByVal dataSourceName As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal listTemplateFilter As String, ByVal reportDays As Integer, ByVal dateRangeOption As String, ByVal customStartDate As DateTime, ByVal customEndDate As DateTime, Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal viewName As String = "", Optional ByVal metadataFormat As String = "", Optional ByVal permissionTargets As String = "")
+    Friend Sub New(ByVal databaseName As String, ByVal reportKey As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal listTemplateFilter As String, ByVal reportDays As Integer, ByVal dateRangeOption As String, ByVal customStartDate As DateTime, ByVal customEndDate As DateTime, Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal viewName As String = "", Optional ByVal metadataFormat As String = "", Optional ByVal permissionTargets As String = "")
         Me._databaseName = databaseName
-        Me._tablePrefix = dataSourceName
+        Me._reportKey = reportKey
         Me._reportScope = reportScope
         Me._siteUrl = siteUrl
         Me._reportDays = reportDays
@@ -136,7 +136,7 @@ ErrorHandler:
     ''' </summary>
     Public Sub SetReportName(ByVal reportName As String) Implements IPermissionReporter.SetReportName
         _reportLabel = reportName
-        _tableName = DataTableOperations.GetTableName(_tablePrefix, _reportLabel)
+        _tableName = DataTableOperations.GetTableName(_reportKey, _reportLabel)
     End Sub
 
 

@@ -7,12 +7,12 @@ Imports Pelvera.Office.Application.UI
 Partial Public Class SiteUsageReporter
     Implements IPermissionReporter
 
-    Friend Sub New(ByVal databaseName As String, ByVal dataSourceName As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal reportDays As Integer, ByVal dateRangeOption As String, ByVal startDate As DateTime, ByVal endDate As DateTime, Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal userSelection As String = "")
+    Friend Sub New(ByVal databaseName As String, ByVal reportKey As String, ByVal reportScope As Integer, ByVal siteUrl As String, ByVal reportDays As Integer, ByVal dateRangeOption As String, ByVal startDate As DateTime, ByVal endDate As DateTime, Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False, Optional ByVal marqueeText As String = "", Optional ByVal userSelection As String = "")
         MyBase.New()
 
         _userSelection = userSelection
         _databaseName = databaseName
-        _dataSourceName = dataSourceName
+        _reportKey = reportKey
         _reportScope = reportScope
         _siteUrl = siteUrl
         _reportDays = reportDays
@@ -35,7 +35,7 @@ Partial Public Class SiteUsageReporter
     Private _batchIndex As Integer
     Private _reportScope As Integer
     Private _reportName As String
-    Private _dataSourceName As String
+    Private _reportKey As String
     Private _tableName As String
     Private _siteUrl As String
     Private _hasNoHits As Boolean = False
@@ -113,7 +113,7 @@ Partial Public Class SiteUsageReporter
     ''' </summary>
     Public Sub SetReportName(ByVal reportName As String) Implements IPermissionReporter.SetReportName
         _reportName = reportName
-        _tableName = CStr(DataTableOperations.GetTableName(_dataSourceName, _reportName))
+        _tableName = CStr(DataTableOperations.GetTableName(_reportKey, _reportName))
     End Sub
 
     Public Function GetMissingLogFolders() As ArrayList

@@ -9,7 +9,7 @@ Imports Pelvera.Office.Application.Logging
 Partial Public Class WebApplicationReportCategory2
     Implements IPermissionReporter
 
-    Private _reportSource As String
+    Private _reportKey As String
     Private _tableName As String
     Private ReportName As String
     Private _databaseName As String
@@ -36,9 +36,9 @@ Partial Public Class WebApplicationReportCategory2
     Private _customValue As Object
     Private _statusUpdateSource As New Pelvera.PELMEDOR.TaskRunnerStatusUpdateEventSource
 
-    Friend Sub New(ByVal databaseName As String, ByVal dataSourceName As String, ByVal reportScope As Integer, ByVal targetUrl As String, ByVal days As Integer, ByVal dateRangeOption As String, ByVal startDate As DateTime, ByVal endDate As DateTime, Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False, Optional ByVal marqueeText As String = "")
+    Friend Sub New(ByVal databaseName As String, ByVal reportKey As String, ByVal reportScope As Integer, ByVal targetUrl As String, ByVal days As Integer, ByVal dateRangeOption As String, ByVal startDate As DateTime, ByVal endDate As DateTime, Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False, Optional ByVal marqueeText As String = "")
         _databaseName = databaseName
-        _reportSource = dataSourceName
+        _reportKey = reportKey
         _scopeMode = reportScope
         _targetUrl = targetUrl
         _isScheduledTask = isScheduledTask
@@ -98,7 +98,7 @@ Partial Public Class WebApplicationReportCategory2
         Me.ReportName = reportName
         ' This sets the report name and base table name that CollectReportData relies on, so
         ' it must be called before StartDataCollection.
-        _tableName = CStr(DataTableOperations.GetTableName(_reportSource, ReportName))
+        _tableName = CStr(DataTableOperations.GetTableName(_reportKey, ReportName))
     End Sub
 
     Public Function GetEmptyLogFolders() As ArrayList
