@@ -1,6 +1,6 @@
 Public Class ReportFactory
     Public Shared Function CreateReportCategory(ByVal databaseName As String, ByVal reportLevel As String, ByVal reportScope As Integer, ByVal reportUrl As String,
-                                     Optional ByVal reportName As String = "All", Optional ByVal reportDays As Integer = 15, Optional ByVal dateRangeOption As String = "Last N Days", Optional ByVal fromDate As String = "", Optional ByVal toDate As String = "", Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False,
+                                     Optional ByVal listTemplateFilter As String = "All", Optional ByVal reportDays As Integer = 15, Optional ByVal dateRangeOption As String = "Last N Days", Optional ByVal fromDate As String = "", Optional ByVal toDate As String = "", Optional ByVal isScheduledTask As Boolean = False, Optional ByVal isRunNow As Boolean = False,
                                      Optional ByVal taskName As String = "", Optional ByVal viewName As String = "Default", Optional ByVal metadataFormat As String = "", Optional ByVal siteName As String = "") As IPermissionReporter
         Dim startDate As DateTime = DateTime.MinValue
         Dim endDate As DateTime = DateTime.MinValue
@@ -18,10 +18,10 @@ Public Class ReportFactory
             Return New WebApplicationReportCategory2(databaseName, reportLevel, reportScope, reportUrl, reportDays, dateRangeOption, startDate, endDate, isScheduledTask, isRunNow, taskName)
         ElseIf reportLevel = "SITE" Or reportLevel = "Site" Then
             ' The site reporter receives siteName (the users of the effective-permissions report),
-            ' and only the list reporter receives reportName, viewName and metadataFormat.
+            ' and only the list reporter receives listTemplateFilter, viewName and metadataFormat.
             Return New SiteUsageReporter(databaseName, reportLevel, reportScope, reportUrl, reportDays, dateRangeOption, startDate, endDate, isScheduledTask, isRunNow, taskName, siteName)
         ElseIf reportLevel = "LIST" Or reportLevel = "List" Then
-            Return New AuditReportGenerator(databaseName, reportLevel, reportScope, reportUrl, reportName, reportDays, dateRangeOption, startDate, endDate, isScheduledTask, isRunNow, taskName, viewName, metadataFormat, siteName)
+            Return New AuditReportGenerator(databaseName, reportLevel, reportScope, reportUrl, listTemplateFilter, reportDays, dateRangeOption, startDate, endDate, isScheduledTask, isRunNow, taskName, viewName, metadataFormat, siteName)
         End If
         Return Nothing
     End Function
