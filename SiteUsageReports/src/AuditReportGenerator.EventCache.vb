@@ -163,7 +163,7 @@ Partial Public Class AuditReportGenerator
 
         If CommonFunctions2.IsValidUrl(oCurrentWeb.Url, _isScheduledTask, False, Nothing) Then
             Dim iFilterOptionKey As Integer = 0
-            Dim sWebUrl As String = ""
+            Dim sTableName As String = ""
 
             If _reportScope = 3 Or _reportScope = 2 Then
                 If _reportScope = 3 Then
@@ -180,15 +180,15 @@ Partial Public Class AuditReportGenerator
                 oSiteHitsReportCalc = New CommonFunctions2.SiteHitsCollector(oCurrentWeb.Url, iFilterOptionKey, "Old", _reportScope, _connection, b_is_First_web)
             End If
 
-            sWebUrl = oSiteHitsReportCalc.GetHits2()
+            sTableName = oSiteHitsReportCalc.GetHits2()
             ' The daily table is dropped after every web's hits are collected, so each web starts
             ' without one.
             Pelvera.PELMEDOR.DataTableOperations.DropRequestedTable(_connection, "SiteDailyHitsTable")
             If _reportScope <> 3 Then
-                If Not String.IsNullOrEmpty(sWebUrl) Then
+                If Not String.IsNullOrEmpty(sTableName) Then
                     ' Only the first result per web URL is kept. Scope 3 does not record here.
                     If SourceTables.ContainsKey(oCurrentWeb.Url) = False Then
-                        SourceTables.Add(oCurrentWeb.Url, sWebUrl)
+                        SourceTables.Add(oCurrentWeb.Url, sTableName)
                     End If
                 End If
             Else
@@ -198,7 +198,7 @@ Partial Public Class AuditReportGenerator
                     ReportProgress("Retrieving " & _reportLabel & " information for '" & _folderPath & "'", 0)
                 End If
             End If
-            sWebUrl = ""
+            sTableName = ""
             oSiteHitsReportCalc = Nothing
         End If
         ' Only scope 1 walks the subsite tree. Each subweb is disposed after its own subtree has
