@@ -337,10 +337,10 @@ ErrorHandler:
             Else
 
                 dReportStartDate = Pelvera.PELMEDOR.Common.ReportStartDate
-                Dim DateNow As DateTime = Pelvera.PELMEDOR.Common.ReportEndDate
+                Dim reportEndDay As DateTime = Pelvera.PELMEDOR.Common.ReportEndDate
                 ' Ends at 23:59:59 of the end date so events during the whole last day are
                 ' included. The local dates are compared in UTC, as EventTime is stored.
-                dReportEndDate = New DateTime(DateNow.Year, DateNow.Month, DateNow.Day, 23, 59, 59, DateTimeKind.Local)
+                dReportEndDate = New DateTime(reportEndDay.Year, reportEndDay.Month, reportEndDay.Day, 23, 59, 59, DateTimeKind.Local)
                 sQuery = sQuery & " and ec.EventTime >='" & dReportStartDate.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' and ec.EventTime <='" & dReportEndDate.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
         End If
