@@ -474,14 +474,14 @@ ErrorHandler:
                     ' Bytes to MB. Values are rounded to 3 decimals, or to 4 when 3 decimals would
                     ' give 0. Example: 2621440 bytes gives 2.5, and 512 bytes gives 0.00048828125,
                     ' which is stored as 0.0005. Zero or negative sizes leave the cell empty.
-                    Dim iSizeinBytes As Decimal = oDRChanges("size") / 1048576
-                    If iSizeinBytes > 0 Then
-                        Dim sizeold As Decimal = iSizeinBytes
-                        iSizeinBytes = Decimal.Round(iSizeinBytes, 3)
-                        If iSizeinBytes = 0 Then
-                            iSizeinBytes = Decimal.Round(sizeold, 4)
+                    Dim sizeInMb As Decimal = oDRChanges("size") / 1048576
+                    If sizeInMb > 0 Then
+                        Dim unroundedSize As Decimal = sizeInMb
+                        sizeInMb = Decimal.Round(sizeInMb, 3)
+                        If sizeInMb = 0 Then
+                            sizeInMb = Decimal.Round(unroundedSize, 4)
                         End If
-                        oDataRow("Size (in MB)") = iSizeinBytes
+                        oDataRow("Size (in MB)") = sizeInMb
                     End If
                 End If
 
