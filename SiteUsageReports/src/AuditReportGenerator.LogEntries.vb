@@ -278,11 +278,11 @@ ErrorHandler:
             Dim oRow As DataRow
             Dim sAction As String
             Dim bViewFound As Boolean
-            Dim sQueryString As String
+            Dim sVisitUrl As String
 
             oRow = _reportTable.NewRow
 
-            sQueryString = ""
+            sVisitUrl = ""
 
             oRow.Item("Web URL") = _currentWeb.Url
             oRow.Item("Web Title") = _currentWeb.Title
@@ -361,17 +361,17 @@ ErrorHandler:
             End If
 
             If String.IsNullOrEmpty(sListItemURL) Then
-                sQueryString = System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True)))
+                sVisitUrl = System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True)))
             Else
                 ' The visit URL is the decoded path, plus "?" and the decoded query when there
                 ' is one.
-                sQueryString = System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True))) & "?" & System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(sListItemURL, True)))
+                sVisitUrl = System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True))) & "?" & System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(sListItemURL, True)))
             End If
 
             ' For a plain AllItems.aspx request, the parent URL is the path minus its first
             ' character.
-            If String.IsNullOrEmpty(sListItemURL) And sQueryString.EndsWith("AllItems.aspx") Then
-                sListItemParentUrl = Trim(sQueryString.Substring(1))
+            If String.IsNullOrEmpty(sListItemURL) And sVisitUrl.EndsWith("AllItems.aspx") Then
+                sListItemParentUrl = Trim(sVisitUrl.Substring(1))
             End If
 
             If sListItemURL.StartsWith("SortField=") Then
@@ -382,7 +382,7 @@ ErrorHandler:
                 sListItemParentUrl = Trim(osURL)
             End If
 
-            sAction = GetActionName(sQueryString, sListItemURL)
+            sAction = GetActionName(sVisitUrl, sListItemURL)
 
             If Not String.IsNullOrEmpty(Trim(sListItemParentUrl)) Then
 
@@ -419,11 +419,11 @@ ErrorHandler:
                 End If
             End If
 
-            If sQueryString.EndsWith("/") Then
-                sQueryString = sQueryString.Remove(sQueryString.Length - 1)
+            If sVisitUrl.EndsWith("/") Then
+                sVisitUrl = sVisitUrl.Remove(sVisitUrl.Length - 1)
             End If
 
-            oRow.Item("Item Visit URL") = sQueryString
+            oRow.Item("Item Visit URL") = sVisitUrl
 
             If Not String.IsNullOrEmpty(sAction) Then
                 oRow.Item("Action") = sAction
