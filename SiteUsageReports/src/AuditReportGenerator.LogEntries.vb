@@ -258,11 +258,11 @@ ErrorHandler:
 #Region " Collecting the visited Items information of each list"
 
     ''' <summary>
-    ''' sListItemURL is the request query string without "?", and osURL is the request path.
+    ''' sQueryString is the request query string without "?", and osURL is the request path.
     ''' Only requests under the current list's root folder produce a row. Each row goes to the
     ''' database through _reportAdapter.Update straight away, one update per visit.
     ''' </summary>
-    Public Sub WriteListVisitsToDb(ByVal sListItemURL As String, ByVal osURL As String, ByVal sVisitedBy As String, ByVal dVisitDate As DateTime, ByVal dVisitTime As DateTime)
+    Public Sub WriteListVisitsToDb(ByVal sQueryString As String, ByVal osURL As String, ByVal sVisitedBy As String, ByVal dVisitDate As DateTime, ByVal dVisitTime As DateTime)
         Dim nListItemId As Integer
 
         ' Errors log and resume at the next statement, so a row can still be stored with some
@@ -294,22 +294,22 @@ ErrorHandler:
 
             bViewFound = False
 
-            If Not String.IsNullOrEmpty(sListItemURL) Then
+            If Not String.IsNullOrEmpty(sQueryString) Then
 
-                If sListItemURL.StartsWith("RootFolder=") Then
-                    ParseFolderQuery(sListItemURL, sListItemParentUrl, sListItemTitle, nListItemId)
+                If sQueryString.StartsWith("RootFolder=") Then
+                    ParseFolderQuery(sQueryString, sListItemParentUrl, sListItemTitle, nListItemId)
                     bViewFound = True
 
-                ElseIf sListItemURL.StartsWith("View=") Or sListItemURL.StartsWith("FolderCTID=") Then
+                ElseIf sQueryString.StartsWith("View=") Or sQueryString.StartsWith("FolderCTID=") Then
 
-                    If sListItemURL.Contains("RootFolder=") Then
-                        ParseFolderQuery(sListItemURL, sListItemParentUrl, sListItemTitle, nListItemId)
+                    If sQueryString.Contains("RootFolder=") Then
+                        ParseFolderQuery(sQueryString, sListItemParentUrl, sListItemTitle, nListItemId)
                     Else
                         Dim ViewIDString As String = ""
 
-                        Dim sViewQuery As String = sListItemURL
-                        If Not sListItemURL.StartsWith("View=") AndAlso sListItemURL.Contains("&View=") Then
-                            sViewQuery = sListItemURL.Substring(sListItemURL.IndexOf("&View=") + 1)
+                        Dim sViewQuery As String = sQueryString
+                        If Not sQueryString.StartsWith("View=") AndAlso sQueryString.Contains("&View=") Then
+                            sViewQuery = sQueryString.Substring(sQueryString.IndexOf("&View=") + 1)
                         End If
 
                         If sViewQuery.Contains("&") Then
@@ -346,35 +346,35 @@ ErrorHandler:
                 ' Without a query string the item is resolved from the path. With one, it is
                 ' resolved from the item id in the query, and url and title are looked up only
                 ' when that id is above 0.
-                If String.IsNullOrEmpty(sListItemURL) Then
+                If String.IsNullOrEmpty(sQueryString) Then
                     sListItemParentUrl = GetItemUrlByUrl(System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True))))
                     nListItemId = GetListItemId("", System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True))))
                     sListItemTitle = GetItemTitleByUrl(System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True))))
                 Else
-                    nListItemId = GetListItemId(sListItemURL, "")
+                    nListItemId = GetListItemId(sQueryString, "")
                     If nListItemId > 0 Then
-                        sListItemParentUrl = GetItemUrlById(sListItemURL, nListItemId)
-                        sListItemTitle = GetItemTitleById(sListItemURL, nListItemId)
+                        sListItemParentUrl = GetItemUrlById(sQueryString, nListItemId)
+                        sListItemTitle = GetItemTitleById(sQueryString, nListItemId)
                     End If
                 End If
 
             End If
 
-            If String.IsNullOrEmpty(sListItemURL) Then
+            If String.IsNullOrEmpty(sQueryString) Then
                 sVisitUrl = System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True)))
             Else
                 ' The visit URL is the decoded path, plus "?" and the decoded query when there
                 ' is one.
-                sVisitUrl = System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True))) & "?" & System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(sListItemURL, True)))
+                sVisitUrl = System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True))) & "?" & System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(sQueryString, True)))
             End If
 
             ' For a plain AllItems.aspx request, the parent URL is the path minus its first
             ' character.
-            If String.IsNullOrEmpty(sListItemURL) And sVisitUrl.EndsWith("AllItems.aspx") Then
+            If String.IsNullOrEmpty(sQueryString) And sVisitUrl.EndsWith("AllItems.aspx") Then
                 sListItemParentUrl = Trim(sVisitUrl.Substring(1))
             End If
 
-            If sListItemURL.StartsWith("SortField=") Then
+            If sQueryString.StartsWith("SortField=") Then
                 sListItemParentUrl = Trim(osURL.Substring(1))
             End If
 
@@ -382,7 +382,7 @@ ErrorHandler:
                 sListItemParentUrl = Trim(osURL)
             End If
 
-            sAction = GetActionName(sVisitUrl, sListItemURL)
+            sAction = GetActionName(sVisitUrl, sQueryString)
 
             If Not String.IsNullOrEmpty(Trim(sListItemParentUrl)) Then
 
