@@ -155,7 +155,7 @@ Partial Public Class AuditReportGenerator
                             End If
 
                             If spListItem.FileSystemObjectType = SPFileSystemObjectType.File Then
-                                If spList.BaseTemplate = SPListTemplateType.DocumentLibrary Or spList.BaseTemplate = SPListTemplateType.PictureLibrary Or spList.BaseTemplate = SPListTemplateType.XMLForm Or spList.BaseTemplate = 130 Or spList.BaseTemplate = 212 Or spList.BaseTemplate = SPListTemplateType.WebPageLibrary Then
+                                If spList.BaseTemplate = SPListTemplateType.DocumentLibrary Or spList.BaseTemplate = SPListTemplateType.PictureLibrary Or spList.BaseTemplate = SPListTemplateType.XMLForm Or spList.BaseTemplate = SPListTemplateType.DataConnectionLibrary Or spList.BaseTemplate = SPListTemplateType.HomePageLibrary Or spList.BaseTemplate = SPListTemplateType.WebPageLibrary Then
 
                                     'Caluclating Size
                                     If spListItem.File.Exists Then
@@ -468,7 +468,7 @@ L0:
                                         If IsDBNull(lDRRow("title")) = False Then
                                             newRow.Item("Item Name") = lDRRow("title")
                                         End If
-                                        If spList.BaseTemplate = SPListTemplateType.DocumentLibrary Or spList.BaseTemplate = SPListTemplateType.PictureLibrary Or spList.BaseTemplate = SPListTemplateType.XMLForm Or spList.BaseTemplate = 130 Or spList.BaseTemplate = 212 Or spList.BaseTemplate = SPListTemplateType.WebPageLibrary Then
+                                        If spList.BaseTemplate = SPListTemplateType.DocumentLibrary Or spList.BaseTemplate = SPListTemplateType.PictureLibrary Or spList.BaseTemplate = SPListTemplateType.XMLForm Or spList.BaseTemplate = SPListTemplateType.DataConnectionLibrary Or spList.BaseTemplate = SPListTemplateType.HomePageLibrary Or spList.BaseTemplate = SPListTemplateType.WebPageLibrary Then
                                             If IsDBNull(lDRRow("size")) = False Then
                                                 Dim dLengthOfFile As Decimal
                                                 ' Bytes to MB, rounded to three places. For example,
