@@ -21,7 +21,7 @@ Partial Public Class AuditReportGenerator
         On Error GoTo L0
         If Not (iSPChanges Is Nothing) Then
             Dim lLoginByDisplayName As Hashtable
-            Dim lSPUserNameAndLoginName As Hashtable
+            Dim lLoginById As Hashtable
             Dim lListColl As SPListCollection
             Dim iItemId As Integer = 0
             Dim sChangedBy As String = ""
@@ -29,7 +29,7 @@ Partial Public Class AuditReportGenerator
             Dim sItemName As String = ""
             Dim sFinalChangedBy As String = ""
             lLoginByDisplayName = New Hashtable
-            lSPUserNameAndLoginName = New Hashtable
+            lLoginById = New Hashtable
             lListColl = iWeb.Lists
             Dim lChange As SPChange
             Dim lChangeItem As SPChangeItem
@@ -52,8 +52,8 @@ Partial Public Class AuditReportGenerator
                     lLoginByDisplayName.Add(lSPUser.Name, lSPUser.LoginName)
                 End If
 
-                If Not lSPUserNameAndLoginName.Contains(lSPUser.ID) Then
-                    lSPUserNameAndLoginName.Add(lSPUser.ID, lSPUser.LoginName)
+                If Not lLoginById.Contains(lSPUser.ID) Then
+                    lLoginById.Add(lSPUser.ID, lSPUser.LoginName)
                 End If
             Next
 
@@ -303,7 +303,7 @@ L0:
 
             Dim colOfChangeObjects As SPChangeCollection
             Dim lLoginByDisplayName As Hashtable
-            Dim lSPUserNameAndLoginName As Hashtable
+            Dim lLoginById As Hashtable
             Dim dt As DataTable
             Dim colOfLists As SPListCollection
             Dim spList As SPList
@@ -320,7 +320,7 @@ L0:
             Dim bQueryCreated As Boolean
 
             lLoginByDisplayName = New Hashtable
-            lSPUserNameAndLoginName = New Hashtable
+            lLoginById = New Hashtable
             dt = New DataTable
             colOfLists = iWeb.Lists
 
@@ -378,8 +378,8 @@ L0:
 
             For Each lSPUser In iWeb.SiteUsers
 
-                If Not lSPUserNameAndLoginName.Contains(lSPUser.ID) Then
-                    lSPUserNameAndLoginName.Add(lSPUser.ID, lSPUser.LoginName)
+                If Not lLoginById.Contains(lSPUser.ID) Then
+                    lLoginById.Add(lSPUser.ID, lSPUser.LoginName)
                 End If
 
                 If Not lLoginByDisplayName.Contains(lSPUser.Name) Then
@@ -489,8 +489,8 @@ L0:
                                         'Deleted By
                                         iUserId = CInt(lDRRow("deleteuserid"))
 
-                                        If lSPUserNameAndLoginName.Contains(iUserId) Then
-                                            sDeleteduserName = CStr(lSPUserNameAndLoginName(iUserId))
+                                        If lLoginById.Contains(iUserId) Then
+                                            sDeleteduserName = CStr(lLoginById(iUserId))
 
 
                                             If Not IsDBNull(sDeleteduserName) Then
@@ -503,9 +503,9 @@ L0:
                                         'Created By
                                         Dim iAuthorId As Integer = 0
                                         iAuthorId = CInt(lDRRow("AuthorId"))
-                                        If lSPUserNameAndLoginName.Contains(iAuthorId) Then
+                                        If lLoginById.Contains(iAuthorId) Then
 
-                                            newRow.Item("Created By - User Name") = lSPUserNameAndLoginName.Item(iAuthorId)
+                                            newRow.Item("Created By - User Name") = lLoginById.Item(iAuthorId)
 
                                         End If
                                         newRow("Created Date") = CDate(lDRRow("TimeCreated")).ToLocalTime
@@ -586,8 +586,8 @@ L0:
 ' Reached when the loop ends or through the GoTo above. The Return statements inside the loop skip
 ' this cleanup.
 ExitForDelvedChangeItem:
-            lSPUserNameAndLoginName.Clear()
-            lSPUserNameAndLoginName = Nothing
+            lLoginById.Clear()
+            lLoginById = Nothing
             lLoginByDisplayName.Clear()
             lLoginByDisplayName = Nothing
 
@@ -685,22 +685,22 @@ L0:
         On Error GoTo L0
 
         Dim lLoginByDisplayName As New Hashtable
-        Dim lSPUserNameAndLoginName As New Hashtable
+        Dim lLoginById As New Hashtable
 
         Dim lSPUser As SPUser
         For Each lSPUser In iWeb.SiteUsers
             If Not lLoginByDisplayName.Contains(lSPUser.Name) Then
                 lLoginByDisplayName.Add(lSPUser.Name, lSPUser.LoginName)
             End If
-            If Not lSPUserNameAndLoginName.Contains(lSPUser.ID) Then
-                lSPUserNameAndLoginName.Add(lSPUser.ID, lSPUser.LoginName)
+            If Not lLoginById.Contains(lSPUser.ID) Then
+                lLoginById.Add(lSPUser.ID, lSPUser.LoginName)
             End If
         Next
         Dim IsListItem As Boolean
         Dim iCount As Integer
         Dim iTotalCount As Integer
         If _reportScope = 3 Then
-            GetFirstAndLastActivity2(_currentList, lLoginByDisplayName, lSPUserNameAndLoginName)
+            GetFirstAndLastActivity2(_currentList, lLoginByDisplayName, lLoginById)
         Else
             iCount = 0
             iTotalCount = iWeb.Lists.Count
@@ -723,7 +723,7 @@ L0:
 
                 If IsListItem Then
 
-                    GetFirstAndLastActivity2(xSPList, lLoginByDisplayName, lSPUserNameAndLoginName)
+                    GetFirstAndLastActivity2(xSPList, lLoginByDisplayName, lLoginById)
 
 
                 End If
@@ -731,7 +731,7 @@ L0:
         End If
 
         lLoginByDisplayName = Nothing
-        lSPUserNameAndLoginName = Nothing
+        lLoginById = Nothing
         Exit Sub
 
 L0:
