@@ -54,7 +54,7 @@ Partial Public Class SiteUsageReporter
         Dim strDocURLOld As String = String.Empty
         Dim intUserIDOld As Integer = Nothing
         Dim dtOccuredOld As DateTime = DateTime.MinValue
-        Dim strEventData As String = String.Empty
+        Dim strEventOld As String = String.Empty
         For Each spEntry As SPAuditEntry In spAuditEntryCollPermissionChange
           ' Entries without event data are skipped entirely and take no part in merging.
           If Not spEntry.EventData Is Nothing Then
@@ -107,7 +107,7 @@ Partial Public Class SiteUsageReporter
             ' the last inserted entry. Its role is then appended to that staged row instead of
             ' becoming a new row. Only adjacent entries are compared, so grouped changes must
             ' arrive next to each other.
-            If intPrincipalIDOld = intPrincipalID AndAlso strDocURLOld = strDocURL AndAlso dtOccuredOld = dtOccured AndAlso intUserIDOld = intUserID AndAlso strEventData = strEvent Then
+            If intPrincipalIDOld = intPrincipalID AndAlso strDocURLOld = strDocURL AndAlso dtOccuredOld = dtOccured AndAlso intUserIDOld = intUserID AndAlso strEventOld = strEvent Then
               Using sqlPermissionChangeConnection As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
                 Dim strPrevRoles As String = ""
                 ' The newest staged row for this URL and principal is the one inserted for the
@@ -152,7 +152,7 @@ Partial Public Class SiteUsageReporter
             strDocURLOld = strDocURL
             dtOccuredOld = spEntry.Occurred
             intUserIDOld = spEntry.UserId
-            strEventData = strEvent
+            strEventOld = strEvent
             Using sqlPermissionChangeConnection As SqlConnection = Pelvera.PELMEDOR.Data.OpenConnection(Pelvera.PELMEDOR.Common.AppDatabaseName, False, "", "")
               Dim strOldRole As String = ""
               ' The latest staged roles for this URL and principal become the OldRoles of the
