@@ -249,9 +249,9 @@ Partial Public Class SiteUsageReporter
             spRoleDefinition = Nothing
             Dim strPermission As String = ""
             If strPermissionArray.Count > 0 Then
-              For Each strOldPermissionID As String In strPermissionArray
-                If strOldPermissionID <> "" Then
-                  spRoleDefinition = spWebParam.RoleDefinitions.GetById(CInt(strOldPermissionID))
+              For Each strPermissionID As String In strPermissionArray
+                If strPermissionID <> "" Then
+                  spRoleDefinition = spWebParam.RoleDefinitions.GetById(CInt(strPermissionID))
                   If strPermission = "" Then
                     strPermission = spRoleDefinition.Name
                   Else
