@@ -261,12 +261,12 @@ Partial Public Class SiteUsageReporter
 
     ''' <summary>
     ''' Rebuilds the state of one permission level from create and modify audit entries of the
-    ''' whole site collection, before datStartdate. The table holds at most one row per ID, and a
+    ''' whole site collection, before datEndDate. The table holds at most one row per ID, and a
     ''' matching entry overwrites the row from an earlier one. The result ends with the data of
     ''' the last matching entry in collection order. The table is returned empty when nothing
     ''' matches or a step fails, so callers get zero rows from their Select.
     ''' </summary>
-    Public Function GetPermissionLevelInfo(ByVal objWeb As SPWeb, ByVal strPermissionLevelID As String, ByVal datStartdate As DateTime) As DataTable
+    Public Function GetPermissionLevelInfo(ByVal objWeb As SPWeb, ByVal strPermissionLevelID As String, ByVal datEndDate As DateTime) As DataTable
         On Error Resume Next
 
         Dim objAuditEntry As SPAuditEntry
@@ -315,7 +315,7 @@ Partial Public Class SiteUsageReporter
                         objSPAuditQuery.AddEventRestriction(SPAuditEventType.SecRoleDefCreate)
                         ' Only events up to the given time are read, so a later change to the
                         ' level cannot appear as its old permissions.
-                        objSPAuditQuery.SetRangeEnd(datStartdate) ' audit collection for events up to the start date
+                        objSPAuditQuery.SetRangeEnd(datEndDate) ' audit collection for events up to the end date
 
                         If Err.Number <> 0 Then
 
@@ -348,7 +348,7 @@ Partial Public Class SiteUsageReporter
                                         ' Entries for other permission levels, and entries at
                                         ' or after the given time, are skipped. Only the
                                         ' requested ID is cached.
-                                        If strRoleID = strPermissionLevelID AndAlso objAuditEntry.Occurred < datStartdate Then
+                                        If strRoleID = strPermissionLevelID AndAlso objAuditEntry.Occurred < datEndDate Then
 
 
                                             rowsPermPermissionLevel = dtPermOldBasePermission.Select("PermissionLevelID='" & strRoleID & "'")
