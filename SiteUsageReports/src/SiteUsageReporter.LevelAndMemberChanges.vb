@@ -140,7 +140,7 @@ Partial Public Class SiteUsageReporter
                     ' The lookup has to run before the cache is updated for this entry, or the
                     ' "old" value would be the entry's own new value.
                     rowsPermPermissionLevel = dtOldBasePermission.Select("PermissionLevelID='" & strRoleID & "'")
-                    Dim boolValueUpdated As Boolean = False
+                    Dim statusShown As Boolean = False
                     ' Only create and modify events get a name and perm read from the event
                     ' data. Delete and inheritance break events take the other branches.
                     If objAuditEntry.Event.ToString <> "SecRoleDefDelete" AndAlso objAuditEntry.Event.ToString <> "SecRoleDefBreakInherit" Then
@@ -241,9 +241,9 @@ Partial Public Class SiteUsageReporter
                     ' shown.
                     _reportAdapter.Update(_reportTable) ' Update Changes to database
 
-                    If boolValueUpdated = False Then
+                    If statusShown = False Then
                         UpdateProgressStatus2("Retrieving audit details for permission levels in " & "'" & objWeb.Title & "'", 0)
-                        boolValueUpdated = True
+                        statusShown = True
                     End If
                     If Err.Number <> 0 Then
 
@@ -426,7 +426,7 @@ Partial Public Class SiteUsageReporter
         Dim strUser As String = ""
         Dim strGroup As String
         Dim objGroups As SPGroupCollection
-        Dim boolValueUpdated As Boolean
+        Dim statusShown As Boolean
         Dim xmlMember As New System.Xml.XmlDocument
         Dim objSPAllUsers As SPUserCollection
         Err.Clear()
@@ -444,7 +444,7 @@ Partial Public Class SiteUsageReporter
             ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteSiteGroupMemberChangesAuditInfoIntoDB() - Get Group Name", Err.Number & vbTab & Err.Description & vbTab & objWeb.Url)
 
         End If
-        boolValueUpdated = False
+        statusShown = False
         If Not objWeb Is Nothing Then
 
             ' Entries are handled in the order the collection yields them. Each one is saved
@@ -529,9 +529,9 @@ Partial Public Class SiteUsageReporter
                     End If
                     _reportAdapter.Update(_reportTable) ' Update Changes to database
 
-                    If boolValueUpdated = False Then
+                    If statusShown = False Then
                         UpdateProgressStatus2("Retrieving audit details for group members in " & "'" & objWeb.Title & "'", 0)
-                        boolValueUpdated = True
+                        statusShown = True
                     End If
                     If Err.Number <> 0 Then
 
