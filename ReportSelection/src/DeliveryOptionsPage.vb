@@ -185,8 +185,8 @@ Partial Public Class DeliveryOptionsPage
                 Return False
             Else
                 If Not String.IsNullOrEmpty(ToAddressTextBox.Text) Then
-                    Dim invalidAddress As String = ""
-                    If Not GetAndValidateEmailAddress(ToAddressTextBox, invalidAddress) Then
+                    Dim resolvedAddresses As String = ""
+                    If Not GetAndValidateEmailAddress(ToAddressTextBox, resolvedAddresses) Then
                         Windows.Forms.MessageBox.Show("Enter a valid To address in someone@example.com format.", "E-mail Feature", Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Information)
                         Return False
                     End If
@@ -1543,7 +1543,7 @@ Partial Public Class DeliveryOptionsPage
 
     End Sub
 
-    Public Function GetAndValidateEmailAddress(ByVal rtb As Windows.Forms.RichTextBox, ByRef collectStringInvalidEmailAddress As String) As Boolean
+    Public Function GetAndValidateEmailAddress(ByVal rtb As Windows.Forms.RichTextBox, ByRef resolvedAddresses As String) As Boolean
 
         Dim blnSuccess As Boolean = False
         Dim i As Integer
@@ -1571,19 +1571,19 @@ Partial Public Class DeliveryOptionsPage
                 For i = 0 To strAddresses.GetUpperBound(0)
                     ' The ByRef argument doubles as per-entry scratch, so its incoming value is
                     ' never used.
-                    collectStringInvalidEmailAddress = ""
+                    resolvedAddresses = ""
                     If Not String.IsNullOrEmpty(strAddresses(i)) Then
 
                         If IsValidMailAddress(strAddresses(i)) Then
-                            collectStringInvalidEmailAddress = strAddresses(i).Trim
+                            resolvedAddresses = strAddresses(i).Trim
                         Else
 
                             emailValidationObj = New Pelvera.DirectoryServices.ActiveDirectory("SharePoint Farm Reporter", "SharePoint Farm Reporter", Pelvera.PELMEDOR.Common.CommonAppDataPath & "\log\sharepointfarmreportererrorlog.txt")
-                            emailValidationObj.GetEMailAddressForADObjects(strAddresses(i).Trim, collectStringInvalidEmailAddress)
+                            emailValidationObj.GetEMailAddressForADObjects(strAddresses(i).Trim, resolvedAddresses)
 
                         End If
 
-                        strAddresses(i) = collectStringInvalidEmailAddress
+                        strAddresses(i) = resolvedAddresses
 
                     Else
 
@@ -1605,7 +1605,7 @@ Partial Public Class DeliveryOptionsPage
 
             ' Cleared so that the argument returns only the joined list built below, not the last
             ' entry from the loop.
-            collectStringInvalidEmailAddress = ""
+            resolvedAddresses = ""
 
 
             For i = 0 To strAddresses.GetUpperBound(0)
@@ -1613,9 +1613,9 @@ Partial Public Class DeliveryOptionsPage
                     blnSuccess = False
                 Else
                     If i = 0 Then
-                        collectStringInvalidEmailAddress = collectStringInvalidEmailAddress + strAddresses(i)
+                        resolvedAddresses = resolvedAddresses + strAddresses(i)
                     Else
-                        collectStringInvalidEmailAddress = collectStringInvalidEmailAddress + ";" + strAddresses(i)
+                        resolvedAddresses = resolvedAddresses + ";" + strAddresses(i)
                     End If
                 End If
             Next
@@ -1623,7 +1623,7 @@ Partial Public Class DeliveryOptionsPage
         Catch ex As Exception
 
             ErrorLog.ActiveErrorLogWriter.WriteToLog("EmailSettings", "GetAndValidateEmailAddress", ex.Message)
-            collectStringInvalidEmailAddress = ""
+            resolvedAddresses = ""
 
         Finally
 
