@@ -418,12 +418,12 @@ ErrHandler:
         Dim spListItemCollectionvar As SPListItemCollection = userList.Items
         Dim SPListFieldCollectionvar As SPFieldCollection = userList.Fields
 
-        Dim listItemUserNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Title").Id
+        Dim listItemUserDisplayNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Title").Id
         ' Fields map by internal name: Name feeds Login Name, Title feeds Display Name, FirstName
         ' and LastName feed First Name and Last Name, and ContentType feeds Account Type.
-        Dim listItemUserFirstNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Name").Id
-        Dim listItemUserLoginNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("FirstName").Id
-        Dim listItemUserDisplayNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("LastName").Id
+        Dim listItemUserLoginNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Name").Id
+        Dim listItemUserFirstNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("FirstName").Id
+        Dim listItemUserLastNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("LastName").Id
         Dim listItemUserDepartmentGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Department").Id
         Dim listItemUserOfficeGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Office").Id
         Dim AccountTypeGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("ContentType").Id
@@ -432,14 +432,14 @@ ErrHandler:
 
             ' Items with an empty Name are skipped, and logins already in the table are not added
             ' again, so the primary key never rejects a row here.
-            If listItem(listItemUserFirstNameGUID).ToString() <> "" Then
+            If listItem(listItemUserLoginNameGUID).ToString() <> "" Then
 
-                If Not _userTable.Rows.Contains(listItem(listItemUserFirstNameGUID).ToString()) Then
+                If Not _userTable.Rows.Contains(listItem(listItemUserLoginNameGUID).ToString()) Then
                     Dim UserRowsData As DataRow = _userTable.NewRow()
-                    UserRowsData("Display Name") = listItem(listItemUserNameGUID).ToString()
-                    UserRowsData("Login Name") = listItem(listItemUserFirstNameGUID).ToString()
-                    UserRowsData("First Name") = listItem(listItemUserLoginNameGUID).ToString()
-                    UserRowsData("Last Name") = listItem(listItemUserDisplayNameGUID).ToString()
+                    UserRowsData("Display Name") = listItem(listItemUserDisplayNameGUID).ToString()
+                    UserRowsData("Login Name") = listItem(listItemUserLoginNameGUID).ToString()
+                    UserRowsData("First Name") = listItem(listItemUserFirstNameGUID).ToString()
+                    UserRowsData("Last Name") = listItem(listItemUserLastNameGUID).ToString()
                     UserRowsData("Department") = listItem(listItemUserDepartmentGUID).ToString()
                     UserRowsData("Office") = listItem(listItemUserOfficeGUID).ToString()
                     UserRowsData("Account Type") = listItem(AccountTypeGUID).ToString()
@@ -578,22 +578,22 @@ ErrHandler:
 
         On Error GoTo ErrHandler
 
-        Dim listItemUserNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Title").Id
-        Dim listItemUserFirstNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Name").Id
-        Dim listItemUserLoginNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("FirstName").Id
-        Dim listItemUserDisplayNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("LastName").Id
+        Dim listItemUserDisplayNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Title").Id
+        Dim listItemUserLoginNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Name").Id
+        Dim listItemUserFirstNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("FirstName").Id
+        Dim listItemUserLastNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("LastName").Id
         Dim listItemUserDepartmentGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Department").Id
         Dim listItemUserOfficeGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Office").Id
         Dim AccountTypeGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("ContentType").Id
 
-        If listItem(listItemUserFirstNameGUID).ToString() <> "" Then
+        If listItem(listItemUserLoginNameGUID).ToString() <> "" Then
 
-            If Not _userTable.Rows.Contains(listItem(listItemUserFirstNameGUID).ToString()) Then
+            If Not _userTable.Rows.Contains(listItem(listItemUserLoginNameGUID).ToString()) Then
                 Dim UserRowsData As DataRow = _userTable.NewRow()
-                UserRowsData("Display Name") = listItem(listItemUserNameGUID).ToString()
-                UserRowsData("Login Name") = listItem(listItemUserFirstNameGUID).ToString()
-                UserRowsData("First Name") = listItem(listItemUserLoginNameGUID).ToString()
-                UserRowsData("Last Name") = listItem(listItemUserDisplayNameGUID).ToString()
+                UserRowsData("Display Name") = listItem(listItemUserDisplayNameGUID).ToString()
+                UserRowsData("Login Name") = listItem(listItemUserLoginNameGUID).ToString()
+                UserRowsData("First Name") = listItem(listItemUserFirstNameGUID).ToString()
+                UserRowsData("Last Name") = listItem(listItemUserLastNameGUID).ToString()
                 UserRowsData("Department") = listItem(listItemUserDepartmentGUID).ToString()
                 UserRowsData("Office") = listItem(listItemUserOfficeGUID).ToString()
                 UserRowsData("Account Type") = listItem(AccountTypeGUID).ToString()
