@@ -59,12 +59,12 @@ Public Class UserSelectionForm
                     Dim intLoopCounter As Integer
                     For intLoopCounter = 0 To UBound(UsersToProcess)
                         Dim specificUser As String = UsersToProcess(intLoopCounter)
-                        Dim UserDisplayNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Name").Id
+                        Dim UserLoginNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Name").Id
 
                         ' The Name field is what this form stores as Login Name, and it is
                         ' compared without case. The query runs when the loop below enumerates it,
                         ' scanning every list item once per entry.
-                        Dim filteredListItems = (From listItem As SPListItem In userList.Items Where String.Equals(listItem(UserDisplayNameGUID).ToString(), specificUser, StringComparison.InvariantCultureIgnoreCase)).Select(Function(listItem) listItem)
+                        Dim filteredListItems = (From listItem As SPListItem In userList.Items Where String.Equals(listItem(UserLoginNameGUID).ToString(), specificUser, StringComparison.InvariantCultureIgnoreCase)).Select(Function(listItem) listItem)
 
                         Dim boolisValueFound As Boolean = False
                         For Each foundListItem As Microsoft.SharePoint.SPListItem In filteredListItems
@@ -84,8 +84,8 @@ Public Class UserSelectionForm
                     Next
                 End If
             ElseIf _preselectedUsers <> "" Then
-                Dim UserDisplayNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Name").Id
-                Dim filteredListItems = (From listItem As SPListItem In userList.Items Where String.Equals(listItem(UserDisplayNameGUID).ToString(), _preselectedUsers, StringComparison.InvariantCultureIgnoreCase)).Select(Function(listItem) listItem)
+                Dim UserLoginNameGUID As Guid = SPListFieldCollectionvar.GetFieldByInternalName("Name").Id
+                Dim filteredListItems = (From listItem As SPListItem In userList.Items Where String.Equals(listItem(UserLoginNameGUID).ToString(), _preselectedUsers, StringComparison.InvariantCultureIgnoreCase)).Select(Function(listItem) listItem)
                 Dim boolisValueFound As Boolean = False
                 For Each foundListItem As Microsoft.SharePoint.SPListItem In filteredListItems
                     AddUsersInformationToDataRow(foundListItem, SPListFieldCollectionvar)
