@@ -454,37 +454,37 @@ ErrHandler:
             If _cancelRequested Then Exit For
             If sharepointgroup.IsDomainGroup Then
                 Dim ActiveDirectoryNamingContext As String = ""
-                Dim ActiveDirectoryUserName As String = ""
-                Dim domain As String = ""
+                Dim directoryServerConnectOption As String = ""
+                Dim directoryServerUserName As String = ""
                 Dim ActiveDirectoryPassword As String = ""
                 Dim settingsFile As String = ""
-                Dim serverName As String = ""
-                Dim serverPort As String = ""
-                Dim serverUserName As String = ""
-                Dim serverPassword As String = ""
-                Dim serverDomain As String = ""
-                Dim serverAuthentication As String = ""
-                Dim Noop As Integer = 2
-                Dim DateLastModified As Date = Nothing
-                Dim EnableBestPractices As Boolean = False
-                Dim LastSynchronizationDate As String = ""
-                Dim synchronizationMail As String = ""
-                Dim synchronizationMailTo As String = ""
-                Dim synchronizationMailCC As String = ""
-                Dim synchronizationMailSubject As String = ""
-                GetServerSettingsfromXML(settingsFile, serverName, serverPort, serverUserName, serverPassword, serverDomain, serverAuthentication, ActiveDirectoryNamingContext, ActiveDirectoryUserName, domain, ActiveDirectoryPassword, Noop, DateLastModified, EnableBestPractices, LastSynchronizationDate, synchronizationMail, synchronizationMailTo, synchronizationMailCC, synchronizationMailSubject)
+                Dim sqlServerName As String = ""
+                Dim sqlAuthenticationMode As String = ""
+                Dim sqlUserName As String = ""
+                Dim sqlPassword As String = ""
+                Dim exportPath As String = ""
+                Dim exportFormat As String = ""
+                Dim daysSinceDatabaseLastTruncation As Integer = 2
+                Dim lastTruncationDate As Date = Nothing
+                Dim isTruncationDisabled As Boolean = False
+                Dim smtpServerName As String = ""
+                Dim emailSenderAddress As String = ""
+                Dim publishPath As String = ""
+                Dim publishFormat As String = ""
+                Dim publishOption As String = ""
+                GetServerSettingsfromXML(settingsFile, sqlServerName, sqlAuthenticationMode, sqlUserName, sqlPassword, exportPath, exportFormat, ActiveDirectoryNamingContext, directoryServerConnectOption, directoryServerUserName, ActiveDirectoryPassword, daysSinceDatabaseLastTruncation, lastTruncationDate, isTruncationDisabled, smtpServerName, emailSenderAddress, publishPath, publishFormat, publishOption)
 
-                ' This setting clears the domain and password passed to the directory calls.
-                If ActiveDirectoryUserName = "Use currently logged on user" Then
-                    domain = ""
+                ' This setting clears the user name and password passed to the directory calls.
+                If directoryServerConnectOption = "Use currently logged on user" Then
+                    directoryServerUserName = ""
                     ActiveDirectoryPassword = ""
                 End If
 
                 ' With no naming context configured, the group is not expanded.
                 If ActiveDirectoryNamingContext <> "" Then
                     Dim arrayofADGroupMembers As XmlDocument = New XmlDocument()
-                    If Pelvera.PELMEDOR.Common.IsDirectoryServiceNamingContextValid(ActiveDirectoryNamingContext, domain, ActiveDirectoryPassword, "LoadUsersInformationIntoGrid") Then
-                        GetADGroupMembersTraversal(ActiveDirectoryNamingContext, domain, ActiveDirectoryPassword, sharepointgroup.Name, "", GroupList, True, _userTable, False)
+                    If Pelvera.PELMEDOR.Common.IsDirectoryServiceNamingContextValid(ActiveDirectoryNamingContext, directoryServerUserName, ActiveDirectoryPassword, "LoadUsersInformationIntoGrid") Then
+                        GetADGroupMembersTraversal(ActiveDirectoryNamingContext, directoryServerUserName, ActiveDirectoryPassword, sharepointgroup.Name, "", GroupList, True, _userTable, False)
                     End If
                 End If
             End If
@@ -522,8 +522,8 @@ ErrHandler:
     ''' </summary>
     Private Function IsUserInAD(ByVal User As String) As Boolean
         Dim ActiveDirectoryNamingContext As String = ""
-        Dim ActiveDirectoryUserName As String = ""
-        Dim domain1 As String = ""
+        Dim directoryServerConnectOption As String = ""
+        Dim directoryServerUserName As String = ""
         Dim ActiveDirectoryPassword As String = ""
         Dim display_name As String = ""
         Dim accountType As String = ""
@@ -534,25 +534,25 @@ ErrHandler:
         Dim loginName As String = ""
         Dim settingsFile As String = ""
         Dim confitem As XmlDocument
-        Dim serverName As String = ""
-        Dim serverPort As String = ""
-        Dim serverUserName As String = ""
-        Dim serverPassword As String = ""
-        Dim serverDomain As String = ""
-        Dim serverAuthentication As String = ""
+        Dim sqlServerName As String = ""
+        Dim sqlAuthenticationMode As String = ""
+        Dim sqlUserName As String = ""
+        Dim sqlPassword As String = ""
+        Dim exportPath As String = ""
+        Dim exportFormat As String = ""
 
-        Dim Noop As Integer = 2
-        Dim DateLastModified As Date = Nothing
-        Dim EnableBestPractices As Boolean = False
-        Dim LastSynchronizationDate As String = ""
-        Dim synchronizationMail As String = ""
-        Dim synchronizationMailTo As String = ""
-        Dim synchronizationMailCC As String = ""
-        Dim synchronizationMailSubject As String = ""
+        Dim daysSinceDatabaseLastTruncation As Integer = 2
+        Dim lastTruncationDate As Date = Nothing
+        Dim isTruncationDisabled As Boolean = False
+        Dim smtpServerName As String = ""
+        Dim emailSenderAddress As String = ""
+        Dim publishPath As String = ""
+        Dim publishFormat As String = ""
+        Dim publishOption As String = ""
 
-        GetServerSettingsfromXML(settingsFile, serverName, serverPort, serverUserName, serverPassword, serverDomain, serverAuthentication, ActiveDirectoryNamingContext, ActiveDirectoryUserName, domain1, ActiveDirectoryPassword, Noop, DateLastModified, EnableBestPractices, LastSynchronizationDate, synchronizationMail, synchronizationMailTo, synchronizationMailCC, synchronizationMailSubject)
-        If ActiveDirectoryUserName = "Use currently logged on user" Then
-            domain1 = ""
+        GetServerSettingsfromXML(settingsFile, sqlServerName, sqlAuthenticationMode, sqlUserName, sqlPassword, exportPath, exportFormat, ActiveDirectoryNamingContext, directoryServerConnectOption, directoryServerUserName, ActiveDirectoryPassword, daysSinceDatabaseLastTruncation, lastTruncationDate, isTruncationDisabled, smtpServerName, emailSenderAddress, publishPath, publishFormat, publishOption)
+        If directoryServerConnectOption = "Use currently logged on user" Then
+            directoryServerUserName = ""
             ActiveDirectoryPassword = ""
         End If
 
@@ -562,8 +562,8 @@ ErrHandler:
             If User.Contains("\") Then
                 User = User.Substring(User.IndexOf("\") + 1)
             End If
-            If Not User.StartsWith(" ") AndAlso Not User.EndsWith(" ") AndAlso Pelvera.PELMEDOR.Common.IsDirectoryServiceNamingContextValid(ActiveDirectoryNamingContext, domain1, ActiveDirectoryPassword, "IsUserInAD") Then
-                GetADUserProperties(ActiveDirectoryNamingContext, domain1, ActiveDirectoryPassword, User, "", display_name, "", "", "", False, True, firstName, LastName, department, office, True, accountType)
+            If Not User.StartsWith(" ") AndAlso Not User.EndsWith(" ") AndAlso Pelvera.PELMEDOR.Common.IsDirectoryServiceNamingContextValid(ActiveDirectoryNamingContext, directoryServerUserName, ActiveDirectoryPassword, "IsUserInAD") Then
+                GetADUserProperties(ActiveDirectoryNamingContext, directoryServerUserName, ActiveDirectoryPassword, User, "", display_name, "", "", "", False, True, firstName, LastName, department, office, True, accountType)
             End If
         End If
         If display_name = "" AndAlso LastName = "" AndAlso firstName = "" AndAlso department = "" AndAlso office = "" AndAlso accountType = "" Then
