@@ -203,28 +203,28 @@ Err_GetGroupAndUserCollection:
             ' user list above.
             If oGroup.IsDomainGroup Then
                 Dim LdapServer As String = ""
-                Dim SearchScope As String = ""
+                Dim directoryServerConnectOption As String = ""
                 Dim AdUsername As String = ""
                 Dim AdPassword As String = ""
-                Dim SearchFilter As String = ""
-                Dim PageSize As String = ""
-                Dim strSecurityLockdown As String = ""
-                Dim strDomainNetBIOSName As String = ""
-                Dim strDomainShortName As String = ""
-                Dim strDomainLongName As String = ""
-                Dim strIsSSL As String = ""
+                Dim settingsFilePath As String = ""
+                Dim sqlServerName As String = ""
+                Dim sqlAuthenticationMode As String = ""
+                Dim sqlUserName As String = ""
+                Dim sqlPassword As String = ""
+                Dim exportPath As String = ""
+                Dim exportFormat As String = ""
 
-                Dim LdapPort As Integer = 2
-                Dim LastUpdateDate As Date = Date.MinValue
-                Dim IsUpdateInProgress As Boolean = False
-                Dim strLastSuccessfulUpdateDate As String = ""
-                Dim strSPSiteCollectionURLs As String = ""
-                Dim AllWebApplicationURls As String = ""
-                Dim EnableForAllWebApplications As String = ""
-                Dim ADGroupMembershipSyncSchedule As String = ""
-                Pelvera.PELMEDOR.Common.GetServerSettingsfromXML(SearchFilter, PageSize, strSecurityLockdown, strDomainNetBIOSName, strDomainShortName, strDomainLongName, strIsSSL, LdapServer, SearchScope, AdUsername, AdPassword, LdapPort, LastUpdateDate, IsUpdateInProgress, strLastSuccessfulUpdateDate, strSPSiteCollectionURLs, AllWebApplicationURls, EnableForAllWebApplications, ADGroupMembershipSyncSchedule)
+                Dim daysSinceDatabaseLastTruncation As Integer = 2
+                Dim lastTruncationDate As Date = Date.MinValue
+                Dim isTruncationDisabled As Boolean = False
+                Dim smtpServerName As String = ""
+                Dim emailSenderAddress As String = ""
+                Dim publishPath As String = ""
+                Dim publishFormat As String = ""
+                Dim publishOption As String = ""
+                Pelvera.PELMEDOR.Common.GetServerSettingsfromXML(settingsFilePath, sqlServerName, sqlAuthenticationMode, sqlUserName, sqlPassword, exportPath, exportFormat, LdapServer, directoryServerConnectOption, AdUsername, AdPassword, daysSinceDatabaseLastTruncation, lastTruncationDate, isTruncationDisabled, smtpServerName, emailSenderAddress, publishPath, publishFormat, publishOption)
                 ' With this setting, blank credentials are passed to the directory calls.
-                If SearchScope = "Use currently logged on user" Then
+                If directoryServerConnectOption = "Use currently logged on user" Then
                     AdUsername = ""
                     AdPassword = ""
                 End If
