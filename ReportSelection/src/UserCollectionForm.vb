@@ -168,15 +168,15 @@ Err_GetGroupAndUserCollection:
         On Error GoTo Err_LoadUsersInformationIntoGrid
         'Get user properties 
         Dim oUserItemCollection As Microsoft.SharePoint.SPListItemCollection = ListObject.Items
-        Dim listEvents As Microsoft.SharePoint.SPFieldCollection = ListObject.Fields
+        Dim listFields As Microsoft.SharePoint.SPFieldCollection = ListObject.Fields
         ' Field ids are resolved once per list, not once per item.
-        Dim TitleFieldID As Guid = listEvents.GetFieldByInternalName("Title").Id
-        Dim NameFieldID As Guid = listEvents.GetFieldByInternalName("Name").Id
-        Dim FirstNameFieldID As Guid = listEvents.GetFieldByInternalName("FirstName").Id
-        Dim LastNameFieldID As Guid = listEvents.GetFieldByInternalName("LastName").Id
-        Dim DepartmentFieldID As Guid = listEvents.GetFieldByInternalName("Department").Id
-        Dim OfficeFieldID As Guid = listEvents.GetFieldByInternalName("Office").Id
-        Dim ContentTypeFieldID As Guid = listEvents.GetFieldByInternalName("ContentType").Id
+        Dim TitleFieldID As Guid = listFields.GetFieldByInternalName("Title").Id
+        Dim NameFieldID As Guid = listFields.GetFieldByInternalName("Name").Id
+        Dim FirstNameFieldID As Guid = listFields.GetFieldByInternalName("FirstName").Id
+        Dim LastNameFieldID As Guid = listFields.GetFieldByInternalName("LastName").Id
+        Dim DepartmentFieldID As Guid = listFields.GetFieldByInternalName("Department").Id
+        Dim OfficeFieldID As Guid = listFields.GetFieldByInternalName("Office").Id
+        Dim ContentTypeFieldID As Guid = listFields.GetFieldByInternalName("ContentType").Id
         For Each item As Microsoft.SharePoint.SPListItem In oUserItemCollection
             If processCancelled Then Exit For
             ' Rows.Contains looks up the table's primary key, so the caller must give UsersTable a
