@@ -612,56 +612,56 @@ ErrHandler: If Err.Number <> 91 Then
 
     Private Sub InitializeGrid()
 
-        Dim DateColumn As DataColumn
+        Dim userColumn As DataColumn
 
         ' Creating PrimaryKey for Datatable.
         Dim UserId(1) As DataColumn
 
         ' Create first column and add to the DataTable.
-        DateColumn = New DataColumn()
-        DateColumn.ColumnName = "Login Name"
-        DateColumn.DataType = System.Type.GetType _
+        userColumn = New DataColumn()
+        userColumn.ColumnName = "Login Name"
+        userColumn.DataType = System.Type.GetType _
               ("System.String")
-        _userTable.Columns.Add(DateColumn)
+        _userTable.Columns.Add(userColumn)
         ' Login Name is the table's primary key. Rows.Contains in the load steps looks rows up by
         ' login, and adding a login that is already present raises a constraint error.
-        UserId(0) = DateColumn
+        UserId(0) = userColumn
 
-        DateColumn = New DataColumn()
-        DateColumn.ColumnName = "Display Name"
-        DateColumn.DataType = System.Type.GetType _
+        userColumn = New DataColumn()
+        userColumn.ColumnName = "Display Name"
+        userColumn.DataType = System.Type.GetType _
               ("System.String")
-        _userTable.Columns.Add(DateColumn)
+        _userTable.Columns.Add(userColumn)
 
-        DateColumn = New DataColumn()
-        DateColumn.ColumnName = "Account Type"
-        DateColumn.DataType = System.Type.GetType _
+        userColumn = New DataColumn()
+        userColumn.ColumnName = "Account Type"
+        userColumn.DataType = System.Type.GetType _
               ("System.String")
-        _userTable.Columns.Add(DateColumn)
+        _userTable.Columns.Add(userColumn)
 
-        DateColumn = New DataColumn()
-        DateColumn.ColumnName = "First Name"
-        DateColumn.DataType = System.Type.GetType _
+        userColumn = New DataColumn()
+        userColumn.ColumnName = "First Name"
+        userColumn.DataType = System.Type.GetType _
               ("System.String")
-        _userTable.Columns.Add(DateColumn)
+        _userTable.Columns.Add(userColumn)
 
-        DateColumn = New DataColumn()
-        DateColumn.ColumnName = "Last Name"
-        DateColumn.DataType = System.Type.GetType _
+        userColumn = New DataColumn()
+        userColumn.ColumnName = "Last Name"
+        userColumn.DataType = System.Type.GetType _
               ("System.String")
-        _userTable.Columns.Add(DateColumn)
+        _userTable.Columns.Add(userColumn)
 
-        DateColumn = New DataColumn()
-        DateColumn.ColumnName = "Department"
-        DateColumn.DataType = System.Type.GetType _
+        userColumn = New DataColumn()
+        userColumn.ColumnName = "Department"
+        userColumn.DataType = System.Type.GetType _
               ("System.String")
-        _userTable.Columns.Add(DateColumn)
+        _userTable.Columns.Add(userColumn)
 
-        DateColumn = New DataColumn()
-        DateColumn.ColumnName = "Office"
-        DateColumn.DataType = System.Type.GetType _
+        userColumn = New DataColumn()
+        userColumn.ColumnName = "Office"
+        userColumn.DataType = System.Type.GetType _
             ("System.String")
-        _userTable.Columns.Add(DateColumn)
+        _userTable.Columns.Add(userColumn)
 
         'Make the Login Name column the primary key column.
         _userTable.PrimaryKey = UserId
