@@ -262,10 +262,10 @@ Public Class UserSelectionForm
 
     Private Sub LoadADuser(ByVal callingObject As System.Object, ByVal eventParameter As System.EventArgs)
         Try
-            Dim frmExcluderule As New UserCollectionForm(_siteUrl, _searchScope, Nothing)
-            If frmExcluderule.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-                UserSelectionTextBox.Text = frmExcluderule.SelectedLogins.ToString
-                _selectedLogins = frmExcluderule.SelectedLogins.ToString
+            Dim userForm As New UserCollectionForm(_siteUrl, _searchScope, Nothing)
+            If userForm.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                UserSelectionTextBox.Text = userForm.SelectedLogins.ToString
+                _selectedLogins = userForm.SelectedLogins.ToString
             End If
 
         Catch ex As Exception
