@@ -23,7 +23,7 @@ Public Class CriteriaForm2
     ''' Set when Apply To closes with OK; tells OkButton_Click to copy the settings to the checked
     ''' reports.
     ''' </summary>
-    Private validDateFlg As Boolean = False
+    Private applyToConfirmed As Boolean = False
     Private m_fldDataType As String
     Public HasGroupBy As Boolean = False
     Public GroupByField As String
@@ -299,9 +299,9 @@ Public Class CriteriaForm2
                 DateRangeValue = DateRangeCombo.Text
             End If
             Common.gdaterange = DateRangeValue
-            ' validDateFlg is set only when Apply To closes with OK, which is also when m_MyTree
+            ' applyToConfirmed is set only when Apply To closes with OK, which is also when m_MyTree
             ' is filled, so ApplyToAll always has a tree to read.
-            If validDateFlg = True Then
+            If applyToConfirmed = True Then
                 ApplyToAll()
             End If
             ' Setting DialogResult closes the modal dialog.
@@ -340,7 +340,7 @@ Public Class CriteriaForm2
                     .ShowDialog()
                     If .DialogResult = Windows.Forms.DialogResult.OK Then
                         m_MyTree = .TNodes
-                        validDateFlg = True
+                        applyToConfirmed = True
                     End If
                 End If
             End With
