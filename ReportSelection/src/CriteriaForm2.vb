@@ -578,7 +578,7 @@ Public Class CriteriaForm2
             ' Pads the prefix to four characters ("AND ", "OR  ") so every prefix has the same
             ' width. GetStrPos, OpenButton_Click, OpenDeleteButton_Click and DeleteButton_Click
             ' all rely on this width and spelling.
-            prefix = prefix.PadRight(4, CChar(" "))
+            prefix = prefix.PadRight(4, " "c)
         End If
 
         If Not OperatorCombo.Text = "Is Null" And Not OperatorCombo.Text = "Is Not Null" Then
