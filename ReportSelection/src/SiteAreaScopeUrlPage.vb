@@ -13,7 +13,7 @@ Public Class SiteAreaScopeUrlPage
     Inherits WizardTypes.ReportPageBase
 #Region " Private Members "
 
-    Shared usersnotinactivedirectory As List(Of String) = New List(Of String)()
+    Shared sitesFailingAdminCheck As List(Of String) = New List(Of String)()
     Shared usersnotexists As List(Of String) = New List(Of String)()
     Dim usersPreloaded As Boolean = False
     Private WithEvents processUpdater As New ProcessStatusUpdater(True)
@@ -384,7 +384,7 @@ Public Class SiteAreaScopeUrlPage
 
             ' These lists are Shared across every instance of this page, so they are emptied
             ' before each run.
-            usersnotinactivedirectory.Clear()
+            sitesFailingAdminCheck.Clear()
             usersnotexists.Clear()
             If valid Then
                 Select Case nodeData.Label
@@ -411,12 +411,12 @@ Public Class SiteAreaScopeUrlPage
                                     If Not sitescollection Is Nothing Then
                                         For Each tempSites As SPSite In sitescollection
                                             ' Site collections that fail the admin check are
-                                            ' collected in usersnotinactivedirectory, but
+                                            ' collected in sitesFailingAdminCheck, but
                                             ' validation still passes.
                                             If UriTextFormatter.ValidationRules.CheckForSiteCollectionAdmin(tempSites.Url, nodeData.Label) Then
                                                 valid = True
                                             Else
-                                                usersnotinactivedirectory.Add(tempSites.Url)
+                                                sitesFailingAdminCheck.Add(tempSites.Url)
                                                 valid = True
 
                                             End If
@@ -428,7 +428,7 @@ Public Class SiteAreaScopeUrlPage
                                 If UriTextFormatter.ValidationRules.CheckForSiteCollectionAdmin(SiteUrlBox.Text, nodeData.Label) Then
                                     valid = True
                                 Else
-                                    usersnotinactivedirectory.Add(SiteUrlBox.Text)
+                                    sitesFailingAdminCheck.Add(SiteUrlBox.Text)
                                     valid = True
                                 End If
                             End If
