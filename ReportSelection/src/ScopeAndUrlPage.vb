@@ -748,8 +748,8 @@ Partial Public Class ScopeAndUrlPage
                 EditButton.Enabled = True
                 RemoveButton.Enabled = True
                 ApplyToButton.Enabled = True
-                Dim _OutputOption As String = ""
-                _OutputOption = ReportManager.CurrentReport.ReportName
+                Dim reportName As String = ""
+                reportName = ReportManager.CurrentReport.ReportName
                 ' The three Effective Permissions reports start each row with all users and groups
                 ' in the Accounts column, and the User Settings button is enabled so the row can
                 ' be narrowed.
@@ -766,7 +766,7 @@ Partial Public Class ScopeAndUrlPage
                 ElseIf _ScopeLevel = "Connected list only" Then
                     ListTemplateButton.Enabled = False
                     ScopeAndUrlGrid.Item(2, ScopeAndUrlGrid.RowCount - 1).Value = "Not Applicable"
-                    If ReportManager.CurrentReport.ReportName = "List Item Metadata" Or _OutputOption = "List Item Metadata" Then
+                    If ReportManager.CurrentReport.ReportName = "List Item Metadata" Or reportName = "List Item Metadata" Then
                         If MetadataFormatButton.Visible Then
                             ' For List Item Metadata, a connected list row starts with metadata
                             ' type "View" and name "Default" when the metadata button is shown.
@@ -1798,8 +1798,8 @@ Err_UserSettingsButton_Click:
     ''' For Effective Permissions of sites, the checked page options take precedence over the row's
     ''' scope text. The text is used only when none of them is checked.
     ''' </summary>
-    Private Function GetScopeForUserSettingsDialog(ByVal OutputOption As String, ByVal ScopeName As String) As Integer
-        Select Case OutputOption
+    Private Function GetScopeForUserSettingsDialog(ByVal reportName As String, ByVal ScopeName As String) As Integer
+        Select Case reportName
             Case "Effective Permissions of sites"
                 If AllSitesInWebApplicationOption.Checked = True Then
                     Return 1
@@ -1840,8 +1840,8 @@ Err_UserSettingsButton_Click:
     ''' Levels follow GetScopeForUserSettingsDialog. Any other report name or level gives False, the
     ''' Boolean default.
     ''' </summary>
-    Private Function ValidScopeURL(ByVal url As String, ByVal level As Integer, ByVal _OutputOption As String) As Boolean
-        Select Case _OutputOption
+    Private Function ValidScopeURL(ByVal url As String, ByVal level As Integer, ByVal reportName As String) As Boolean
+        Select Case reportName
             Case "Effective Permissions of sites"
                 If level = 3 Or level = 2 Then
                     If UriTextFormatter.ValidationRules.IsValidSiteCollectionUrl(url) Then
