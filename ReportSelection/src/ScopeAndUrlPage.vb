@@ -79,21 +79,21 @@ Partial Public Class ScopeAndUrlPage
             _selectedUrl = UrlComboBox.Text
             If IsValidInput() Then
 
-                Dim resultType As String = String.Empty
+                Dim urlScope As String = String.Empty
                 ' These scope keys ("List", "WebApp", "Site") are the same keys LoadUrlsIntoCombo
                 ' filters on. If the two sets drift apart, recently used URLs stop appearing in
                 ' the combo box.
                 If ConnectedListOnlyOption.Checked AndAlso ReportManager.CurrentReport.OutputOption = "List" Then
-                    resultType = "List"
+                    urlScope = "List"
                 ElseIf ConnectedWebApplicationOption.Checked AndAlso ReportManager.CurrentReport.OutputOption = "Web Application" Then
-                    resultType = "WebApp"
+                    urlScope = "WebApp"
                 Else
-                    resultType = "Site"
+                    urlScope = "Site"
                 End If
 
                 ' The URL is recorded as recently used before the cancel check, so a cancelled add
                 ' still appears in the combo history.
-                MruMaintainer.AddToMruList(_selectedUrl, resultType)
+                MruMaintainer.AddToMruList(_selectedUrl, urlScope)
 
                 If processStatusUpdater.IsCancelRequested Then
                     processStatusUpdater.CancelProcess()
