@@ -369,7 +369,7 @@ Partial Public Class ScopeAndUrlPage
         End Try
         ' This makes Scope and URL visible even when the grid is empty, overriding the hiding done
         ' in AddColumnsToScopeAndURLGrid.
-        AddColumnsParameterValueForTaskRunner()
+        ShowReportColumns()
     End Sub
 
     ''' <summary>
@@ -441,7 +441,7 @@ Partial Public Class ScopeAndUrlPage
                 SetGridColumnsWidth()
                 ' Removing rows fires RowsRemoved, which may hide columns for some reports. This
                 ' call shows the report's columns again.
-                AddColumnsParameterValueForTaskRunner()
+                ShowReportColumns()
             End If
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ScopeandURLPage", "cmdRemove_Click() - Removing a report", ex.Message)
@@ -1199,7 +1199,7 @@ Partial Public Class ScopeAndUrlPage
     ''' <summary>
     '''     Shows the grid columns that apply to the selected report.
     ''' </summary>
-    Private Sub AddColumnsParameterValueForTaskRunner()
+    Private Sub ShowReportColumns()
         ScopeAndUrlGrid.Columns("ScopeColumn").Visible = True
         ScopeAndUrlGrid.Columns("URL").Visible = True
         If ReportManager.CurrentReport.OutputOption = "List" Then
