@@ -1461,15 +1461,15 @@ Err_ShowSiteBrowseDialog:
     ''' <summary>
     '''     Checks whether the given web application URL is a valid SharePoint URL.
     ''' </summary>
-    ''' <param name="SiteName">The URL of the web application.</param>
-    Public Function IsValidWebApplicationData2(ByVal SiteName As String) As Boolean
+    ''' <param name="url">The URL of the web application.</param>
+    Public Function IsValidWebApplicationData2(ByVal url As String) As Boolean
         On Error GoTo Err_IsValidWebApplicationData
         ' A disabled combo box means the "All" entry, which is accepted without URL checks.
         If UrlComboBox.Enabled = False Then
             Return True
         End If
         Dim result As Boolean
-        If UriTextFormatter.ValidationRules.IsValidUrl(Trim(SiteName), False) = True Then
+        If UriTextFormatter.ValidationRules.IsValidUrl(Trim(url), False) = True Then
             result = True
         Else
             result = False
@@ -1492,12 +1492,12 @@ Err_IsValidWebApplicationData:
     ''' <summary>
     '''     Checks whether the given site URL is valid for the selected report.
     ''' </summary>
-    ''' <param name="SiteName">The URL of the site.</param>
-    Public Function IsValidSiteData2(ByVal SiteName As String) As Boolean
+    ''' <param name="url">The URL of the site.</param>
+    Public Function IsValidSiteData2(ByVal url As String) As Boolean
         On Error GoTo Err_IsValidSiteData
         Dim result As Boolean
 
-        If Trim(SiteName) = "" Then
+        If Trim(url) = "" Then
             MessageBox.Show(Me, "Please select or enter a valid URL.", Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Return False
         End If
@@ -1505,7 +1505,7 @@ Err_IsValidWebApplicationData:
         ' The general URL check applies only for All sites in web application. Every scope then
         ' goes through IsValidSiteUrl.
         If AllSitesInWebApplicationOption.Checked = True Then
-            If UriTextFormatter.ValidationRules.IsValidUrl(Trim(SiteName), False) = True Then
+            If UriTextFormatter.ValidationRules.IsValidUrl(Trim(url), False) = True Then
                 result = True
             Else
                 result = False
@@ -1515,7 +1515,7 @@ Err_IsValidWebApplicationData:
         End If
 
         If result = True Then
-            If UriTextFormatter.ValidationRules.IsValidSiteUrl(Trim(SiteName), False, True, Nothing) = True Then
+            If UriTextFormatter.ValidationRules.IsValidSiteUrl(Trim(url), False, True, Nothing) = True Then
                 result = True
             Else
                 result = False
@@ -1530,8 +1530,8 @@ Err_IsValidWebApplicationData:
                 "Audit Permission Level Modified", "Audit Permission Level Deleted"
                     ' Audit reports need a URL accepted by IsValidUrlForMms and audit settings
                     ' configured for it. Only the missing-settings case shows a message here.
-                    If UriTextFormatter.ValidationRules.IsValidUrlForMms(Trim(SiteName)) = True Then
-                        If UriTextFormatter.ValidationRules.DoesAuditSettingsExistsForUrl(SiteName, ReportManager.CurrentReport.ReportName) Then
+                    If UriTextFormatter.ValidationRules.IsValidUrlForMms(Trim(url)) = True Then
+                        If UriTextFormatter.ValidationRules.DoesAuditSettingsExistsForUrl(url, ReportManager.CurrentReport.ReportName) Then
                             result = True
                         Else
                             MessageBox.Show(Me, "Audit settings is not configured for the given URL", Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -1542,7 +1542,7 @@ Err_IsValidWebApplicationData:
                     End If
 
                 Case "Audit Settings Changes", "Audit Log Trimming", "Audit Custom Events", "Site Templates"
-                    If UriTextFormatter.ValidationRules.IsValidUrlForMms(Trim(SiteName)) = True Then
+                    If UriTextFormatter.ValidationRules.IsValidUrlForMms(Trim(url)) = True Then
                         result = True
                     Else
                         result = False
@@ -1560,8 +1560,8 @@ Err_IsValidSiteData:
     ''' <summary>
     '''     Checks whether the given list or site URL is valid for the selected report.
     ''' </summary>
-    ''' <param name="SiteName">The URL of the list or site.</param>
-    Public Function IsValidListData(ByVal SiteName As String) As Boolean
+    ''' <param name="url">The URL of the list or site.</param>
+    Public Function IsValidListData(ByVal url As String) As Boolean
         On Error GoTo Err_IsValidListData
         Dim SharePointErrorMessage As String = "Please ensure the following:" & vbCrLf & vbCrLf & _
                                                      "- Valid library URL" & vbCrLf & _
@@ -1572,13 +1572,13 @@ Err_IsValidSiteData:
         Dim trimmedUrl As String
         Dim FinalResult As Boolean
 
-        If Trim(SiteName) = "" Then
+        If Trim(url) = "" Then
             MessageBox.Show(Me, "Please select or enter a valid URL.", Common.Product._shortName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Return False
         End If
 
         If ConnectedListOnlyOption.Checked Then
-            trimmedUrl = IIf(Trim(SiteName).EndsWith("/") = True, Mid(Trim(SiteName), 1, Trim(SiteName).Length - 1), Trim(SiteName))
+            trimmedUrl = IIf(Trim(url).EndsWith("/") = True, Mid(Trim(url), 1, Trim(url).Length - 1), Trim(url))
 
             Select Case ReportManager.CurrentReport.ReportName
                 Case "Checked Out Documents (Library only)", "Checked Out Documents"
@@ -1615,7 +1615,7 @@ Err_IsValidSiteData:
                         FinalResult = False
                     End If
             End Select
-        ElseIf UriTextFormatter.ValidationRules.IsValidSiteUrl(Trim(SiteName), False, True, Nothing) Then
+        ElseIf UriTextFormatter.ValidationRules.IsValidSiteUrl(Trim(url), False, True, Nothing) Then
             FinalResult = True
         Else
             FinalResult = False
@@ -1637,7 +1637,7 @@ Err_IsValidSiteData:
 
                     ' Item-level audit reports also need audit settings for the URL. The message
                     ' is shown here, and FinalResult becomes False.
-                    If UriTextFormatter.ValidationRules.DoesAuditSettingsExistsForUrl(SiteName, ReportManager.CurrentReport.ReportName) Then
+                    If UriTextFormatter.ValidationRules.DoesAuditSettingsExistsForUrl(url, ReportManager.CurrentReport.ReportName) Then
                         FinalResult = True
                         Exit Select
 
@@ -1659,7 +1659,7 @@ Err_IsValidSiteData:
             ' Connected list URLs get a final IsValidListUrl check on the untrimmed input, after
             ' the per-report checks.
             If ConnectedListOnlyOption.Checked Then
-                FinalResult = UriTextFormatter.ValidationRules.IsValidListUrl(SiteName, False, True)
+                FinalResult = UriTextFormatter.ValidationRules.IsValidListUrl(url, False, True)
             End If
         End If
 
