@@ -989,20 +989,20 @@ Partial Public Class DeliveryOptionsPage
 
         Dim isValid As Boolean = False
         Dim mailSplit As String = "", i As Integer
-        Dim strAddress1() As String = Nothing, s() As String, mailSplitAddress() As String, str As String
+        Dim addresses() As String = Nothing, s() As String, mailSplitAddress() As String, str As String
         Dim seperators As Char()
 
         ' An empty string or a trailing ';' yields an empty entry, which has no '@' and fails.
         If strAddress.Contains(";") Then
             seperators = New Char() {";"c}
-            strAddress1 = strAddress.Split(seperators)
+            addresses = strAddress.Split(seperators)
         Else
             ' Resizing Nothing creates a new one-element array.
-            Array.Resize(strAddress1, 1)
-            strAddress1(0) = strAddress
+            Array.Resize(addresses, 1)
+            addresses(0) = strAddress
         End If
 
-        For Each mailSplit In strAddress1
+        For Each mailSplit In addresses
 
             If mailSplit.Contains("@") Then
 
