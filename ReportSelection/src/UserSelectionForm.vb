@@ -24,17 +24,17 @@ Public Class UserSelectionForm
     ''' list, then in the directory, and otherwise kept as a bare login. Any rows switch the form to
     ''' the selected-users view; no rows leave it on all users.
     ''' </summary>
-    Public Sub New(ByVal ParamSharePointWebsiteURL As String, ByVal ParamSharePointFarmType As Integer, ByVal ParamUserSelectionType As String, Optional ByRef ParamUserTable As DataTable = Nothing, Optional ByVal ParamGroupList As List(Of DataRow) = Nothing, Optional ByVal ParamSecurityTrimmedValue As String = "", Optional ByVal ParamisBothClaimsEnabled As Boolean = False)
+    Public Sub New(ByVal ParamSharePointWebsiteURL As String, ByVal ParamScopeLevel As Integer, ByVal ParamReportName As String, Optional ByRef ParamUserTable As DataTable = Nothing, Optional ByVal ParamGroupList As List(Of DataRow) = Nothing, Optional ByVal ParamPreselectedUsers As String = "", Optional ByVal ParamisBothClaimsEnabled As Boolean = False)
 
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
         ' Add any initialization after the InitializeComponent() call.
         _siteUrl = ParamSharePointWebsiteURL
-        _searchScope = ParamSharePointFarmType
-        _formSubtitle = ParamUserSelectionType
+        _searchScope = ParamScopeLevel
+        _formSubtitle = ParamReportName
         _externalTable = ParamUserTable
         _resultRows = ParamGroupList
-        _preselectedUsers = ParamSecurityTrimmedValue
+        _preselectedUsers = ParamPreselectedUsers
         _useRootWebOnly = ParamisBothClaimsEnabled
         ' The columns and key must exist before any lookup below, since the add helpers write to
         ' them by name and check the key.
