@@ -16,12 +16,12 @@ Public Class UserCollectionForm
     Dim WithEvents processStatusUpdater As New ProcessStatusUpdater(False)
     Private processCancelled As New Boolean
 
-    Public Sub New(ByVal webUrl As String, ByVal ApplicationType As Integer, ByVal dtTable As DataTable)
+    Public Sub New(ByVal webUrl As String, ByVal scopeLevel As Integer, ByVal dtTable As DataTable)
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
         ' Add any initialization after the InitializeComponent() call.
         SiteUrl = webUrl
-        ScopeType = ApplicationType
+        ScopeType = scopeLevel
         UsersTable = dtTable
 
     End Sub
