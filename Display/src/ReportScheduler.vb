@@ -1868,10 +1868,10 @@ Module ReportScheduler
         ' <prefix><TaskTableName> order by [Web URL]" for the four monthly usage reports.
         ' Month columns are named "<month name> <year>" and are ordered by year, then January
         ' to December. An unknown report name leaves the prefix empty.
-        Dim monthNumber As Integer
+        Dim columnYear As Integer
         Dim query As String = ""
         Dim tableFields As List(Of String)
-        Dim monthNumbers As List(Of Integer)
+        Dim columnYears As List(Of Integer)
         Dim monthNames As List(Of String)
         Dim monthColumns As String
         Dim columnQuery As String
@@ -1906,7 +1906,7 @@ Module ReportScheduler
             End Select
             query = " SELECT "
             tableFields = New List(Of String)
-            monthNumbers = New List(Of Integer)
+            columnYears = New List(Of Integer)
 
             columnQuery = "SELECT  c.name 'Column Name' FROM sys.columns c INNER JOIN sys.types t ON c.user_type_id = t.user_type_id "
             columnQuery &= "LEFT OUTER JOIN sys.index_columns ic ON ic.object_id = c.object_id AND ic.column_id = c.column_id "
@@ -1935,22 +1935,22 @@ Module ReportScheduler
                 ' whose tail is not a number, such as "Web URL", stay among the ordinary
                 ' columns.
                 Dim yearText As String = fieldName.Remove(0, fieldName.Length - 4)
-                isNumber = Short.TryParse(yearText, monthNumber)
-                If isNumber AndAlso Not monthNumbers.Contains(monthNumber) Then
-                    monthNumbers.Add(monthNumber)
+                isNumber = Short.TryParse(yearText, columnYear)
+                If isNumber AndAlso Not columnYears.Contains(columnYear) Then
+                    columnYears.Add(columnYear)
                 End If
             Next
 
             monthColumns = String.Empty
-            monthNumbers.Sort()
+            columnYears.Sort()
             ' Example: columns "Web URL", "March Y" and "January Y" give "[Web URL],[January
             ' Y],[March Y], [Total Hits]". Only columns present in the table are taken, and
             ' each is removed from tableFields so it is not listed twice.
-            For Each monthValue As Integer In monthNumbers
+            For Each yearValue As Integer In columnYears
                 For Each monthName As String In monthNames
-                    If tableFields.Contains(monthName & monthValue.ToString()) Then
-                        monthColumns = monthColumns & "[" & monthName & monthValue.ToString() & "],"
-                        tableFields.Remove(monthName & monthValue.ToString())
+                    If tableFields.Contains(monthName & yearValue.ToString()) Then
+                        monthColumns = monthColumns & "[" & monthName & yearValue.ToString() & "],"
+                        tableFields.Remove(monthName & yearValue.ToString())
                     End If
                 Next
             Next
