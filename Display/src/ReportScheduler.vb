@@ -1395,7 +1395,7 @@ Module ReportScheduler
         Dim condition As String = ""
         Dim delimiter As String = ""
         Dim dbFieldName As String = ""
-        Dim fieldName As String = ""
+        Dim openingBrackets As String = ""
         Dim operatorText As String = ""
         Dim searchValue As String = ""
         Dim countedCondition As String = ""
@@ -1408,7 +1408,7 @@ Module ReportScheduler
             conditions = Split(criteria, vbCrLf)
             condition = ""
             For index = 0 To UBound(conditions)
-                If GetPartsOfCondition(reportName, conditions(index), delimiter, fieldName, dbFieldName, operatorText, searchValue, countedCondition, dateCriteria) Then
+                If GetPartsOfCondition(reportName, conditions(index), delimiter, openingBrackets, dbFieldName, operatorText, searchValue, countedCondition, dateCriteria) Then
                     'Getting SQL operators correspond to UI operators provided in Report Criterions Dialog
                     Select Case LCase(operatorText)
                         Case "starts with"
@@ -1449,14 +1449,14 @@ Module ReportScheduler
                     If Not String.IsNullOrEmpty(dataType) Then
                         Select Case dataType
                             Case "System.String"
-                                condition = condition & " " & delimiter & " " & fieldName & " [" & dbFieldName & "] " & operatorText & Pelvera.Office.Application.Text.StringFormat.Quotes(searchValue) & countedCondition
+                                condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & Pelvera.Office.Application.Text.StringFormat.Quotes(searchValue) & countedCondition
                             ' Numbers are written without quotes.
                             Case "System.Int32", "System.Double"
-                                condition = condition & " " & delimiter & " " & fieldName & " [" & dbFieldName & "] " & operatorText & " " & searchValue & " " & countedCondition
+                                condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & " " & searchValue & " " & countedCondition
                             ' Dates keep the upper bound from GetPartsOfCondition, so a
                             ' relative day becomes "[col] >= 'start' And [col] <= 'end'".
                             Case "System.DateTime"
-                                condition = condition & " " & delimiter & " " & fieldName & " [" & dbFieldName & "] " & operatorText & " '" & searchValue & "' " & dateCriteria & countedCondition
+                                condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & " '" & searchValue & "' " & dateCriteria & countedCondition
                             Case "System.Object"
                                 ' System.Object is treated as a date only for the List Visits
                                 ' column Visited Date, and only when the original line has "
@@ -1465,9 +1465,9 @@ Module ReportScheduler
                                 bracketPos = InStr(conditions(index), "]")
                                 remainder = Mid(conditions(index), bracketPos + 1)
                                 If reportName = "List Visits" And dbFieldName = "Visited Date" And remainder.StartsWith(" On") Then
-                                    condition = condition & " " & delimiter & " " & fieldName & " [" & dbFieldName & "] " & operatorText & " '" & searchValue & "' " & dateCriteria & countedCondition
+                                    condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & " '" & searchValue & "' " & dateCriteria & countedCondition
                                 Else
-                                    condition = condition & " " & delimiter & " " & fieldName & " [" & dbFieldName & "] " & operatorText & Pelvera.Office.Application.Text.StringFormat.Quotes(searchValue) & countedCondition
+                                    condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & Pelvera.Office.Application.Text.StringFormat.Quotes(searchValue) & countedCondition
                                 End If
                         End Select
                     End If
@@ -1975,7 +1975,7 @@ Module ReportScheduler
     ''' Parse a condition line into its parts
     ''' </summary>
     ''' <returns>True if the condition is parsed</returns>
-    Private Function GetPartsOfCondition(ByVal reportName As String, ByVal condition As String, ByRef delimiter As String, ByRef fieldName As String, ByRef dbFieldName As String, ByRef operatorText As String, ByRef searchValue As String, ByRef countedCondition As String, ByRef dateCriteria As String) As Boolean
+    Private Function GetPartsOfCondition(ByVal reportName As String, ByVal condition As String, ByRef delimiter As String, ByRef openingBrackets As String, ByRef dbFieldName As String, ByRef operatorText As String, ByRef searchValue As String, ByRef countedCondition As String, ByRef dateCriteria As String) As Boolean
         ' Parses one saved criteria line, such as "AND ([Title] contains 'abc')", into the
         ' parts that ProcessCriteriaString reassembles. Any runtime error jumps to ErrHand,
         ' which logs it and returns False, and the caller then copies the raw line into the
@@ -2001,13 +2001,13 @@ Module ReportScheduler
         thirdPos += 1
 
         ' A leading "(" opens a group. Every character before the first "[" is kept in
-        ' fieldName and written back in front of the column, so "((" stays "((".
+        ' openingBrackets and written back in front of the column, so "((" stays "((".
         If condition.StartsWith("(") Then
             firstPos = InStr(condition, "[")
-            fieldName = Mid(condition, 1, firstPos - 1)
+            openingBrackets = Mid(condition, 1, firstPos - 1)
             condition = Mid(condition, firstPos)
         Else
-            fieldName = String.Empty
+            openingBrackets = String.Empty
         End If
         thirdPos += 1
 
