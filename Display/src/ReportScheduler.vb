@@ -1398,7 +1398,7 @@ Module ReportScheduler
         Dim openingBrackets As String = ""
         Dim operatorText As String = ""
         Dim searchValue As String = ""
-        Dim countedCondition As String = ""
+        Dim trailingText As String = ""
         Dim tableName As String = ""
         Dim dateCriteria As String = ""
         Dim reportLevel As String
@@ -1408,7 +1408,7 @@ Module ReportScheduler
             conditions = Split(criteria, vbCrLf)
             condition = ""
             For index = 0 To UBound(conditions)
-                If GetPartsOfCondition(reportName, conditions(index), delimiter, openingBrackets, dbFieldName, operatorText, searchValue, countedCondition, dateCriteria) Then
+                If GetPartsOfCondition(reportName, conditions(index), delimiter, openingBrackets, dbFieldName, operatorText, searchValue, trailingText, dateCriteria) Then
                     'Getting SQL operators correspond to UI operators provided in Report Criterions Dialog
                     Select Case LCase(operatorText)
                         Case "starts with"
@@ -1449,14 +1449,14 @@ Module ReportScheduler
                     If Not String.IsNullOrEmpty(dataType) Then
                         Select Case dataType
                             Case "System.String"
-                                condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & Pelvera.Office.Application.Text.StringFormat.Quotes(searchValue) & countedCondition
+                                condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & Pelvera.Office.Application.Text.StringFormat.Quotes(searchValue) & trailingText
                             ' Numbers are written without quotes.
                             Case "System.Int32", "System.Double"
-                                condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & " " & searchValue & " " & countedCondition
+                                condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & " " & searchValue & " " & trailingText
                             ' Dates keep the upper bound from GetPartsOfCondition, so a
                             ' relative day becomes "[col] >= 'start' And [col] <= 'end'".
                             Case "System.DateTime"
-                                condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & " '" & searchValue & "' " & dateCriteria & countedCondition
+                                condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & " '" & searchValue & "' " & dateCriteria & trailingText
                             Case "System.Object"
                                 ' System.Object is treated as a date only for the List Visits
                                 ' column Visited Date, and only when the original line has "
@@ -1465,9 +1465,9 @@ Module ReportScheduler
                                 bracketPos = InStr(conditions(index), "]")
                                 remainder = Mid(conditions(index), bracketPos + 1)
                                 If reportName = "List Visits" And dbFieldName = "Visited Date" And remainder.StartsWith(" On") Then
-                                    condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & " '" & searchValue & "' " & dateCriteria & countedCondition
+                                    condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & " '" & searchValue & "' " & dateCriteria & trailingText
                                 Else
-                                    condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & Pelvera.Office.Application.Text.StringFormat.Quotes(searchValue) & countedCondition
+                                    condition = condition & " " & delimiter & " " & openingBrackets & " [" & dbFieldName & "] " & operatorText & Pelvera.Office.Application.Text.StringFormat.Quotes(searchValue) & trailingText
                                 End If
                         End Select
                     End If
@@ -1975,7 +1975,7 @@ Module ReportScheduler
     ''' Parse a condition line into its parts
     ''' </summary>
     ''' <returns>True if the condition is parsed</returns>
-    Private Function GetPartsOfCondition(ByVal reportName As String, ByVal condition As String, ByRef delimiter As String, ByRef openingBrackets As String, ByRef dbFieldName As String, ByRef operatorText As String, ByRef searchValue As String, ByRef countedCondition As String, ByRef dateCriteria As String) As Boolean
+    Private Function GetPartsOfCondition(ByVal reportName As String, ByVal condition As String, ByRef delimiter As String, ByRef openingBrackets As String, ByRef dbFieldName As String, ByRef operatorText As String, ByRef searchValue As String, ByRef trailingText As String, ByRef dateCriteria As String) As Boolean
         ' Parses one saved criteria line, such as "AND ([Title] contains 'abc')", into the
         ' parts that ProcessCriteriaString reassembles. Any runtime error jumps to ErrHand,
         ' which logs it and returns False, and the caller then copies the raw line into the
@@ -2037,7 +2037,7 @@ Module ReportScheduler
         ' An operator of " =" followed by a bracketed token stands for a relative or literal
         ' day. Every branch gives operator ">=" with the range start in the sortable "s"
         ' format, and dateCriteria adds the "<=" upper bound. The function returns early, so
-        ' countedCondition is never touched for these lines.
+        ' trailingText is never touched for these lines.
         If condition.StartsWith(" =") Then
             bracketPos = InStr(condition, "[")
             dateText = Mid(condition, bracketPos)
@@ -2144,13 +2144,13 @@ Module ReportScheduler
             secondPos = InStr(condition, "#")
         End If
         ' The value runs up to the last quote, so quotes inside the value survive. Anything
-        ' after that quote, such as a closing ")", becomes countedCondition.
+        ' after that quote, such as a closing ")", becomes trailingText.
         searchValue = Mid(condition, 1, secondPos - 1)
         thirdPos += 1
-        ' countedCondition is only assigned when text follows the closing quote. Otherwise it
+        ' trailingText is only assigned when text follows the closing quote. Otherwise it
         ' keeps whatever value the caller passed in.
         If condition.Length > secondPos Then
-            countedCondition = Trim(Mid(condition, secondPos + 1))
+            trailingText = Trim(Mid(condition, secondPos + 1))
         End If
         thirdPos += 1
 
