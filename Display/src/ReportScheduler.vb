@@ -431,7 +431,7 @@ Module ReportScheduler
                                 ' 0. The report is then delivered only when DeliverWhenEmpty
                                 ' is "Yes".
                                 Dim countQuery As String = ""
-                                Dim columnName As Object = DataTableOperations.GetTableName(Common.GReportCategory, Common.GReportName)
+                                Dim reportTableName As Object = DataTableOperations.GetTableName(Common.GReportCategory, Common.GReportName)
                                 Dim countCommand As New SqlCommand(countQuery, connection)
                                 Dim criteriaValue As Object = Trim(ScheduledReports(reportIndex).Criteria)
 
