@@ -107,7 +107,7 @@ Partial Public Class CustomViewForm
 
         ' The result is True when any field is left unchecked. Only then is the selection saved.
         ' When every field is checked, the saved row is deleted and the report shows all columns.
-        Dim SelectAll As Boolean = AreAllFieldsUnchecked()
+        Dim SelectAll As Boolean = IsAnyFieldUnchecked()
 
         Common.GIsAllFieldsSelectedInCustomView = Not SelectAll
 
@@ -443,19 +443,19 @@ Err_Handler:
     ''' </summary>
     ''' <returns>True if a field is unchecked (or there are no fields), otherwise false.</returns>
     ''' <remarks></remarks>
-    Public Function AreAllFieldsUnchecked() As Boolean
+    Public Function IsAnyFieldUnchecked() As Boolean
 
         Dim SelectedNode As TreeNode = Nothing
 
         ' With an empty tree the result stays True. HasCheckedField is then False, so no save
         ' happens.
-        AreAllFieldsUnchecked = True
+        IsAnyFieldUnchecked = True
 
         For Each SelectedNode In FieldsTreeView.Nodes
             If SelectedNode.Checked Then
-                AreAllFieldsUnchecked = False
+                IsAnyFieldUnchecked = False
             Else
-                AreAllFieldsUnchecked = True
+                IsAnyFieldUnchecked = True
                 Exit For
             End If
         Next
