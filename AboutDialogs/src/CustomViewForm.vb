@@ -107,13 +107,13 @@ Partial Public Class CustomViewForm
 
         ' The result is True when any field is left unchecked. Only then is the selection saved.
         ' When every field is checked, the saved row is deleted and the report shows all columns.
-        Dim SelectAll As Boolean = IsAnyFieldUnchecked()
+        Dim hasUncheckedField As Boolean = IsAnyFieldUnchecked()
 
-        Common.GIsAllFieldsSelectedInCustomView = Not SelectAll
+        Common.GIsAllFieldsSelectedInCustomView = Not hasUncheckedField
 
         If HasCheckedField() Then
             Cursor = Cursors.WaitCursor
-            If SelectAll Then
+            If hasUncheckedField Then
                 For Each SelectedNode In FieldsTreeView.Nodes
                     If SelectedNode.Checked Then
                         ' The checked names are joined with "|" in tree order. For example,
