@@ -853,7 +853,7 @@ Partial Public Class TaskActivityForm
     ''' </summary>
     ''' <param name="rName">Report name.</param>
     ''' <param name="rUrl">Report URL.</param>
-    Private Sub GetExportSettings(ByVal rName As String, ByVal rUrl As String, ByVal rScope As String, ByVal rListTemplate As String, ByVal rCriteria As String, ByVal rGroupBy As String, ByVal rndays As Integer, ByVal rCollectData As String, ByVal rStartDate As DateTime, ByVal rEndDate As DateTime, ByVal rname2 As String, ByVal rMeta As String)
+    Private Sub GetExportSettings(ByVal rName As String, ByVal rUrl As String, ByVal rScope As String, ByVal rListTemplate As String, ByVal rCriteria As String, ByVal rGroupBy As String, ByVal rndays As Integer, ByVal rCollectData As String, ByVal rStartDate As DateTime, ByVal rEndDate As DateTime, ByVal rItemName As String, ByVal rMeta As String)
         Dim exportPath As String = ""
         Dim publishPath As String = ""
         Dim exportFormat As String = ""
@@ -926,7 +926,7 @@ Partial Public Class TaskActivityForm
                         ' A record is added only when the settings file exists and has a row.
                         ' Otherwise this report is absent from the Settings tab while its grid row
                         ' stays.
-                        taskRecords.Add(New TaskActivityRecord(rName, rUrl, rScope, rListTemplate, rCriteria, rGroupBy, rndays, rCollectData, rStartDate, rEndDate, exportPath, exportFormat, publishPath, publishFormat, publishOption, "", emailAddress, attachmentFormat, deliverReport, rname2, rMeta))
+                        taskRecords.Add(New TaskActivityRecord(rName, rUrl, rScope, rListTemplate, rCriteria, rGroupBy, rndays, rCollectData, rStartDate, rEndDate, exportPath, exportFormat, publishPath, publishFormat, publishOption, "", emailAddress, attachmentFormat, deliverReport, rItemName, rMeta))
 
                     End If
                 End If
