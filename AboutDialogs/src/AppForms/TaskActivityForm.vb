@@ -948,7 +948,7 @@ Partial Public Class TaskActivityForm
     ''' <param name="RepName">Report name.</param>
     ''' <param name="RepUrl">Report URL.</param>
     Private Function DoesNotHaveStatus(ByVal RepName As Object, ByVal RepUrl As Object) As Boolean
-        Dim DoesStatus As Boolean = True
+        Dim hasNoStatus As Boolean = True
         ' If the name or URL is empty, the search is skipped and True is returned. A history row
         ' without a name or URL is therefore always treated as missing and gets added.
         If RepName <> "" And RepUrl <> "" Then
@@ -956,14 +956,14 @@ Partial Public Class TaskActivityForm
                 Dim i As Integer = 0
                 For i = 0 To ResultsGrid.Rows.Count - 1
                     If ResultsGrid("Report Name", i).Value = RepName And ResultsGrid("URL", i).Value = RepUrl Then
-                        DoesStatus = False
+                        hasNoStatus = False
                     End If
                 Next
             Catch ex As Exception
                 Call ErrorLog.ActiveErrorLogWriter.WriteToLog(ModuleName, "DoesNotHasStatus()", ex.Message)
             End Try
         End If
-        Return DoesStatus
+        Return hasNoStatus
     End Function
 
     ''' <summary>
