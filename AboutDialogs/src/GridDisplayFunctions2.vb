@@ -250,7 +250,7 @@ Module GridDisplayFunctions2
                                     Dim TotalTotalHitsCount As Double = 0
                                     Dim TotalPageViewsCount As Double = 0
                                     Dim isTotalRowRemoved As Boolean = False
-                                    Dim strUsersList As New List(Of String)
+                                    Dim totalledWebUrls As New List(Of String)
                                     If _reportTable.Rows.Count > 0 Then
 
                                         ' Only the first row for each Web URL adds to the numeric
@@ -259,8 +259,8 @@ Module GridDisplayFunctions2
                                         For Each tmpDR As DataRow In _reportTable.Rows
                                             ' Repeat URLs are tracked so each site's counts are
                                             ' added only once.
-                                            If Not strUsersList.Contains(tmpDR("Web URL")) Then
-                                                strUsersList.Add(tmpDR("Web URL"))
+                                            If Not totalledWebUrls.Contains(tmpDR("Web URL")) Then
+                                                totalledWebUrls.Add(tmpDR("Web URL"))
                                                 If tmpDR("Web URL") = "Total" Then
                                                     ' Exit For has to stay directly after this Remove.
                                                     ' The loop is enumerating the same Rows collection
@@ -325,7 +325,7 @@ Module GridDisplayFunctions2
                                             End If
                                         Next
 
-                                        strUsersList = Nothing
+                                        totalledWebUrls = Nothing
                                         ' "Web URL", "Number of sub-webs", "Number of lists",
                                         ' "Number of list items", "Storage (MB)" and "Total Hits"
                                         ' are written without a Contains check. If any of them is
