@@ -103,7 +103,7 @@ Module GridDisplayFunctions2
                                 If ReportFieldsSet Then
                                     Dim usersInUsageDetailsReportList As New List(Of String)
                                     Dim uniqueUsersList As New List(Of String)
-                                    Dim strFieldListToPass As New List(Of String)
+                                    Dim reportUsers As New List(Of String)
                                     Dim dsUniqueUsers As New DataTable
                                     Dim DataTypeOfUser As String = DataTableOperations.GetFieldDataType(Common.GReportCategory, _reportSource, FieldName, "")
                                     Dim mQueryReturnUser As String = ""
@@ -278,8 +278,8 @@ Module GridDisplayFunctions2
                                                     If Not tmpDR("User") Is Nothing Then
                                                         Try
                                                             Dim webUser As String = tmpDR("User")
-                                                            If Not strFieldListToPass.Exists(Function(item) String.Equals(item, webUser, StringComparison.InvariantCultureIgnoreCase)) Then
-                                                                strFieldListToPass.Add(tmpDR("User").ToString)
+                                                            If Not reportUsers.Exists(Function(item) String.Equals(item, webUser, StringComparison.InvariantCultureIgnoreCase)) Then
+                                                                reportUsers.Add(tmpDR("User").ToString)
                                                             End If
                                                         Catch ex As Exception
 
@@ -311,8 +311,8 @@ Module GridDisplayFunctions2
                                                     If Not tmpDR("User") Is Nothing Then
                                                         Try
                                                             Dim repeatedUser As String = tmpDR("User")
-                                                            If Not strFieldListToPass.Exists(Function(item) String.Equals(item, repeatedUser, StringComparison.InvariantCultureIgnoreCase)) Then
-                                                                strFieldListToPass.Add(tmpDR("User").ToString)
+                                                            If Not reportUsers.Exists(Function(item) String.Equals(item, repeatedUser, StringComparison.InvariantCultureIgnoreCase)) Then
+                                                                reportUsers.Add(tmpDR("User").ToString)
                                                             End If
                                                         Catch ex As Exception
 
@@ -348,7 +348,7 @@ Module GridDisplayFunctions2
                                         drTotal.Item("Total Hits") = TotalTotalHitsCount
                                         _reportTable.Rows.Add(drTotal)
                                         usersInUsageDetailsReportList = Nothing
-                                        strFieldListToPass = Nothing
+                                        reportUsers = Nothing
 
                                         ' Only the local copies are cleared. _filterField,
                                         ' _filterOperator and _filterValue keep their values.
