@@ -1070,28 +1070,28 @@ ErrHandler:
     ''' at the first Case that matches, so each name must belong to only one group.
     ''' </summary>
     Public Function GetReportGroup(ByVal reportName As String) As String
-        Dim reportCategory As String = ""
+        Dim reportGroup As String = ""
         If reportName <> "" Then
             Select Case reportName
                 Case "Site Collection Workflow Templates", "Web Application General Settings", "Web Application E-Mail Settings", "Data Retrieval Settings", "Alternate Access Mappings", "Alternate Access Mappings - External Resource", "Site Settings", "Site Workflows", "Site Content Types", "Site Columns", "List Templates", "Site Templates", "Web Parts", "List General Settings", "Managed Paths"
-                    reportCategory = "Configuration Reports"
+                    reportGroup = "Configuration Reports"
                 Case "Site Collection Administrators", "Authentication Providers", "Site Permission Levels", "Site Permissions", "Site Group Settings", "Site Security", "List Permissions", "List Folders Security", "List Item Security", "Effective Permissions of sites", "Effective Permissions of lists", "Effective Permissions of list items"
-                    reportCategory = "Security Reports"
+                    reportGroup = "Security Reports"
                 Case "Audit Item Actions", "Web Part Pages Security", "Newly Added Items", "Last Deleted Items", "Last Modified Items", "Checked Out Documents (Library only)", "Web Application User Permissions", "Web Application Features", "Site Collection Features", "Farm Features", "Sandboxed Solutions", "Audit Page Visits", "Audit Deleted Sites", "Audit Deleted Lists", "Audit Search", "Audit Group Member Changes", "Audit Permission Changes", "Audit Permission Level Changes", "Site Features", "Audit Visited Items", "Audit Copied Items", "Audit Renamed Items",
                      "Audit Checked-In Items", "Audit Checked-Out Items", "Audit Restored Items", "Audit Profile Changed", "Audit Settings Changes", "Audit Custom Events", "Audit Log Trimming"
-                    reportCategory = "Audit and Compliance Reports"
+                    reportGroup = "Audit and Compliance Reports"
                 Case "Web Application Summary", "Content Alerts", "Page Visits", "Site Collection Summary", "Content Databases", "Site Summary", "Page Hits", "Site Visitors", "Site Activity", "Site Usage Summary", "Site Hits Summary", "Web Pages", "Web Parts Utilization", "Recycle Bin Summary", "Invited Users - Feature Status", "Page Hits - Monthly Usage", "Site Visitors - Monthly Usage", "Site Hits Summary - Monthly Usage", "List Summary", "List Columns", "List Views", "File Types", "List Workflow Settings", "List Workflow Status", "List Workflow Status - Completed", "List Workflow Status - In Progress", "List Workflow Status - Not Started", "List Workflow Status - Failed", "List Workflow Status - Error Occurred", "List Workflow Status - Canceled", "List Hits", "List Visits", "List Item Summary", "Version History", "List Activity", "List Hits - Monthly Usage", "Managed Metadata Collection", "List Item Metadata"
-                    reportCategory = "Usage Reports"
+                    reportGroup = "Usage Reports"
                 Case "Self Service Site Management", "Site Collection Quotas and Locks", "Blocked File Types", "Web Application Use Confirmation and Deletion", "Resource Throttling Settings", "SharePoint Designer Settings - Web Application Level", "SharePoint Designer Settings - Site Collection Level", "Regional Settings"
-                    reportCategory = "Policy Reports"
+                    reportGroup = "Policy Reports"
                 Case "List Inventory", "List Item Inventory", "Site Collection Inventory", "Site Inventory"
-                    reportCategory = "Inventory Reports"
+                    reportGroup = "Inventory Reports"
                 Case Else
-                    reportCategory = ""
+                    reportGroup = ""
             End Select
-            Return reportCategory
+            Return reportGroup
         Else
-            Return reportCategory
+            Return reportGroup
         End If
     End Function
     ''' <summary>
