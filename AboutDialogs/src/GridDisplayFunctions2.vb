@@ -1048,21 +1048,21 @@ ErrHandler:
     ''' category, returns "".
     ''' </summary>
     Public Function NormalizeScope(ByVal reportCategory As String) As String
-        Dim LblCurrentReportText As String = ""
+        Dim scopeName As String = ""
         If reportCategory <> "" Then
             Select Case reportCategory
                 Case "Web Application", "WEBAPPLICATION"
-                    LblCurrentReportText = "Web Application"
+                    scopeName = "Web Application"
                 Case "Site", "SITE"
-                    LblCurrentReportText = "Site"
+                    scopeName = "Site"
                 Case "List", "LIST"
-                    LblCurrentReportText = "List"
+                    scopeName = "List"
                 Case Else
-                    LblCurrentReportText = ""
+                    scopeName = ""
             End Select
-            Return LblCurrentReportText
+            Return scopeName
         Else
-            Return LblCurrentReportText
+            Return scopeName
         End If
     End Function
     ''' <summary>
