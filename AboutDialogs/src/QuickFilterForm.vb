@@ -196,7 +196,7 @@ ErrorHandler:
     Private Sub cmdOK_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles OkButton.Click
 
         Dim strValue As String = ""
-        Dim hstrValue As Boolean
+        Dim isDateTime As Boolean
 
         On Error GoTo ErrorHandler
 
@@ -242,7 +242,7 @@ ErrorHandler:
                     Dim arrDate As Array = Split(PresetComboBox.Text, " ")
                     Dim Time As DateTime
                     Time = DateTime.Parse(arrDate(0))
-                    hstrValue = False
+                    isDateTime = False
 
                     ' For this report the bare date is used whatever the operator.
                     If Common.GReportName = "List Visits" Then
@@ -285,7 +285,7 @@ ErrorHandler:
                     Dim arrDate As Array = Split(FilterTextBox.Text, " ")
                     Dim Time As DateTime
                     Time = DateTime.Parse(arrDate(0))
-                    hstrValue = False
+                    isDateTime = False
                     If Common.GReportName = "List Visits" Then
                         strValue = Time
                     Else
@@ -323,15 +323,15 @@ ErrorHandler:
         End If
 
         ' Monthly usage reports filter over all columns ("*"). Other reports use the grid's
-        ' current column selection. hstrValue is always False here.
+        ' current column selection. isDateTime is always False here.
         If CommonFunctions.IsEnhancedSTSUsageReport() = True Then
             My.Forms.MainForm2.RowFilter = _
                             GridDisplayFunctions2.MakeFilterQuery(DataTableOperations.GetTableName(Common.GReportCategory, Common.GReportName), _
-                                                                     "*", FieldNameComboBox.Text, OperatorComboBox.Text, strValue, hstrValue)
+                                                                     "*", FieldNameComboBox.Text, OperatorComboBox.Text, strValue, isDateTime)
         Else
             My.Forms.MainForm2.RowFilter = _
                             GridDisplayFunctions2.MakeFilterQuery(DataTableOperations.GetTableName(Common.GReportCategory, Common.GReportName), _
-                                                                     GridDisplayFunctions2._selectedFilterValue, FieldNameComboBox.Text, OperatorComboBox.Text, strValue, hstrValue)
+                                                                     GridDisplayFunctions2._selectedFilterValue, FieldNameComboBox.Text, OperatorComboBox.Text, strValue, isDateTime)
         End If
 
         ' These keep the last filter so it can be applied again.
@@ -339,7 +339,7 @@ ErrorHandler:
         GridDisplayFunctions2._filterField = FieldNameComboBox.Text
         GridDisplayFunctions2._filterOperator = OperatorComboBox.Text
         GridDisplayFunctions2._filterValue = strValue
-        GridDisplayFunctions2._showAllColumns = hstrValue
+        GridDisplayFunctions2._showAllColumns = isDateTime
 
         ' The row saved here is read back the next time this dialog loads for the same report.
         UpdateFilterValue("AddFilterValues")
