@@ -240,21 +240,21 @@ ErrorHandler:
                     ' Only the part before the first space is parsed, so any typed time is
                     ' dropped.
                     Dim arrDate As Array = Split(PresetComboBox.Text, " ")
-                    Dim Time As DateTime
-                    Time = DateTime.Parse(arrDate(0))
+                    Dim filterDate As DateTime
+                    filterDate = DateTime.Parse(arrDate(0))
                     isDateTime = False
 
                     ' For this report the bare date is used whatever the operator.
                     If Common.GReportName = "List Visits" Then
-                        strValue = Time
+                        strValue = filterDate
                     Else
                         Select Case OperatorComboBox.Text
                             Case "="
-                                strValue = Time
+                                strValue = filterDate
 
 
                             Case "<>"
-                                strValue = Time
+                                strValue = filterDate
 
 
                             ' The whole chosen day counts as included for "<=" and ">=", and
@@ -262,15 +262,15 @@ ErrorHandler:
                             ' last second, and ">=" and "<" against midnight. "=" and "<>" pass
                             ' the bare date.
                             Case ">"
-                                strValue = Time & " 11:59:59PM"
+                                strValue = filterDate & " 11:59:59PM"
                             Case ">="
-                                strValue = Time & " 12:00:00AM"
+                                strValue = filterDate & " 12:00:00AM"
                             Case "<"
-                                strValue = Time & " 12:00:00AM"
+                                strValue = filterDate & " 12:00:00AM"
 
 
                             Case "<="
-                                strValue = Time & " 11:59:59PM"
+                                strValue = filterDate & " 11:59:59PM"
 
 
                         End Select
@@ -283,32 +283,32 @@ ErrorHandler:
                     ' Same rules as the preset branch, for dates typed into the value box when the
                     ' operator is not "=".
                     Dim arrDate As Array = Split(FilterTextBox.Text, " ")
-                    Dim Time As DateTime
-                    Time = DateTime.Parse(arrDate(0))
+                    Dim filterDate As DateTime
+                    filterDate = DateTime.Parse(arrDate(0))
                     isDateTime = False
                     If Common.GReportName = "List Visits" Then
-                        strValue = Time
+                        strValue = filterDate
                     Else
 
                         Select Case OperatorComboBox.Text
                             Case "="
-                                strValue = Time
+                                strValue = filterDate
 
 
                             Case "<>"
-                                strValue = Time
+                                strValue = filterDate
 
 
                             Case ">"
-                                strValue = Time & " 11:59:59PM"
+                                strValue = filterDate & " 11:59:59PM"
                             Case ">="
-                                strValue = Time & " 12:00:00AM"
+                                strValue = filterDate & " 12:00:00AM"
                             Case "<"
-                                strValue = Time & " 12:00:00AM"
+                                strValue = filterDate & " 12:00:00AM"
 
 
                             Case "<="
-                                strValue = Time & " 11:59:59PM"
+                                strValue = filterDate & " 11:59:59PM"
 
 
                         End Select
