@@ -14,7 +14,7 @@ Partial Class QuickFilterForm
     ''' For monthly usage reports this becomes a column list. It holds the fixed columns, a computed
     ''' [Total Hits] and one bracketed column per month, with no trailing comma.
     ''' </summary>
-    Private MonthColmnAdded As String = ""
+    Private monthlyUsageColumns As String = ""
     Private mstrWhereString As String = ""
 #End Region
 
@@ -139,14 +139,14 @@ ErrorHandler:
             Dim SqlQueryString As String = ""
             For Each colName As String In CommonFunctions2.MonthColumnNames
                 FieldNameComboBox.Items.Add(colName)
-                MonthColmnAdded += "[" & colName & "],"
+                monthlyUsageColumns += "[" & colName & "],"
                 SqlQueryString += "[" & colName & "]" & "+"
             Next
 
             ' Each loop pass appends a separator, so the last one is cut here. With no month
             ' columns both strings stay empty.
-            If MonthColmnAdded.EndsWith(",") Then
-                MonthColmnAdded = MonthColmnAdded.Remove(MonthColmnAdded.Length - 1)
+            If monthlyUsageColumns.EndsWith(",") Then
+                monthlyUsageColumns = monthlyUsageColumns.Remove(monthlyUsageColumns.Length - 1)
             End If
 
             If SqlQueryString.EndsWith("+") Then
@@ -161,11 +161,11 @@ ErrorHandler:
 
             If Common.GReportName = "List Hits - Monthly Usage" Then
 
-                MonthColmnAdded = " [Web URL],[Web Title],[List Name],[Total Hits]=" & SqlQueryString & " , " & MonthColmnAdded
+                monthlyUsageColumns = " [Web URL],[Web Title],[List Name],[Total Hits]=" & SqlQueryString & " , " & monthlyUsageColumns
 
             ElseIf Common.GReportName = "Site Hits Summary - Monthly Usage" Then
 
-                MonthColmnAdded = " [Web URL],[Web Title],[Total Hits]=" & SqlQueryString & " , " & MonthColmnAdded
+                monthlyUsageColumns = " [Web URL],[Web Title],[Total Hits]=" & SqlQueryString & " , " & monthlyUsageColumns
 
             Else
                 ' "[Page URL]" is also the item column for any report not matched below.
@@ -176,17 +176,17 @@ ErrorHandler:
                     Reportitemname = "[UserName]"
                 End If
 
-                MonthColmnAdded = " [Web URL],[Web Title]," & Reportitemname & ",[Last Accessed Date],[Total Hits]=" & SqlQueryString & " , " & MonthColmnAdded
+                monthlyUsageColumns = " [Web URL],[Web Title]," & Reportitemname & ",[Last Accessed Date],[Total Hits]=" & SqlQueryString & " , " & monthlyUsageColumns
 
             End If
 
             ' A custom view replaces the built list with the grid's current column selection.
             If Common.GIsCustomView Then
-                MonthColmnAdded = GridDisplayFunctions2._selectedFilterValue
+                monthlyUsageColumns = GridDisplayFunctions2._selectedFilterValue
             End If
 
-            If MonthColmnAdded.EndsWith(",") Then
-                MonthColmnAdded = MonthColmnAdded.Remove(MonthColmnAdded.Length - 1)
+            If monthlyUsageColumns.EndsWith(",") Then
+                monthlyUsageColumns = monthlyUsageColumns.Remove(monthlyUsageColumns.Length - 1)
             End If
         Catch ex As Exception
             Pelvera.Office.Application.Logging.ErrorLog.ActiveErrorLogWriter.WriteToLog("Filter", "Filter_Load()", ex.Message)
