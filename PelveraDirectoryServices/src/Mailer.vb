@@ -701,10 +701,10 @@ Public Class Mailer
                     ' Each inner exception names one rejected address. The status becomes the
                     ' heading line followed by one address per line, and it replaces rather than
                     ' appends to any earlier text.
-                    For recipientCount As Integer = 0 To exSMTPFailedRepi.InnerExceptions.Length - 1
-                        Common.WriteToLogFile(CLASSNAME, "SendEmailMessage - Failed to deliver message to " & exSMTPFailedRepi.InnerExceptions(recipientCount).FailedRecipient, exSMTPFailedRepi.Message, m_ErrorLogFileName)
-                        returnMsg += vbCrLf & exSMTPFailedRepi.InnerExceptions(recipientCount).FailedRecipient
-                    Next recipientCount
+                    For recipientIndex As Integer = 0 To exSMTPFailedRepi.InnerExceptions.Length - 1
+                        Common.WriteToLogFile(CLASSNAME, "SendEmailMessage - Failed to deliver message to " & exSMTPFailedRepi.InnerExceptions(recipientIndex).FailedRecipient, exSMTPFailedRepi.Message, m_ErrorLogFileName)
+                        returnMsg += vbCrLf & exSMTPFailedRepi.InnerExceptions(recipientIndex).FailedRecipient
+                    Next recipientIndex
                 Catch exSMTP As SmtpException
                     SMTPMailSuccessfull = False
                     If Not exSMTP.InnerException Is Nothing Then
