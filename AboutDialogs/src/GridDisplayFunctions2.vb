@@ -105,7 +105,7 @@ Module GridDisplayFunctions2
                                     Dim uniqueUsersList As New List(Of String)
                                     Dim reportUsers As New List(Of String)
                                     Dim dsUniqueUsers As New DataTable
-                                    Dim DataTypeOfUser As String = DataTableOperations.GetFieldDataType(Common.GReportCategory, _reportSource, FieldName, "")
+                                    Dim filterFieldDataType As String = DataTableOperations.GetFieldDataType(Common.GReportCategory, _reportSource, FieldName, "")
                                     Dim mQueryReturnUser As String = ""
 
                                     Dim DSFilters As New DataTable
@@ -116,7 +116,7 @@ Module GridDisplayFunctions2
                                     DSFilters = Data.OpenQuery("SELECT * FROM FilterTable", conn, "FillGridUsingLoop", False)
                                     ' The filter applies only when FilterTable is non-empty.
                                     If Not DSFilters Is Nothing AndAlso DSFilters.Rows.Count > 0 Then
-                                        If DataTypeOfUser = "System.DateTime" Then
+                                        If filterFieldDataType = "System.DateTime" Then
 
                                             If FilterCondition = "=" Then
                                                 Dim StartDate As DateTime
