@@ -1553,10 +1553,10 @@ Module ReportScheduler
         ' for some reports and an optional GROUP BY. If anything throws, the error is logged
         ' and the text built so far is returned.
         Dim criteria As String = ""
-        Dim maxRecords As Integer
+        Dim dateRangeDays As Integer
         Dim fieldList As String
         Dim query As String = ""
-        maxRecords = 0
+        dateRangeDays = 0
         Dim columns As String = ""
         fieldList = ""
         Dim fieldNames() As String = Nothing
@@ -1748,7 +1748,7 @@ Module ReportScheduler
                     query &= groupBy
                 End If
             End If
-            maxRecords = ScheduledReports(reportIndex).DateRangeDays
+            dateRangeDays = ScheduledReports(reportIndex).DateRangeDays
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog(TaskScheduleName, "BuildExportQuery()- Unable to build the export query.", ex.Message)
         End Try
