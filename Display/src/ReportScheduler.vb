@@ -1984,7 +1984,7 @@ Module ReportScheduler
 
         Dim firstPos As Integer
         Dim secondPos As Integer = 0
-        Dim thirdPos As Integer = 0
+        Dim partsParsed As Integer = 0
 
         ' Both prefixes are removed by keeping the text from the fifth character on, so the
         ' connector and what follows it must take exactly four characters before the field
@@ -1998,7 +1998,7 @@ Module ReportScheduler
         Else
             delimiter = String.Empty
         End If
-        thirdPos += 1
+        partsParsed += 1
 
         ' A leading "(" opens a group. Every character before the first "[" is kept in
         ' openingBrackets and written back in front of the column, so "((" stays "((".
@@ -2009,7 +2009,7 @@ Module ReportScheduler
         Else
             openingBrackets = String.Empty
         End If
-        thirdPos += 1
+        partsParsed += 1
 
         'Processing Field Name
         secondPos = InStr(condition, "]")
@@ -2017,7 +2017,7 @@ Module ReportScheduler
         ' character and the first "]", so "[Created Date] > '...'" gives "Created Date".
         dbFieldName = Mid(condition, 2, secondPos - 2)
         condition = Mid(condition, secondPos + 1)
-        thirdPos += 1
+        partsParsed += 1
 
         secondPos = 0
         ' The first single quote ends the operator. A zero means the value is not quoted.
@@ -2136,7 +2136,7 @@ Module ReportScheduler
         ' the line goes to ErrHand.
         operatorText = Trim(Mid(condition, 1, secondPos - 1))
         condition = Mid(condition, secondPos + 1)
-        thirdPos += 1
+        partsParsed += 1
 
         secondPos = 0
         secondPos = InStrRev(condition, "'")  'Processing Search Criteria
@@ -2146,13 +2146,13 @@ Module ReportScheduler
         ' The value runs up to the last quote, so quotes inside the value survive. Anything
         ' after that quote, such as a closing ")", becomes trailingText.
         searchValue = Mid(condition, 1, secondPos - 1)
-        thirdPos += 1
+        partsParsed += 1
         ' trailingText is only assigned when text follows the closing quote. Otherwise it
         ' keeps whatever value the caller passed in.
         If condition.Length > secondPos Then
             trailingText = Trim(Mid(condition, secondPos + 1))
         End If
-        thirdPos += 1
+        partsParsed += 1
 
         ' For these columns, display labels are turned into numeric or date values so the
         ' comparison can use the column's own type.
