@@ -162,16 +162,12 @@ Public Class ReportEngineTests
     <Xunit.InlineData("Audit Search", "budget|Contoso Portal|CONTOSO\alice")>
     <Xunit.InlineData("Audit Group Member Changes", "")>
     Public Sub SiteAuditReportNeedsItsAuditFlagOnTheSite(ByVal reportName As String, ByVal expected As String)
-        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
-        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(Bin, "..", "tests", "data", "engine", "AuditFarm.xml"))
-        Try
-            Dim rows As DataTable = Generate("SITE", 3, "http://localhost", reportName, "", "Custom", "2026-01-01", "2026-12-31")
-            ' Only a search row is expected; the group member change is not audited there.
-            Dim found As String = String.Join(",", rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Query")) & "|" & CStr(r("Search Scope")) & "|" & CStr(r("Performed By"))))
-            Assert(found = expected, found)
-        Finally
-            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
-        End Try
+        WithAuditFarm(Sub()
+                Dim rows As DataTable = Generate("SITE", 3, "http://localhost", reportName, "", "Custom", "2026-01-01", "2026-12-31")
+                ' Only a search row is expected; the group member change is not audited there.
+                Dim found As String = String.Join(",", rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Query")) & "|" & CStr(r("Search Scope")) & "|" & CStr(r("Performed By"))))
+                Assert(found = expected, found)
+            End Sub)
     End Sub
 
     ''' <summary>
@@ -182,18 +178,14 @@ Public Class ReportEngineTests
     <Xunit.InlineData("Delete", 1)>
     <Xunit.InlineData("All", 1)>
     Public Sub SiteAuditReportReadsTheAuditFlagsByWholeName(ByVal flags As String, ByVal expected As Integer)
-        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
-        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(Bin, "..", "tests", "data", "engine", "AuditFarm.xml"))
-        Try
-            UseFarmCopy(Sub(farm)
-                            farm.Descendants("Site").First().SetAttributeValue("AuditFlags", flags)
-                            farm.Descendants("Site").First().Add(New XElement("AuditEntry", New XAttribute("Event", "Delete"), New XAttribute("ItemType", "List"), New XAttribute("UserId", "1"), New XAttribute("DocLocation", "Old List"), New XAttribute("Occurred", "2026-11-20T10:00:00")))
-                        End Sub)
-            Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Audit Deleted Lists", "", "Custom", "2026-01-01", "2026-12-31")
-            Assert(rows.Rows.Count = expected, flags & ": " & rows.Rows.Count)
-        Finally
-            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
-        End Try
+        WithAuditFarm(Sub()
+                UseFarmCopy(Sub(farm)
+                                farm.Descendants("Site").First().SetAttributeValue("AuditFlags", flags)
+                                farm.Descendants("Site").First().Add(New XElement("AuditEntry", New XAttribute("Event", "Delete"), New XAttribute("ItemType", "List"), New XAttribute("UserId", "1"), New XAttribute("DocLocation", "Old List"), New XAttribute("Occurred", "2026-11-20T10:00:00")))
+                            End Sub)
+                Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Audit Deleted Lists", "", "Custom", "2026-01-01", "2026-12-31")
+                Assert(rows.Rows.Count = expected, flags & ": " & rows.Rows.Count)
+            End Sub)
     End Sub
 
     ''' <summary>
@@ -201,19 +193,15 @@ Public Class ReportEngineTests
     ''' </summary>
     <Xunit.Fact>
     Public Sub GroupMemberChangesTakeNoUserNameFromThePreviousEntry()
-        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
-        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(Bin, "..", "tests", "data", "engine", "AuditFarm.xml"))
-        Try
-            UseFarmCopy(Sub(farm)
-                            farm.Descendants("Site").First().SetAttributeValue("AuditFlags", "SecurityChange")
-                            farm.Descendants("Site").First().Add(New XElement("AuditEntry", New XAttribute("Event", "SecGroupMemberAdd"), New XAttribute("ItemType", "Web"), New XAttribute("UserId", "7"), New XAttribute("DocLocation", ""), New XAttribute("Occurred", "2026-11-16T10:00:00"), New XAttribute("EventData", "<groupid>4</groupid><user>1</user>")))
-                        End Sub)
-            Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Audit Group Member Changes", "", "Custom", "2026-01-01", "2026-12-31")
-            Dim names As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) r("User Name").ToString()).ToArray()
-            Assert(names.Length = 2 AndAlso names.All(Function(n) n = ""), String.Join(",", names))
-        Finally
-            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
-        End Try
+        WithAuditFarm(Sub()
+                UseFarmCopy(Sub(farm)
+                                farm.Descendants("Site").First().SetAttributeValue("AuditFlags", "SecurityChange")
+                                farm.Descendants("Site").First().Add(New XElement("AuditEntry", New XAttribute("Event", "SecGroupMemberAdd"), New XAttribute("ItemType", "Web"), New XAttribute("UserId", "7"), New XAttribute("DocLocation", ""), New XAttribute("Occurred", "2026-11-16T10:00:00"), New XAttribute("EventData", "<groupid>4</groupid><user>1</user>")))
+                            End Sub)
+                Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Audit Group Member Changes", "", "Custom", "2026-01-01", "2026-12-31")
+                Dim names As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) r("User Name").ToString()).ToArray()
+                Assert(names.Length = 2 AndAlso names.All(Function(n) n = ""), String.Join(",", names))
+            End Sub)
     End Sub
 
     ''' <summary>
@@ -222,15 +210,11 @@ Public Class ReportEngineTests
     ''' </summary>
     <Xunit.Fact>
     Public Sub PermissionChangesAuditWritesEachEntrysUrlAndPermission()
-        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
-        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(Bin, "..", "tests", "data", "engine", "AuditFarm.xml"))
-        Try
-            Dim rows As DataTable = Generate("SITE", 3, "http://localhost/sites/audit/finance", "Audit Permission Changes", "", "Custom", "2026-01-01", "2026-12-31")
-            Dim found As String = String.Join(",", rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Audit URL")) & "|" & CStr(r("Event")) & "|" & CStr(r("New Permission"))))
-            Assert(found = "http://localhost/sites/audit/finance|Add Permission|Design,http://localhost/sites/audit/finance/Invoices|Assign unique permissions|", found)
-        Finally
-            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
-        End Try
+        WithAuditFarm(Sub()
+                Dim rows As DataTable = Generate("SITE", 3, "http://localhost/sites/audit/finance", "Audit Permission Changes", "", "Custom", "2026-01-01", "2026-12-31")
+                Dim found As String = String.Join(",", rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Audit URL")) & "|" & CStr(r("Event")) & "|" & CStr(r("New Permission"))))
+                Assert(found = "http://localhost/sites/audit/finance|Add Permission|Design,http://localhost/sites/audit/finance/Invoices|Assign unique permissions|", found)
+            End Sub)
     End Sub
 
     ''' <summary>
@@ -239,20 +223,16 @@ Public Class ReportEngineTests
     ''' </summary>
     <Xunit.Fact>
     Public Sub PermissionLevelModifyShowsTheEarlierPermissionsAsOld()
-        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
-        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(Bin, "..", "tests", "data", "engine", "AuditFarm.xml"))
-        Try
-            UseFarmCopy(Sub(farm)
-                            Dim site As XElement = farm.Descendants("Site").First(Function(s) s.Attribute("Url").Value = "http://localhost/sites/audit")
-                            site.Add(New XElement("AuditEntry", New XAttribute("Event", "SecRoleDefCreate"), New XAttribute("ItemType", "Web"), New XAttribute("UserId", "1"), New XAttribute("DocLocation", "sites/audit"), New XAttribute("Occurred", "2025-06-01T10:00:00"), New XAttribute("EventData", "<id>1073741840</id><name>Review</name><perm>1</perm>")))
-                            site.Add(New XElement("AuditEntry", New XAttribute("Event", "SecRoleDefModify"), New XAttribute("ItemType", "Web"), New XAttribute("UserId", "1"), New XAttribute("DocLocation", "sites/audit"), New XAttribute("Occurred", "2026-11-18T10:00:00"), New XAttribute("EventData", "<id>1073741840</id><name>Review</name><perm>2049</perm>")))
-                        End Sub)
-            Dim rows As DataTable = Generate("SITE", 3, "http://localhost/sites/audit", "Audit Permission Level Changes", "", "Custom", "2026-01-01", "2026-12-31")
-            Dim found As String = String.Join(",", rows.Rows.Cast(Of DataRow)().Select(Function(r) r("Event").ToString() & "|" & r("Old Base Permissions").ToString() & "|" & r("New Base Permissions").ToString()))
-            Assert(found = "Modify|ViewListItems|ViewListItems, ManageLists", found)
-        Finally
-            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
-        End Try
+        WithAuditFarm(Sub()
+                UseFarmCopy(Sub(farm)
+                                Dim site As XElement = farm.Descendants("Site").First(Function(s) s.Attribute("Url").Value = "http://localhost/sites/audit")
+                                site.Add(New XElement("AuditEntry", New XAttribute("Event", "SecRoleDefCreate"), New XAttribute("ItemType", "Web"), New XAttribute("UserId", "1"), New XAttribute("DocLocation", "sites/audit"), New XAttribute("Occurred", "2025-06-01T10:00:00"), New XAttribute("EventData", "<id>1073741840</id><name>Review</name><perm>1</perm>")))
+                                site.Add(New XElement("AuditEntry", New XAttribute("Event", "SecRoleDefModify"), New XAttribute("ItemType", "Web"), New XAttribute("UserId", "1"), New XAttribute("DocLocation", "sites/audit"), New XAttribute("Occurred", "2026-11-18T10:00:00"), New XAttribute("EventData", "<id>1073741840</id><name>Review</name><perm>2049</perm>")))
+                            End Sub)
+                Dim rows As DataTable = Generate("SITE", 3, "http://localhost/sites/audit", "Audit Permission Level Changes", "", "Custom", "2026-01-01", "2026-12-31")
+                Dim found As String = String.Join(",", rows.Rows.Cast(Of DataRow)().Select(Function(r) r("Event").ToString() & "|" & r("Old Base Permissions").ToString() & "|" & r("New Base Permissions").ToString()))
+                Assert(found = "Modify|ViewListItems|ViewListItems, ManageLists", found)
+            End Sub)
     End Sub
 
     <Xunit.Fact>
@@ -440,6 +420,20 @@ Public Class ReportEngineTests
         settings.WriteXml(IO.Path.Combine(Pelvera.PELMEDOR.Common.CommonAppDataPath, "SharePoint Farm Reporter Settings", "IISLogFilesDirectory.xml"))
         Pelvera.PELMEDOR.Common.ReportDaysOptionSelected = True
         Pelvera.PELMEDOR.Common.ReportDays = 30
+    End Sub
+
+    ''' <summary>
+    ''' Runs a test against the audit farm (tests/data/engine/AuditFarm.xml), then points the farm stand-in back
+    ''' at the farm it read before.
+    ''' </summary>
+    Private Shared Sub WithAuditFarm(ByVal test As Action)
+        Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")
+        Environment.SetEnvironmentVariable("SPFR_FARM_FILE", IO.Path.Combine(Bin, "..", "tests", "data", "engine", "AuditFarm.xml"))
+        Try
+            test()
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
     End Sub
 
     ''' <summary>
