@@ -194,7 +194,8 @@ ErrorHandler:
                         End If
 
                         CheckSitePermissions(objWeb)
-                        WriteSiteWebPartsInfo(objWeb)
+                        ' The root web's rows walk the subwebs, so the other webs are not written here.
+                        If objWeb.IsRootWeb Then WriteSiteWebPartsInfo(objWeb)
                         ' Each web from AllWebs is disposed after use, and the site is disposed
                         ' after all its webs.
                         objWeb.Dispose()
