@@ -376,7 +376,8 @@ ErrorHandler:
 
                         CheckSitePermissions(objWeb)
 
-                        WriteWebPagesInfo(objWeb)
+                        ' The root web's rows walk the subwebs, so the other webs are not written here.
+                        If objWeb.IsRootWeb Then WriteWebPagesInfo(objWeb)
                         objWeb.Dispose()
                     Next
                     oSite.Dispose()
