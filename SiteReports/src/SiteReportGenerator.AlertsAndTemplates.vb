@@ -202,7 +202,7 @@ ErrorHandler:
             allSites = Webapp.Sites
             For Each site In allSites
                 allWebs = site.AllWebs
-                ' Each web is disposed right after its templates are written.
+                ' Each web is disposed as soon as it is done.
                 For Each web In allWebs
                     If Me.CheckLoggedInUserhasPermissiononWeb() Then
                         web.Dispose()
@@ -211,7 +211,8 @@ ErrorHandler:
                     End If
                     CheckSitePermissions(web)
                     Me.UpdateStatus("Retrieving " & _reportName & " information for '" & IIf(web.Title.ToString() <> "", web.Title, web.Url) & "'", 0)
-                    Me.WriteListTemplatesToDb(web)
+                    ' In scopes 1 and 2 the root web's rows walk the subwebs, so the other webs are not written here.
+                    If _reportScope = 3 Or web.IsRootWeb Then Me.WriteListTemplatesToDb(web)
                     web.Dispose()
                 Next
                 site.Dispose()
