@@ -330,7 +330,8 @@ ErrorHandler:
                         End If
                         CheckSitePermissions(web)
                         Me.UpdateStatus("Retrieving " & _reportName & " information for '" & IIf(web.Title.ToString() <> "", web.Title, web.Url) & "'", 0)
-                        Me.WritePageHitsInfo(web)
+                        ' Writing the root web covers its subwebs too, so the other webs are not written here.
+                        If web.IsRootWeb Then Me.WritePageHitsInfo(web)
                         web.Dispose()
                     Next
                     allWebs = Nothing
