@@ -112,7 +112,7 @@ L0:
         Me.UpdateProgressStatus2("Retrieving details for '" + Me._siteUrl + "'", 0)
 
         ' Scope 1 opens every web of every site collection in the web application. Each web is
-        ' disposed as soon as it is written, and each site collection once its webs are done.
+        ' disposed as soon as it is done, and each site collection once its webs are done.
         If Me._reportScope = 1 Then
 
             Dim webApplication As SPWebApplication = SPWebApplication.Lookup(New Uri(Me._siteUrl))
@@ -139,7 +139,8 @@ L0:
                         Call UpdateProgressStatus2("Retrieving " & Me._reportName & " information for '" _
                                    & IIf(Not (currentWeb.Title = ""), currentWeb.Title, currentWeb.Url) & "'", 0)
 
-                        Me.WriteSiteVisitorsInfoIntoDB(currentWeb)
+                        ' Writing the root web covers its subwebs too, so the other webs are not written here.
+                        If currentWeb.IsRootWeb Then Me.WriteSiteVisitorsInfoIntoDB(currentWeb)
 
                         currentWeb.Dispose()
 
