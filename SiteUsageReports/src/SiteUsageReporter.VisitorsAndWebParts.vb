@@ -601,13 +601,14 @@ L0:
 
                     Dim allWebs As SPWebCollection = siteCollection.AllWebs
 
-                    ' Each web is disposed right after its pages are written, and each site
+                    ' Each web is disposed as soon as it is done, and each site
                     ' collection once all its webs are done.
                     For Each currentWeb In allWebs
 
                         If Me.NeedToCancelReportDataCollection2() = True Then currentWeb.Dispose() : siteCollection.Dispose() : Exit Sub
                         Me.CheckSitePermission2(currentWeb)
-                        Me.WriteWebPagesInfo(currentWeb)
+                        ' The root web's rows walk the subwebs, so the other webs are not written here.
+                        If currentWeb.IsRootWeb Then Me.WriteWebPagesInfo(currentWeb)
 
                         currentWeb.Dispose()
 
