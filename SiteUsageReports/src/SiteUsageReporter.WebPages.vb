@@ -556,7 +556,8 @@ ExceptionGen:
                             Return
                         End If
                         Call CheckSitePermission2(site)
-                        Call WriteRecycleBinSummaryToDb(site)
+                        ' The root web's rows walk the subwebs, so the other webs are not written here.
+                        If site.IsRootWeb Then Call WriteRecycleBinSummaryToDb(site)
                         UpdateProgressStatus2("Retrieving Recycle Bin Summary information for '" & IIf(site.Title <> "", site.Title, site.Url) & "'", 0)
                     Next
                 Next
