@@ -40,6 +40,13 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub SiteInventoryOfTheWebApplicationTakesTheSubwebs()
+        Dim rows As DataTable = Generate("SITE", 1, "http://localhost", "Site Inventory")
+        Dim urls As String() = rows.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Site URL"))).ToArray()
+        Assert(urls.Contains("http://localhost") AndAlso urls.Contains("http://localhost/hr"), String.Join(",", urls))
+    End Sub
+
+    <Xunit.Fact>
     Public Sub SiteSecuritySaysARootWebInheritsNoPermissions()
         Dim row As DataRow = Generate("SITE", 3, "http://localhost", "Site Security").Rows(0)
         Dim inherited As String = row("Inherits Role Assignments").ToString() & "|" & row("Inherits Role Definitions").ToString()

@@ -300,7 +300,7 @@ Partial Public Class SiteUsageReporter
             Next
             'SubSite Processing
 
-            If _reportScope = 2 Then
+            If _reportScope = 2 Or _reportScope = 1 Then
                 If NeedToCancelReportDataCollection2() Then Exit Sub
 
                 For Each subw As SPWeb In o.GetSubwebsForCurrentUser()
