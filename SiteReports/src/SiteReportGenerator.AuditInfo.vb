@@ -70,6 +70,7 @@ Partial Public Class SiteReportGenerator
                             reportRow.Item("Action Performed") = "Group Member Deleted"
                     End Select
                     userName = ""
+                    groupName = ""
                     If eventXml IsNot Nothing Then
                         ' An add event carries the member's name directly, while a delete event
                         ' carries only a user id that is resolved against the site users.
