@@ -110,6 +110,7 @@ Partial Public Class WebApplicationReport
                                                                 Me._reportTable.Rows.Clear()
                                                             Catch ex As Exception
                                                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFarmFeaturesInformationIntoDB", "Table Upadation", ex.Message)
+                                                                Me._reportTable.Rows.Clear()
                                                             End Try
                                                         End If
                                                     Next
@@ -150,6 +151,7 @@ Partial Public Class WebApplicationReport
                                                     Me._reportTable.Rows.Clear()
                                                 Catch ex As Exception
                                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFarmFeaturesInformationIntoDB", "Table Updation", ex.Message)
+                                                    Me._reportTable.Rows.Clear()
                                                 End Try
                                             End If
                                         End If

@@ -217,6 +217,7 @@ ErrHandler:
                                     End If
                                 Catch ex As Exception
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteSandBoxedSolutionsInformationIntoDB", "Table Updation", ex.Message)
+                                    _reportTable.Rows.Clear()
                                 End Try
 
                             End If

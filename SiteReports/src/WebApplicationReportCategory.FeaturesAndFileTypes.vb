@@ -74,6 +74,7 @@ Partial Public Class WebApplicationReport
                                             End If
                                         Catch ex As Exception
                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFeaturesInfoIntoDB()- add feature details into DB (dependency)", ex.Message)
+                                            _reportTable.Rows.Clear()
                                         End Try
                                     Next
                                     GSPFeatureDependencyCollection = Nothing
@@ -102,6 +103,7 @@ Partial Public Class WebApplicationReport
 
                                 Catch ex As Exception
                                     ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFeaturesInfoIntoDB()- add feature details into DB ", ex.Message)
+                                    _reportTable.Rows.Clear()
                                 End Try
                             End If
                         Catch ex As Exception

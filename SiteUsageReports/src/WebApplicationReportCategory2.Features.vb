@@ -308,6 +308,7 @@ Partial Public Class WebApplicationReportCategory2
                                  End If
                               Catch ex As Exception
                                  ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFeaturesInfoIntoDB()- add feature details into DB (dependency)", ex.Message)
+                                 _reportTable.Rows.Clear()
 
                               End Try
                            Next
@@ -339,6 +340,7 @@ Partial Public Class WebApplicationReportCategory2
                            End If
                         Catch ex As Exception
                            ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFeaturesInfoIntoDB()- add feature details into DB ", ex.Message)
+                           _reportTable.Rows.Clear()
 
                         End Try
                      End If

@@ -395,6 +395,7 @@ ErrorHandler:
                                                             End If
                                                         Catch ex As Exception
                                                             ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFarmFeaturesInformationIntoDB", "Table Upadation", ex.Message)
+                                                            _reportTable.Rows.Clear()
                                                         End Try
                                                     End If
                                                 Next
@@ -440,6 +441,7 @@ ErrorHandler:
                                                 End If
                                             Catch ex As Exception
                                                 ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "WriteFarmFeaturesInformationIntoDB", "Table Updation", ex.Message)
+                                                _reportTable.Rows.Clear()
                                             End Try
                                         End If
                                     End If
