@@ -31,8 +31,7 @@ Friend Class PermissionAuditor
 
     Private ReadOnly Property IsUserPrincipal() As Boolean
         Get
-            ' Any failure, including an id that is not a user of this web, gives False, so the
-            ' audit query is not narrowed to that id.
+            ' Any failure, including an id that is not a user of this web, gives False.
             Dim vResult As Boolean = True
             Try
                 Dim vUser As SPUser = mWeb.Users.GetByID(mPrincipalId)
@@ -63,11 +62,9 @@ Friend Class PermissionAuditor
                 ' The range ends one second before pFromDate, so an entry stamped exactly at
                 ' pFromDate is left out.
                 vAuditQuery.SetRangeEnd(pFromDate.AddSeconds(-1)) 'to restric duplicate entries
-                ' For principals that are not users, entries are not narrowed here and are
-                ' filtered by principalid in GetLastPermissionOn.
-                If Me.IsUserPrincipal Then
-                    vAuditQuery.RestrictToUser(mPrincipalId)
-                End If
+                ' Entries are not narrowed to a user here: RestrictToUser keeps the entries that
+                ' user performed, not the changes made to the principal. GetLastPermissionOn
+                ' filters them by principalid.
             End If
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionManipulator", "CreateAuditQuery", mWeb.Url, pFromDate, mPrincipalId, ex.Message)
