@@ -117,6 +117,7 @@ Partial Public Class AuditReportBuilder
                     Dim strFullName As String = ""
                     Dim strDesignation As String = ""
                     Dim strCompany As String = ""
+                    dtrRows("Account Type") = "User"
                     ' LoadAdUserDetails sets isRoleAdmin through ByRef. Once it is True, directory
                     ' lookups are skipped for every later member in this call, and the four detail
                     ' columns stay unset.
@@ -145,7 +146,6 @@ Partial Public Class AuditReportBuilder
                         dtrRows("Designation") = strDesignation
                         dtrRows("Company Name") = strCompany
                     End If
-                    dtrRows("Account Type") = "User"
                     strPermissionLevel = objRoleDefinition.Name
                     dtrRows("Permission Levels") = strPermissionLevel
                     _reportTable.Rows.Add(dtrRows)
