@@ -279,6 +279,13 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub ListPermissionsNameADomainGroupAsAnADGroup()
+        Dim rows As DataTable = Generate("LIST", 3, "http://localhost/Shared Documents", "List Permissions")
+        Dim types As String() = rows.Select("[Groups/Users] = 'HR Staff'").Select(Function(r) r("Account Type").ToString()).ToArray()
+        Assert(types.Length = 1 AndAlso types(0) = "AD group", String.Join(",", types))
+    End Sub
+
+    <Xunit.Fact>
     Public Sub RecycleBinSummaryWritesEachDeletedItem()
         Dim rows As DataTable = Generate("SITE", 2, "http://localhost", "Recycle Bin Summary")
         ' The second-stage item (Draft.txt) is not listed.

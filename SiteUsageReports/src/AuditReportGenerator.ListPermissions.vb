@@ -119,6 +119,7 @@ Partial Public Class AuditReportGenerator
                     Dim strFullName As String = ""
                     Dim strDesignation As String = ""
                     Dim strWorkEmail As String = ""
+                    rowGroupUsers.Item("Account Type") = "User"
                     ' If this flag is ever True, later user rows in this call get no display name,
                     ' full name, designation or company columns.
                     If isLastEncounteredRoleAssignmentOwner = False Then
@@ -129,6 +130,9 @@ Partial Public Class AuditReportGenerator
                             ' Names are compared case-insensitively, and the first match wins.
                             ' "System Account" still gets a row, but with blank detail columns.
                             If objUser.Name.ToLower = roleAssignmentEntry.Member.Name.ToLower Then
+                                If objUser.IsDomainGroup Then
+                                    rowGroupUsers.Item("Account Type") = "AD group"
+                                End If
 
                                 If roleAssignmentEntry.Member.Name.ToString <> "System Account" Then
                                     LoadUserDetails(objUser, strUserName, strFullName, strDesignation, strWorkEmail, isLastEncounteredRoleAssignmentOwner, "")
@@ -146,9 +150,6 @@ Partial Public Class AuditReportGenerator
                         rowGroupUsers.Item("Company Name") = strWorkEmail
 
                     End If
-
-
-                    rowGroupUsers.Item("Account Type") = "User"
 
 
                     strrole = bindcollentry.Name
