@@ -285,6 +285,28 @@ Public Class ReportEngineTests
         Assert(types.Length = 1 AndAlso types(0) = "AD group", String.Join(",", types))
     End Sub
 
+    ''' <summary>
+    ''' A deleted item modified before its deletion: its recycle-bin row carries the last modification's time.
+    ''' </summary>
+    <Xunit.Fact>
+    Public Sub LastDeletedItemsWriteTheLastModifiedDate()
+        Dim id As String = "5d1c2b3a-4e5f-4a6b-8c7d-9e0f1a2b3c4d"
+        Dim farmFile As String = UseFarmCopy(Sub(farm)
+                                                 farm.Descendants("RecycleBinItem").First().SetAttributeValue("ID", id)
+                                                 farm.Descendants("RecycleBinItem").First().SetAttributeValue("Created", "2026-10-01T10:00:00")
+                                                 Dim deleted As XElement = farm.Descendants("Change").First(Function(c) CStr(c.Attribute("ChangeType")) = "Delete")
+                                                 deleted.SetAttributeValue("UniqueId", id)
+                                                 deleted.AddBeforeSelf(New XElement("Change", New XAttribute("ObjectType", "Item"), New XAttribute("ChangeType", "Update"), New XAttribute("Time", "2026-11-25T10:00:00Z"), New XAttribute("Web", "/"), New XAttribute("List", "Shared Documents"), New XAttribute("Id", "4"), New XAttribute("UniqueId", id), New XAttribute("User", "Bob Baker")))
+                                             End Sub)
+        Try
+            Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "Last Deleted Items", "", "Custom", "2026-01-01", "2026-12-31")
+            Dim dates As String() = rows.Select("[Item Name] = 'Old Plan.docx'").Select(Function(r) If(IsDBNull(r("Last Modified Date")), "", CDate(r("Last Modified Date")).ToUniversalTime().ToString("yyyy-MM-dd HH:mm"))).ToArray()
+            Assert(dates.Length = 1 AndAlso dates(0) = "2026-11-25 10:00", String.Join(",", dates))
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
     <Xunit.Fact>
     Public Sub RecycleBinSummaryWritesEachDeletedItem()
         Dim rows As DataTable = Generate("SITE", 2, "http://localhost", "Recycle Bin Summary")

@@ -515,9 +515,7 @@ L0:
                                         ' is read here.
                                         If IsDBNull(lDRRow(7)) = False Then
 
-                                            If lLoginByDisplayName.Contains(lDRRow(7)) = True Then
-                                                newRow("Last Modified Date") = lLoginByDisplayName(CDate(lDRRow(7)).ToLocalTime)
-                                            End If
+                                            newRow("Last Modified Date") = CDate(lDRRow(7)).ToLocalTime
                                         End If
 
 
