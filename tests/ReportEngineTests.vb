@@ -307,6 +307,23 @@ Public Class ReportEngineTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A visit to a sub-site library's folder through a view, the folder named after the view: the folder is found.
+    ''' </summary>
+    <Xunit.Fact>
+    Public Sub ListVisitsFindTheFolderNamedAfterTheView()
+        UseIisLog()
+        IO.File.AppendAllLines(IO.Path.Combine(Root, "iislogs", "W3SVC1", "u_ex261210.log"), {
+            "2026-12-10 10:00:04 127.0.0.1 GET /hr/Policies/Forms/AllItems.aspx View=%7b0b5e8c1a-2f3d-4e6a-9b7c-1d2e3f4a5b6c%7d&RootFolder=/hr/Policies/Archive 80 CONTOSO\alice 10.0.0.5 Mozilla/5.0 200 0 0 15"})
+        Dim farmFile As String = UseFarmCopy(Sub(farm) farm.Descendants("List").First(Function(l) CStr(l.Attribute("Title")) = "Policies").Add(New XElement("Item", New XAttribute("ID", "2"), New XAttribute("Name", "Archive"), New XAttribute("FileSystemObjectType", "Folder"))))
+        Try
+            Dim names As String() = Generate("LIST", 3, "http://localhost/hr/Policies", "List Visits").Rows.Cast(Of DataRow)().Select(Function(r) r("Item Name").ToString() & "|" & r("Item URL").ToString()).ToArray()
+            Assert(names.Length = 1 AndAlso names(0) = "Archive|/Policies/Archive", String.Join(",", names))
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
     <Xunit.Fact>
     Public Sub RecycleBinSummaryWritesEachDeletedItem()
         Dim rows As DataTable = Generate("SITE", 2, "http://localhost", "Recycle Bin Summary")

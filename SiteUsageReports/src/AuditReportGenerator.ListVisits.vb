@@ -262,7 +262,7 @@ ErrorHandler:
                 For Each s As String In strArrayValue
                     If s.StartsWith("RootFolder=") Then
 
-                        folderUrl = s.Substring(12)
+                        folderUrl = s.Substring(11)
 
                         Exit For
                     End If
