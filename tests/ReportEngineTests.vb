@@ -453,6 +453,22 @@ Public Class ReportEngineTests
     End Sub
 
     ''' <summary>
+    ''' A member deletion whose event data names no group, after an addition to Portal Members: it takes no group name from the entry before.
+    ''' </summary>
+    <Xunit.Fact>
+    Public Sub GroupMemberChangesTakeNoGroupNameFromThePreviousEntry()
+        WithAuditFarm(Sub()
+                UseFarmCopy(Sub(farm)
+                                farm.Descendants("Site").First().SetAttributeValue("AuditFlags", "SecurityChange")
+                                farm.Descendants("Site").First().Add(New XElement("AuditEntry", New XAttribute("Event", "SecGroupMemberDel"), New XAttribute("ItemType", "Web"), New XAttribute("UserId", "1"), New XAttribute("DocLocation", ""), New XAttribute("Occurred", "2026-11-16T10:00:00"), New XAttribute("EventData", "<user>7</user>")))
+                            End Sub)
+                Dim rows As DataTable = Generate("SITE", 3, "http://localhost", "Audit Group Member Changes", "", "Custom", "2026-01-01", "2026-12-31")
+                Dim groups As String = String.Join(",", rows.Rows.Cast(Of DataRow)().Select(Function(r) r("Action Performed").ToString() & "|" & r("Group Name").ToString()).OrderBy(Function(g) g))
+                Assert(groups = "Group Member Added|Portal Members,Group Member Deleted|", groups)
+            End Sub)
+    End Sub
+
+    ''' <summary>
     ''' One W3C log under the folder's W3SVC1 (the web application's IIS instance), and the folder
     ''' named in IISLogFilesDirectory.xml as the settings page saves it.
     ''' </summary>

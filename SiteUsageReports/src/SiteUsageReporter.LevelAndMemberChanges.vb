@@ -488,6 +488,7 @@ Partial Public Class SiteUsageReporter
                     End Select
 
                     strUser = ""
+                    strGroup = ""
                     If Not xmlMember Is Nothing Then
 
                         ' An add event carries the user name directly. A delete event carries
