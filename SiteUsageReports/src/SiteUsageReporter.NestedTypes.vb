@@ -549,19 +549,16 @@ Friend Class UserAuditTracker
     End Property
     ' Methods
     Public Function CreateAuditQuery(ByVal toUtc As DateTime) As SPAuditQuery
-        ' Reads only role-binding updates, ending one second before toUtc. Only user principals
-        ' are restricted to their ID; for groups every principal's entries come back, and
-        ' GetRolesAddedSince filters them by principalid. On error the query may be Nothing or
-        ' only partly set up.
+        ' Reads only role-binding updates, ending one second before toUtc. Entries are not narrowed
+        ' to a user (RestrictToUser keeps the entries that user performed, not the changes made to
+        ' the principal); GetRolesAddedSince filters them by principalid. On error the query may be
+        ' Nothing or only partly set up.
         Dim query As SPAuditQuery = Nothing
         Try
             query = New SPAuditQuery(_currentWeb.Site)
             If Not query Is Nothing Then
                 query.AddEventRestriction(SPAuditEventType.SecRoleBindUpdate)
                 query.SetRangeEnd(toUtc.AddSeconds(-1))
-                If Me.IsUserPrincipal Then
-                    query.RestrictToUser(_userId)
-                End If
             End If
         Catch ex As Exception
             ErrorLog.ActiveErrorLogWriter.WriteToLog("AuditPermissionManipulator", "CreateAuditQuery", _currentWeb.Url, toUtc, _userId, ex.Message)
