@@ -172,25 +172,30 @@ Public Class TaskManagerTests
         DataTableOperations.GetTasksHistoryFields(history)
         Dim row As DataRow = history.NewRow()
         row("Task Name") = taskName : row("Start Time") = started : row("End Time") = started.AddMinutes(2)
-        row("Report Name") = "Site Summary" : row("Task Status") = "Completed Successfully."
+        row("Report Name") = "Site Summary" : row("Task Status") = "Incomplete." : row("Report Status") = "Completed Successfully."
         history.Rows.Add(row)
+        ' A second report of the run that could not be published.
+        Dim failed As DataRow = history.NewRow()
+        failed.ItemArray = row.ItemArray
+        failed("Report Name") = "List Summary" : failed("Report Status") = " -> Unable to publish the report in the specified url. Refer the log file."
+        history.Rows.Add(failed)
         history.WriteXml(Path.Combine(runFolder, "TaskHistory.xml"))
 
         Using status As New TaskStatusForm()
             status.Show()
             Dim grid As DataGridView = Find(Of DataGridView)(status, "TaskStatusGrid")
             Dim listed As DataGridViewRow = grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("TaskNameColumn").Value) = taskName)
-            Assert.Equal("Completed Successfully.", listed.Cells("StatusColumn").Value)
+            Assert.Equal("Incomplete.", listed.Cells("StatusColumn").Value)
             Assert.Equal("00:02:00", listed.Cells("ElapsedTimeColumn").Value)
 
             grid.ClearSelection()
             listed.Selected = True
-            ' A double-click opens the run's activity: its task and reports.
+            ' A double-click opens the run's activity: its task, and its reports with their status.
             Dim shownTask As String = Nothing, shownReport As String = Nothing
             WhenShown(Of AppForms.TaskActivityForm)(Sub(activity)
                                                Try
                                                    shownTask = Find(Of TextBox)(activity, "txtTaskName").Text
-                                                   shownReport = String.Join(",", Find(Of DataGridView)(activity, "Grid").Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Report Name").Value)))
+                                                   shownReport = String.Join(",", Find(Of DataGridView)(activity, "Grid").Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Report Name").Value) & ": " & CStr(r.Cells("Report Status").Value)))
                                                Finally
                                                    activity.Close()
                                                End Try
@@ -198,7 +203,7 @@ Public Class TaskManagerTests
             status.GetType().GetMethod("TaskStatusGrid_CellDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(status, New Object() {grid, New DataGridViewCellEventArgs(0, listed.Index)})
             RaiseAnswerError()
             Assert.Equal(taskName, shownTask)
-            Assert.Equal("Site Summary", shownReport)
+            Assert.Equal("Site Summary: Completed Successfully.,List Summary: Incomplete.", shownReport)
 
             AnswerMessageBox(DialogResult.Yes)
             CType(Find(Of ToolStrip)(status, "taskStatusToolStrip").Items("cmdRemove"), ToolStripButton).PerformClick()

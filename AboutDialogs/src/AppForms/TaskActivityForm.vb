@@ -1234,8 +1234,6 @@ Partial Public Class TaskActivityForm
                                 ResultsGrid("Report Status", ResultsGrid.RowCount - 1).Value = reportStatus
                             End If
 
-                            ResultsGrid("Report Status", ResultsGrid.RowCount - 1).Value = CompletedStatus
-
                             ' Remarks keeps the raw status text from the history. ShowRemarks
                             ' shows it, and the export writes it even though the column is hidden.
                             ResultsGrid("Remarks", ResultsGrid.RowCount - 1).Value = reportStatus
