@@ -118,6 +118,24 @@ Public Class QuickReportsTests
     End Sub
 
     <Fact>
+    Public Sub QuickFilterTakesADateWrittenWithTheMonthName()
+        Dim main As Form = OpenReport("Site Summary", "optConnectedandSubSites", "http://localhost")
+        Using cn = Data.OpenConnection(Common.AppDatabaseName, False, "", "QuickReportsTests")
+            Data.ExecuteQuery("UPDATE SiteSummaryTable SET [Created Date] = '2010-03-01T00:00:00'", cn, "")
+            Data.ExecuteQuery("UPDATE SiteSummaryTable SET [Created Date] = '2020-06-15T00:00:00' WHERE [Web URL] = 'http://localhost/hr'", cn, "")
+        End Using
+        WhenShown(Of Form)(
+            Sub(filter)
+                Find(Of ComboBox)(filter, "cmbFieldName").Text = "Created Date"
+                Find(Of ComboBox)(filter, "cmbOperator").Text = ">"
+                Find(Of TextBox)(filter, "txtFilter").Text = "15 January 2015"
+                Find(Of Button)(filter, "cmdOK").PerformClick()
+            End Sub, "QuickFilterForm")
+        Click(main, "FilterButton")
+        Assert.Equal(New String() {"http://localhost/hr"}, ColumnValues(ReportGrid(main), "Web URL"))
+    End Sub
+
+    <Fact>
     Public Sub AuditReportTakesThePeriodChosenOnItsScopePage()
         ' The audit farm's site logs a search on 2026-12-07 (see ReportEngineTests).
         Dim farmFile As String = Environment.GetEnvironmentVariable("SPFR_FARM_FILE")

@@ -237,11 +237,9 @@ ErrorHandler:
                 If PresetComboBox.Visible = True And (PresetComboBox.Text = "Today" Or PresetComboBox.Text = "Yesterday" Or PresetComboBox.Text = "Last Week" Or PresetComboBox.Text = "Last Month" Or PresetComboBox.Text = "This Week" Or PresetComboBox.Text = "This Month" Or PresetComboBox.Text = "Last 7 days" Or PresetComboBox.Text = "Last 14 days" Or PresetComboBox.Text = "Last 30 days") Then
                     strValue = PresetComboBox.Text
                 ElseIf IsDate(PresetComboBox.Text) = True And PresetComboBox.Visible = True Then
-                    ' Only the part before the first space is parsed, so any typed time is
-                    ' dropped.
-                    Dim arrDate As Array = Split(PresetComboBox.Text, " ")
+                    ' The whole text is parsed, and any typed time is dropped.
                     Dim filterDate As DateTime
-                    filterDate = DateTime.Parse(arrDate(0))
+                    filterDate = DateTime.Parse(PresetComboBox.Text).Date
                     isDateTime = False
 
                     ' For this report the bare date is used whatever the operator.
@@ -282,9 +280,8 @@ ErrorHandler:
 
                     ' Same rules as the preset branch, for dates typed into the value box when the
                     ' operator is not "=".
-                    Dim arrDate As Array = Split(FilterTextBox.Text, " ")
                     Dim filterDate As DateTime
-                    filterDate = DateTime.Parse(arrDate(0))
+                    filterDate = DateTime.Parse(FilterTextBox.Text).Date
                     isDateTime = False
                     If Common.GReportName = "List Visits" Then
                         strValue = filterDate
