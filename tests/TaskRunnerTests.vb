@@ -30,10 +30,10 @@ Public Class TaskRunnerTests
     ''' The server settings and a task of two reports with export, publish and e-mail set, in the
     ''' columns and files that the task wizard writes.
     ''' </summary>
-    Private Sub SaveTask()
-        Dim publishUrl As String = "http://localhost/Shared Documents", publishFormat As String = CsvFormat, publishOption As String = "Overwrite"
+    Private Sub SaveTask(Optional ByVal publishUrl As String = "http://localhost/Shared Documents")
+        Dim publishFormat As String = CsvFormat, publishOption As String = "Overwrite"
         For Each settingsFile As String In New String() {"", settingsFolder & "\SharePoint Farm Reporter-" & taskName & "-RUNNOW.xml"}
-            Assert.True(Common.WriteServerSettingsintoXML(settingsFile, Nothing, 1, ReportServicesFixture.SqlServer, "SQL Authentication", servers.SqlUser, servers.SqlPassword, "", "", "", "", "", "", 2, Nothing, False, "127.0.0.1", "spfr@localhost", publishUrl, publishFormat, publishOption))
+            Assert.True(Common.WriteServerSettingsintoXML(settingsFile, Nothing, 1, ReportServicesFixture.SqlServer, "SQL Authentication", servers.SqlUser, servers.SqlPassword, "", "", "", "", "", "", 2, Nothing, False, "127.0.0.1", "spfr@localhost", (publishUrl), publishFormat, publishOption))
         Next
         Dim reports As New DataTable("ReportSettings"), delivery As New DataTable("ReportExportSettings")
         Call New DataSet().Tables.AddRange({reports, delivery})
@@ -70,6 +70,14 @@ Public Class TaskRunnerTests
         Return Directory.GetFiles(folder, pattern, SearchOption.AllDirectories)
     End Function
 
+    Private Function ReadHistory() As DataTable
+        Dim saved As New DataSet, history As New DataTable("TaskHistory")
+        saved.Tables.Add(history)
+        DataTableOperations.GetTasksHistoryFields(history)
+        saved.ReadXml(Files(settingsFolder & "\TaskHistory\" & taskName, "TaskHistory.xml").Single())
+        Return history
+    End Function
+
     <Fact>
     Public Sub TaskIsExportedPublishedMailedAndRecorded()
         Assert.Equal(0, RunTask())
@@ -86,12 +94,23 @@ Public Class TaskRunnerTests
         Next
         Assert.Equal(3, servers.ReadSmtpLog().Split(New String() {"Subject: Report of " & taskName}, StringSplitOptions.None).Length)
 
-        Dim saved As New DataSet, history As New DataTable("TaskHistory")
-        saved.Tables.Add(history)
-        DataTableOperations.GetTasksHistoryFields(history)
-        saved.ReadXml(Files(settingsFolder & "\TaskHistory\" & taskName, "TaskHistory.xml").Single())
+        Dim history As DataTable = ReadHistory()
         Assert.Equal(New String() {"Site Summary", "List Summary"}, history.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Report Name"))))
         Assert.All(history.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("Completed Successfully.", r("Report Status")))
+    End Sub
+
+    ''' <summary>
+    ''' A report that is exported but cannot be published (a library the farm lacks) is recorded
+    ''' with the publish failure, not as completed.
+    ''' </summary>
+    <Fact>
+    Public Sub PublishFailureIsRecordedDespiteExport()
+        SaveTask("http://localhost/No Such Library")
+        Assert.Equal(0, RunTask())
+        Assert.Equal(2, Files(Path.Combine(work, "export", taskName), "*.CSV").Length)
+        Dim statuses As List(Of String) = ReadHistory().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Report Status"))).ToList()
+        Assert.Equal(2, statuses.Count)
+        Assert.All(statuses, Sub(status) Assert.Contains("Unable to publish", status))
     End Sub
 
     <Fact>

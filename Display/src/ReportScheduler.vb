@@ -1026,7 +1026,9 @@ Module ReportScheduler
                                 End If
                             End If
                         ElseIf result Then
-                            ExportStatusMessage = CompletedSuccessfullyMessage
+                            ' The export ran, so the task runner's export path message is untrue (the
+                            ' folder was created above); other messages stay, and an empty status becomes completed below.
+                            ExportStatusMessage = Replace(ExportStatusMessage, vbCrLf & vbCrLf & UnableToCreateFileMessage, "")
                         End If
 
                         If ExportStatusMessage = "" Then
@@ -1047,7 +1049,8 @@ Module ReportScheduler
                 reportData = Nothing
             End If
             ' For the history entry, exportDirPath becomes the full path of the exported file,
-            ' and that file's existence alone marks the status as completed. An empty path
+            ' and that file's existence marks an empty or Incomplete status as completed, keeping
+            ' any message an earlier step set, such as a publish failure. An empty path
             ' means the export step was never reached, so the configured folder and format are
             ' recorded instead.
             If exportDirPath = "" Then
@@ -1056,7 +1059,7 @@ Module ReportScheduler
             ElseIf exportFormat <> "xlsx" Then
                 exportDirPath = exportDirPath & "\" & exportedFileName & "." & exportFormat
             End If
-            If File.Exists(exportDirPath) Then
+            If File.Exists(exportDirPath) AndAlso (ExportStatusMessage = "" OrElse ExportStatusMessage = IncompleteMessage) Then
                 ExportStatusMessage = CompletedSuccessfullyMessage
             End If
             ' With a publish format, the recorded URL is the library URL plus
