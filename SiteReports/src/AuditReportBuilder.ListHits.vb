@@ -207,12 +207,12 @@ Partial Public Class AuditReportBuilder
                 Using con As SqlConnection = Data.OpenConnection(Common.AppDatabaseName, False, "", "")
                     Dim WebInScopeURL As String = WebInScope.ServerRelativeUrl
                     Dim ListInScopeURL As String = ListInScope.RootFolder.ServerRelativeUrl
-                    ' The LIKE pattern is the list's server-relative path followed by '%', so
-                    ' every row under the list folder matches.
-                    Using cmd1 As SqlCommand = New SqlCommand("Select * from UsageListHitsTable" & Common.TaskTableName & " where URL " &
-                                                              "like @ListUrl + '%'", con)
+                    ' The list folder itself and every row under it match, but not a longer
+                    ' list path that merely starts with it (Tasks and TasksArchive).
+                    Using cmd1 As SqlCommand = New SqlCommand("Select * from UsageListHitsTable" & Common.TaskTableName & " where (URL = @ListUrl or URL " &
+                                                              "like @ListUrl + '/%')", con)
                         ' A missing root folder URL becomes an empty string, which makes the
-                        ' pattern '%' match every row.
+                        ' pattern '/%' match every row.
                         cmd1.Parameters.Add("@ListUrl", SqlDbType.VarChar, -1).Value = If(ListInScopeURL, String.Empty)
                         da1 = New SqlDataAdapter(cmd1)
                         Dim cmdBuilder1 As SqlCommandBuilder = New SqlCommandBuilder(da1)
