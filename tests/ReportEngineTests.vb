@@ -422,6 +422,24 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub ListHitsFromUsageDataCountEachListsOwnHits()
+        ' Usage data, not web server logs (no background call lists the webs in scope).
+        Dim settings As String = IO.Path.Combine(Pelvera.PELMEDOR.Common.RetrieveDataFromConfiguration(), "SharePoint Farm Reporter Settings", "CustomSettings.xml")
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(settings))
+        Dim custom As New Pelvera.PELMEDOR.CustomConfiguration()
+        custom.Application.AllowIISParsing = False
+        Using writer As New IO.StreamWriter(settings)
+            Call New Xml.Serialization.XmlSerializer(GetType(Pelvera.PELMEDOR.CustomConfiguration)).Serialize(writer, custom)
+        End Using
+        Try
+            Dim hits As String() = Generate("LIST", 1, "http://localhost", "List Hits").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("List Name")) & "|" & CStr(r("Total Hits"))).ToArray()
+            Assert(hits.Contains("Site Pages|17"), String.Join(",", hits))
+        Finally
+            IO.File.Delete(settings)
+        End Try
+    End Sub
+
+    <Xunit.Fact>
     Public Sub InventoryReportWritesEachListsPermissions()
         Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "List Inventory")
         Dim announcements As String() = rows.Select("[List Title] = 'Announcements'").Select(Function(r) CStr(r("Permission Type")) & "|" & CStr(r("Permission Level")) & "|" & CStr(r("Groups/Users"))).ToArray()

@@ -280,6 +280,9 @@ GETWORFLOWSTATUSHashTableERROR:
                 Common.populateWebUrlsInvoker.EndInvoke(Common.populateWebUrlsResult)
                 rootWebObj.Dispose()
                 rootSiteObj.Dispose()
+            ElseIf Not Common.IISLogBasedUsageReport Then
+                ' Usage data starts no background call, so the webs in scope are listed here.
+                CollectHitsDetails(_web)
             End If
             ' Initial rows for the collected URLs are written before any per-web enumeration.
             WriteListHitsInitialIntoDb(_web, Common.ListOfUrlToCalculateData)

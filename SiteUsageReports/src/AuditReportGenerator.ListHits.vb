@@ -74,6 +74,9 @@ Partial Public Class AuditReportGenerator
                 'End Web App operation
                 Common.populateWebUrlsInvoker.EndInvoke(Common.populateWebUrlsResult)
                 operationSite.Dispose()
+            ElseIf Not Common.IISLogBasedUsageReport Then
+                ' Usage data starts no background call, so the webs in scope are listed here.
+                CollectHitsForScope(_currentWeb)
             End If
 
             'Populate the URL list

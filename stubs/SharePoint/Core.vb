@@ -586,13 +586,13 @@ Namespace Microsoft.SharePoint
     End Class
 
     ''' <summary>Usage data of a web, kept as &lt;Usage Page="default.aspx" Folder="SitePages" User="DOMAIN\name" Date="2026-12-01" Hits="3"/&gt;:
-    ''' by url the columns Page, Folder, Total Hits, Last 31 day hits, Most Recent Day; by user User, Total Hits,
-    ''' Last 31 day hits, Most Recent Day. Dates are written in the web's locale.</summary>
+    ''' by url the columns Page, Folder, Total Hits, Last 31 day hits, Most Recent Day, Most Recent Day Hits; by user User,
+    ''' Total Hits, Last 31 day hits, Most Recent Day, Most Recent Day Hits. Dates are written in the web's locale.</summary>
     Friend Module SPUsageData
         Friend Function Table(web As SPWeb, type As SPUsageReportType, period As SPUsagePeriodType) As DataTable
             Dim t As New DataTable()
             Dim byUrl = type = SPUsageReportType.url
-            For Each c In If(byUrl, {"Page", "Folder"}, {"User"}).Concat({"Total Hits", "Last 31 day hits", "Most Recent Day"})
+            For Each c In If(byUrl, {"Page", "Folder"}, {"User"}).Concat({"Total Hits", "Last 31 day hits", "Most Recent Day", "Most Recent Day Hits"})
                 t.Columns.Add(c, GetType(String))
             Next
             Dim since = DateTime.Today.AddDays(-31)
@@ -603,6 +603,7 @@ Namespace Microsoft.SharePoint
                 vals.Add(grp.Sum(Function(u) u.I("Hits", 1)).ToString())
                 vals.Add(grp.Where(Function(u) u.D("Date") >= since).Sum(Function(u) u.I("Hits", 1)).ToString())
                 vals.Add(grp.Max(Function(u) u.D("Date")).ToString("d", web.Locale))
+                vals.Add(grp.Where(Function(u) u.D("Date") = grp.Max(Function(m) m.D("Date"))).Sum(Function(u) u.I("Hits", 1)).ToString())
                 t.Rows.Add(vals.ToArray())
             Next
             Return t
