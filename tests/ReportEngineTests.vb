@@ -431,10 +431,13 @@ Public Class ReportEngineTests
         Using writer As New IO.StreamWriter(settings)
             Call New Xml.Serialization.XmlSerializer(GetType(Pelvera.PELMEDOR.CustomConfiguration)).Serialize(writer, custom)
         End Using
+        ' A list at /Site takes none of Site Pages' usage.
+        Dim farmFile As String = UseFarmCopy(Sub(farm) farm.Descendants("List").First(Function(l) CStr(l.Attribute("Title")) = "Site Pages").AddAfterSelf(New XElement("List", New XAttribute("Title", "Site"), New XAttribute("Url", "Site"))))
         Try
             Dim hits As String() = Generate("LIST", 1, "http://localhost", "List Hits").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("List Name")) & "|" & CStr(r("Total Hits"))).ToArray()
-            Assert(hits.Contains("Site Pages|17"), String.Join(",", hits))
+            Assert(hits.Contains("Site Pages|17") AndAlso Not hits.Any(Function(h) h.StartsWith("Site|")), String.Join(",", hits))
         Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
             IO.File.Delete(settings)
         End Try
     End Sub

@@ -46,11 +46,11 @@ Partial Public Class AuditReportBuilder
 
                 For Each row In rows
                     AccessDate = DateTime.UtcNow
-                    ' Folder and page are joined and lowercased so the prefix test against the
-                    ' list root folder ignores case.
+                    ' Folder and page are joined and lowercased so the test for a page under the
+                    ' list root folder (not under a longer folder name) ignores case.
                     ListURL = row.Item(1).ToString() & "/" & row.Item(0).ToString()
                     ListURL = ListURL.ToLower
-                    If ListURL.StartsWith(ListInScope.RootFolder.Url.ToLower) Then
+                    If ListURL.StartsWith(ListInScope.RootFolder.Url.ToLower & "/") Then
                         Dim DateTimeCheck As Boolean = False
                         ' On a failed parse TryParse sets AccessDate to DateTime.MinValue.
                         ' That falls before any computed start date, so the row cannot enable

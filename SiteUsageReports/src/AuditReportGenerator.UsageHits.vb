@@ -377,10 +377,11 @@ ErrorHandler:
                 For Each currentDataRow As DataRow In sortedDataRows
 
                     ' Columns 1 and 0 are joined and lowercased, so the library match below is a
-                    ' case-insensitive prefix test.
+                    ' case-insensitive test for a page under the library's folder (not under a
+                    ' longer folder name that starts with it).
                     RptListName = currentDataRow.Item(1).ToString & "/" & currentDataRow.Item(0).ToString
                     RptListName = RptListName.ToLower
-                    If RptListName.StartsWith(documentLib.RootFolder.Url.ToLower) Then
+                    If RptListName.StartsWith(documentLib.RootFolder.Url.ToLower & "/") Then
                         needProcessUsageItem = False
 
                         ' On failure, TryParse sets currentUtcDate to DateTime.MinValue, which
