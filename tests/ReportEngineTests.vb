@@ -435,7 +435,8 @@ Public Class ReportEngineTests
         Dim farmFile As String = UseFarmCopy(Sub(farm) farm.Descendants("List").First(Function(l) CStr(l.Attribute("Title")) = "Site Pages").AddAfterSelf(New XElement("List", New XAttribute("Title", "Site"), New XAttribute("Url", "Site"))))
         Try
             Dim hits As String() = Generate("LIST", 1, "http://localhost", "List Hits").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("List Name")) & "|" & CStr(r("Total Hits"))).ToArray()
-            Assert(hits.Contains("Site Pages|17") AndAlso Not hits.Any(Function(h) h.StartsWith("Site|")), String.Join(",", hits))
+            ' Each list once: the subweb's Policies too, in scope 1.
+            Assert(hits.Length = 3 AndAlso hits.Contains("Site Pages|17") AndAlso hits.Contains("Shared Documents|3") AndAlso hits.Contains("Policies|4"), String.Join(",", hits))
         Finally
             Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
             IO.File.Delete(settings)

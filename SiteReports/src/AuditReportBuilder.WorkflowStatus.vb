@@ -295,6 +295,9 @@ GETWORFLOWSTATUSHashTableERROR:
                         If CanGeneratedReportBeStopped() = True Then
                             Exit For
                         End If
+                        ' EnumerateLists2 walks the subwebs itself in scope 1, so it starts only
+                        ' from the selected web; a subweb's URL would count it again.
+                        If url <> _web.Url Then Continue For
                         Try
                             ' Each URL is handled in its own Try, so one web that fails to open or
                             ' enumerate is logged and the loop moves on.

@@ -100,6 +100,9 @@ Partial Public Class AuditReportGenerator
                             If (ShouldCancelCollection() = True) Then
                                 Exit For
                             End If
+                            ' In scope 1 EnumerateLists2 walks the subwebs itself, so it starts
+                            ' only from the selected web; a subweb's URL would count it again.
+                            If eachURL <> _currentWeb.Url Then Continue For
                             Using subSite As New SPSite(eachURL), subWeb As SPWeb = subSite.OpenWeb()
                                 Dim allSubWebLists As SPListCollection = subWeb.Lists
                                 EnumerateLists2(subWeb, allSubWebLists)
