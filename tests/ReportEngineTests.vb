@@ -444,6 +444,19 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub ListVisitsLeaveTheVisitsUnderALongerListUrl()
+        UseIisLog()
+        ' A list at /Site: alice's visit to /SitePages/Home.aspx is Site Pages' only.
+        Dim farmFile As String = UseFarmCopy(Sub(farm) farm.Descendants("List").First(Function(l) CStr(l.Attribute("Title")) = "Site Pages").AddAfterSelf(New XElement("List", New XAttribute("Title", "Site"), New XAttribute("Url", "Site"))))
+        Try
+            Dim lists As String() = Generate("LIST", 2, "http://localhost", "List Visits").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("List Name"))).ToArray()
+            Assert(lists.Length = 1 AndAlso lists(0) = "Site Pages", String.Join(",", lists))
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
+    <Xunit.Fact>
     Public Sub InventoryReportWritesEachListsPermissions()
         Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "List Inventory")
         Dim announcements As String() = rows.Select("[List Title] = 'Announcements'").Select(Function(r) CStr(r("Permission Type")) & "|" & CStr(r("Permission Level")) & "|" & CStr(r("Groups/Users"))).ToArray()

@@ -410,8 +410,8 @@ errhand:
                                 cs_uristem = _logReader.URIStem.ToString()
                             End If
 
-                            ' With no current list urlEncode stays empty, and StartsWith("") then
-                            ' matches every URI.
+                            ' With no current list urlEncode stays empty, and every URI (each
+                            ' starts with "/") then matches.
                             If Not _currentList Is Nothing Then
                                 urlEncode = _currentList.RootFolder.ServerRelativeUrl
                             End If
@@ -431,10 +431,11 @@ errhand:
                                     If Not IsNothing(cs_username) Then
 
 
-                                        ' The stem is URL-decoded before the case-sensitive prefix
-                                        ' test, so encoded characters such as %20 still match the
-                                        ' list root folder.
-                                        If UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(cs_uristem, True))).StartsWith(urlEncode) Then
+                                        ' The stem is URL-decoded before the case-sensitive test, so
+                                        ' encoded characters such as %20 still match the list root
+                                        ' folder; it must be that folder or under it, not a longer
+                                        ' folder name that starts with it.
+                                        If (UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(cs_uristem, True))) & "/").StartsWith(urlEncode & "/") Then
 
                                             Call RecordVisit(webApplication, _logReader, _fieldMap)
 
@@ -445,7 +446,7 @@ errhand:
                             Else
                                 If (dt >= Common.ReportStartDate And dt <= Common.ReportEndDate) Then
 
-                                    If UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(cs_uristem, True))).StartsWith(urlEncode) Then
+                                    If (UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(cs_uristem, True))) & "/").StartsWith(urlEncode & "/") Then
                                         Call RecordVisit(webApplication, _logReader, _fieldMap)
 
                                     End If

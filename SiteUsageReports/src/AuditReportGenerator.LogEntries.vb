@@ -273,7 +273,7 @@ ErrorHandler:
             Return
         End If
 
-        If (System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True))).StartsWith(_currentList.RootFolder.ServerRelativeUrl)) Then
+        If ((System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(osURL, True))) & "/").StartsWith(_currentList.RootFolder.ServerRelativeUrl & "/")) Then
 
             Dim oRow As DataRow
             Dim sAction As String
