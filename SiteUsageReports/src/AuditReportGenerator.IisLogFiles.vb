@@ -507,8 +507,9 @@ errhand:
             '- Decode the referring URL
             absoluteListURL = SPEncode.UrlDecodeAsUrl(absoluteListURL)
 
-            ' Only items under the current list's root folder are reported.
-            If absoluteListURL.StartsWith(_currentList.RootFolder.ServerRelativeUrl) Then
+            ' Only items under the current list's root folder are reported, not those under a
+            ' longer folder name that starts with it.
+            If (absoluteListURL & "/").StartsWith(_currentList.RootFolder.ServerRelativeUrl & "/") Then
 
                 Dim webResponseUri As String = IIf(webApplication.GetResponseUri(ListURLZone).ToString().EndsWith("/"), webApplication.GetResponseUri(ListURLZone).ToString(), webApplication.GetResponseUri(ListURLZone).ToString() & "/")
                 Dim _Tempstr As String = IIf(absoluteListURL.StartsWith("/"), Mid$(absoluteListURL, 2), absoluteListURL)

@@ -482,7 +482,7 @@ ErrorHandler:
 
             sDeletedURL = SPEncode.UrlDecodeAsUrl(sDeletedURL)
 
-            If sDeletedURL.StartsWith(_currentList.RootFolder.ServerRelativeUrl) Then
+            If (sDeletedURL & "/").StartsWith(_currentList.RootFolder.ServerRelativeUrl & "/") Then
 
                 sItemURL = IIf(sDeletedURL.StartsWith("/"), Mid(sDeletedURL, 2), sDeletedURL)
 
