@@ -457,6 +457,22 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub ListHitsKeepTheHitsOfASiblingWithALongerPath()
+        UseIisLog()
+        ' A web at /hrdocs beside /hr, and listed before it: /hr, not in scope, is read first and
+        ' must not take away bob's hit on /hrdocs.
+        IO.File.AppendAllLines(IO.Path.Combine(Root, "iislogs", "W3SVC1", "u_ex261210.log"), {
+            "2026-12-10 10:00:03 127.0.0.1 GET /hrdocs/SitePages/Home.aspx - 80 CONTOSO\bob 10.0.0.6 Mozilla/5.0 200 0 0 15"})
+        Dim farmFile As String = UseFarmCopy(Sub(farm) farm.Descendants("Web").First(Function(w) CStr(w.Attribute("ServerRelativeUrl")) = "/hr").AddBeforeSelf(New XElement("Web", New XAttribute("ServerRelativeUrl", "/hrdocs"), New XAttribute("Title", "HR Documents"), New XAttribute("WebTemplate", "STS"), New XElement("List", New XAttribute("Title", "Site Pages"), New XAttribute("Url", "SitePages"), New XAttribute("BaseTemplate", "WebPageLibrary")))))
+        Try
+            Dim hits As String() = Generate("LIST", 2, "http://localhost/hrdocs", "List Hits").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("List Name")) & "|" & CStr(r("Total Hits"))).ToArray()
+            Assert(hits.Contains("Site Pages|1"), String.Join(",", hits))
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
+    <Xunit.Fact>
     Public Sub InventoryReportWritesEachListsPermissions()
         Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "List Inventory")
         Dim announcements As String() = rows.Select("[List Title] = 'Announcements'").Select(Function(r) CStr(r("Permission Type")) & "|" & CStr(r("Permission Level")) & "|" & CStr(r("Groups/Users"))).ToArray()

@@ -403,15 +403,16 @@ Partial Public Class AuditReportBuilder
                                     ' A URL that does not parse throws here and is logged in
                                     ' the catch below, and the loop goes on with the next URL.
                                     Dim ListUri As New Uri(AbsoluteUrl)
-                                    ' The decoded path is matched. For example,
-                                    ' "/Lists/My%20Tasks" becomes "/Lists/My Tasks".
+                                    ' The decoded path is matched, with "/" after it so that a
+                                    ' sibling web with a longer name is not. For example,
+                                    ' "/My%20Team" becomes "/My Team", which leaves "/My Team2".
                                     UrlPath = ListUri.AbsolutePath
                                     UrlPath = HttpUtility.UrlDecode(UrlPath)
                                     If IsAllSelected OrElse SelectedUrls.Contains(AbsoluteUrl) Then
                                         ' The copy uses select *, so both tables must keep the
                                         ' same column count and order.
-                                        Using cmdInsert As SqlCommand = New SqlCommand("Insert into UsageListHitsTable" & Common.TaskTableName & " select * from UsageHitsTable" & Common.TaskTableName & " where [URL] like @UrlPath + '%'", con)
-                                            cmdInsert.Parameters.Add("@UrlPath", SqlDbType.VarChar, -1).Value = UrlPath
+                                        Using cmdInsert As SqlCommand = New SqlCommand("Insert into UsageListHitsTable" & Common.TaskTableName & " select * from UsageHitsTable" & Common.TaskTableName & " where [URL] like @UrlPath + '/%'", con)
+                                            cmdInsert.Parameters.Add("@UrlPath", SqlDbType.VarChar, -1).Value = UrlPath.TrimEnd("/"c)
                                             cmdInsert.ExecuteNonQuery()
                                         End Using
                                     End If
@@ -420,8 +421,8 @@ Partial Public Class AuditReportBuilder
                                     ' path leave UsageHitsTable, and a row matching two listed
                                     ' prefixes is copied only for the first URL read, in
                                     ' descending ID order.
-                                    Using cmdDelete As SqlCommand = New SqlCommand("delete from UsageHitsTable" & Common.TaskTableName & " where [URL] like @UrlPath + '%'", con)
-                                        cmdDelete.Parameters.Add("@UrlPath", SqlDbType.VarChar, -1).Value = UrlPath
+                                    Using cmdDelete As SqlCommand = New SqlCommand("delete from UsageHitsTable" & Common.TaskTableName & " where [URL] like @UrlPath + '/%'", con)
+                                        cmdDelete.Parameters.Add("@UrlPath", SqlDbType.VarChar, -1).Value = UrlPath.TrimEnd("/"c)
                                         cmdDelete.ExecuteNonQuery()
                                     End Using
                                 Catch ex As Exception

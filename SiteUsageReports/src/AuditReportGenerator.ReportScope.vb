@@ -46,20 +46,20 @@ Partial Public Class AuditReportGenerator
                                     url = dr.GetString(0)
                                     Dim listUri As New Uri(url)
                                     actualURL = listUri.AbsolutePath
-                                    ' The pattern is the decoded path, so a URL with path
-                                    ' /sites/a/Lists/My%20Docs matches rows starting with
-                                    ' "/sites/a/Lists/My Docs".
+                                    ' The pattern is the decoded path and "/", so a URL with path
+                                    ' /sites/a/My%20Docs matches rows under "/sites/a/My Docs/",
+                                    ' not those of a sibling web such as "/sites/a/My Docs2".
                                     actualURL = HttpUtility.UrlDecode(actualURL)
                                     If allList OrElse contentDBs.Contains(url) Then
                                         ' Rows are copied before they are deleted, and each raw
                                         ' row is moved at most once, to the first matching URL
                                         ' read.
                                         Using insertCmd As New SqlCommand("Insert into UsageListHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " select * from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where [URL] like @UrlPattern", sqlCon)
-                                            insertCmd.Parameters.AddWithValue("@UrlPattern", actualURL & "%")
+                                            insertCmd.Parameters.AddWithValue("@UrlPattern", actualURL.TrimEnd("/"c) & "/%")
                                             insertCmd.ExecuteNonQuery()
                                         End Using
                                         Using sqlCmd As New SqlCommand("delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where [URL] like @UrlPattern", sqlCon)
-                                            sqlCmd.Parameters.AddWithValue("@UrlPattern", actualURL & "%")
+                                            sqlCmd.Parameters.AddWithValue("@UrlPattern", actualURL.TrimEnd("/"c) & "/%")
                                             sqlCmd.ExecuteNonQuery()
                                         End Using
                                     Else
@@ -67,7 +67,7 @@ Partial Public Class AuditReportGenerator
                                         ' the raw table ends up holding only hits that fall under
                                         ' no listed URL.
                                         Using sqlCmd As New SqlCommand("delete from UsageHitsTable" & Pelvera.PELMEDOR.Common.TaskTableName & " where [URL] like @UrlPattern", sqlCon)
-                                            sqlCmd.Parameters.AddWithValue("@UrlPattern", actualURL & "%")
+                                            sqlCmd.Parameters.AddWithValue("@UrlPattern", actualURL.TrimEnd("/"c) & "/%")
                                             sqlCmd.ExecuteNonQuery()
                                         End Using
                                     End If
