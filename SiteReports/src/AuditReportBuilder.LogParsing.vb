@@ -363,14 +363,14 @@ ErrorHandler:
                             If Common.ReportDaysOptionSelected Then
                                 Dim todaysdatetime As Date = Date.UtcNow
                                 Dim todaysdate As Date = todaysdatetime.Date
-                                ' A visit counts only when the URL-decoded request path starts
-                                ' with the list's root folder URL and falls inside the day
+                                ' A visit counts only when the URL-decoded request path is the
+                                ' list's root folder URL or under it and falls inside the day
                                 ' window.
-                                If todaysdate.Subtract(DeletedDate).Days <= _reportDays AndAlso Not IsNothing(UserName) AndAlso System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ReplaceDbNullValue(URIstem, True))).ToString.StartsWith(ListUrlformWhereDeleted) Then
+                                If todaysdate.Subtract(DeletedDate).Days <= _reportDays AndAlso Not IsNothing(UserName) AndAlso (System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ReplaceDbNullValue(URIstem, True))).ToString & "/").StartsWith(ListUrlformWhereDeleted & "/") Then
                                     WriteListVisitInfo(SPWebApp, _logReader, _visitorDictionary)
                                 End If
 
-                            ElseIf DeletedDate >= Common.ReportStartDate And DeletedDate <= Common.ReportEndDate AndAlso System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ReplaceDbNullValue(URIstem, True))).ToString.StartsWith(ListUrlformWhereDeleted) Then
+                            ElseIf DeletedDate >= Common.ReportStartDate And DeletedDate <= Common.ReportEndDate AndAlso (System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ReplaceDbNullValue(URIstem, True))).ToString & "/").StartsWith(ListUrlformWhereDeleted & "/") Then
                                 WriteListVisitInfo(SPWebApp, _logReader, _visitorDictionary)
                             End If
                         End If
@@ -420,7 +420,7 @@ ErrorHandler:
             Next
             fname = SPEncode.UrlDecodeAsUrl(fname)
             Dim zone As SPUrlZone = CommonFunctions.FindUrlZone(_siteUrl)
-            If fname.StartsWith(_list.RootFolder.ServerRelativeUrl) Then
+            If (fname & "/").StartsWith(_list.RootFolder.ServerRelativeUrl & "/") Then
                 siteUrl = CStr(IIf(SPWebApp.GetResponseUri(zone).ToString.EndsWith("/"), SPWebApp.GetResponseUri(zone).ToString, SPWebApp.GetResponseUri(zone).ToString & "/"))
                 ' The leading "/" is dropped so the path can be appended to the zone's
                 ' response URI, unless it already starts with that URI.

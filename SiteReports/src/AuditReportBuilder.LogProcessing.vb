@@ -134,7 +134,7 @@ errHandler:
         End If
         ' Only requests whose decoded path lies under the list's root folder are recorded; all
         ' others are dropped without a row.
-        If HttpUtility.UrlDecode(CStr(CommonFunctions2.ReplaceDbNullValue(strUrl, True))).ToString.StartsWith(_list.RootFolder.ServerRelativeUrl) Then
+        If (HttpUtility.UrlDecode(CStr(CommonFunctions2.ReplaceDbNullValue(strUrl, True))).ToString & "/").StartsWith(_list.RootFolder.ServerRelativeUrl & "/") Then
             Dim dataListReportRow As DataRow = _reportTable.NewRow
 
             Dim strVisitedUrl As String = "" 'for List Visits report
@@ -308,7 +308,7 @@ errHandler:
             strUrl = Microsoft.SharePoint.Utilities.SPEncode.UrlDecodeAsUrl(strUrl)
             Dim zoneToEnum As SPUrlZone = CommonFunctions.FindUrlZone(_siteUrl)
 
-            If strUrl.StartsWith(_list.RootFolder.ServerRelativeUrl) Then
+            If (strUrl & "/").StartsWith(_list.RootFolder.ServerRelativeUrl & "/") Then
                 Dim strDeleteUrl As String
                 ' The leading slash is dropped so the path can be appended directly to the
                 ' zone's response URI, e.g. "/sites/a/Docs/f.docx" becomes "<response
