@@ -220,7 +220,6 @@ Public Class ReportEngineTests
         WithAuditFarm(Sub()
                 UseFarmCopy(Sub(farm)
                                 farm.Descendants("Web").First(Function(w) w.Attribute("ServerRelativeUrl").Value = "/sites/audit").Add(New XElement("RoleAssignment", New XAttribute("Principal", "CONTOSO\alice"), New XAttribute("Roles", "Full Control;Design")))
-                                farm.Descendants("AuditEntry").First(Function(a) a.Attribute("Event").Value = "SecRoleBindBreakInherit").Remove()
                                 farm.Descendants("AuditEntry").First(Function(a) a.Attribute("Event").Value = "SecRoleBindUpdate").AddBeforeSelf(New XElement("AuditEntry", New XAttribute("Event", "SecRoleBindUpdate"), New XAttribute("ItemType", "Web"), New XAttribute("UserId", "1"), New XAttribute("DocLocation", "sites/audit/finance"), New XAttribute("Occurred", "2025-06-01T10:00:00"), New XAttribute("EventData", "<roleid>1073741829</roleid><principalid>7</principalid><operation>ensure added</operation>")))
                             End Sub)
                 Dim rows As DataTable = Generate("SITE", 3, "http://localhost/sites/audit/finance", "Audit Permission Changes", "", "Custom", "2026-01-01", "2026-12-31")

@@ -83,8 +83,8 @@ Partial Public Class SiteUsageReporter
 
                 If roleIDs Is Nothing Then
 
-                    Dim auditTracker As New UserAuditTracker(_web, _principalId)
-                    roleList = auditTracker.GetRolesAddedSince(_occurredAt)
+                    Dim auditTracker As New UserAuditTracker(_web, _previousPrincipalId)
+                    roleList = auditTracker.GetRolesAddedSince(_occurredAt2)
                     ' Joined with a bare comma, the same separator GetStringList splits on.
                     roleIDs = String.Join(",", roleList.ToArray())
                 End If
