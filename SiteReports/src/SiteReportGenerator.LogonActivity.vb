@@ -255,7 +255,7 @@ errHandler:
             If CommonFunctions2.IsValidUrl(currentWeb.Url, _includeHidden, False, Nothing) Then
                 bWebExist = False
                 For Each objList In currentWeb.Lists
-                    If HttpUtility.UrlDecode(CStr(CommonFunctions2.ReplaceDbNullValue(strAction, True))).ToString.StartsWith(objList.RootFolder.ServerRelativeUrl) Then
+                    If (HttpUtility.UrlDecode(CStr(CommonFunctions2.ReplaceDbNullValue(strAction, True))).ToString & "/").StartsWith(objList.RootFolder.ServerRelativeUrl & "/") Then
                         bWebExist = True
                         Exit For
                     End If

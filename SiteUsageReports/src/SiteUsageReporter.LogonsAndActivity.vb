@@ -245,9 +245,10 @@ S_End:
                 For Each SPListInstance As SPList In SPWeb.Lists
                     ' UrlDecode turns escapes such as %20 into the characters used in list URLs.
                     ' For example, "/sites/a/Shared%20Documents/x.docx" decodes to
-                    ' "/sites/a/Shared Documents/x.docx", which starts with the list root
-                    ' "/sites/a/Shared Documents". The StartsWith match is case-sensitive.
-                    If ((System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(URIStem, True))).StartsWith(SPListInstance.RootFolder.ServerRelativeUrl) = True)) Then
+                    ' "/sites/a/Shared Documents/x.docx", which lies under the list root
+                    ' "/sites/a/Shared Documents" ("/sites/a/Shared Documents2" does not). The
+                    ' match is case-sensitive.
+                    If (((System.Web.HttpUtility.UrlDecode(CStr(CommonFunctions2.ConvertDbNullValue(URIStem, True))) & "/").StartsWith(SPListInstance.RootFolder.ServerRelativeUrl & "/") = True)) Then
                         writeFileName = True
                         Exit For
                     End If
