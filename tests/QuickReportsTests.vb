@@ -56,14 +56,7 @@ Public Class QuickReportsTests
     Public Sub QuickFilterFindAndCustomViewWorkOnTheOpenReport()
         Dim main As Form = OpenReport("Site Summary", "optConnectedandSubSites", "http://localhost")
         ' Quick Filter: Web URL = http://localhost/hr leaves that row only.
-        WhenShown(Of Form)(
-            Sub(filter)
-                Find(Of ComboBox)(filter, "cmbFieldName").Text = "Web URL"
-                Find(Of ComboBox)(filter, "cmbOperator").Text = "="
-                Find(Of TextBox)(filter, "txtFilter").Text = "http://localhost/hr"
-                Find(Of Button)(filter, "cmdOK").PerformClick()
-            End Sub, "QuickFilterForm")
-        Click(main, "FilterButton")
+        QuickFilter(main, "Web URL", "=", "http://localhost/hr")
         Dim grid As DataGridView = ReportGrid(main)
         Assert.Equal(New String() {"http://localhost/hr"}, ColumnValues(grid, "Web URL"))
         Assert.Equal("Number of rows: 1", StatusText(main))
@@ -106,14 +99,7 @@ Public Class QuickReportsTests
         Using cn = Data.OpenConnection(Common.AppDatabaseName, False, "", "QuickReportsTests")
             Data.ExecuteQuery("UPDATE SiteSummaryTable SET [Web Title] = 'Human Resources [HR]' WHERE [Web URL] = 'http://localhost/hr'", cn, "")
         End Using
-        WhenShown(Of Form)(
-            Sub(filter)
-                Find(Of ComboBox)(filter, "cmbFieldName").Text = "Web Title"
-                Find(Of ComboBox)(filter, "cmbOperator").Text = "="
-                Find(Of TextBox)(filter, "txtFilter").Text = "Human Resources [HR]"
-                Find(Of Button)(filter, "cmdOK").PerformClick()
-            End Sub, "QuickFilterForm")
-        Click(main, "FilterButton")
+        QuickFilter(main, "Web Title", "=", "Human Resources [HR]")
         Assert.Equal(New String() {"http://localhost/hr"}, ColumnValues(ReportGrid(main), "Web URL"))
     End Sub
 
@@ -124,14 +110,7 @@ Public Class QuickReportsTests
             Data.ExecuteQuery("UPDATE SiteSummaryTable SET [Created Date] = '2010-03-01T00:00:00'", cn, "")
             Data.ExecuteQuery("UPDATE SiteSummaryTable SET [Created Date] = '2020-06-15T00:00:00' WHERE [Web URL] = 'http://localhost/hr'", cn, "")
         End Using
-        WhenShown(Of Form)(
-            Sub(filter)
-                Find(Of ComboBox)(filter, "cmbFieldName").Text = "Created Date"
-                Find(Of ComboBox)(filter, "cmbOperator").Text = ">"
-                Find(Of TextBox)(filter, "txtFilter").Text = "15 January 2015"
-                Find(Of Button)(filter, "cmdOK").PerformClick()
-            End Sub, "QuickFilterForm")
-        Click(main, "FilterButton")
+        QuickFilter(main, "Created Date", ">", "15 January 2015")
         Assert.Equal(New String() {"http://localhost/hr"}, ColumnValues(ReportGrid(main), "Web URL"))
     End Sub
 
@@ -292,6 +271,18 @@ Public Class QuickReportsTests
         If scopePage.Controls.Find("cmbListTypes", True).Length > 0 Then Find(Of ComboBox)(scopePage, "cmbListTypes").Text = "All"
         If period IsNot Nothing Then period(scopePage)
         Find(Of Button)(wizard, "Finish_Button").PerformClick()
+    End Sub
+
+    ''' <summary>Sets one condition in the Quick Filter dialog and applies it to the open report.</summary>
+    Private Shared Sub QuickFilter(ByVal main As Form, ByVal field As String, ByVal operation As String, ByVal value As String)
+        WhenShown(Of Form)(
+            Sub(filter)
+                Find(Of ComboBox)(filter, "cmbFieldName").Text = field
+                Find(Of ComboBox)(filter, "cmbOperator").Text = operation
+                Find(Of TextBox)(filter, "txtFilter").Text = value
+                Find(Of Button)(filter, "cmdOK").PerformClick()
+            End Sub, "QuickFilterForm")
+        Click(main, "FilterButton")
     End Sub
 
     Private Shared Sub Click(ByVal main As Form, ByVal button As String)
