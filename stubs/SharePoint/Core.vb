@@ -602,8 +602,9 @@ Namespace Microsoft.SharePoint
                 Dim vals As New List(Of String)(If(byUrl, {f.S("Page"), f.S("Folder")}, {f.S("User")}))
                 vals.Add(grp.Sum(Function(u) u.I("Hits", 1)).ToString())
                 vals.Add(grp.Where(Function(u) u.D("Date") >= since).Sum(Function(u) u.I("Hits", 1)).ToString())
-                vals.Add(grp.Max(Function(u) u.D("Date")).ToString("d", web.Locale))
-                vals.Add(grp.Where(Function(u) u.D("Date") = grp.Max(Function(m) m.D("Date"))).Sum(Function(u) u.I("Hits", 1)).ToString())
+                Dim lastDay = grp.Max(Function(u) u.D("Date"))
+                vals.Add(lastDay.ToString("d", web.Locale))
+                vals.Add(grp.Where(Function(u) u.D("Date") = lastDay).Sum(Function(u) u.I("Hits", 1)).ToString())
                 t.Rows.Add(vals.ToArray())
             Next
             Return t
