@@ -1228,7 +1228,7 @@ Public Class TaskRunnerForm
                                 If ReportScheduler.CanWriteToFolder(ReportScheduler.Settings.OutputFolder) Then
                                     isDeliveryPathSuccess = True
                                 Else
-                                    ReportScheduler.ExportStatusMessage += vbCrLf & vbCrLf & " -> Unable to create file on export path. Ensure the path existence." & "Verify the edit permission on the export path."
+                                    ReportScheduler.ExportStatusMessage += vbCrLf & vbCrLf & ReportScheduler.UnableToCreateFileMessage
                                     isDeliveryPathSuccess = False
                                 End If
                             End If
