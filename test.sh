@@ -10,7 +10,14 @@ if ! (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; then
   trap "kill $! 2>/dev/null" EXIT
   sleep 2
 fi
-rc=0
-xvfb-run -a mono "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" bin/SharePointFarmReporter.Tests.dll -parallel none -noshadow -xml bin/TestResults.xml || rc=$?
+# libgdiplus at times aborts in a font finalizer, and Mono's crash dump can then hang:
+# a run that crashes or passes the time limit (exit code 124 or more) is run again, at most three times.
+rm -f bin/TestResults.xml
+for attempt in 1 2 3; do
+  rc=0
+  xvfb-run -a timeout -k 10 600 mono "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" bin/SharePointFarmReporter.Tests.dll -parallel none -noshadow -xml bin/TestResults.xml || rc=$?
+  [ "$rc" -lt 124 ] || [ "$attempt" = 3 ] && break
+  echo "Test run $attempt ended with exit code $rc; running the tests again."
+done
 python3 -c "import xml.etree.ElementTree as E; a=E.parse('bin/TestResults.xml').find('assembly'); print(f\"{a.get('passed')} passed, {a.get('failed')} failed, {a.get('skipped')} skipped\")"
 exit $rc
