@@ -239,7 +239,7 @@ ErrMsg:
 ErrMsg:
         Dim oErrors As IErrorLogWriter
         oErrors = ErrorLog.ActiveErrorLogWriter
-        oErrors.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionSummaryInformation()", Err.Number & vbTab & CStr(Err.Description) & vbTab & objWebApplication.GetResponseUri(uzZone).ToString)
+        oErrors.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionSummaryInformation()", Err.Number & vbTab & CStr(Err.Description) & vbTab & If(objWebApplication Is Nothing, _targetUrl, objWebApplication.GetResponseUri(uzZone).ToString))
         Resume Next
     End Sub
     ''' <summary>
@@ -369,9 +369,9 @@ ErrMsg:
                                 objSiteCollection = Nothing
                             End If
                         Next
-                        ' Clearing the loop variable here is what makes the error handler fail to
-                        ' resolve a URI if a later statement in this iteration errors. The next
-                        ' iteration reassigns it.
+                        ' Clearing the loop variable here is what makes the error handler log
+                        ' _targetUrl instead of a URI if a later statement in this iteration errors.
+                        ' The next iteration reassigns it.
                         objWebApplication = Nothing
                     End If
                 Next
@@ -435,7 +435,7 @@ ErrMsg:
 ErrMsg:
         Dim oErrors As IErrorLogWriter
         oErrors = ErrorLog.ActiveErrorLogWriter
-        oErrors.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionAdministratorsInformation()", Err.Number & vbTab & CStr(Err.Description) & vbTab & objWebApplication.GetResponseUri(uzZone).ToString)
+        oErrors.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionAdministratorsInformation()", Err.Number & vbTab & CStr(Err.Description) & vbTab & If(objWebApplication Is Nothing, _targetUrl, objWebApplication.GetResponseUri(uzZone).ToString))
         Resume Next
     End Sub
 
