@@ -416,7 +416,9 @@ ErrorHandler:
     Private Function GetCatalogHashtable(ByRef iWeb As SPWeb, ByRef oList As SPList) As System.Collections.Hashtable
         ' Keys 1 to 37 map to fixed list template types, and callers look catalogs up by these
         ' numbers. Hashtable.Add throws on a duplicate key, so each number must stay unique. The
-        ' ByRef oList is always Nothing on return.
+        ' ByRef oList is always Nothing on return. A failing GetCatalog (a type that is no catalog)
+        ' leaves its key Nothing.
+        On Error Resume Next
         Dim listOfCatalogs As System.Collections.Hashtable
         listOfCatalogs = New System.Collections.Hashtable()
         oList = iWeb.GetCatalog(SPListTemplateType.AdminTasks)

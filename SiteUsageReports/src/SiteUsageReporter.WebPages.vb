@@ -11,10 +11,11 @@ Partial Public Class SiteUsageReporter
     Implements IPermissionReporter
 
     ''' <summary>
-    ''' Keys 1 to 37 follow the order of the GetCatalog calls below. A failing GetCatalog is not
-    ''' handled here and reaches the caller. On return, the caller's objList is Nothing.
+    ''' Keys 1 to 37 follow the order of the GetCatalog calls below. A failing GetCatalog (a type
+    ''' that is no catalog) leaves its key Nothing. On return, the caller's objList is Nothing.
     ''' </summary>
     Private Function GetListCatalogs(ByRef site As SPWeb, ByRef objList As SPList) As Hashtable
+        On Error Resume Next
 
         Dim objLibraryCatalogHashTable As New Hashtable
 
