@@ -648,13 +648,18 @@ ErrorHandler:
                 "GetListItemFields()", "uriQuery=" & uriQuery, "folderURL=" & strRootFolderDecode, GetListItemField_Ex.Message)
         Finally
             If Not ObjFolderSP Is Nothing Then
+                ' GetFolderByUrl opened the folder's web and its site; both are disposed once the
+                ' folder has been read.
+                Dim folderSite As SPSite = ObjFolderSP.ParentWeb.Site
+                ObjFolderSP.ParentWeb.Dispose()
+                folderSite.Dispose()
                 ObjFolderSP = Nothing
             End If
         End Try
     End Function
     ''' <summary>
     ''' Opens the site at _web.Url and returns its folder for the given URL. Returns Nothing for an
-    ''' empty URL or when opening fails.
+    ''' empty URL or when opening fails. The caller disposes the folder's ParentWeb and its Site.
     ''' </summary>
     Public Function GetFolderByUrl(ByVal listFolderURL As String) As SPFolder
         Dim strItemName As String = ""
@@ -677,6 +682,11 @@ ErrorHandler:
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", _
                     "GetListFolderItemInstanceUsingURL()", ex.Message)
         Finally
+            ' Without a folder to hand back, the web and site opened here are disposed here.
+            If objSPFolder Is Nothing Then
+                If objSPWeb IsNot Nothing Then objSPWeb.Dispose()
+                If objSPSite IsNot Nothing Then objSPSite.Dispose()
+            End If
             objSPSite = Nothing
             objSPWeb = Nothing
         End Try

@@ -294,12 +294,18 @@ ErrorHandler:
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemFields()", "uriQuery=" & uriQuery, "folderURL=" & folderUrl, ex.Message)
         Finally
             If Not spFolder Is Nothing Then
+                ' GetFolderByUrl opened the folder's web and its site; both are disposed once the
+                ' folder has been read.
+                Dim folderSite As SPSite = spFolder.ParentWeb.Site
+                spFolder.ParentWeb.Dispose()
+                folderSite.Dispose()
                 spFolder = Nothing
             End If
         End Try
     End Function
     ''' <summary>
-    ''' Retrieves the folder instance using the folder URL
+    ''' Retrieves the folder instance using the folder URL. The caller disposes the folder's
+    ''' ParentWeb and its Site.
     ''' </summary>
     Public Function GetFolderByUrl(ByVal folderUrl As String) As SPFolder
         Dim sPFolder As SPFolder
@@ -332,6 +338,11 @@ ErrorHandler:
             'Writes to the Error Logs
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListFolderItemInstanceUsingURL()", ex.Message)
         Finally
+            ' Without a folder to hand back, the web and site opened here are disposed here.
+            If sPFolder Is Nothing Then
+                If Not sPWeb Is Nothing Then sPWeb.Dispose()
+                If Not sPSite Is Nothing Then sPSite.Dispose()
+            End If
             sPSite = Nothing
             sPWeb = Nothing
         End Try
