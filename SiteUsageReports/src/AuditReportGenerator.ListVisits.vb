@@ -422,6 +422,8 @@ ErrorHandler:
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemUniqueID()", "URL=" & listUrl, ex.Message)
         Finally
             sPItem = Nothing
+            If Not sPWeb Is Nothing Then sPWeb.Dispose()
+            If Not sPSite Is Nothing Then sPSite.Dispose()
             sPWeb = Nothing
             sPSite = Nothing
 
@@ -469,10 +471,18 @@ ErrorHandler:
                             bIsFolderRoot = True
                         End If
                     End If
-                    sPWeb.Dispose()
 
                 Catch ex As Exception
                     ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemTitleUsingUniqueID() - Getting list item Folder using ID", ex.Message, contextID)
+                Finally
+                    ' The web is disposed with the site it was opened from, also when the folder
+                    ' lookup fails.
+                    If Not sPWeb Is Nothing Then
+                        Dim ownerSite As SPSite = sPWeb.Site
+                        sPWeb.Dispose()
+                        ownerSite.Dispose()
+                        sPWeb = Nothing
+                    End If
                 End Try
 
                 If Not item Is Nothing AndAlso bIsFolderRoot = False Then
@@ -543,8 +553,10 @@ ErrorHandler:
                             _itemNameByUrl.Add(itemUrl, itemName)
                             sPItem = Nothing
                         End If
+                        If Not sPWeb Is Nothing Then sPWeb.Dispose()
                         sPWeb = Nothing
                     End If
+                    If Not sPSite Is Nothing Then sPSite.Dispose()
                     sPSite = Nothing
                 End If
             End If
@@ -556,6 +568,8 @@ ErrorHandler:
             'Writes to the Error Logs
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemTitleUsingURL()", ex.Message)
         Finally
+            If Not sPWeb Is Nothing Then sPWeb.Dispose()
+            If Not sPSite Is Nothing Then sPSite.Dispose()
             sPSite = Nothing
             sPWeb = Nothing
             sPItem = Nothing
@@ -648,6 +662,8 @@ ErrorHandler:
             'Writes to the Error Logs
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "GetListItemURLUsingURL()", ex.Message)
         Finally
+            If Not sPWeb Is Nothing Then sPWeb.Dispose()
+            If Not sPSite Is Nothing Then sPSite.Dispose()
             sPSite = Nothing
             sPWeb = Nothing
             sPItem = Nothing
