@@ -50,6 +50,7 @@ Partial Public Class SiteReportGenerator
                         webSize = 0D
                         webSize = CalculateWebSize(subWeb, False)
                         totalSize = Decimal.Add(totalSize, webSize)
+                        subWeb.Dispose()
                     Next
                     If totalSize > 0D Then
                         ' Rounded to two decimals, so 12.3456 plus 0.5 gives 12.85.
