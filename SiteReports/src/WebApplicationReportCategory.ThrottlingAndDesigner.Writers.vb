@@ -177,7 +177,9 @@ ErrorHandler:
                                 ' site collection.
                                 If Not String.IsNullOrEmpty(_marqueeText) Then StatusUpdateSource.OnTaskRunnerMarquee(False)
                                 ' Each SPSite produced by enumerating Sites is disposed once
-                                ' its row has been handled.
+                                ' its row has been handled, with the web opened from it.
+                                GSPWeb.Dispose()
+                                GSPWeb = Nothing
                                 GSPSite.Dispose()
                             End If
                         Next
@@ -197,6 +199,8 @@ ErrorHandler:
                         CheckWebPermissions(GSPWeb, GSPWebApplication, GUserError)
                         WriteSiteCollectionSpdSettings(GSPWebApplication, GSPSite, GUserError)
                         If Not String.IsNullOrEmpty(_marqueeText) Then StatusUpdateSource.OnTaskRunnerMarquee(False)
+                        GSPWeb.Dispose()
+                        GSPWeb = Nothing
                         GSPSite.Dispose()
                     End If
                 Next
@@ -214,6 +218,9 @@ ErrorHandler:
                 GUserError = True
                 CheckWebPermissions(GSPWeb, GSPWebApplication, GUserError)
                 WriteSiteCollectionSpdSettings(GSPWebApplication, GSPSite, GUserError)
+                GSPWeb.Dispose()
+                GSPWeb = Nothing
+                GSPSite.Dispose()
             Next
             GSPSiteCollection = Nothing
         End If
