@@ -310,8 +310,10 @@ ErrorHandler:
             End If
 
             row("Site Collection URL") = site.Url
-            row("Created Date") = site.OpenWeb.Created
-            row("Last Item Modified Date") = site.OpenWeb.LastItemModifiedDate
+            ' The root web is opened once for the row and disposed once the row is written.
+            Dim rootWeb As SPWeb = site.OpenWeb()
+            row("Created Date") = rootWeb.Created
+            row("Last Item Modified Date") = rootWeb.LastItemModifiedDate
             row("Last Content Modified Date") = site.LastContentModifiedDate
             row("Last Security Modified Date") = site.LastSecurityModifiedDate
             row("Primary Owner Name") = site.Owner.LoginName
@@ -324,14 +326,14 @@ ErrorHandler:
                 row("Secondary Owner E-Mail") = IIf(Not site.SecondaryContact.Email.ToString() = "", site.SecondaryContact.Email.ToString(), "")
             End If
             Dim iCount As Long
-            CommonFunctions2.CountSubWebs(site.OpenWeb(), iCount)
+            CommonFunctions2.CountSubWebs(rootWeb, iCount)
             ' The count is lowered by one but never below zero, e.g. 4 becomes 3 and 0 stays 0.
             If iCount > 0 Then iCount = iCount - 1
 
             row("Number of sub-webs") = iCount
-            row("Number of Users") = site.OpenWeb.Users.Count
-            row("Number of Groups") = site.OpenWeb.RoleDefinitions.Count
-            row("Number of Alerts") = site.OpenWeb.Alerts.Count
+            row("Number of Users") = rootWeb.Users.Count
+            row("Number of Groups") = rootWeb.RoleDefinitions.Count
+            row("Number of Alerts") = rootWeb.Alerts.Count
             ' The retention period is written only when trimming is on; otherwise that column
             ' stays unset.
             If site.TrimAuditLog Then
@@ -351,9 +353,10 @@ ErrorHandler:
             End If
 
             If Not iLogCount = True Then
-                Controller("Retrieving " & _reportName & " information for '" & site.OpenWeb.Title & "' in 'Central Administration'", 0)
+                Controller("Retrieving " & _reportName & " information for '" & rootWeb.Title & "' in 'Central Administration'", 0)
                 iLogCount = True
             End If
+            If Not rootWeb Is Nothing Then rootWeb.Dispose()
 
         End If
 
