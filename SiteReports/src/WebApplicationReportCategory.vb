@@ -190,6 +190,7 @@ Partial Public Class WebApplicationReport
         On Error GoTo ErrorHandler
 
         Dim osite As SPSite
+        Dim permissionWeb As SPWeb = Nothing
         Dim oSiteCollections As SPSiteCollection = Nothing
         Controller("Connecting to SharePoint...", 0)
         Dim oWebApplication As SPWebApplication
@@ -224,7 +225,10 @@ Partial Public Class WebApplicationReport
                                 Exit Sub
                             End If
                             If Not osite Is Nothing Then 'Checking operating sites is not Equal to nothing
-                                CheckWebPermissions(osite.OpenWeb(), oWebApplication, True)
+                                permissionWeb = osite.OpenWeb()
+                                CheckWebPermissions(permissionWeb, oWebApplication, True)
+                                permissionWeb.Dispose()
+                                permissionWeb = Nothing
                                 WriteSiteCollectionSummary(oWebApplication, osite)
                                 ' The marquee is raised after each site collection only when
                                 ' marquee text has been set.
@@ -247,11 +251,15 @@ Partial Public Class WebApplicationReport
                 For Each osite In oSiteCollections
                     'Get the Administration Web Application Collection
                     If Not osite Is Nothing Then
-                        CheckWebPermissions(osite.OpenWeb(), oWebApplication, True)
+                        permissionWeb = osite.OpenWeb()
+                        CheckWebPermissions(permissionWeb, oWebApplication, True)
+                        permissionWeb.Dispose()
+                        permissionWeb = Nothing
                         WriteSiteCollectionSummary(oWebApplication, osite)
                         If Not String.IsNullOrEmpty(_marqueeText) Then
                             StatusUpdateSource.OnTaskRunnerMarquee(True)
                         End If
+                        osite.Dispose()
                     End If
                 Next
                 oWebApplications = Nothing
@@ -265,11 +273,15 @@ Partial Public Class WebApplicationReport
                 If CheckUserCancekList() Then
                     Exit Sub
                 End If
-                CheckWebPermissions(osite.OpenWeb(), oWebApplication, True)
+                permissionWeb = osite.OpenWeb()
+                CheckWebPermissions(permissionWeb, oWebApplication, True)
+                permissionWeb.Dispose()
+                permissionWeb = Nothing
                 If Not String.IsNullOrEmpty(_marqueeText) Then
                     StatusUpdateSource.OnTaskRunnerMarquee(True)
                 End If
                 WriteSiteCollectionSummary(oWebApplication, osite)
+                osite.Dispose()
 
             Next
 
