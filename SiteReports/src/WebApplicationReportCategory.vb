@@ -293,7 +293,7 @@ Partial Public Class WebApplicationReport
 
 ErrorHandler:
         zone = CommonFunctions.FindUrlZone(_siteUrl)
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionSummaryInformation()", Err.Number & vbTab & Err.Description & vbTab & oWebApplication.GetResponseUri(zone).ToString)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionSummaryInformation()", Err.Number & vbTab & Err.Description & vbTab & If(oWebApplication Is Nothing, _siteUrl, oWebApplication.GetResponseUri(zone).ToString))
         Resume Next
 
     End Sub
@@ -485,7 +485,7 @@ ErrorHandler:
 
 ErrorHandler:
         zone = CommonFunctions.FindUrlZone(_siteUrl)
-        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionAdministratorsInformation()", Err.Number & vbTab & Err.Description & vbTab & oWebApplication.GetResponseUri(zone).ToString)
+        ErrorLog.ActiveErrorLogWriter.WriteToLog("WebApplicationReportCategory", "GetWebApplicationSiteCollectionAdministratorsInformation()", Err.Number & vbTab & Err.Description & vbTab & If(oWebApplication Is Nothing, _siteUrl, oWebApplication.GetResponseUri(zone).ToString))
         Resume Next
     End Sub
 
