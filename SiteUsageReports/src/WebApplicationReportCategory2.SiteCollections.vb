@@ -156,6 +156,7 @@ ErrMsg:
         Dim objWebApplications As SPWebApplicationCollection
         Dim objSiteCollections As SPSiteCollection
         Dim objSiteCollection As SPSite
+        Dim permissionWeb As SPWeb = Nothing
         Dim uzZone As SPUrlZone
         ' Resolved before any SharePoint call so the error handler can build the URI it logs.
         uzZone = CommonFunctions.FindUrlZone(_targetUrl)
@@ -182,11 +183,15 @@ ErrMsg:
                             If Not objSiteCollection Is Nothing Then
                                 ' Permissions are checked before the row is written for the same
                                 ' site collection.
-                                CheckWebPermissions(objSiteCollection.OpenWeb, objWebApplication, True)
+                                permissionWeb = objSiteCollection.OpenWeb
+                                CheckWebPermissions(permissionWeb, objWebApplication, True)
+                                permissionWeb.Dispose()
+                                permissionWeb = Nothing
                                 WriteSiteCollectionSummary(objWebApplication, objSiteCollection)
                                 If Not String.IsNullOrEmpty(_marqueeText) Then
                                     StatusUpdateSource.OnTaskRunnerMarquee(False)
                                 End If
+                                objSiteCollection.Dispose()
                             End If
                         Next
                     End If
@@ -201,7 +206,10 @@ ErrMsg:
                 objSiteCollections = objWebApplication.Sites
                 For Each objSiteCollection In objSiteCollections
                     If Not objSiteCollection Is Nothing Then
-                        CheckWebPermissions(objSiteCollection.OpenWeb, objWebApplication, True)
+                        permissionWeb = objSiteCollection.OpenWeb
+                        CheckWebPermissions(permissionWeb, objWebApplication, True)
+                        permissionWeb.Dispose()
+                        permissionWeb = Nothing
                         WriteSiteCollectionSummary(objWebApplication, objSiteCollection)
                         If Not String.IsNullOrEmpty(_marqueeText) Then
                             StatusUpdateSource.OnTaskRunnerMarquee(False)
@@ -225,11 +233,15 @@ ErrMsg:
                 If ShouldCancel() = True Then Exit Sub
                 _processedCount = _processedCount + 1
                 If _totalCount = 0 Then _totalCount = 1
-                CheckWebPermissions(objSiteCollection.OpenWeb, objWebApplication, True)
+                permissionWeb = objSiteCollection.OpenWeb
+                CheckWebPermissions(permissionWeb, objWebApplication, True)
+                permissionWeb.Dispose()
+                permissionWeb = Nothing
                 If Not String.IsNullOrEmpty(_marqueeText) Then
                     StatusUpdateSource.OnTaskRunnerMarquee(False)
                 End If
                 WriteSiteCollectionSummary(objWebApplication, objSiteCollection)
+                objSiteCollection.Dispose()
             Next
             objSiteCollections = Nothing
             objWebApplication = Nothing
@@ -266,8 +278,10 @@ ErrMsg:
             End If
 
             drSiteCollection("Site Collection URL") = objSiteCollection.Url
-            drSiteCollection("Created Date") = objSiteCollection.OpenWeb.Created
-            drSiteCollection("Last Item Modified Date") = objSiteCollection.OpenWeb.LastItemModifiedDate
+            ' The root web is opened once for the row and disposed once the row is written.
+            Dim rootWeb As SPWeb = objSiteCollection.OpenWeb
+            drSiteCollection("Created Date") = rootWeb.Created
+            drSiteCollection("Last Item Modified Date") = rootWeb.LastItemModifiedDate
             drSiteCollection("Last Content Modified Date") = objSiteCollection.LastContentModifiedDate
             drSiteCollection("Last Security Modified Date") = objSiteCollection.LastSecurityModifiedDate
             drSiteCollection("Primary Owner Name") = objSiteCollection.Owner.LoginName
@@ -280,17 +294,17 @@ ErrMsg:
                 drSiteCollection("Secondary Owner Display Name") = IIf(objSiteCollection.SecondaryContact.Name <> "", objSiteCollection.SecondaryContact.Name, "")
                 drSiteCollection("Secondary Owner E-Mail") = IIf(objSiteCollection.SecondaryContact.Email <> "", objSiteCollection.SecondaryContact.Email, "")
             End If
-            CommonFunctions2.GetSubWebsCount2(objSiteCollection.OpenWeb, lngSubWebCount)
+            CommonFunctions2.GetSubWebsCount2(rootWeb, lngSubWebCount)
             ' The count is lowered by one only when positive, so the reported value is never
             ' negative.
             If lngSubWebCount > 0 Then
                 lngSubWebCount = lngSubWebCount - 1
             End If
             drSiteCollection("Number of sub-webs") = lngSubWebCount
-            drSiteCollection("Number of Users") = objSiteCollection.OpenWeb.Users.Count
-            drSiteCollection("Number of Groups") = objSiteCollection.OpenWeb.RoleDefinitions.Count
+            drSiteCollection("Number of Users") = rootWeb.Users.Count
+            drSiteCollection("Number of Groups") = rootWeb.RoleDefinitions.Count
 
-            drSiteCollection("Number of Alerts") = objSiteCollection.OpenWeb.Alerts.Count
+            drSiteCollection("Number of Alerts") = rootWeb.Alerts.Count
             ' The retention period is written only when trimming is on.
             drSiteCollection("Automatically Trim the Audit Log") = objSiteCollection.TrimAuditLog.ToString()
             If objSiteCollection.TrimAuditLog Then drSiteCollection("Audit Log Trimming Retention Period") = objSiteCollection.AuditLogTrimmingRetention
@@ -309,6 +323,7 @@ ErrMsg:
             If Not drSiteCollection Is Nothing Then
                 drSiteCollection = Nothing
             End If
+            If Not rootWeb Is Nothing Then rootWeb.Dispose()
         End If
         Exit Sub
 ErrMsg:
