@@ -392,7 +392,7 @@ Partial Public Class SiteUsageReporter
                         ' UTC Occurred, acting user and operation text all equal those of the
                         ' entry that started the current run. The key is only replaced in the
                         ' final Else branch, so a merged entry keeps the run's key.
-                        If (permissionCounter = MeetObjId AndAlso SPSiteAuditEntry.DocLocation = DocLocation AndAlso SPSiteAuditEntry.Occurred = AuditOccured AndAlso SPSiteAuditEntry.UserId = MeetItemID AndAlso xmlnode.InnerText = EventData) Then
+                        If (permissionCounter = MeetObjId AndAlso SPSiteAuditEntry.DocLocation = DocLocation AndAlso SPSiteAuditEntry.Occurred = AuditOccured AndAlso SPSiteAuditEntry.UserId = MeetItemID AndAlso Not xmlnode Is Nothing AndAlso xmlnode.InnerText = EventData) Then
 
                             If Not xmlnode Is Nothing Then
                                 If xmlnode.InnerText = "ensure added" Then
@@ -440,7 +440,7 @@ Partial Public Class SiteUsageReporter
                                 End If
                             End If
 
-                        ElseIf AddList.Contains(permissionCounter) And xmlnode.InnerText = EventData Then
+                        ElseIf AddList.Contains(permissionCounter) AndAlso Not xmlnode Is Nothing AndAlso xmlnode.InnerText = EventData Then
                             Dim GroupItem As Microsoft.SharePoint.SPGroup = Nothing
                             Dim UserItem As Microsoft.SharePoint.SPUser = Nothing
                             ' The id is tried as a group first. GetByID throws when the id is not
@@ -495,12 +495,12 @@ Partial Public Class SiteUsageReporter
                             DocLocation = SPSiteAuditEntry.DocLocation
                             AuditOccured = SPSiteAuditEntry.Occurred
                             MeetItemID = SPSiteAuditEntry.UserId
-                            EventData = operationNode.InnerText
+                            EventData = If(operationNode Is Nothing, "", operationNode.InnerText)
                             Temp_Row_Schema("Old Permission") = ""
                             Temp_Row_Schema("Changes in Permission") = ""
-                            Dim changedRole As SPRoleDefinition
-                            changedRole = curWeb.RoleDefinitions.GetById(Convert.ToInt32(xmlnodeRoleId.InnerText))
-                            If Not xmlnodeRoleId Is Nothing And operationNode.InnerText = "ensure added" Then
+                            Dim changedRole As SPRoleDefinition = Nothing
+                            If Not xmlnodeRoleId Is Nothing Then changedRole = curWeb.RoleDefinitions.GetById(Convert.ToInt32(xmlnodeRoleId.InnerText))
+                            If Not xmlnodeRoleId Is Nothing AndAlso Not operationNode Is Nothing AndAlso operationNode.InnerText = "ensure added" Then
                                 Temp_Row_Schema("New Permission") = changedRole.Name
                             Else
                                 Temp_Row_Schema("New Permission") = ""
