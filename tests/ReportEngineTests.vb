@@ -439,6 +439,16 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub MonthlyPageHitsKeepTheirColumnsWhenTheLogHasNoRecords()
+        UseIisLog()
+        ' Only the header lines: no page hit in the period.
+        Dim log As String = IO.Path.Combine(Root, "iislogs", "W3SVC1", "u_ex261210.log")
+        IO.File.WriteAllLines(log, IO.File.ReadAllLines(log).Take(2))
+        Dim columns As String() = Generate("SITE", 1, "http://localhost", "Page Hits - Monthly Usage").Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToArray()
+        Assert({"Web URL", "Web Title", "Page URL", "Last Accessed Date"}.All(Function(c) columns.Contains(c)), String.Join(",", columns))
+    End Sub
+
+    <Xunit.Fact>
     Public Sub ListHitsFromUsageDataCountEachListsOwnHits()
         ' Usage data, not web server logs (no background call lists the webs in scope).
         Dim settings As String = IO.Path.Combine(Pelvera.PELMEDOR.Common.RetrieveDataFromConfiguration(), "SharePoint Farm Reporter Settings", "CustomSettings.xml")

@@ -344,7 +344,7 @@ Partial Public Class SiteReportGenerator
 
                 Dim lstColumnsToBeDeleted As New List(Of String)
                 For Each columnName As String In lstOriginalColumns
-                    If Not RetainedColumns.Contains(columnName) Then
+                    If Not (RetainedColumns.Contains(columnName) Or columnName = "Web URL" Or columnName = "Web Title" Or columnName = "Page URL" Or columnName = "Last Accessed Date" Or columnName = "Total Hits") Then
                         lstColumnsToBeDeleted.Add(columnName)
                         arrColumns.Remove(columnName)
                     End If

@@ -128,11 +128,11 @@ Partial Public Class SiteUsageReporter
                 Dim currentListOfColumns As New List(Of String)(TableColumnsList)
                 Dim removingColumnList As New List(Of String)
                 ' Any table column not in _knownColumns is treated as stale and removed along
-                ' with its data. The fixed columns are kept because ProcessWebPageHits adds
-                ' them too. The loop runs over a copy so that TableColumnsList can change
+                ' with its data. The fixed columns are always kept, also when no web was
+                ' processed. The loop runs over a copy so that TableColumnsList can change
                 ' inside it.
                 For Each s1 As String In currentListOfColumns
-                    If Not (_knownColumns.Contains(s1)) Then
+                    If Not (_knownColumns.Contains(s1) Or s1 = "Web URL" Or s1 = "Web Title" Or s1 = "Page URL" Or s1 = "Last Accessed Date" Or s1 = "Total Hits") Then
                         removingColumnList.Add(s1)
                         TableColumnsList.Remove(s1)
                     End If
