@@ -629,6 +629,7 @@ errHandler:
         Dim intDeletedByIndex As Integer
         Dim intQueryColumnIndex As Integer
         Dim intUsernameColumnIndex As Integer
+        Dim hadError As Boolean = False
 
         On Error GoTo errHandler
         ' A single site handles only the given file; otherwise every file in the split-log
@@ -650,6 +651,7 @@ errHandler:
             ' Percentage of files handled so far, e.g. file 3 of 4 gives 75.
             interror_handel = (CInt(intFileCounter * 100) / intIISLogFilesCount)
 
+            hadError = False
             arrFileLines = IO.File.ReadAllLines(strFileName)
             ' The column layout is taken from the first "#Fields:" line of the file, with the
             ' field names separated by single spaces.
@@ -693,14 +695,16 @@ errHandler:
             Next
             ' Entries start at index 1, so the first line of the file is never read as an
             ' entry; any other line starting with "#" is skipped below.
+            Dim headerFailed As Boolean = hadError
             For intEntryCounter As Integer = 1 To arrFileLines.Length - 1
-                If Not (String.IsNullOrEmpty(Trim(arrFileLines(intEntryCounter)))) Then
+                If Not headerFailed AndAlso Not (String.IsNullOrEmpty(Trim(arrFileLines(intEntryCounter)))) Then
                     If Not (arrFileLines(intEntryCounter).StartsWith("#")) Then
                         Dim strVisitedUrl As String = ""
                         Dim strQueryString As String = ""
                         Dim strUserName As String = ""
                         Dim dtVisitedDate As Date
                         Dim dtVisitedTime As Date
+                        hadError = False
                         ' Every value is taken by splitting the entry on single spaces and
                         ' indexing with the column positions found in the header, so the entry
                         ' must have the same column layout as the first "#Fields:" line.
@@ -709,6 +713,7 @@ errHandler:
                         If intDeletedByIndex <> -1 Then strVisitedUrl = arrFileLines(intEntryCounter).Split(" "c).GetValue(intDeletedByIndex)
                         If intQueryColumnIndex <> -1 Then strQueryString = arrFileLines(intEntryCounter).Split(" "c).GetValue(intQueryColumnIndex)
                         If intUsernameColumnIndex <> -1 Then strUserName = arrFileLines(intEntryCounter).Split(" "c).GetValue(intUsernameColumnIndex)
+                        If hadError Then Continue For
                         Select Case _reportLabel
                             Case "List Visits"
                                 ' Only entries with a user name are recorded as visits; "-" is
@@ -746,6 +751,7 @@ errHandler:
         Else
             ErrorLog.ActiveErrorLogWriter.WriteToLog("ListReportCategory", "CreateSQLTemporaryTablesAndLoadIISLogData()", Err.Description, "IIS log File: " & ActiveFilePath, "Total files: " & intIISLogFilesCount & " , Current file count: " & intFileCounter)
         End If
+        hadError = True
         Resume Next
     End Sub
 #End Region
