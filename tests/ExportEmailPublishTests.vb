@@ -148,6 +148,16 @@ Public Class ExportEmailPublishTests
     End Sub
 
     ''' <summary>
+    ''' A scheduled mail without an SMTP server is not sent, and the mailer says it failed.
+    ''' </summary>
+    <Fact>
+    Public Sub ScheduledMailWithoutSmtpServerFails()
+        Dim mailer As New Mailer("Pelvera's SharePoint Farm Reporter", "SPFR", "1.0", "Recipients", fx.WorkFolder, Path.Combine(fx.WorkFolder, "mail.log"), False, 10, "", "reporter@example.com")
+        Assert.Equal(EMailStaus.Failure, mailer.SendMailInScheduleMode("bob@example.com", "Weekly recipients", "See the report.", "CSV", False, ReportServicesFixture.Query, mGlob.AuthenticationMode.SqlServerAuthentication, ReportServicesFixture.Database, ReportServicesFixture.SqlServer, fx.SqlUser, fx.SqlPassword, "No records"))
+        Assert.Equal(EMailStaus.Failure, mailer.SendMailInScheduleModeUsingMDB("bob@example.com", "Weekly recipients", "See the report.", "CSV", False, ReportServicesFixture.Query, Path.Combine(fx.WorkFolder, "Report.mdb")))
+    End Sub
+
+    ''' <summary>
     ''' Publish exports the report and adds it to the farm's document library; the saved farm lists
     ''' it and its content holds the report's rows.
     ''' </summary>

@@ -377,8 +377,7 @@ Public Class Mailer
         Dim sZipFileName As String
         Try
             ' These checks are the only validation before sending. When one fails, the failure is
-            ' only logged and the function falls out of the Try with no Return, so the caller
-            ' receives the default EMailStaus value rather than Failure.
+            ' logged and Failure is returned.
             If Not String.IsNullOrEmpty(m_SMTPServerName) Then
                 If (Not String.IsNullOrEmpty(m_FromAddress)) And (Not String.IsNullOrEmpty(ToAddress)) Then
                     ' m_AttachReport is False only after the constructor that takes no report
@@ -465,9 +464,11 @@ Public Class Mailer
                     End If
                 Else
                     Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", "From/To address cannot be empty.", m_ErrorLogFileName)
+                    Return EMailStaus.Failure
                 End If
             Else
                 Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", "SMTP server name cannot be empty.", m_ErrorLogFileName)
+                Return EMailStaus.Failure
             End If
         Catch ex1 As Exception
             Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", ex1.Message, m_ErrorLogFileName)
@@ -559,9 +560,11 @@ Public Class Mailer
                     End If
                 Else
                     Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveModeUsingMDB", "From/To address cannot be empty.", m_ErrorLogFileName)
+                    Return EMailStaus.Failure
                 End If
             Else
                 Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveModeUsingMDB", "SMTP server name cannot be empty.", m_ErrorLogFileName)
+                Return EMailStaus.Failure
             End If
         Catch ex1 As Exception
             Common.WriteToLogFile(CLASSNAME, "SendMailInNonInteractiveMode", ex1.Message, m_ErrorLogFileName)
