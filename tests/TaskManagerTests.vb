@@ -213,6 +213,44 @@ Public Class TaskManagerTests
     End Sub
 
     <Fact>
+    Public Sub TaskActivityShowsNoMailOfTheReportBefore()
+        Dim started As Date = Date.Parse(Date.Now.AddHours(-1).ToString("yyyy-MM-dd HH:mm:ss"))
+        Dim runFolder As String = Path.Combine(settings, "TaskHistory", taskName, started.ToString("yyyy-MM-dd HH.mm.ss"))
+        Directory.CreateDirectory(runFolder)
+        Dim history As New DataTable("TaskHistory")
+        Call New DataSet().Tables.Add(history)
+        DataTableOperations.GetTasksHistoryFields(history)
+        ' A mailed report, then one that was not mailed.
+        For Each report As String In {"Site Summary", "List Summary"}
+            Dim row As DataRow = history.NewRow()
+            row("Task Name") = taskName : row("Start Time") = started : row("End Time") = started.AddMinutes(2)
+            row("Report Name") = report : row("Task Status") = "Completed Successfully." : row("Report Status") = "Completed Successfully."
+            history.Rows.Add(row)
+        Next
+        history.Rows(0)("Email Outbound Address") = "alice@example.com" : history.Rows(0)("Email Attachment Format") = "CSV"
+        history.WriteXml(Path.Combine(runFolder, "TaskHistory.xml"))
+
+        Using status As New TaskStatusForm()
+            status.Show()
+            Dim grid As DataGridView = Find(Of DataGridView)(status, "TaskStatusGrid")
+            Dim listed As DataGridViewRow = grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("TaskNameColumn").Value) = taskName)
+            grid.ClearSelection()
+            listed.Selected = True
+            Dim shownMail As String = Nothing
+            WhenShown(Of AppForms.TaskActivityForm)(Sub(activity)
+                                               Try
+                                                   shownMail = String.Join(",", Find(Of DataGridView)(activity, "Grid").Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Report Name").Value) & ": " & CStr(r.Cells("Email Outbound Address").Value) & " " & CStr(r.Cells("Email Attachment Format").Value)))
+                                               Finally
+                                                   activity.Close()
+                                               End Try
+                                           End Sub)
+            status.GetType().GetMethod("TaskStatusGrid_CellDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(status, New Object() {grid, New DataGridViewCellEventArgs(0, listed.Index)})
+            RaiseAnswerError()
+            Assert.Equal("Site Summary: alice@example.com CSV,List Summary:  ", shownMail)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TaskStatusListsRunsAfterOneWithoutEndTime()
         Dim started As Date = Date.Parse(Date.Now.AddHours(-1).ToString("yyyy-MM-dd HH:mm:ss"))
         Dim runFolder As String = Path.Combine(settings, "TaskHistory", taskName, started.ToString("yyyy-MM-dd HH.mm.ss"))

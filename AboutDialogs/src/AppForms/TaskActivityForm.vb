@@ -827,6 +827,10 @@ Partial Public Class TaskActivityForm
                             days = 0
                             collectDataFor = "Last N Days"
                             deliver = ""
+                            itemName = ""
+                            metadata = ""
+                            rptStartDate = Nothing
+                            rptEndDate = Nothing
 
                         End If
                     Next
@@ -1259,6 +1263,10 @@ Partial Public Class TaskActivityForm
                             logFilePath = ""
                             reportStatus = ""
                             deliver = ""
+                            emailAddress = ""
+                            attachmentFormat = ""
+                            itemName = ""
+                            metadata = ""
 
                         Next
 
