@@ -179,6 +179,8 @@ Public Class TaskManagerTests
         failed.ItemArray = row.ItemArray
         failed("Report Name") = "List Summary" : failed("Report Status") = " -> Unable to publish the report in the specified url. Refer the log file."
         history.Rows.Add(failed)
+        ' Only the first report was mailed.
+        row("Email Outbound Address") = "alice@example.com" : row("Email Attachment Format") = "CSV"
         history.WriteXml(Path.Combine(runFolder, "TaskHistory.xml"))
 
         Using status As New TaskStatusForm()
@@ -191,11 +193,12 @@ Public Class TaskManagerTests
             grid.ClearSelection()
             listed.Selected = True
             ' A double-click opens the run's activity: its task, and its reports with their status.
-            Dim shownTask As String = Nothing, shownReport As String = Nothing
+            Dim shownTask As String = Nothing, shownReport As String = Nothing, shownMail As String = Nothing
             WhenShown(Of AppForms.TaskActivityForm)(Sub(activity)
                                                Try
                                                    shownTask = Find(Of TextBox)(activity, "txtTaskName").Text
                                                    shownReport = String.Join(",", Find(Of DataGridView)(activity, "Grid").Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Report Name").Value) & ": " & CStr(r.Cells("Report Status").Value)))
+                                                   shownMail = String.Join(",", Find(Of DataGridView)(activity, "Grid").Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Email Outbound Address").Value) & " " & CStr(r.Cells("Email Attachment Format").Value)))
                                                Finally
                                                    activity.Close()
                                                End Try
@@ -204,49 +207,12 @@ Public Class TaskManagerTests
             RaiseAnswerError()
             Assert.Equal(taskName, shownTask)
             Assert.Equal("Site Summary: Completed Successfully.,List Summary: Incomplete.", shownReport)
+            Assert.Equal("alice@example.com CSV, ", shownMail)
 
             AnswerMessageBox(DialogResult.Yes)
             CType(Find(Of ToolStrip)(status, "taskStatusToolStrip").Items("cmdRemove"), ToolStripButton).PerformClick()
             Assert.DoesNotContain(grid.Rows.Cast(Of DataGridViewRow), Function(r) CStr(r.Cells("TaskNameColumn").Value) = taskName)
             Assert.False(Directory.Exists(runFolder))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub TaskActivityShowsNoMailOfTheReportBefore()
-        Dim started As Date = Date.Parse(Date.Now.AddHours(-1).ToString("yyyy-MM-dd HH:mm:ss"))
-        Dim runFolder As String = Path.Combine(settings, "TaskHistory", taskName, started.ToString("yyyy-MM-dd HH.mm.ss"))
-        Directory.CreateDirectory(runFolder)
-        Dim history As New DataTable("TaskHistory")
-        Call New DataSet().Tables.Add(history)
-        DataTableOperations.GetTasksHistoryFields(history)
-        ' A mailed report, then one that was not mailed.
-        For Each report As String In {"Site Summary", "List Summary"}
-            Dim row As DataRow = history.NewRow()
-            row("Task Name") = taskName : row("Start Time") = started : row("End Time") = started.AddMinutes(2)
-            row("Report Name") = report : row("Task Status") = "Completed Successfully." : row("Report Status") = "Completed Successfully."
-            history.Rows.Add(row)
-        Next
-        history.Rows(0)("Email Outbound Address") = "alice@example.com" : history.Rows(0)("Email Attachment Format") = "CSV"
-        history.WriteXml(Path.Combine(runFolder, "TaskHistory.xml"))
-
-        Using status As New TaskStatusForm()
-            status.Show()
-            Dim grid As DataGridView = Find(Of DataGridView)(status, "TaskStatusGrid")
-            Dim listed As DataGridViewRow = grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("TaskNameColumn").Value) = taskName)
-            grid.ClearSelection()
-            listed.Selected = True
-            Dim shownMail As String = Nothing
-            WhenShown(Of AppForms.TaskActivityForm)(Sub(activity)
-                                               Try
-                                                   shownMail = String.Join(",", Find(Of DataGridView)(activity, "Grid").Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("Report Name").Value) & ": " & CStr(r.Cells("Email Outbound Address").Value) & " " & CStr(r.Cells("Email Attachment Format").Value)))
-                                               Finally
-                                                   activity.Close()
-                                               End Try
-                                           End Sub)
-            status.GetType().GetMethod("TaskStatusGrid_CellDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(status, New Object() {grid, New DataGridViewCellEventArgs(0, listed.Index)})
-            RaiseAnswerError()
-            Assert.Equal("Site Summary: alice@example.com CSV,List Summary:  ", shownMail)
         End Using
     End Sub
 
