@@ -97,20 +97,23 @@ Public Class TaskRunnerTests
         Dim history As DataTable = ReadHistory()
         Assert.Equal(New String() {"Site Summary", "List Summary"}, history.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Report Name"))))
         Assert.All(history.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("Completed Successfully.", r("Report Status")))
+        Assert.All(history.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("Completed Successfully.", r("Task Status")))
     End Sub
 
     ''' <summary>
     ''' A report that is exported but cannot be published (a library the farm lacks) is recorded
-    ''' with the publish failure, not as completed.
+    ''' with the publish failure, not as completed, and the task as incomplete.
     ''' </summary>
     <Fact>
     Public Sub PublishFailureIsRecordedDespiteExport()
         SaveTask("http://localhost/No Such Library")
         Assert.Equal(0, RunTask())
         Assert.Equal(2, Files(Path.Combine(work, "export", taskName), "*.CSV").Length)
-        Dim statuses As List(Of String) = ReadHistory().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Report Status"))).ToList()
+        Dim history As DataTable = ReadHistory()
+        Dim statuses As List(Of String) = history.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Report Status"))).ToList()
         Assert.Equal(2, statuses.Count)
         Assert.All(statuses, Sub(status) Assert.Contains("Unable to publish", status))
+        Assert.All(history.Rows.Cast(Of DataRow), Sub(r) Assert.Equal("Incomplete.", r("Task Status")))
     End Sub
 
     <Fact>

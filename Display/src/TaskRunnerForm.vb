@@ -359,15 +359,15 @@ Public Class TaskRunnerForm
                             drwTaskHistory("Days") = ReportScheduler.ExportedReports(ReportCount).DateRangeDays
                             drwTaskHistory("Run As User") = strRunAsUser
                             drwTaskHistory("Database Name") = ReportScheduler.DatabaseName
-                            ' A non-empty StatusMessage is the failure or cancel text for that
-                            ' report and goes into Report Status. It also marks the task
-                            ' "Incomplete.", except for evaluation expiry, which is recorded as
-                            ' such.
+                            ' A non-empty StatusMessage is the report's status text and goes into
+                            ' Report Status. Any text but "Completed Successfully." is a failure or
+                            ' cancel and marks the task "Incomplete.", except for evaluation expiry,
+                            ' which is recorded as such.
                             If ReportScheduler.ExportedReports(ReportCount).StatusMessage <> "" Then
                                 drwTaskHistory("Report Status") = ReportScheduler.ExportedReports(ReportCount).StatusMessage
                                 If ReportScheduler.ExportedReports(ReportCount).StatusMessage = "Evaluation period expired." Then
                                     ReportScheduler.TaskStatus = "Evaluation period expired."
-                                Else
+                                ElseIf ReportScheduler.ExportedReports(ReportCount).StatusMessage <> ReportScheduler.CompletedSuccessfullyMessage Then
                                     ReportScheduler.TaskStatus = "Incomplete."
 
                                 End If
@@ -470,7 +470,6 @@ Public Class TaskRunnerForm
                     End If
 
                 End If
-                ReportScheduler.TaskStatus = "Completed Successfully."
 
                 'Calling UpdateTaskStatus with EndTime parameter
                 UpdateTaskStatus(EndTime)
