@@ -238,7 +238,8 @@ Partial Public Class DataTableOperations
     ''' Finds a list from a list address. The last path segment is taken as the list's root
     ''' folder name, and the part before it as the address of the site to open. For an address
     ''' ending in /sites/a/Docs/, the trailing slash is removed, the site is opened at
-    ''' .../sites/a, and "Docs" is looked up.
+    ''' .../sites/a, and "Docs" is looked up. A list found keeps its web and site open: the
+    ''' caller disposes list.ParentWeb and its Site after using the list.
     ''' </summary>
     Public Shared Function GetListFromGivenURL(ByVal _url As String) As SPList
         ' With On Error GoTo, a failing statement is logged in the handler below and execution
@@ -287,9 +288,8 @@ ex:
 
     ''' <summary>
     ''' Returns the list in the given web whose root folder name matches listName, ignoring
-    ''' case, or Nothing if none matches. When a match is found, the web passed in is closed and
-    ''' disposed before returning, so callers must not use that SPWeb afterwards. When there is
-    ''' no match, the web is left open.
+    ''' case, or Nothing if none matches. The web passed in is left open either way, since the
+    ''' list returned needs its ParentWeb; the caller disposes it after using the list.
     ''' </summary>
     Public Shared Function GetListFromInternalName(ByVal web As SPWeb, ByVal listName As String) As SPList
         On Error GoTo ex
@@ -310,11 +310,6 @@ ex:
             ' The third argument makes the comparison case-insensitive.
             If String.Compare(_list.RootFolder.Name, listName, True) = 0 Then
                 _listCollection = Nothing
-                If Not web Is Nothing Then
-                    web.Close()
-                    web.Dispose()
-                    web = Nothing
-                End If
 
                 Return _list
             End If

@@ -472,6 +472,10 @@ Partial Public Class DataTableOperations
                             ErrorLog.ActiveErrorLogWriter.WriteToLog("DataTableOperations", "GetFields()", ex.Message)
                             Throw
 
+                        Finally
+                            ' GetListFromGivenURL leaves the list's web and site open for this use.
+                            list.ParentWeb.Dispose()
+                            list.ParentWeb.Site.Dispose()
                         End Try
 
                         ' columns starts non-empty and no step empties it, so on this path the

@@ -177,6 +177,11 @@ Partial Public Class DataTableOperations
                             If url <> "" Then
                                 Dim list As SPList = GetListFromGivenURL(url)
                                 hashCollection = CollectListData(list, url, view, metadataFormat, Common.GReportName)
+                                ' GetListFromGivenURL leaves a found list's web and site open for this use.
+                                If list IsNot Nothing Then
+                                    list.ParentWeb.Dispose()
+                                    list.ParentWeb.Site.Dispose()
+                                End If
                             End If
                         Else
                             hashCollection = CollectListData(Nothing, "", "", "", "")
