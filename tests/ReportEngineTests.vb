@@ -355,6 +355,21 @@ Public Class ReportEngineTests
         Assert(rows.Rows.Count > 0, "no modified items")
     End Sub
 
+    ''' <summary>
+    ''' A task added, whose internal name (1_.000) is not its title: the row names it by its title.
+    ''' </summary>
+    <Xunit.Fact>
+    Public Sub NewlyAddedItemsNameAListItemByItsTitle()
+        Dim farmFile As String = UseFarmCopy(Sub(farm) farm.Descendants("List").First(Function(l) CStr(l.Attribute("Title")) = "Tasks").Element("Item").SetAttributeValue("Name", "1_.000"))
+        Try
+            Dim rows As DataTable = Generate("LIST", 1, "http://localhost", "Newly Added Items", "", "Custom", "2026-01-01", "2026-12-31")
+            Dim names As String() = rows.Select("[Item URL] LIKE 'Lists/Tasks/%'").Select(Function(r) r("Item Name").ToString()).ToArray()
+            Assert(names.Length = 1 AndAlso names(0) = "Please approve Budget.xlsx", String.Join(",", names))
+        Finally
+            Environment.SetEnvironmentVariable("SPFR_FARM_FILE", farmFile)
+        End Try
+    End Sub
+
     <Xunit.Fact>
     Public Sub UsageReportReadsTheIisLogFolders()
         UseIisLog()
