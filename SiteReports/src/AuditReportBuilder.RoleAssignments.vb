@@ -404,7 +404,7 @@ ErrLine:
                         dtrRows("Groups/Users") = objRoleAssignment.Member.Name
                         dtrRows("Group Owner") = objGroup.Owner
                         dtrRows("Description") = objGroup.Description
-                        dtrRows("Group Members") = objUser
+                        dtrRows("Group Members") = objUser.Name
                         dtrRows("Account Type") = "SharePoint group"
                         strPermissionLevel = objRoleDefinition.Name
                         dtrRows("Permission Levels") = strPermissionLevel
