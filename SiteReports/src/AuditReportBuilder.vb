@@ -421,7 +421,7 @@ Partial Public Class AuditReportBuilder
                                 ' not exist the size stays "".
                                 sFileSize = CStr(CDbl(Format(oListItem.File.TotalLength / 1048576, "#.000")))
                             End If
-                            If oListItem("File_x0020_Type").ToString() <> "" Then
+                            If oListItem("File_x0020_Type") IsNot Nothing AndAlso oListItem("File_x0020_Type").ToString() <> "" Then
                                 sFileType = oListItem("File_x0020_Type").ToString()
                             End If
                         Else
