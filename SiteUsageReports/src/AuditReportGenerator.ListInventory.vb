@@ -271,7 +271,7 @@ Partial Public Class AuditReportGenerator
                                 ' bytes format as ".500" and parse to 0.5.
                                 fileSizeInMb = CStr(CDbl(Format(spListItem.File.TotalLength / 1048576, "#.000")))
                             End If
-                            If spListItem("File_x0020_Type").ToString() <> "" Then
+                            If spListItem("File_x0020_Type") IsNot Nothing AndAlso spListItem("File_x0020_Type").ToString() <> "" Then
                                 fileType = spListItem("File_x0020_Type").ToString()
                             End If
                         Else
