@@ -23,7 +23,7 @@ Partial Public Class AuditReportGenerator
             For Each lstItem As SPListItem In objItems
                 ' Distinct non-empty types are kept in first-seen order, which sets the order
                 ' of the summary.
-                If (lstItem("File_x0020_Type").ToString() <> "" AndAlso (Not typeList.Contains(lstItem("File_x0020_Type").ToString()))) Then
+                If (lstItem("File_x0020_Type") IsNot Nothing AndAlso lstItem("File_x0020_Type").ToString() <> "" AndAlso (Not typeList.Contains(lstItem("File_x0020_Type").ToString()))) Then
                     typeList.Add(lstItem("File_x0020_Type").ToString())
                 End If
             Next
@@ -36,7 +36,7 @@ Partial Public Class AuditReportGenerator
                                 For Each lstTypeItem As SPListItem In objItems
                                     ' Only files are counted, so a folder with a type value
                                     ' still falls into Others.
-                                    If (lstTypeItem.FileSystemObjectType = SPFileSystemObjectType.File AndAlso lstTypeItem("File_x0020_Type").ToString() = lstItem) Then
+                                    If (lstTypeItem.FileSystemObjectType = SPFileSystemObjectType.File AndAlso lstTypeItem("File_x0020_Type") IsNot Nothing AndAlso lstTypeItem("File_x0020_Type").ToString() = lstItem) Then
                                         cntIn += 1
                                     End If
                                 Next
