@@ -104,7 +104,8 @@ ErrorHandler:
                         If SPCheckAbort() Then Exit Sub
                         CheckSitePermissions(mySPWeb)
                         UpdateStatus("Retrieving " & _reportName & " information for '" & IIf(mySPWeb.Title.ToString <> "", mySPWeb.Title, mySPWeb.Url) & "'", 0)
-                        WriteWebPartsUtilizationToDb(mySPWeb)
+                        ' The root web's rows walk the subwebs, so the other webs are not written here.
+                        If mySPWeb.IsRootWeb Then WriteWebPartsUtilizationToDb(mySPWeb)
                     Next
                     ' Each site collection is disposed once all of its webs have been visited.
                     SiteCollection.Dispose()
