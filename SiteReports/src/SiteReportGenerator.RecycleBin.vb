@@ -50,7 +50,8 @@ Partial Public Class SiteReportGenerator
                         If Not String.IsNullOrEmpty(_marqueeText) Then
                             MarqueeRunner.OnTaskRunnerMarquee(False)
                         End If
-                        WriteRecycleBinSummaryToDb(mySPWeb)
+                        ' The root web's rows walk the subwebs, so the other webs are not written here.
+                        If mySPWeb.IsRootWeb Then WriteRecycleBinSummaryToDb(mySPWeb)
                         ' When the web has no title, its URL is shown instead.
                         UpdateStatus("Retrieving Recycle Bin Summary information for '" & IIf(mySPWeb.Title.ToString <> "", mySPWeb.Title, mySPWeb.Url) & "'", mPercentage)
                     Next
