@@ -47,6 +47,13 @@ Public Class ReportEngineTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub ListTemplatesOfTheWebApplicationTakeEachSubwebOnce()
+        Dim rows As DataTable = Generate("SITE", 1, "http://localhost", "List Templates")
+        Dim hr As String() = rows.Select("[Web URL] = 'http://localhost/hr'").Select(Function(r) CStr(r("List Template"))).ToArray()
+        Assert(hr.Length = 3 AndAlso hr.Distinct().Count() = 3, String.Join(",", hr))
+    End Sub
+
+    <Xunit.Fact>
     Public Sub SiteSecuritySaysARootWebInheritsNoPermissions()
         Dim row As DataRow = Generate("SITE", 3, "http://localhost", "Site Security").Rows(0)
         Dim inherited As String = row("Inherits Role Assignments").ToString() & "|" & row("Inherits Role Definitions").ToString()

@@ -568,7 +568,8 @@ ErrorHandler:
                     ' The status shows the web title, or the URL when the title is empty,
                     ' before that web's templates are written.
                     UpdateProgressStatus2("Retrieving " & _reportName & " information for '" & IIf(curSPWeb.Title <> "", curSPWeb.Title, curSPWeb.Url) & "'", 0)
-                    WriteListTemplatesInfo(curSPWeb)
+                    ' In scopes 1 and 2 the root web's rows walk the subwebs, so the other webs are not written here.
+                    If _reportScope = 3 Or curSPWeb.IsRootWeb Then WriteListTemplatesInfo(curSPWeb)
                     ' Webs from AllWebs and site collections from Sites are opened per item,
                     ' so each one is disposed as soon as it has been written.
                     curSPWeb.Dispose()
@@ -644,6 +645,17 @@ ErrorHandler:
             End If
         Next
         curSPListTemplates = Nothing
+        If (_reportScope = 2) Or (_reportScope = 1) Then
+            Dim curSPWebCollection As SPWebCollection = currentSPWeb.GetSubwebsForCurrentUser
+            For Each curSPWeb As SPWeb In curSPWebCollection
+                If NeedToCancelReportDataCollection2() Then Return
+                CheckSitePermission2(curSPWeb)
+
+                WriteListTemplatesInfo(curSPWeb)
+                curSPWeb.Dispose()
+            Next
+            curSPWebCollection = Nothing
+        End If
         Exit Sub
 ErrorHandler:
         ErrorLog.ActiveErrorLogWriter.WriteToLog("SiteReportCategory", "WriteListTemplatesInfoIntoDB()", Err.Number & vbTab & Err.Description & vbTab & currentSPWeb.Url)
