@@ -69,7 +69,8 @@ Partial Public Class SiteReportGenerator
                                             Call UpdateMarquee("Retrieving " & _reportName & " information for '" & IIf(oWeb.Title.ToString <> "", oWeb.Title, oWeb.Url) & "'", 0)
 
                                             'To get the feature information from web and insert it into DB.
-                                            CollectWebFeatures(oWeb)
+                                            ' The root web's rows walk the subwebs, so the other webs are not written here.
+                                            If oWeb.IsRootWeb Then CollectWebFeatures(oWeb)
 
                                         Next
                                     Catch ex
@@ -392,7 +393,8 @@ Partial Public Class SiteReportGenerator
 
                         Call UpdateMarquee("Retrieving " & _reportName & " information for '" & IIf(oWeb.Title.ToString <> "", oWeb.Title, oWeb.Url) & "'", 0)
 
-                        WriteRegionalSettings(oWeb)
+                        ' The root web's rows walk the subwebs, so the other webs are not written here.
+                        If oWeb.IsRootWeb Then WriteRegionalSettings(oWeb)
                     Next 'Get each web in web collection.
 
                     oSite.Dispose()
@@ -567,7 +569,8 @@ ProcessError:
 
                         CheckSitePermissions(oWeb)
 
-                        CollectWorkflows(oWeb)
+                        ' The root web's rows walk the subwebs, so the other webs are not written here.
+                        If oWeb.IsRootWeb Then CollectWorkflows(oWeb)
 
                     Next 'get each web in web collection
 
