@@ -324,7 +324,8 @@ L0:
                         End If
                         CheckSitePermissions(web)
                         ReportProgress("Retrieving " & _reportName & " information for '" & IIf(web.Title.ToString() <> "", web.Title, web.Url) & "'", 0)
-                        WriteSiteVisitorsInfoIntoDB2(web)
+                        ' The root web's rows cover the subwebs, so the other webs are not written here.
+                        If web.IsRootWeb Then WriteSiteVisitorsInfoIntoDB2(web)
                         web.Dispose()
                     Next
                     allWebs = Nothing
@@ -484,7 +485,8 @@ L0:
                         End If
                         CheckSitePermissions(web)
                         ReportProgress("Retrieving " & _reportName & " information for '" & IIf(web.Title.ToString() <> "", web.Title, web.Url) & "'", 0)
-                        WriteSiteHitsSummary(web)
+                        ' The root web's rows cover the subwebs, so the other webs are not written here.
+                        If web.IsRootWeb Then WriteSiteHitsSummary(web)
                         web.Dispose()
                     Next
                     site.Dispose()
