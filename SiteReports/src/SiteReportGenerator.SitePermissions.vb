@@ -177,7 +177,8 @@ Err_Handler:
                             CheckSitePermissions(SiteWeb)
 
                             AddLogInfoWithoutNotifyProcess("Retrieving " + _reportName + " information for '" + CStr(IIf(Not (SiteWeb.Title.ToString() = ""), SiteWeb.Title, SiteWeb.Url)) + "'", 0)
-                            ProcessWebPermissions(SiteWeb)
+                            ' The root web's rows walk the subwebs, so the other webs are not written here.
+                            If SiteWeb.IsRootWeb Then ProcessWebPermissions(SiteWeb)
 
                             ' Webs handed out by AllWebs are opened by the enumerator and must be
                             ' disposed once processed.
@@ -553,7 +554,8 @@ Err_Handler:
                         CheckSitePermissions(SiteWeb)
 
                         AddLogInfoWithoutNotifyProcess("Retrieving " + _reportName + " information for '" + CStr(IIf(Not (SiteWeb.Title.ToString() = ""), SiteWeb.Title, SiteWeb.Url)) + "'", 0)
-                        WriteSiteGroupsAndUsers(SiteWeb)
+                        ' The root web's rows walk the subwebs, so the other webs are not written here.
+                        If SiteWeb.IsRootWeb Then WriteSiteGroupsAndUsers(SiteWeb)
 
                         SiteWeb.Dispose()
                     End While
