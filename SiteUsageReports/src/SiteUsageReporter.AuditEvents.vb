@@ -347,6 +347,8 @@ Partial Public Class SiteUsageReporter
                     Dim dataRow As DataRow = Me._reportTable.NewRow
                     dataRow("Web URL") = objWeb.Url
                     dataRow("Web Title") = objWeb.Title
+                    strUserName = ""
+                    strGroupName = ""
                     If objXMLDOC IsNot Nothing Then
 
                         ' The user element's text is looked up as a user id, the same way the
@@ -355,7 +357,7 @@ Partial Public Class SiteUsageReporter
                         dataRow("User Name") = strUserName
 
                         ' If the user or groupid element is missing, that lookup is skipped and
-                        ' its column is left unset. The row is still written.
+                        ' its column is left empty. The row is still written.
                         strGroupName = CommonFunctions2.GetGroupById(objSiteGroups, objXMLDOC.ChildNodes(0).Item("groupid").InnerText)
                         dataRow("Group Name") = strGroupName
 
